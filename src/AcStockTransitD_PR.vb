@@ -1,0 +1,22 @@
+''' <summary>
+''' Holds one detail line of a stock-transit document together with the header fields it repeats.
+''' </summary>
+Public Class AcStockTransitD_PR
+
+    Public Property DocumentType As String
+    Public Property OrderType As String
+    Public Property SONo As String
+    Public Property HostHeaderNo As String
+    Public Property WarehouseCode As String
+    Public Property CompanyCode As String
+    Public Property ShippedDt As Date
+    Public Property ShipToCode As String
+    Public Property HostDetailNo As Integer
+    Public Property SKU As String
+    Public Property Fullname As String
+    Public Property ShippedQty As Decimal
+    Public Property UOM As String
+    Public Property AcCompanyID As String
+    Public Property UserID As String
+
+End Class

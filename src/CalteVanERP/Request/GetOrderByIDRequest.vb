@@ -1,0 +1,45 @@
+Imports System.Net
+Imports ValbeRo.CalteVanERP.POCO
+
+Namespace CalteVanERP.Request
+
+    Public Class GetOrderByIDRequest
+        Inherits CalteVanERPRequestBase
+
+        Private Const REQUEST_URL As String = "/orders/{order_id}"
+        Public Sub New(baseUrl As String, AccessToken As String, CalteVanERPDebug As CalteVanERP_RequestDebugInfo)
+            MyBase.New(baseUrl, AccessToken, CalteVanERPDebug)
+        End Sub
+
+        ''' <summary>
+        ''' A GET with the id in the path, so there is no request body.
+        ''' </summary>
+        Public Function DoRequest(orderId As Integer) As GetOrderByID_ResponseParam
+            Dim ret As GetOrderByID_ResponseParam = Nothing
+
+            Using wc As New WebClient()
+                ' Set Request Header
+                SetDefaultHeader(wc)
+
+                ' Set Request URL
+                Dim RequestUrl As String = REQUEST_URL.Replace("{order_id}", CStr(orderId))
+                ' CStr gives the plain number. For example, an orderId of 1001 gives BaseUrl plus
+                ' "/orders/1001".
+                RequestUrl = BaseUrl & RequestUrl
+                CalteVanERPDebug.RequestUrl = RequestUrl
+
+                ' Do Request
+                Dim responseStr As String = wc.DownloadString(RequestUrl)
+                ' LastRequestJson is not set by this call, so it may still hold an earlier
+                ' request's body.
+                CalteVanERPDebug.LastResponseJson = responseStr
+
+                ret = DoJsonDeserialize(Of GetOrderByID_ResponseParam)(responseStr)
+            End Using
+
+            Return ret
+        End Function
+
+    End Class
+
+End Namespace

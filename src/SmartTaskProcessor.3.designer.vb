@@ -1,0 +1,4 @@
+Partial Class SmartTaskProcessor
+    Inherits DevExpress.XtraEditors.XtraUserControl
+
+End Class

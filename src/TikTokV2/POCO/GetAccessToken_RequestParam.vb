@@ -1,0 +1,16 @@
+Namespace TikTokV2.POCO
+''' <summary>
+''' Body for trading an auth_code for tokens; grant_type is preset at construction.
+''' </summary>
+Public Class GetAccessToken_RequestParam
+
+    Public Property app_key As String
+    Public Property app_secret As String
+    Public Property auth_code As String
+    ''' <summary>
+    ''' Default: authorized_code
+    ''' </summary>
+    ''' <returns></returns>
+    Public Property grant_type As String = "authorized_code"
+End Class
+End Namespace

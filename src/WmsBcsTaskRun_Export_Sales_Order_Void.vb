@@ -1,0 +1,147 @@
+Imports System.Text
+
+''' <summary>
+''' Exports each voided sales order to its own text file and records the export per DocumentNo, so
+''' one failing document does not stop the others.
+''' </summary>
+Public Class WMSBCSTaskRun_Export_Sales_Order_Void
+    Inherits WMSBCSTaskBase
+
+    Public Overrides Sub RunProcess(paramSyncTriggerMethod As SyncTriggerMethodEnum)
+        MyBase.RunProcess(paramSyncTriggerMethod)
+    End Sub
+
+    Public Sub New()
+        AcWMSBCSTaskMID = WMSBCSTaskEnum.WMSBCS_EXP_SALES_ORDER_VOID
+    End Sub
+
+    Protected Overrides Sub DoSyncData()
+        MyBase.DoSyncData()
+
+        ' Open is outside the Try, so a connection failure propagates to the caller instead of
+        ' being logged by this task.
+        Dim SQLConn As SqlClient.SqlConnection = New SqlClient.SqlConnection(myDBConnection.DBConnectionString)
+        SQLConn.Open()
+
+        Dim dtData As DataTable = New DataTable
+
+        Try
+
+            Dim DBName, DBParameter, SyncName, SyncProcName As String
+            DBName = "GetData"
+            DBParameter = "pfGetWMSBCSAcCusSalesOrderVoidSelect"
+            SyncName = "SyncData"
+            SyncProcName = "pfSyncWMSBCSAcCusSalesOrderVoidSelect"
+            ' The literal names are only what is passed to GetWMSTaskStoredProcName; the names it
+            ' returns are the ones executed.
+            DBParameter = GetWMSTaskStoredProcName(AcWMSBCSTaskMID.ToString, DBName, DBParameter)
+            SyncProcName = GetWMSTaskStoredProcName(AcWMSBCSTaskMID.ToString, SyncName, SyncProcName)
+
+            Using da As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter(DBParameter, SQLConn)
+                da.SelectCommand.CommandType = CommandType.StoredProcedure
+                ' 600 seconds, ten minutes, for each command.
+                da.SelectCommand.CommandTimeout = 600
+                With da.SelectCommand.Parameters
+                    .AddWithValue("AcWMSBCSProjectMID", AcWMSBCSProjectMID)
+                    .AddWithValue("AcWMSBCSTaskMID", AcWMSBCSTaskMID.ToString)
+                    .AddWithValue("IsUpdateOnly", "Y")
+                    .AddWithValue("LastSyncDate", GetLastSyncDateByType)
+                End With
+                ' Each row of this list must carry a DocumentNo column; the output lines are
+                ' fetched per document below.
+                da.Fill(dtData)
+            End Using
+
+            For Each dr As DataRow In dtData.Rows
+
+                Dim str_DocumentNo As String = dr.Item("DocumentNo").ToString
+
+                Dim dt As DataTable = New DataTable
+                Dim sb_Data As StringBuilder = New StringBuilder
+
+                If dtData.Rows.Count = 0 Then
+                    AddToTaskLog(String.Empty, dtData.Rows.Count, 0, 0, Err_Msg_Export, String.Empty)
+                Else
+                    Try
+                        Using da As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter(SyncProcName, SQLConn)
+                            da.SelectCommand.CommandType = CommandType.StoredProcedure
+                            da.SelectCommand.CommandTimeout = 600
+                            With da.SelectCommand.Parameters
+                                .AddWithValue("AcWMSBCSProjectMID", AcWMSBCSProjectMID)
+                                .AddWithValue("AcWMSBCSTaskMID", AcWMSBCSTaskMID.ToString)
+                                .AddWithValue("IsUpdateOnly", "Y")
+                                .AddWithValue("LastSyncDate", GetLastSyncDateByType)
+                                .AddWithValue("DocumentNo", str_DocumentNo)
+                            End With
+                            da.Fill(dt)
+                        End Using
+
+                        For Each dr2 As DataRow In dt.Rows
+                            ' Each row of the second result must have an OutputRow column, and
+                            ' each one becomes one line of the file.
+                            sb_Data.AppendLine(dr2.Item("OutputRow").ToString)
+                        Next
+
+                        ' ExportPath is joined without a separator, so it must already end with
+                        ' one.
+                        Dim str_FileName As String = String.Format("{0}{1}", ExportPath, GetFileName(str_DocumentNo))
+
+                        ' Opened in append mode: if a file of that name exists, the rows are added
+                        ' to it rather than replacing it.
+                        Dim writer As System.IO.StreamWriter = New System.IO.StreamWriter(str_FileName, True)
+
+                        Using (writer)
+                            ' TrimEnd drops the line break after the last row, so the file does
+                            ' not end with an empty line.
+                            writer.Write(sb_Data.ToString.TrimEnd)
+                            writer.Close()
+                        End Using
+
+                        ' The export is recorded only after the file has been written.
+                        Using cmd As SqlClient.SqlCommand = New SqlClient.SqlCommand("pfAcWMSBCSExportAddNewUpdateExists", SQLConn)
+                            cmd.CommandType = CommandType.StoredProcedure
+                            cmd.CommandTimeout = 600
+                            With cmd.Parameters
+                                .AddWithValue("DocumentType", "Sales Order Void")
+                                .AddWithValue("DocumentNo", str_DocumentNo)
+                                .AddWithValue("AcWMSBCSProjectMID", AcWMSBCSProjectMID)
+                                .AddWithValue("AcUserID", "SMART")
+                            End With
+                            cmd.ExecuteNonQuery()
+                        End Using
+
+                        AddToTaskLog(str_FileName, dt.Rows.Count, dt.Rows.Count, 0, String.Empty, sb_Data.ToString)
+
+                    Catch ex As Exception
+                        ' The run is marked Failed, but the loop goes on with the next document.
+                        SyncStatus = SyncStatusEnum.Failed
+                        SyncErrorLog.AppendLine(ex.Message)
+
+                        ' If this removal throws, the exception leaves this Catch for the outer
+                        ' one and the remaining documents are skipped.
+                        Using cmd As SqlClient.SqlCommand = New SqlClient.SqlCommand("pfAcWMSBCSExportRemove", SQLConn)
+                            cmd.CommandType = CommandType.StoredProcedure
+                            cmd.CommandTimeout = 600
+                            With cmd.Parameters
+                                .AddWithValue("DocumentType", "Sales Order Void")
+                                .AddWithValue("DocumentNo", str_DocumentNo)
+                            End With
+                            cmd.ExecuteNonQuery()
+                        End Using
+
+                        AddToTaskLog(String.Empty, dt.Rows.Count, 0, 0, ex.Message, sb_Data.ToString)
+                    End Try
+                End If
+
+            Next
+
+
+        Catch ex As Exception
+            SyncStatus = SyncStatusEnum.Failed
+            SyncErrorLog.AppendLine(ex.Message)
+            AddToTaskLog(String.Empty, dtData.Rows.Count, 0, 0, ex.Message, String.Empty)
+        End Try
+
+        SQLConn.Close()
+    End Sub
+End Class

@@ -1,0 +1,4 @@
+Partial Class dpm20010DatabaseAndTaskSetup
+    Inherits smartScreenBase
+
+End Class

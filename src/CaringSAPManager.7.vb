@@ -7,12 +7,6 @@ Imports Newtonsoft.Json
 Partial Public Class CaringSAPManager
 
     ''' <summary>
-    ''' The timeout is in seconds. 3600 s = 60 minutes, so one stalled procedure can hold the job
-    ''' for up to an hour before it returns False.
-    ''' </summary>
-    Private Const COMMAND_TIME_OUT As Int32 = 3600
-
-    ''' <summary>
     ''' Writes one upload attempt onto the order header: its start, end and last sync time, status,
     ''' log, trigger method and user, together with the ERP reply summary and the request JSON that
     ''' was sent. Returns False on any failure.

@@ -989,3 +989,29 @@ Public Class SmartEmailScheduleManager
     End Function
 
 End Class
+
+''' <summary>
+''' One recipient row of a schedule, as loaded by DoAddEmailRecipients.
+''' </summary>
+Public Class SmartEmailScheduleRecipient
+
+
+    Public Property AcEmailScheduleMID As String
+    Public Property AcEmailScheduleRecipient_ItemNo As Integer
+    Public Property AcEmailRecipientD_ItemNo As Integer
+    Public Property AcEmailRecipientMID As String
+    Public Property AcEmailRecipientID As String
+    Public Property AcEmailRecipientName As String
+    Public Property Email As String
+    Public Property AcCompanyID As String
+    ''' <summary>
+    ''' Semicolons in Email are turned into commas so the "To" list uses one separator. Example:
+    ''' "b@y;c@y" becomes "Ann &lt;b@y,c@y&gt;".
+    ''' </summary>
+    Public ReadOnly Property EmailWithName As String
+        Get
+            Return String.Format("{0} <{1}>", AcEmailRecipientName, Email.Replace(";", ","))
+        End Get
+    End Property
+
+End Class

@@ -5,8 +5,6 @@ Partial Public Class SmartSyncManager
     ''' Both processes write to these controls without checking for Nothing, so they must be
     ''' assigned before either process is called.
     ''' </summary>
-    Public Property pbarMaster As DevExpress.XtraEditors.ProgressBarControl
-    Public Property lblProgress As DevExpress.XtraEditors.LabelControl
 
 #Region "Process"
 

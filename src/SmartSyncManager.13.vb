@@ -33,8 +33,6 @@ Imports ComponentPro.Compatibility
 
 Partial Public Class SmartSyncManager
 
-    Public Property pbarMaster As DevExpress.XtraEditors.ProgressBarControl
-    Public Property lblProgress As DevExpress.XtraEditors.LabelControl
 
 #Region "Shopify Inventory Push"
 

@@ -19,8 +19,6 @@ Imports ValbeRo.SmartEInvoiceModel
 
 Partial Public Class SmartSyncManager
 
-    Public Property pbarMaster As ProgressBarControl
-    Public Property lblProgress As LabelControl
 
     ''' <summary>
     ''' Runs over every active store that has a store ID and is set to generate sales orders. Each

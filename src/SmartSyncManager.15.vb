@@ -47,8 +47,6 @@ Imports FlexCel.Report
 
 Partial Public Class SmartSyncManager
 
-    Public WithEvents pbarMaster As DevExpress.XtraEditors.ProgressBarControl
-    Public WithEvents lblProgress As DevExpress.XtraEditors.LabelControl
 
     ''' <summary>
     ''' Runs once per active store flagged for invoice generation. A store that is already locked is

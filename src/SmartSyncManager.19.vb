@@ -22,8 +22,6 @@ Imports System.Web
 
 Partial Public Class SmartSyncManager
 
-    Public Property pbarMaster As DevExpress.XtraEditors.ProgressBarControl
-    Public Property lblProgress As DevExpress.XtraEditors.LabelControl
 
     ''' <summary>
     ''' Returns the accumulated product update errors, or an empty string when every update
@@ -400,5 +398,162 @@ Partial Public Class SmartSyncManager
         End With
         SqlCmd.ExecuteNonQuery()
     End Sub
+
+    ''' <summary>
+    ''' For each active TikTok shop set to auto-download products, this fetches the product list,
+    ''' saves every product by ID, then optionally matches products to stock. It returns the logged
+    ''' errors, or an empty string when none occurred.
+    ''' </summary>
+    Public Function DoProcess_Download_TikTok_Products(ByVal paramConnection As SqlConnection) As String
+
+        Dim LocalConnectionAsDtTikTokCheck As SqlConnection
+        'LocalConnectionAsDt has been pass into inner function
+
+        LocalConnectionAsDtTikTokCheck = paramConnection
+
+        Dim dtTikTokShops As DataTable = New DataTable
+        ' Only active shops with an ID and auto-download switched on are processed.
+        Using cmdAdapter = New SqlDataAdapter("SELECT * FROM AcTikTokStore WHERE IsActive = 'Y' AND AcTikTokStoreID IS NOT NULL AND IsAutoDownloadProducts = 'Y'", LocalConnectionAsDtTikTokCheck)
+            cmdAdapter.Fill(dtTikTokShops)
+            ' Lets the form repaint while work runs on the calling thread.
+            Application.DoEvents()
+
+        End Using
+
+        Dim n As Integer = 0
+        Dim sLog = New StringBuilder
+
+        Do While n <= dtTikTokShops.Rows.Count - 1
+            'Loop Shop
+            Dim drSrc As DataRow = dtTikTokShops.Rows(n)
+            Dim myStore As New SmartTikTokStore(drSrc)
+            Dim mgr As New TikTok.SmartTikTokManager(myStore, paramConnection)
+            Dim myTTHelper As New SmartTikTokHelper(mgr)
+
+            Try
+                Dim lsAll As List(Of TikTok.POCO.GetProductList_ResponseParam) = New List(Of TikTok.POCO.GetProductList_ResponseParam)
+                lsAll = myTTHelper.GetTikTokProductList()
+
+
+                ' Products are counted first so the bar's Maximum is known before stepping.
+                Dim iCnt As Integer = 0
+                Dim iCrStep As Integer = 0
+
+                For Each rsp In lsAll
+                    ' Pages with no data are skipped here and in the save pass, so the count
+                    ' matches the steps.
+                    If Not rsp.data Is Nothing Then
+                        iCnt += rsp.data.products.Count
+                    End If
+                Next
+                pbarMaster.Properties.Maximum = iCnt
+
+
+                For Each rsp In lsAll
+                    If rsp.data Is Nothing Then Continue For
+                    For Each item In rsp.data.products
+                        iCrStep += 1
+                        pbarMaster.Position += 1
+                        lblProgress.Text = String.Format("Downloading from TikTok [{0}] [{1}/{2}]...", myStore.AcTikTokStoreDesc, iCrStep.ToString, iCnt.ToString)
+                        Application.DoEvents()
+                        ' The ID is passed as a string, whatever type the API returns.
+                        myTTHelper.DownloadAndSaveTikTokProductByID(myStore.AcTikTokStoreID, myStore.AcCompanyID, CStr(item.id), LocalConnectionAsDtTikTokCheck)
+
+                    Next
+                Next
+
+            Catch ex As Exception
+                ' Only the message is kept. The failing shop's remaining products are skipped, and
+                ' the next shop is still processed.
+                sLog.AppendLine(ex.Message)
+            End Try
+
+            ' This runs outside the Try, so matching happens even when the download failed. An
+            ' error here is not caught and ends the loop for all later shops.
+            If drSrc("IsMatchWithStockID").ToString = "Y" Then
+                Dim sqlCmd As SqlCommand
+                sqlCmd = New SqlCommand("pfMarketplaceTikTokProductMatchStock", LocalConnectionAsDtTikTokCheck)
+                sqlCmd.CommandType = CommandType.StoredProcedure
+                ' 600 seconds allows long matching runs.
+                sqlCmd.CommandTimeout = 600
+                With sqlCmd.Parameters
+                    .AddWithValue("AcCompanyID", drSrc("AcCompanyID").ToString)
+                    .AddWithValue("AcTikTokStoreID", myStore.AcTikTokStoreID)
+                    sqlCmd.ExecuteNonQuery()
+                End With
+            End If
+
+            n = n + 1
+        Loop
+
+        ' The bar is shown full at the end even if errors were logged.
+        pbarMaster.Properties.Maximum = 100
+        pbarMaster.Position = 100
+        lblProgress.Text = "Process Completed"
+        Application.DoEvents()
+
+        Return sLog.ToString
+
+    End Function
+    ''' <summary>
+    ''' Downloads recent TikTok orders for each active shop set to auto-download orders. Errors are
+    ''' appended to the returned log instead of stopping the run.
+    ''' </summary>
+    Public Function DoProcess_Download_TikTok_Orders(ByVal paramConnection As SqlConnection) As String
+
+        Dim LocalConnectionAsDtTikTokCheck As SqlConnection
+        'LocalConnectionAsDt has been pass into inner function
+        Dim dtmNow As DateTime = Now
+
+        LocalConnectionAsDtTikTokCheck = paramConnection
+
+        Dim dtTikTokShops As DataTable = New DataTable
+        Using cmdAdapter = New SqlDataAdapter("SELECT * FROM AcTikTokStore WHERE IsActive = 'Y' AND AcTikTokStoreID IS NOT NULL AND IsAutoDownloadOrders = 'Y'", LocalConnectionAsDtTikTokCheck)
+            cmdAdapter.Fill(dtTikTokShops)
+            Application.DoEvents()
+
+        End Using
+
+        Dim n As Integer = 0
+        Dim sLog = New StringBuilder
+
+        Do While n <= dtTikTokShops.Rows.Count - 1
+            'Loop Shop
+            Dim drSrc As DataRow = dtTikTokShops.Rows(n)
+            Dim myStore As New SmartTikTokStore(drSrc)
+
+            Dim iOffSetDays As Integer
+            ' The days setting is negated to go back in time. For example, 7 gives -7, so the
+            ' window starts at midnight seven days before today. A non-numeric value throws here,
+            ' outside the Try, and ends the whole run.
+            iOffSetDays = Convert.ToInt32(drSrc("TT_OrderDownloadFromDays") * -1)
+
+            Dim dtmFrom As DateTime = Now.Date.AddDays(iOffSetDays)
+
+            Dim mgr As New TikTok.SmartTikTokManager(myStore, paramConnection)
+            ' This helper gets the progress controls and drives them itself.
+            Dim myTTHelper As New SmartTikTokHelper(mgr, pbarMaster, lblProgress)
+
+            Try
+
+                ' The log is passed in so the helper can append its own errors.
+                myTTHelper.DownloadAndSaveTikTokOrders(myStore, drSrc("AcCompanyID"), dtmFrom, dtmNow, sLog, paramConnection)
+
+            Catch ex As Exception
+                sLog.AppendLine(String.Format("Error downloading orders from TikTok.{0}{0}{1}", vbCrLf, ex.Message))
+            End Try
+
+            dtmFrom = Now.Date.AddDays(-30)
+            n = n + 1
+        Loop
+
+        pbarMaster.Properties.Maximum = 100
+        pbarMaster.Position = 100
+        lblProgress.Text = "Process Completed"
+        Application.DoEvents()
+
+        Return sLog.ToString
+
+    End Function
 
 End Class

@@ -11,8 +11,6 @@ Partial Public Class SmartSyncManager
     ''' Both controls must be set before DoProcess_Sync_TikTok_Quantity runs, since it writes to
     ''' them without a null check, and it must therefore run on the UI thread.
     ''' </summary>
-    Public Property pbarMaster As DevExpress.XtraEditors.ProgressBarControl
-    Public Property lblProgress As DevExpress.XtraEditors.LabelControl
 
 #Region "CalteVan"
 

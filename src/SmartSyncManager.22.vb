@@ -6,17 +6,13 @@ Partial Public Class SmartSyncManager
     ''' <summary>
     ''' Passed unchanged to every task this class starts.
     ''' </summary>
-    Property MySyncTriggerMethod As SmartSyncBase.SyncTriggerMethodEnum
 
-    Property pbarMaster As DevExpress.XtraEditors.ProgressBarControl
 
-    Property lblProgress As DevExpress.XtraEditors.LabelControl
 
     ''' <summary>
     ''' Shared with each task, which appends its errors to it. The DoSync and DoProcess methods here
     ''' add no text of their own, apart from the SQL Accounting connect failure.
     ''' </summary>
-    Property SyncErrorLog As System.Text.StringBuilder
 
     ''' <summary>
     ''' Runs one sync task with this manager's connection, trigger method, progress controls and

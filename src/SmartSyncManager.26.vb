@@ -14,10 +14,7 @@ Imports System.Net
 Imports System.Text
 Partial Public Class SmartSyncManager
 
-    Public Property pbarMaster As DevExpress.XtraEditors.ProgressBarControl
-    Public Property lblProgress As DevExpress.XtraEditors.LabelControl
 
-    Public Property SyncErrorLog As StringBuilder
 
     ''' <summary>
     ''' Uploads changed prices for every active store with price upload enabled and records the

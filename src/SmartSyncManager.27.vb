@@ -10,12 +10,8 @@ Imports BoostApiSDK
 
 Partial Public Class SmartSyncManager
 
-    Public Property MySyncTriggerMethod As SmartSyncBase.SyncTriggerMethodEnum
 
-    Public Property pbarMaster As DevExpress.XtraEditors.ProgressBarControl
-    Public Property lblProgress As DevExpress.XtraEditors.LabelControl
 
-    Public Property SyncErrorLog As Text.StringBuilder
 
     ''' <summary>
     ''' Exports the rows returned by the given script to one Excel file per distinct

@@ -12,8 +12,6 @@ Imports System.Data.Common
 
 Partial Public Class SmartSyncManager
 
-    Public Property pbarMaster As DevExpress.XtraEditors.ProgressBarControl
-    Public Property lblProgress As DevExpress.XtraEditors.LabelControl
 
     ''' <summary>
     ''' Downloads every product of each active store set to auto-download products, upserts one row

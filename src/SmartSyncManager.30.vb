@@ -11,22 +11,17 @@ Partial Public Class SmartSyncManager
     ''' <summary>
     ''' Passed unchanged to each task manager.
     ''' </summary>
-    Public Property MySyncTriggerMethod As SmartSyncBase.SyncTriggerMethodEnum
     ''' <summary>
     ''' These UI controls are handed to every task manager, so progress from consecutive rows
     ''' appears in the same controls.
     ''' </summary>
-    Public Property pbarMaster As DevExpress.XtraEditors.ProgressBarControl
-    Public Property lblProgress As DevExpress.XtraEditors.LabelControl
     ''' <summary>
     ''' Shared by all task managers and read back after each task. Failure text is appended here, so
     ''' it must not be Nothing when a DoProcess method starts.
     ''' </summary>
-    Public Property SyncErrorLog As System.Text.StringBuilder
     ''' <summary>
     ''' Handed to every task manager as its process log target.
     ''' </summary>
-    Public Property mmProcessLog As DevExpress.XtraEditors.MemoEdit
 
     ''' <summary>
     ''' Runs the stock hierarchy import once for each active automatic task row returned for

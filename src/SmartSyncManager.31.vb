@@ -8,15 +8,10 @@ Partial Public Class SmartSyncManager
     ''' The same trigger method, progress controls and logs are passed to every worker, so all rows
     ''' report to the same display and log.
     ''' </summary>
-    Public Property MySyncTriggerMethod As SmartSyncBase.SyncTriggerMethodEnum
-    Public Property pbarMaster As ProgressBarControl
-    Public Property lblProgress As LabelControl
     ''' <summary>
     ''' This must be set before a DoProcess call. Failure messages are appended to it, and after
     ''' each successful row it is replaced by the worker's log.
     ''' </summary>
-    Public Property SyncErrorLog As StringBuilder
-    Public Property mmProcessLog As MemoEdit
 
     ''' <summary>
     ''' Imports customer credit notes for every active project whose task is

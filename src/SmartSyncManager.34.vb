@@ -1,9 +1,4 @@
 Partial Public Class SmartSyncManager
-    Public Property MySyncTriggerMethod As SmartSyncBase.SyncTriggerMethodEnum
-    Public Property pbarMaster As DevExpress.XtraEditors.ProgressBarControl
-    Public Property lblProgress As DevExpress.XtraEditors.LabelControl
-    Public Property SyncErrorLog As System.Text.StringBuilder
-    Public Property mmProcessLog As DevExpress.XtraEditors.MemoEdit
 
 #Region "FORMAT SYLANOR"
 

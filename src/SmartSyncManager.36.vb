@@ -5,19 +5,14 @@ Imports DevExpress.XtraBars
 
 Partial Public Class SmartSyncManager
 
-    Public Property MySyncTriggerMethod As SmartSyncBase.SyncTriggerMethodEnum
     ''' <summary>
     ''' The progress bar, label and memo are handed to each task manager as they are. This class
     ''' never updates them itself.
     ''' </summary>
-    Public Property pbarMaster As DevExpress.XtraEditors.ProgressBarControl
-    Public Property lblProgress As DevExpress.XtraEditors.LabelControl
     ''' <summary>
     ''' Must be set before a DoProcess call. A failing row appends to it, and a Nothing value makes
     ''' the Catch itself throw, which still ends in a False result but leaves no log line.
     ''' </summary>
-    Public Property SyncErrorLog As System.Text.StringBuilder
-    Public Property mmProcessLog As DevExpress.XtraEditors.MemoEdit
 
 
     ''' <summary>

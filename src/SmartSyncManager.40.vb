@@ -2,15 +2,11 @@ Imports System.Data.SqlClient
 
 Partial Public Class SmartSyncManager
 
-    Public Property MySyncTriggerMethod As SmartSyncBase.SyncTriggerMethodEnum
-    Public Property pbarMaster As DevExpress.XtraEditors.ProgressBarControl
-    Public Property lblProgress As DevExpress.XtraEditors.LabelControl
 
     ''' <summary>
     ''' This log is shared across all task runs: the caller supplies it, each task manager receives
     ''' it, and row failures are appended to it. It must not be Nothing when a row fails.
     ''' </summary>
-    Public Property SyncErrorLog As Text.StringBuilder
 
 #Region "WMS BCS"
 

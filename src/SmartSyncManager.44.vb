@@ -13,22 +13,16 @@ Partial Public Class SmartSyncManager
     ''' <summary>
     ''' Copied onto every task manager, so each job runs under the trigger mode the caller set here.
     ''' </summary>
-    Property MySyncTriggerMethod As SmartSyncBase.SyncTriggerMethodEnum
     ''' <summary>
     ''' Handed to every task manager by reference, so all rows and all five jobs update this same
     ''' control.
     ''' </summary>
-    Public Property pbarMaster As DevExpress.XtraEditors.ProgressBarControl
-    Public Property lblProgress As DevExpress.XtraEditors.LabelControl
     ''' <summary>
     ''' Must be set before a run. The failure path appends to it directly, and each task manager
     ''' receives this builder and hands it back.
     ''' </summary>
-    Public Property SyncErrorLog As StringBuilder
-    Public Property mmProcessLog As DevExpress.XtraEditors.MemoEdit
 
     'CUSTOM_SCRIPTS*2024-11-27
-    Property CustomScripts As String
 
     'STARTER_CUS_CODE_PROCESSMANAGER_ADDRESS 'Do not remove this line
 

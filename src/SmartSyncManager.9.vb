@@ -11,9 +11,7 @@ Imports SmartAccLibrary
 
 Partial Public Class SmartSyncManager
 
-    Public Property pbarMaster As DevExpress.XtraEditors.ProgressBarControl
 
-    Public Property lblProgress As DevExpress.XtraEditors.LabelControl
 
 #Region "Download from Shopee"
     Public Function DoProcess_Download_Shopee_Orders(paramConnection As SqlClient.SqlConnection) As String

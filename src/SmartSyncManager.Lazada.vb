@@ -7,8 +7,6 @@ Imports Newtonsoft.Json
 
 Partial Public Class SmartSyncManager
 
-    Public Property pbarMaster As DevExpress.XtraEditors.ProgressBarControl
-    Public Property lblProgress As DevExpress.XtraEditors.LabelControl
 
     ''' <summary>
     ''' Pushes stock levels for every auto-sync Lazada store and returns a text report of failures.

@@ -417,12 +417,6 @@ End Namespace
 
 
 
-Namespace WelviDex_PROD_Quantity_EStore
-'''<remarks/>
-<System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "4.6.1055.0")> _
-Public Delegate Sub SI_Inventory_Status_Sync_OutCompletedEventHandler(ByVal sender As Object, ByVal e As SI_Inventory_Status_Sync_OutCompletedEventArgs)
-
-End Namespace
 
 
 

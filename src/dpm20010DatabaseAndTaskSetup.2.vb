@@ -2,7 +2,7 @@ Imports DevExpress.XtraEditors
 Imports SmartUtil
 
 Partial Public Class dpm20010DatabaseAndTaskSetup
-    Inherits SmartUtil.smartScreenBase
+    Inherits smartScreenBase
 
     Friend WithEvents chkCopyIfNewStockCost As DevExpress.XtraEditors.Repository.RepositoryItemCheckEdit
     Friend WithEvents chkCopyIfNewStockReferenceCost As DevExpress.XtraEditors.Repository.RepositoryItemCheckEdit

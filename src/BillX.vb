@@ -296,6 +296,10 @@ Public Class BillX_POST_ApiUploadProductPrice_Request
     Public Property StockPrice3 As String
     Public Property StockPrice4 As String
     Public Property StockPrice5 As String
+    ''' <summary>
+    ''' The stock's open-price flag ("Y"/"N") as the stock row holds it.
+    ''' </summary>
+    Public Property IsOpenPrice As String
 
 End Class
 

@@ -9,13 +9,13 @@ Imports System.Web
 ''' this manager's shared settings and connection, and runs it. The method returns True when the run
 ''' finishes without throwing, and False after adding the exception message to SyncErrorLog.
 ''' </summary>
-Public Class BravaTorPowerBITaskManager
+Public Class MyWavePowerBITaskManager
 
     ''' <summary>
     ''' Every job's RunProcess gets this value. It stays Auto unless the caller changes it before
     ''' calling a DoTask method.
     ''' </summary>
-    Public Property MySyncTriggerMethod As BravaTorPowerBITaskBase.SyncTriggerMethodEnum = BravaTorPowerBITaskBase.SyncTriggerMethodEnum.Auto
+    Public Property MySyncTriggerMethod As MyWavePowerBITaskBase.SyncTriggerMethodEnum = MyWavePowerBITaskBase.SyncTriggerMethodEnum.Auto
     Public Property pbarMaster As ProgressBarControl
     Public Property lblProgress As LabelControl
     Public Property mmProcessLog As MemoEdit
@@ -26,13 +26,13 @@ Public Class BravaTorPowerBITaskManager
     Public Property SyncErrorLog As Text.StringBuilder
     Public Property SyncBy As String
     Public Property AcCompanyID As String
-    Public Property AcBravaTorPowerBIProjectMID As String
-    Public Property AcBravaTorPowerBIStoreID As String
+    Public Property AcMyWavePowerBIProjectMID As String
+    Public Property AcMyWavePowerBIStoreID As String
     ''' <summary>
     ''' A single instance is created with the manager and passed by reference to every job, so all
     ''' jobs share the same credentials.
     ''' </summary>
-    Public Property MyBravaTorPowerBI_API_Credentials As New BravaTorPowerBI_API_Credentials
+    Public Property MyMyWavePowerBI_API_Credentials As New MyWavePowerBI_API_Credentials
     ''' <summary>
     ''' This is supplied once in the constructor and handed to every job. This class never opens or
     ''' closes it.
@@ -47,11 +47,11 @@ Public Class BravaTorPowerBITaskManager
     ''' Uploads departments. The other DoTask methods repeat this wiring and differ only in the run
     ''' item type.
     ''' </summary>
-    Public Function DoTask_BRAVATOR_POWERBI_FINANCE_ACACCOUNTDEPARTMENT() As Boolean
+    Public Function DoTask_MYWAVE_POWERBI_FINANCE_ACACCOUNTDEPARTMENT() As Boolean
         Dim vReturn As Boolean = False
 
         Try
-            Dim myTaskRunItem As New BravaTorPowerBITaskRun_BRAVATOR_POWERBI_FINANCE_ACACCOUNTDEPARTMENT
+            Dim myTaskRunItem As New MyWavePowerBITaskRun_MYWAVE_POWERBI_FINANCE_ACACCOUNTDEPARTMENT
             ' The run item gets the same progress bar, label, memo and log references as the
             ' manager, so progress and errors from every job land in one place.
             myTaskRunItem.pbarMaster = pbarMaster
@@ -60,9 +60,9 @@ Public Class BravaTorPowerBITaskManager
             myTaskRunItem.SyncErrorLog = SyncErrorLog
             myTaskRunItem.SyncBy = SyncBy
             myTaskRunItem.AcCompanyID = AcCompanyID
-            myTaskRunItem.AcBravaTorPowerBIProjectMID = AcBravaTorPowerBIProjectMID
-            myTaskRunItem.AcBravaTorPowerBIStoreID = AcBravaTorPowerBIStoreID
-            myTaskRunItem.MyBravaTorPowerBI_API_Credentials = MyBravaTorPowerBI_API_Credentials
+            myTaskRunItem.AcMyWavePowerBIProjectMID = AcMyWavePowerBIProjectMID
+            myTaskRunItem.AcMyWavePowerBIStoreID = AcMyWavePowerBIStoreID
+            myTaskRunItem.MyMyWavePowerBI_API_Credentials = MyMyWavePowerBI_API_Credentials
             myTaskRunItem.myDBConnection = FAcDBConnection
             ' All settings are assigned before this call. Any property set after RunProcess would
             ' not take part in the run.
@@ -86,20 +86,20 @@ Public Class BravaTorPowerBITaskManager
     ''' <summary>
     ''' Uploads fiscal years with the same wiring as the department job.
     ''' </summary>
-    Public Function DoTask_BRAVATOR_POWERBI_FINANCE_ACFISCALYEAR() As Boolean
+    Public Function DoTask_MYWAVE_POWERBI_FINANCE_ACFISCALYEAR() As Boolean
         Dim vReturn As Boolean = False
 
         Try
-            Dim myTaskRunItem As New BravaTorPowerBITaskRun_BRAVATOR_POWERBI_FINANCE_ACFISCALYEAR
+            Dim myTaskRunItem As New MyWavePowerBITaskRun_MYWAVE_POWERBI_FINANCE_ACFISCALYEAR
             myTaskRunItem.pbarMaster = pbarMaster
             myTaskRunItem.lblProgress = lblProgress
             myTaskRunItem.mmProcessLog = mmProcessLog
             myTaskRunItem.SyncErrorLog = SyncErrorLog
             myTaskRunItem.SyncBy = SyncBy
             myTaskRunItem.AcCompanyID = AcCompanyID
-            myTaskRunItem.AcBravaTorPowerBIProjectMID = AcBravaTorPowerBIProjectMID
-            myTaskRunItem.AcBravaTorPowerBIStoreID = AcBravaTorPowerBIStoreID
-            myTaskRunItem.MyBravaTorPowerBI_API_Credentials = MyBravaTorPowerBI_API_Credentials
+            myTaskRunItem.AcMyWavePowerBIProjectMID = AcMyWavePowerBIProjectMID
+            myTaskRunItem.AcMyWavePowerBIStoreID = AcMyWavePowerBIStoreID
+            myTaskRunItem.MyMyWavePowerBI_API_Credentials = MyMyWavePowerBI_API_Credentials
             myTaskRunItem.myDBConnection = FAcDBConnection
             myTaskRunItem.RunProcess(Me.MySyncTriggerMethod)
             Me.SyncErrorLog = myTaskRunItem.SyncErrorLog
@@ -115,20 +115,20 @@ Public Class BravaTorPowerBITaskManager
     ''' <summary>
     ''' Uploads fiscal months with the same wiring as the department job.
     ''' </summary>
-    Public Function DoTask_BRAVATOR_POWERBI_FINANCE_ACFISCALMONTH() As Boolean
+    Public Function DoTask_MYWAVE_POWERBI_FINANCE_ACFISCALMONTH() As Boolean
         Dim vReturn As Boolean = False
 
         Try
-            Dim myTaskRunItem As New BravaTorPowerBITaskRun_BRAVATOR_POWERBI_FINANCE_ACFISCALMONTH
+            Dim myTaskRunItem As New MyWavePowerBITaskRun_MYWAVE_POWERBI_FINANCE_ACFISCALMONTH
             myTaskRunItem.pbarMaster = pbarMaster
             myTaskRunItem.lblProgress = lblProgress
             myTaskRunItem.mmProcessLog = mmProcessLog
             myTaskRunItem.SyncErrorLog = SyncErrorLog
             myTaskRunItem.SyncBy = SyncBy
             myTaskRunItem.AcCompanyID = AcCompanyID
-            myTaskRunItem.AcBravaTorPowerBIProjectMID = AcBravaTorPowerBIProjectMID
-            myTaskRunItem.AcBravaTorPowerBIStoreID = AcBravaTorPowerBIStoreID
-            myTaskRunItem.MyBravaTorPowerBI_API_Credentials = MyBravaTorPowerBI_API_Credentials
+            myTaskRunItem.AcMyWavePowerBIProjectMID = AcMyWavePowerBIProjectMID
+            myTaskRunItem.AcMyWavePowerBIStoreID = AcMyWavePowerBIStoreID
+            myTaskRunItem.MyMyWavePowerBI_API_Credentials = MyMyWavePowerBI_API_Credentials
             myTaskRunItem.myDBConnection = FAcDBConnection
             myTaskRunItem.RunProcess(Me.MySyncTriggerMethod)
             Me.SyncErrorLog = myTaskRunItem.SyncErrorLog
@@ -144,20 +144,20 @@ Public Class BravaTorPowerBITaskManager
     ''' <summary>
     ''' Uploads the chart of accounts with the same wiring as the department job.
     ''' </summary>
-    Public Function DoTask_BRAVATOR_POWERBI_FINANCE_ACACCOUNTCHART() As Boolean
+    Public Function DoTask_MYWAVE_POWERBI_FINANCE_ACACCOUNTCHART() As Boolean
         Dim vReturn As Boolean = False
 
         Try
-            Dim myTaskRunItem As New BravaTorPowerBITaskRun_BRAVATOR_POWERBI_FINANCE_ACACCOUNTCHART
+            Dim myTaskRunItem As New MyWavePowerBITaskRun_MYWAVE_POWERBI_FINANCE_ACACCOUNTCHART
             myTaskRunItem.pbarMaster = pbarMaster
             myTaskRunItem.lblProgress = lblProgress
             myTaskRunItem.mmProcessLog = mmProcessLog
             myTaskRunItem.SyncErrorLog = SyncErrorLog
             myTaskRunItem.SyncBy = SyncBy
             myTaskRunItem.AcCompanyID = AcCompanyID
-            myTaskRunItem.AcBravaTorPowerBIProjectMID = AcBravaTorPowerBIProjectMID
-            myTaskRunItem.AcBravaTorPowerBIStoreID = AcBravaTorPowerBIStoreID
-            myTaskRunItem.MyBravaTorPowerBI_API_Credentials = MyBravaTorPowerBI_API_Credentials
+            myTaskRunItem.AcMyWavePowerBIProjectMID = AcMyWavePowerBIProjectMID
+            myTaskRunItem.AcMyWavePowerBIStoreID = AcMyWavePowerBIStoreID
+            myTaskRunItem.MyMyWavePowerBI_API_Credentials = MyMyWavePowerBI_API_Credentials
             myTaskRunItem.myDBConnection = FAcDBConnection
             myTaskRunItem.RunProcess(Me.MySyncTriggerMethod)
             Me.SyncErrorLog = myTaskRunItem.SyncErrorLog
@@ -173,20 +173,20 @@ Public Class BravaTorPowerBITaskManager
     ''' <summary>
     ''' Uploads account types with the same wiring as the department job.
     ''' </summary>
-    Public Function DoTask_BRAVATOR_POWERBI_FINANCE_ACACCOUNTTYPE() As Boolean
+    Public Function DoTask_MYWAVE_POWERBI_FINANCE_ACACCOUNTTYPE() As Boolean
         Dim vReturn As Boolean = False
 
         Try
-            Dim myTaskRunItem As New BravaTorPowerBITaskRun_BRAVATOR_POWERBI_FINANCE_ACACCOUNTTYPE
+            Dim myTaskRunItem As New MyWavePowerBITaskRun_MYWAVE_POWERBI_FINANCE_ACACCOUNTTYPE
             myTaskRunItem.pbarMaster = pbarMaster
             myTaskRunItem.lblProgress = lblProgress
             myTaskRunItem.mmProcessLog = mmProcessLog
             myTaskRunItem.SyncErrorLog = SyncErrorLog
             myTaskRunItem.SyncBy = SyncBy
             myTaskRunItem.AcCompanyID = AcCompanyID
-            myTaskRunItem.AcBravaTorPowerBIProjectMID = AcBravaTorPowerBIProjectMID
-            myTaskRunItem.AcBravaTorPowerBIStoreID = AcBravaTorPowerBIStoreID
-            myTaskRunItem.MyBravaTorPowerBI_API_Credentials = MyBravaTorPowerBI_API_Credentials
+            myTaskRunItem.AcMyWavePowerBIProjectMID = AcMyWavePowerBIProjectMID
+            myTaskRunItem.AcMyWavePowerBIStoreID = AcMyWavePowerBIStoreID
+            myTaskRunItem.MyMyWavePowerBI_API_Credentials = MyMyWavePowerBI_API_Credentials
             myTaskRunItem.myDBConnection = FAcDBConnection
             myTaskRunItem.RunProcess(Me.MySyncTriggerMethod)
             Me.SyncErrorLog = myTaskRunItem.SyncErrorLog
@@ -202,20 +202,20 @@ Public Class BravaTorPowerBITaskManager
     ''' <summary>
     ''' Uploads account special types with the same wiring as the department job.
     ''' </summary>
-    Public Function DoTask_BRAVATOR_POWERBI_FINANCE_ACACCOUNTSPECIALTYPE() As Boolean
+    Public Function DoTask_MYWAVE_POWERBI_FINANCE_ACACCOUNTSPECIALTYPE() As Boolean
         Dim vReturn As Boolean = False
 
         Try
-            Dim myTaskRunItem As New BravaTorPowerBITaskRun_BRAVATOR_POWERBI_FINANCE_ACACCOUNTSPECIALTYPE
+            Dim myTaskRunItem As New MyWavePowerBITaskRun_MYWAVE_POWERBI_FINANCE_ACACCOUNTSPECIALTYPE
             myTaskRunItem.pbarMaster = pbarMaster
             myTaskRunItem.lblProgress = lblProgress
             myTaskRunItem.mmProcessLog = mmProcessLog
             myTaskRunItem.SyncErrorLog = SyncErrorLog
             myTaskRunItem.SyncBy = SyncBy
             myTaskRunItem.AcCompanyID = AcCompanyID
-            myTaskRunItem.AcBravaTorPowerBIProjectMID = AcBravaTorPowerBIProjectMID
-            myTaskRunItem.AcBravaTorPowerBIStoreID = AcBravaTorPowerBIStoreID
-            myTaskRunItem.MyBravaTorPowerBI_API_Credentials = MyBravaTorPowerBI_API_Credentials
+            myTaskRunItem.AcMyWavePowerBIProjectMID = AcMyWavePowerBIProjectMID
+            myTaskRunItem.AcMyWavePowerBIStoreID = AcMyWavePowerBIStoreID
+            myTaskRunItem.MyMyWavePowerBI_API_Credentials = MyMyWavePowerBI_API_Credentials
             myTaskRunItem.myDBConnection = FAcDBConnection
             myTaskRunItem.RunProcess(Me.MySyncTriggerMethod)
             Me.SyncErrorLog = myTaskRunItem.SyncErrorLog
@@ -231,20 +231,20 @@ Public Class BravaTorPowerBITaskManager
     ''' <summary>
     ''' Uploads account jobs with the same wiring as the department job.
     ''' </summary>
-    Public Function DoTask_BRAVATOR_POWERBI_FINANCE_ACACCOUNTJOB() As Boolean
+    Public Function DoTask_MYWAVE_POWERBI_FINANCE_ACACCOUNTJOB() As Boolean
         Dim vReturn As Boolean = False
 
         Try
-            Dim myTaskRunItem As New BravaTorPowerBITaskRun_BRAVATOR_POWERBI_FINANCE_ACACCOUNTJOB
+            Dim myTaskRunItem As New MyWavePowerBITaskRun_MYWAVE_POWERBI_FINANCE_ACACCOUNTJOB
             myTaskRunItem.pbarMaster = pbarMaster
             myTaskRunItem.lblProgress = lblProgress
             myTaskRunItem.mmProcessLog = mmProcessLog
             myTaskRunItem.SyncErrorLog = SyncErrorLog
             myTaskRunItem.SyncBy = SyncBy
             myTaskRunItem.AcCompanyID = AcCompanyID
-            myTaskRunItem.AcBravaTorPowerBIProjectMID = AcBravaTorPowerBIProjectMID
-            myTaskRunItem.AcBravaTorPowerBIStoreID = AcBravaTorPowerBIStoreID
-            myTaskRunItem.MyBravaTorPowerBI_API_Credentials = MyBravaTorPowerBI_API_Credentials
+            myTaskRunItem.AcMyWavePowerBIProjectMID = AcMyWavePowerBIProjectMID
+            myTaskRunItem.AcMyWavePowerBIStoreID = AcMyWavePowerBIStoreID
+            myTaskRunItem.MyMyWavePowerBI_API_Credentials = MyMyWavePowerBI_API_Credentials
             myTaskRunItem.myDBConnection = FAcDBConnection
             myTaskRunItem.RunProcess(Me.MySyncTriggerMethod)
             Me.SyncErrorLog = myTaskRunItem.SyncErrorLog
@@ -260,20 +260,20 @@ Public Class BravaTorPowerBITaskManager
     ''' <summary>
     ''' Uploads locations with the same wiring as the department job.
     ''' </summary>
-    Public Function DoTask_BRAVATOR_POWERBI_FINANCE_ACLOCATION() As Boolean
+    Public Function DoTask_MYWAVE_POWERBI_FINANCE_ACLOCATION() As Boolean
         Dim vReturn As Boolean = False
 
         Try
-            Dim myTaskRunItem As New BravaTorPowerBITaskRun_BRAVATOR_POWERBI_FINANCE_ACLOCATION
+            Dim myTaskRunItem As New MyWavePowerBITaskRun_MYWAVE_POWERBI_FINANCE_ACLOCATION
             myTaskRunItem.pbarMaster = pbarMaster
             myTaskRunItem.lblProgress = lblProgress
             myTaskRunItem.mmProcessLog = mmProcessLog
             myTaskRunItem.SyncErrorLog = SyncErrorLog
             myTaskRunItem.SyncBy = SyncBy
             myTaskRunItem.AcCompanyID = AcCompanyID
-            myTaskRunItem.AcBravaTorPowerBIProjectMID = AcBravaTorPowerBIProjectMID
-            myTaskRunItem.AcBravaTorPowerBIStoreID = AcBravaTorPowerBIStoreID
-            myTaskRunItem.MyBravaTorPowerBI_API_Credentials = MyBravaTorPowerBI_API_Credentials
+            myTaskRunItem.AcMyWavePowerBIProjectMID = AcMyWavePowerBIProjectMID
+            myTaskRunItem.AcMyWavePowerBIStoreID = AcMyWavePowerBIStoreID
+            myTaskRunItem.MyMyWavePowerBI_API_Credentials = MyMyWavePowerBI_API_Credentials
             myTaskRunItem.myDBConnection = FAcDBConnection
             myTaskRunItem.RunProcess(Me.MySyncTriggerMethod)
             Me.SyncErrorLog = myTaskRunItem.SyncErrorLog
@@ -289,20 +289,20 @@ Public Class BravaTorPowerBITaskManager
     ''' <summary>
     ''' Uploads company data with the same wiring as the department job.
     ''' </summary>
-    Public Function DoTask_BRAVATOR_POWERBI_FINANCE_ACCOMPANY() As Boolean
+    Public Function DoTask_MYWAVE_POWERBI_FINANCE_ACCOMPANY() As Boolean
         Dim vReturn As Boolean = False
 
         Try
-            Dim myTaskRunItem As New BravaTorPowerBITaskRun_BRAVATOR_POWERBI_FINANCE_ACCOMPANY
+            Dim myTaskRunItem As New MyWavePowerBITaskRun_MYWAVE_POWERBI_FINANCE_ACCOMPANY
             myTaskRunItem.pbarMaster = pbarMaster
             myTaskRunItem.lblProgress = lblProgress
             myTaskRunItem.mmProcessLog = mmProcessLog
             myTaskRunItem.SyncErrorLog = SyncErrorLog
             myTaskRunItem.SyncBy = SyncBy
             myTaskRunItem.AcCompanyID = AcCompanyID
-            myTaskRunItem.AcBravaTorPowerBIProjectMID = AcBravaTorPowerBIProjectMID
-            myTaskRunItem.AcBravaTorPowerBIStoreID = AcBravaTorPowerBIStoreID
-            myTaskRunItem.MyBravaTorPowerBI_API_Credentials = MyBravaTorPowerBI_API_Credentials
+            myTaskRunItem.AcMyWavePowerBIProjectMID = AcMyWavePowerBIProjectMID
+            myTaskRunItem.AcMyWavePowerBIStoreID = AcMyWavePowerBIStoreID
+            myTaskRunItem.MyMyWavePowerBI_API_Credentials = MyMyWavePowerBI_API_Credentials
             myTaskRunItem.myDBConnection = FAcDBConnection
             myTaskRunItem.RunProcess(Me.MySyncTriggerMethod)
             Me.SyncErrorLog = myTaskRunItem.SyncErrorLog

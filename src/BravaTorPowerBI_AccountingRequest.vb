@@ -6,7 +6,7 @@ Imports MailBee
 ''' One general-ledger detail line. Its length notes allow 50 characters for the company,
 ''' department, job and location IDs, where the job and open-balance records note 20.
 ''' </summary>
-Public Class BravaTorPowerBI_FinanceAPI_AcAccountGLDetail_Data_Request
+Public Class MyWavePowerBI_FinanceAPI_AcAccountGLDetail_Data_Request
     Public Property AcCompanyID As String ''*50
     Public Property AccountNo As String ''*50
     Public Property ItemNo As Integer
@@ -53,17 +53,17 @@ End Class
 ''' A batch of ledger detail lines. Unlike the job and special-type batches, it has no Action
 ''' property.
 ''' </summary>
-Public Class BravaTorPowerBI_FinanceAPI_AcAccountGLDetail_Request
-    Inherits BravaTorPowerBI_RequestBase
+Public Class MyWavePowerBI_FinanceAPI_AcAccountGLDetail_Request
+    Inherits MyWavePowerBI_RequestBase
     Public Property batchId As String
     ''' <summary>
     ''' Starts as an empty list, so records can be added at once. A batch with no records holds
     ''' an empty list rather than Nothing.
     ''' </summary>
-    Public Property data As New List(Of BravaTorPowerBI_FinanceAPI_AcAccountGLDetail_Data_Request)
+    Public Property data As New List(Of MyWavePowerBI_FinanceAPI_AcAccountGLDetail_Data_Request)
 End Class
 
-Public Class BravaTorPowerBI_FinanceAPI_AcAccountJob_Data_Request
+Public Class MyWavePowerBI_FinanceAPI_AcAccountJob_Data_Request
     Public Property AcAccountJobID As String ''*20
     Public Property AcAccountJobDesc As String ''*50
     Public Property AcCompanyID As String ''*20
@@ -77,14 +77,14 @@ End Class
 ''' <summary>
 ''' A batch of job codes. Action stays Nothing unless it is set.
 ''' </summary>
-Public Class BravaTorPowerBI_FinanceAPI_AcAccountJob_Request
-    Inherits BravaTorPowerBI_RequestBase
+Public Class MyWavePowerBI_FinanceAPI_AcAccountJob_Request
+    Inherits MyWavePowerBI_RequestBase
     Public Property batchId As String
     Public Property Action As String
-    Public Property data As New List(Of BravaTorPowerBI_FinanceAPI_AcAccountJob_Data_Request)
+    Public Property data As New List(Of MyWavePowerBI_FinanceAPI_AcAccountJob_Data_Request)
 End Class
 
-Public Class BravaTorPowerBI_FinanceAPI_AcAccountOpenBalance_Data_Request
+Public Class MyWavePowerBI_FinanceAPI_AcAccountOpenBalance_Data_Request
     Public Property AcAccountOpenBalanceID As String ''*20
     Public Property AcAccountOpenBalanceDesc As String ''*50
     Public Property YearMonthID As Integer
@@ -111,13 +111,13 @@ End Class
 ''' <summary>
 ''' A batch of opening balances, with no Action property.
 ''' </summary>
-Public Class BravaTorPowerBI_FinanceAPI_AcAccountOpenBalance_Request
-    Inherits BravaTorPowerBI_RequestBase
+Public Class MyWavePowerBI_FinanceAPI_AcAccountOpenBalance_Request
+    Inherits MyWavePowerBI_RequestBase
     Public Property batchId As String
-    Public Property data As New List(Of BravaTorPowerBI_FinanceAPI_AcAccountOpenBalance_Data_Request)
+    Public Property data As New List(Of MyWavePowerBI_FinanceAPI_AcAccountOpenBalance_Data_Request)
 End Class
 
-Public Class BravaTorPowerBI_FinanceAPI_AcAccountSpecialType_Data_Request
+Public Class MyWavePowerBI_FinanceAPI_AcAccountSpecialType_Data_Request
     Public Property AcAccountSpecialTypeID As String ''*20
     Public Property AcAccountSpecialTypeDesc As String ''*50
     Public Property CreateBy As String ''*50
@@ -130,11 +130,11 @@ End Class
 ''' <summary>
 ''' A batch of special account types. Action is optional, as in the job batch.
 ''' </summary>
-Public Class BravaTorPowerBI_FinanceAPI_AcAccountSpecialType_Request
-    Inherits BravaTorPowerBI_RequestBase
+Public Class MyWavePowerBI_FinanceAPI_AcAccountSpecialType_Request
+    Inherits MyWavePowerBI_RequestBase
     Public Property batchId As String
     Public Property Action As String
-    Public Property data As New List(Of BravaTorPowerBI_FinanceAPI_AcAccountSpecialType_Data_Request)
+    Public Property data As New List(Of MyWavePowerBI_FinanceAPI_AcAccountSpecialType_Data_Request)
 End Class
 
 #End Region

@@ -11,14 +11,14 @@ Imports System.Web
 ''' <summary>
 ''' Has no members. Request types derive from it only to share a base type.
 ''' </summary>
-Public Class BravaTorPowerBI_RequestBase
+Public Class MyWavePowerBI_RequestBase
 
 End Class
 
 #End Region
 
-Public Class BravaTorPowerBI_FinanceAPI_AcSupplier_Request
-    Inherits BravaTorPowerBI_RequestBase
+Public Class MyWavePowerBI_FinanceAPI_AcSupplier_Request
+    Inherits MyWavePowerBI_RequestBase
 
     ''' <summary>
     ''' Stays Nothing until the caller sets it. Nothing here generates or checks it.
@@ -28,7 +28,7 @@ Public Class BravaTorPowerBI_FinanceAPI_AcSupplier_Request
     ''' Created empty with each request, so it is never Nothing unless reassigned. A batch with
     ''' no suppliers carries an empty list.
     ''' </summary>
-    Public Property data As New List(Of BravaTorPowerBI_FinanceAPI_AcSupplier_Data_Request)
+    Public Property data As New List(Of MyWavePowerBI_FinanceAPI_AcSupplier_Data_Request)
 
 
 End Class
@@ -36,7 +36,7 @@ End Class
 ''' One supplier entry. Under Newtonsoft.Json's default settings each property name becomes its
 ''' JSON key, so renaming a property changes the payload.
 ''' </summary>
-Public Class BravaTorPowerBI_FinanceAPI_AcSupplier_Data_Request
+Public Class MyWavePowerBI_FinanceAPI_AcSupplier_Data_Request
     Public Property AcSupplierID As String
     Public Property AcSupplierName As String
     Public Property AcTermID As String

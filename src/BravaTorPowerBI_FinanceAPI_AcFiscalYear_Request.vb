@@ -1,4 +1,4 @@
-Public Class BravaTorPowerBI_FinanceAPI_AcFiscalYear_Data_Request
+Public Class MyWavePowerBI_FinanceAPI_AcFiscalYear_Data_Request
     Property AcFiscalYearID As String
     Property AcFiscalYearDesc As String
     Property AcCompanyID As String
@@ -19,8 +19,8 @@ Public Class BravaTorPowerBI_FinanceAPI_AcFiscalYear_Data_Request
     Property IsGLTransactionYear As String
 End Class
 
-Public Class BravaTorPowerBI_FinanceAPI_AcFiscalYear_Request
-    Inherits BravaTorPowerBI_RequestBase
+Public Class MyWavePowerBI_FinanceAPI_AcFiscalYear_Request
+    Inherits MyWavePowerBI_RequestBase
 
     Public Property batchId As String
     Public Property Action As String
@@ -28,6 +28,6 @@ Public Class BravaTorPowerBI_FinanceAPI_AcFiscalYear_Request
     ''' Created inline, so a new request's data list is never Nothing and records can be added
     ''' straight away.
     ''' </summary>
-    Public Property data As New List(Of BravaTorPowerBI_FinanceAPI_AcFiscalYear_Data_Request)
+    Public Property data As New List(Of MyWavePowerBI_FinanceAPI_AcFiscalYear_Data_Request)
 
 End Class

@@ -1,4 +1,4 @@
-Public Class BravaTorPowerBI_FinanceAPI_AcLocation_Data_Request
+Public Class MyWavePowerBI_FinanceAPI_AcLocation_Data_Request
     Property AcLocationID As String
     Property AcCompanyID As String
     Property AcLocationDesc As String

@@ -78,6 +78,17 @@ Public Class CARSAPTaskBase
         CARING_IMPORT_ARTICLE_QUANTITY_ECOMM_DELTA_QAS = 38
         CARING_IMPORT_ARTICLE_QUANTITY_ECOMM_DELTA_PROD = 39
         CARING_IMPORT_ARTICLE_QUANTITY_ECOMM_DELTA_DEV = 40
+
+        CARING_IMPORT_ARTICLE_CHARACTERISTIC_QAS = 41
+        CARING_IMPORT_ARTICLE_CHARACTERISTIC_DELTA_QAS = 42
+        CARING_IMPORT_ARTICLE_CHARACTERISTIC_DELTA_PROD = 43
+        PELDERIXIMPORT_ARTICLE_CHARACTERISTIC_PROD = 44
+
+        PELDERIX_IMPORT_ARTICLE_MAP_DELTA_DEV = 45
+        PELDERIX_IMPORT_ARTICLE_MAP_DELTA_PROD = 46
+
+        BIG_UPLOAD_ECOM_SALES_ORDER_QAS = 47
+        BIG_UPLOAD_ECOM_SALES_ORDER_PROD = 48
     End Enum
 
     Private _myDBConnection As AcDBConnection
@@ -413,8 +424,8 @@ Public Class CARSAPTaskBase
         End If
     End Sub
 
-    Public Sub AddToTaskLog(paramProcessBatchID As String, paramProcessBatchSeq As Integer, paramFileName As String, paramRecordPresented As Integer, paramRecordProcessed As Integer, paramRecordRejected As Integer,
-            paramRecordLog As String, paramProcessedFileContent As String)
+    Public Sub AddToTaskLog(paramProcessBatchID As String, paramProcessBatchSeq As Integer, paramFileName As String, Optional paramRecordPresented As Integer = 0, Optional paramRecordProcessed As Integer = 0, Optional paramRecordRejected As Integer = 0,
+            Optional paramRecordLog As String = "", Optional paramProcessedFileContent As String = "")
 
         Dim SQLConn As New SqlConnection(myDBConnection.DBConnectionString)
         Try

@@ -27,7 +27,7 @@ Public Class CARSAPTaskRun_Import_Article_Characteristic_QAS
         Dim LogCounter As Integer = 0
         Dim StockID As String = String.Empty
         Try
-            Dim oDB As New WelviDexManager(myDBConnection.DBConnectionString)
+            Dim oDB As New CaringSAPManager(myDBConnection.DBConnectionString)
             Dim _svcServiceReference As New SI_Article_Characteristics_Sync_OutService()
             Dim MT_Article_Characteristics_Request As New DT_Article_Characteristics_Request()
             Dim MT_Article_Characteristics_Request_Inputs As New DT_Article_Characteristics_RequestInputs()

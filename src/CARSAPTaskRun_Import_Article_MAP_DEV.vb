@@ -1,4 +1,4 @@
-Imports ValbeRo.CaringSAP_DEV_Article_MAP
+Imports ValbeRo.WelviDex_DEV_Article_MAP
 Imports SmartadminLibrary.SAPIntegration.Caring
 Imports System.Data.SqlClient
 
@@ -79,7 +79,7 @@ Public Class CARSAPTaskRun_Import_Article_MAP_DEV
                 myRequestResponseList = mySIService.SI_MAP_Changes_Sync_Out(myRequestPayload)
 
                 If myRequestResponseList IsNot Nothing Then
-                    Dim myDataTable As DataTable = ToDataTable(Of CaringSAP_DEV_Article_MAP.DT_MAP_Changes_ResponseResponse)(myRequestResponseList.ToList)
+                    Dim myDataTable As DataTable = ToDataTable(Of WelviDex_DEV_Article_MAP.DT_MAP_Changes_ResponseResponse)(myRequestResponseList.ToList)
                     With myDataTable
                         ' The renames let Merge match these columns to dtAcCARArticleMAP by name.
                         .Columns("Article").ColumnName = "AcStockID"

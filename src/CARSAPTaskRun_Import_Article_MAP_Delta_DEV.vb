@@ -1,4 +1,5 @@
-Imports ValbeRo.PelderixSAP_DEV_Article_MAP
+Imports ValbeRo.WelviDex_DEV_Article_MAP
+Imports PelderixSAP_DEV_Article_MAP = ValbeRo.WelviDex_DEV_Article_MAP
 ''' <summary>
 ''' Pulls moving average price changes from the test-system service one store at a time and
 ''' saves each store's rows. It then applies all collected changes to stock location costs in
@@ -31,7 +32,7 @@ Public Class CARSAPTaskRun_Import_Article_MAP_Delta_DEV
 
 
         Try
-            Dim oCARSAPMgr As New PelderixSAPManager(myDBConnection.DBConnectionString)
+            Dim oCARSAPMgr As New CaringSAPManager(myDBConnection.DBConnectionString)
 
 
             Dim oWS As PelderixSAP_DEV_Article_MAP.SI_MAP_Changes_Sync_OutService = New PelderixSAP_DEV_Article_MAP.SI_MAP_Changes_Sync_OutService()

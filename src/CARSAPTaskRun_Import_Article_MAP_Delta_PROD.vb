@@ -1,4 +1,5 @@
-Imports ValbeRo.PelderixSAP_PROD_Article_MAP
+Imports ValbeRo.WelviDex_PROD_Article_MAP
+Imports PelderixSAP_PROD_Article_MAP = ValbeRo.WelviDex_PROD_Article_MAP
 ''' <summary>
 ''' Pulls moving average price changes from the production service store by store and saves each
 ''' store's rows. The collected changes are then applied to stock location costs in one step.
@@ -29,7 +30,7 @@ Public Class CARSAPTaskRun_Import_Article_MAP_Delta_PROD
 
 
         Try
-            Dim oCARSAPMgr As New PelderixSAPManager(myDBConnection.DBConnectionString)
+            Dim oCARSAPMgr As New CaringSAPManager(myDBConnection.DBConnectionString)
 
 
             Dim oWS As PelderixSAP_PROD_Article_MAP.SI_MAP_Changes_Sync_OutService = New PelderixSAP_PROD_Article_MAP.SI_MAP_Changes_Sync_OutService()

@@ -3,9 +3,10 @@ Imports System.Net
 Imports System.Data.SqlClient
 Imports System.Reflection
 Imports DevExpress.XtraEditors
-Imports ValbeRo.CaringSAP_PROD_Quantity_EStore
+Imports ValbeRo.WelviDex_PROD_Quantity_EStore
 Imports DevExpress.Data.Helpers
 Imports System.ComponentModel
+Imports CaringSAP_PROD_Quantity_EStore = ValbeRo.WelviDex_PROD_Quantity_EStore
 
 ''' <summary>
 ''' Pulls stock changes per store location from the inventory web service into

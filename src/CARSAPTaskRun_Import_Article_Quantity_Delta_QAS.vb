@@ -1,4 +1,4 @@
-Imports ValbeRo.CaringSAP_QAS_Quantity_EStore
+Imports ValbeRo.WelviDex_QAS_Quantity_EStore
 Imports System.Net
 Imports System.Data.SqlClient
 
@@ -30,9 +30,9 @@ Public Class CARSAPTaskRun_Import_Article_Quantity_Delta_QAS
             thisCARSAPMgr = New CaringSAPManager(myDBConnection.DBConnectionString)
             ' One proxy and one request object serve every location; each pass overwrites the
             ' transaction fields before the call.
-            Dim proxy As New ValbeRo.CaringSAP_QAS_Quantity_EStore.SI_Inventory_Status_Sync_OutService
-            Dim req As New ValbeRo.CaringSAP_QAS_Quantity_EStore.DT_Inventory_Status
-            Dim transaction As New ValbeRo.CaringSAP_QAS_Quantity_EStore.DT_Inventory_StatusTransaction
+            Dim proxy As New ValbeRo.WelviDex_QAS_Quantity_EStore.SI_Inventory_Status_Sync_OutService
+            Dim req As New ValbeRo.WelviDex_QAS_Quantity_EStore.DT_Inventory_Status
+            Dim transaction As New ValbeRo.WelviDex_QAS_Quantity_EStore.DT_Inventory_StatusTransaction
 
             '===============================================================
             ' SETUP ARTICLE_CODE
@@ -94,14 +94,14 @@ Public Class CARSAPTaskRun_Import_Article_Quantity_Delta_QAS
                 credCache.Add(New Uri(ServiceUrl), "Basic", networkCredential)
                 proxy.Credentials = credCache
 
-                Dim response() As ValbeRo.CaringSAP_QAS_Quantity_EStore.DT_Inventory_Status_ResponseResponse = proxy.SI_Inventory_Status_Sync_Out(req)
+                Dim response() As ValbeRo.WelviDex_QAS_Quantity_EStore.DT_Inventory_Status_ResponseResponse = proxy.SI_Inventory_Status_Sync_Out(req)
 
                 ' A Nothing response is logged as zero records, and the loop moves on to the next
                 ' location.
                 If Not response Is Nothing Then
 
                     ' Convert the entire object to Datatable
-                    Dim dt As DataTable = ToDataTable(Of ValbeRo.CaringSAP_QAS_Quantity_EStore.DT_Inventory_Status_ResponseResponse)(response.ToList)
+                    Dim dt As DataTable = ToDataTable(Of ValbeRo.WelviDex_QAS_Quantity_EStore.DT_Inventory_Status_ResponseResponse)(response.ToList)
                     With dt
                         ' The renames must match the working table's column names so Merge lines
                         ' the values up with the right columns.

@@ -46,7 +46,7 @@ Public Class CARSAPTaskRun_Import_Promotion_Delta
             Dim FileTotal As Integer = FileList.Length
             Dim FileCounter As Integer = 0
 
-            Dim dtFiles As DataTable = GalsaRoLibCaring.CaringSAPManager.Datatable_File("PromoHeader")
+            Dim dtFiles As DataTable = CaringSAPManager.Datatable_File("PromoHeader")
             For Each currFile As FileInfo In FileList
                 Dim drFiles As DataRow = dtFiles.NewRow()
                 ' Each name must have at least three parts split on "_", or the index lookup
@@ -113,7 +113,7 @@ Public Class CARSAPTaskRun_Import_Promotion_Delta
             FileTotal = FileList.Length
             FileCounter = 0
 
-            Dim dtPromoBuyItemFiles As DataTable = GalsaRoLibCaring.CaringSAPManager.Datatable_File("PromoBuyItem")
+            Dim dtPromoBuyItemFiles As DataTable = CaringSAPManager.Datatable_File("PromoBuyItem")
             For Each currFile As FileInfo In FileList
                 Dim drFiles As DataRow = dtPromoBuyItemFiles.NewRow()
                 Dim splitFileName As String() = currFile.Name.Split("_")
@@ -166,7 +166,7 @@ Public Class CARSAPTaskRun_Import_Promotion_Delta
             FileTotal = FileList.Length
             FileCounter = 0
 
-            Dim dtPromoGetItemFiles As DataTable = GalsaRoLibCaring.CaringSAPManager.Datatable_File("PromoGetItem")
+            Dim dtPromoGetItemFiles As DataTable = CaringSAPManager.Datatable_File("PromoGetItem")
             For Each currFile As FileInfo In FileList
                 Dim drFiles As DataRow = dtPromoGetItemFiles.NewRow()
                 Dim splitFileName As String() = currFile.Name.Split("_")

@@ -1,7 +1,7 @@
 Imports System.Data.SqlClient
 Imports System.Net
 Imports System.Text
-Imports ValbeRo.CaringSAP_PROD_ESTORE_Sales_Upload
+Imports ValbeRo.WelviDex_PROD_ESTORE_Sales_Upload
 
 Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
     Inherits CARSAPTaskBase

@@ -111,7 +111,7 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
 
         Try
 
-            Dim mySalesManager As New WelviDexManager(Me.myDBConnection.DBConnectionString)
+            Dim mySalesManager As New CaringSAPManager(Me.myDBConnection.DBConnectionString)
 
             Dim dtMagentoSalesM As DataTable = Nothing
             Dim strMsg As String = String.Empty
@@ -506,7 +506,7 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
 
         Try
 
-            Dim mySalesManager As New WelviDexManager(Me.myDBConnection.DBConnectionString)
+            Dim mySalesManager As New CaringSAPManager(Me.myDBConnection.DBConnectionString)
 
             Dim dtLazadaSalesM As DataTable = Nothing
             Dim strMsg As String = String.Empty
@@ -752,7 +752,7 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
 
         Try
 
-            Dim mySalesManager As New WelviDexManager(Me.myDBConnection.DBConnectionString)
+            Dim mySalesManager As New CaringSAPManager(Me.myDBConnection.DBConnectionString)
 
             Dim dtShopeeSalesM As DataTable = Nothing
             Dim strMsg As String = String.Empty
@@ -998,7 +998,7 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
 
         Try
 
-            Dim mySalesManager As New WelviDexManager(Me.myDBConnection.DBConnectionString)
+            Dim mySalesManager As New CaringSAPManager(Me.myDBConnection.DBConnectionString)
 
             Dim dtMagentoSalesM As DataTable = Nothing
             Dim strMsg As String = String.Empty

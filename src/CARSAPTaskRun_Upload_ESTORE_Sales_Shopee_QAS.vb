@@ -6,7 +6,7 @@ Imports System.Reflection
 Imports System.Text
 Imports DevExpress.XtraRichEdit.Layout
 Imports DevExpress.Office.History
-Imports sap_ws = ValbeRo.CaringSAP_QAS_ESTORE_Sales_Upload
+Imports sap_ws = ValbeRo.WelviDex_QAS_ESTORE_Sales_Upload
 Imports DevExpress.Utils.Taskbar
 
 

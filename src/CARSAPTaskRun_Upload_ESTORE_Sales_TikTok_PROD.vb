@@ -7,6 +7,7 @@ Imports DevExpress.XtraRichEdit
 Imports DevExpress.Utils.Crypto
 Imports System.Text
 Imports System.Net
+Imports CaringSAP_PROD_ESTORE_Sales_Upload = ValbeRo.WelviDex_PROD_ESTORE_Sales_Upload
 
 ''' <summary>
 ''' Posts ready TikTok sales orders, one at a time, to the ERP order-sync service and records every
@@ -217,7 +218,7 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_TikTok_PROD
                             responsePDMessage = New StringBuilder
                             If objAPIResponse.Length > 0 Then
                                 Dim lngSeqNo As Integer = 0
-                                For Each objItem As ValbeRo.CaringSAP_PROD_ESTORE_Sales_Upload.DT_ECOMM_ORDER_RESPONSERecord In objAPIResponse
+                                For Each objItem As ValbeRo.WelviDex_PROD_ESTORE_Sales_Upload.DT_ECOMM_ORDER_RESPONSERecord In objAPIResponse
                                     objFinalResponse = objItem
 
                                     responsePDMessage.AppendLine(String.Format("msgTy: {0}", objItem.msgTy))

@@ -1,6 +1,6 @@
 Imports System.Data.SqlClient
 Imports ValbeRo.CaringSAP
-Imports ValbeRo.CaringSAP_QAS_POS_CashBankIn_Upload
+Imports ValbeRo.WelviDex_QAS_POS_CashBankIn_Upload
 Imports Newtonsoft.Json
 
 ''' <summary>
@@ -37,7 +37,7 @@ Public Class CARSAPTaskRun_Upload_POS_Cash_Bank_In_QAS
         Dim _date As Date = New Date(1899, 1, 1)
 
         Try
-            Dim oManager As New CaringSAP.CaringSAPManager(myDBConnection.DBConnectionString)
+            Dim oManager As New CaringSAPManager(myDBConnection.DBConnectionString)
 
             Dim dt As DataTable = Nothing
             Dim strMessage As String = String.Empty

@@ -44,7 +44,6 @@ Imports ComponentPro.FileSystem.Paths
 Imports System.Net.Http
 Imports System.Net.Http.Headers
 Imports ComponentPro.IO
-Imports System.Text.Encoding
 Imports ComponentPro.Sftp
 Imports Stimulsoft.Report
 Imports ComponentPro.Net

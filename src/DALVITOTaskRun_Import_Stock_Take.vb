@@ -5,8 +5,8 @@ Imports System.Globalization
 Imports System.Text
 
 
-Public Class DALVITOTaskRun_Import_Stock_Take
-    Inherits DALVITOTaskBase
+Public Class WMSBCSTaskRun_Import_Stock_Take
+    Inherits WMSBCSTaskBase
 
     Private myConnection As New SqlConnection
     Private strStoreProcName_MasterData As String = "pfDALVITOImportStockTakeM"
@@ -20,7 +20,7 @@ Public Class DALVITOTaskRun_Import_Stock_Take
 
     Sub New()
         MyBase.New()
-        AcDALVITOTaskMID = DALVITOTaskEnum.DALVITO_IMP_STOCK_TAKE
+        AcWMSBCSTaskMID = WMSBCSTaskEnum.WMSBCS_IMP_STOCK_TAKE
     End Sub
 
     Protected Overrides Sub DoSyncData()

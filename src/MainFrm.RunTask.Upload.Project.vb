@@ -65,7 +65,7 @@ Public Class SQLAccountingTaskRun_Upload_Project
                 ' existing project only gets its description refreshed and its IsActive value is
                 ' left alone.
                 If IsDBNull(key) Then
-                    BO.new()
+                    BO.[New]()
                     cds.FindField("Code").value = strCode
                     cds.FindField("Description").value = strLocationDesc
                     cds.FindField("IsActive").value = "T"

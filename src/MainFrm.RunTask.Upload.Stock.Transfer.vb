@@ -87,7 +87,7 @@ Public Class SQLAccountingTaskRun_Upload_Stock_Transfer
                     ' it. That copy is left unchanged, but it is still recorded as uploaded below.
                     Dim key As Object = STXF.FindKeyByRef("DocNo", strDocNo)
                     If IsDBNull(key) Then
-                        STXF.new()
+                        STXF.[New]()
                         cds.FindField("DocKey").value = -1
                         cds.FindField("DocNo").AsString = strDocNo
                         cds.FindField("DocDate").value = dtDocumentDate

@@ -27,6 +27,28 @@ Public Class RFIDAntzTaskBase
     Public Property lblProgress As LabelControl
     Public Property TaskManager As RFIDAntzTaskManager
 
+    ''' <summary>
+    ''' The service address, key and default warehouse of the project, as the task manager read
+    ''' them.
+    ''' </summary>
+    Protected ReadOnly Property RFIDAntzAPIURL As String
+        Get
+            Return TaskManager.RFIDAntzAPIURL
+        End Get
+    End Property
+
+    Protected ReadOnly Property RFIDAntzAPIKey As String
+        Get
+            Return TaskManager.RFIDAntzAPIKey
+        End Get
+    End Property
+
+    Protected ReadOnly Property RFIDAntz_DefaultWarehouse_ID As String
+        Get
+            Return TaskManager.RFIDAntz_DefaultWarehouse_ID
+        End Get
+    End Property
+
 #End Region
 
     ''' <summary>
@@ -284,6 +306,14 @@ Public Class RFIDAntzTaskBase
         Public Property sku As String
         Public Property uom As String
         Public Property qty As Integer
+        ''' <summary>
+        ''' Sent for distribution orders only. Left unset, they are not written to the JSON, so the
+        ''' e-commerce order requests keep their three fields.
+        ''' </summary>
+        <Newtonsoft.Json.JsonProperty(NullValueHandling:=Newtonsoft.Json.NullValueHandling.Ignore)>
+        Public Property LineNo As Integer?
+        <Newtonsoft.Json.JsonProperty(NullValueHandling:=Newtonsoft.Json.NullValueHandling.Ignore)>
+        Public Property Barcode As String
     End Class
 
     Public Class ApiResponse

@@ -1,4 +1,5 @@
 Imports System.Data.SqlClient
+Imports SmartAcc = ValbeRo.EldeNix
 
 Partial Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_CREDIT_NOTE
     Inherits SmartIntegrationTaskBase

@@ -68,6 +68,30 @@ Partial Public Class SQLAccountingManager
     End Sub
 
     ''' <summary>
+    ''' Logs in to the SQL Accounting COM server with the DCF, database, user and password held
+    ''' here, and returns IsConnected. With paramIsReLogin a session the server already has (for
+    ''' example one opened on another database) is logged out first. A failure leaves IsConnected
+    ''' False and is not reported.
+    ''' </summary>
+    Public Function DoInitializeConnection(Optional paramIsReLogin As Boolean = False) As Boolean
+        Try
+            If FMyComServer Is Nothing Then
+                FMyComServer = CreateObject("SQLAcc.BizApp")
+            End If
+            If paramIsReLogin AndAlso FMyComServer.IsLogin Then
+                FMyComServer.Logout()
+            End If
+            If Not FMyComServer.IsLogin Then
+                FMyComServer.Login(FSQLAccUserName, FSQLAccUserPassword, FSQLAccDCFFullName, FSQLAccDBName)
+            End If
+            FIsConnected = FMyComServer.IsLogin
+        Catch ex As Exception
+            FIsConnected = False
+        End Try
+        Return FIsConnected
+    End Function
+
+    ''' <summary>
     ''' The flag is cleared before Logout. If Logout throws, the COM reference is kept and no
     ''' process is killed, and the error is not reported. On success, every SQLAcc process on the
     ''' machine is killed, including ones this instance did not start.

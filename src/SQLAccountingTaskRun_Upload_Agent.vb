@@ -101,7 +101,7 @@ Public Class SQLAccountingTaskRun_Upload_Agent
 
                 ' A DBNull key means no Agent has this code yet, so a new record is started.
                 If IsDBNull(vKey) Then
-                    AgentBizObj.New
+                    AgentBizObj.[New]()
                     AgentDataSet.FindField("Code").value = vCode
                     AgentDataSet.FindField("Description").value = vDescription
                     ' Only the exact value "Y" maps to active "T"; anything else, including

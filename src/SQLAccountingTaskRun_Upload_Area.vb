@@ -97,7 +97,7 @@ Public Class SQLAccountingTaskRun_Upload_Area
                 Dim vKey = AreaBizObj.FindKeyByRef("Code", vCode)
 
                 If IsDBNull(vKey) Then
-                    AreaBizObj.New
+                    AreaBizObj.[New]()
                     AreaDataSet.FindField("Code").value = vCode
                     AreaDataSet.FindField("Description").value = vDescription
                     ' New areas are always created active, since this task reads no active flag

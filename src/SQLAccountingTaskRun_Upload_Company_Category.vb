@@ -77,7 +77,7 @@ Public Class SQLAccountingTaskRun_Upload_Company_Category
                 Dim valObj As Object = BizObj.FindKeyByRef("Code", AcCusGroupID)
 
                 If IsDBNull(valObj) Then
-                    BizObj.New()
+                    BizObj.[New]()
                     BizDataSet.FindField("Code").value = AcCusGroupID
                     BizDataSet.FindField("Description").value = AcCusGroupDesc
                     BizDataSet.FindField("IsActive").value = "T"

@@ -80,7 +80,7 @@ Public Class SQLAccountingTaskRun_Upload_Currency
                 Dim valObj As Object = BizObj.FindKeyByRef("Code", AcCurrencyID)
 
                 If IsDBNull(valObj) Then
-                    BizObj.New()
+                    BizObj.[New]()
                     BizDataSet.FindField("Code").value = AcCurrencyID
                     BizDataSet.FindField("Description").value = AcCurrencyDesc
                     BizDataSet.FindField("Symbol").value = AcCurrencySymbol

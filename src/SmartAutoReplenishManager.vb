@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 Imports System.Text
 Imports DevExpress.XtraEditors
 Imports SmartAccLibrary
-Imports ValbeRo.EldeNix.GalsaRo.Models
+Imports ValbeRo.EldeNix.DynaMod.Models
 ' ============================================================================
 ' FILE: SmartAutoReplenishManager.vb
 ' Summary: Auto Replenishment Manager for Process Manager

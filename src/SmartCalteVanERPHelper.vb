@@ -146,7 +146,7 @@ Public Class SmartCalteVanERPHelper
                 myCommand.SetParameter("SGE_Status", getItemByIDResponse.status, True)
                 myCommand.SetParameter("JSONResult", lastResponseJson, True)
                 myCommand.SetParameter("AcUserID", "SMART", True)
-                Dim myUpsert As New System.Data.SqlClient.SqlCommand(myCommand.GenerateScript(IsDebugMode:=False), paramConnection)
+                Dim myUpsert As New System.Data.SqlClient.SqlCommand(myCommand.GenerateScript(False), paramConnection)
                 myUpsert.CommandType = System.Data.CommandType.Text
                 myUpsert.CommandTimeout = 600
                 myUpsert.ExecuteNonQuery()
@@ -397,7 +397,7 @@ Public Class SmartCalteVanERPHelper
                             Dim jsonSGEItem = chkArray(iArray).ToString
                             myCommand.SetParameter("JSONResult", jsonSGEItem, True)
                             myCommand.SetParameter("AcUserID", "SMART", True)
-                            Dim mySQL As String = myCommand.GenerateScript(IsDebugMode:=False)
+                            Dim mySQL As String = myCommand.GenerateScript(False)
                             sbCommand.AppendLine(mySQL)
 
                             '-- insert Warehouse --'
@@ -418,7 +418,7 @@ Public Class SmartCalteVanERPHelper
                                 myCmd.SetParameter("SGE_Reserved_Stock", list.reserved_stock)
                                 myCmd.SetParameter("AcUserID", "SMART", True)
 
-                                Dim mySQLX As String = myCmd.GenerateScript(IsDebugMode:=False)
+                                Dim mySQLX As String = myCmd.GenerateScript(False)
                                 sbCommand.AppendLine(mySQLX)
                             Next
                             '-- insert Warehouse --'

@@ -12,6 +12,10 @@ Public Class SmartCalteVanERPStore
     Public Property SecretKey As String
     Public Property PartnerToken As String
     Public Property AccessToken As String
+    ''' <summary>
+    ''' How many detail requests the batch downloads keep in flight at once.
+    ''' </summary>
+    Public Property OrderDownloadAsyncLimit As Integer
 
     Public Sub New()
         AcCalteVanERPStoreID = String.Empty
@@ -23,6 +27,7 @@ Public Class SmartCalteVanERPStore
         SecretKey = String.Empty
         PartnerToken = "YOUR_PARTNER_TOKEN"
         AccessToken = String.Empty
+        OrderDownloadAsyncLimit = DefaultOrderDownloadAsyncLimit
     End Sub
     ''' <summary>
     ''' Each column named here must exist in the row, or an exception is raised. A DBNull value
@@ -39,6 +44,12 @@ Public Class SmartCalteVanERPStore
             SecretKey = oRow("SecretKey").ToString
             PartnerToken = oRow("PartnerToken").ToString
             AccessToken = oRow("AccessToken").ToString
+            ' The limit column is optional; without it, or with no positive value, the default applies.
+            OrderDownloadAsyncLimit = DefaultOrderDownloadAsyncLimit
+            If oRow.Table.Columns.Contains("SGE_OrderDownloadAsyncLimit") AndAlso Not IsDBNull(oRow("SGE_OrderDownloadAsyncLimit")) AndAlso
+               Convert.ToInt32(oRow("SGE_OrderDownloadAsyncLimit")) > 0 Then OrderDownloadAsyncLimit = Convert.ToInt32(oRow("SGE_OrderDownloadAsyncLimit"))
         End With
     End Sub
+
+    Public Const DefaultOrderDownloadAsyncLimit As Integer = 5
 End Class

@@ -227,6 +227,7 @@ Public Class SmartCompanySystemSetting
     Private FShowBusinessStartupWizardOnStartup As Boolean
     Private FEnableStockControlByPurchaseGroup As Boolean
     Private FEnableStockControlBySKU As Boolean
+    Private FIsEnableStockControlByStockDepartment As Boolean
     Private FEnableLocationControl As Boolean
     Private FEnableCustomerLocationControl As Boolean
 
@@ -1507,6 +1508,11 @@ Public Class SmartCompanySystemSetting
             Return FEnableStockControlBySKU
         End Get
     End Property
+    Public ReadOnly Property IsEnableStockControlByStockDepartment() As Boolean
+        Get
+            Return FIsEnableStockControlByStockDepartment
+        End Get
+    End Property
     Public ReadOnly Property EnableLocationControl() As Boolean
         Get
             Return FEnableLocationControl
@@ -1718,6 +1724,7 @@ Public Class SmartCompanySystemSetting
         FShowBusinessStartupWizardOnStartup = MyObject.ShowBusinessStartupWizardOnStartup
         FEnableStockControlByPurchaseGroup = MyObject.EnableStockControlByPurchaseGroup
         FEnableStockControlBySKU = MyObject.EnableStockControlBySKU
+        FIsEnableStockControlByStockDepartment = MyObject.IsEnableStockControlByStockDepartment
         FEnableLocationControl = MyObject.EnableLocationControl
         FEnableCustomerLocationControl = MyObject.EnableCustomerLocationControl
         FIsShowNumberingForStartMenu = MyObject.IsShowNumberingForStartMenu

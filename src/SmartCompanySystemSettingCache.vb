@@ -176,6 +176,7 @@ Public Class SmartCompanySystemSettingCache
     Private FEnableStockControlByPurchaseGroup As Boolean
 
     Private FEnableStockControlBySKU As Boolean
+    Private FIsEnableStockControlByStockDepartment As Boolean
     Private FEnableLocationControl As Boolean
     Private FEnableCustomerLocationControl As Boolean
 
@@ -1589,6 +1590,12 @@ Public Class SmartCompanySystemSettingCache
         End Get
     End Property
 
+    Public ReadOnly Property IsEnableStockControlByStockDepartment As Boolean
+        Get
+            Return FIsEnableStockControlByStockDepartment
+        End Get
+    End Property
+
     Public ReadOnly Property EnableLocationControl As Boolean
         Get
             Return FEnableLocationControl
@@ -1848,6 +1855,8 @@ Public Class SmartCompanySystemSettingCache
 
                 FEnableStockControlByPurchaseGroup = .Item("EnableStockControlByPurchaseGroup").ToString.Equals("Y")
                 FEnableStockControlBySKU = .Item("EnableStockControlBySKU").ToString.Equals("Y")
+                ' Absent from the result means off, as for the location control columns below.
+                FIsEnableStockControlByStockDepartment = .Table.Columns.IndexOf("EnableStockControlByStockDepartment") >= 0 AndAlso .Item("EnableStockControlByStockDepartment").ToString.Equals("Y")
 
                 ' The location control columns may be missing from the result. When absent, both
                 ' switches are off.

@@ -770,7 +770,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CASH_SALES
                                 ' data was empty. Only EmailProcessLog tells the two cases apart.
                                 myRowData("EmailProcessStatus") = SmartEmailScheduleManager.SystemEmailProcessStatus.SUCCESS.ToString()
                                 myRowData("EmailProcessBy") = FProcessBy
-                                If SyncTriggerMethod = SyncTriggerMethodEnum.Trigger_Auto Then
+                                If SyncTriggerMethod = SyncTriggerMethodEnum.Auto Then
                                     myRowData("EmailProcessMethod") = SmartEmailScheduleManager.SystemEmailProcessMethod.AUTO.ToString
                                 Else
                                     myRowData("EmailProcessMethod") = SmartEmailScheduleManager.SystemEmailProcessMethod.MANUAL.ToString
@@ -827,7 +827,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CASH_SALES
                                 myRowData("EmailMessageBodyHTML") = myEmailScheduleManager.EmailHeader.EmailMessageBodyHTML
                                 myRowData("EmailProcessStatus") = SmartEmailScheduleManager.SystemEmailProcessStatus.FAILED.ToString()
                                 myRowData("EmailProcessBy") = FProcessBy
-                                If SyncTriggerMethod = SyncTriggerMethodEnum.Trigger_Auto Then
+                                If SyncTriggerMethod = SyncTriggerMethodEnum.Auto Then
                                     myRowData("EmailProcessMethod") = SmartEmailScheduleManager.SystemEmailProcessMethod.AUTO.ToString
                                 Else
                                     myRowData("EmailProcessMethod") = SmartEmailScheduleManager.SystemEmailProcessMethod.MANUAL.ToString
@@ -1070,7 +1070,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CASH_SALES
                                             myRowData("EmailMessageBodyHTML") = item.EmailMessageBodyHTML
                                             myRowData("EmailProcessStatus") = SmartEmailScheduleManager.SystemEmailProcessStatus.SUCCESS.ToString()
                                             myRowData("EmailProcessBy") = FProcessBy
-                                            If SyncTriggerMethod = SyncTriggerMethodEnum.Trigger_Auto Then
+                                            If SyncTriggerMethod = SyncTriggerMethodEnum.Auto Then
                                                 myRowData("EmailProcessMethod") = SmartEmailScheduleManager.SystemEmailProcessMethod.AUTO.ToString
                                             Else
                                                 myRowData("EmailProcessMethod") = SmartEmailScheduleManager.SystemEmailProcessMethod.MANUAL.ToString
@@ -1131,7 +1131,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CASH_SALES
                                         myRowData("EmailMessageBodyHTML") = item.EmailMessageBodyHTML
                                         myRowData("EmailProcessStatus") = SmartEmailScheduleManager.SystemEmailProcessStatus.FAILED.ToString()
                                         myRowData("EmailProcessBy") = FProcessBy
-                                        If SyncTriggerMethod = SyncTriggerMethodEnum.Trigger_Auto Then
+                                        If SyncTriggerMethod = SyncTriggerMethodEnum.Auto Then
                                             myRowData("EmailProcessMethod") = SmartEmailScheduleManager.SystemEmailProcessMethod.AUTO.ToString
                                         Else
                                             myRowData("EmailProcessMethod") = SmartEmailScheduleManager.SystemEmailProcessMethod.MANUAL.ToString

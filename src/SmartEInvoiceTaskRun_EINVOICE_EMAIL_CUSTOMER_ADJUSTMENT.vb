@@ -339,7 +339,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_ADJUSTMENT
         ' generated filter text is then handed unchanged to every procedure below as
         ' FilterCriteria.
         cmdMaster.SetParameter("DocumentNo", paramAcEInvoiceEmailScheduleM.DocumentNumber, True)
-        Dim strMasterFilterCriteria As String = cmdMaster.GenerateScript(nullify:=False)
+        Dim strMasterFilterCriteria As String = cmdMaster.GenerateScript(False)
 
         ' All data-source procedures are called with the same six arguments in the same order.
         ' Changing one procedure's signature needs the matching change in every command here,
@@ -391,12 +391,12 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_ADJUSTMENT
         cmdGSTSummary.SetParameter("DateTo", paramAcEInvoiceEmailScheduleD.Report_DateTo)
 
         '---------------------
-        SmartEInvoiceEmailScheduleManager.RegisterReportDataSource(MyTableDataSource, 1, paramMasterDataSourceName, cmdMain.GenerateScriptWithoutDateBinding, cmdMain.GenerateScript(nullify:=False), cmdMain.SQL, paramAcEInvoiceEmailScheduleD.Report_DateFrom, paramAcEInvoiceEmailScheduleD.Report_DateTo, paramAcEInvoiceEmailScheduleD.Report_DateTo)
+        SmartEInvoiceEmailScheduleManager.RegisterReportDataSource(MyTableDataSource, 1, paramMasterDataSourceName, cmdMain.GenerateScriptWithoutDateBinding, cmdMain.GenerateScript(False), cmdMain.SQL, paramAcEInvoiceEmailScheduleD.Report_DateFrom, paramAcEInvoiceEmailScheduleD.Report_DateTo, paramAcEInvoiceEmailScheduleD.Report_DateTo)
 
-        SmartEInvoiceEmailScheduleManager.RegisterReportDataSource(MyTableDataSource, 2, ParamDetailDataSourceName, cmdDetail.GenerateScriptWithoutDateBinding, cmdDetail.GenerateScript(nullify:=False), cmdDetail.SQL, paramAcEInvoiceEmailScheduleD.Report_DateFrom, paramAcEInvoiceEmailScheduleD.Report_DateTo, paramAcEInvoiceEmailScheduleD.Report_DateTo)
-        SmartEInvoiceEmailScheduleManager.RegisterReportDataSource(MyTableDataSource, 3, paramMatchDocDataSourceName, cmdAs.GenerateScriptWithoutDateBinding, cmdAs.GenerateScript(nullify:=False), cmdAs.SQL, paramAcEInvoiceEmailScheduleD.Report_DateFrom, paramAcEInvoiceEmailScheduleD.Report_DateTo, paramAcEInvoiceEmailScheduleD.Report_DateTo)
+        SmartEInvoiceEmailScheduleManager.RegisterReportDataSource(MyTableDataSource, 2, ParamDetailDataSourceName, cmdDetail.GenerateScriptWithoutDateBinding, cmdDetail.GenerateScript(False), cmdDetail.SQL, paramAcEInvoiceEmailScheduleD.Report_DateFrom, paramAcEInvoiceEmailScheduleD.Report_DateTo, paramAcEInvoiceEmailScheduleD.Report_DateTo)
+        SmartEInvoiceEmailScheduleManager.RegisterReportDataSource(MyTableDataSource, 3, paramMatchDocDataSourceName, cmdAs.GenerateScriptWithoutDateBinding, cmdAs.GenerateScript(False), cmdAs.SQL, paramAcEInvoiceEmailScheduleD.Report_DateFrom, paramAcEInvoiceEmailScheduleD.Report_DateTo, paramAcEInvoiceEmailScheduleD.Report_DateTo)
 
-        SmartEInvoiceEmailScheduleManager.RegisterReportDataSource(MyTableDataSource, 4, paramGSTSummaryDataSourceName, cmdGSTSummary.GenerateScriptWithoutDateBinding, cmdGSTSummary.GenerateScript(nullify:=False), cmdGSTSummary.SQL, paramAcEInvoiceEmailScheduleD.Report_DateFrom, paramAcEInvoiceEmailScheduleD.Report_DateTo, paramAcEInvoiceEmailScheduleD.Report_DateTo)
+        SmartEInvoiceEmailScheduleManager.RegisterReportDataSource(MyTableDataSource, 4, paramGSTSummaryDataSourceName, cmdGSTSummary.GenerateScriptWithoutDateBinding, cmdGSTSummary.GenerateScript(False), cmdGSTSummary.SQL, paramAcEInvoiceEmailScheduleD.Report_DateFrom, paramAcEInvoiceEmailScheduleD.Report_DateTo, paramAcEInvoiceEmailScheduleD.Report_DateTo)
 
         ' Custom data sources take their ItemNo, data-source name and procedure name from the
         ' custom table. They are appended after the four built-in sources in the same data-source
@@ -415,7 +415,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_ADJUSTMENT
                 cmdCustomDataSource.SetParameter("CustomerIsFiltered", "N", True)
                 cmdCustomDataSource.SetParameter("DateFrom", paramAcEInvoiceEmailScheduleD.Report_DateFrom)
                 cmdCustomDataSource.SetParameter("DateTo", paramAcEInvoiceEmailScheduleD.Report_DateTo)
-                SmartEInvoiceEmailScheduleManager.RegisterReportDataSource(MyTableDataSource, intItemNo, strDataSourceName, cmdCustomDataSource.GenerateScriptWithoutDateBinding, cmdCustomDataSource.GenerateScript(nullify:=False), cmdCustomDataSource.SQL, paramAcEInvoiceEmailScheduleD.Report_DateFrom, paramAcEInvoiceEmailScheduleD.Report_DateTo, paramAcEInvoiceEmailScheduleD.Report_DateTo)
+                SmartEInvoiceEmailScheduleManager.RegisterReportDataSource(MyTableDataSource, intItemNo, strDataSourceName, cmdCustomDataSource.GenerateScriptWithoutDateBinding, cmdCustomDataSource.GenerateScript(False), cmdCustomDataSource.SQL, paramAcEInvoiceEmailScheduleD.Report_DateFrom, paramAcEInvoiceEmailScheduleD.Report_DateTo, paramAcEInvoiceEmailScheduleD.Report_DateTo)
             Next
         End If
 

@@ -3,7 +3,7 @@ Imports System.IO
 Imports DevExpress.XtraRichEdit.UI
 Imports DevExpress.XtraSpreadsheet.Import.OpenXml
 Imports SmartAccLibrary
-Imports ValbeRo.EldeNix.GalsaRo.Models
+Imports ValbeRo.EldeNix.DynaMod.Models
 Imports BoostApiSDK.Infrastructure.Models.Requests
 Imports DevExpress.Spreadsheet
 Imports System.CodeDom

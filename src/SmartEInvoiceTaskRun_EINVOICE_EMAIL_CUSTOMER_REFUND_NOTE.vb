@@ -575,7 +575,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_REFUND_NOTE
 
                 ' This is built outside the per-row Try. If construction throws, no FAILED state
                 ' is written, and the outer catch ends the loop for all remaining rows.
-                Dim myCmd As New SmartEInvoiceEmailScheduleManager(dr)
+                Dim myCmd As New SmartEInvoiceEmailScheduleManager(dr, myCN)
 
                 Try
                     DoAddLog($"  Document Number: {myDocumentNumber} Document Type: {myDocumentType}")

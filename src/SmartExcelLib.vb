@@ -5,6 +5,7 @@ Public Class SmartExcelLib
     Private FDatasetImported As DataSet
     Private FDatasetForProcessing As DataSet
     Private FErrMessage As SmartAccErrMsgList
+    Private FOpenPassword As String
 
     Public Property DatasetForProcessing As DataSet
         Get
@@ -31,6 +32,7 @@ Public Class SmartExcelLib
     Public Sub DoImportFile(ByVal FileName As String, ByVal Formatted As Boolean)
         Try
             Dim xls As New XlsFile(False)
+            xls.Password = FOpenPassword
             xls.Open(FileName)
 
             FDatasetImported = New DataSet("Import")
@@ -99,6 +101,18 @@ Public Class SmartExcelLib
             ' Exceptions are not rethrown. Callers must check ErrMessage, because
             ' DatasetForProcessing may still hold an earlier result.
             FErrMessage.Add(ex.ToString)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' DoImportFile for a workbook that opens with a password (Nothing opens a plain one).
+    ''' </summary>
+    Public Sub DoImportFileEncrypted(ByVal FileName As String, ByVal Formatted As Boolean, ByVal Password As String)
+        FOpenPassword = Password
+        Try
+            DoImportFile(FileName, Formatted)
+        Finally
+            FOpenPassword = Nothing
         End Try
     End Sub
 

@@ -33,7 +33,7 @@ Public Class SmartIntegrationLib
             Try
                 SQLConn.Open()
                 Dim cmd As New SymeTra("SELECT AcLocationID FROM AcLocation WHERE AcLocationID = @AcLocationID#s")
-                cmd.SetParameter("AcLocationID", paramAcLocationID, isMandatory:=True)
+                cmd.SetParameter("AcLocationID", paramAcLocationID, True)
                 isExists = cmd.ExecuteDataTable(SQLConn).Rows.Count > 0
                 SQLConn.Close()
             Catch ex As Exception
@@ -49,7 +49,7 @@ Public Class SmartIntegrationLib
             Try
                 SQLConn.Open()
                 Dim cmd As New SymeTra("SELECT AcCustomerID FROM AcCustomer WHERE AcCustomerID = @AcCustomerID#s")
-                cmd.SetParameter("AcCustomerID", paramAcCustomerID, isMandatory:=True)
+                cmd.SetParameter("AcCustomerID", paramAcCustomerID, True)
                 isExists = cmd.ExecuteDataTable(SQLConn).Rows.Count > 0
                 SQLConn.Close()
             Catch ex As Exception
@@ -69,7 +69,7 @@ Public Class SmartIntegrationLib
             Try
                 SQLConn.Open()
                 Dim cmd As New SymeTra("SELECT AcCustomerID FROM ARMS_CustomerMapping WHERE ARMS_CUSTOMERID = @ArmsCustID#s")
-                cmd.SetParameter("ArmsCustID", paramAcCustomerID, isMandatory:=True)
+                cmd.SetParameter("ArmsCustID", paramAcCustomerID, True)
                 If cmd.ExecuteDataTable(SQLConn).Rows.Count > 0 Then
                     strAcCustomerID = cmd.ExecuteDataTable(SQLConn).Rows(0).Item("AcCustomerID").ToString
                 End If
@@ -87,7 +87,7 @@ Public Class SmartIntegrationLib
             Try
                 SQLConn.Open()
                 Dim cmd As New SymeTra("SELECT AcSupplierID FROM AcSupplier WHERE AcSupplierID = @AcSupplierID#s")
-                cmd.SetParameter("AcSupplierID", paramAcSupplierID, isMandatory:=True)
+                cmd.SetParameter("AcSupplierID", paramAcSupplierID, True)
                 isExists = cmd.ExecuteDataTable(SQLConn).Rows.Count > 0
                 SQLConn.Close()
             Catch ex As Exception
@@ -103,7 +103,7 @@ Public Class SmartIntegrationLib
             Try
                 SQLConn.Open()
                 Dim cmd As New SymeTra("SELECT AcStockID FROM AcStockCompany WHERE AcStockID = @AcStockID#s AND AcStockUOMID = @AcStockUOMID#s")
-                cmd.SetParameter("AcStockID", paramAcStockID, isMandatory:=True)
+                cmd.SetParameter("AcStockID", paramAcStockID, True)
                 isExists = cmd.ExecuteDataTable(SQLConn).Rows.Count > 0
                 SQLConn.Close()
             Catch ex As Exception
@@ -120,7 +120,7 @@ Public Class SmartIntegrationLib
             Try
                 SQLConn.Open()
                 Dim cmd As New SymeTra("SELECT AcStockUDGroup3ID FROM AcStockUDGroup3 WHERE AcStockUDGroup3ID = @AcStockUDGroup3ID#s")
-                cmd.SetParameter("AcStockUDGroup3ID", paramAcStockUDGroup3ID, isMandatory:=True)
+                cmd.SetParameter("AcStockUDGroup3ID", paramAcStockUDGroup3ID, True)
                 isExists = cmd.ExecuteDataTable(SQLConn).Rows.Count > 0
                 SQLConn.Close()
             Catch ex As Exception
@@ -136,7 +136,7 @@ Public Class SmartIntegrationLib
             Try
                 SQLConn.Open()
                 Dim cmd As New SymeTra("SELECT AcCusInvoiceMID FROM AcCusInvoiceM WHERE AcCusInvoiceMID = @DocumentNumber#s")
-                cmd.SetParameter("DocumentNumber", paramDocumentNumber, isMandatory:=True)
+                cmd.SetParameter("DocumentNumber", paramDocumentNumber, True)
                 isExists = cmd.ExecuteDataTable(SQLConn).Rows.Count > 0
                 SQLConn.Close()
             Catch ex As Exception
@@ -152,7 +152,7 @@ Public Class SmartIntegrationLib
             Try
                 SQLConn.Open()
                 Dim cmd As New SymeTra("SELECT AcSupInvoiceMID FROM AcSupInvoiceM WHERE AcSupInvoiceMID = @DocumentNumber#s")
-                cmd.SetParameter("DocumentNumber", paramDocumentNumber, isMandatory:=True)
+                cmd.SetParameter("DocumentNumber", paramDocumentNumber, True)
                 isExists = cmd.ExecuteDataTable(SQLConn).Rows.Count > 0
                 SQLConn.Close()
             Catch ex As Exception
@@ -172,7 +172,7 @@ Public Class SmartIntegrationLib
             Try
                 SQLConn.Open()
                 Dim cmd As New SymeTra("SELECT SupplierInvoiceNumber FROM AcSupInvoiceM WHERE SupplierInvoiceNumber = @DocumentNumber#s")
-                cmd.SetParameter("DocumentNumber", paramDocumentNumber, isMandatory:=True)
+                cmd.SetParameter("DocumentNumber", paramDocumentNumber, True)
                 isExists = cmd.ExecuteDataTable(SQLConn).Rows.Count > 0
                 SQLConn.Close()
             Catch ex As Exception
@@ -188,7 +188,7 @@ Public Class SmartIntegrationLib
             Try
                 SQLConn.Open()
                 Dim cmd As New SymeTra("SELECT AcCusCreditNoteMID FROM AcCusCreditNoteM WHERE AcCusCreditNoteMID = @DocumentNumber#s")
-                cmd.SetParameter("DocumentNumber", paramDocumentNumber, isMandatory:=True)
+                cmd.SetParameter("DocumentNumber", paramDocumentNumber, True)
                 isExists = cmd.ExecuteDataTable(SQLConn).Rows.Count > 0
                 SQLConn.Close()
             Catch ex As Exception
@@ -205,7 +205,7 @@ Public Class SmartIntegrationLib
             Try
                 SQLConn.Open()
                 Dim cmd As New SymeTra("SELECT AcSupCreditNoteMID FROM AcSupCreditNoteM WHERE AcSupCreditNoteMID = @DocumentNumber#s")
-                cmd.SetParameter("DocumentNumber", paramDocumentNumber, isMandatory:=True)
+                cmd.SetParameter("DocumentNumber", paramDocumentNumber, True)
                 isExists = cmd.ExecuteDataTable(SQLConn).Rows.Count > 0
                 SQLConn.Close()
             Catch ex As Exception
@@ -221,7 +221,7 @@ Public Class SmartIntegrationLib
             Try
                 SQLConn.Open()
                 Dim cmd As New SymeTra("SELECT AcCusDebitNoteMID FROM AcCusDebitNoteM WHERE AcCusDebitNoteMID = @DocumentNumber#s")
-                cmd.SetParameter("DocumentNumber", paramDocumentNumber, isMandatory:=True)
+                cmd.SetParameter("DocumentNumber", paramDocumentNumber, True)
                 isExists = cmd.ExecuteDataTable(SQLConn).Rows.Count > 0
                 SQLConn.Close()
             Catch ex As Exception
@@ -238,7 +238,7 @@ Public Class SmartIntegrationLib
             Try
                 SQLConn.Open()
                 Dim cmd As New SymeTra("SELECT AcSupDebitNoteMID FROM AcSupDebitNoteM WHERE AcSupDebitNoteMID = @DocumentNumber#s")
-                cmd.SetParameter("DocumentNumber", paramDocumentNumber, isMandatory:=True)
+                cmd.SetParameter("DocumentNumber", paramDocumentNumber, True)
                 isExists = cmd.ExecuteDataTable(SQLConn).Rows.Count > 0
                 SQLConn.Close()
             Catch ex As Exception
@@ -257,7 +257,7 @@ Public Class SmartIntegrationLib
             Try
                 SQLConn.Open()
                 Dim cmd As New SymeTra("SELECT DocumentNo FROM AcCSM WHERE DocumentNo = @DocumentNumber#s")
-                cmd.SetParameter("DocumentNumber", paramDocumentNumber, isMandatory:=True)
+                cmd.SetParameter("DocumentNumber", paramDocumentNumber, True)
                 isExists = cmd.ExecuteDataTable(SQLConn).Rows.Count > 0
                 SQLConn.Close()
             Catch ex As Exception
@@ -273,7 +273,7 @@ Public Class SmartIntegrationLib
             Try
                 SQLConn.Open()
                 Dim cmd As New SymeTra("SELECT AcCusRefundNoteMID FROM AcCusRefundNoteM WHERE AcCusRefundNoteMID = @DocumentNumber#s")
-                cmd.SetParameter("DocumentNumber", paramDocumentNumber, isMandatory:=True)
+                cmd.SetParameter("DocumentNumber", paramDocumentNumber, True)
                 isExists = cmd.ExecuteDataTable(SQLConn).Rows.Count > 0
                 SQLConn.Close()
             Catch ex As Exception
@@ -292,9 +292,9 @@ Public Class SmartIntegrationLib
             Try
                 SQLConn.Open()
                 Dim cmd As New SymeTra("SELECT AcStockID, AcStockUOMID FROM AcStockCompany WHERE AcCompanyID = @AcCompanyID#s AND AcStockID = @AcStockID#s AND AcStockUOMID = @AcStockUOMID#s ")
-                cmd.SetParameter("AcCompanyID", paramAcCompanyID, isMandatory:=True)
-                cmd.SetParameter("AcStockID", paramAcStockID, isMandatory:=True)
-                cmd.SetParameter("AcStockUOMID", paramAcStockUOMID, isMandatory:=True)
+                cmd.SetParameter("AcCompanyID", paramAcCompanyID, True)
+                cmd.SetParameter("AcStockID", paramAcStockID, True)
+                cmd.SetParameter("AcStockUOMID", paramAcStockUOMID, True)
                 isExists = cmd.ExecuteDataTable(SQLConn).Rows.Count > 0
                 SQLConn.Close()
             Catch ex As Exception
@@ -334,9 +334,9 @@ Public Class SmartIntegrationLib
                     END AS IsOtherUOMMatch
             "
                 Dim cmd As New SymeTra(sql)
-                cmd.SetParameter("AcCompanyID", paramAcCompanyID, isMandatory:=True)
-                cmd.SetParameter("AcStockID", paramAcStockID, isMandatory:=True)
-                cmd.SetParameter("AcStockUOMID", paramAcStockUOMID, isMandatory:=True)
+                cmd.SetParameter("AcCompanyID", paramAcCompanyID, True)
+                cmd.SetParameter("AcStockID", paramAcStockID, True)
+                cmd.SetParameter("AcStockUOMID", paramAcStockUOMID, True)
 
                 Dim dt As DataTable = cmd.ExecuteDataTable(SQLConn)
                 If dt.Rows.Count > 0 Then
@@ -357,7 +357,7 @@ Public Class SmartIntegrationLib
             Try
                 SQLConn.Open()
                 Dim cmd As New SymeTra("SELECT AcCustomerID FROM AcCustomer WHERE AcCustomerID = @AcCustomerID#s")
-                cmd.SetParameter("AcCustomerID", paramAcCustomerID, isMandatory:=True)
+                cmd.SetParameter("AcCustomerID", paramAcCustomerID, True)
                 isExists = cmd.ExecuteDataTable(SQLConn).Rows.Count > 0
                 SQLConn.Close()
             Catch ex As Exception
@@ -373,7 +373,7 @@ Public Class SmartIntegrationLib
             Try
                 SQLConn.Open()
                 Dim cmd As New SymeTra("SELECT AcPaymentCode FROM AcPayment WHERE AcPaymentCode = @AcPaymentCode#s")
-                cmd.SetParameter("AcPaymentCode", paramAcPaymentCode, isMandatory:=True)
+                cmd.SetParameter("AcPaymentCode", paramAcPaymentCode, True)
                 isExists = cmd.ExecuteDataTable(SQLConn).Rows.Count > 0
                 SQLConn.Close()
             Catch ex As Exception
@@ -389,7 +389,7 @@ Public Class SmartIntegrationLib
             Try
                 SQLConn.Open()
                 Dim cmd As New SymeTra("SELECT AcBillPaymentMethodID FROM AcBillPaymentMethod WHERE AcBillPaymentMethodID = @AcBillPaymentMethodID#s")
-                cmd.SetParameter("AcBillPaymentMethodID", paramAcBillPaymentMethodID, isMandatory:=True)
+                cmd.SetParameter("AcBillPaymentMethodID", paramAcBillPaymentMethodID, True)
                 isExists = cmd.ExecuteDataTable(SQLConn).Rows.Count > 0
                 SQLConn.Close()
             Catch ex As Exception
@@ -422,9 +422,9 @@ Public Class SmartIntegrationLib
 
                 SQLConn.Open()
                 Dim sourceCmd As New SymeTra(sqlSelect.ToString)
-                sourceCmd.SetParameter("AcCompanyID", paramAcCompanyID, isMandatory:=True)
-                sourceCmd.SetParameter("AcStockID", paramAcStockID, isMandatory:=True)
-                sourceCmd.SetParameter("AcStockUOMID", paramAcStockUOMID, isMandatory:=True)
+                sourceCmd.SetParameter("AcCompanyID", paramAcCompanyID, True)
+                sourceCmd.SetParameter("AcStockID", paramAcStockID, True)
+                sourceCmd.SetParameter("AcStockUOMID", paramAcStockUOMID, True)
 
                 dtResult = sourceCmd.ExecuteDataTable(SQLConn)
                 SQLConn.Close()
@@ -507,7 +507,7 @@ Public Class SmartIntegrationLib
 
                 SQLConn.Open()
                 Dim sourceCmd As New SymeTra(sqlSelect.ToString)
-                sourceCmd.SetParameter("AcBillPaymentMethodID", paramAcBillPaymentMethodID, isMandatory:=True)
+                sourceCmd.SetParameter("AcBillPaymentMethodID", paramAcBillPaymentMethodID, True)
 
                 dtResult = sourceCmd.ExecuteDataTable(SQLConn)
                 SQLConn.Close()
@@ -533,7 +533,7 @@ Public Class SmartIntegrationLib
 
                 SQLConn.Open()
                 Dim sourceCmd As New SymeTra(sqlSelect.ToString)
-                sourceCmd.SetParameter("AcCusInvoiceMID", paramAcCusInvoiceMID, isMandatory:=True)
+                sourceCmd.SetParameter("AcCusInvoiceMID", paramAcCusInvoiceMID, True)
                 dtSource = sourceCmd.ExecuteDataTable(SQLConn)
 
                 If dtSource.Rows.Count > 0 Then
@@ -572,7 +572,7 @@ Public Class SmartIntegrationLib
 
                 SQLConn.Open()
                 Dim sourceCmd As New SymeTra(sqlSelect.ToString)
-                sourceCmd.SetParameter("SupplierInvoiceNumber", paramAcSupInvoiceMID, isMandatory:=True)
+                sourceCmd.SetParameter("SupplierInvoiceNumber", paramAcSupInvoiceMID, True)
                 dtSource = sourceCmd.ExecuteDataTable(SQLConn)
 
                 If dtSource.Rows.Count > 0 Then
@@ -608,7 +608,7 @@ Public Class SmartIntegrationLib
 
                 SQLConn.Open()
                 Dim sourceCmd As New SymeTra(sqlSelect.ToString)
-                sourceCmd.SetParameter("SupplierInvoiceNumber", paramAcSupInvoiceMID, isMandatory:=True)
+                sourceCmd.SetParameter("SupplierInvoiceNumber", paramAcSupInvoiceMID, True)
                 dtSource = sourceCmd.ExecuteDataTable(SQLConn)
 
                 If dtSource.Rows.Count > 0 Then
@@ -644,7 +644,7 @@ Public Class SmartIntegrationLib
 
                 SQLConn.Open()
                 Dim sourceCmd As New SymeTra(sqlSelect.ToString)
-                sourceCmd.SetParameter("SupplierInvoiceNumber", paramAcSupInvoiceMID, isMandatory:=True)
+                sourceCmd.SetParameter("SupplierInvoiceNumber", paramAcSupInvoiceMID, True)
                 dtSource = sourceCmd.ExecuteDataTable(SQLConn)
 
                 If dtSource.Rows.Count > 0 Then
@@ -689,7 +689,7 @@ Public Class SmartIntegrationLib
 
                 SQLConn.Open()
                 Dim sourceCmd As New SymeTra(sqlSelect.ToString)
-                sourceCmd.SetParameter("AcCusInvoiceMID", paramAcCusInvoiceMID, isMandatory:=True)
+                sourceCmd.SetParameter("AcCusInvoiceMID", paramAcCusInvoiceMID, True)
                 resultDataTable = sourceCmd.ExecuteDataTable(SQLConn)
 
                 SQLConn.Close()
@@ -723,7 +723,7 @@ Public Class SmartIntegrationLib
 
                 SQLConn.Open()
                 Dim sourceCmd As New SymeTra(sqlSelect.ToString)
-                sourceCmd.SetParameter("AcSupInvoiceMID", paramAcSupInvoiceMID, isMandatory:=True)
+                sourceCmd.SetParameter("AcSupInvoiceMID", paramAcSupInvoiceMID, True)
                 resultDataTable = sourceCmd.ExecuteDataTable(SQLConn)
 
                 SQLConn.Close()
@@ -758,7 +758,7 @@ Public Class SmartIntegrationLib
 
                 SQLConn.Open()
                 Dim sourceCmd As New SymeTra(sqlSelect.ToString)
-                sourceCmd.SetParameter("SupplierInvoiceNumber", paramAcSupInvoiceMID, isMandatory:=True)
+                sourceCmd.SetParameter("SupplierInvoiceNumber", paramAcSupInvoiceMID, True)
                 resultDataTable = sourceCmd.ExecuteDataTable(SQLConn)
 
                 SQLConn.Close()
@@ -784,7 +784,7 @@ Public Class SmartIntegrationLib
 
                 SQLConn.Open()
                 Dim sourceCmd As New SymeTra(sqlSelect.ToString)
-                sourceCmd.SetParameter("DocumentNo", paramDocumentNo, isMandatory:=True)
+                sourceCmd.SetParameter("DocumentNo", paramDocumentNo, True)
                 dtSource = sourceCmd.ExecuteDataTable(SQLConn)
 
                 If dtSource.Rows.Count > 0 Then
@@ -929,7 +929,7 @@ Public Class SmartIntegrationLib
 
                 SQLConn.Open()
                 Dim sourceCmd As New SymeTra(sqlSelect.ToString)
-                sourceCmd.SetParameter("EInvoiceRegNumber", EInvoiceRegNumber, isMandatory:=True)
+                sourceCmd.SetParameter("EInvoiceRegNumber", EInvoiceRegNumber, True)
                 Dim dt As DataTable = sourceCmd.ExecuteDataTable(SQLConn)
                 If dt.Rows.Count > 0 Then
                     strCustomerID = dt.Rows(0).Item("AcCustomerID")
@@ -1088,7 +1088,7 @@ Public Class SmartIntegrationLib
 
                 dbConnection.Open()
                 Dim sourceCmd As New SymeTra(sqlSelect.ToString)
-                sourceCmd.SetParameter("AcEInvoiceItemTaxTypeID", paramAcEInvoiceItemTaxTypeID, isMandatory:=True)
+                sourceCmd.SetParameter("AcEInvoiceItemTaxTypeID", paramAcEInvoiceItemTaxTypeID, True)
                 returnValue = sourceCmd.ExecuteDataTable(dbConnection).Rows.Count > 0
                 dbConnection.Close()
             Catch ex As Exception

@@ -44,6 +44,77 @@ Public Class SmartIntegrationTaskBase
         DALLETOR_IMPORT_CASH_SALES_SHOPIFY           '14
 
         VALTERIA_IMPORT_CUS_INVOICE         '15
+        VALTERIA_IMPORT_CUS_CREDIT_NOTE         '16
+        VALTERIA_IMPORT_CUS_DEBIT_NOTE          '17
+
+        DORVITIA_IMPORT_STOCK                   '18
+        DORVITIA_IMPORT_CUS_INVOICE             '19
+        DORVITIA_IMPORT_CUS_CREDIT_NOTE         '20
+        DORVITIA_IMPORT_CUS_DEBIT_NOTE          '21
+
+        MELDARIA_IMPORT_CUS_INVOICE             '22
+        MELDARIA_IMPORT_CUS_CREDIT_NOTE         '23
+        MELDARIA_IMPORT_CUS_DEBIT_NOTE          '24
+        MELDARIA_IMPORT_SUP_INVOICE             '25
+        MELDARIA_IMPORT_SUP_CREDIT_NOTE         '26
+        MELDARIA_IMPORT_SUP_DEBIT_NOTE          '27
+
+        BRAVATEC_IMPORT_CUS_INVOICE             '28
+        BRAVATEC_IMPORT_CUS_CREDIT_NOTE         '29
+        BRAVATEC_IMPORT_CUS_DEBIT_NOTE          '30
+        BRAVATEC_IMPORT_SUP_INVOICE             '31
+        BRAVATEC_IMPORT_SUP_CREDIT_NOTE         '32
+        BRAVATEC_IMPORT_SUP_DEBIT_NOTE          '33
+
+        FENNEVEX_IMPORT_CUS_INVOICE             '34
+        FENNEVEX_IMPORT_CUS_CREDIT_NOTE         '35
+        FENNEVEX_IMPORT_CUS_DEBIT_NOTE          '36
+
+        SYLANOR_IMPORT_CUSTOMER                 '37
+        SYLANOR_IMPORT_SUPPLIER                 '38
+        SYLANOR_IMPORT_CUS_INVOICE              '39
+        SYLANOR_IMPORT_CUS_CREDIT_NOTE          '40
+        SYLANOR_IMPORT_CUS_DEBIT_NOTE           '41
+        SYLANOR_IMPORT_SUP_INVOICE              '42
+        SYLANOR_IMPORT_SUP_CREDIT_NOTE          '43
+        SYLANOR_IMPORT_SUP_DEBIT_NOTE           '44
+
+        BRAVETOR_IMPORT_CUSTOMER                '45
+        BRAVETOR_IMPORT_SUPPLIER                '46
+        BRAVETOR_IMPORT_CUS_INVOICE             '47
+        BRAVETOR_IMPORT_CUS_CREDIT_NOTE         '48
+        BRAVETOR_IMPORT_CUS_DEBIT_NOTE          '49
+        BRAVETOR_IMPORT_SUP_INVOICE             '50
+        BRAVETOR_IMPORT_SUP_CREDIT_NOTE         '51
+        BRAVETOR_IMPORT_SUP_DEBIT_NOTE          '52
+
+        RENDATIX_IMPORT_CUSTOMER                '53
+        RENDATIX_IMPORT_SUPPLIER                '54
+        RENDATIX_IMPORT_CUS_INVOICE             '55
+        RENDATIX_IMPORT_CUS_CASH_SALES          '56
+        RENDATIX_IMPORT_CUS_CREDIT_NOTE         '57
+        RENDATIX_IMPORT_CUS_DEBIT_NOTE          '58
+        RENDATIX_IMPORT_SUP_INVOICE             '59
+        RENDATIX_IMPORT_SUP_CREDIT_NOTE         '60
+        RENDATIX_IMPORT_SUP_DEBIT_NOTE          '61
+
+        MELMERIO_IMPORT_CUSTOMER                '62
+        MELMERIO_IMPORT_SUPPLIER                '63
+        MELMERIO_IMPORT_CUS_INVOICE             '64
+        MELMERIO_IMPORT_CUS_CASH_SALES          '65
+        MELMERIO_IMPORT_CUS_CREDIT_NOTE         '66
+        MELMERIO_IMPORT_CUS_DEBIT_NOTE          '67
+        MELMERIO_IMPORT_SUP_INVOICE             '68
+        MELMERIO_IMPORT_SUP_CREDIT_NOTE         '69
+        MELMERIO_IMPORT_SUP_DEBIT_NOTE          '70
+
+        EVVALOR_IMPORT_CUS_DEBIT_NOTE           '71
+
+        BRIDADOR_IMPORT_CUS_CASH_SALES          '72
+
+        WELVIZO_IMPORT_CUS_INVOICE              '73
+        WELVIZO_IMPORT_CUS_CASH_SALES           '74
+        WELVIZO_IMPORT_CUS_CREDIT_NOTE          '75
     End Enum
 
     Public Enum TaskStatus
@@ -261,7 +332,7 @@ Public Class SmartIntegrationTaskBase
     ''' Writes one row per processed file, keyed by batch ID and sequence. Any database error is
     ''' swallowed, so the caller never learns the row was lost.
     ''' </summary>
-    Public Sub AddToTaskLog(paramProcessBatchID As String, paramProcessBatchSeq As Integer, paramFileName As String, paramRecordPresented As Integer, paramRecordProcessed As Integer, paramRecordRejected As Integer, paramRecordLog As String, paramProcessedFileContent As String)
+    Public Sub AddToTaskLog(paramProcessBatchID As String, paramProcessBatchSeq As Integer, paramFileName As String, paramRecordPresented As Integer, paramRecordProcessed As Integer, paramRecordRejected As Integer, Optional paramRecordLog As String = "", Optional paramProcessedFileContent As String = "")
         Dim sqlConn As New Data.SqlClient.SqlConnection(myDBConnection.DBConnectionString)
         Try
             sqlConn.Open()

@@ -599,6 +599,305 @@ Public Class SmartIntegrationTaskManager
 
     End Function
 
+    ''' <summary>
+    ''' The steps every DoTask method takes, for the client imports below: build the runner, copy
+    ''' this object's settings (file-format options included) onto it, call RunProcess with
+    ''' MySyncTriggerMethod, then take back the runner's error log. True means RunProcess returned
+    ''' without throwing; False means the exception's message was appended to SyncErrorLog.
+    ''' </summary>
+    Private Function DoRunTask(ByVal paramCreateTaskRun As Func(Of SmartIntegrationTaskBase)) As Boolean
+        Try
+            Dim myTaskRun As SmartIntegrationTaskBase = paramCreateTaskRun()
+            myTaskRun.pbarMaster = pbarMaster
+            myTaskRun.lblProgress = lblProgress
+            myTaskRun.mmProcessLog = mmProcessLog
+            myTaskRun.SyncErrorLog = SyncErrorLog
+            myTaskRun.SyncBy = SyncBy
+            myTaskRun.AcCompanyID = AcCompanyID
+            myTaskRun.AcIntegrationProjectMID = AcIntegrationProjectMID
+            myTaskRun.ImportPath = ImportPath
+            myTaskRun.ServiceUrl = ServiceUrl
+            myTaskRun.ServiceUsername = ServiceUsername
+            myTaskRun.ServicePassword = ServicePassword
+            myTaskRun.TaskMethod = TaskMethod
+            myTaskRun.TaskType = TaskType
+            myTaskRun.FileFormatFileName = FileFormatFileName
+            myTaskRun.FileFormatType = FileFormatType
+            myTaskRun.CSVDelimiter = CSVDelimiter
+            myTaskRun.myDBConnection = FAcDBConnection
+            myTaskRun.RunProcess(MySyncTriggerMethod)
+            SyncErrorLog = myTaskRun.SyncErrorLog
+            Return True
+        Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message.ToString)
+            Return False
+        End Try
+    End Function
+
+    Public Function DoTask_VALTERIA_IMPORT_CUS_CN() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_CREDIT_NOTE)
+    End Function
+
+    Public Function DoTask_VALTERIA_IMPORT_CUS_DN() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_DEBIT_NOTE)
+    End Function
+
+    Public Function DoTask_DORVITIA_IMPORT_STOCK() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_DORVITIA_IMPORT_STOCK)
+    End Function
+
+    Public Function DoTask_DORVITIA_IMPORT_CUS_INVOICE() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_INVOICE)
+    End Function
+
+    Public Function DoTask_DORVITIA_IMPORT_CUS_CN() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_CREDIT_NOTE)
+    End Function
+
+    Public Function DoTask_DORVITIA_IMPORT_CUS_DN() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_DEBIT_NOTE)
+    End Function
+
+    Public Function DoTask_MELDARIA_IMPORT_CUS_INVOICE() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_INVOICE)
+    End Function
+
+    Public Function DoTask_MELDARIA_IMPORT_CUS_CN() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_CREDIT_NOTE)
+    End Function
+
+    Public Function DoTask_MELDARIA_IMPORT_CUS_DN() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_DEBIT_NOTE)
+    End Function
+
+    Public Function DoTask_MELDARIA_IMPORT_SUP_INVOICE() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_INVOICE)
+    End Function
+
+    Public Function DoTask_MELDARIA_IMPORT_SUP_CN() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_CREDIT_NOTE)
+    End Function
+
+    Public Function DoTask_MELDARIA_IMPORT_SUP_DN() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_DEBIT_NOTE)
+    End Function
+
+    Public Function DoTask_BRAVATEC_IMPORT_CUS_INVOICE() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_INVOICE)
+    End Function
+
+    Public Function DoTask_BRAVATEC_IMPORT_CUS_CN() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_CREDIT_NOTE)
+    End Function
+
+    Public Function DoTask_BRAVATEC_IMPORT_CUS_DN() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_DEBIT_NOTE)
+    End Function
+
+    Public Function DoTask_BRAVATEC_IMPORT_SUP_INVOICE() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_INVOICE)
+    End Function
+
+    Public Function DoTask_BRAVATEC_IMPORT_SUP_CN() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_CREDIT_NOTE)
+    End Function
+
+    Public Function DoTask_BRAVATEC_IMPORT_SUP_DN() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_DEBIT_NOTE)
+    End Function
+
+    Public Function DoTask_FENNEVEX_IMPORT_CUS_INVOICE() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_INVOICE)
+    End Function
+
+    Public Function DoTask_FENNEVEX_IMPORT_CUS_CN() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_CREDIT_NOTE)
+    End Function
+
+    Public Function DoTask_FENNEVEX_IMPORT_CUS_DN() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_DEBIT_NOTE)
+    End Function
+
+    ''' <summary>
+    ''' No runner of its own: the customer file has the e-invoice customer layout that the BRAVETOR
+    ''' and RENDATIX customer imports read, logged under this client's task.
+    ''' </summary>
+    Public Function DoTask_SYLANOR_IMPORT_CUSTOMER() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUSTOMER With {.AcIntegrationTaskMID = SmartIntegrationTaskBase.IntegrationTaskEnum.SYLANOR_IMPORT_CUSTOMER})
+    End Function
+
+    ''' <summary>
+    ''' No runner of its own: the supplier file is read by the DALLETOR supplier import, logged
+    ''' under this client's task.
+    ''' </summary>
+    Public Function DoTask_SYLANOR_IMPORT_SUPPLIER() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_DALLETOR_IMPORT_SUPPLIER With {.AcIntegrationTaskMID = SmartIntegrationTaskBase.IntegrationTaskEnum.SYLANOR_IMPORT_SUPPLIER})
+    End Function
+
+    Public Function DoTask_SYLANOR_IMPORT_CUS_INVOICE() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_INVOICE)
+    End Function
+
+    Public Function DoTask_SYLANOR_IMPORT_CUS_CN() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_CREDIT_NOTE)
+    End Function
+
+    Public Function DoTask_SYLANOR_IMPORT_CUS_DN() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_DEBIT_NOTE)
+    End Function
+
+    Public Function DoTask_SYLANOR_IMPORT_SUP_INVOICE() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_INVOICE)
+    End Function
+
+    Public Function DoTask_SYLANOR_IMPORT_SUP_CN() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_CREDIT_NOTE)
+    End Function
+
+    Public Function DoTask_SYLANOR_IMPORT_SUP_DN() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_DEBIT_NOTE)
+    End Function
+
+    Public Function DoTask_BRAVETOR_IMPORT_CUSTOMER() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUSTOMER)
+    End Function
+
+    ''' <summary>
+    ''' No runner of its own: the supplier file is read by the DALLETOR supplier import, logged
+    ''' under this client's task.
+    ''' </summary>
+    Public Function DoTask_BRAVETOR_IMPORT_SUPPLIER() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_DALLETOR_IMPORT_SUPPLIER With {.AcIntegrationTaskMID = SmartIntegrationTaskBase.IntegrationTaskEnum.BRAVETOR_IMPORT_SUPPLIER})
+    End Function
+
+    Public Function DoTask_BRAVETOR_IMPORT_CUS_INVOICE() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_INVOICE)
+    End Function
+
+    Public Function DoTask_BRAVETOR_IMPORT_CUS_CN() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_CREDIT_NOTE)
+    End Function
+
+    Public Function DoTask_BRAVETOR_IMPORT_CUS_DN() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_DEBIT_NOTE)
+    End Function
+
+    Public Function DoTask_BRAVETOR_IMPORT_SUP_INVOICE() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_INVOICE)
+    End Function
+
+    Public Function DoTask_BRAVETOR_IMPORT_SUP_CN() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_CREDIT_NOTE)
+    End Function
+
+    Public Function DoTask_BRAVETOR_IMPORT_SUP_DN() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_DEBIT_NOTE)
+    End Function
+
+    Public Function DoTask_RENDATIX_IMPORT_CUSTOMER() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_RENDATIX_IMPORT_CUSTOMER)
+    End Function
+
+    ''' <summary>
+    ''' No runner of its own: the supplier file is read by the DALLETOR supplier import, logged
+    ''' under this client's task.
+    ''' </summary>
+    Public Function DoTask_RENDATIX_IMPORT_SUPPLIER() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_DALLETOR_IMPORT_SUPPLIER With {.AcIntegrationTaskMID = SmartIntegrationTaskBase.IntegrationTaskEnum.RENDATIX_IMPORT_SUPPLIER})
+    End Function
+
+    Public Function DoTask_RENDATIX_IMPORT_CUS_INVOICE() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_INVOICE)
+    End Function
+
+    Public Function DoTask_RENDATIX_IMPORT_CUS_CASHSALES() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_RENDATIX_IMPORT_CASH_SALES)
+    End Function
+
+    Public Function DoTask_RENDATIX_IMPORT_CUS_CN() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_CREDIT_NOTE)
+    End Function
+
+    Public Function DoTask_RENDATIX_IMPORT_CUS_DN() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_DEBIT_NOTE)
+    End Function
+
+    Public Function DoTask_RENDATIX_IMPORT_SUP_INVOICE() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_INVOICE)
+    End Function
+
+    Public Function DoTask_RENDATIX_IMPORT_SUP_CN() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_CREDIT_NOTE)
+    End Function
+
+    Public Function DoTask_RENDATIX_IMPORT_SUP_DN() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_DEBIT_NOTE)
+    End Function
+
+    ''' <summary>
+    ''' No runner of its own: the customer file has the e-invoice customer layout that the BRAVETOR
+    ''' and RENDATIX customer imports read, logged under this client's task.
+    ''' </summary>
+    Public Function DoTask_MELMERIO_IMPORT_CUSTOMER() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUSTOMER With {.AcIntegrationTaskMID = SmartIntegrationTaskBase.IntegrationTaskEnum.MELMERIO_IMPORT_CUSTOMER})
+    End Function
+
+    ''' <summary>
+    ''' No runner of its own: the supplier file is read by the DALLETOR supplier import, logged
+    ''' under this client's task.
+    ''' </summary>
+    Public Function DoTask_MELMERIO_IMPORT_SUPPLIER() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_DALLETOR_IMPORT_SUPPLIER With {.AcIntegrationTaskMID = SmartIntegrationTaskBase.IntegrationTaskEnum.MELMERIO_IMPORT_SUPPLIER})
+    End Function
+
+    Public Function DoTask_MELMERIO_IMPORT_CUS_INVOICE() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_MELMERIO_IMPORT_CUS_INVOICE)
+    End Function
+
+    Public Function DoTask_MELMERIO_IMPORT_CUS_CASH_SALES() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_MELMERIO_IMPORT_CASH_SALES)
+    End Function
+
+    Public Function DoTask_MELMERIO_IMPORT_CUS_CN() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_MELMERIO_IMPORT_CUS_CREDIT_NOTE)
+    End Function
+
+    Public Function DoTask_MELMERIO_IMPORT_CUS_DN() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_MELMERIO_IMPORT_CUS_DEBIT_NOTE)
+    End Function
+
+    Public Function DoTask_MELMERIO_IMPORT_SUP_INVOICE() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_INVOICE)
+    End Function
+
+    Public Function DoTask_MELMERIO_IMPORT_SUP_CN() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_CREDIT_NOTE)
+    End Function
+
+    Public Function DoTask_MELMERIO_IMPORT_SUP_DN() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_DEBIT_NOTE)
+    End Function
+
+    Public Function DoTask_EVVALOR_IMPORT_CUS_DN() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_EVVALOR_IMPORT_CUS_DEBIT_NOTE)
+    End Function
+
+    Public Function DoTask_Bridador_IMPORT_CUS_CASHSALES() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_Bridador_IMPORT_CASH_SALES)
+    End Function
+
+    Public Function DoTask_WELVIZO_IMPORT_CUS_INVOICE() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_INVOICE)
+    End Function
+
+    Public Function DoTask_WELVIZO_IMPORT_CUS_CASHSALES() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_WELVIZO_IMPORT_CASH_SALES)
+    End Function
+
+    Public Function DoTask_WELVIZO_IMPORT_CUS_CREDIT_NOTE() As Boolean
+        Return DoRunTask(Function() New SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_CREDIT_NOTE)
+    End Function
+
 
 #End Region
 

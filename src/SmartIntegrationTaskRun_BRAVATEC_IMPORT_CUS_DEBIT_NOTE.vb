@@ -3,9 +3,9 @@ Imports FlexCel.Core
 Imports FlexCel.XlsAdapter
 Imports ValbeRo.EldeNix.GalsaRo.Services
 Imports ValbeRo.EldeNix.GalsaRo.Enumerations
-Imports ValbeRo.EldeNix.GalsaRo.Models
+Imports ValbeRo.EldeNix.DynaMod.Models
 Imports ValbeRo.EldeNix.GalsaRo.Utility
-Imports ValbeRo.EldeNix.GalsaRo
+Imports ValbeRo.EldeNix.DynaMod
 ''' <summary>
 ''' Import task for customer debit notes. Each spreadsheet row is one document line, grouped by
 ''' AcCusDebitNoteMID. New documents are checked, saved and posted one at a time, and each file ends

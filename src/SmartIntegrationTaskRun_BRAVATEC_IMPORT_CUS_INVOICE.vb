@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 Imports System.Text
 Imports DevExpress.XtraEditors
 Imports SmartAccLibrary
-Imports ValbeRo.EldeNix.GalsaRo.Models
+Imports ValbeRo.EldeNix.DynaMod.Models
 
 ''' <summary>
 ''' Integration task that imports customer invoices from spreadsheets in ImportPath. Each distinct

@@ -1,6 +1,6 @@
 Imports System.Data.SqlClient
 Imports System.Text
-Imports ValbeRo.EldeNix.GalsaRo.Models
+Imports ValbeRo.EldeNix.DynaMod.Models
 
 ''' <summary>
 ''' Scheduled import of supplier invoices from spreadsheet files in ImportPath. Each distinct

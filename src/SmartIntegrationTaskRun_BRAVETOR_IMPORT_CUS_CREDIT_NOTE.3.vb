@@ -4,7 +4,7 @@ Imports System.Data.SqlClient
 Imports System.Globalization
 Imports Newtonsoft.Json
 Imports SmartAccLibrary
-Imports ValbeRo.EldeNix.GalsaRo.Models
+Imports ValbeRo.EldeNix.DynaMod.Models
 Imports System.Net.Http
 
 Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_CREDIT_NOTE
@@ -78,12 +78,12 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_CREDIT_NOTE
                 ' The same rate becomes the document rate and the e-invoice rate and is copied to
                 ' every line. Local amounts are foreign amounts multiplied by it.
                 Dim nCurrencyRateDecimal As Decimal = Convert.ToDecimal(vCurrencyRate)
-                Dim drCusCreditNote As New ValbeRo.EldeNix.GalsaRo.Models.AcCusCreditNoteM
-                Dim drCusCreditNoteD As New List(Of ValbeRo.EldeNix.GalsaRo.Models.AcCusCreditNoteD)
+                Dim drCusCreditNote As New ValbeRo.EldeNix.DynaMod.Models.AcCusCreditNoteM
+                Dim drCusCreditNoteD As New List(Of ValbeRo.EldeNix.DynaMod.Models.AcCusCreditNoteD)
 
                 Dim oCompanySetting As SmartCompanySystemSetting = paramCompanySetting
                 Dim oEInvoiceApiClient As SmartEInvoiceRestApiClientManager = paramEInvoiceApiClient
-                Dim oCustomer As New ValbeRo.EldeNix.GalsaRo.Models.AcCustomer(vAcCustomerID, myConnection)
+                Dim oCustomer As New ValbeRo.EldeNix.DynaMod.Models.AcCustomer(vAcCustomerID, myConnection)
 
                 drCusCreditNote.AcCusCreditNoteMID = vDocumentNumber
                 drCusCreditNote.AcCustomerID = vAcCustomerID

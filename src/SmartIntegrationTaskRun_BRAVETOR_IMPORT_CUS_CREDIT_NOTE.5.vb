@@ -1,3 +1,4 @@
+Imports SmartAcc = ValbeRo.EldeNix
 Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_CREDIT_NOTE
     Inherits SmartIntegrationTaskBase
 

@@ -4,7 +4,7 @@ Imports System.Text
 Imports DevExpress.Utils.About
 Imports DevExpress.Utils.DPI
 Imports DevExpress.XtraEditors
-Imports ValbeRo.EldeNix.GalsaRo.Models
+Imports ValbeRo.EldeNix.DynaMod.Models
 Imports Newtonsoft.Json
 
 Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_INVOICE

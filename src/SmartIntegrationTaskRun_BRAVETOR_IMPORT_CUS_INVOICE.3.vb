@@ -4,12 +4,13 @@ Imports CsvHelper.Configuration.Attributes
 Imports DevExpress.Utils.MVVM.Services
 Imports DevExpress.XtraPrinting
 Imports ValbeRo.DevExtreme
-Imports ValbeRo.EldeNix.GalsaRo.Models
+Imports ValbeRo.EldeNix.DynaMod.Models
 Imports ValbeRo.SmartEInvoice
 
 Imports ValbeRo.SmartEInvoiceRestApi
 Imports ValbeRo.SmartEInvoiceRestClient
 Imports ValbeRo.SmartEInvoiceXMLGenerator
+Imports SmartAcc = ValbeRo.EldeNix
 
 Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_INVOICE
     Inherits SmartIntegrationTaskBase
@@ -18,7 +19,7 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_INVOICE
 
 
     Private Function DoCalculate(paramCusInvoiceM As DataTable, paramCusInvoiceD As DataTable,
-                               ByRef paramAcCusInvoiceM As SmartAcc.GalsaRo.Models.AcCusInvoiceM, ByRef paramAcCusInvoiceD As List(Of SmartAcc.GalsaRo.Models.AcCusInvoiceD),
+                               ByRef paramAcCusInvoiceM As SmartAcc.DynaMod.Models.AcCusInvoiceM, ByRef paramAcCusInvoiceD As List(Of SmartAcc.DynaMod.Models.AcCusInvoiceD),
                                paramCompanySetting As SmartCompanySystemSetting,
                                paramEInvoiceApiClient As SmartEInvoiceRestApiClientManager,
                                ByRef paramError As String) As Boolean
@@ -82,14 +83,14 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_INVOICE
 
                 ' A new header and line list are created for each imported header row, so values
                 ' never carry over between documents.
-                Dim drNewM As New SmartAcc.GalsaRo.Models.AcCusInvoiceM
-                Dim arrayAcCusInvoiceD As New List(Of SmartAcc.GalsaRo.Models.AcCusInvoiceD)
+                Dim drNewM As New SmartAcc.DynaMod.Models.AcCusInvoiceM
+                Dim arrayAcCusInvoiceD As New List(Of SmartAcc.DynaMod.Models.AcCusInvoiceD)
 
                 Dim drTemplateCompanySetting As SmartCompanySystemSetting = paramCompanySetting
                 Dim drEInvoiceApiClient As SmartEInvoiceRestApiClientManager = paramEInvoiceApiClient
                 ' The customer is loaded by ID. Its currency, ship-to fields and buyer e-invoice
                 ' details all feed the header.
-                Dim drNewAcCustomer As New SmartAcc.GalsaRo.Models.AcCustomer(stAcCustomerID, Me.myConnection)
+                Dim drNewAcCustomer As New SmartAcc.DynaMod.Models.AcCustomer(stAcCustomerID, Me.myConnection)
 
                 drNewM.AcCusInvoiceMID = stDocumentNumber
                 drNewM.AcCustomerID = stAcCustomerID
@@ -539,7 +540,7 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_INVOICE
                     If intItemGSTInclusive = 0 Then stItemIsGstInclusive = "N" Else stItemIsGstInclusive = "Y"
                     If Not String.IsNullOrEmpty(drD.Item("TaxAmt").ToString) Then dcItemGSTAmount = Convert.ToDecimal(drD.Item("TaxAmt"))
                     If Not String.IsNullOrEmpty(drD.Item("Amount").ToString) Then dcItemTotalPriceGross = Convert.ToDecimal(drD.Item("Amount"))
-                    Dim drItemInvD As New SmartAcc.GalsaRo.Models.AcCusInvoiceD
+                    Dim drItemInvD As New SmartAcc.DynaMod.Models.AcCusInvoiceD
                     ' Each line gets a new GUID as its ID, so importing the same file twice
                     ' produces different line IDs.
                     drItemInvD.AcCusInvoiceDID = System.Guid.NewGuid.ToString

@@ -7,6 +7,7 @@ Imports ValbeRo.EldeNix.DynaMod.Models
 Imports extFunction
 
 Imports SmartAccLibrary
+Imports ValbeRo.SmartIntegrationLib
 
 Imports SmartEInvoiceRestClient
 Imports ValbeRo.EldeNix.DynaMod.DML

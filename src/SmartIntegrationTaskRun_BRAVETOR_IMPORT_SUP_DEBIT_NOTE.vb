@@ -1,5 +1,6 @@
 Imports DevExpress.XtraEditors
 Imports System.IO
+Imports SmartAcc = ValbeRo.EldeNix
 
 
 ''' <summary>
@@ -1401,10 +1402,10 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_DEBIT_NOTE
                 Dim dpAdapterM As New SqlClient.SqlDataAdapter(strSQLM, cn)
                 ' The builder attaches itself to the adapter and supplies the INSERT command that
                 ' Update needs, so the instance does not have to be kept.
-                Call New SqlClient.SqlCommandBuilder(dpAdapterM)
+                Dim myBuilderM As New SqlClient.SqlCommandBuilder(dpAdapterM)
 
                 Dim dpAdapterD As New SqlClient.SqlDataAdapter(strSQLD, cn)
-                Call New SqlClient.SqlCommandBuilder(dpAdapterD)
+                Dim myBuilderD As New SqlClient.SqlCommandBuilder(dpAdapterD)
 
                 Dim dsM As New DataTable("AcSupDebitNoteM")
                 ' Fill opens and closes the connection itself when it is closed, and Update does

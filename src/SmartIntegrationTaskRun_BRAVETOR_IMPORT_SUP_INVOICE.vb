@@ -1,5 +1,5 @@
-Imports ValbeRo.EldeNix.GalsaRo
-Imports ValbeRo.EldeNix.GalsaRo.Models
+Imports ValbeRo.EldeNix.DynaMod
+Imports ValbeRo.EldeNix.DynaMod.Models
 Imports DxDateLib
 Imports System.Data.SqlClient
 Imports System.IO

@@ -1,4 +1,5 @@
 Imports System.Data.SqlClient
+Imports SmartAcc = ValbeRo.EldeNix
 
 ''' <summary>
 ''' The CA_IMPORT_CUS_INVOICE integration task. It imports customer invoices from

@@ -1,5 +1,5 @@
 Imports System.Data.SqlClient
-Imports ValbeRo.EldeNix.GalsaRo.Models
+Imports ValbeRo.EldeNix.DynaMod.Models
 
 Partial Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
     Inherits SmartIntegrationTaskBase

@@ -1,4 +1,4 @@
-Imports ValbeRo.EldeNix.GalsaRo.Models
+Imports ValbeRo.EldeNix.DynaMod.Models
 
 ''' <summary>
 ''' Imports point-of-sale cash sale workbooks from ImportPath, one file at a time in name order.

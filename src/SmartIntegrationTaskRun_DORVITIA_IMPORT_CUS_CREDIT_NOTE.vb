@@ -1,7 +1,7 @@
 Imports System.Data.SqlClient
 Imports System.Text
 Imports System.IO
-Imports ValbeRo.EldeNix.GalsaRo.Models
+Imports ValbeRo.EldeNix.DynaMod.Models
 
 Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_CREDIT_NOTE
     Inherits SmartIntegrationTaskBase

@@ -1,4 +1,5 @@
 Imports System.Data.SqlClient
+Imports SmartAcc = ValbeRo.EldeNix
 
 ''' <summary>
 ''' Import task for customer debit notes. Each file matching the mask in ImportPath is checked for

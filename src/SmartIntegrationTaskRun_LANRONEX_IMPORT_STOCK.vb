@@ -145,7 +145,7 @@ Public Class SmartIntegrationTaskRun_LANRONEX_IMPORT_STOCK
                                         lblProgress.Text = $"Getting data stock: [Record {currentCount.ToString}/{transactionCount.ToString}] {recItems.stkno} - description: {recItems.description} "
                                         DoAddLog(lblProgress.Text)
 
-                                        Dim defaultDate As DateTime = SmartMinDate()
+                                        Dim defaultDate As DateTime = SmartLib.SmartMinDate()
 
                                         Dim drStock = oImprtManager.dtAcLANRONEXStock.NewRow
                                         drStock("AcStockID") = recItems.stkno

@@ -130,7 +130,7 @@ Public Class SmartIntegrationTaskRun_LANRONEX_IMPORT_STOCK_FULL
                                         lblProgress.Text = String.Format("Getting data stock: [Record {2}/{3}] {0} - description: {1} ", objJSON.stkno, objJSON.description, intRowCounter.ToString, intTotalStock.ToString)
                                         DoAddLog(lblProgress.Text)
 
-                                        Dim dStockDateMin As DateTime = SmartMinDate()
+                                        Dim dStockDateMin As DateTime = SmartLib.SmartMinDate()
 
                                         Dim rowStock As DataRow
                                         rowStock = myIntegrationManager.dtAcLANRONEXStock.NewRow

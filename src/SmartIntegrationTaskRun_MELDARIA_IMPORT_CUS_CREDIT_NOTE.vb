@@ -1,4 +1,5 @@
 Imports System.Data.SqlClient
+Imports System.IO
 Imports System.Text
 Imports DevExpress.XtraEditors
 Imports ValbeRo.EldeNix.DynaMod.Models
@@ -101,7 +102,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_CREDIT_NOTE
                 Dim excelImporter As New SmartExcelLib
 
                 ' Import the file 
-                Dim temp_result As Boolean = excelImporter.DoImportFile(itm, True)     ' One Time Run
+                excelImporter.DoImportFile(itm, True)     ' One Time Run
 
                 Dim chk_resultset As DataSet = excelImporter.DatasetForProcessing
                 Dim columnNotFound As New List(Of String)

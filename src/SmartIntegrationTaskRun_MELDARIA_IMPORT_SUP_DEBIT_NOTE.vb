@@ -1,7 +1,7 @@
 Imports System.Data.SqlClient
 Imports System.Globalization
 Imports System.IO
-Imports ValbeRo.EldeNix.GalsaRo.Models
+Imports ValbeRo.EldeNix.DynaMod.Models
 
 ''' <summary>
 ''' Import task for supplier debit notes read from spreadsheet files in the configured import
@@ -316,8 +316,8 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_DEBIT_NOTE
                                 ' =================================================================
 
 
-                                Dim myMaster As New ValbeRo.EldeNix.GalsaRo.Models.AcSupDebitNoteM
-                                Dim myDetails As New List(Of ValbeRo.EldeNix.GalsaRo.Models.AcSupDebitNoteD)
+                                Dim myMaster As New ValbeRo.EldeNix.DynaMod.Models.AcSupDebitNoteM
+                                Dim myDetails As New List(Of ValbeRo.EldeNix.DynaMod.Models.AcSupDebitNoteD)
                                 Dim blnSuccess As Boolean = False
                                 Dim sError As String = String.Empty
 
@@ -461,8 +461,8 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_DEBIT_NOTE
     ''' </summary>
     Private Function DoCalculate(paramSupDebitNoteM As DataTable,
                                  paramSupDebitNoteD As DataTable,
-                                 ByRef paramAcSupDebitNoteM As ValbeRo.EldeNix.GalsaRo.Models.AcSupDebitNoteM,
-                                 ByRef paramAcSupDebitNoteD As List(Of ValbeRo.EldeNix.GalsaRo.Models.AcSupDebitNoteD),
+                                 ByRef paramAcSupDebitNoteM As ValbeRo.EldeNix.DynaMod.Models.AcSupDebitNoteM,
+                                 ByRef paramAcSupDebitNoteD As List(Of ValbeRo.EldeNix.DynaMod.Models.AcSupDebitNoteD),
                                  paramCompanySetting As SmartCompanySystemSetting,
                                  paramEInvoiceApiClient As SmartEInvoiceRestApiClientManager,
                                  ByRef paramError As String) As Boolean
@@ -542,8 +542,8 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_DEBIT_NOTE
                 ' 1. Assign Master Table
                 ' =================================================================
 
-                Dim myMaster As New ValbeRo.EldeNix.GalsaRo.Models.AcSupDebitNoteM
-                Dim myDetails As New List(Of ValbeRo.EldeNix.GalsaRo.Models.AcSupDebitNoteD)
+                Dim myMaster As New ValbeRo.EldeNix.DynaMod.Models.AcSupDebitNoteM
+                Dim myDetails As New List(Of ValbeRo.EldeNix.DynaMod.Models.AcSupDebitNoteD)
                 Dim myEInvoiceApiClient As SmartEInvoiceRestApiClientManager = paramEInvoiceApiClient
 
 
@@ -1069,7 +1069,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_DEBIT_NOTE
                     ' AcSupDebitNoteD
                     ' -----------------------------------------------------------------
 
-                    Dim myDetail As New ValbeRo.EldeNix.GalsaRo.Models.AcSupDebitNoteD
+                    Dim myDetail As New ValbeRo.EldeNix.DynaMod.Models.AcSupDebitNoteD
 
                     myDetail.AcSupDebitNoteDID = Guid.NewGuid.ToString
                     myDetail.AcSupDebitNoteMID = myMaster.AcSupDebitNoteMID
@@ -1330,8 +1330,8 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_DEBIT_NOTE
     ''' AcSupDebitNoteD. Supplier e-invoice fields come from the sheet row. Returns False with
     ''' paramError set on any exception.
     ''' </summary>
-    Private Function DoSaveToDatabase(ByRef paramMyAcSupDebitNoteM As ValbeRo.EldeNix.GalsaRo.Models.AcSupDebitNoteM,
-                                      ByRef paramMyAcSupDebitNoteD As List(Of ValbeRo.EldeNix.GalsaRo.Models.AcSupDebitNoteD),
+    Private Function DoSaveToDatabase(ByRef paramMyAcSupDebitNoteM As ValbeRo.EldeNix.DynaMod.Models.AcSupDebitNoteM,
+                                      ByRef paramMyAcSupDebitNoteD As List(Of ValbeRo.EldeNix.DynaMod.Models.AcSupDebitNoteD),
                                       ByRef paramError As String,
                                       ByRef paramAcSupDebitNoteMFromExcel As DataTable) As Boolean
         Dim blnSave As Boolean = False
@@ -2000,7 +2000,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_DEBIT_NOTE
     ''' Runs pfPostSupDebitNoteEInvoice for the saved document on its own connection. Returns False
     ''' with paramError set on any exception.
     ''' </summary>
-    Private Function DoPostingTransaction(paramMyAcSupDebitNoteM As ValbeRo.EldeNix.GalsaRo.Models.AcSupDebitNoteM,
+    Private Function DoPostingTransaction(paramMyAcSupDebitNoteM As ValbeRo.EldeNix.DynaMod.Models.AcSupDebitNoteM,
                                           ByRef paramError As String) As Boolean
 
         Dim blnSuccess As Boolean = False

@@ -3,8 +3,8 @@ Imports ValbeRo.EldeNix
 Imports System.Data.SqlClient
 Imports LazopSdk
 Imports LazopSdk.Util
-Imports ValbeRo.EldeNix.GalsaRo
-Imports ValbeRo.EldeNix.GalsaRo.Models
+Imports ValbeRo.EldeNix.DynaMod
+Imports ValbeRo.EldeNix.DynaMod.Models
 Imports System.Security.Cryptography
 Imports System.Text
 

@@ -19,6 +19,7 @@ Imports SmartEInvoiceRestClient
 Imports DevExpress.Office.History
 Imports ValbeRo.DynaModTransactionManager
 Imports DevExpress.Office.Utils
+Imports SmartAcc = ValbeRo.EldeNix
 
 ''' <summary>
 ''' Integration task that turns the rows of each sheet file in the import folder into supplier

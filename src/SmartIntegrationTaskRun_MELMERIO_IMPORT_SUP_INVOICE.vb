@@ -7,6 +7,7 @@ Imports System.Text
 Imports System.Globalization
 
 Imports ValbeRo.EldeNix
+Imports SmartAcc = ValbeRo.EldeNix
 
 ''' <summary>
 ''' Import task for supplier invoices. Each run reads every matching spreadsheet in ImportPath and
@@ -62,9 +63,9 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_INVOICE
         ' lookups.
         myConnection = New SqlConnection(myDBConnection.DBConnectionString)
 
-        Dim myCompanySetting As New SmartAcc.SmartCompanySystemSetting(AcCompanyID, myConnection)
+        Dim myCompanySetting As New SmartCompanySystemSetting(AcCompanyID, myConnection)
 
-        Dim myEInvoiceApiClient As New SmartEInvoiceRestClient.SmartEInvoiceRestApiClientManager(AcCompanyID, myDBConnection)
+        Dim myEInvoiceApiClient As New SmartEInvoiceRestApiClientManager(AcCompanyID, myDBConnection)
 
         Try
             Dim isMoveFileToProcessed As Boolean = False
@@ -499,7 +500,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_INVOICE
     ''' returns False, but leaves paramError unchanged and sets isHasError instead. Every header row
     ''' is given all the detail rows. With several header rows, the outputs hold the last one.
     ''' </summary>
-    Private Function DoCalculate(paramCusInvoiceM As DataTable, paramCusInvoiceD As DataTable, ByRef paramAcSupInvoiceM As SmartAcc.DynaMod.Models.AcSupInvoiceM, ByRef paramAcSupInvoiceD As List(Of SmartAcc.DynaMod.Models.AcSupInvoiceD), paramCompanySetting As SmartAcc.SmartCompanySystemSetting, paramEInvoiceApiClient As SmartEInvoiceRestClient.SmartEInvoiceRestApiClientManager, ByRef paramError As String) As Boolean
+    Private Function DoCalculate(paramCusInvoiceM As DataTable, paramCusInvoiceD As DataTable, ByRef paramAcSupInvoiceM As SmartAcc.DynaMod.Models.AcSupInvoiceM, ByRef paramAcSupInvoiceD As List(Of SmartAcc.DynaMod.Models.AcSupInvoiceD), paramCompanySetting As SmartCompanySystemSetting, paramEInvoiceApiClient As SmartEInvoiceRestApiClientManager, ByRef paramError As String) As Boolean
         Dim FResult As Boolean = False
         '=================================
         ' Quantity x 
@@ -511,7 +512,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_INVOICE
         ' Local Amount
         '=================================
 
-        Dim myCompanySetting As SmartAcc.SmartCompanySystemSetting = paramCompanySetting
+        Dim myCompanySetting As SmartCompanySystemSetting = paramCompanySetting
 
         Try
 
@@ -550,7 +551,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_INVOICE
                 Dim myAcSupInvoiceM As New SmartAcc.DynaMod.Models.AcSupInvoiceM
                 Dim myAcSupInvoiceD As New List(Of SmartAcc.DynaMod.Models.AcSupInvoiceD)
 
-                Dim myEInvoiceAPI As SmartEInvoiceRestClient.SmartEInvoiceRestApiClientManager = paramEInvoiceApiClient
+                Dim myEInvoiceAPI As SmartEInvoiceRestApiClientManager = paramEInvoiceApiClient
                 Dim myAcSupplier As New AcSupplier(FAcSupplierID, myConnection)
 
 #End Region

@@ -1,6 +1,7 @@
 Imports System.IO
 Imports DevExpress.XtraSpreadsheet.Commands
 Imports FlexCel.Report
+Imports SmartAcc = ValbeRo.EldeNix
 
 Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_DEBIT_NOTE
     Inherits SmartIntegrationTaskBase

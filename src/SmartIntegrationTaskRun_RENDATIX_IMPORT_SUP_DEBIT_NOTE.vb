@@ -15,8 +15,8 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_DEBIT_NOTE
     Dim isHasError As Boolean = False
     Dim ErrorMsg As String = ""
     Dim isMoveToError As Boolean = False
-    Public Overrides Sub RunProcess(Optional paramSyncTriggerMethod As SmartIntegrationTaskBase.SyncTriggerMethodEnum = SyncTriggerMethodEnum.AUTO)
-        ' Passes the trigger method on unchanged; a call without an argument runs as AUTO.
+    Public Overrides Sub RunProcess(paramSyncTriggerMethod As SmartIntegrationTaskBase.SyncTriggerMethodEnum)
+        ' Passes the trigger method on unchanged.
         MyBase.RunProcess(paramSyncTriggerMethod)
 
     End Sub

@@ -33,7 +33,7 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_INVOICE
 
         myConnection = New SqlClient.SqlConnection(myDBConnection.DBConnectionString)
 
-        Dim mySysSetting As New SmartAcc.Settings.SmartCompanySystemSetting(AcCompanyID, myConnection)
+        Dim mySysSetting As New SmartCompanySystemSetting(AcCompanyID, myConnection)
         Dim myEInvRestAPI As New SmartEInvoiceRestApiClientManager(AcCompanyID, myDBConnection)
 
         Try

@@ -1,5 +1,5 @@
 Imports System.Data.SqlClient
-Imports ValbeRo.EldeNix.GalsaRo.Models
+Imports ValbeRo.EldeNix.DynaMod.Models
 
 
 Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_INVOICE

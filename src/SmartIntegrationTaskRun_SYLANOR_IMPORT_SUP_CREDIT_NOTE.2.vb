@@ -3,8 +3,8 @@ Imports System.Text
 Imports DevExpress
 Imports DevExpress.Utils
 Imports DevExpress.XtraEditors
-Imports ValbeRo.EldeNix.GalsaRo
-Imports ValbeRo.EldeNix.GalsaRo.Models
+Imports ValbeRo.EldeNix.DynaMod
+Imports ValbeRo.EldeNix.DynaMod.Models
 
 Partial Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_CREDIT_NOTE
     Inherits SmartIntegrationTaskBase
@@ -97,7 +97,7 @@ Partial Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_CREDIT_NOTE
                     SyncErrorLog.AppendLine()
                     SyncErrorLog.AppendLine(String.Format("Invalid File Format: {0}{1}Columns must exists for:", FilePath, vbCrLf))
 
-                    For Each str In v
+                    For Each str As String In v
                         sbError.AppendLine(String.Format("{0}", str))
                         SyncErrorLog.AppendLine(String.Format("{0}", str))
                     Next

@@ -35,7 +35,7 @@ Partial Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_CREDIT_NOTE
                 Dim txtDocumentNumber As String = oRow.Item("Document Number").ToString
                 ' Only the exact "yyyy-MM-dd" form is accepted, independent of the machine's
                 ' culture. Any other format throws and aborts the import through the Catch.
-                Dim txtDocumentDate As Date = Date.ParseExact(oRow.Item("Document Date").ToString(), "yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture)
+                Dim txtDocumentDate As Date = Date.ParseExact(oRow.Item("Document Date").ToString(), "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)
 
                 Dim txtACLocationID As String = oRow.Item("Location ID").ToString()
                 Dim txtSupplierID As String = oRow.Item("Supplier ID").ToString()

@@ -579,7 +579,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_DEBIT_NOTE
                 Dim myAcSupDebitNoteD As New List(Of ValbeRo.EldeNix.DynaMod.Models.AcSupDebitNoteD)
 
                 ' // Supplier Information
-                Dim myAcSupplier As New SmartAcc.DynaMod.PurchaseMan.Models.AcSupplier(myAcSupplierID, myConnection)
+                Dim myAcSupplier As New AcSupplier(myAcSupplierID, myConnection)
 
                 '//--- Supply Information ----------------------------------------------------------------------------------------------------------
                 '//--- Set Default Supplier E-Invoice Information

@@ -2,6 +2,7 @@ Imports System.IO
 Imports System.Text
 Imports SmartAccLibrary
 Imports DevExpress.Spreadsheet
+Imports SmartAcc = ValbeRo.EldeNix
 
 Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_DEBIT_NOTE
     Inherits SmartIntegrationTaskBase
@@ -346,8 +347,8 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_DEBIT_NOTE
 
                                     'End for Loop each row for each document (Details)
 
-                                    Dim myMyAcCusDebitNoteM As New SmartAcc.GalsaRo.Models.AcCusDebitNoteM
-                                    Dim myMyAcCusDebitNoteD As New List(Of SmartAcc.GalsaRo.Models.AcCusDebitNoteD)
+                                    Dim myMyAcCusDebitNoteM As New SmartAcc.DynaMod.Models.AcCusDebitNoteM
+                                    Dim myMyAcCusDebitNoteD As New List(Of SmartAcc.DynaMod.Models.AcCusDebitNoteD)
                                     Dim errMsg As String = String.Empty
                                     ' A validation failure counts against the file and skips only
                                     ' this header row. The file then ends in the Error folder, but
@@ -446,8 +447,8 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_DEBIT_NOTE
     ''' receives the result of the last row.
     ''' </summary>
     Private Function DoCalculate(paramCusDebitNoteM As DataTable, paramCusDebitNoteD As DataTable,
-                          ByRef paramAcCusDebitNoteM As SmartAcc.GalsaRo.Models.AcCusDebitNoteM,
-                          ByRef paramAcCusDebitNoteD As List(Of SmartAcc.GalsaRo.Models.AcCusDebitNoteD),
+                          ByRef paramAcCusDebitNoteM As SmartAcc.DynaMod.Models.AcCusDebitNoteM,
+                          ByRef paramAcCusDebitNoteD As List(Of SmartAcc.DynaMod.Models.AcCusDebitNoteD),
                           ByVal paramCompanySetting As SmartCompanySystemSetting,
                           ByVal paramEInvoiceApiClient As SmartEInvoiceRestApiClientManager,
                           ByRef paramError As String) As Boolean
@@ -472,13 +473,13 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_DEBIT_NOTE
                 Dim theAcLocationID As String = _AcLocationID
                 Dim theAcCusCustomerID As String = dcRow.Item("AcCustomerID").ToString()
 
-                Dim myMyAcCusDebitNoteM As New SmartAcc.GalsaRo.Models.AcCusDebitNoteM
-                Dim myMyAcCusDebitNoteD As New List(Of SmartAcc.GalsaRo.Models.AcCusDebitNoteD)
+                Dim myMyAcCusDebitNoteM As New SmartAcc.DynaMod.Models.AcCusDebitNoteM
+                Dim myMyAcCusDebitNoteD As New List(Of SmartAcc.DynaMod.Models.AcCusDebitNoteD)
 
                 Dim myCompanySetting As SmartCompanySystemSetting = paramCompanySetting
                 Dim myEInvoiceApiClient As SmartEInvoiceRestApiClientManager = paramEInvoiceApiClient
 
-                Dim myCustomer As New SmartAcc.GalsaRo.Models.AcCustomer(theAcCusCustomerID, myConnection)
+                Dim myCustomer As New SmartAcc.DynaMod.Models.AcCustomer(theAcCusCustomerID, myConnection)
 
                 With myMyAcCusDebitNoteM
                     .AcCusDebitNoteMID = theAcCusDebitNoteMID
@@ -932,7 +933,7 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_DEBIT_NOTE
                         theIsGSTInclusive = "Y"
                     End If
 
-                    Dim myMyAcCusDeboteD As New SmartAcc.GalsaRo.Models.AcCusDebitNoteD
+                    Dim myMyAcCusDeboteD As New SmartAcc.DynaMod.Models.AcCusDebitNoteD
                     With myMyAcCusDeboteD
 
                         ' A new GUID per item per call, so each calculation produces fresh item
@@ -1140,8 +1141,8 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_DEBIT_NOTE
     ''' Inserts one header row and its item rows through two command-builder adapters on a fresh
     ''' connection. It returns False with the exception message on any error.
     ''' </summary>
-    Private Function DoSaveToDatabase(ByRef paramMyAcCusDebitNoteM As SmartAcc.GalsaRo.Models.AcCusDebitNoteM,
-         ByRef paramMyAcCusDebitNoteD As List(Of SmartAcc.GalsaRo.Models.AcCusDebitNoteD),
+    Private Function DoSaveToDatabase(ByRef paramMyAcCusDebitNoteM As SmartAcc.DynaMod.Models.AcCusDebitNoteM,
+         ByRef paramMyAcCusDebitNoteD As List(Of SmartAcc.DynaMod.Models.AcCusDebitNoteD),
          ByRef paramError As String) As Boolean
 
         Dim blnResult As Boolean = False
@@ -1581,7 +1582,7 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_DEBIT_NOTE
 
                 dtM.Rows.Add(drM1)
 
-                For Each mItem As SmartAcc.GalsaRo.Models.AcCusDebitNoteD In paramMyAcCusDebitNoteD
+                For Each mItem As SmartAcc.DynaMod.Models.AcCusDebitNoteD In paramMyAcCusDebitNoteD
 
                     Dim drD1 As DataRow = dtD.NewRow
 
@@ -1687,7 +1688,7 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_DEBIT_NOTE
     ''' Runs the pfPostCusDebitNoteEInvoice procedure for one saved debit note on its own
     ''' connection. It returns False with the exception message on any error.
     ''' </summary>
-    Private Function DoPostingTransaction(paramMyAcCusDebitNoteM As SmartAcc.GalsaRo.Models.AcCusDebitNoteM,
+    Private Function DoPostingTransaction(paramMyAcCusDebitNoteM As SmartAcc.DynaMod.Models.AcCusDebitNoteM,
          ByRef paramError As String) As Boolean
 
         Dim blnResult As Boolean = False

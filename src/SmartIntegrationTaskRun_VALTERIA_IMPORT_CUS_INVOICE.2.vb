@@ -1,8 +1,9 @@
 Imports System.Data.SqlClient
 Imports System.Globalization
 Imports System.IO
-Imports ValbeRo.EldeNix.GalsaRo.Models
+Imports ValbeRo.EldeNix.DynaMod.Models
 Imports SmartEInvoiceRestApiClientModel
+Imports SmartAcc = ValbeRo.EldeNix
 
 Partial Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE
     Inherits SmartIntegrationTaskBase
@@ -14,7 +15,7 @@ Partial Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE
     ''' table must hold only the lines of that invoice. The ByRef outputs are replaced on each pass,
     ''' so the caller gets the invoice of the last header row.
     ''' </summary>
-    Private Function DoCalculate(paramCusInvoiceM As DataTable, paramCusInvoiceD As DataTable, ByRef paramAcCusInvoiceM As ValbeRo.EldeNix.GalsaRo.Models.AcCusInvoiceM, ByRef paramAcCusInvoiceD As List(Of ValbeRo.EldeNix.GalsaRo.Models.AcCusInvoiceD), paramCompanySetting As SmartCompanySystemSetting, paramEInvoiceApiClient As SmartEInvoiceRestApiClientManager, ByRef paramError As String) As Boolean
+    Private Function DoCalculate(paramCusInvoiceM As DataTable, paramCusInvoiceD As DataTable, ByRef paramAcCusInvoiceM As ValbeRo.EldeNix.DynaMod.Models.AcCusInvoiceM, ByRef paramAcCusInvoiceD As List(Of ValbeRo.EldeNix.DynaMod.Models.AcCusInvoiceD), paramCompanySetting As SmartCompanySystemSetting, paramEInvoiceApiClient As SmartEInvoiceRestApiClientManager, ByRef paramError As String) As Boolean
         ' This stays False unless every header row is processed without returning early.
         Dim rtn As Boolean = False
 
@@ -26,22 +27,22 @@ Partial Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE
 
             For Each dtmrow As DataRow In paramCusInvoiceM.Rows
                 Dim _AcCompanyID As String = Me.AcCompanyID
-                Dim _DocumentNumber As String = dtmrow.Item(SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE.colNameDocNumber).ToString()
+                Dim _DocumentNumber As String = dtmrow.Item(Me.colNameDocNumber).ToString()
                 ' Dates must match "d-MMM-yyyy" with invariant English month abbreviations, such
                 ' as "5-Jan" followed by a four-digit year. Other layouts throw a FormatException,
                 ' which ends in the Catch.
-                Dim _DocumentDate As Date = DateTime.ParseExact(dtmrow.Item(SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE.colNameDocDate).ToString(), "d-MMM-yyyy", CultureInfo.InvariantCulture)
+                Dim _DocumentDate As Date = DateTime.ParseExact(dtmrow.Item(Me.colNameDocDate).ToString(), "d-MMM-yyyy", CultureInfo.InvariantCulture)
                 Dim _AcLocationID As String = Me._AcLocationID
                 Dim _AcCustomerID As String = dtmrow.Item("AcCustomerID").ToString()
 
-                Dim _AcCusInvoiceM As New ValbeRo.EldeNix.GalsaRo.Models.AcCusInvoiceM
-                Dim _AcCusInvoiceDs As New List(Of ValbeRo.EldeNix.GalsaRo.Models.AcCusInvoiceD)
+                Dim _AcCusInvoiceM As New ValbeRo.EldeNix.DynaMod.Models.AcCusInvoiceM
+                Dim _AcCusInvoiceDs As New List(Of ValbeRo.EldeNix.DynaMod.Models.AcCusInvoiceD)
 
                 Dim _CompanySetting As SmartCompanySystemSetting = paramCompanySetting
                 Dim _EInvoiceApiClient As SmartEInvoiceRestApiClientManager = paramEInvoiceApiClient
                 ' The ship-to fields and the buyer e-invoice fields are copied from this customer
                 ' record.
-                Dim _AcCustomer As ValbeRo.EldeNix.GalsaRo.Models.AcCustomer = New SmartAcc.GalsaRo.Models.AcCustomer(_AcCustomerID, Me.myConnection)
+                Dim _AcCustomer As ValbeRo.EldeNix.DynaMod.Models.AcCustomer = New SmartAcc.DynaMod.Models.AcCustomer(_AcCustomerID, Me.myConnection)
 
                 _AcCusInvoiceM.AcCusInvoiceMID = _DocumentNumber
                 _AcCusInvoiceM.AcCustomerID = _AcCustomerID
@@ -396,9 +397,9 @@ Partial Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE
                 ' rows with a negative net are gathered below into the discount lines. A DBNull or
                 ' non-numeric debit or credit makes Convert.ToDecimal throw, which ends in the
                 ' Catch with the exception message.
-                For Each rowDetail In (From row In paramCusInvoiceD Let debit = Convert.ToDecimal(row(SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE.colNameDocItemDebitAmount)) Let credit = Convert.ToDecimal(row(SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE.colNameDocItemCreditAmount)) Where (debit - credit) >= 0 Select row)
+                For Each rowDetail In (From row In paramCusInvoiceD Let debit = Convert.ToDecimal(row(Me.colNameDocItemDebitAmount)) Let credit = Convert.ToDecimal(row(Me.colNameDocItemCreditAmount)) Where (debit - credit) >= 0 Select row)
                     itemNo += 1
-                    Dim _ItemRemark As String = rowDetail(SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE.colNameDocItemRemark).ToString()
+                    Dim _ItemRemark As String = rowDetail(Me.colNameDocItemRemark).ToString()
                     Dim _ItemUnitPrice As Decimal = 0
                     ' Quantity is always 1 and the discount always 0 for these lines, so gross,
                     ' total and unit price all equal the base amount.
@@ -412,31 +413,31 @@ Partial Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE
                     Dim _ItemGSTPercent As Decimal = 0
                     Dim _ItemGSTInclusiveFlag As Integer = 0
 
-                    Dim _ItemTaxType As String = rowDetail(SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE.colNameDocItemTaxType).ToString()
+                    Dim _ItemTaxType As String = rowDetail(Me.colNameDocItemTaxType).ToString()
                     ' PadLeft turns a one-digit ID such as "6" into "06". An empty cell becomes
                     ' "00", which fails the check for lines that have no tax code.
-                    Dim _ItemAcEInvoiceItemTaxTypeID As String = rowDetail(SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE.colNameDocItemEInvoiceItemTaxTypeID).ToString().PadLeft(2, "0"c)
+                    Dim _ItemAcEInvoiceItemTaxTypeID As String = rowDetail(Me.colNameDocItemEInvoiceItemTaxTypeID).ToString().PadLeft(2, "0"c)
 
                     ' Decimal.TryParse sets the target to 0 when the text does not parse, so a
                     ' blank or unreadable base amount counts as 0 instead of failing. The Convert
                     ' call only re-reads a value that already parsed. Parsing uses the current
                     ' culture.
-                    If Decimal.TryParse(rowDetail(SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE.colNameDocItemBaseAmount).ToString(), _ItemUnitPrice) Then
-                        _ItemUnitPrice = Convert.ToDecimal(rowDetail(SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE.colNameDocItemBaseAmount))
+                    If Decimal.TryParse(rowDetail(Me.colNameDocItemBaseAmount).ToString(), _ItemUnitPrice) Then
+                        _ItemUnitPrice = Convert.ToDecimal(rowDetail(Me.colNameDocItemBaseAmount))
                     End If
 
                     ' The same rule applies to the tax: unreadable text counts as 0, and the tax
                     ' check below then compares against that 0.
-                    If Decimal.TryParse(rowDetail(SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE.colNameDocItemTaxAmount).ToString(), _ItemGSTAmount) Then
-                        _ItemGSTAmount = Convert.ToDecimal(rowDetail(SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE.colNameDocItemTaxAmount))
+                    If Decimal.TryParse(rowDetail(Me.colNameDocItemTaxAmount).ToString(), _ItemGSTAmount) Then
+                        _ItemGSTAmount = Convert.ToDecimal(rowDetail(Me.colNameDocItemTaxAmount))
                     End If
 
-                    If Decimal.TryParse(rowDetail(SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE.colNameDocItemDebitAmount).ToString(), _ItemDebitAmount) Then
-                        _ItemDebitAmount = Convert.ToDecimal(rowDetail(SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE.colNameDocItemDebitAmount))
+                    If Decimal.TryParse(rowDetail(Me.colNameDocItemDebitAmount).ToString(), _ItemDebitAmount) Then
+                        _ItemDebitAmount = Convert.ToDecimal(rowDetail(Me.colNameDocItemDebitAmount))
                     End If
 
-                    If Decimal.TryParse(rowDetail(SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE.colNameDocItemCreditAmount).ToString(), _ItemCreditAmount) Then
-                        _ItemCreditAmount = Convert.ToDecimal(rowDetail(SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE.colNameDocItemCreditAmount))
+                    If Decimal.TryParse(rowDetail(Me.colNameDocItemCreditAmount).ToString(), _ItemCreditAmount) Then
+                        _ItemCreditAmount = Convert.ToDecimal(rowDetail(Me.colNameDocItemCreditAmount))
                     End If
 
                     ' validate tax type
@@ -497,7 +498,7 @@ Partial Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE
                         _ItemIsGSTInclusive = "Y" 'Get from VrItem.TaxCode and VrTax
                     End If
 
-                    Dim _AcCusInvoiceD As New ValbeRo.EldeNix.GalsaRo.Models.AcCusInvoiceD
+                    Dim _AcCusInvoiceD As New ValbeRo.EldeNix.DynaMod.Models.AcCusInvoiceD
                     ' Each line gets its own new GUID as its ID.
                     _AcCusInvoiceD.AcCusInvoiceDID = Guid.NewGuid.ToString
                     _AcCusInvoiceD.AcCusInvoiceMID = _AcCusInvoiceM.AcCusInvoiceMID
@@ -583,7 +584,7 @@ Partial Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE
                     _AcCusInvoiceD.ItemRemark3 = String.Empty
                     ' A fee type of "tuition fee", compared trimmed and case-insensitively, gets
                     ' classification "010"; every other fee type gets "022".
-                    Dim acEInvoiceItemClassificationID As String = IIf(rowDetail(SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE.colNameFeeType).ToString.Trim.ToLower.Equals("tuition fee"), "010", "022")
+                    Dim acEInvoiceItemClassificationID As String = IIf(rowDetail(Me.colNameFeeType).ToString.Trim.ToLower.Equals("tuition fee"), "010", "022")
                     _AcCusInvoiceD.AcEInvoiceItemClassificationID = acEInvoiceItemClassificationID
 
                     ' The e-invoice item description is cut to the first 300 characters of the
@@ -628,8 +629,8 @@ Partial Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE
                 ' summed into one "Discount" line. A null fee head name makes Trim throw, which
                 ' ends in the Catch.
                 Dim invoiceOtherDiscount = From row In paramCusInvoiceD
-                                           Let debit = Convert.ToDecimal(row(SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE.colNameDocItemDebitAmount))
-                                           Let credit = Convert.ToDecimal(row(SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE.colNameDocItemCreditAmount))
+                                           Let debit = Convert.ToDecimal(row(Me.colNameDocItemDebitAmount))
+                                           Let credit = Convert.ToDecimal(row(Me.colNameDocItemCreditAmount))
                                            Where (debit - credit) < 0 AndAlso row.Field(Of String)("Fee Head Name").Trim().ToLower() = "tuition fee"
                                            Select (debit - credit)
                 ' The sum is negative; for example, credits of 500 and 200 with no debit give
@@ -657,7 +658,7 @@ Partial Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE
                         _ItemIsGSTInclusive = "Y" 'Get from VrItem.TaxCode and VrTax
                     End If
 
-                    Dim _AcCusInvoiceD As New ValbeRo.EldeNix.GalsaRo.Models.AcCusInvoiceD
+                    Dim _AcCusInvoiceD As New ValbeRo.EldeNix.DynaMod.Models.AcCusInvoiceD
 
                     _AcCusInvoiceD.AcCusInvoiceDID = Guid.NewGuid.ToString
                     _AcCusInvoiceD.AcCusInvoiceMID = _AcCusInvoiceM.AcCusInvoiceMID
@@ -769,8 +770,8 @@ Partial Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE
                 ' "Discount", with classification "022". The split depends only on the "tuition
                 ' fee" text, so each negative row lands in exactly one of the two lines.
                 Dim invoiceOtherFee = From row In paramCusInvoiceD
-                                      Let debit = Convert.ToDecimal(row(SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE.colNameDocItemDebitAmount))
-                                      Let credit = Convert.ToDecimal(row(SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE.colNameDocItemCreditAmount))
+                                      Let debit = Convert.ToDecimal(row(Me.colNameDocItemDebitAmount))
+                                      Let credit = Convert.ToDecimal(row(Me.colNameDocItemCreditAmount))
                                       Where (debit - credit) < 0 AndAlso row.Field(Of String)("Fee Head Name").Trim().ToLower() <> "tuition fee"
                                       Select (debit - credit)
                 Dim otherFeeNonTuition As Decimal = invoiceOtherFee.Sum()
@@ -792,7 +793,7 @@ Partial Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE
                         _ItemIsGSTInclusive = "Y" 'Get from VrItem.TaxCode and VrTax
                     End If
 
-                    Dim _AcCusInvoiceD As New ValbeRo.EldeNix.GalsaRo.Models.AcCusInvoiceD
+                    Dim _AcCusInvoiceD As New ValbeRo.EldeNix.DynaMod.Models.AcCusInvoiceD
 
                     _AcCusInvoiceD.AcCusInvoiceDID = Guid.NewGuid.ToString
                     _AcCusInvoiceD.AcCusInvoiceMID = _AcCusInvoiceM.AcCusInvoiceMID

@@ -19,7 +19,7 @@ Public Class SmartLazadaOPHelper
 #Region "Orders"
 
     ''' <summary>
-    ''' Fetches orders created on paramOrderDateFrom and saves each one in three steps: the order
+    ''' Fetches orders created from paramOrderDateFrom to paramOrderDateTo and saves each one in three steps: the order
     ''' header, its line items, then the receivables posting. When the fetch returns False, no rows
     ''' are written.
     ''' </summary>
@@ -38,7 +38,7 @@ Public Class SmartLazadaOPHelper
         Dim sLogMessage As String = String.Empty
         Dim iMaximumData As Integer = 0
 
-        If sLazadaOPManager.GetOrders_CreatedByDate(myOrders, paramOrderDateFrom, myErrorResponse, sModule, sLogMessage) Then
+        If sLazadaOPManager.GetOrders_CreatedByDate(myOrders, paramOrderDateFrom, paramOrderDateTo, myErrorResponse, sModule, sLogMessage, New System.Text.StringBuilder, lblProgress) Then
             For Each myOrderResponse In myOrders
                 iMaximumData = 0
                 For Each myData In myOrders

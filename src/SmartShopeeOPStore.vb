@@ -91,6 +91,18 @@ Public Class SmartShopeeOPStore
             _ShopeeShopDescription = value
         End Set
     End Property
+    Private FShopeeAPIURL As String
+    ''' <summary>
+    ''' Host of the Shopee Open Platform (AcShopeeStore.ShopeeAPIURL) that SmartShopeeOPManager calls.
+    ''' </summary>
+    Public Property ShopeeAPIURL() As String
+        Get
+            Return FShopeeAPIURL
+        End Get
+        Set(value As String)
+            FShopeeAPIURL = value
+        End Set
+    End Property
     ''' <summary>
     ''' Backing fields are written directly so the store ID setter's partner selection does not run.
     ''' IsActive starts as "N".
@@ -105,6 +117,7 @@ Public Class SmartShopeeOPStore
         Me.ShopeeShopName = String.Empty
         Me.ShopeeShopCountry = String.Empty
         Me.ShopeeShopDescription = String.Empty
+        FShopeeAPIURL = String.Empty
     End Sub
     ''' <summary>
     ''' Every named column must exist in the row. DBNull values become empty strings through
@@ -122,6 +135,7 @@ Public Class SmartShopeeOPStore
         ShopeeShopName = oRow("ShopeeShopName").ToString()
         ShopeeShopDescription = oRow("ShopeeShopDescription").ToString()
         ShopeeShopCountry = oRow("ShopeeShopCountry").ToString()
+        ShopeeAPIURL = oRow("ShopeeAPIURL").ToString()
     End Sub
 
 End Class

@@ -316,6 +316,7 @@ Public Class SmartSyncBase
         AccountFixAssetLink
         AccountStockLink
         AccountDefaultSetup
+        StockDepartment
 
     End Enum
 

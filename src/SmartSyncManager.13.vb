@@ -206,7 +206,7 @@ Partial Public Class SmartSyncManager
                 .AddWithValue("@LastErrorCode", If(errorCode Is Nothing, DirectCast(DBNull.Value, Object), DirectCast(errorCode, Object)))
                 ' The message is cut to its first 1000 characters. Shorter messages pass
                 ' unchanged.
-                .AddWithValue("@LastErrorMessage", If(errorMessage Is Nothing, DirectCast(DBNull.Value, Object), DirectCast(Left(errorMessage, 1000), Object)))
+                .AddWithValue("@LastErrorMessage", If(errorMessage Is Nothing, DirectCast(DBNull.Value, Object), DirectCast(Strings.Left(errorMessage, 1000), Object)))
                 ' A nullable argument with no value becomes NULL.
                 .AddWithValue("@AttemptCount", If(attempt, DirectCast(DBNull.Value, Object)))
                 .AddWithValue("@IsLevelActive", If(isLevelActive, DirectCast(DBNull.Value, Object)))

@@ -1,4 +1,4 @@
-Imports SmartIntegrationTaskBase
+Imports ValbeRo.SmartIntegrationTaskBase
 Imports SmartIntegrationLibrary.SmartSynchronizationLibrary
 Imports System.Data.SqlClient
 Imports EasyLazop.TopApi.Util

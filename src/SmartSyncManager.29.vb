@@ -1,5 +1,5 @@
 Imports SmartAccLibrary
-Imports SmartIntegrationTaskBase
+Imports ValbeRo.SmartIntegrationTaskBase
 
 Partial Public Class SmartSyncManager
 

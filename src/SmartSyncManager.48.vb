@@ -10,7 +10,7 @@ Partial Public Class SmartSyncManager
     ''' outcome as a sync state row. Returns True only if nothing was written to the error buffer.
     ''' Only one run at a time: a second call returns False right away.
     ''' </summary>
-    Public Async Function DoProcess_NOTICE_GRABFOOD_NEW_MENU_GET_FROM_GALSARO() As Task(Of Boolean)
+    Public Async Function DoProcess_NOTICE_GRABFOOD_NEW_MENU_GET_FROM_DYNAMOD() As Task(Of Boolean)
         'NOTICE GRABS THAT A NEW MENU HAS BEEN CREATED
         If Interlocked.CompareExchange(_noticeGrabFoodNewMenuRunning, 1, 0) <> 0 Then
             ' Returns before the Try so that the Finally block never clears a flag owned by the

@@ -285,7 +285,7 @@ done:
 
                         End If
 
-                    Catch grabapiex As SmartGrabAPI_WebException
+                    Catch grabapiex As SmartGrabMartAPI.SmartGrabAPI_WebException
                         result = False
                         Dim failnoticeError As String = $"Fail to notice grab for merchant {rowMenuNoti("GrabMartStoreID").ToString}: {If(grabapiex.StatusCode.HasValue, CType(grabapiex.StatusCode.Value, Integer).ToString(), "no status")} {grabapiex.ReasonPhrase} - {grabapiex.Message}"
                         sbSyncProcessLog.AppendLine(failnoticeError)

@@ -7,7 +7,7 @@ Imports SmartGrabFoodIntegration
 Partial Public Class SmartSyncManager
 
 #Region " DELETE_GRABMART_CAMPAIGN_FROM_GALSARO "
-    Public Async Function DoProcess_DELETE_GRABMART_CAMPAIGN_FROM_GALSARO() As Task(Of String)
+    Public Async Function DoProcess_DELETE_GRABMART_CAMPAIGN_FROM_DYNAMOD() As Task(Of String)
         ' Only one run per flag at a time. A second call while the flag is 1 is skipped, not
         ' queued, and returns an empty string, so the caller sees no errors from the skipped run.
         If Interlocked.CompareExchange(_grabMartCampaignRunning, 1, 0) <> 0 Then
@@ -121,7 +121,7 @@ Partial Public Class SmartSyncManager
 #End Region
 
 #Region " UPLOAD_GRABFOOD_CAMPAIGN_FROM_GALSARO "
-    Public Async Function DoProcess_UPLOAD_GRABFOOD_CAMPAIGN_FROM_GALSARO() As Task(Of String)
+    Public Async Function DoProcess_UPLOAD_GRABFOOD_CAMPAIGN_FROM_DYNAMOD() As Task(Of String)
         If Interlocked.CompareExchange(_grabFoodCampaignRunning, 1, 0) <> 0 Then
             DoAddLog($"UPLOAD_GRABFOOD_CAMPAIGN skipped: {_grabFoodCampaignRunningTask} is still running. Grab does not allow concurrent campaign operations for the same merchant.")
             Return String.Empty

@@ -1,5 +1,4 @@
 Imports System.Data.SqlClient
-Imports System.Text.Encoding
 Imports System.Web
 
 Imports DevExpress.Utils

@@ -1,4 +1,4 @@
-Imports SmartLib
+Imports ValbeRo.SmartLib
 
 Partial Public Class SmartTaskProcessor
     Inherits DevExpress.XtraEditors.XtraUserControl
@@ -33,6 +33,7 @@ Partial Public Class SmartTaskProcessor
        SystemTaskTypeToString(SystemTaskType.UPDATE_GRABMART_MENU_ITEM_MODIFIER),
        SystemTaskTypeToString(SystemTaskType.GRABFOOD_REFRESH_TOKEN),
        SystemTaskTypeToString(SystemTaskType.NOTICE_GRABFOOD_NEW_MENU_GET_FROM_DYNAMOD),
+       SystemTaskTypeToString(SystemTaskType.GRABFOOD_MENU_SYNC_STATE),
        SystemTaskTypeToString(SystemTaskType.UPDATE_GRABFOOD_MENU_ITEM),
        SystemTaskTypeToString(SystemTaskType.UPDATE_GRABFOOD_MENU_ITEM_MODIFIER),
        SystemTaskTypeToString(SystemTaskType.UPLOAD_GRABFOOD_CAMPAIGN_GET_FROM_DYNAMOD),

@@ -525,7 +525,7 @@ Partial Public Class SmartTaskProcessor
                     Dim mySmartSyncManager As New SmartSyncManager(myRow)
                     mySmartSyncManager.pbarMaster = pbarMaster
                     mySmartSyncManager.lblProgress = lblProgress
-                    Dim myErrStr As String = mySmartSyncManager.DoProcess_Download_CalteVanERP_Items(sqlConn)
+                    Dim myErrStr As String = mySmartSyncManager.DoProcess_Download_CalteVanERP_Items(sqlConn).Result
                     If Not myErrStr = String.Empty Then
                         DoAddLog(String.Format("Error on [Download CalteVan ERP Items]", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
@@ -535,7 +535,7 @@ Partial Public Class SmartTaskProcessor
                     Dim mySmartSyncManager As New SmartSyncManager(myRow)
                     mySmartSyncManager.pbarMaster = pbarMaster
                     mySmartSyncManager.lblProgress = lblProgress
-                    Dim myErrStr As String = mySmartSyncManager.DoProcess_Download_CalteVanERP_Products(sqlConn)
+                    Dim myErrStr As String = mySmartSyncManager.DoProcess_Download_CalteVanERP_Products(sqlConn).Result
                     If Not myErrStr = String.Empty Then
                         DoAddLog(String.Format("Error on [Download CalteVan ERP Products]", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
@@ -545,7 +545,7 @@ Partial Public Class SmartTaskProcessor
                     Dim mySmartSyncManager As New SmartSyncManager(myRow)
                     mySmartSyncManager.pbarMaster = pbarMaster
                     mySmartSyncManager.lblProgress = lblProgress
-                    Dim myErrStr As String = mySmartSyncManager.DoProcess_Download_CalteVanERP_Orders(sqlConn)
+                    Dim myErrStr As String = mySmartSyncManager.DoProcess_Download_CalteVanERP_Orders(sqlConn).Result
                     If Not myErrStr = String.Empty Then
                         DoAddLog(String.Format("Error on [Download CalteVan ERP Orders]", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
@@ -2470,6 +2470,841 @@ Partial Public Class SmartTaskProcessor
                     DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
                     mySmartSyncManager = Nothing
 
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.ALROVIK_UPLOAD_POINT_REDEMPTION) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_ALROVIK_UPLOAD_POINT_REDEMPTION()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.ALROVIK_REQUEST_SALES_RECON) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_ALROVIK_REQUEST_SALES_RECON()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.VALTERIA_IMPORT_CUS_CREDIT_NOTE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_VALTERIA_IMPORT_CUS_CREDIT_NOTE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.VALTERIA_IMPORT_CUS_DEBIT_NOTE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_VALTERIA_IMPORT_CUS_DEBIT_NOTE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.Update_Stock_Company_Quantity_Minimum_Level) Then
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    Dim myErrStr As String = mySmartSyncManager.DoProcess_Update_Stock_Company_Quantity_Minimum_Level(sqlConn)
+                    If Not myErrStr = String.Empty Then
+                        DoAddLog(String.Format("Error on [Update Stock Company Quantity Minimum Level]{0}{1}", vbCrLf, myErrStr))
+                        DoAddErrorLog(String.Format("Database: {0}", databaseName))
+                        DoAddErrorLog(String.Format("Failed to update stock company quantity minimum level: {0}{1}", vbCrLf, myErrStr))
+                    End If
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.XILNEX_DOWNLOAD_ALL_LOCATION) Then
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    ' The Xilnex downloads return "True" or "False" rather than an error text.
+                    If mySmartSyncManager.DoProcess_Download_Xilnext_Locations(sqlConn) = CStr(False) Then
+                        DoAddLog("Error on [Download Xilnex Locations]")
+                        DoAddErrorLog(String.Format("Database: {0}", databaseName))
+                        DoAddErrorLog("Failed to download locations for Xilnex Store")
+                    End If
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.XILNEX_SYNC_CASHSALES) Then
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    ' The Xilnex downloads return "True" or "False" rather than an error text.
+                    If mySmartSyncManager.DoProcess_Download_Xilnext_Sales(sqlConn) = CStr(False) Then
+                        DoAddLog("Error on [Sync Xilnex Cash Sales]")
+                        DoAddErrorLog(String.Format("Database: {0}", databaseName))
+                        DoAddErrorLog("Failed to download sales for Xilnex Store")
+                    End If
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRIDADOR_IMPORT_CUS_CASH_SALES) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_Bridador_IMPORT_CUS_CASHSALES()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.AUTO_REPLENISH_DOCUMENT) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_Auto_Replenish_Document(sqlConn)
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.DORVITIA_IMPORT_STOCK) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_DORVITIA_IMPORT_STOCK()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.DORVITIA_IMPORT_CUS_INVOICE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_DORVITIA_IMPORT_CUS_INVOICE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.DORVITIA_IMPORT_CUS_CREDIT_NOTE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_DORVITIA_IMPORT_CUS_CREDIT_NOTE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.DORVITIA_IMPORT_CUS_DEBIT_NOTE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_DORVITIA_IMPORT_CUS_DEBIT_NOTE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.AUTO_APPROVAL_CUT_OFF) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_Auto_Approval_Cut_Off(sqlConn)
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MELDARIA_IMPORT_CUS_INVOICE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_MELDARIA_IMPORT_CUS_INVOICE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MELDARIA_IMPORT_CUS_CREDIT_NOTE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_MELDARIA_IMPORT_CUS_CREDIT_NOTE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MELDARIA_IMPORT_CUS_DEBIT_NOTE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_MELDARIA_IMPORT_CUS_DEBIT_NOTE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MELDARIA_IMPORT_SUP_INVOICE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_MELDARIA_IMPORT_SUP_INVOICE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MELDARIA_IMPORT_SUP_CREDIT_NOTE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_MELDARIA_IMPORT_SUP_CREDIT_NOTE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MELDARIA_IMPORT_SUP_DEBIT_NOTE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_MELDARIA_IMPORT_SUP_DEBIT_NOTE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.WELVIZO_IMPORT_CUS_CASH_SALES) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_WELVIZO_IMPORT_CUS_CASHSALES()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.WELVIZO_IMPORT_CUS_INVOICE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_WELVIZO_IMPORT_CUS_INVOICE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.WELVIZO_IMPORT_CUS_CREDIT_NOTE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_WELVIZO_IMPORT_CUS_CREDIT_NOTE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVATEC_IMPORT_CUS_INVOICE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_BRAVATEC_IMPORT_CUS_INVOICE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVATEC_IMPORT_CUS_CREDIT_NOTE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_BRAVATEC_IMPORT_CUS_CREDIT_NOTE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVATEC_IMPORT_CUS_DEBIT_NOTE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_BRAVATEC_IMPORT_CUS_DEBIT_NOTE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVATEC_IMPORT_SUP_INVOICE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_BRAVATEC_IMPORT_SUP_INVOICE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVATEC_IMPORT_SUP_CREDIT_NOTE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_BRAVATEC_IMPORT_SUP_CREDIT_NOTE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVATEC_IMPORT_SUP_DEBIT_NOTE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_BRAVATEC_IMPORT_SUP_DEBIT_NOTE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.SYLANOR_IMPORT_CUSTOMER) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_SYLANOR_IMPORT_CUSTOMER()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.SYLANOR_IMPORT_CUS_INVOICE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_SYLANOR_IMPORT_CUS_INVOICE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.SYLANOR_IMPORT_CUS_CREDIT_NOTE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_SYLANOR_IMPORT_CUS_CREDIT_NOTE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.SYLANOR_IMPORT_CUS_DEBIT_NOTE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_SYLANOR_IMPORT_CUS_DEBIT_NOTE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.SYLANOR_IMPORT_SUPPLIER) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_SYLANOR_IMPORT_SUPPLIER()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.SYLANOR_IMPORT_SUP_INVOICE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_SYLANOR_IMPORT_SUP_INVOICE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.SYLANOR_IMPORT_SUP_CREDIT_NOTE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_SYLANOR_IMPORT_SUP_CREDIT_NOTE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.SYLANOR_IMPORT_SUP_DEBIT_NOTE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_SYLANOR_IMPORT_SUP_DEBIT_NOTE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.EVVALOR_IMPORT_CUS_DEBIT_NOTE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_EVVALOR_IMPORT_CUS_DEBIT_NOTE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVETOR_IMPORT_CUSTOMER) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_BRAVETOR_IMPORT_CUSTOMER()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVETOR_IMPORT_CUS_INVOICE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_BRAVETOR_IMPORT_CUS_INVOICE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVETOR_IMPORT_CUS_CREDIT_NOTE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_BRAVETOR_IMPORT_CUS_CREDIT_NOTE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVETOR_IMPORT_CUS_DEBIT_NOTE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_BRAVETOR_IMPORT_CUS_DEBIT_NOTE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVETOR_IMPORT_SUPPLIER) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_BRAVETOR_IMPORT_SUPPLIER()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVETOR_IMPORT_SUP_INVOICE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_BRAVETOR_IMPORT_SUP_INVOICE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVETOR_IMPORT_SUP_CREDIT_NOTE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_BRAVETOR_IMPORT_SUP_CREDIT_NOTE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVETOR_IMPORT_SUP_DEBIT_NOTE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_BRAVETOR_IMPORT_SUP_DEBIT_NOTE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.FENNEVEX_IMPORT_CUS_INVOICE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_FENNEVEX_IMPORT_CUS_INVOICE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.FENNEVEX_IMPORT_CUS_CREDIT_NOTE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_FENNEVEX_IMPORT_CUS_CREDIT_NOTE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.FENNEVEX_IMPORT_CUS_DEBIT_NOTE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_FENNEVEX_IMPORT_CUS_DEBIT_NOTE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MELMERIO_IMPORT_CUSTOMER) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_MELMERIO_IMPORT_CUSTOMER()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MELMERIO_IMPORT_CUS_INVOICE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_MELMERIO_IMPORT_CUS_INVOICE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MELMERIO_IMPORT_CUS_CASH_SALES) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_MELMERIO_IMPORT_CUS_CASH_SALES()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MELMERIO_IMPORT_CUS_CREDIT_NOTE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_MELMERIO_IMPORT_CUS_CREDIT_NOTE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MELMERIO_IMPORT_CUS_DEBIT_NOTE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_MELMERIO_IMPORT_CUS_DEBIT_NOTE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MELMERIO_IMPORT_SUPPLIER) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_MELMERIO_IMPORT_SUPPLIER()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MELMERIO_IMPORT_SUP_INVOICE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_MELMERIO_IMPORT_SUP_INVOICE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MELMERIO_IMPORT_SUP_CREDIT_NOTE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_MELMERIO_IMPORT_SUP_CREDIT_NOTE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MELMERIO_IMPORT_SUP_DEBIT_NOTE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_MELMERIO_IMPORT_SUP_DEBIT_NOTE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.AUTO_VOID_ALL_EXPIRED_PO) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_Void_All_Expired_Purchase_Order()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.EINVOICE_CONSOLIDATE_GENERATE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_SmartEInvoice_EINVOICE_CONSOLIDATE_GENERATE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.PROCESS_SCHEDULED_STOCK_PRICE_UPDATER) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_Stock_Price_Updater_Schedule(sqlConn)
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.RENDATIX_IMPORT_CUS_CASH_SALES) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_RENDATIX_IMPORT_CUS_CASHSALES()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.PROCESS_PROMOTION_PRICE_IMPACT_SWEEP) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_Promotion_Price_Impact_Sweep(sqlConn)
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.RENDATIX_IMPORT_CUSTOMER) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_RENDATIX_IMPORT_CUSTOMER()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.RENDATIX_IMPORT_CUS_INVOICE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_RENDATIX_IMPORT_CUS_INVOICE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.RENDATIX_IMPORT_CUS_CREDIT_NOTE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_RENDATIX_IMPORT_CUS_CREDIT_NOTE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.RENDATIX_IMPORT_CUS_DEBIT_NOTE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_RENDATIX_IMPORT_CUS_DEBIT_NOTE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.RENDATIX_IMPORT_SUPPLIER) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_RENDATIX_IMPORT_SUPPLIER()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.RENDATIX_IMPORT_SUP_INVOICE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_RENDATIX_IMPORT_SUP_INVOICE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.RENDATIX_IMPORT_SUP_CREDIT_NOTE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_RENDATIX_IMPORT_SUP_CREDIT_NOTE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.RENDATIX_IMPORT_SUP_DEBIT_NOTE) Then
+                    Dim mySB As New System.Text.StringBuilder
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.SyncErrorLog = mySB
+                    mySmartSyncManager.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Auto
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    mySmartSyncManager.DoProcess_RENDATIX_IMPORT_SUP_DEBIT_NOTE()
+                    DoAddErrorLogIfSyncError(mySmartSyncManager.SyncErrorLog, taskType, databaseName)
+                    mySmartSyncManager = Nothing
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.SHOPIFY_REFRESH_ACCESS_TOKEN) Then
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    Dim myErrStr As String = mySmartSyncManager.DoProcess_Refresh_Shopify_AccessToken(sqlConn)
+                    If Not myErrStr = String.Empty Then
+                        DoAddLog(String.Format("Error on [Refresh Shopify Access Token]{0}{1}", vbCrLf, myErrStr))
+                        DoAddErrorLog(String.Format("Database: {0}", databaseName))
+                        DoAddErrorLog(String.Format("Failed to refresh access token for Shopify Store: {0}{1}", vbCrLf, myErrStr))
+                    End If
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.SHOPIFY_DOWNLOAD_PRODUCTS) Then
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    Dim myErrStr As String = mySmartSyncManager.DoProcess_Download_Shopify_Products(sqlConn)
+                    If Not myErrStr = String.Empty Then
+                        DoAddLog(String.Format("Error on [Download Shopify Products]{0}{1}", vbCrLf, myErrStr))
+                        DoAddErrorLog(String.Format("Database: {0}", databaseName))
+                        DoAddErrorLog(String.Format("Failed to download products for Shopify Store: {0}{1}", vbCrLf, myErrStr))
+                    End If
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.SHOPIFY_DOWNLOAD_ORDERS) Then
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    Dim myErrStr As String = mySmartSyncManager.DoProcess_Download_Shopify_Orders(sqlConn)
+                    If Not myErrStr = String.Empty Then
+                        DoAddLog(String.Format("Error on [Download Shopify Orders]{0}{1}", vbCrLf, myErrStr))
+                        DoAddErrorLog(String.Format("Database: {0}", databaseName))
+                        DoAddErrorLog(String.Format("Failed to download orders for Shopify Store: {0}{1}", vbCrLf, myErrStr))
+                    End If
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.SHOPIFY_SYNC_QUANTITY) Then
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    Dim myErrStr As String = mySmartSyncManager.DoProcess_Sync_Shopify_Quantity(sqlConn)
+                    If Not myErrStr = String.Empty Then
+                        DoAddLog(String.Format("Error on [Sync Shopify Quantity]{0}{1}", vbCrLf, myErrStr))
+                        DoAddErrorLog(String.Format("Database: {0}", databaseName))
+                        DoAddErrorLog(String.Format("Failed to sync quantity for Shopify Store: {0}{1}", vbCrLf, myErrStr))
+                    End If
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.SHOPIFY_GENERATE_CUS_INVOICE) Then
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    Dim myErrStr As String = mySmartSyncManager.DoProcess_Generate_Shopify_CusInvoice(sqlConn)
+                    If Not myErrStr = String.Empty Then
+                        DoAddLog(String.Format("Error on [Generate Shopify Customer Invoice]{0}{1}", vbCrLf, myErrStr))
+                        DoAddErrorLog(String.Format("Database: {0}", databaseName))
+                        DoAddErrorLog(String.Format("Failed to generate customer invoice for Shopify Store: {0}{1}", vbCrLf, myErrStr))
+                    End If
+                ElseIf taskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.APPROVAL_EMAIL) Then
+                    Dim mySmartSyncManager As New SmartSyncManager(myRow)
+                    mySmartSyncManager.pbarMaster = pbarMaster
+                    mySmartSyncManager.lblProgress = lblProgress
+                    mySmartSyncManager.mmProcessLog = mmProcessLog
+                    Dim myErrStr As String = mySmartSyncManager.DoProcess_Approval_Email(sqlConn)
+                    If Not myErrStr = String.Empty Then
+                        DoAddLog(String.Format("Error on [Approval Email]{0}{1}", vbCrLf, myErrStr))
+                        DoAddErrorLog(String.Format("Database: {0}", databaseName))
+                        DoAddErrorLog(String.Format("Failed to send approval emails: {0}{1}", vbCrLf, myErrStr))
+                    End If
                 End If
             Catch ex As Exception
                 DoAddLog(String.Format("Task: {0} error: {1}", taskType, ex.Message))

@@ -594,7 +594,7 @@ Partial Public Class SmartTaskProcessor
                     Dim ssm As New SmartSyncManager(dra)
                     ssm.pbarMaster = pbarMaster
                     ssm.lblProgress = lblProgress
-                    Dim errorMsg As String = ssm.DoProcess_Download_CalteVanERP_Items(dbConnection)
+                    Dim errorMsg As String = ssm.DoProcess_Download_CalteVanERP_Items(dbConnection).Result
                     If errorMsg <> String.Empty Then
                         DoAddLog(String.Format("Error on [Download CalteVan ERP Items]", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
@@ -605,7 +605,7 @@ Partial Public Class SmartTaskProcessor
                     Dim ssm As New SmartSyncManager(dra)
                     ssm.pbarMaster = pbarMaster
                     ssm.lblProgress = lblProgress
-                    Dim errorMsg As String = ssm.DoProcess_Download_CalteVanERP_Products(dbConnection)
+                    Dim errorMsg As String = ssm.DoProcess_Download_CalteVanERP_Products(dbConnection).Result
                     If errorMsg <> String.Empty Then
                         DoAddLog(String.Format("Error on [Download CalteVan ERP Products]", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
@@ -616,7 +616,7 @@ Partial Public Class SmartTaskProcessor
                     Dim ssm As New SmartSyncManager(dra)
                     ssm.pbarMaster = pbarMaster
                     ssm.lblProgress = lblProgress
-                    Dim errorMsg As String = ssm.DoProcess_Download_CalteVanERP_Orders(dbConnection)
+                    Dim errorMsg As String = ssm.DoProcess_Download_CalteVanERP_Orders(dbConnection).Result
                     If errorMsg <> String.Empty Then
                         DoAddLog(String.Format("Error on [Download CalteVan ERP Orders]", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
@@ -825,7 +825,7 @@ Partial Public Class SmartTaskProcessor
                     Dim isTaskTypeVersionCompatible As Boolean = IsSyncTaskTypeVersionCompatible(dra("AcDBConnectionID").ToString, ErrorMessage)
 
                     If isTaskTypeVersionCompatible Then
-                        Dim sbMsg As New Text.StringBuilder
+                        Dim sbMsg As New System.Text.StringBuilder
                         Dim ssm As New SmartSyncManager(dra)
                         ssm.pbarMaster = pbarMaster
                         ssm.lblProgress = lblProgress
@@ -2698,7 +2698,7 @@ Partial Public Class SmartTaskProcessor
                     DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
 
                     ssm = Nothing
-                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVATOR_POWERBI_FINANCE_ACCOMPANY) Then
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MYWAVE_POWERBI_FINANCE_ACCOMPANY) Then
                     Dim sbMsg As New System.Text.StringBuilder
                     Dim ssm As New SmartSyncManager(dra)
                     ssm.pbarMaster = pbarMaster
@@ -2709,11 +2709,11 @@ Partial Public Class SmartTaskProcessor
 
                     ' Each BRAVATOR task runs one step and logs under its own task type. There
                     ' is no task here that runs them all together.
-                    ssm.DoProcess_BRAVATOR_POWERBI_FINANCE_ACCOMPANY()
+                    ssm.DoProcess_MYWAVE_POWERBI_FINANCE_ACCOMPANY()
                     DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
 
                     ssm = Nothing
-                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVATOR_POWERBI_FINANCE_ACLOCATION) Then
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MYWAVE_POWERBI_FINANCE_ACLOCATION) Then
                     Dim sbMsg As New System.Text.StringBuilder
                     Dim ssm As New SmartSyncManager(dra)
                     ssm.pbarMaster = pbarMaster
@@ -2722,11 +2722,11 @@ Partial Public Class SmartTaskProcessor
                     ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
                     ssm.mmProcessLog = mmProcessLog
 
-                    ssm.DoProcess_BRAVATOR_POWERBI_FINANCE_ACLOCATION()
+                    ssm.DoProcess_MYWAVE_POWERBI_FINANCE_ACLOCATION()
                     DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
 
                     ssm = Nothing
-                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVATOR_POWERBI_FINANCE_ACACCOUNTDEPARTMENT) Then
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MYWAVE_POWERBI_FINANCE_ACACCOUNTDEPARTMENT) Then
                     Dim sbMsg As New System.Text.StringBuilder
                     Dim ssm As New SmartSyncManager(dra)
                     ssm.pbarMaster = pbarMaster
@@ -2735,11 +2735,11 @@ Partial Public Class SmartTaskProcessor
                     ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
                     ssm.mmProcessLog = mmProcessLog
 
-                    ssm.DoProcess_BRAVATOR_POWERBI_FINANCE_ACACCOUNTDEPARTMENT()
+                    ssm.DoProcess_MYWAVE_POWERBI_FINANCE_ACACCOUNTDEPARTMENT()
                     DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
 
                     ssm = Nothing
-                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVATOR_POWERBI_FINANCE_ACFISCALYEAR) Then
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MYWAVE_POWERBI_FINANCE_ACFISCALYEAR) Then
                     Dim sbMsg As New System.Text.StringBuilder
                     Dim ssm As New SmartSyncManager(dra)
                     ssm.pbarMaster = pbarMaster
@@ -2748,11 +2748,11 @@ Partial Public Class SmartTaskProcessor
                     ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
                     ssm.mmProcessLog = mmProcessLog
 
-                    ssm.DoProcess_BRAVATOR_POWERBI_FINANCE_ACFISCALYEAR()
+                    ssm.DoProcess_MYWAVE_POWERBI_FINANCE_ACFISCALYEAR()
                     DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
 
                     ssm = Nothing
-                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVATOR_POWERBI_FINANCE_ACFISCALMONTH) Then
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MYWAVE_POWERBI_FINANCE_ACFISCALMONTH) Then
                     Dim sbMsg As New System.Text.StringBuilder
                     Dim ssm As New SmartSyncManager(dra)
                     ssm.pbarMaster = pbarMaster
@@ -2761,11 +2761,11 @@ Partial Public Class SmartTaskProcessor
                     ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
                     ssm.mmProcessLog = mmProcessLog
 
-                    ssm.DoProcess_BRAVATOR_POWERBI_FINANCE_ACFISCALMONTH()
+                    ssm.DoProcess_MYWAVE_POWERBI_FINANCE_ACFISCALMONTH()
                     DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
 
                     ssm = Nothing
-                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVATOR_POWERBI_FINANCE_ACACCOUNTCHART) Then
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MYWAVE_POWERBI_FINANCE_ACACCOUNTCHART) Then
                     Dim sbMsg As New System.Text.StringBuilder
                     Dim ssm As New SmartSyncManager(dra)
                     ssm.pbarMaster = pbarMaster
@@ -2774,11 +2774,11 @@ Partial Public Class SmartTaskProcessor
                     ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
                     ssm.mmProcessLog = mmProcessLog
 
-                    ssm.DoProcess_BRAVATOR_POWERBI_FINANCE_ACACCOUNTCHART()
+                    ssm.DoProcess_MYWAVE_POWERBI_FINANCE_ACACCOUNTCHART()
                     DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
 
                     ssm = Nothing
-                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVATOR_POWERBI_FINANCE_ACACCOUNTTYPE) Then
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MYWAVE_POWERBI_FINANCE_ACACCOUNTTYPE) Then
                     Dim sbMsg As New System.Text.StringBuilder
                     Dim ssm As New SmartSyncManager(dra)
                     ssm.pbarMaster = pbarMaster
@@ -2787,11 +2787,11 @@ Partial Public Class SmartTaskProcessor
                     ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
                     ssm.mmProcessLog = mmProcessLog
 
-                    ssm.DoProcess_BRAVATOR_POWERBI_FINANCE_ACACCOUNTTYPE()
+                    ssm.DoProcess_MYWAVE_POWERBI_FINANCE_ACACCOUNTTYPE()
                     DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
 
                     ssm = Nothing
-                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVATOR_POWERBI_FINANCE_ACACCOUNTSPECIALTYPE) Then
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MYWAVE_POWERBI_FINANCE_ACACCOUNTSPECIALTYPE) Then
                     Dim sbMsg As New System.Text.StringBuilder
                     Dim ssm As New SmartSyncManager(dra)
                     ssm.pbarMaster = pbarMaster
@@ -2800,11 +2800,11 @@ Partial Public Class SmartTaskProcessor
                     ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
                     ssm.mmProcessLog = mmProcessLog
 
-                    ssm.DoProcess_BRAVATOR_POWERBI_FINANCE_ACACCOUNTSPECIALTYPE()
+                    ssm.DoProcess_MYWAVE_POWERBI_FINANCE_ACACCOUNTSPECIALTYPE()
                     DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
 
                     ssm = Nothing
-                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVATOR_POWERBI_FINANCE_ACACCOUNTJOB) Then
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MYWAVE_POWERBI_FINANCE_ACACCOUNTJOB) Then
                     Dim sbMsg As New System.Text.StringBuilder
                     Dim ssm As New SmartSyncManager(dra)
                     ssm.pbarMaster = pbarMaster
@@ -2813,7 +2813,7 @@ Partial Public Class SmartTaskProcessor
                     ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
                     ssm.mmProcessLog = mmProcessLog
 
-                    ssm.DoProcess_BRAVATOR_POWERBI_FINANCE_ACACCOUNTJOB()
+                    ssm.DoProcess_MYWAVE_POWERBI_FINANCE_ACACCOUNTJOB()
                     DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
 
                     ssm = Nothing
@@ -3137,6 +3137,841 @@ Partial Public Class SmartTaskProcessor
 
                     ssm = Nothing
 
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.ALROVIK_UPLOAD_POINT_REDEMPTION) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_ALROVIK_UPLOAD_POINT_REDEMPTION()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.ALROVIK_REQUEST_SALES_RECON) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_ALROVIK_REQUEST_SALES_RECON()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.VALTERIA_IMPORT_CUS_CREDIT_NOTE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_VALTERIA_IMPORT_CUS_CREDIT_NOTE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.VALTERIA_IMPORT_CUS_DEBIT_NOTE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_VALTERIA_IMPORT_CUS_DEBIT_NOTE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.Update_Stock_Company_Quantity_Minimum_Level) Then
+                    Dim ssm As New SmartSyncManager(dra)
+                    Dim errorMsg As String = ssm.DoProcess_Update_Stock_Company_Quantity_Minimum_Level(dbConnection)
+                    If errorMsg <> String.Empty Then
+                        DoAddLog(String.Format("Error on [Update Stock Company Quantity Minimum Level]{0}{1}", vbCrLf, errorMsg))
+                        DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
+                        DoAddErrorLog(String.Format("Failed to update stock company quantity minimum level: {0}{1}", vbCrLf, errorMsg))
+                    End If
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.XILNEX_DOWNLOAD_ALL_LOCATION) Then
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.mmProcessLog = mmProcessLog
+                    ' The Xilnex downloads return "True" or "False" rather than an error text.
+                    If ssm.DoProcess_Download_Xilnext_Locations(dbConnection) = CStr(False) Then
+                        DoAddLog("Error on [Download Xilnex Locations]")
+                        DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
+                        DoAddErrorLog("Failed to download locations for Xilnex Store")
+                    End If
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.XILNEX_SYNC_CASHSALES) Then
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.mmProcessLog = mmProcessLog
+                    ' The Xilnex downloads return "True" or "False" rather than an error text.
+                    If ssm.DoProcess_Download_Xilnext_Sales(dbConnection) = CStr(False) Then
+                        DoAddLog("Error on [Sync Xilnex Cash Sales]")
+                        DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
+                        DoAddErrorLog("Failed to download sales for Xilnex Store")
+                    End If
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRIDADOR_IMPORT_CUS_CASH_SALES) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_Bridador_IMPORT_CUS_CASHSALES()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.AUTO_REPLENISH_DOCUMENT) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_Auto_Replenish_Document(dbConnection)
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.DORVITIA_IMPORT_STOCK) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_DORVITIA_IMPORT_STOCK()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.DORVITIA_IMPORT_CUS_INVOICE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_DORVITIA_IMPORT_CUS_INVOICE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.DORVITIA_IMPORT_CUS_CREDIT_NOTE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_DORVITIA_IMPORT_CUS_CREDIT_NOTE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.DORVITIA_IMPORT_CUS_DEBIT_NOTE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_DORVITIA_IMPORT_CUS_DEBIT_NOTE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.AUTO_APPROVAL_CUT_OFF) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_Auto_Approval_Cut_Off(dbConnection)
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MELDARIA_IMPORT_CUS_INVOICE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_MELDARIA_IMPORT_CUS_INVOICE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MELDARIA_IMPORT_CUS_CREDIT_NOTE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_MELDARIA_IMPORT_CUS_CREDIT_NOTE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MELDARIA_IMPORT_CUS_DEBIT_NOTE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_MELDARIA_IMPORT_CUS_DEBIT_NOTE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MELDARIA_IMPORT_SUP_INVOICE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_MELDARIA_IMPORT_SUP_INVOICE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MELDARIA_IMPORT_SUP_CREDIT_NOTE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_MELDARIA_IMPORT_SUP_CREDIT_NOTE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MELDARIA_IMPORT_SUP_DEBIT_NOTE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_MELDARIA_IMPORT_SUP_DEBIT_NOTE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.WELVIZO_IMPORT_CUS_CASH_SALES) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_WELVIZO_IMPORT_CUS_CASHSALES()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.WELVIZO_IMPORT_CUS_INVOICE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_WELVIZO_IMPORT_CUS_INVOICE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.WELVIZO_IMPORT_CUS_CREDIT_NOTE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_WELVIZO_IMPORT_CUS_CREDIT_NOTE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVATEC_IMPORT_CUS_INVOICE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_BRAVATEC_IMPORT_CUS_INVOICE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVATEC_IMPORT_CUS_CREDIT_NOTE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_BRAVATEC_IMPORT_CUS_CREDIT_NOTE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVATEC_IMPORT_CUS_DEBIT_NOTE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_BRAVATEC_IMPORT_CUS_DEBIT_NOTE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVATEC_IMPORT_SUP_INVOICE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_BRAVATEC_IMPORT_SUP_INVOICE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVATEC_IMPORT_SUP_CREDIT_NOTE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_BRAVATEC_IMPORT_SUP_CREDIT_NOTE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVATEC_IMPORT_SUP_DEBIT_NOTE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_BRAVATEC_IMPORT_SUP_DEBIT_NOTE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.SYLANOR_IMPORT_CUSTOMER) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_SYLANOR_IMPORT_CUSTOMER()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.SYLANOR_IMPORT_CUS_INVOICE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_SYLANOR_IMPORT_CUS_INVOICE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.SYLANOR_IMPORT_CUS_CREDIT_NOTE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_SYLANOR_IMPORT_CUS_CREDIT_NOTE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.SYLANOR_IMPORT_CUS_DEBIT_NOTE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_SYLANOR_IMPORT_CUS_DEBIT_NOTE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.SYLANOR_IMPORT_SUPPLIER) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_SYLANOR_IMPORT_SUPPLIER()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.SYLANOR_IMPORT_SUP_INVOICE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_SYLANOR_IMPORT_SUP_INVOICE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.SYLANOR_IMPORT_SUP_CREDIT_NOTE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_SYLANOR_IMPORT_SUP_CREDIT_NOTE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.SYLANOR_IMPORT_SUP_DEBIT_NOTE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_SYLANOR_IMPORT_SUP_DEBIT_NOTE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.EVVALOR_IMPORT_CUS_DEBIT_NOTE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_EVVALOR_IMPORT_CUS_DEBIT_NOTE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVETOR_IMPORT_CUSTOMER) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_BRAVETOR_IMPORT_CUSTOMER()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVETOR_IMPORT_CUS_INVOICE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_BRAVETOR_IMPORT_CUS_INVOICE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVETOR_IMPORT_CUS_CREDIT_NOTE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_BRAVETOR_IMPORT_CUS_CREDIT_NOTE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVETOR_IMPORT_CUS_DEBIT_NOTE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_BRAVETOR_IMPORT_CUS_DEBIT_NOTE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVETOR_IMPORT_SUPPLIER) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_BRAVETOR_IMPORT_SUPPLIER()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVETOR_IMPORT_SUP_INVOICE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_BRAVETOR_IMPORT_SUP_INVOICE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVETOR_IMPORT_SUP_CREDIT_NOTE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_BRAVETOR_IMPORT_SUP_CREDIT_NOTE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BRAVETOR_IMPORT_SUP_DEBIT_NOTE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_BRAVETOR_IMPORT_SUP_DEBIT_NOTE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.FENNEVEX_IMPORT_CUS_INVOICE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_FENNEVEX_IMPORT_CUS_INVOICE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.FENNEVEX_IMPORT_CUS_CREDIT_NOTE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_FENNEVEX_IMPORT_CUS_CREDIT_NOTE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.FENNEVEX_IMPORT_CUS_DEBIT_NOTE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_FENNEVEX_IMPORT_CUS_DEBIT_NOTE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MELMERIO_IMPORT_CUSTOMER) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_MELMERIO_IMPORT_CUSTOMER()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MELMERIO_IMPORT_CUS_INVOICE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_MELMERIO_IMPORT_CUS_INVOICE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MELMERIO_IMPORT_CUS_CASH_SALES) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_MELMERIO_IMPORT_CUS_CASH_SALES()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MELMERIO_IMPORT_CUS_CREDIT_NOTE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_MELMERIO_IMPORT_CUS_CREDIT_NOTE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MELMERIO_IMPORT_CUS_DEBIT_NOTE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_MELMERIO_IMPORT_CUS_DEBIT_NOTE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MELMERIO_IMPORT_SUPPLIER) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_MELMERIO_IMPORT_SUPPLIER()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MELMERIO_IMPORT_SUP_INVOICE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_MELMERIO_IMPORT_SUP_INVOICE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MELMERIO_IMPORT_SUP_CREDIT_NOTE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_MELMERIO_IMPORT_SUP_CREDIT_NOTE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.MELMERIO_IMPORT_SUP_DEBIT_NOTE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_MELMERIO_IMPORT_SUP_DEBIT_NOTE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.AUTO_VOID_ALL_EXPIRED_PO) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_Void_All_Expired_Purchase_Order()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.EINVOICE_CONSOLIDATE_GENERATE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_SmartEInvoice_EINVOICE_CONSOLIDATE_GENERATE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.PROCESS_SCHEDULED_STOCK_PRICE_UPDATER) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_Stock_Price_Updater_Schedule(dbConnection)
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.RENDATIX_IMPORT_CUS_CASH_SALES) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_RENDATIX_IMPORT_CUS_CASHSALES()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.PROCESS_PROMOTION_PRICE_IMPACT_SWEEP) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_Promotion_Price_Impact_Sweep(dbConnection)
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.RENDATIX_IMPORT_CUSTOMER) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_RENDATIX_IMPORT_CUSTOMER()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.RENDATIX_IMPORT_CUS_INVOICE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_RENDATIX_IMPORT_CUS_INVOICE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.RENDATIX_IMPORT_CUS_CREDIT_NOTE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_RENDATIX_IMPORT_CUS_CREDIT_NOTE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.RENDATIX_IMPORT_CUS_DEBIT_NOTE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_RENDATIX_IMPORT_CUS_DEBIT_NOTE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.RENDATIX_IMPORT_SUPPLIER) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_RENDATIX_IMPORT_SUPPLIER()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.RENDATIX_IMPORT_SUP_INVOICE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_RENDATIX_IMPORT_SUP_INVOICE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.RENDATIX_IMPORT_SUP_CREDIT_NOTE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_RENDATIX_IMPORT_SUP_CREDIT_NOTE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.RENDATIX_IMPORT_SUP_DEBIT_NOTE) Then
+                    Dim sbMsg As New System.Text.StringBuilder
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.SyncErrorLog = sbMsg
+                    ssm.MySyncTriggerMethod = SmartSyncBase.SyncTriggerMethodEnum.Manual
+                    ssm.mmProcessLog = mmProcessLog
+                    ssm.DoProcess_RENDATIX_IMPORT_SUP_DEBIT_NOTE()
+                    DoAddErrorLogIfSyncError(ssm.SyncErrorLog, TaskType, currDatabaseName)
+                    ssm = Nothing
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.SHOPIFY_REFRESH_ACCESS_TOKEN) Then
+                    Dim ssm As New SmartSyncManager(dra)
+                    Dim errorMsg As String = ssm.DoProcess_Refresh_Shopify_AccessToken(dbConnection)
+                    If errorMsg <> String.Empty Then
+                        DoAddLog(String.Format("Error on [Refresh Shopify Access Token]{0}{1}", vbCrLf, errorMsg))
+                        DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
+                        DoAddErrorLog(String.Format("Failed to refresh access token for Shopify Store: {0}{1}", vbCrLf, errorMsg))
+                    End If
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.SHOPIFY_DOWNLOAD_PRODUCTS) Then
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    Dim errorMsg As String = ssm.DoProcess_Download_Shopify_Products(dbConnection)
+                    If errorMsg <> String.Empty Then
+                        DoAddLog(String.Format("Error on [Download Shopify Products]{0}{1}", vbCrLf, errorMsg))
+                        DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
+                        DoAddErrorLog(String.Format("Failed to download products for Shopify Store: {0}{1}", vbCrLf, errorMsg))
+                    End If
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.SHOPIFY_DOWNLOAD_ORDERS) Then
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    Dim errorMsg As String = ssm.DoProcess_Download_Shopify_Orders(dbConnection)
+                    If errorMsg <> String.Empty Then
+                        DoAddLog(String.Format("Error on [Download Shopify Orders]{0}{1}", vbCrLf, errorMsg))
+                        DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
+                        DoAddErrorLog(String.Format("Failed to download orders for Shopify Store: {0}{1}", vbCrLf, errorMsg))
+                    End If
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.SHOPIFY_SYNC_QUANTITY) Then
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    Dim errorMsg As String = ssm.DoProcess_Sync_Shopify_Quantity(dbConnection)
+                    If errorMsg <> String.Empty Then
+                        DoAddLog(String.Format("Error on [Sync Shopify Quantity]{0}{1}", vbCrLf, errorMsg))
+                        DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
+                        DoAddErrorLog(String.Format("Failed to sync quantity for Shopify Store: {0}{1}", vbCrLf, errorMsg))
+                    End If
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.SHOPIFY_GENERATE_CUS_INVOICE) Then
+                    Dim ssm As New SmartSyncManager(dra)
+                    Dim errorMsg As String = ssm.DoProcess_Generate_Shopify_CusInvoice(dbConnection)
+                    If errorMsg <> String.Empty Then
+                        DoAddLog(String.Format("Error on [Generate Shopify Customer Invoice]{0}{1}", vbCrLf, errorMsg))
+                        DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
+                        DoAddErrorLog(String.Format("Failed to generate customer invoice for Shopify Store: {0}{1}", vbCrLf, errorMsg))
+                    End If
+                ElseIf TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.APPROVAL_EMAIL) Then
+                    Dim ssm As New SmartSyncManager(dra)
+                    ssm.pbarMaster = pbarMaster
+                    ssm.lblProgress = lblProgress
+                    ssm.mmProcessLog = mmProcessLog
+                    Dim errorMsg As String = ssm.DoProcess_Approval_Email(dbConnection)
+                    If errorMsg <> String.Empty Then
+                        DoAddLog(String.Format("Error on [Approval Email]{0}{1}", vbCrLf, errorMsg))
+                        DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
+                        DoAddErrorLog(String.Format("Failed to send approval emails: {0}{1}", vbCrLf, errorMsg))
+                    End If
                 End If 'If TaskType = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.Post_Pending_Cash_Sales) Then
 
             Catch ex As Exception

@@ -74,10 +74,15 @@ Partial Public Class SmartTaskProcessor
                 ip.SyncErrorLog = New System.Text.StringBuilder
                 Await ip.DoProcess_GRABFOOD_REFRESH_TOKEN()
                 errorMessage = ip.SyncErrorLog.ToString
-            Case SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.NOTICE_GRABFOOD_NEW_MENU_GET_FROM_GALSARO)
+            Case SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.NOTICE_GRABFOOD_NEW_MENU_GET_FROM_DYNAMOD)
                 processName = "Notice GrabFood New Menu"
                 ip.SyncErrorLog = New System.Text.StringBuilder
-                Await ip.DoProcess_NOTICE_GRABFOOD_NEW_MENU_GET_FROM_GALSARO()
+                Await ip.DoProcess_NOTICE_GRABFOOD_NEW_MENU_GET_FROM_DYNAMOD()
+                errorMessage = ip.SyncErrorLog.ToString
+            Case SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.GRABFOOD_MENU_SYNC_STATE)
+                processName = "GrabFood Menu Sync State"
+                ip.SyncErrorLog = New System.Text.StringBuilder
+                Await ip.DoProcess_GRABFOOD_MENU_SYNC_STATE()
                 errorMessage = ip.SyncErrorLog.ToString
             Case SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.UPDATE_GRABFOOD_MENU_ITEM)
                 processName = "Update GrabFood Menu Item"
@@ -85,29 +90,29 @@ Partial Public Class SmartTaskProcessor
             Case SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.UPDATE_GRABFOOD_MENU_ITEM_MODIFIER)
                 processName = "Update GrabFood Menu Item Modifier"
                 errorMessage = Await ip.DoProcess_Update_GrabFood_Menu_Item_Modifier()
-            Case SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.UPLOAD_GRABFOOD_CAMPAIGN_GET_FROM_GALSARO)
+            Case SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.UPLOAD_GRABFOOD_CAMPAIGN_GET_FROM_DYNAMOD)
                 processName = "Upload GrabFood Campaign Get From GalsaRo"
-                errorMessage = Await ip.DoProcess_UPLOAD_GRABFOOD_CAMPAIGN_FROM_GALSARO()
-            Case SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.UPDATE_GRABFOOD_CAMPAIGN_GET_FROM_GALSARO)
+                errorMessage = Await ip.DoProcess_UPLOAD_GRABFOOD_CAMPAIGN_FROM_DYNAMOD()
+            Case SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.UPDATE_GRABFOOD_CAMPAIGN_GET_FROM_DYNAMOD)
                 processName = "Update GrabFood Campaign Get From GalsaRo"
-                errorMessage = Await ip.DoProcess_UPDATE_GRABFOOD_CAMPAIGN_FROM_GALSARO()
-            Case SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.DELETE_GRABFOOD_CAMPAIGN_GET_FROM_GALSARO)
+                errorMessage = Await ip.DoProcess_UPDATE_GRABFOOD_CAMPAIGN_FROM_DYNAMOD()
+            Case SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.DELETE_GRABFOOD_CAMPAIGN_GET_FROM_DYNAMOD)
                 processName = "Delete GrabFood Campaign Get From GalsaRo"
-                errorMessage = Await ip.DoProcess_DELETE_GRABFOOD_CAMPAIGN_FROM_GALSARO()
-            Case SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.NOTICE_GRABMART_NEW_MENU_GET_FROM_GALSARO)
+                errorMessage = Await ip.DoProcess_DELETE_GRABFOOD_CAMPAIGN_FROM_DYNAMOD()
+            Case SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.NOTICE_GRABMART_NEW_MENU_GET_FROM_DYNAMOD)
                 processName = "Notice GrabMart New Menu Get From GalsaRo"
                 ip.SyncErrorLog = New System.Text.StringBuilder
-                Await ip.DoProcess_NOTICE_GRABMART_NEW_MENU_GET_FROM_GALSARO()
+                Await ip.DoProcess_NOTICE_GRABMART_NEW_MENU_GET_FROM_DYNAMOD()
                 errorMessage = ip.SyncErrorLog.ToString
-            Case SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.UPLOAD_GRABMART_CAMPAIGN_GET_FROM_GALSARO)
+            Case SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.UPLOAD_GRABMART_CAMPAIGN_GET_FROM_DYNAMOD)
                 processName = "Upload GrabMart Campaign Get From GalsaRo"
-                errorMessage = Await ip.DoProcess_UPLOAD_GRABMART_CAMPAIGN_FROM_GALSARO()
-            Case SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.UPDATE_GRABMART_CAMPAIGN_GET_FROM_GALSARO)
+                errorMessage = Await ip.DoProcess_UPLOAD_GRABMART_CAMPAIGN_FROM_DYNAMOD()
+            Case SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.UPDATE_GRABMART_CAMPAIGN_GET_FROM_DYNAMOD)
                 processName = "Update GrabMart Campaign Get From GalsaRo"
-                errorMessage = Await ip.DoProcess_UPDATE_GRABMART_CAMPAIGN_FROM_GALSARO()
-            Case SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.DELETE_GRABMART_CAMPAIGN_GET_FROM_GALSARO)
+                errorMessage = Await ip.DoProcess_UPDATE_GRABMART_CAMPAIGN_FROM_DYNAMOD()
+            Case SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.DELETE_GRABMART_CAMPAIGN_GET_FROM_DYNAMOD)
                 processName = "Delete GrabMart Campaign Get From GalsaRo"
-                errorMessage = Await ip.DoProcess_DELETE_GRABMART_CAMPAIGN_FROM_GALSARO()
+                errorMessage = Await ip.DoProcess_DELETE_GRABMART_CAMPAIGN_FROM_DYNAMOD()
             Case SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.UPDATE_GRABMART_MENU_ITEM)
                 processName = "Update GrabMart Menu Item"
                 errorMessage = Await ip.DoProcess_Update_GrabMart_Menu_Item()

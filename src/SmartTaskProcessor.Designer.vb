@@ -354,9 +354,6 @@ Partial Class SmartTaskProcessor
         '
         'bsTaskQueue
         '
-        Me.bsTaskQueue.DataMember = FTableTaskQueue
-        Me.bsTaskQueue.DataSource = Me.dsTaskQueue
-        Me.bsTaskQueue.Sort = "IsProcessed, TaskTime"
         '
         'dsTaskQueue
         '
@@ -1845,6 +1842,11 @@ Partial Class SmartTaskProcessor
         CType(Me.dsTaskQueue, System.ComponentModel.ISupportInitialize).EndInit()
         CType(Me.dtTaskQueue, System.ComponentModel.ISupportInitialize).EndInit()
         CType(Me.dtTaskVersionCompatible, System.ComponentModel.ISupportInitialize).EndInit()
+        ' Bound once the data set has its tables: under Mono a BindingSource drops a DataMember
+        ' that its data set does not hold yet, and a Sort on it throws.
+        Me.bsTaskQueue.DataMember = FTableTaskQueue
+        Me.bsTaskQueue.DataSource = Me.dsTaskQueue
+        Me.bsTaskQueue.Sort = "IsProcessed, TaskTime"
         CType(Me.gvTaskQueue, System.ComponentModel.ISupportInitialize).EndInit()
         CType(Me.chkIsProcessed, System.ComponentModel.ISupportInitialize).EndInit()
         CType(Me.chkCopyIfChangeGLDistribution, System.ComponentModel.ISupportInitialize).EndInit()

@@ -14,6 +14,20 @@ Public Class SmartXilnexStore
     Property XilnexAPIKeyAuth As String
     Property XilnexAPIKeyIdempotencyKey As String
 
+    ''' <summary>
+    ''' The app ID and token under the names the sales and invoice requests read.
+    ''' </summary>
+    ReadOnly Property XilnexAppId As String
+        Get
+            Return XilnexAPIKeyAppID
+        End Get
+    End Property
+    ReadOnly Property XilnexToken As String
+        Get
+            Return XilnexAPIKeyToken
+        End Get
+    End Property
+
     Public Sub New()
         Me.AcXilnexStoreID = String.Empty
         Me.AcXilnexStoreDesc = String.Empty

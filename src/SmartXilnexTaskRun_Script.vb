@@ -44,7 +44,7 @@ Public Class SmartXilnexTaskRun_Import_Stock_Brand
 
         Dim vErrorMessage As String = String.Empty
 
-        Dim vAcCompanyID As Integer = Me.AcCompanyID
+        Dim vAcCompanyID As String = Me.AcCompanyID
         Dim vAcUserID As String = "PROCESS MANAGER"
 
         Dim SQL As New System.Text.StringBuilder
@@ -183,7 +183,7 @@ Public Class SmartXilnexTaskRun_Import_Stock_Category
 
         Dim vErrorMessage As String = String.Empty
 
-        Dim vAcCompanyID As Integer = Me.AcCompanyID
+        Dim vAcCompanyID As String = Me.AcCompanyID
         Dim vAcUserID As String = "PROCESS MANAGER"
 
         Dim SQL As New System.Text.StringBuilder
@@ -300,7 +300,7 @@ Public Class SmartXilnexTaskRun_Import_Stock_Division
 
         Dim vErrorMessage As String = String.Empty
 
-        Dim vAcCompanyID As Integer = Me.AcCompanyID
+        Dim vAcCompanyID As String = Me.AcCompanyID
         Dim vAcUserID As String = "PROCESS MANAGER"
 
         Dim SQL As New System.Text.StringBuilder

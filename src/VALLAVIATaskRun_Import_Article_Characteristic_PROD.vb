@@ -1,7 +1,7 @@
 Imports System.Reflection
 
-Public Class VALLAVIATaskRun_Import_Article_Characteristic_PROD
-    Inherits VALLAVIATaskBase
+Public Class CARSAPTaskRun_Import_Article_Characteristic_PROD
+    Inherits CARSAPTaskBase
 
     Dim myConnection As New SqlClient.SqlConnection
 
@@ -10,7 +10,7 @@ Public Class VALLAVIATaskRun_Import_Article_Characteristic_PROD
     End Sub
 
     Public Sub New()
-        Me.AcVALLAVIATaskMID = VALLAVIATaskEnum.PELDERIXIMPORT_ARTICLE_CHARACTERISTIC_PROD
+        Me.AcCARSAPTaskMID = CARSAPTaskEnum.PELDERIXIMPORT_ARTICLE_CHARACTERISTIC_PROD
     End Sub
 
     Protected Overrides Sub DoSyncData()
@@ -25,7 +25,7 @@ Public Class VALLAVIATaskRun_Import_Article_Characteristic_PROD
 
 
         Try
-            Dim myWelviDexManager As New WelviDexManager(myDBConnection.DBConnectionString)
+            Dim myWelviDexManager As New CaringSAPManager(myDBConnection.DBConnectionString)
             Dim WS As New WelviDex_PROD_Article_Characteristic.SI_Article_Characteristics_Sync_OutService() '// AT3097, AT2 article characteristic
             Dim WS_Request As New WelviDex_PROD_Article_Characteristic.DT_Article_Characteristics_Request
             Dim WS_Request_Inputs As New WelviDex_PROD_Article_Characteristic.DT_Article_Characteristics_RequestInputs()

@@ -6,16 +6,16 @@ Imports System.Reflection
 ''' Imports the moving average cost (MAP) per store from the production service. Each store is
 ''' fetched and saved one at a time, then stock location costs are updated once at the end.
 ''' </summary>
-Public Class VALLAVIATaskRun_Import_Article_MAP_PROD
-    Inherits VALLAVIATaskBase
+Public Class CARSAPTaskRun_Import_Article_MAP_PROD
+    Inherits CARSAPTaskBase
 
     Private myConnection As New SqlConnection
-    Public Overrides Sub RunProcess(paramSyncTriggerMethod As VALLAVIATaskBase.SyncTriggerMethodEnum)
+    Public Overrides Sub RunProcess(paramSyncTriggerMethod As CARSAPTaskBase.SyncTriggerMethodEnum)
         MyBase.RunProcess(paramSyncTriggerMethod)
     End Sub
 
     Sub New()
-        AcVALLAVIATaskMID = VALLAVIATaskEnum.CARING_IMPORT_ARTICLE_MAP_PROD
+        AcCARSAPTaskMID = CARSAPTaskEnum.CARING_IMPORT_ARTICLE_MAP_PROD
     End Sub
     Protected Overrides Sub DoSyncData()
         MyBase.DoSyncData()
@@ -25,7 +25,7 @@ Public Class VALLAVIATaskRun_Import_Article_MAP_PROD
         Dim TaskLogCount As Integer = 0
         Dim strLocationID As String = String.Empty
         Try
-            Dim myVALLAVIAManager As New WelviDexManager(myDBConnection.DBConnectionString)
+            Dim myVALLAVIAManager As New CaringSAPManager(myDBConnection.DBConnectionString)
 
             Dim s As New WelviDex_PROD_Article_MAP.SI_MAP_Changes_Sync_OutService
             Dim t As New WelviDex_PROD_Article_MAP.DT_MAP_Changes

@@ -6,16 +6,16 @@ Imports System.Reflection
 ''' Same import as the production task, but it calls the test system's service and logs under its
 ''' own task id.
 ''' </summary>
-Public Class VALLAVIATaskRun_Import_Article_MAP_QAS
-    Inherits VALLAVIATaskBase
+Public Class CARSAPTaskRun_Import_Article_MAP_QAS
+    Inherits CARSAPTaskBase
 
     Private myConnection As New SqlConnection
-    Public Overrides Sub RunProcess(paramSyncTriggerMethod As VALLAVIATaskBase.SyncTriggerMethodEnum)
+    Public Overrides Sub RunProcess(paramSyncTriggerMethod As CARSAPTaskBase.SyncTriggerMethodEnum)
         MyBase.RunProcess(paramSyncTriggerMethod)
     End Sub
 
     Sub New()
-        AcVALLAVIATaskMID = VALLAVIATaskEnum.CARING_IMPORT_ARTICLE_MAP_QAS
+        AcCARSAPTaskMID = CARSAPTaskEnum.CARING_IMPORT_ARTICLE_MAP_QAS
     End Sub
     Protected Overrides Sub DoSyncData()
         MyBase.DoSyncData()
@@ -24,7 +24,7 @@ Public Class VALLAVIATaskRun_Import_Article_MAP_QAS
         Dim TaskLogCount As Integer = 0
         Dim strLocationID As String = String.Empty
         Try
-            Dim myVALLAVIAManager As New WelviDexManager(myDBConnection.DBConnectionString)
+            Dim myVALLAVIAManager As New CaringSAPManager(myDBConnection.DBConnectionString)
 
             Dim s As New WelviDex_QAS_Article_MAP.SI_MAP_Changes_Sync_OutService
             Dim t As New WelviDex_QAS_Article_MAP.DT_MAP_Changes

@@ -9,8 +9,8 @@ Imports System.Net
 ''' Task that sends Lazada sales orders to the ERP QAS sales service and records each reply and sync
 ''' status.
 ''' </summary>
-Public Class VALLAVIATaskRun_Upload_ESTORE_Sales_Lazada_QAS
-    Inherits VALLAVIATaskBase
+Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Lazada_QAS
+    Inherits CARSAPTaskBase
 
     Dim myConnection As SqlConnection = New SqlConnection
 
@@ -21,7 +21,7 @@ Public Class VALLAVIATaskRun_Upload_ESTORE_Sales_Lazada_QAS
     End Sub
 
     Public Sub New()
-        AcVALLAVIATaskMID = VALLAVIATaskEnum.CARING_UPLOAD_ESTORE_SALES_LAZADA_QAS
+        AcCARSAPTaskMID = CARSAPTaskEnum.CARING_UPLOAD_ESTORE_SALES_LAZADA_QAS
     End Sub
 
     ''' <summary>
@@ -79,8 +79,8 @@ Public Class VALLAVIATaskRun_Upload_ESTORE_Sales_Lazada_QAS
         Dim OrderDate As Date = New Date(1899, 1, 1)
         Dim LZD_OrderId As String = String.Empty
         Try
-            Dim VALLAVIAManager As WelviDexManager
-            VALLAVIAManager = New WelviDexManager(myDBConnection.DBConnectionString)
+            Dim VALLAVIAManager As CaringSAPManager
+            VALLAVIAManager = New CaringSAPManager(myDBConnection.DBConnectionString)
 
             Dim dtHeader As DataTable = Nothing
             Dim ErrMsg As String = String.Empty

@@ -10,9 +10,10 @@ Imports DevExpress.XtraSpreadsheet.Commands
 Imports Newtonsoft.Json
 Imports SmartAccLibrary.SAPIntegrationClasses
 Imports System.Linq
+Imports CaringSAP_QAS_ESTORE_Sales_Upload = ValbeRo.WelviDex_QAS_ESTORE_Sales_Upload
 
-Public Class VALLAVIATaskRun_Upload_ESTORE_Sales_TikTok_QAS
-    Inherits VALLAVIATaskBase
+Public Class CARSAPTaskRun_Upload_ESTORE_Sales_TikTok_QAS
+    Inherits CARSAPTaskBase
 
     Dim myConnection As New SqlConnection
 
@@ -24,7 +25,7 @@ Public Class VALLAVIATaskRun_Upload_ESTORE_Sales_TikTok_QAS
 
     Public Sub New()
 
-        AcVALLAVIATaskMID = VALLAVIATaskEnum.CARING_UPLOAD_ESTORE_SALES_TIKTOK_QAS
+        AcCARSAPTaskMID = CARSAPTaskEnum.CARING_UPLOAD_ESTORE_SALES_TIKTOK_QAS
     End Sub
 
     Protected Overrides Sub DoSyncData()

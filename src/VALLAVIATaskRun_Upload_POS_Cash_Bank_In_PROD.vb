@@ -9,9 +9,10 @@ Imports DevExpress.XtraSpreadsheet.Commands
 Imports Newtonsoft.Json
 Imports SmartAccLibrary.SAPIntegrationClasses
 Imports System.Linq
+Imports CaringSAP_PROD_POS_CashBankIn_Upload = ValbeRo.WelviDex_PROD_POS_CashBankIn_Upload
 
-Public Class VALLAVIATaskRun_Upload_POS_Cash_Bank_In_PROD
-    Inherits VALLAVIATaskBase
+Public Class CARSAPTaskRun_Upload_POS_Cash_Bank_In_PROD
+    Inherits CARSAPTaskBase
 
     Dim myConnection As New SqlConnection
 
@@ -23,7 +24,7 @@ Public Class VALLAVIATaskRun_Upload_POS_Cash_Bank_In_PROD
 
     Public Sub New()
 
-        AcVALLAVIATaskMID = VALLAVIATaskEnum.CARING_UPLOAD_POS_CASH_BANK_IN_PROD
+        AcCARSAPTaskMID = CARSAPTaskEnum.CARING_UPLOAD_POS_CASH_BANK_IN_PROD
     End Sub
 
     Protected Overrides Sub DoSyncData()

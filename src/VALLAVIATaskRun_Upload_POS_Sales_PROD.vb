@@ -8,18 +8,18 @@ Imports ValbeRo.WelviDex_PROD_POS_Sales_Upload
 ''' second pass for deposit refunds and forfeits. Each receipt gets its own sync status row and task
 ''' log entry. A receipt that the service rejects, or whose call throws, does not stop the others.
 ''' </summary>
-Public Class VALLAVIATaskRun_Upload_POS_Sales_PROD
-    Inherits VALLAVIATaskBase
+Public Class CARSAPTaskRun_Upload_POS_Sales_PROD
+    Inherits CARSAPTaskBase
 
     Dim myConnection As SqlConnection = New SqlConnection
 
-    Public Overrides Sub RunProcess(paramSyncTriggerMethod As VALLAVIATaskBase.SyncTriggerMethodEnum)
+    Public Overrides Sub RunProcess(paramSyncTriggerMethod As CARSAPTaskBase.SyncTriggerMethodEnum)
         MyBase.RunProcess(paramSyncTriggerMethod)
 
     End Sub
 
     Sub New()
-        Me.AcVALLAVIATaskMID = VALLAVIATaskBase.VALLAVIATaskEnum.CARING_UPLOAD_POS_SALES_PROD
+        Me.AcCARSAPTaskMID = CARSAPTaskEnum.CARING_UPLOAD_POS_SALES_PROD
 
     End Sub
 
@@ -43,7 +43,7 @@ Public Class VALLAVIATaskRun_Upload_POS_Sales_PROD
 
         Try
 
-            Dim WelviDexManager1 As New WelviDexManager(Me.myDBConnection.DBConnectionString)
+            Dim WelviDexManager1 As New CaringSAPManager(Me.myDBConnection.DBConnectionString)
 
             'Get Sales Headers...
             Dim dtSales As DataTable = Nothing
@@ -404,7 +404,7 @@ Public Class VALLAVIATaskRun_Upload_POS_Sales_PROD
 
         Try
 
-            Dim WelviDexManager1 As New WelviDexManager(Me.myDBConnection.DBConnectionString)
+            Dim WelviDexManager1 As New CaringSAPManager(Me.myDBConnection.DBConnectionString)
             Dim dtSales As DataTable = Nothing
             Dim strMessage As String = String.Empty
 

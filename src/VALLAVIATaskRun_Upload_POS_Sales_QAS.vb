@@ -8,7 +8,7 @@ Imports System.Data.SqlClient
 Imports System.Net.Mail
 Imports SmartAccLibrary.GlobalValue
 Imports Newtonsoft.Json
-Imports ValbeRo.CaringSAP_QAS_POS_Sales_Upload
+Imports ValbeRo.WelviDex_QAS_POS_Sales_Upload
 
 
 ''' <summary>
@@ -16,10 +16,10 @@ Imports ValbeRo.CaringSAP_QAS_POS_Sales_Upload
 ''' at a time. For each document it saves the sync status, the service status and message ID, and
 ''' the request as JSON.
 ''' </summary>
-Public Class VALLAVIATaskRun_Upload_POS_Sales_QAS
-    Inherits VALLAVIATaskBase
+Public Class CARSAPTaskRun_Upload_POS_Sales_QAS
+    Inherits CARSAPTaskBase
 
-    Public Overrides Sub RunProcess(paramSyncTriggerMethod As VALLAVIATaskBase.SyncTriggerMethodEnum)
+    Public Overrides Sub RunProcess(paramSyncTriggerMethod As CARSAPTaskBase.SyncTriggerMethodEnum)
         MyBase.RunProcess(paramSyncTriggerMethod)
 
     End Sub
@@ -32,7 +32,7 @@ Public Class VALLAVIATaskRun_Upload_POS_Sales_QAS
     Public Sub New()
         MyBase.New()
 
-        Me.AcVALLAVIATaskMID = VALLAVIATaskBase.VALLAVIATaskEnum.CARING_UPLOAD_POS_SALES_QAS
+        Me.AcCARSAPTaskMID = CARSAPTaskEnum.CARING_UPLOAD_POS_SALES_QAS
     End Sub
 
 #Region "Posting Process"

@@ -24,6 +24,30 @@ Public Class WMS_AcCusCreditNoteM
     Public Property AcCompanyID As String
     Public Property UserID As String
 End Class
+''' <summary>
+''' One detail line of a credit note file. The document, receipt and company fields repeat the
+''' header's values; DiscountAmount is derived by the task from the unit price, quantity and total.
+''' </summary>
+Public Class WMS_AcCusCreditNoteD
+    Public Property DocumentType As String
+    Public Property ReceiptNo As String
+    Public Property PONo As String
+    Public Property HostHeaderNo As String
+    Public Property WarehouseCode As String
+    Public Property CompanyCode As String
+    Public Property GRNConfirmDt As Date
+    Public Property HostDetailNo As Integer
+    Public Property SKU As String
+    Public Property Fullname As String
+    Public Property ReceivedQty As Decimal
+    Public Property UOM As String
+    Public Property UnitCostPrice As Decimal
+    Public Property DiscountCostPrice As String
+    Public Property TotalPrice As Decimal
+    Public Property DiscountAmount As Decimal
+    Public Property AcCompanyID As String
+    Public Property UserID As String
+End Class
 Partial Public Class WMSBCSTaskRun_Import_Customer_Credit_Note
     Inherits WMSBCSTaskBase
 

@@ -9,6 +9,26 @@ Imports DevExpress.XtraEditors
 Imports DevExpress.XtraSpreadsheet.Utils
 Imports SmartAccLibrary
 
+''' <summary>
+''' Header of one goods received note built from the first data row of a *.grn file. TotalDiscount
+''' and TotalPrice start at zero and are summed over the lines.
+''' </summary>
+Public Class WMS_AcSupGoodsReceiveNoteM
+    Public Property DocumentType As String
+    Public Property OrderType As String
+    Public Property ReceiptNo As String
+    Public Property PONo As String
+    Public Property HostHeaderNo As String
+    Public Property WarehouseCode As String
+    Public Property CompanyCode As String
+    Public Property GRNConfirmDt As Date
+    Public Property TotalDiscount As Decimal
+    Public Property TotalPrice As Decimal
+    Public Property FileName As String
+    Public Property AcCompanyID As String
+    Public Property UserID As String
+End Class
+
 Public Class WMSBCSTaskRun_Import_Supplier_GRN
     Inherits WMSBCSTaskBase
 

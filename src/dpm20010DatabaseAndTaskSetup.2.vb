@@ -124,8 +124,8 @@ Partial Public Class dpm20010DatabaseAndTaskSetup
                 End If
                 .txtCustomizeCustomerInsertScript.Text = currentRow("CustomizeCustomerInsertScript").ToString()
 
-                ' Any result other than OK leaves the row and the settings file untouched.
-                If .ShowDialog() = DialogResult.OK Then
+                ' Any result other than Yes (the wizard's Finish) leaves the row and the settings file untouched.
+                If .ShowDialog() = DialogResult.Yes Then
                     ' BeginEdit holds back change notifications until EndEdit. Bound controls then
                     ' see one update instead of one per column.
                     currentRow.BeginEdit()

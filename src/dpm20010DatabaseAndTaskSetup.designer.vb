@@ -346,8 +346,6 @@ Partial Class dpm20010DatabaseAndTaskSetup
         '
         'bsAcDBConnection
         '
-        Me.bsAcDBConnection.DataMember = FTableDBConnection
-        Me.bsAcDBConnection.DataSource = Me.dsMaster
         '
         'dsMaster
         '
@@ -1666,8 +1664,6 @@ Partial Class dpm20010DatabaseAndTaskSetup
         '
         'bsAcTask
         '
-        Me.bsAcTask.DataMember = "rel_Connection_Task"
-        Me.bsAcTask.DataSource = Me.bsAcDBConnection
         '
         'gvTask
         '
@@ -1992,8 +1988,6 @@ Partial Class dpm20010DatabaseAndTaskSetup
         '
         'bsAcTaskFixTime
         '
-        Me.bsAcTaskFixTime.DataMember = "rel_Task_FixTime"
-        Me.bsAcTaskFixTime.DataSource = Me.bsAcTask
         '
         'gvTaskFixTime
         '
@@ -2150,6 +2144,14 @@ Partial Class dpm20010DatabaseAndTaskSetup
         CType(Me.dtAcDBConnection, System.ComponentModel.ISupportInitialize).EndInit()
         CType(Me.dtAcTask, System.ComponentModel.ISupportInitialize).EndInit()
         CType(Me.dtAcTaskFixTime, System.ComponentModel.ISupportInitialize).EndInit()
+        ' Bound once the data set has its tables: under Mono a BindingSource drops a DataMember
+        ' that its data set does not hold yet, and a Sort on it throws.
+        Me.bsAcDBConnection.DataMember = FTableDBConnection
+        Me.bsAcDBConnection.DataSource = Me.dsMaster
+        Me.bsAcTask.DataMember = "rel_Connection_Task"
+        Me.bsAcTask.DataSource = Me.bsAcDBConnection
+        Me.bsAcTaskFixTime.DataMember = "rel_Task_FixTime"
+        Me.bsAcTaskFixTime.DataSource = Me.bsAcTask
         CType(Me.gvDBConnection, System.ComponentModel.ISupportInitialize).EndInit()
         CType(Me.chkIsActive, System.ComponentModel.ISupportInitialize).EndInit()
         CType(Me.chkDBIsIntegratedSecurity, System.ComponentModel.ISupportInitialize).EndInit()

@@ -76,7 +76,7 @@ Partial Public Class dpm20010DatabaseAndTaskSetup
             e.Row("DBPassword") = "<password>"
             e.Row("DBIsIntegratedSecurity") = "N"
             e.Row("DBDatabaseName") = "DynaMod"
-            e.Row("DBConnectionString") = "Data Source=.\smart;Initial Catalog=DynaMod;Persist Security Info=True;User ID=sa;Password=<password>;Asynchronous Processing = True"
+            e.Row("DBConnectionString") = "Data Source=.\smart;Initial Catalog=DynaMod;Persist Security Info=True;User ID=sa;Password=<password>"
         ElseIf e.Row.Table.TableName.Equals(FTableTask) Then
             Dim drParent As System.Data.DataRow = CType(bsAcDBConnection.Current, System.Data.DataRowView).Row
             e.Row("AcDBConnectionID") = drParent("AcDBConnectionID").ToString()

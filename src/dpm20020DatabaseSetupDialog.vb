@@ -65,9 +65,9 @@ Public Class dpm20020DatabaseSetupDialog
 
         If IsIntegratedSecurity Then
             ' Login fields are left out when integrated security is on.
-            strConnectionString = $"Data Source={DatabaseInstanceName};Initial Catalog={DatabaseName};Integrated Security=True;Asynchronous Processing = True"
+            strConnectionString = $"Data Source={DatabaseInstanceName};Initial Catalog={DatabaseName};Integrated Security=True"
         Else
-            strConnectionString = $"Data Source={DatabaseInstanceName};Initial Catalog={DatabaseName};Persist Security Info=True;User ID={UserName};Password={Password};Asynchronous Processing = True"
+            strConnectionString = $"Data Source={DatabaseInstanceName};Initial Catalog={DatabaseName};Persist Security Info=True;User ID={UserName};Password={Password}"
         End If
         Return strConnectionString
     End Function

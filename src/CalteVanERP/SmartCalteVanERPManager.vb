@@ -109,12 +109,14 @@ Namespace CalteVanERP
 
         Public Function GetItemList(pageNumber As Integer, limitItemPerResponse As Integer,
                                     Optional itemName As String = "", Optional iSKU As String = "",
-                                    Optional is_kit As String = "") As POCO.GetItemList_ResponseParam
+                                    Optional is_kit As String = "", Optional update_date_from As String = "",
+                                    Optional update_date_to As String = "") As POCO.GetItemList_ResponseParam
             Me.RequestDebugInfo = New CalteVanERP_RequestDebugInfo()
             ' The empty-string defaults are passed to the request object unchanged.
             Dim param As New POCO.GetItemList_RequestParam() With {
                 .isku = iSKU, .item_name = itemName,
-                .limit = limitItemPerResponse, .page = pageNumber, .is_kit = is_kit
+                .limit = limitItemPerResponse, .page = pageNumber, .is_kit = is_kit,
+                .update_date_from = update_date_from, .update_date_to = update_date_to
             }
 
             Dim request As New GetItemListRequest(BaseUrl, AccessToken, Me.RequestDebugInfo)
@@ -259,6 +261,103 @@ Namespace CalteVanERP
             Dim obj As New GetCustomerByIDRequest(BaseUrl, AccessToken, Me.RequestDebugInfo)
             Dim result = obj.DoRequest(customerId)
             Return result
+        End Function
+
+        Public Function AddPurchaseOrder(addPurchaseOrderParam As POCO.AddPurchaseOrder_RequestParam) As POCO.AddPurchaseOrder_ResponseParam
+            Me.RequestDebugInfo = New CalteVanERP_RequestDebugInfo()
+            Dim objRequestObj As New AddPurchaseOrderRequest(BaseUrl, AccessToken, Me.RequestDebugInfo)
+            Dim result = objRequestObj.DoRequest(addPurchaseOrderParam)
+            Return result
+        End Function
+
+        ''' <summary>
+        ''' Reads each order by its ID, keeping up to asyncLimit requests in flight. progress gets
+        ''' the number of orders read so far; an order whose call fails is left out (and noted in
+        ''' sbError when given). Each result's JSONResult holds its raw reply.
+        ''' </summary>
+        Public Async Function GetOrderByIDAsync(orderIdList As List(Of String), progress As IProgress(Of Integer), asyncLimit As Integer,
+                                                Optional sbError As System.Text.StringBuilder = Nothing) As Task(Of List(Of POCO.GetOrderByID_ResponseParam))
+            Dim myBatches As List(Of List(Of String)) = orderIdList.Select(Function(id) New List(Of String) From {id}).ToList()
+            Return Await RunThrottledAsync(myBatches, asyncLimit, progress, sbError,
+                                           Function(ids As List(Of String), debugInfo As CalteVanERP_RequestDebugInfo)
+                                               Dim result = New GetOrderByIDRequest(BaseUrl, AccessToken, debugInfo).DoRequest(CInt(ids(0)))
+                                               If result IsNot Nothing Then result.JSONResult = debugInfo.LastResponseJson
+                                               Return result
+                                           End Function)
+        End Function
+
+        ''' <summary>
+        ''' Reads the items MultipleIDsPerRequest at a time, keeping up to asyncLimit requests in
+        ''' flight; one reply page per request. progress gets the number of IDs read so far.
+        ''' </summary>
+        Public Async Function GetMultipleItemByIDAsync(itemIdList As List(Of String), progress As IProgress(Of Integer), asyncLimit As Integer,
+                                                       Optional sbError As System.Text.StringBuilder = Nothing) As Task(Of List(Of POCO.GetMultipleItemByID_ResponseParam))
+            Return Await RunThrottledAsync(SplitIDs(itemIdList), asyncLimit, progress, sbError,
+                                           Function(ids As List(Of String), debugInfo As CalteVanERP_RequestDebugInfo) New GetMultipleItemByIDRequest(BaseUrl, AccessToken, debugInfo).DoRequest(ids))
+        End Function
+
+        ''' <summary>
+        ''' Reads the products MultipleIDsPerRequest at a time, as GetMultipleItemByIDAsync does.
+        ''' </summary>
+        Public Async Function GetMultipleProductByIDAsync(productIdList As List(Of String), progress As IProgress(Of Integer), asyncLimit As Integer,
+                                                          Optional sbError As System.Text.StringBuilder = Nothing) As Task(Of List(Of POCO.GetMultipleProductByID_ResponseParam))
+            Return Await RunThrottledAsync(SplitIDs(productIdList), asyncLimit, progress, sbError,
+                                           Function(ids As List(Of String), debugInfo As CalteVanERP_RequestDebugInfo) New GetMultipleProductByIDRequest(BaseUrl, AccessToken, debugInfo).DoRequest(ids))
+        End Function
+
+#End Region
+
+#Region "Batch helpers"
+
+        ''' <summary>
+        ''' How many IDs one multiple-ID request carries.
+        ''' </summary>
+        Public Const MultipleIDsPerRequest As Integer = 50
+
+        Friend Shared Function SplitIDs(idList As List(Of String)) As List(Of List(Of String))
+            Dim batches As New List(Of List(Of String))
+            For i As Integer = 0 To idList.Count - 1 Step MultipleIDsPerRequest
+                batches.Add(idList.GetRange(i, Math.Min(MultipleIDsPerRequest, idList.Count - i)))
+            Next
+            Return batches
+        End Function
+
+        ''' <summary>
+        ''' Runs one request per batch on the thread pool with at most asyncLimit at a time and
+        ''' returns the replies in batch order. Each request has its own debug record; the last one
+        ''' to finish becomes RequestDebugInfo.
+        ''' </summary>
+        Private Async Function RunThrottledAsync(Of T As Class)(batches As List(Of List(Of String)), asyncLimit As Integer, progress As IProgress(Of Integer),
+                                                               sbError As System.Text.StringBuilder,
+                                                               doRequest As Func(Of List(Of String), CalteVanERP_RequestDebugInfo, T)) As Task(Of List(Of T))
+            Dim results(batches.Count - 1) As T
+            Dim intDone As Integer = 0
+            Dim myTasks As New List(Of Task)
+            Using myGate As New Threading.SemaphoreSlim(Math.Max(1, asyncLimit))
+                For i As Integer = 0 To batches.Count - 1
+                    Dim index As Integer = i
+                    Await myGate.WaitAsync()
+                    myTasks.Add(Task.Run(Sub()
+                                             Dim myDebugInfo As New CalteVanERP_RequestDebugInfo()
+                                             Try
+                                                 results(index) = doRequest(batches(index), myDebugInfo)
+                                             Catch ex As Exception
+                                                 If sbError IsNot Nothing Then
+                                                     SyncLock sbError
+                                                         sbError.AppendLine($"{myDebugInfo.RequestUrl}: {ex.Message}")
+                                                     End SyncLock
+                                                 End If
+                                             Finally
+                                                 Me.RequestDebugInfo = myDebugInfo
+                                                 Dim intCount As Integer = Threading.Interlocked.Add(intDone, batches(index).Count)
+                                                 If progress IsNot Nothing Then progress.Report(intCount)
+                                                 myGate.Release()
+                                             End Try
+                                         End Sub))
+                Next
+                Await Task.WhenAll(myTasks)
+            End Using
+            Return results.Where(Function(r) r IsNot Nothing).ToList()
         End Function
 
 #End Region

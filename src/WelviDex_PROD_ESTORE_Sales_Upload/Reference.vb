@@ -220,6 +220,8 @@ Namespace WelviDex_PROD_ESTORE_Sales_Upload
         Private courierField As String
         
         Private courierTrackingField As String
+
+        Private keyIdentifierField As String
         
         Private w2SLocationField As String
         
@@ -332,6 +334,17 @@ Namespace WelviDex_PROD_ESTORE_Sales_Upload
             End Get
             Set
                 Me.courierTrackingField = value
+            End Set
+        End Property
+        
+        '''<remarks/>
+        <System.Xml.Serialization.XmlElementAttribute(Form:=System.Xml.Schema.XmlSchemaForm.Unqualified)>  _
+        Public Property KeyIdentifier() As String
+            Get
+                Return Me.keyIdentifierField
+            End Get
+            Set
+                Me.keyIdentifierField = value
             End Set
         End Property
         
@@ -662,6 +675,12 @@ Namespace WelviDex_PROD_ESTORE_Sales_Upload
         Private cancelReasonField As String
         
         Private voucherAmountField As String
+
+        Private bbyIdField As String
+
+        Private bbyAmountField As String
+
+        Private slocField As String
         
         '''<remarks/>
         <System.Xml.Serialization.XmlElementAttribute(Form:=System.Xml.Schema.XmlSchemaForm.Unqualified)>  _
@@ -781,6 +800,39 @@ Namespace WelviDex_PROD_ESTORE_Sales_Upload
             End Get
             Set
                 Me.voucherAmountField = value
+            End Set
+        End Property
+
+        '''<remarks/>
+        <System.Xml.Serialization.XmlElementAttribute(Form:=System.Xml.Schema.XmlSchemaForm.Unqualified)>  _
+        Public Property BbyId() As String
+            Get
+                Return Me.bbyIdField
+            End Get
+            Set
+                Me.bbyIdField = value
+            End Set
+        End Property
+
+        '''<remarks/>
+        <System.Xml.Serialization.XmlElementAttribute(Form:=System.Xml.Schema.XmlSchemaForm.Unqualified)>  _
+        Public Property BbyAmount() As String
+            Get
+                Return Me.bbyAmountField
+            End Get
+            Set
+                Me.bbyAmountField = value
+            End Set
+        End Property
+
+        '''<remarks/>
+        <System.Xml.Serialization.XmlElementAttribute(Form:=System.Xml.Schema.XmlSchemaForm.Unqualified)>  _
+        Public Property Sloc() As String
+            Get
+                Return Me.slocField
+            End Get
+            Set
+                Me.slocField = value
             End Set
         End Property
     End Class

@@ -133,6 +133,42 @@ Namespace WelviDex_QAS_Article_Characteristic
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code"),  _
      System.Xml.Serialization.XmlTypeAttribute(AnonymousType:=true, [Namespace]:="http://erp.example/SAP_I067/MDT/Article_Char_Web_Service/IB")>  _
+    Public Class DT_Article_Characteristics_ResponseArticle
+        
+        Private articleNoField As String
+        
+        Private characteristicsField() As DT_Article_Characteristics_ResponseArticleCharacteristic
+        
+        '''<remarks/>
+        <System.Xml.Serialization.XmlElementAttribute(Form:=System.Xml.Schema.XmlSchemaForm.Unqualified)>  _
+        Public Property ArticleNo() As String
+            Get
+                Return Me.articleNoField
+            End Get
+            Set
+                Me.articleNoField = value
+            End Set
+        End Property
+        
+        '''<remarks/>
+        <System.Xml.Serialization.XmlArrayAttribute(Form:=System.Xml.Schema.XmlSchemaForm.Unqualified),  _
+         System.Xml.Serialization.XmlArrayItemAttribute("Characteristic", Form:=System.Xml.Schema.XmlSchemaForm.Unqualified, IsNullable:=false)>  _
+        Public Property Characteristics() As DT_Article_Characteristics_ResponseArticleCharacteristic()
+            Get
+                Return Me.characteristicsField
+            End Get
+            Set
+                Me.characteristicsField = value
+            End Set
+        End Property
+    End Class
+    
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "4.6.1055.0"),  _
+     System.SerializableAttribute(),  _
+     System.Diagnostics.DebuggerStepThroughAttribute(),  _
+     System.ComponentModel.DesignerCategoryAttribute("code"),  _
+     System.Xml.Serialization.XmlTypeAttribute(AnonymousType:=true, [Namespace]:="http://erp.example/SAP_I067/MDT/Article_Char_Web_Service/IB")>  _
     Public Class DT_Article_Characteristics_ResponseArticleCharacteristic
         
         ''' <summary>

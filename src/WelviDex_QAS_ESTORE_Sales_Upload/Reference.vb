@@ -181,6 +181,8 @@ Namespace WelviDex_QAS_ESTORE_Sales_Upload
 
         Private courierTrackingField As String
 
+        Private keyIdentifierField As String
+
         Private w2SLocationField As String
 
         Private loyaltyField() As DT_ECOMM_ORDERRECORDHeaderLoyalty
@@ -274,6 +276,16 @@ Namespace WelviDex_QAS_ESTORE_Sales_Upload
             End Get
             Set
                 Me.courierTrackingField = value
+            End Set
+        End Property
+
+        <System.Xml.Serialization.XmlElementAttribute(Form:=System.Xml.Schema.XmlSchemaForm.Unqualified)>  _
+        Public Property KeyIdentifier() As String
+            Get
+                Return Me.keyIdentifierField
+            End Get
+            Set
+                Me.keyIdentifierField = value
             End Set
         End Property
 

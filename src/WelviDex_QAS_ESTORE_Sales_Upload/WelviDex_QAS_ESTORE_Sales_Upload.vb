@@ -49,6 +49,12 @@ Namespace WelviDex_QAS_ESTORE_Sales_Upload
 
         Private voucherAmountField As String
 
+        Private bbyIdField As String
+
+        Private bbyAmountField As String
+
+        Private slocField As String
+
         '''<remarks/>
         <System.Xml.Serialization.XmlElementAttribute(Form:=System.Xml.Schema.XmlSchemaForm.Unqualified)>  _
         Public Property ItemNo() As String
@@ -167,6 +173,39 @@ Namespace WelviDex_QAS_ESTORE_Sales_Upload
             End Get
             Set(ByVal value As String)
                 Me.voucherAmountField = value
+            End Set
+        End Property
+
+        '''<remarks/>
+        <System.Xml.Serialization.XmlElementAttribute(Form:=System.Xml.Schema.XmlSchemaForm.Unqualified)>  _
+        Public Property BbyId() As String
+            Get
+                Return Me.bbyIdField
+            End Get
+            Set
+                Me.bbyIdField = value
+            End Set
+        End Property
+
+        '''<remarks/>
+        <System.Xml.Serialization.XmlElementAttribute(Form:=System.Xml.Schema.XmlSchemaForm.Unqualified)>  _
+        Public Property BbyAmount() As String
+            Get
+                Return Me.bbyAmountField
+            End Get
+            Set
+                Me.bbyAmountField = value
+            End Set
+        End Property
+
+        '''<remarks/>
+        <System.Xml.Serialization.XmlElementAttribute(Form:=System.Xml.Schema.XmlSchemaForm.Unqualified)>  _
+        Public Property Sloc() As String
+            Get
+                Return Me.slocField
+            End Get
+            Set
+                Me.slocField = value
             End Set
         End Property
     End Class

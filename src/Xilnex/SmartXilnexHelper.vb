@@ -12,6 +12,7 @@ Imports Newtonsoft.Json.Linq
 Imports SmartAccLibrary
 Imports SmartEInvoiceRestClient
 Imports System.Windows.Forms
+Imports SmartAcc = ValbeRo.EldeNix
 
 
 Namespace Xilnex

@@ -17,6 +17,15 @@ Public Class GetOrderByID_ResponseParam
         ''' </summary>
         Public Property marketplace_order_id As String = String.Empty
         Public Property currency As String
+        Public Property default_currency As String
+        ''' <summary>
+        ''' The exchange rate of currency against default_currency, as text.
+        ''' </summary>
+        Public Property currency_value As String
+        ''' <summary>
+        ''' Nothing when the reply has no such key (an order of another channel).
+        ''' </summary>
+        Public Property fulfilled_by_shopee As Boolean?
         ''' <summary>
         ''' Amounts stay as text, so "12.50" is read unchanged and is never parsed to a number here.
         ''' </summary>

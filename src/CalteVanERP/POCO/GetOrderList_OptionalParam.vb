@@ -42,5 +42,36 @@ Public Class GetOrderList_OptionalParam
         date_to = dateFrom
         Return dateFrom
     End Function
+
+    Private _update_date_from As String
+    ''' <summary>
+    ''' Start of the last-update window, with the time of day (yyyy-MM-dd HH:mm:ss).
+    ''' </summary>
+    Public Property update_date_from As String
+        Get
+            Return _update_date_from
+        End Get
+        Private Set(value As String)
+            _update_date_from = value
+        End Set
+    End Property
+    Public Function SetUpdateDateFrom(dateFromParam As Date) As String
+        update_date_from = dateFromParam.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
+        Return update_date_from
+    End Function
+
+    Private _update_date_to As String
+    Public Property update_date_to As String
+        Get
+            Return _update_date_to
+        End Get
+        Private Set(value As String)
+            _update_date_to = value
+        End Set
+    End Property
+    Public Function SetUpdateDateTo(dateToParam As Date) As String
+        update_date_to = dateToParam.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
+        Return update_date_to
+    End Function
 End Class
 End Namespace

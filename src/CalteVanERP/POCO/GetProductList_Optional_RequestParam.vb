@@ -50,5 +50,22 @@ Namespace CalteVanERP.POCO
         ''' </summary>
         ''' <returns></returns>
         Public Property brand As String
+
+        ''' <summary>
+        ''' Start and end of the last-update window (yyyy-MM-dd HH:mm:ss), set through
+        ''' SetUpdateDateFrom and SetUpdateDateTo; Nothing sends no bound.
+        ''' </summary>
+        Public Property update_date_from As String
+        Public Property update_date_to As String
+
+        Public Function SetUpdateDateFrom(dateFromParam As Date) As String
+            update_date_from = dateFromParam.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
+            Return update_date_from
+        End Function
+
+        Public Function SetUpdateDateTo(dateToParam As Date) As String
+            update_date_to = dateToParam.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
+            Return update_date_to
+        End Function
     End Class
 End Namespace

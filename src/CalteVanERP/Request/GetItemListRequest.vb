@@ -31,6 +31,11 @@ Namespace CalteVanERP.Request
                 ' example, page 1, limit 10 and only isku set gives
                 ' "?page=1&limit=10&item_name=&isku=…&is_kit=".
                 Dim RequestUrlSuffix As String = String.Format("?page={0}&limit={1}&item_name={2}&isku={3}&is_kit={4}", page, limit, item_name, isku, is_kit)
+                ' The last-update window is sent only when its start is given.
+                If Not String.IsNullOrEmpty(GetItemListParam.update_date_from) Then
+                    RequestUrlSuffix &= String.Format("&update_date_from={0}&update_date_to={1}",
+                                                      Uri.EscapeDataString(GetItemListParam.update_date_from), Uri.EscapeDataString(If(GetItemListParam.update_date_to, String.Empty)))
+                End If
                 Dim RequestUrl As String = BaseUrl & REQUEST_URL & RequestUrlSuffix
                 CalteVanERPDebug.RequestUrl = RequestUrl
 

@@ -71,6 +71,8 @@ Namespace CalteVanERP.Request
                 If order_status <> String.Empty Then s.Append(String.Format("&order_status={0}", order_status))
                 If channel_id <> String.Empty Then s.Append(String.Format("&channel_id={0}", channel_id))
                 If date_from <> String.Empty Then s.Append(String.Format("&date_from={0}&date_to={1}", date_from, date_to))
+                If Not String.IsNullOrEmpty(optionalParam.update_date_from) Then s.Append(String.Format("&update_date_from={0}&update_date_to={1}",
+                    Uri.EscapeDataString(optionalParam.update_date_from), Uri.EscapeDataString(If(optionalParam.update_date_to, String.Empty))))
                 Return s.ToString()
 
             End If

@@ -1,6 +1,6 @@
-Imports ValbeRo.EldeNix.GalsaRo.Models
+Imports ValbeRo.EldeNix.DynaMod.Models
 
-Namespace EldeNix.GalsaRo.Models
+Namespace EldeNix.DynaMod.Models
 
     ''' <summary>
     ''' Plain holder for one payment line. Setters store values as given, with no validation.

@@ -1,4 +1,4 @@
-Namespace EldeNix.GalsaRo.Models
+Namespace EldeNix.DynaMod.Models
     ''' <summary>
     ''' Holds one customer invoice line. It only carries values: no property checks its input or
     ''' recalculates a dependent total when another changes.

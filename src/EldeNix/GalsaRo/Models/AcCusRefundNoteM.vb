@@ -1,4 +1,4 @@
-Namespace EldeNix.GalsaRo.Models
+Namespace EldeNix.DynaMod.Models
 ''' <summary>
 ''' Flat property bag with no logic. Yes/no flags are Strings holding "Y" or "N", not Booleans, and
 ''' the default Option Compare Binary makes those comparisons case sensitive. Decimal and Integer

@@ -1,5 +1,5 @@
 Imports System.Data.SqlClient
-Namespace EldeNix.GalsaRo.Models
+Namespace EldeNix.DynaMod.Models
     ''' <summary>
     ''' One customer's account record, keyed by AcCustomerID and loaded from pfGetCustomerInfo.
     ''' Yes/no columns arrive as "Y" text. The credit, membership and shipping flags become Booleans
@@ -21,6 +21,7 @@ Namespace EldeNix.GalsaRo.Models
         Private FPriceCode As String
         Private FAcTaxID As String
         Private FAcTaxIDSST As String
+        Private FAcCurrencyID As String = String.Empty
 
         Private FBillingAddress1 As String = String.Empty
         Private FBillingAddress2 As String = String.Empty
@@ -77,6 +78,15 @@ Namespace EldeNix.GalsaRo.Models
             End Get
             Set(value As String)
                 FAcCustomerID = value
+            End Set
+        End Property
+
+        Public Property AcCurrencyID As String
+            Get
+                Return FAcCurrencyID
+            End Get
+            Set(value As String)
+                FAcCurrencyID = value
             End Set
         End Property
 
@@ -734,6 +744,14 @@ Namespace EldeNix.GalsaRo.Models
                     End With
                 End If
 
+                ' The customer's currency is read from the AcCustomer row itself.
+                Using CurrencyAdapter As New SqlDataAdapter("SELECT AcCurrencyID FROM AcCustomer WHERE AcCustomerID = @AcCustomerID", paramMyConnection)
+                    CurrencyAdapter.SelectCommand.Parameters.AddWithValue("@AcCustomerID", Me.AcCustomerID)
+                    Dim CurrencyData As New DataTable
+                    CurrencyAdapter.Fill(CurrencyData)
+                    If CurrencyData.Rows.Count > 0 Then Me.AcCurrencyID = CurrencyData.Rows(0).Item("AcCurrencyID").ToString
+                End Using
+
                 ' Runs after the query succeeds, whether or not a row was found. An exception
                 ' skips it, leaving the count as it was.
                 Me.ExceedCreditTermTransactionCount = 0
@@ -785,6 +803,7 @@ Namespace EldeNix.GalsaRo.Models
             Me.AcCustomerName = String.Empty
             Me.AcTaxID = String.Empty
             Me.AcTaxIDSST = String.Empty
+            Me.AcCurrencyID = String.Empty
             Me.IsAllowExceedCreditTerm = False
             Me.IsAllowExceedCreditLimit = False
             Me.LocalCreditLimit = 0

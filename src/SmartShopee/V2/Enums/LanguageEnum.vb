@@ -8,5 +8,6 @@ Public Enum LanguageEnum
     ms_my = 2
     zh_hans = 3
     th = 4
+    zh_Hant = 5
 End Enum
 End Namespace

@@ -1,0 +1,44 @@
+Imports System.Net
+Imports ValbeRo.CalteVanERP.POCO
+
+Namespace CalteVanERP.Request
+
+    ''' <summary>
+    ''' Reads several items in one call: a GET with the item IDs joined by commas in the query.
+    ''' </summary>
+    Public Class GetMultipleItemByIDRequest
+        Inherits CalteVanERPRequestBase
+
+        Private Const REQUEST_URL As String = "/items/multiple"
+        Public Sub New(baseUrl As String, AccessToken As String, CalteVanERPDebug As CalteVanERP_RequestDebugInfo)
+            MyBase.New(baseUrl, AccessToken, CalteVanERPDebug)
+        End Sub
+
+        ''' <summary>
+        ''' For example, the IDs 11 and 12 give BaseUrl plus "/items/multiple?item_ids=11,12".
+        ''' </summary>
+        Public Function DoRequest(itemIdList As IEnumerable(Of String)) As GetMultipleItemByID_ResponseParam
+            Dim ret As GetMultipleItemByID_ResponseParam = Nothing
+
+            Using wc As New WebClient()
+                ' Set Request Header
+                SetDefaultHeader(wc)
+
+                ' Set Request URL
+                Dim RequestUrl As String = BaseUrl & REQUEST_URL & "?item_ids=" & String.Join(",", itemIdList)
+                CalteVanERPDebug.RequestUrl = RequestUrl
+
+                ' Do Request
+                Dim responseStr As String = wc.DownloadString(RequestUrl)
+                CalteVanERPDebug.LastResponseJson = responseStr
+
+                ret = DoJsonDeserialize(Of GetMultipleItemByID_ResponseParam)(responseStr)
+                If ret IsNot Nothing Then ret.JSONResult = responseStr
+            End Using
+
+            Return ret
+        End Function
+
+    End Class
+
+End Namespace

@@ -141,9 +141,10 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUSTOMER : Inherits SmartIn
                         File.Copy(MyFileName, MyErrorFileName, True)
                         File.Delete(MyFileName)
                     Catch ex As Exception
-                        ' A failed move is logged and the loop goes on to the customer import.
+                        ' A failed move is logged; the file is skipped either way.
                         Me.SyncErrorLog.AppendLine($"Failed to move file to {MyErrorPath}. {ex.Message}")
                     End Try
+                    Continue For
                 End If
                 'End
 

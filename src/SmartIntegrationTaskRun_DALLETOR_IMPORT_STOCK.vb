@@ -28,7 +28,7 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_STOCK
     End Sub
 
     Public Sub New()
-        AcIntegrationTaskMID = IntegrationTaskEnum.DALLETOR_IMPORT_LOCATION
+        AcIntegrationTaskMID = IntegrationTaskEnum.DALLETOR_IMPORT_STOCK
     End Sub
 
     ''' <summary>
@@ -146,6 +146,7 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_STOCK
                     Catch ex As Exception
                         SyncErrorLog.AppendLine($"Failed to move file to {strErrorFolder}. {ex.Message}")
                     End Try
+                    Continue For
                 End If
 
                 ' A fresh staging table for each file, so keys found by Rows.Find refer only to

@@ -181,7 +181,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CUS_DEBIT_NOTE
                     Catch ex As Exception
                         SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", myErrorPath, ex.Message))
                     End Try
-
+                    Continue For
                 End If
 
                 '6 Oct 2020

@@ -199,7 +199,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_DEBIT_NOTE : Inherits S
                Catch tmpEx As Exception
                   SyncErrorLog.AppendLine($"Failed to move file to {tErrorPath}. {tmpEx.Message}")
                End Try
-
+               Continue For
             End If
 
             '--- Get Location ---

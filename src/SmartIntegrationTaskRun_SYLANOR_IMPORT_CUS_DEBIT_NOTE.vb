@@ -171,6 +171,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_DEBIT_NOTE
                     Catch ex As Exception
                         Me.SyncErrorLog.AppendLine($"Failed to move file to {errorFolder}. {ex.Message}")
                     End Try
+                    Continue For
                 End If
 
                 ' Each distinct Location ID is checked once, however many rows use it.

@@ -1,0 +1,271 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Reflection
+Imports System.Runtime.Serialization
+Imports System.Threading
+Imports ClosedXML.Excel
+Imports Xunit.Abstractions
+
+''' <summary>
+''' The client file imports (SmartIntegrationTaskManager.DoTask_* as SmartSyncManager calls them):
+''' each run lists the files of its import folder, reads them through SmartExcelLib, rejects a file
+''' without its columns into the Error folder and checks the documents in a complete file before it
+''' saves them. No database is here: the company settings, which every run reads first, are an
+''' empty row in the settings cache, and every other query fails as an unreachable server does.
+''' </summary>
+<Collection("Company settings cache")>
+Public Class IntegrationImportTests
+
+    Private ReadOnly FOutput As ITestOutputHelper
+
+    Public Sub New(paramOutput As ITestOutputHelper)
+        FOutput = paramOutput
+    End Sub
+
+    ''' <summary>
+    ''' What a run left: its process log, its error log and the import folder.
+    ''' </summary>
+    Private Class ImportResult
+        Public ProcessLog As String
+        Public ErrorLog As String
+        Public ImportPath As String
+        Public IsDone As Boolean
+
+        Public Function IsIn(paramFolder As String, paramFile As String) As Boolean
+            Return File.Exists(Path.Combine(ImportPath, paramFolder, paramFile))
+        End Function
+
+        ''' <summary>
+        ''' The columns the run reported missing ("Columns must exists for:" and one name a line).
+        ''' </summary>
+        Public Function MissingColumns() As List(Of String)
+            Dim myColumns As New List(Of String)
+            Dim myLines As String() = ErrorLog.Replace(vbCr, String.Empty).Split(ChrW(10))
+            Dim intStart As Integer = Array.FindIndex(myLines, Function(s) s.StartsWith("Columns must exists for:")) + 1
+            For i As Integer = intStart To myLines.Length - 1
+                If intStart = 0 OrElse myLines(i).Trim = String.Empty Then Exit For
+                myColumns.Add(myLines(i).Trim)
+            Next
+            Return myColumns
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Writes a workbook with one sheet, or a CSV file: paramRows(0) is the header row. Every cell
+    ''' is text.
+    ''' </summary>
+    Private Shared Sub WriteWorkbook(paramFile As String, paramRows As List(Of String()))
+        If paramFile.EndsWith(".csv") Then
+            File.WriteAllLines(paramFile, paramRows.Select(Function(r) String.Join(",", r)))
+            Return
+        End If
+        Using myBook As New XLWorkbook()
+            Dim mySheet As IXLWorksheet = myBook.Worksheets.Add("Sheet1")
+            For r As Integer = 0 To paramRows.Count - 1
+                For c As Integer = 0 To paramRows(r).Length - 1
+                    mySheet.Cell(r + 1, c + 1).SetValue(paramRows(r)(c))
+                Next
+            Next
+            myBook.SaveAs(paramFile)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Runs one import through the manager, as SmartSyncManager does, on the workbooks given
+    ''' (file name and rows). The run has its own thread, so a run that waits on a dialog fails the
+    ''' test instead of stopping it.
+    ''' </summary>
+    Private Function DoRunImport(paramTask As Func(Of SmartIntegrationTaskManager, Boolean), paramFiles As Dictionary(Of String, List(Of String()))) As ImportResult
+        Dim myResult As New ImportResult With {.ImportPath = Path.Combine(Path.GetTempPath(), "ValbeRoImport-" & Guid.NewGuid().ToString("N"))}
+        Directory.CreateDirectory(myResult.ImportPath)
+        For Each myFile As KeyValuePair(Of String, List(Of String())) In paramFiles
+            WriteWorkbook(Path.Combine(myResult.ImportPath, myFile.Key), myFile.Value)
+        Next
+
+        ' A loopback port that nothing listens on: every connection is refused at once.
+        Dim myListener As New TcpListener(IPAddress.Loopback, 0)
+        myListener.Start()
+        Dim intPort As Integer = DirectCast(myListener.LocalEndpoint, IPEndPoint).Port
+        myListener.Stop()
+        Dim myConnection As New AcDBConnection With {.DBConnectionString = String.Format("Data Source=localhost,{0};Initial Catalog=TEST;User ID=test;Password=test;Connect Timeout=1;Pooling=false", intPort)}
+
+        ' The empty company settings row: every text setting empty, every other one its default.
+        Dim myCacheField As FieldInfo = GetType(SmartCompanySystemSettingCache).GetField("FInstance", BindingFlags.NonPublic Or BindingFlags.Static)
+        Dim myOldCache As Object = myCacheField.GetValue(Nothing)
+        Dim myCache As Object = FormatterServices.GetUninitializedObject(GetType(SmartCompanySystemSettingCache))
+        For Each myField As FieldInfo In GetType(SmartCompanySystemSettingCache).GetFields(BindingFlags.NonPublic Or BindingFlags.Instance)
+            If myField.FieldType Is GetType(String) Then myField.SetValue(myCache, String.Empty)
+        Next
+        myCacheField.SetValue(Nothing, myCache)
+        Try
+            Dim myThread As New Thread(
+                Sub()
+                    Dim myManager As New SmartIntegrationTaskManager(myConnection)
+                    myManager.pbarMaster = New DevExpress.XtraEditors.ProgressBarControl
+                    myManager.lblProgress = New DevExpress.XtraEditors.LabelControl
+                    myManager.mmProcessLog = New DevExpress.XtraEditors.MemoEdit
+                    myManager.SyncErrorLog = New Text.StringBuilder
+                    myManager.AcCompanyID = "C1"
+                    myManager.AcIntegrationProjectMID = "P1"
+                    myManager.ImportPath = myResult.ImportPath
+                    myManager.FileFormatFileName = "*" & Path.GetExtension(paramFiles.Keys.First())
+                    myResult.IsDone = paramTask(myManager)
+                    myResult.ProcessLog = myManager.mmProcessLog.Text
+                    myResult.ErrorLog = myManager.SyncErrorLog.ToString
+                End Sub)
+            myThread.IsBackground = True
+            myThread.Start()
+            Assert.True(myThread.Join(TimeSpan.FromMinutes(2)), "The run did not finish.")
+        Finally
+            myCacheField.SetValue(Nothing, myOldCache)
+        End Try
+        FOutput.WriteLine(myResult.ProcessLog)
+        FOutput.WriteLine("ERRORS: " & myResult.ErrorLog)
+        Return myResult
+    End Function
+
+    ''' <summary>
+    ''' A file without the client's columns ("a") goes to Error and the run names the columns it
+    ''' lacks; in a second run the same file and a file with all those columns ("b", rows from
+    ''' paramRows) are read, and "b" gets past the check. Returns the second run.
+    ''' </summary>
+    Private Function DoRunWithColumns(paramTask As Func(Of SmartIntegrationTaskManager, Boolean), paramRows As Func(Of List(Of String), List(Of String())), Optional paramExtension As String = ".xlsx", Optional paramBadHeader As String = "Unknown") As ImportResult
+        Dim myBadRows As New List(Of String()) From {New String() {paramBadHeader}, New String() {"1"}}
+        Dim myBad As ImportResult = DoRunImport(paramTask, New Dictionary(Of String, List(Of String())) From {{"a" & paramExtension, myBadRows}})
+        Dim myColumns As List(Of String) = myBad.MissingColumns()
+        Assert.True(myBad.IsDone)
+        Assert.NotEmpty(myColumns)
+        Assert.True(myBad.IsIn("Error", "a" & paramExtension))
+        Assert.False(File.Exists(Path.Combine(myBad.ImportPath, "a" & paramExtension)))
+
+        Dim myGood As ImportResult = DoRunImport(paramTask, New Dictionary(Of String, List(Of String())) From {{"a" & paramExtension, myBadRows}, {"b" & paramExtension, paramRows(myColumns)}})
+        Assert.True(myGood.IsIn("Error", "a" & paramExtension))
+        Assert.False(myGood.IsIn("Error", "b" & paramExtension))
+        Assert.Equal(1, Text.RegularExpressions.Regex.Matches(myGood.ErrorLog, "Invalid File Format").Count)
+        Assert.DoesNotContain("does not belong", myGood.ErrorLog)
+        Return myGood
+    End Function
+
+    ''' <summary>
+    ''' Rows for the columns: each row gives some columns a value; the others are "1".
+    ''' </summary>
+    Private Shared Function MakeRows(paramColumns As List(Of String), ParamArray paramRows As Dictionary(Of String, String)()) As List(Of String())
+        Dim myRows As New List(Of String()) From {paramColumns.ToArray()}
+        For Each myValues As Dictionary(Of String, String) In paramRows
+            myRows.Add(paramColumns.Select(Function(c) If(myValues.ContainsKey(c), myValues(c), "1")).ToArray())
+        Next
+        Return myRows
+    End Function
+
+    ''' <summary>
+    ''' Two lines of one document that disagree on a header column (the date).
+    ''' </summary>
+    Private Shared Function TwoDatesOneDocument(paramColumns As List(Of String)) As List(Of String())
+        Return MakeRows(paramColumns, New Dictionary(Of String, String) From {{"AcCusInvoiceMID", "DOC1"}, {"DocumentDate", "01/02/2024"}},
+                                      New Dictionary(Of String, String) From {{"AcCusInvoiceMID", "DOC1"}, {"DocumentDate", "02/02/2024"}})
+    End Function
+
+    ''' <summary>
+    ''' One line of one document at location L1.
+    ''' </summary>
+    Private Shared Function OneLineAtL1(paramColumns As List(Of String)) As List(Of String())
+        Return MakeRows(paramColumns, New Dictionary(Of String, String) From {{"Document Number", "DOC1"}, {"Document Date", "01/02/2024"}, {"Location ID", "L1"}})
+    End Function
+
+    ''' <summary>
+    ''' A document whose lines disagree on its header is skipped with a log line, and the file stays
+    ''' for the next run (a copy goes to Processed).
+    ''' </summary>
+    Private Shared Sub AssertDuplicateSkipped(paramResult As ImportResult)
+        Assert.Contains("Record skipped due to Duplicate AcCusInvoiceMID within the Excel: DOC1", paramResult.ProcessLog)
+        Assert.True(File.Exists(Path.Combine(paramResult.ImportPath, "b.xlsx")))
+    End Sub
+
+    ''' <summary>
+    ''' A file whose location is not in the company is not imported and stays for the next run.
+    ''' </summary>
+    Private Shared Sub AssertLocationChecked(paramResult As ImportResult)
+        Assert.Contains("Location ID: L1 not found.", paramResult.ProcessLog)
+        Assert.True(File.Exists(Path.Combine(paramResult.ImportPath, "b.xlsx")))
+    End Sub
+
+    <Fact>
+    Public Sub CA_CusInvoice_ReadsTheWorkbookThroughThePasswordImportAndChecksTheLocation()
+        ' No encrypted workbook can be made here (nothing on the machine writes Office
+        ' encryption), so a plain one goes through DoImportFileEncrypted, which hands on to
+        ' DoImportFile. A CA file without its columns is only logged, not moved.
+        Dim myBad As ImportResult = DoRunImport(Function(m) m.DoTask_CA_IMPORT_CUS_INVOICE(), New Dictionary(Of String, List(Of String())) From {{"a.xlsx", New List(Of String()) From {New String() {"Unknown"}, New String() {"1"}}}})
+        Dim myColumns As List(Of String) = myBad.MissingColumns()
+        Assert.Contains("Document Number", myColumns)
+        Dim myGood As ImportResult = DoRunImport(Function(m) m.DoTask_CA_IMPORT_CUS_INVOICE(), New Dictionary(Of String, List(Of String())) From {{"b.xlsx", OneLineAtL1(myColumns)}})
+        Assert.DoesNotContain("Invalid File Format", myGood.ProcessLog)
+        AssertLocationChecked(myGood)
+    End Sub
+
+    <Fact>
+    Public Sub DALLETOR_Stock_RejectsABadFileAndGoesOnToTheNext()
+        Dim myResult As ImportResult = DoRunWithColumns(Function(m) m.DoTask_DALLETOR_IMPORT_STOCK(), Function(c) MakeRows(c, New Dictionary(Of String, String) From {{"AcStockID", "S1"}}))
+        Assert.Contains("b.xlsx [2/2 files]", myResult.ProcessLog)
+    End Sub
+
+    <Fact>
+    Public Sub VALTERIA_CusInvoice_RejectsABadFileAndReadsTheNext()
+        Dim myResult As ImportResult = DoRunWithColumns(Function(m) m.DoTask_VALTERIA_IMPORT_CUS_INVOICE(), Function(c) MakeRows(c, New Dictionary(Of String, String) From {{"Doc No.", "DOC1"}}))
+        Assert.Contains("b.xlsx [2/2 files]", myResult.ProcessLog)
+    End Sub
+
+    <Fact>
+    Public Sub DORVITIA_CusInvoice_ChecksTheLocationOfACompleteFile()
+        AssertLocationChecked(DoRunWithColumns(Function(m) m.DoTask_DORVITIA_IMPORT_CUS_INVOICE(), AddressOf OneLineAtL1))
+    End Sub
+
+    <Fact>
+    Public Sub MELDARIA_CusInvoice_SkipsADocumentWhoseLinesDisagree()
+        AssertDuplicateSkipped(DoRunWithColumns(Function(m) m.DoTask_MELDARIA_IMPORT_CUS_INVOICE(), AddressOf TwoDatesOneDocument))
+    End Sub
+
+    <Fact>
+    Public Sub BRAVATEC_CusInvoice_SkipsADocumentWhoseLinesDisagree()
+        AssertDuplicateSkipped(DoRunWithColumns(Function(m) m.DoTask_BRAVATEC_IMPORT_CUS_INVOICE(), AddressOf TwoDatesOneDocument))
+    End Sub
+
+    <Fact>
+    Public Sub FENNEVEX_CusInvoice_SkipsADocumentWhoseLinesDisagree()
+        AssertDuplicateSkipped(DoRunWithColumns(Function(m) m.DoTask_FENNEVEX_IMPORT_CUS_INVOICE(), AddressOf TwoDatesOneDocument))
+    End Sub
+
+    <Fact>
+    Public Sub SYLANOR_CusDebitNote_RejectsABadFileAndChecksTheNext()
+        AssertLocationChecked(DoRunWithColumns(Function(m) m.DoTask_SYLANOR_IMPORT_CUS_DN(), AddressOf OneLineAtL1))
+    End Sub
+
+    <Fact>
+    Public Sub MELMERIO_CusDebitNote_RejectsABadFileAndChecksTheNext()
+        AssertLocationChecked(DoRunWithColumns(Function(m) m.DoTask_MELMERIO_IMPORT_CUS_DN(), AddressOf OneLineAtL1))
+    End Sub
+
+    <Fact>
+    Public Sub BRAVETOR_Customer_RejectsABadFileAndReadsTheNext()
+        ' The run also copies four columns that its check does not ask for.
+        Dim myResult As ImportResult = DoRunWithColumns(Function(m) m.DoTask_BRAVETOR_IMPORT_CUSTOMER(),
+                                                        Function(c) MakeRows(c.Concat({"EInvoiceRegEmail", "EInvoiceAddressLine1", "EInvoiceAddressLine2", "EInvoiceAddressPostalZone"}).ToList(), New Dictionary(Of String, String) From {{"AcCustomerID", "CUS1"}}))
+        Assert.Contains("Processing document: CUS1", myResult.ProcessLog)
+    End Sub
+
+    <Fact>
+    Public Sub RENDATIX_SupInvoice_ChecksTheLocationOfACompleteFile()
+        AssertLocationChecked(DoRunWithColumns(Function(m) m.DoTask_RENDATIX_IMPORT_SUP_INVOICE(), AddressOf OneLineAtL1))
+    End Sub
+
+    <Fact>
+    Public Sub WELVIZO_CusInvoice_RejectsABadCsvFileAndReadsTheNext()
+        ' The bad file keeps "Branch ID": a file without it switches the run to "Branch Code".
+        Dim myResult As ImportResult = DoRunWithColumns(Function(m) m.DoTask_WELVIZO_IMPORT_CUS_INVOICE(), Function(c) MakeRows(c.Concat({"Branch ID"}).ToList()), ".csv", "Branch ID")
+        Assert.Contains("b.csv [2/2 files]", myResult.ProcessLog)
+    End Sub
+
+End Class
+
+<CollectionDefinition("Company settings cache", DisableParallelization:=True)>
+Public Class CompanySettingsCacheCollection
+End Class

@@ -59,6 +59,8 @@ Partial Public Class SmartTaskProcessor
         For i As Integer = 0 To filteredTaskQueue.Length - 1
 
             Dim dr As DataRow = filteredTaskQueue(i)
+            ' As in DoTask, a timer run stops at the first row whose time has not come yet.
+            If Not isManual AndAlso Convert.ToDateTime(dr("TaskTime")) > Now Then Exit For
             Dim AcTaskID As String = dr("TaskType").ToString
             Dim DBDatabaseName As String = dr("DBDatabaseName").ToString
             Dim DBConnectionString As String = If(isManual, manualDBConnectionString, dr("DBConnectionString").ToString)

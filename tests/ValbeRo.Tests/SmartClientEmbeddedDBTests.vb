@@ -2,6 +2,7 @@
 ''' The settings file ValbeRo.dat: what the setup screens save is there after a reload, and an
 ''' older file gets the columns and the setting row that the program reads.
 ''' </summary>
+<Xunit.Collection("SettingsFile")>
 Public Class SmartClientEmbeddedDBTests
 
     Private Function NewSettingsFile(paramDataSet As DataSet) As String
@@ -57,6 +58,24 @@ Public Class SmartClientEmbeddedDBTests
         Assert.Equal("T9", dsRead.Tables("AcTask").Rows(0)("AcTaskID"))
         Assert.Equal("F9", dsRead.Tables("AcTaskFixTime").Rows(0)("AcTaskFixTimeID"))
         File.Delete(strFile)
+    End Sub
+
+    <Fact>
+    Public Sub RetrieveSmartUpdaterPath_ReadsTheApplicationRow_OrGivesEmpty()
+        Dim dsWith As New DataSet
+        dsWith.Tables.Add("AcApplication").Columns.Add("SmartUpdaterPath", GetType(String))
+        dsWith.Tables("AcApplication").Rows.Add("D:\Tools\SmartUpdater.exe")
+        Dim dsWithout As New DataSet
+        dsWithout.Tables.Add("AcSetting").Columns.Add("NotificationLabel", GetType(String))
+        Dim strWith As String = NewSettingsFile(dsWith), strWithout As String = NewSettingsFile(dsWithout)
+
+        Dim myDB As SmartClientEmbeddedDB = SmartClientEmbeddedDB.Instance()
+        myDB.DatasetFile = strWith
+        Assert.Equal("D:\Tools\SmartUpdater.exe", myDB.retrieveSmartUpdaterPath())
+        myDB.DatasetFile = strWithout
+        Assert.Equal(String.Empty, myDB.retrieveSmartUpdaterPath())
+        File.Delete(strWith)
+        File.Delete(strWithout)
     End Sub
 
 End Class

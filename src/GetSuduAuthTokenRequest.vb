@@ -47,6 +47,7 @@ Public Class GetSuduAuthTokenRequest
             Dim responseStream = HttpWebRequest.GetResponse().GetResponseStream()
                 Dim reader = New StreamReader(responseStream)
                 Dim responseBody = reader.ReadToEnd()
+                reader.Close()
 
             If Not responseBody Is Nothing Then
                 Try

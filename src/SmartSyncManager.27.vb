@@ -562,7 +562,7 @@ Partial Public Class SmartSyncManager
                         If dtu99.Rows.Count > 0 Then
                             Dim dru99 As DataRow = dtu99.Rows(0)
 
-                            If rptManager.WhatsappHeader.FileNameAttachment.Length > 100 Then
+                            If rptManager.WhatsappHeader.FileNameAttachment IsNot Nothing AndAlso rptManager.WhatsappHeader.FileNameAttachment.Length > 100 Then
                                 dru99("FileNameAttachment") = rptManager.WhatsappHeader.FileNameAttachment.Substring(0, 100)
                             Else
                                 dru99("FileNameAttachment") = rptManager.WhatsappHeader.FileNameAttachment

@@ -423,7 +423,7 @@ Partial Public Class SmartSyncManager
                             .Fill(dt_Temp)
                             If dt_Temp.Rows.Count > 0 Then
                                 Dim dr_Temp As DataRow = dt_Temp.Rows(0)
-                                If objEmail.EmailHeader.FileNameAttachment.Length > 100 Then
+                                If objEmail.EmailHeader.FileNameAttachment IsNot Nothing AndAlso objEmail.EmailHeader.FileNameAttachment.Length > 100 Then
                                     dr_Temp("FileNameAttachment") = objEmail.EmailHeader.FileNameAttachment.Substring(0, 100)
                                 Else
                                     dr_Temp("FileNameAttachment") = objEmail.EmailHeader.FileNameAttachment

@@ -136,11 +136,14 @@ Public Class EmailAndEInvoiceTests
 
     <Fact>
     Public Sub ScheduledWhatsApp_SendsTheReportToEachNumberWithAFreshToken_AndRecordsAFailedBuild()
-        ' The program's settings: a TripleDES key for the stored client password, and the company
-        ' setting that turns scheduled WhatsApp on.
-        ' (Mono builds appSettings afresh on each read from the configuration it keeps loaded.)
-        Dim mySystem As Object = Type.GetType("System.Configuration.ConfigurationManager, System.Configuration, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b03f5f7f11d50a3a").GetField("configSystem", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
-        Dim mySettings As Object = mySystem.GetType().GetField("cfg", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(mySystem).AppSettings.Settings
+        ' The program's settings: the TripleDES key for the stored client password comes from the
+        ' test project's App.config; the company setting turns scheduled WhatsApp on. Once an earlier
+        ' test's code has used HttpUtility, Mono's System.Web serves this test domain's settings from
+        ' its web configuration (BaseDirectory\System.Web.dll.config, there being no entry assembly),
+        ' which holds no App.config: the client configuration goes back, as the program's own process
+        ' keeps reading ValbeRo.exe.config.
+        Dim myConfigManager As Type = Type.GetType("System.Configuration.ConfigurationManager, System.Configuration, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b03f5f7f11d50a3a")
+        myConfigManager.GetMethod("ChangeConfigurationSystem", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, {Activator.CreateInstance(myConfigManager.Assembly.GetType("System.Configuration.ClientConfigurationSystem"), True)})
         Dim myCacheField As Reflection.FieldInfo = GetType(SmartCompanySystemSettingCache).GetField("FInstance", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
         Dim myOldCache As Object = myCacheField.GetValue(Nothing)
         Dim myCache As Object = Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(SmartCompanySystemSettingCache))
@@ -148,8 +151,6 @@ Public Class EmailAndEInvoiceTests
             If myField.FieldType Is GetType(String) Then myField.SetValue(myCache, String.Empty)
         Next
         GetType(SmartCompanySystemSettingCache).GetField("FIsEnableScheduleWhatsAppReport", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(myCache, True)
-        mySettings.Add("SmartTripleDesKey", "TestTripleDesKey24Chars!")
-        mySettings.Add("SmartTripleDesIV", "TestIV08")
         myCacheField.SetValue(Nothing, myCache)
         Try
             Using myDb As New ScriptedDatabase(), myProcessor As New SmartTaskProcessor(), myApi As New JobHttpSink(
@@ -197,8 +198,6 @@ Public Class EmailAndEInvoiceTests
                 Assert.Equal("Sales: Q1/Q2 2025-03-01", UpdatedValue(myUpdates(1), "WhatsAppMessageBodyPlainText"))
             End Using
         Finally
-            mySettings.Remove("SmartTripleDesKey")
-            mySettings.Remove("SmartTripleDesIV")
             myCacheField.SetValue(Nothing, myOldCache)
             JobTestData.DoDeleteOutput("Whatsapp\Schedule\RPT-WA")
         End Try

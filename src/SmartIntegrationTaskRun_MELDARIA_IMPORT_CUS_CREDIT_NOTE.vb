@@ -1,5 +1,4 @@
 Imports System.Data.SqlClient
-Imports System.IO
 Imports System.Text
 Imports DevExpress.XtraEditors
 Imports ValbeRo.EldeNix.DynaMod.Models

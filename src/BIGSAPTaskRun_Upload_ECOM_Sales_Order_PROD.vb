@@ -1,6 +1,5 @@
 Imports System.Text
 Imports System.Data.SqlClient
-Imports CaringSAP_PROD_ESTORE_Sales_Upload = ValbeRo.WelviDex_PROD_ESTORE_Sales_Upload
 
 Public Class BIGSAPTaskRun_Upload_ECOM_Sales_Order_PROD
     Inherits CARSAPTaskBase

@@ -1,7 +1,6 @@
 Imports System.Data.OleDb
 Imports System.Data.SqlClient
 Imports DevExpress.XtraEditors
-Imports CaringSAP_QAS_ESTORE_Sales_Upload = ValbeRo.WelviDex_QAS_ESTORE_Sales_Upload
 
 ''' <summary>
 ''' Uploads confirmed e-store sales orders to the QAS sales-order service. Each order is sent and

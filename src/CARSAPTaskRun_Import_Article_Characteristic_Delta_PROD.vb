@@ -1,7 +1,6 @@
 Imports System.Data.OleDb
 Imports System.Data.SqlClient
 Imports DevExpress.XtraEditors
-Imports CaringSAP_PROD_Article_Characteristic = ValbeRo.WelviDex_PROD_Article_Characteristic
 
 
 ''' <summary>

@@ -1,5 +1,4 @@
 Imports ValbeRo.WelviDex_DEV_Article_MAP
-Imports PelderixSAP_DEV_Article_MAP = ValbeRo.WelviDex_DEV_Article_MAP
 ''' <summary>
 ''' Pulls moving average price changes from the test-system service one store at a time and
 ''' saves each store's rows. It then applies all collected changes to stock location costs in

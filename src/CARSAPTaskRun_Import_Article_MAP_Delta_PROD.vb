@@ -1,5 +1,4 @@
 Imports ValbeRo.WelviDex_PROD_Article_MAP
-Imports PelderixSAP_PROD_Article_MAP = ValbeRo.WelviDex_PROD_Article_MAP
 ''' <summary>
 ''' Pulls moving average price changes from the production service store by store and saves each
 ''' store's rows. The collected changes are then applied to stock location costs in one step.

@@ -6,7 +6,6 @@ Imports DevExpress.XtraEditors
 Imports ValbeRo.WelviDex_DEV_Quantity_EStore
 Imports DevExpress.Data.Helpers
 Imports System.ComponentModel
-Imports CaringSAP_DEV_Quantity_EStore = ValbeRo.WelviDex_DEV_Quantity_EStore
 
 ''' <summary>
 ''' Pulls stock changes per store location from the inventory web service into

@@ -6,7 +6,6 @@ Imports System.Data.SqlClient
 Imports System.Data.SqlTypes
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
-Imports CaringSAP_QAS_Quantity_ECOMM_EStore = ValbeRo.WelviDex_QAS_Quantity_ECOMM_EStore
 
 ''' <summary>
 ''' Imports changed stock-on-hand for each e-commerce location through the QAS service proxy. The

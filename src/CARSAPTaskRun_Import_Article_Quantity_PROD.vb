@@ -3,7 +3,6 @@ Imports SmartAccLibrary.CSMManager
 Imports ValbeRo.CARSAPTaskBase
 Imports ValbeRo.Global_Variable
 Imports AuthKeyManagement
-Imports CaringSAP_PROD_Quantity_EStore = ValbeRo.WelviDex_PROD_Quantity_EStore
 
 ''' <summary>
 ''' Pulls stock balances for each non-ecommerce store from the production stock service and saves

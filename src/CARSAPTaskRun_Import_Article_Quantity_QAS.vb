@@ -3,7 +3,6 @@ Imports SmartAccLibrary.CSMManager
 Imports ValbeRo.CARSAPTaskBase
 Imports ValbeRo.Global_Variable
 Imports AuthKeyManagement
-Imports CaringSAP_QAS_Quantity_EStore = ValbeRo.WelviDex_QAS_Quantity_EStore
 
 ''' <summary>
 ''' Same flow as the production task but against the QAS stock service. Balances are saved per

@@ -6,7 +6,6 @@ Imports System.Web.Services.Protocols
 Imports System.Net
 Imports System.Text
 Imports GalsaRoBoostAPI
-Imports CaringSAP_PROD_ESTORE_Sales_Upload = ValbeRo.WelviDex_PROD_ESTORE_Sales_Upload
 
 Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Lazada_PROD
     Inherits CARSAPTaskBase

@@ -11,7 +11,6 @@ Imports System.Security.Cryptography
 Imports System.Net
 Imports System.Net.Security
 Imports System.Net.Mail
-Imports CaringSAP_PROD_ESTORE_Sales_Upload = ValbeRo.WelviDex_PROD_ESTORE_Sales_Upload
 
 ''' <summary>
 ''' Scheduled task that first uploads ready Magento orders to the ERP through a SOAP service, then

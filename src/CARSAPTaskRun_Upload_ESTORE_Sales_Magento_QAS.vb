@@ -4,7 +4,6 @@ Imports System.Text
 Imports System.Data.SqlClient
 Imports System.Net
 Imports Newtonsoft.Json
-Imports CaringSAP_QAS_ESTORE_Sales_Upload = ValbeRo.WelviDex_QAS_ESTORE_Sales_Upload
 
 Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_QAS
     Inherits CARSAPTaskBase

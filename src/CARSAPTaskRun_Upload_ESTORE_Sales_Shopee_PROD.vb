@@ -1,5 +1,4 @@
 Imports System.Data.SqlClient
-Imports CaringSAP_PROD_ESTORE_Sales_Upload = ValbeRo.WelviDex_PROD_ESTORE_Sales_Upload
 
 Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Shopee_PROD
     Inherits CARSAPTaskBase

@@ -7,7 +7,6 @@ Imports DevExpress.XtraRichEdit
 Imports DevExpress.Utils.Crypto
 Imports System.Text
 Imports System.Net
-Imports CaringSAP_PROD_ESTORE_Sales_Upload = ValbeRo.WelviDex_PROD_ESTORE_Sales_Upload
 
 ''' <summary>
 ''' Posts ready TikTok sales orders, one at a time, to the ERP order-sync service and records every

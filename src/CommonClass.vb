@@ -1,6 +1,4 @@
 Imports System.Net
-Imports CaringSAP_PROD_Quantity_ECOMM_EStore = ValbeRo.WelviDex_PROD_Quantity_ECOMM_EStore
-Imports CaringSAP_QAS_Quantity_ECOMM_EStore = ValbeRo.WelviDex_QAS_Quantity_ECOMM_EStore
 
 ''' <summary>
 ''' Imports stock-on-hand per online-store location from the live ERP service, saves each

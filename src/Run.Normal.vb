@@ -1,5 +1,4 @@
 Imports System.Data.SqlClient
-Imports SmartAcc = ValbeRo.EldeNix
 
 Partial Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_CREDIT_NOTE
     Inherits SmartIntegrationTaskBase

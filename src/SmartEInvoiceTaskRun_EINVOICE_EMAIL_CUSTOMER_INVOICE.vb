@@ -1,7 +1,6 @@
 Imports System.Data.SqlClient
 Imports System.IO
 Imports ValbeRo.EldeNix.DynaMod.Models
-Imports SmartAcc = ValbeRo.EldeNix
 
 ''' <summary>
 ''' Scheduled task for customer invoice e-invoicing. It uses the enum member name, the "Customer

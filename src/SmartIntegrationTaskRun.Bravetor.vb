@@ -32,7 +32,6 @@ Imports SmartAccLibrary.SmartAccEngine
 Imports SmartGrabMartIntegration
 Imports SmartGrabFoodIntegration
 Imports ComponentPro.Compression.Zip
-Imports SmartAcc = ValbeRo.EldeNix
 
 Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_INVOICE
     Inherits SmartIntegrationTaskBase

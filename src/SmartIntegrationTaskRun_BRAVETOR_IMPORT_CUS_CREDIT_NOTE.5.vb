@@ -1,4 +1,3 @@
-Imports SmartAcc = ValbeRo.EldeNix
 Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_CREDIT_NOTE
     Inherits SmartIntegrationTaskBase
 

@@ -4,7 +4,6 @@ Imports ComponentPro.Compression
 Imports FlexCel.Core
 Imports FlexCel.XlsAdapter
 Imports System.Globalization
-Imports SmartAcc = ValbeRo.EldeNix
 
 
 Partial Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_DEBIT_NOTE

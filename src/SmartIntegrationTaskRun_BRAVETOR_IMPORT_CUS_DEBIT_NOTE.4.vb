@@ -34,7 +34,6 @@ Imports SmartGrabFoodIntegration.SmartGrabFoodBusinessController
 Imports System.Runtime.Serialization.Formatters
 Imports System.Runtime.Serialization.Formatters.Binary
 Imports ValbeRo.CommonFunctions
-Imports SmartAcc = ValbeRo.EldeNix
 
 Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_DEBIT_NOTE
     Inherits SmartIntegrationTaskBase

@@ -10,7 +10,6 @@ Imports ValbeRo.SmartEInvoice
 Imports ValbeRo.SmartEInvoiceRestApi
 Imports ValbeRo.SmartEInvoiceRestClient
 Imports ValbeRo.SmartEInvoiceXMLGenerator
-Imports SmartAcc = ValbeRo.EldeNix
 
 Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_INVOICE
     Inherits SmartIntegrationTaskBase

@@ -1,6 +1,5 @@
 Imports DevExpress.XtraEditors
 Imports System.IO
-Imports SmartAcc = ValbeRo.EldeNix
 
 
 ''' <summary>

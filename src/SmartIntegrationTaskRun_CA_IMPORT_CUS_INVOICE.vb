@@ -1,5 +1,4 @@
 Imports System.Data.SqlClient
-Imports SmartAcc = ValbeRo.EldeNix
 
 ''' <summary>
 ''' The CA_IMPORT_CUS_INVOICE integration task. It imports customer invoices from

@@ -1,5 +1,4 @@
 Imports System.Data.SqlClient
-Imports SmartAcc = ValbeRo.EldeNix
 
 ''' <summary>
 ''' Import task for customer debit notes. Each file matching the mask in ImportPath is checked for

@@ -1,5 +1,4 @@
 Imports System.Data.SqlClient
-Imports SmartAcc = ValbeRo.EldeNix
 
 ''' <summary>
 ''' Imports customer invoices from spreadsheet files in ImportPath. For each file it checks columns,

@@ -1,7 +1,6 @@
 Imports System.Data.SqlClient
 Imports System.IO
 Imports DevExpress.XtraEditors
-Imports SmartAcc = ValbeRo.EldeNix
 
 ''' <summary>
 ''' Import task for customer invoices. Each spreadsheet in the pickup folder is checked, turned into

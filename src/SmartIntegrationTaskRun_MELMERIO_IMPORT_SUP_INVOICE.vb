@@ -7,7 +7,6 @@ Imports System.Text
 Imports System.Globalization
 
 Imports ValbeRo.EldeNix
-Imports SmartAcc = ValbeRo.EldeNix
 
 ''' <summary>
 ''' Import task for supplier invoices. Each run reads every matching spreadsheet in ImportPath and

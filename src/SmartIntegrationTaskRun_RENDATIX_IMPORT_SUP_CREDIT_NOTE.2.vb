@@ -2,7 +2,6 @@ Imports System.IO
 Imports DevExpress.XtraEditors
 Imports ValbeRo.EldeNix.DynaMod.Models
 Imports MailBee
-Imports SmartAcc = ValbeRo.EldeNix
 
 Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_CREDIT_NOTE
     Inherits SmartIntegrationTaskBase

@@ -1,7 +1,6 @@
 Imports System.IO
 Imports DevExpress.XtraSpreadsheet.Commands
 Imports FlexCel.Report
-Imports SmartAcc = ValbeRo.EldeNix
 
 Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_DEBIT_NOTE
     Inherits SmartIntegrationTaskBase

@@ -13,7 +13,6 @@ Imports ValbeRo.SmartEInvoice.SmartEInvoiceRequestObject
 
 Imports ValbeRo.SmartAppCode
 Imports SmartEInvoiceRestClient
-Imports SmartAcc = ValbeRo.EldeNix
 
 Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_DEBIT_NOTE
     Inherits SmartIntegrationTaskBase

@@ -5,7 +5,6 @@ Imports FlexCel
 Imports FlexCel.XlsAdapter
 Imports FlexCel.Core
 Imports System.Globalization
-Imports SmartAcc = ValbeRo.EldeNix
 
 Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_INVOICE
     Inherits SmartIntegrationTaskBase

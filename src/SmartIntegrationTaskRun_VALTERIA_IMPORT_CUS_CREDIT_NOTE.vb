@@ -1,7 +1,6 @@
 Imports System.Data.SqlClient
 Imports System.Text
 Imports DevExpress.Utils
-Imports SmartAcc = ValbeRo.EldeNix
 
 ''' <summary>
 ''' Imports credit notes from spreadsheets in the task's import folder. For each file it checks the

@@ -3,7 +3,6 @@ Imports System.Globalization
 Imports System.IO
 Imports ValbeRo.EldeNix.DynaMod.Models
 Imports SmartEInvoiceRestApiClientModel
-Imports SmartAcc = ValbeRo.EldeNix
 
 Partial Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE
     Inherits SmartIntegrationTaskBase

@@ -10,7 +10,6 @@ Imports DevExpress.XtraSpreadsheet.Commands
 Imports Newtonsoft.Json
 Imports SmartAccLibrary.SAPIntegrationClasses
 Imports System.Linq
-Imports CaringSAP_QAS_ESTORE_Sales_Upload = ValbeRo.WelviDex_QAS_ESTORE_Sales_Upload
 
 Public Class CARSAPTaskRun_Upload_ESTORE_Sales_TikTok_QAS
     Inherits CARSAPTaskBase

@@ -9,7 +9,6 @@ Imports DevExpress.XtraSpreadsheet.Commands
 Imports Newtonsoft.Json
 Imports SmartAccLibrary.SAPIntegrationClasses
 Imports System.Linq
-Imports CaringSAP_PROD_POS_CashBankIn_Upload = ValbeRo.WelviDex_PROD_POS_CashBankIn_Upload
 
 Public Class CARSAPTaskRun_Upload_POS_Cash_Bank_In_PROD
     Inherits CARSAPTaskBase

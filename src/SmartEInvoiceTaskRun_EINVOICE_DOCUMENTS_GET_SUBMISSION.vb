@@ -634,8 +634,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
                                                         logTransMessage.AppendLine($"Validation Name: {validationStep.name}")
                                                         logTransMessage.AppendLine($"Validation Status: {validationStep.status}")
                                                         If validationStep.error IsNot Nothing Then
-                                                            logTransMessage.AppendLine($"Validation Error Code: {validationStep.error.errorCode}")
-                                                            logTransMessage.AppendLine($"Validation Error Message: {validationStep.error.error}")
+                                                            logTransMessage.AppendLine($"Validation Error Code: {validationStep.error.code}")
+                                                            logTransMessage.AppendLine($"Validation Error Message: {validationStep.error.message}")
                                                         End If
                                                     Next
                                                 End If
@@ -797,8 +797,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
                                     logTransMessage.AppendLine($"Validation Name: {validationStep.name}")
                                     logTransMessage.AppendLine($"Validation Status: {validationStep.status}")
                                     If validationStep.error IsNot Nothing Then
-                                        logTransMessage.AppendLine($"Validation Error Code: {validationStep.error.errorCode}")
-                                        logTransMessage.AppendLine($"Validation Error Message: {validationStep.error.error}")
+                                        logTransMessage.AppendLine($"Validation Error Code: {validationStep.error.code}")
+                                        logTransMessage.AppendLine($"Validation Error Message: {validationStep.error.message}")
                                     End If
                                 Next
                             End If
@@ -1361,8 +1361,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
                                                         logTransMessage.AppendLine($"Validation Name: {validationStep.name}")
                                                         logTransMessage.AppendLine($"Validation Status: {validationStep.status}")
                                                         If validationStep.error IsNot Nothing Then
-                                                            logTransMessage.AppendLine($"Validation Error Code: {validationStep.error.errorCode}")
-                                                            logTransMessage.AppendLine($"Validation Error Message: {validationStep.error.error}")
+                                                            logTransMessage.AppendLine($"Validation Error Code: {validationStep.error.code}")
+                                                            logTransMessage.AppendLine($"Validation Error Message: {validationStep.error.message}")
                                                         End If
                                                     Next
                                                 End If
@@ -1515,8 +1515,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
                                     logTransMessage.AppendLine($"Validation Name: {validationStep.name}")
                                     logTransMessage.AppendLine($"Validation Status: {validationStep.status}")
                                     If validationStep.error IsNot Nothing Then
-                                        logTransMessage.AppendLine($"Validation Error Code: {validationStep.error.errorCode}")
-                                        logTransMessage.AppendLine($"Validation Error Message: {validationStep.error.error}")
+                                        logTransMessage.AppendLine($"Validation Error Code: {validationStep.error.code}")
+                                        logTransMessage.AppendLine($"Validation Error Message: {validationStep.error.message}")
                                     End If
                                 Next
                             End If

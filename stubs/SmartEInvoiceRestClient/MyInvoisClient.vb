@@ -133,6 +133,26 @@ Namespace Global.SmartEInvoiceRestClient.SmartEInvoiceRestClient
         Public Property [error] As String
         Public Property errorMS As String
         Public Property innerError As New List(Of MyInvoisValidationError)
+
+        ''' <summary>
+        ''' The reply's errorCode, under the name the GetSubmission task reads.
+        ''' </summary>
+        <JsonIgnore>
+        Public ReadOnly Property code As String
+            Get
+                Return errorCode
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' The reply's error text, under the name the GetSubmission task reads.
+        ''' </summary>
+        <JsonIgnore>
+        Public ReadOnly Property message As String
+            Get
+                Return [error]
+            End Get
+        End Property
     End Class
 
     Public Class ValidationStepResult

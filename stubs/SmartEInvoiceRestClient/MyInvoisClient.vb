@@ -45,9 +45,6 @@ Namespace Global.SmartEInvoiceRestClient.SmartEInvoiceRestClient
 
     Public Class MyInvoisLoginResponse
         Public Property access_token As String
-        Public Property token_type As String
-        Public Property expires_in As Integer
-        Public Property scope As String
     End Class
 
     Public Class MyInvoisLoginErrorResponse
@@ -83,7 +80,6 @@ Namespace Global.SmartEInvoiceRestClient.SmartEInvoiceRestClient
     End Class
 
     Public Class MyInvoisRejectedDocument
-        Public Property invoiceCodeNumber As String
         Public Property [error] As MyInvoisStandardError
     End Class
 
@@ -121,17 +117,13 @@ Namespace Global.SmartEInvoiceRestClient.SmartEInvoiceRestClient
     Public Class MyInvoisGetSubmissionResponse
         Public Property submissionUid As String
         Public Property documentCount As Integer
-        Public Property dateTimeReceived As String
         Public Property overallStatus As String
         Public Property documentSummary As New List(Of DocumentSummary)
     End Class
 
     Public Class MyInvoisValidationError
-        Public Property propertyName As String
-        Public Property propertyPath As String
         Public Property errorCode As String
         Public Property [error] As String
-        Public Property errorMS As String
         Public Property innerError As New List(Of MyInvoisValidationError)
 
         ''' <summary>
@@ -162,15 +154,10 @@ Namespace Global.SmartEInvoiceRestClient.SmartEInvoiceRestClient
     End Class
 
     Public Class MyInvoisValidationResults
-        Public Property status As String
         Public Property validationSteps As New List(Of ValidationStepResult)
     End Class
 
     Public Class MyInvoisDocumentDetailsResponse
-        Public Property uuid As String
-        Public Property submissionUid As String
-        Public Property longId As String
-        Public Property status As String
         Public Property validationResults As New MyInvoisValidationResults
     End Class
 

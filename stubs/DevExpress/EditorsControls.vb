@@ -7,27 +7,17 @@ Imports DevExpress.Utils
 Namespace Global.DevExpress.XtraEditors.Controls
 
     Public Enum ButtonPredefines
-        Glyph
         Ellipsis
         Combo
-        DropDown
     End Enum
 
     Public Enum TextEditStyles
         Standard
         DisableTextEditor
-        HideTextEditor
     End Enum
 
     Public Enum BorderStyles
-        [Default]
         NoBorder
-        Simple
-        Flat
-        HotFlat
-        UltraFlat
-        Style3D
-        Office2003
     End Enum
 
     Public Class EditorButtonImageOptions
@@ -66,18 +56,6 @@ Namespace Global.DevExpress.XtraEditors.Controls
 
     Public Class ButtonPressedEventArgs
         Inherits EventArgs
-
-        Private ReadOnly FButton As EditorButton
-
-        Public Sub New(ByVal paramButton As EditorButton)
-            FButton = paramButton
-        End Sub
-
-        Public ReadOnly Property Button As EditorButton
-            Get
-                Return FButton
-            End Get
-        End Property
     End Class
 
     Public Class LookUpColumnInfo

@@ -245,7 +245,7 @@ Namespace Global.DevExpress.XtraGrid
             FGrid.Columns.Clear()
             FGrid.AutoGenerateColumns = (myView Is Nothing OrElse myView.Columns.Count = 0)
             If myView IsNot Nothing Then
-                FGrid.ReadOnly = myView.OptionsBehavior.ReadOnly OrElse Not myView.OptionsBehavior.Editable
+                FGrid.ReadOnly = myView.OptionsBehavior.ReadOnly
                 FGrid.AutoSizeColumnsMode = If(myView.OptionsView.ColumnAutoWidth, DataGridViewAutoSizeColumnsMode.Fill, DataGridViewAutoSizeColumnsMode.None)
                 For Each myColumn As GridColumn In myView.Columns.Where(Function(c) c.Visible).OrderBy(Function(c) c.VisibleIndex)
                     FGrid.Columns.Add(CreateGridViewColumn(myColumn))
@@ -291,7 +291,7 @@ Namespace Global.DevExpress.XtraGrid
 
         Private Function IsEditable(ByVal paramColumn As GridColumn) As Boolean
             Dim myView As GridView = TryCast(FMainView, GridView)
-            If myView IsNot Nothing AndAlso (myView.OptionsBehavior.ReadOnly OrElse Not myView.OptionsBehavior.Editable) Then Return False
+            If myView IsNot Nothing AndAlso myView.OptionsBehavior.ReadOnly Then Return False
             Return Not (paramColumn.OptionsColumn.ReadOnly OrElse Not paramColumn.OptionsColumn.AllowEdit OrElse (paramColumn.ColumnEdit IsNot Nothing AndAlso paramColumn.ColumnEdit.ReadOnly))
         End Function
 
@@ -411,7 +411,7 @@ Namespace Global.DevExpress.XtraGrid
             Dim myColumn As GridColumn = TryCast(FGrid.Columns(e.ColumnIndex).Tag, GridColumn)
             Dim myEdit As RepositoryItemButtonEdit = TryCast(myColumn?.ColumnEdit, RepositoryItemButtonEdit)
             If myEdit Is Nothing OrElse Not TypeOf FGrid.Columns(e.ColumnIndex) Is DataGridViewButtonColumn Then Exit Sub
-            myEdit.RaiseButtonClick(Me, New ButtonPressedEventArgs(myEdit.FirstButton(ButtonPredefines.Ellipsis)))
+            myEdit.RaiseButtonClick(Me, New ButtonPressedEventArgs())
         End Sub
     End Class
 
@@ -584,10 +584,7 @@ End Namespace
 Namespace Global.DevExpress.XtraGrid.Views.Base
 
     Public Enum ShowButtonModeEnum
-        [Default]
-        ShowAlways
         ShowForFocusedRow
-        ShowOnlyInEditor
     End Enum
 
     Public Class BaseView
@@ -619,7 +616,6 @@ Namespace Global.DevExpress.XtraGrid.Views.Grid
 
     Public Class GridOptionsBehavior
         Public Property [ReadOnly] As Boolean
-        Public Property Editable As Boolean = True
     End Class
 
     Public Class GridOptionsEditForm

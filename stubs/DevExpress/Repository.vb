@@ -147,14 +147,6 @@ Namespace Global.DevExpress.XtraEditors.Repository
             End Set
         End Property
 
-        ''' <summary>
-        ''' The first button, or a new one of the given kind when the list is empty.
-        ''' </summary>
-        Friend Function FirstButton(ByVal paramKind As ButtonPredefines) As EditorButton
-            If FButtons.Count > 0 Then Return FButtons(0)
-            Return New EditorButton(paramKind)
-        End Function
-
         Friend Sub RaiseButtonClick(ByVal paramSender As Object, ByVal paramArgs As ButtonPressedEventArgs)
             RaiseEvent ButtonClick(paramSender, paramArgs)
         End Sub
@@ -384,7 +376,6 @@ Namespace Global.DevExpress.XtraEditors.Repository
         Inherits RepositoryItem
 
         Private FMaximum As Integer = 100
-        Private FMinimum As Integer
 
         Public Property Maximum As Integer
             Get
@@ -392,16 +383,6 @@ Namespace Global.DevExpress.XtraEditors.Repository
             End Get
             Set(ByVal value As Integer)
                 FMaximum = value
-                OnPropertiesChanged()
-            End Set
-        End Property
-
-        Public Property Minimum As Integer
-            Get
-                Return FMinimum
-            End Get
-            Set(ByVal value As Integer)
-                FMinimum = value
                 OnPropertiesChanged()
             End Set
         End Property

@@ -16,39 +16,23 @@ Namespace Global.DevExpress.Utils
 
     Public Enum FormatType
         None
-        Numeric
         DateTime
-        Custom
     End Enum
 
     Public Enum HorzAlignment
         [Default]
-        Near
-        Center
-        Far
     End Enum
 
     Public Enum VertAlignment
         [Default]
-        Top
-        Center
-        Bottom
     End Enum
 
     Public Enum WordWrap
         [Default]
-        Wrap
-        NoWrap
     End Enum
 
     Public Enum Trimming
         [Default]
-        None
-        Character
-        Word
-        EllipsisCharacter
-        EllipsisWord
-        EllipsisPath
     End Enum
 
     Public Enum HKeyPrefix
@@ -68,25 +52,14 @@ Namespace Global.DevExpress.Utils
 
     Public Enum ToolTipAnchor
         [Default]
-        [Object]
-        Cursor
     End Enum
 
     ''' <summary>
     ''' A key combination given to an editor button.
     ''' </summary>
     Public Class KeyShortcut
-        Private ReadOnly FKey As Keys
-
         Public Sub New(ByVal paramKey As Keys)
-            FKey = paramKey
         End Sub
-
-        Public ReadOnly Property Key As Keys
-            Get
-                Return FKey
-            End Get
-        End Property
     End Class
 
     Public Class AppearanceOptions
@@ -114,7 +87,7 @@ Namespace Global.DevExpress.Utils
         Private ReadOnly FOptions As New AppearanceOptions()
         Private ReadOnly FTextOptions As New TextOptions()
 
-        Public Event Changed As EventHandler
+        Friend Event Changed As EventHandler
 
         Public Property Font As Font
             Get
@@ -184,7 +157,7 @@ Namespace Global.DevExpress.Utils
     Public Class DxCollection(Of T)
         Inherits Collection(Of T)
 
-        Public Event Changed As EventHandler
+        Friend Event Changed As EventHandler
 
         Public Sub AddRange(ByVal paramItems As IEnumerable)
             For Each myItem As Object In paramItems
@@ -235,18 +208,11 @@ End Namespace
 Namespace Global.DevExpress.Data
     Public Enum ColumnSortOrder
         None
-        Ascending
-        Descending
     End Enum
 End Namespace
 
 Namespace Global.DevExpress.LookAndFeel
     Public Enum LookAndFeelStyle
-        Flat
-        UltraFlat
-        Style3D
-        Office2003
-        WindowsXP
         Skin
     End Enum
 

@@ -9,7 +9,6 @@ Imports DevExpress.Utils
 Namespace Global.DevExpress.XtraWizard
 
     Public Enum WizardStyle
-        Wizard97
         WizardAero
     End Enum
 

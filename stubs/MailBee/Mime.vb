@@ -34,11 +34,11 @@ Namespace Global.MailBee.Mime
     End Class
 
     Public Class Attachment
-        Public Property Filename As String
-        Public Property ContentID As String
-        Public Property ContentType As String
-        Public Property Data As Byte()
-        Public Property Headers As HeaderCollection
+        Friend Property Filename As String
+        Friend Property ContentID As String
+        Friend Property ContentType As String
+        Friend Property Data As Byte()
+        Friend Property Headers As HeaderCollection
     End Class
 
     Public Class AttachmentCollection
@@ -81,7 +81,7 @@ Namespace Global.MailBee.Mime
     End Class
 
     Public Class MailMessage
-        Public ReadOnly Property From As New EmailAddress
+        Friend ReadOnly Property From As New EmailAddress
         Public ReadOnly Property [To] As New EmailAddressCollection
         Public ReadOnly Property Cc As New EmailAddressCollection
         Public ReadOnly Property Bcc As New EmailAddressCollection

@@ -13,20 +13,8 @@ Namespace Global.Lazop.Api
     End Interface
 
     Public Class LazopRequest
-        Private FApiName As String = String.Empty
-        Private ReadOnly FApiParameters As New Dictionary(Of String, String)
-
-        Public ReadOnly Property ApiName As String
-            Get
-                Return FApiName
-            End Get
-        End Property
-
-        Public ReadOnly Property ApiParameters As IDictionary(Of String, String)
-            Get
-                Return FApiParameters
-            End Get
-        End Property
+        Friend FApiName As String = String.Empty
+        Friend ReadOnly FApiParameters As New Dictionary(Of String, String)
 
         Public Sub SetApiName(paramApiName As String)
             FApiName = paramApiName
@@ -39,7 +27,7 @@ Namespace Global.Lazop.Api
 
     Public Class LazopResponse
         Public Property Body As String
-        Public Property Code As String
+        Friend Property Code As String
 
         ''' <summary>
         ''' Lazada answers code "0" on success and an error code otherwise.
@@ -70,14 +58,14 @@ Namespace Global.Lazop.Api
 
         Public Function Execute(paramRequest As LazopRequest) As LazopResponse Implements ILazopClient.Execute
             Dim myParams As New SortedDictionary(Of String, String)(StringComparer.Ordinal)
-            For Each myPair In paramRequest.ApiParameters
+            For Each myPair In paramRequest.FApiParameters
                 myParams(myPair.Key) = myPair.Value
             Next
             myParams("app_key") = FAppKey
             myParams("timestamp") = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds().ToString()
             myParams("sign_method") = "sha256"
 
-            Dim mySignText As New StringBuilder(paramRequest.ApiName)
+            Dim mySignText As New StringBuilder(paramRequest.FApiName)
             For Each myPair In myParams
                 If Not String.IsNullOrEmpty(myPair.Key) AndAlso Not String.IsNullOrEmpty(myPair.Value) Then
                     mySignText.Append(myPair.Key).Append(myPair.Value)
@@ -89,8 +77,8 @@ Namespace Global.Lazop.Api
             End Using
 
             Dim myUrl As String = FServerUrl
-            If Not myUrl.EndsWith(paramRequest.ApiName, StringComparison.Ordinal) Then
-                myUrl = myUrl.TrimEnd("/"c) & paramRequest.ApiName
+            If Not myUrl.EndsWith(paramRequest.FApiName, StringComparison.Ordinal) Then
+                myUrl = myUrl.TrimEnd("/"c) & paramRequest.FApiName
             End If
 
             Using myContent As New FormUrlEncodedContent(myParams)

@@ -3,7 +3,6 @@
 Namespace Global.Stimulsoft.Report.Components
 
     Public Class StiComponent
-        Public Property Name As String
     End Class
 
     ''' <summary>A rich-text component and the data column it shows.</summary>

@@ -51,9 +51,9 @@ Namespace Global.Stimulsoft.Report
                     Dim myType As XAttribute = myElement.Attribute("type")
                     If myType Is Nothing OrElse myElement.Parent Is Nothing OrElse myElement.Parent.Name.LocalName <> "Components" Then Continue For
                     If myType.Value = "RichText" Then
-                        FComponents.Add(New StiRichText With {.Name = myElement.Name.LocalName, .DataColumn = CStr(myElement.Element("DataColumn"))})
+                        FComponents.Add(New StiRichText With {.DataColumn = CStr(myElement.Element("DataColumn"))})
                     Else
-                        FComponents.Add(New StiComponent With {.Name = myElement.Name.LocalName})
+                        FComponents.Add(New StiComponent())
                     End If
                 Next
             Catch ex As XmlException

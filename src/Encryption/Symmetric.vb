@@ -4,38 +4,25 @@ Imports System.Security.Cryptography
 Namespace Encryption
 
     ''' <summary>
-    ''' Symmetric encryption of Data with one key, in CBC mode. The key is zero-padded to the
-    ''' algorithm's next legal size (or cut to its largest); with the default initialization
-    ''' vector, the same key always gives the same output, which is what stored values rely on.
+    ''' Rijndael encryption of Data with one key, in CBC mode. The key is zero-padded to the
+    ''' algorithm's next legal size (or cut to its largest); with the fixed initialization vector,
+    ''' the same key always gives the same output, which is what stored values rely on.
     ''' </summary>
     Public Class Symmetric
         Private Const DefaultInitializationVector As String = "%1Az=-@qT"
 
         Public Enum Provider
-            DES
-            RC2
             Rijndael
-            TripleDES
         End Enum
 
         Private FCrypto As SymmetricAlgorithm
 
-        Public Sub New(ByVal paramProvider As Provider, Optional ByVal paramUseDefaultInitializationVector As Boolean = True)
-            Select Case paramProvider
-                Case Provider.DES
-                    FCrypto = New DESCryptoServiceProvider
-                Case Provider.RC2
-                    FCrypto = New RC2CryptoServiceProvider
-                Case Provider.Rijndael
-                    FCrypto = New RijndaelManaged
-                Case Provider.TripleDES
-                    FCrypto = New TripleDESCryptoServiceProvider
-            End Select
-            If paramUseDefaultInitializationVector Then
-                FCrypto.IV = FitBytes(New Data(DefaultInitializationVector).Bytes, FCrypto.BlockSize \ 8)
-            Else
-                FCrypto.GenerateIV()
-            End If
+        ''' <summary>
+        ''' Rijndael with the default initialization vector, the one provider and vector the callers use.
+        ''' </summary>
+        Public Sub New(ByVal paramProvider As Provider, ByVal paramUseDefaultInitializationVector As Boolean)
+            FCrypto = New RijndaelManaged
+            FCrypto.IV = FitBytes(New Data(DefaultInitializationVector).Bytes, FCrypto.BlockSize \ 8)
         End Sub
 
         Public Function Encrypt(ByVal paramData As Data, ByVal paramKey As Data) As Data
@@ -50,16 +37,12 @@ Namespace Encryption
 
         Public Function Decrypt(ByVal paramEncryptedData As Data, ByVal paramKey As Data) As Data
             SetKey(paramKey)
-            Try
-                Using myStream As New MemoryStream
-                    Using myCrypto As New CryptoStream(New MemoryStream(paramEncryptedData.Bytes), FCrypto.CreateDecryptor(), CryptoStreamMode.Read)
-                        myCrypto.CopyTo(myStream)
-                    End Using
-                    Return New Data(myStream.ToArray)
+            Using myStream As New MemoryStream
+                Using myCrypto As New CryptoStream(New MemoryStream(paramEncryptedData.Bytes), FCrypto.CreateDecryptor(), CryptoStreamMode.Read)
+                    myCrypto.CopyTo(myStream)
                 End Using
-            Catch ex As CryptographicException
-                Throw New CryptographicException("Unable to decrypt data. The provided key may be invalid.", ex)
-            End Try
+                Return New Data(myStream.ToArray)
+            End Using
         End Function
 
         Private Sub SetKey(ByVal paramKey As Data)

@@ -44,10 +44,7 @@ Public Class SmartCalteVanERPStore
             SecretKey = oRow("SecretKey").ToString
             PartnerToken = oRow("PartnerToken").ToString
             AccessToken = oRow("AccessToken").ToString
-            ' The limit column is optional; without it, or with no positive value, the default applies.
-            OrderDownloadAsyncLimit = DefaultOrderDownloadAsyncLimit
-            If oRow.Table.Columns.Contains("SGE_OrderDownloadAsyncLimit") AndAlso Not IsDBNull(oRow("SGE_OrderDownloadAsyncLimit")) AndAlso
-               Convert.ToInt32(oRow("SGE_OrderDownloadAsyncLimit")) > 0 Then OrderDownloadAsyncLimit = Convert.ToInt32(oRow("SGE_OrderDownloadAsyncLimit"))
+            OrderDownloadAsyncLimit = Convert.ToInt32(oRow("SGE_OrderDownloadAsyncLimit"))
         End With
     End Sub
 

@@ -44,7 +44,6 @@ Public Class SmartEmailManager
         Public Property EventName As String
         Public Property Attempt As Integer
         Public Property Message As String
-        Public Property Timestamp As Date = Now
     End Class
 
     Public Class SendEmailResult

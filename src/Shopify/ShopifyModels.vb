@@ -98,15 +98,13 @@ Namespace Shopify
     End Class
 
     ''' <summary>
-    ''' A failed Shopify call: its kind, the Shopify or HTTP code, the HTTP status and the raw body.
+    ''' A failed Shopify call: its kind and the Shopify or HTTP code.
     ''' </summary>
     Public Class ShopifyApiException
         Inherits Exception
 
         Private ReadOnly FKind As ShopifyErrorKind
         Private ReadOnly FShopifyCode As String
-        Private ReadOnly FHttpStatus As Integer
-        Private ReadOnly FRawBody As String
 
         Public ReadOnly Property Kind As ShopifyErrorKind
             Get
@@ -120,32 +118,20 @@ Namespace Shopify
             End Get
         End Property
 
-        Public ReadOnly Property HttpStatus As Integer
-            Get
-                Return FHttpStatus
-            End Get
-        End Property
-
-        Public ReadOnly Property RawBody As String
-            Get
-                Return FRawBody
-            End Get
-        End Property
-
+        ''' <summary>
+        ''' paramHttpStatus and paramRawBody are taken as SmartShopifyGraphQLClient passes them; nothing reads them.
+        ''' </summary>
         Public Sub New(ByVal paramKind As ShopifyErrorKind, ByVal paramShopifyCode As String, ByVal paramHttpStatus As Integer,
                        ByVal paramMessage As String, ByVal paramRawBody As String)
             MyBase.New(paramMessage)
             FKind = paramKind
             FShopifyCode = If(paramShopifyCode, String.Empty)
-            FHttpStatus = paramHttpStatus
-            FRawBody = If(paramRawBody, String.Empty)
         End Sub
 
         Public Sub New(ByVal paramKind As ShopifyErrorKind, ByVal paramMessage As String, ByVal paramInner As WebException)
             MyBase.New(paramMessage, paramInner)
             FKind = paramKind
             FShopifyCode = paramInner.Status.ToString()
-            FRawBody = String.Empty
         End Sub
     End Class
 

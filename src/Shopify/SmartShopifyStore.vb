@@ -48,13 +48,6 @@ Namespace Shopify
             End Get
         End Property
 
-        ''' <summary>The shop's domain, for example example.myshopify.com.</summary>
-        Public ReadOnly Property ShopDomain As String
-            Get
-                Return FShopDomain
-            End Get
-        End Property
-
         Public ReadOnly Property ClientID As String
             Get
                 Return FClientID

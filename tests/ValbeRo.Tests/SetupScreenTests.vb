@@ -13,7 +13,7 @@ Public Class SetupScreenTests
     ''' <summary>
     ''' Points the settings at a copy of the shipped ValbeRo.dat (no connections).
     ''' </summary>
-    Private Shared Function NewSettingsFile() As String
+    Friend Shared Function NewSettingsFile() As String
         Dim strFile As String = Path.Combine(Path.GetTempPath(), "ValbeRo-" & Guid.NewGuid().ToString("N") & ".dat")
         File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ValbeRo.dat"), strFile)
         SmartClientEmbeddedDB.Instance().DatasetFile = strFile
@@ -34,7 +34,7 @@ Public Class SetupScreenTests
     ''' While the returned timer runs, each modal form (message box or dialog) that opens on this
     ''' thread is handed to paramAnswer, which must close it.
     ''' </summary>
-    Private Shared Function AnswerModalForms(paramAnswer As Action(Of Form)) As Timer
+    Friend Shared Function AnswerModalForms(paramAnswer As Action(Of Form)) As Timer
         Dim myTimer As New Timer With {.Interval = 100}
         AddHandler myTimer.Tick, Sub(sender, e)
                                      For Each frmOpen As Form In Application.OpenForms.Cast(Of Form)().ToArray()

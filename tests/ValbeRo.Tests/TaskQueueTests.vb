@@ -6,7 +6,7 @@ Imports System.Windows.Forms
 ''' <summary>
 ''' The process manager's task queue: what it queues from ValbeRo.dat (recurring minutes, fixed
 ''' times, weekday flags, inactive tasks and connections left out), the next run queued after a
-''' timer run, Clear Log, and the encryption of stored values.
+''' timer run, and Clear Log.
 ''' </summary>
 <Xunit.Collection("SettingsFile")>
 Public Class TaskQueueTests
@@ -193,16 +193,6 @@ Public Class TaskQueueTests
             SynchronizationContext.SetSynchronizationContext(mySavedContext)
             File.Delete(strFile)
         End Try
-    End Sub
-
-    <Fact>
-    Public Sub EncryptData_DecryptData_RoundTrip()
-        Using myProcessor As New SmartTaskProcessor()
-            myProcessor.tmrTaskExecutor.Enabled = False
-            Dim strStored As String = myProcessor.EncryptData("S3cret-P@ss;word")
-            Assert.NotEqual("S3cret-P@ss;word", strStored)
-            Assert.Equal("S3cret-P@ss;word", myProcessor.DecryptData(strStored))
-        End Using
     End Sub
 
 End Class

@@ -1,0 +1,41 @@
+Imports System.Windows.Forms
+
+''' <summary>
+''' The main window's Process Manager: with no connection in ValbeRo.dat it offers setup; with one
+''' it opens the process manager, and a second click brings the same one to the front.
+''' </summary>
+<Xunit.Collection("SettingsFile")>
+Public Class MainWindowTests
+
+    <Fact>
+    Public Sub ProcessManager_OffersSetupWithoutAConnection_AndKeepsOneProcessManagerOpen()
+        Dim strFile As String = SetupScreenTests.NewSettingsFile()
+        Dim myAnswered As New List(Of String)
+        Using frmMain As New dpm00000()
+            frmMain.Show()
+            Using myTimer As Timer = SetupScreenTests.AnswerModalForms(
+                Sub(frmBox)
+                    myAnswered.Add(frmBox.Text)
+                    frmBox.DialogResult = DialogResult.No
+                End Sub)
+                frmMain.biDownloadUpload.PerformClick()
+            End Using
+            ' Only the question was asked; answered No, nothing opens.
+            Assert.Equal({frmMain.Text}, myAnswered)
+            Assert.Empty(Application.OpenForms.OfType(Of dpm20030ProcessManager)())
+
+            SmartClientEmbeddedDB.Instance().MyDataset.Tables("AcDBConnection").Rows.Add("C1")
+            SmartClientEmbeddedDB.Instance().DoSaveXML()
+            frmMain.biDownloadUpload.PerformClick()
+            Dim frmManager As dpm20030ProcessManager = Assert.Single(Application.OpenForms.OfType(Of dpm20030ProcessManager)())
+            ' With another window in front, the second click brings the same process manager back.
+            Dim frmOther As New Form With {.MdiParent = frmMain}
+            frmOther.Show()
+            frmMain.biDownloadUpload.PerformClick()
+            Assert.Same(frmManager, Assert.Single(Application.OpenForms.OfType(Of dpm20030ProcessManager)()))
+            Assert.Same(frmManager, frmMain.ActiveMdiChild)
+        End Using
+        File.Delete(strFile)
+    End Sub
+
+End Class

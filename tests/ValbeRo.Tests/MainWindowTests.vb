@@ -18,7 +18,7 @@ Public Class MainWindowTests
                     myAnswered.Add(frmBox.Text)
                     frmBox.DialogResult = DialogResult.No
                 End Sub)
-                frmMain.biDownloadUpload.PerformClick()
+                ProcessManagerButton(frmMain).PerformClick()
             End Using
             ' Only the question was asked; answered No, nothing opens.
             Assert.Equal({frmMain.Text}, myAnswered)
@@ -26,16 +26,24 @@ Public Class MainWindowTests
 
             SmartClientEmbeddedDB.Instance().MyDataset.Tables("AcDBConnection").Rows.Add("C1")
             SmartClientEmbeddedDB.Instance().DoSaveXML()
-            frmMain.biDownloadUpload.PerformClick()
+            ProcessManagerButton(frmMain).PerformClick()
             Dim frmManager As dpm20030ProcessManager = Assert.Single(Application.OpenForms.OfType(Of dpm20030ProcessManager)())
             ' With another window in front, the second click brings the same process manager back.
             Dim frmOther As New Form With {.MdiParent = frmMain}
             frmOther.Show()
-            frmMain.biDownloadUpload.PerformClick()
+            ProcessManagerButton(frmMain).PerformClick()
             Assert.Same(frmManager, Assert.Single(Application.OpenForms.OfType(Of dpm20030ProcessManager)()))
             Assert.Same(frmManager, frmMain.ActiveMdiChild)
         End Using
         File.Delete(strFile)
     End Sub
+
+    ''' <summary>
+    ''' The Process Manager button the ribbon shows, as a user clicks it.
+    ''' </summary>
+    Private Shared Function ProcessManagerButton(ByVal frmMain As dpm00000) As ToolStripItem
+        Return frmMain.RibbonControl.TabPages.Cast(Of TabPage)().SelectMany(Function(p) p.Controls.OfType(Of ToolStrip)()) _
+            .SelectMany(Function(s) s.Items.Cast(Of ToolStripItem)()).First(Function(i) i.Text = frmMain.biDownloadUpload.Caption)
+    End Function
 
 End Class

@@ -75,7 +75,7 @@ Partial Public Class SmartSyncManager
             errorLog.AppendLine(ex.Message)
         End Try
 
-        Return String.Empty
+        Return errorLog.ToString
     End Function
 
 #Region "SCHEDULE MANAGER"

@@ -1,9 +1,7 @@
 Imports System.Collections.Generic
 Imports System.Collections.Specialized
 Imports System.Net
-Imports System.Net.Sockets
 Imports System.Runtime.Serialization
-Imports System.Threading
 
 ''' <summary>
 ''' One request the local web server received: method, path, decoded query, headers and body.
@@ -18,14 +16,14 @@ End Class
 
 ''' <summary>
 ''' A tiny web server on http://localhost:(free port) for the marketplace tests: it records each
-''' request and answers with the status and body the test's handler gives for it.
+''' request and answers with the status and body the test's handler gives for it. It serves
+''' through JobHttpSink's blocking sockets.
 ''' </summary>
 Friend NotInheritable Class LocalHttpServer
     Implements IDisposable
 
-    Private ReadOnly FListener As New HttpListener
+    Private ReadOnly FSink As JobHttpSink
     Private ReadOnly FHandler As Func(Of LocalHttpRequest, Tuple(Of Integer, String))
-    Private ReadOnly FThread As Thread
     Private ReadOnly FRequests As New List(Of LocalHttpRequest)
 
     ''' <summary>http://localhost:port, without a trailing slash.</summary>
@@ -41,15 +39,8 @@ Friend NotInheritable Class LocalHttpServer
 
     Public Sub New(paramHandler As Func(Of LocalHttpRequest, Tuple(Of Integer, String)))
         FHandler = paramHandler
-        Dim myPortFinder As New TcpListener(IPAddress.Loopback, 0)
-        myPortFinder.Start()
-        Dim intPort As Integer = CType(myPortFinder.LocalEndpoint, IPEndPoint).Port
-        myPortFinder.Stop()
-        BaseUrl = "http://localhost:" & intPort
-        FListener.Prefixes.Add(BaseUrl & "/")
-        FListener.Start()
-        FThread = New Thread(AddressOf DoServe) With {.IsBackground = True}
-        FThread.Start()
+        FSink = New JobHttpSink(AddressOf DoAnswer)
+        BaseUrl = FSink.BaseUrl.TrimEnd("/"c)
     End Sub
 
     ''' <summary>A reply of status 200 with a JSON body.</summary>
@@ -57,44 +48,42 @@ Friend NotInheritable Class LocalHttpServer
         Return Tuple.Create(200, paramBody)
     End Function
 
-    Private Sub DoServe()
-        While FListener.IsListening
-            Dim myContext As HttpListenerContext
-            Try
-                myContext = FListener.GetContext()
-            Catch ex As Exception
-                Return
-            End Try
-            Dim myRequest As New LocalHttpRequest With {
-                .Method = myContext.Request.HttpMethod,
-                .Path = myContext.Request.Url.AbsolutePath,
-                .Query = myContext.Request.QueryString,
-                .Headers = myContext.Request.Headers}
-            Using myReader As New StreamReader(myContext.Request.InputStream, myContext.Request.ContentEncoding)
-                myRequest.Body = myReader.ReadToEnd()
-            End Using
-            SyncLock FRequests
-                FRequests.Add(myRequest)
-            End SyncLock
-            Dim myReply As Tuple(Of Integer, String)
-            Try
-                myReply = FHandler(myRequest)
-            Catch ex As Exception
-                myReply = Tuple.Create(599, ex.Message)
-            End Try
-            Dim bytBody As Byte() = System.Text.Encoding.UTF8.GetBytes(myReply.Item2)
-            myContext.Response.StatusCode = myReply.Item1
-            ' A 401 asks for Basic credentials, which a client holding only a CredentialCache waits for.
-            If myReply.Item1 = 401 Then myContext.Response.AddHeader("WWW-Authenticate", "Basic realm=""local""")
-            myContext.Response.ContentType = "application/json"
-            myContext.Response.ContentLength64 = bytBody.Length
-            myContext.Response.OutputStream.Write(bytBody, 0, bytBody.Length)
-            myContext.Response.Close()
-        End While
-    End Sub
+    ''' <summary>
+    ''' Splits the sink's request text ("METHOD target", the header lines, a blank line, the body)
+    ''' into method, path, decoded query, headers and body, and asks the handler for the reply.
+    ''' </summary>
+    Private Function DoAnswer(paramRequest As String) As Tuple(Of Integer, String)
+        Dim strLines As String() = paramRequest.Substring(0, paramRequest.IndexOf(vbLf & vbLf, StringComparison.Ordinal)).Split(CChar(vbLf))
+        Dim strTarget As String = strLines(0).Split(" "c)(1)
+        Dim intQuery As Integer = strTarget.IndexOf("?"c)
+        Dim myRequest As New LocalHttpRequest With {
+            .Method = strLines(0).Split(" "c)(0),
+            .Path = If(intQuery < 0, strTarget, strTarget.Substring(0, intQuery)),
+            .Query = New NameValueCollection(StringComparer.OrdinalIgnoreCase),
+            .Headers = New NameValueCollection(StringComparer.OrdinalIgnoreCase),
+            .Body = JobHttpSink.BodyOf(paramRequest)}
+        If intQuery >= 0 Then
+            For Each strPair As String In strTarget.Substring(intQuery + 1).Split({"&"c}, StringSplitOptions.RemoveEmptyEntries)
+                Dim strParts As String() = strPair.Split({"="c}, 2)
+                myRequest.Query.Add(WebUtility.UrlDecode(strParts(0)), WebUtility.UrlDecode(If(strParts.Length > 1, strParts(1), String.Empty)))
+            Next
+        End If
+        For Each strHeader As String In strLines.Skip(1)
+            Dim intColon As Integer = strHeader.IndexOf(":"c)
+            myRequest.Headers.Add(strHeader.Substring(0, intColon), strHeader.Substring(intColon + 1).Trim())
+        Next
+        SyncLock FRequests
+            FRequests.Add(myRequest)
+        End SyncLock
+        Try
+            Return FHandler(myRequest)
+        Catch ex As Exception
+            Return Tuple.Create(599, ex.Message)
+        End Try
+    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        FListener.Close()
+        FSink.Dispose()
     End Sub
 End Class
 
@@ -122,8 +111,8 @@ Friend NotInheritable Class LocalWebRequestRedirect
     Public Function Create(paramUri As Uri) As WebRequest Implements IWebRequestCreate.Create
         SyncLock FTargets
             Dim myRequest As HttpWebRequest = WebRequest.CreateHttp(FTargets(FPrefix) & paramUri.PathAndQuery)
-            ' Mono sends a POST without a body with no Content-Length, which HttpListener refuses
-            ' (411); a body the program writes sets its own length.
+            ' A POST without a body is sent with Content-Length 0; a body the program writes sets
+            ' its own length.
             myRequest.ContentLength = 0
             Return myRequest
         End SyncLock

@@ -827,7 +827,9 @@ Friend NotInheritable Class JobHttpSink
                     End SyncLock
                     Dim myReply As Tuple(Of Integer, String) = FHandler(sbRequest.ToString)
                     Dim bytReply As Byte() = Encoding.UTF8.GetBytes(myReply.Item2)
-                    DoWrite(myStream, String.Format("HTTP/1.1 {0} Reply{1}Content-Type: application/json{1}Content-Length: {2}{1}{1}", myReply.Item1, vbCrLf, bytReply.Length))
+                    ' A 401 asks for Basic credentials, which a client holding only a CredentialCache waits for.
+                    Dim strChallenge As String = If(myReply.Item1 = 401, "WWW-Authenticate: Basic realm=""local""" & vbCrLf, String.Empty)
+                    DoWrite(myStream, String.Format("HTTP/1.1 {0} Reply{1}{3}Content-Type: application/json{1}Content-Length: {2}{1}{1}", myReply.Item1, vbCrLf, bytReply.Length, strChallenge))
                     myStream.Write(bytReply, 0, bytReply.Length)
                 Loop
             End Using

@@ -138,6 +138,9 @@ Public Class ALROVIKTaskBase
                 End If
             End Using
         Catch ex As Exception
+            SyncStatus = SyncStatusEnum.Failed
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine(ErrorLog(ex.Message, AcALROVIKTaskMID.ToString))
+            DoAddLog(ErrorLog(ex.Message, AcALROVIKTaskMID.ToString))
         Finally
             mySQLConn.Close()
         End Try

@@ -335,6 +335,11 @@ Public Class ALROVIKTaskRun_Download_Stock
             DoAddLog(lblProgress.Text)
             SyncErrorLog.AppendLine(lblProgress.Text)
             SyncStatus = SyncStatusEnum.Failed
+        Finally
+            Try
+                FtpClient.Disconnect()
+            Catch
+            End Try
         End Try
     End Sub
     ''' <summary>
@@ -465,6 +470,11 @@ Public Class ALROVIKTaskRun_Download_Stock
             DoAddLog(lblProgress.Text)
             SyncErrorLog.AppendLine(lblProgress.Text)
             SyncStatus = SyncStatusEnum.Failed
+        Finally
+            Try
+                FtpClient.Disconnect()
+            Catch
+            End Try
         End Try
     End Sub
     ''' <summary>
@@ -593,6 +603,11 @@ Public Class ALROVIKTaskRun_Download_Stock
             DoAddLog(lblProgress.Text)
             SyncErrorLog.AppendLine(lblProgress.Text)
             SyncStatus = SyncStatusEnum.Failed
+        Finally
+            Try
+                FtpClient.Disconnect()
+            Catch
+            End Try
         End Try
     End Sub
     ''' <summary>
@@ -721,6 +736,11 @@ Public Class ALROVIKTaskRun_Download_Stock
             DoAddLog(lblProgress.Text)
             SyncErrorLog.AppendLine(lblProgress.Text)
             SyncStatus = SyncStatusEnum.Failed
+        Finally
+            Try
+                FtpClient.Disconnect()
+            Catch
+            End Try
         End Try
     End Sub
     ''' <summary>
@@ -849,6 +869,11 @@ Public Class ALROVIKTaskRun_Download_Stock
             DoAddLog(lblProgress.Text)
             SyncErrorLog.AppendLine(lblProgress.Text)
             SyncStatus = SyncStatusEnum.Failed
+        Finally
+            Try
+                FtpClient.Disconnect()
+            Catch
+            End Try
         End Try
     End Sub
     ''' <summary>
@@ -1062,6 +1087,11 @@ Public Class ALROVIKTaskRun_Download_Stock
             DoAddLog(lblProgress.Text)
             SyncErrorLog.AppendLine(lblProgress.Text)
             SyncStatus = SyncStatusEnum.Failed
+        Finally
+            Try
+                FtpClient.Disconnect()
+            Catch
+            End Try
         End Try
     End Sub
     ''' <summary>
@@ -1197,6 +1227,11 @@ Public Class ALROVIKTaskRun_Download_Stock
             DoAddLog(lblProgress.Text)
             SyncErrorLog.AppendLine(lblProgress.Text)
             SyncStatus = SyncStatusEnum.Failed
+        Finally
+            Try
+                FtpClient.Disconnect()
+            Catch
+            End Try
         End Try
     End Sub
 
@@ -1326,6 +1361,11 @@ Public Class ALROVIKTaskRun_Download_Stock
             DoAddLog(lblProgress.Text)
             SyncErrorLog.AppendLine(lblProgress.Text)
             SyncStatus = SyncStatusEnum.Failed
+        Finally
+            Try
+                FtpClient.Disconnect()
+            Catch
+            End Try
         End Try
     End Sub
     ''' <summary>
@@ -1476,6 +1516,11 @@ Public Class ALROVIKTaskRun_Download_Stock
             DoAddLog(lblProgress.Text)
             SyncErrorLog.AppendLine(lblProgress.Text)
             SyncStatus = SyncStatusEnum.Failed
+        Finally
+            Try
+                FtpClient.Disconnect()
+            Catch
+            End Try
         End Try
     End Sub
 
@@ -1626,6 +1671,11 @@ Public Class ALROVIKTaskRun_Download_Stock
             DoAddLog(lblProgress.Text)
             SyncErrorLog.AppendLine(lblProgress.Text)
             SyncStatus = SyncStatusEnum.Failed
+        Finally
+            Try
+                FtpClient.Disconnect()
+            Catch
+            End Try
         End Try
     End Sub
 

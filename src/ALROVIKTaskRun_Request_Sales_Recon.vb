@@ -95,6 +95,7 @@ Public Class ALROVIKTaskRun_Request_Sales_Recon
             End Using
 
             For Each drStore As DataRow In dt.Rows
+              Try
                 ALROVIKStoreID = drStore("AcALROVIKStoreID").ToString
                 BaseURL = drStore("BaseUrl").ToString
                 ClientID = drStore("ClientID").ToString
@@ -105,7 +106,7 @@ Public Class ALROVIKTaskRun_Request_Sales_Recon
                 Dim StoreCode As String = drStore("StoreCode").ToString
 
                 ' The date is parsed from its string form. A null column gives an empty string
-                ' that CDate rejects, and the exception ends the loop for all remaining stores.
+                ' that CDate rejects, and the exception skips this store only.
                 Dim SyncDate As DateTime = CDate(drStore("SalesReconSyncDate").ToString)
 
                 ' Today is never included. A stored date three days back gives three passes:
@@ -121,9 +122,18 @@ Public Class ALROVIKTaskRun_Request_Sales_Recon
                     SyncDate = SyncDate.AddDays(1)
 
                 End While
+              Catch ex As System.Exception
+                lblProgress.Text = "Process completed with errors."
+                SyncErrorLog.AppendLine(ex.Message)
+                SyncStatus = SyncStatusEnum.Failed
+                Application.DoEvents()
+              End Try
             Next
 
         Catch ex As System.Exception
+            lblProgress.Text = "Process completed with errors."
+            SyncErrorLog.AppendLine(ex.Message)
+            SyncStatus = SyncStatusEnum.Failed
         Finally
             myConnection.Close()
         End Try
@@ -152,6 +162,7 @@ Public Class ALROVIKTaskRun_Request_Sales_Recon
         Catch ex As Exception
             lblProgress.Text = "Process completed with errors."
             SyncErrorLog.AppendLine(ex.Message)
+            SyncStatus = SyncStatusEnum.Failed
             Application.DoEvents()
         End Try
     End Sub
@@ -188,7 +199,7 @@ Public Class ALROVIKTaskRun_Request_Sales_Recon
         Return ALROVIKAccessToken
     End Function
 
-    Private Async Sub DoD3RequestALROVIKSalesRecon(paramManager As ALROVIKManager, paramSalesReconList As List(Of ALROVIK_RequestSalesRecon_Entity), paramALROVIKStoreID As String, paramReconDate As String)
+    Private Sub DoD3RequestALROVIKSalesRecon(paramManager As ALROVIKManager, paramSalesReconList As List(Of ALROVIK_RequestSalesRecon_Entity), paramALROVIKStoreID As String, paramReconDate As String)
         ' The yyyy-MM-dd text is parsed back to a date and saved as the store's sync date.
         paramManager.DoSaveToDatabase_Update_Sales_Recon_Sync_Date(paramALROVIKStoreID, CDate(paramReconDate))
     End Sub

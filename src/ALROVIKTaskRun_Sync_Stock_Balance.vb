@@ -154,6 +154,7 @@ Public Class ALROVIKTaskRun_Sync_Stock_Balance
             SyncStatus = SyncStatusEnum.Failed
         Finally
             myConnection.Close()
+            myParentConnection.Close()
         End Try
     End Sub
 

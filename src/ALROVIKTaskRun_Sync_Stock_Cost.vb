@@ -131,6 +131,7 @@ Public Class ALROVIKTaskRun_Sync_Stock_Cost
             SyncStatus = SyncStatusEnum.Failed
         Finally
             myConnection.Close()
+            myParentConnection.Close()
         End Try
     End Sub
 

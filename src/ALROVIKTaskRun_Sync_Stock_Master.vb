@@ -55,6 +55,8 @@ Public Class ALROVIKTaskRun_Sync_Stock_Master
                 If TaskDT.Rows.Count > 0 Then LastSyncDate = TaskDT.Rows(0)(0)
             End Using
 
+            myConnection.Close()
+
             'Sync Brand
             SyncBrand()
             'Sync Category

@@ -61,7 +61,8 @@ Public Class ALROVIKTaskRun_Upload_POS_Sales
 			Next
 
 		Catch ex As Exception
-
+			SyncErrorLog.AppendLine("Unable to retrieve ALROVIK store settings.")
+			SyncErrorLog.AppendLine(ex.Message)
 		Finally
 			' An exception in the store read is caught here. The three postings still run, using
 			' whatever values the properties already held.
@@ -122,7 +123,6 @@ Public Class ALROVIKTaskRun_Upload_POS_Sales
 						lblProgress.Text = String.Format("Posting: {0} [Document Date: {1}, Location: {2}] [{3}/{4} Records]",
 														 strDocNo, dtDocumentDate.ToString("yyyy-MM-dd"), strLocationID, intCurrentRecord.ToString("n0"), intTotalRecords.ToString("n0"))
 						DoAddLog(lblProgress.Text)
-						pbarMaster.Position += 1
 						' This lets the form repaint between documents while the loop runs on the
 						' UI thread.
 						Application.DoEvents()
@@ -257,15 +257,15 @@ Public Class ALROVIKTaskRun_Upload_POS_Sales
 						End If
 					End If
 				Next
+				lblProgress.Text = "Process completed."
 			Else
-				' This message only goes to the label. It is replaced a few lines below.
+				' This message only goes to the label. The details go to the sync error log.
 				lblProgress.Text = "Process completed with errors."
 				SyncErrorLog.AppendLine("Unable to retrieve POS Sales Header.")
 				SyncErrorLog.AppendLine(strMessage)
 				Application.DoEvents()
 			End If
 
-			lblProgress.Text = "Process completed."
 			Application.DoEvents()
 		Catch ex As Exception
 			lblProgress.Text = "Process completed with errors."
@@ -313,7 +313,6 @@ Public Class ALROVIKTaskRun_Upload_POS_Sales
 						lblProgress.Text = String.Format("Posting: {0} [Document Date: {1}, Location: {2}] [{3}/{4} Records]",
 														 strDocNo, dtDocumentDate.ToString("yyyy-MM-dd"), strLocationID, intCurrentRecord.ToString("n0"), intTotalRecords.ToString("n0"))
 						DoAddLog(lblProgress.Text)
-						pbarMaster.Position += 1
 						Application.DoEvents()
 						'Get the detail records for this document.
 						Dim returnDataSet As DataSet = Nothing
@@ -432,6 +431,7 @@ Public Class ALROVIKTaskRun_Upload_POS_Sales
 						End If
 					End If
 				Next
+				lblProgress.Text = "Process completed."
 			Else
 				lblProgress.Text = "Process completed with errors."
 				SyncErrorLog.AppendLine("Unable to retrieve POS Sales Header.")
@@ -439,7 +439,6 @@ Public Class ALROVIKTaskRun_Upload_POS_Sales
 				Application.DoEvents()
 			End If
 
-			lblProgress.Text = "Process completed."
 			Application.DoEvents()
 		Catch ex As Exception
 			lblProgress.Text = "Process completed with errors."
@@ -487,7 +486,6 @@ Public Class ALROVIKTaskRun_Upload_POS_Sales
 						lblProgress.Text = String.Format("Posting: {0} [Document Date: {1}, Location: {2}] [{3}/{4} Records]",
 														 strDocNo, dtDocumentDate.ToString("yyyy-MM-dd"), strLocationID, intCurrentRecord.ToString("n0"), intTotalRecords.ToString("n0"))
 						DoAddLog(lblProgress.Text)
-						pbarMaster.Position += 1
 						Application.DoEvents()
 						'Get the detail records for this document.
 						Dim returnDataSet As DataSet = Nothing
@@ -608,6 +606,7 @@ Public Class ALROVIKTaskRun_Upload_POS_Sales
 						End If
 					End If
 				Next
+				lblProgress.Text = "Process completed."
 			Else
 				lblProgress.Text = "Process completed with errors."
 				SyncErrorLog.AppendLine("Unable to retrieve POS Sales Header.")
@@ -615,7 +614,6 @@ Public Class ALROVIKTaskRun_Upload_POS_Sales
 				Application.DoEvents()
 			End If
 
-			lblProgress.Text = "Process completed."
 			Application.DoEvents()
 		Catch ex As Exception
 			lblProgress.Text = "Process completed with errors."
@@ -657,8 +655,8 @@ Public Class ALROVIKTaskRun_Upload_POS_Sales
 	End Function
 
 	''' <summary>
-	''' Returns the token from the response entity. On failure it returns an empty string and shows
-	''' a dialog with the first field message, or with the exception text.
+	''' Returns the token from the response entity. On failure it returns an empty string and adds
+	''' the first field message, or the exception text, to the sync error log.
 	''' </summary>
 	Private Async Function DoGetALROVIKAccessToken(paramManager As ALROVIKManager) As Task(Of String)
 		' The address is built as BaseURL + "/" + GetAccessTokenEndPoint. Neither part is trimmed,
@@ -680,15 +678,15 @@ Public Class ALROVIKTaskRun_Upload_POS_Sales
 		Else
 			If TypeOf outputValue Is ALROVIK_API_Response Then
 				Dim objResponse As ALROVIK_API_Response = CType(outputValue, ALROVIK_API_Response)
-				' Only the first field message is shown, even when the response holds several.
+				' Only the first field message is logged, even when the response holds several.
 				If objResponse.messages.fields.Count > 0 Then
 					Dim errorMessage = String.Empty
 					errorMessage = String.Format("Error: {0}", objResponse.messages.fields(0).message)
-					MessageBox.Show(errorMessage, "Get Access Token", MessageBoxButtons.OK, MessageBoxIcon.Error)
+					SyncErrorLog.AppendLine(String.Format("Get Access Token - {0}", errorMessage))
 				End If
 			ElseIf TypeOf outputValue Is String Then
 				Dim errorMessage As String = CType(outputValue, String)
-				MessageBox.Show(String.Format("Exception: {0}", errorMessage), "Get Access Token", MessageBoxButtons.OK, MessageBoxIcon.Error)
+				SyncErrorLog.AppendLine(String.Format("Get Access Token - Exception: {0}", errorMessage))
 			End If
 		End If
 		Return strResult
@@ -696,10 +694,9 @@ Public Class ALROVIKTaskRun_Upload_POS_Sales
 
 	''' <summary>
 	''' Sends one advance sales order and, when the upload is accepted, marks the document as
-	''' SUCCESS. As an Async Sub, its caller does not wait for it, and exceptions thrown after the
-	''' first Await do not reach the caller's Try.
+	''' SUCCESS. Its caller waits for it, and its exceptions reach the caller's Try.
 	''' </summary>
-	Private Async Sub DoC1SalesOrder(paramDocumentNo As String, paramManager As ALROVIKManager, paramTranHeaderList As List(Of ALROVIK_POSAdvanceSales_Master))
+	Private Sub DoC1SalesOrder(paramDocumentNo As String, paramManager As ALROVIKManager, paramTranHeaderList As List(Of ALROVIK_POSAdvanceSales_Master))
 		Dim alrovikParam As New ALROVIK_POS_C1_SalesOrder With {
 			.POSAdvanceSales = paramTranHeaderList
 		}
@@ -707,8 +704,8 @@ Public Class ALROVIKTaskRun_Upload_POS_Sales
 		Dim strEndPoint As String = String.Format("{0}/{1}", BaseURL, SalesOrderEndPoint)
 		' A new token is requested for every document. If the token call fails, the request is
 		' still sent with an empty token.
-		Dim strAccessToken As String = Await DoGetALROVIKAccessToken(paramManager)
-		Dim apiResult = Await paramManager.CallApiSalesOrderAsync(alrovikParam, strEndPoint, strAccessToken)
+		Dim strAccessToken As String = Task.Run(Function() DoGetALROVIKAccessToken(paramManager)).GetAwaiter().GetResult()
+		Dim apiResult = Task.Run(Function() paramManager.CallApiSalesOrderAsync(alrovikParam, strEndPoint, strAccessToken)).GetAwaiter().GetResult()
 		Dim success As Boolean = apiResult.Item1
 		Dim outputValue As Object = apiResult.Item2
 		If success Then
@@ -735,9 +732,11 @@ Public Class ALROVIKTaskRun_Upload_POS_Sales
 			If TypeOf outputValue Is ALROVIK_API_Response Then
 				Dim objResponse As ALROVIK_API_Response = CType(outputValue, ALROVIK_API_Response)
 				If objResponse.messages.fields.Count > 0 Then
+					SyncErrorLog.AppendLine(String.Format("Document {0}: {1}", paramDocumentNo, objResponse.messages.fields(0).message))
 				End If
 			ElseIf TypeOf outputValue Is String Then
 				Dim errorMessage As String = CType(outputValue, String)
+				SyncErrorLog.AppendLine(String.Format("Document {0}: {1}", paramDocumentNo, errorMessage))
 			End If
 		End If
 
@@ -745,17 +744,17 @@ Public Class ALROVIKTaskRun_Upload_POS_Sales
 
 	''' <summary>
 	''' Sends one direct sale and marks the document SUCCESS only when the API accepts it. Its
-	''' caller does not wait for it.
+	''' caller waits for it.
 	''' </summary>
-	Private Async Sub DoC2CreateDirectSales(paramDocumentNo As String, paramManager As ALROVIKManager, paramTranHeaderList As List(Of ALROVIK_POSDirectSales_Master))
+	Private Sub DoC2CreateDirectSales(paramDocumentNo As String, paramManager As ALROVIKManager, paramTranHeaderList As List(Of ALROVIK_POSDirectSales_Master))
 		Dim alrovikParam As New ALROVIK_POS_C2_CreateDirectSales With {
 			.POSDirectSales = paramTranHeaderList
 		}
 
 		Dim strEndPoint As String = String.Format("{0}/{1}", BaseURL, CreateDirectSalesEndPoint)
 		' One token is requested per document. An empty token is passed along as is.
-		Dim strAccessToken As String = Await DoGetALROVIKAccessToken(paramManager)
-		Dim apiResult = Await paramManager.CallApiCreateDirectSalesAsync(alrovikParam, strEndPoint, strAccessToken)
+		Dim strAccessToken As String = Task.Run(Function() DoGetALROVIKAccessToken(paramManager)).GetAwaiter().GetResult()
+		Dim apiResult = Task.Run(Function() paramManager.CallApiCreateDirectSalesAsync(alrovikParam, strEndPoint, strAccessToken)).GetAwaiter().GetResult()
 		Dim success As Boolean = apiResult.Item1
 		Dim outputValue As Object = apiResult.Item2
 		If success Then
@@ -780,9 +779,11 @@ Public Class ALROVIKTaskRun_Upload_POS_Sales
 			If TypeOf outputValue Is ALROVIK_API_Response Then
 				Dim objResponse As ALROVIK_API_Response = CType(outputValue, ALROVIK_API_Response)
 				If objResponse.messages.fields.Count > 0 Then
+					SyncErrorLog.AppendLine(String.Format("Document {0}: {1}", paramDocumentNo, objResponse.messages.fields(0).message))
 				End If
 			ElseIf TypeOf outputValue Is String Then
 				Dim errorMessage As String = CType(outputValue, String)
+				SyncErrorLog.AppendLine(String.Format("Document {0}: {1}", paramDocumentNo, errorMessage))
 			End If
 		End If
 
@@ -790,17 +791,17 @@ Public Class ALROVIKTaskRun_Upload_POS_Sales
 
 	''' <summary>
 	''' Sends one refund or void and marks the document SUCCESS only when the API accepts it. Its
-	''' caller does not wait for it.
+	''' caller waits for it.
 	''' </summary>
-	Private Async Sub DoC3RefundVoidSales(paramDocumentNo As String, paramManager As ALROVIKManager, paramTranHeaderList As List(Of ALROVIK_POSRefundVoidSales_Master))
+	Private Sub DoC3RefundVoidSales(paramDocumentNo As String, paramManager As ALROVIKManager, paramTranHeaderList As List(Of ALROVIK_POSRefundVoidSales_Master))
 		Dim alrovikParam As New ALROVIK_POS_C3_RefundVoidSales With {
 			.POSRefundVoidSales = paramTranHeaderList
 		}
 
 		Dim strEndPoint As String = String.Format("{0}/{1}", BaseURL, RefundVoidSalesEndPoint)
 		' A new token is requested for every document, even within the same run.
-		Dim strAccessToken As String = Await DoGetALROVIKAccessToken(paramManager)
-		Dim apiResult = Await paramManager.CallApiRefundVoidSalesAsync(alrovikParam, strEndPoint, strAccessToken)
+		Dim strAccessToken As String = Task.Run(Function() DoGetALROVIKAccessToken(paramManager)).GetAwaiter().GetResult()
+		Dim apiResult = Task.Run(Function() paramManager.CallApiRefundVoidSalesAsync(alrovikParam, strEndPoint, strAccessToken)).GetAwaiter().GetResult()
 		Dim success As Boolean = apiResult.Item1
 		Dim outputValue As Object = apiResult.Item2
 		If success Then
@@ -825,9 +826,11 @@ Public Class ALROVIKTaskRun_Upload_POS_Sales
 			If TypeOf outputValue Is ALROVIK_API_Response Then
 				Dim objResponse As ALROVIK_API_Response = CType(outputValue, ALROVIK_API_Response)
 				If objResponse.messages.fields.Count > 0 Then
+					SyncErrorLog.AppendLine(String.Format("Document {0}: {1}", paramDocumentNo, objResponse.messages.fields(0).message))
 				End If
 			ElseIf TypeOf outputValue Is String Then
 				Dim errorMessage As String = CType(outputValue, String)
+				SyncErrorLog.AppendLine(String.Format("Document {0}: {1}", paramDocumentNo, errorMessage))
 			End If
 		End If
 

@@ -150,7 +150,8 @@ Public Class ALROVIKTaskRun_Upload_POS_Sales
             Next
 
         Catch ex As Exception
-
+            SyncErrorLog.AppendLine(ex.Message)
+            Exit Sub
         Finally
             ' The connection is closed before the postings start. They open their own
             ' connections through ALROVIKManager.
@@ -222,7 +223,6 @@ Public Class ALROVIKTaskRun_Upload_POS_Sales
                                                             myProcessedHeaderCount.ToString("n0"),
                                                             myTotalHeaderCount.ToString("n0"))
                         DoAddLog(lblProgress.Text)
-                        Me.pbarMaster.Position += 1
                         ' Lets the label and progress bar repaint, because this loop runs on
                         ' the UI thread and blocks it between documents.
                         Application.DoEvents()
@@ -392,6 +392,7 @@ Public Class ALROVIKTaskRun_Upload_POS_Sales
                     End If
                 Next
 
+                Me.lblProgress.Text = "Process completed."
             Else
                 Me.lblProgress.Text = "Process completed with errors."
                 SyncErrorLog.AppendLine("Unable to retrieve POS Sales Header.")
@@ -399,7 +400,6 @@ Public Class ALROVIKTaskRun_Upload_POS_Sales
                 Application.DoEvents()
             End If
 
-            Me.lblProgress.Text = "Process completed."
             Application.DoEvents()
 
         Catch ex As Exception
@@ -464,7 +464,6 @@ Public Class ALROVIKTaskRun_Upload_POS_Sales
                                                             myProcessedHeaderCount.ToString("n0"),
                                                             myTotalHeaderCount.ToString("n0"))
                         DoAddLog(lblProgress.Text)
-                        Me.pbarMaster.Position += 1
                         Application.DoEvents()
 
                         Dim myDetailDataSet As DataSet = Nothing
@@ -600,6 +599,7 @@ Public Class ALROVIKTaskRun_Upload_POS_Sales
                     End If
                 Next
 
+                Me.lblProgress.Text = "Process completed."
             Else
                 Me.lblProgress.Text = "Process completed with errors."
                 SyncErrorLog.AppendLine("Unable to retrieve POS Sales Header.")
@@ -607,7 +607,6 @@ Public Class ALROVIKTaskRun_Upload_POS_Sales
                 Application.DoEvents()
             End If
 
-            Me.lblProgress.Text = "Process completed."
             Application.DoEvents()
 
         Catch ex As Exception
@@ -672,7 +671,6 @@ Public Class ALROVIKTaskRun_Upload_POS_Sales
                                                             myProcessedHeaderCount.ToString("n0"),
                                                             myTotalHeaderCount.ToString("n0"))
                         DoAddLog(lblProgress.Text)
-                        Me.pbarMaster.Position += 1
                         Application.DoEvents()
 
                         Dim myDetailDataSet As DataSet = Nothing
@@ -874,6 +872,7 @@ Public Class ALROVIKTaskRun_Upload_POS_Sales
                     End If
                 Next
 
+                Me.lblProgress.Text = "Process completed."
             Else
                 Me.lblProgress.Text = "Process completed with errors."
                 SyncErrorLog.AppendLine("Unable to retrieve POS Sales Header.")
@@ -881,7 +880,6 @@ Public Class ALROVIKTaskRun_Upload_POS_Sales
                 Application.DoEvents()
             End If
 
-            Me.lblProgress.Text = "Process completed."
             Application.DoEvents()
 
         Catch ex As Exception
@@ -969,11 +967,13 @@ Public Class ALROVIKTaskRun_Upload_POS_Sales
                 If TypeOf myConfigu.Item2 Is ALROVIK_API_Response Then
                     Dim myResponse As ALROVIK_API_Response = myConfigu.Item2
                     If myResponse.messages.fields.Count > 0 Then
-
+                        For Each iMessages As ALROVIK_API_Response_Messages_Fields In myResponse.messages.fields
+                            SyncErrorLog.AppendLine(iMessages.message)
+                        Next
                     End If
                 ElseIf TypeOf myConfigu.Item2 Is String Then
                     Dim myResponse As String = myConfigu.Item2
-
+                    SyncErrorLog.AppendLine(myResponse)
                 End If
             End If
             Return myLogEntity
@@ -1167,9 +1167,10 @@ Public Class ALROVIKTaskRun_Upload_POS_Sales
                             For Each iMessages As ALROVIK_API_Response_Messages_Fields In myResponse.messages.fields
                                 mResponseErrorMessage.AppendLine(iMessages.message)
                             Next
+                        End If
 
-                            ' Global messages are added only when there is at least one field
-                            ' message. If the fields list is empty, the globals are not read.
+                        ' Global messages are added whether or not there are field messages.
+                        If myResponse.messages.globals IsNot Nothing Then
                             For Each iMessages As ALROVIK_API_Response_Messages_Globals In myResponse.messages.globals
                                 mResponseErrorMessage.AppendLine(iMessages.message)
                             Next

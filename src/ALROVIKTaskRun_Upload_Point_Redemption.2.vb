@@ -50,7 +50,9 @@ Public Class ALROVIKTaskRun_Upload_Point_Redemption : Inherits ALROVIKTaskBase
             Next
 
         Catch ex As Exception
-
+            SyncErrorLog.AppendLine("Unable to retrieve store settings.")
+            SyncErrorLog.AppendLine(ex.Message)
+            Exit Sub
         Finally
             myConnection.Close()
         End Try
@@ -103,7 +105,6 @@ Public Class ALROVIKTaskRun_Upload_Point_Redemption : Inherits ALROVIKTaskBase
                         lblProgress.Text = $"Posting: {vDocNo} [Document Date: {vDocDate.ToString("yyyy-MM-dd")}, Location: {vLocID}] [{nCount.ToString("n0")}/{nTotal.ToString("n0")} Records]"
                         DoAddLog(lblProgress.Text)
 
-                        pbarMaster.Position += 1
                         ' Lets pending window messages run so the label and progress bar repaint
                         ' before the detail query for this document.
                         System.Windows.Forms.Application.DoEvents()
@@ -240,6 +241,7 @@ Public Class ALROVIKTaskRun_Upload_Point_Redemption : Inherits ALROVIKTaskBase
 
                 Next
 
+                lblProgress.Text = "Process completed."
             Else
                 lblProgress.Text = "Process completed with errors."
                 ' Records why the header query failed, as reported by the manager.
@@ -248,7 +250,6 @@ Public Class ALROVIKTaskRun_Upload_Point_Redemption : Inherits ALROVIKTaskBase
                 System.Windows.Forms.Application.DoEvents()
             End If
 
-            lblProgress.Text = "Process completed."
             System.Windows.Forms.Application.DoEvents()
 
         Catch ex As Exception
@@ -264,7 +265,7 @@ Public Class ALROVIKTaskRun_Upload_Point_Redemption : Inherits ALROVIKTaskBase
     End Sub
 
     ''' <summary>
-    ''' Returns an empty string when the token call fails. The caller posts with that value anyway.
+    ''' Returns an empty string when the token call fails. The caller does not post with that value.
     ''' </summary>
     Private Async Function DoGetALROVIKAccessToken(paramManager As ALROVIKManager) As Task(Of String)
         Dim vURL As String = $"{BaseURL}/{GetAccessTokenEndPoint}"
@@ -275,6 +276,7 @@ Public Class ALROVIKTaskRun_Upload_Point_Redemption : Inherits ALROVIKTaskBase
             Dim vResponse As ALROVIK_API_Response = vResult.Item2
             vAccessToken = vResponse.entity
         Else
+            SyncErrorLog.AppendLine($"Unable to get access token: {JsonConvert.SerializeObject(vResult.Item2)}")
             If TypeOf vResult.Item2 Is ALROVIK_API_Response Then
                 If DirectCast(vResult.Item2, ALROVIK_API_Response).messages.fields.Count > 0 Then
 
@@ -290,16 +292,19 @@ Public Class ALROVIKTaskRun_Upload_Point_Redemption : Inherits ALROVIKTaskBase
 
     ''' <summary>
     ''' Gets a fresh access token for every document, posts the payload, and writes the sync status.
-    ''' A success writes SUCCESS with the response JSON. A failure writes FAILED when the response
-    ''' has field messages or the error is a plain string. A failed response with no field messages
-    ''' writes no status row.
+    ''' A success writes SUCCESS with the response JSON. A failure, including a failed token
+    ''' request, writes FAILED.
     ''' </summary>
-    Private Async Sub DoC2CreateDirectSales(paramDocumentNo As String, paramManager As ALROVIKManager, paramTranHeaderList As List(Of ALROVIK_POSDirectSales_Master))
+    Private Sub DoC2CreateDirectSales(paramDocumentNo As String, paramManager As ALROVIKManager, paramTranHeaderList As List(Of ALROVIK_POSDirectSales_Master))
         Dim vManager As ALROVIKManager = paramManager
         Dim vDirectSales As New ALROVIK_POS_C2_CreateDirectSales With {.POSDirectSales = paramTranHeaderList}
         Dim vURL As String = $"{BaseURL}/{CreateDirectSalesEndPoint}"
-        Dim vAccessToken As String = Await DoGetALROVIKAccessToken(vManager)
-        Dim vResult = Await vManager.CallApiCreateDirectSalesAsync(vDirectSales, vURL, vAccessToken)
+        Dim vAccessToken As String = Task.Run(Function() DoGetALROVIKAccessToken(vManager)).GetAwaiter().GetResult()
+        If vAccessToken = String.Empty Then
+            vManager.DoSaveToDatabase_Update_Point_Redemption_Sync_Status(paramDocumentNo, Now, SyncStartDate, Now, "FAILED", "Unable to get access token.", SyncTriggerMethod.ToString, SyncBy, String.Empty, String.Empty, JsonConvert.SerializeObject(vDirectSales), "Unable to get access token.")
+            Exit Sub
+        End If
+        Dim vResult = Task.Run(Function() vManager.CallApiCreateDirectSalesAsync(vDirectSales, vURL, vAccessToken)).GetAwaiter().GetResult()
 
         Dim vTransactionString As String
         Dim vResponseString As String
@@ -322,6 +327,8 @@ Public Class ALROVIKTaskRun_Upload_Point_Redemption : Inherits ALROVIKTaskBase
                     vResponseString = JsonConvert.SerializeObject(vResponse)
 
                     vManager.DoSaveToDatabase_Update_Point_Redemption_Sync_Status(paramDocumentNo, Now, SyncStartDate, Now, "FAILED", vResponseString, SyncTriggerMethod.ToString, SyncBy, String.Empty, String.Empty, vTransactionString, "")
+                Else
+                    vManager.DoSaveToDatabase_Update_Point_Redemption_Sync_Status(paramDocumentNo, Now, SyncStartDate, Now, "FAILED", JsonConvert.SerializeObject(vResponse), SyncTriggerMethod.ToString, SyncBy, String.Empty, String.Empty, JsonConvert.SerializeObject(vDirectSales), "")
                 End If
 
             ElseIf TypeOf vResult.Item2 Is String Then

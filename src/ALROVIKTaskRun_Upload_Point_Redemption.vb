@@ -90,10 +90,12 @@ Public Class ALROVIKTaskRun_Upload_Point_Redemption
                 Me.CreateDirectSalesEndPoint = RowAcALROVIKStore.Item("CreateDirectSalesEndPoint").ToString
             Next
         Catch ex As Exception
-
+            SyncErrorLog.AppendLine("Unable to retrieve store settings.")
+            SyncErrorLog.AppendLine(ex.Message)
+            Return
         Finally
-            ' The connection is closed even when the settings query fails, and posting below still
-            ' runs with whatever settings were loaded.
+            ' The connection is closed even when the settings query fails, and posting below is
+            ' then skipped.
             myConnection.Close()
         End Try
 
@@ -144,7 +146,6 @@ Public Class ALROVIKTaskRun_Upload_Point_Redemption
                                 ' culture.
                                 lblProgress.Text = String.Format("Posting: {0} [Document Date: {1}, Location: {2}] [{3}/{4} Records]", lvDocumentNo, lvDocumentDate.ToString("yyyy-MM-dd"), lvLocationID, lvCnt.ToString("n0"), lvRecordCount.ToString("n0"))
                                 Me.DoAddLog(lblProgress.Text)
-                                pbarMaster.Position += 1
                                 ' Lets the form repaint the label and progress bar during the long
                                 ' loop.
                                 Application.DoEvents()
@@ -280,15 +281,16 @@ Public Class ALROVIKTaskRun_Upload_Point_Redemption
                                         ' Each request carries exactly one document header.
                                         lvALROVIK_POSDirectSales_MasterList.Add(newSalesHeader)
 
-                                        ' DoC2CreateDirectSales is an Async Sub, so this call
-                                        ' returns at its first Await and the loop moves on to the
-                                        ' next document.
+                                        ' DoC2CreateDirectSales waits for the post to finish, so
+                                        ' the loop moves on to the next document only after this
+                                        ' one is done.
                                         DoC2CreateDirectSales(lvDocumentNo, dbManager, lvALROVIK_POSDirectSales_MasterList)
                                     End With
                                 End If
                             End If
                         End With
                     Next
+                    lblProgress.Text = "Process completed."
                 Else
                     lblProgress.Text = "Process completed with errors."
                     SyncErrorLog.AppendLine("Unable to retrieve POS Sales Header.")
@@ -296,8 +298,6 @@ Public Class ALROVIKTaskRun_Upload_Point_Redemption
                     Application.DoEvents()
                 End If
             End With
-
-            lblProgress.Text = "Process completed."
 
             Application.DoEvents()
         Catch ex As Exception
@@ -314,7 +314,7 @@ Public Class ALROVIKTaskRun_Upload_Point_Redemption
     ''' <summary>
     ''' Joins BaseURL and the endpoint with a single slash, so "base" and "token" give "base/token",
     ''' and a base ending in a slash gives "base//token". On any failure this returns an empty
-    ''' string, and the failure details are not recorded here.
+    ''' string, and the failure details are added to the sync error log.
     ''' </summary>
     Private Async Function DoGetALROVIKAccessToken(paramManager As ALROVIKManager) As Task(Of String)
         Dim lvURL As String = String.Format("{0}/{1}", Me.BaseURL, Me.GetAccessTokenEndPoint)
@@ -328,22 +328,27 @@ Public Class ALROVIKTaskRun_Upload_Point_Redemption
                 Dim result As ALROVIK_API_Response = DirectCast(lvApiResult.Item2, ALROVIK_API_Response)
                 If result.messages.fields.Count > 0 Then
                 End If
+                SyncErrorLog.AppendLine("Unable to get access token.")
+                SyncErrorLog.AppendLine(JsonConvert.SerializeObject(result))
             ElseIf TypeOf lvApiResult.Item2 Is String Then
                 Dim result As String = DirectCast(lvApiResult.Item2, String)
+                SyncErrorLog.AppendLine("Unable to get access token.")
+                SyncErrorLog.AppendLine(result)
             End If
         End If
         Return lvALROVIKAccessToken
     End Function
-    Private Async Sub DoC2CreateDirectSales(paramDocumentNo As String, paramManager As ALROVIKManager, paramTranHeaderList As List(Of ALROVIK_POSDirectSales_Master))
+    Private Sub DoC2CreateDirectSales(paramDocumentNo As String, paramManager As ALROVIKManager, paramTranHeaderList As List(Of ALROVIK_POSDirectSales_Master))
         With paramManager
             Dim lvSendRequest As New ALROVIK_POS_C2_CreateDirectSales With {.POSDirectSales = paramTranHeaderList}
             Dim lvURL As String = String.Format("{0}/{1}", Me.BaseURL, Me.CreateDirectSalesEndPoint)
 
             ' A new token is requested for every document rather than being reused across the run.
-            Dim lvALROVIKAccessToken As String = Await Me.DoGetALROVIKAccessToken(paramManager)
+            Dim lvALROVIKAccessToken As String = Task.Run(Function() Me.DoGetALROVIKAccessToken(paramManager)).GetAwaiter().GetResult()
 
-            ' The request goes ahead even when the token came back empty.
-            Dim lvApiResult = Await paramManager.CallApiCreateDirectSalesAsync(lvSendRequest, lvURL, lvALROVIKAccessToken)
+            ' The request is not sent when no token was obtained.
+            If String.IsNullOrEmpty(lvALROVIKAccessToken) Then Exit Sub
+            Dim lvApiResult = Task.Run(Function() paramManager.CallApiCreateDirectSalesAsync(lvSendRequest, lvURL, lvALROVIKAccessToken)).GetAwaiter().GetResult()
             ' Item1 is the success flag. Item2 holds either a ALROVIK_API_Response or, for other
             ' failures, a plain string.
             If lvApiResult.Item1 Then
@@ -354,15 +359,13 @@ Public Class ALROVIKTaskRun_Upload_Point_Redemption
                 ' can be checked later.
                 paramManager.DoSaveToDatabase_Update_Point_Redemption_Sync_Status(paramDocumentNo, Now, Me.SyncStartDate, Now, "SUCCESS", lvPostResult, Me.SyncTriggerMethod.ToString, Me.SyncBy, String.Empty, String.Empty, lvPostData, "")
             Else
-                ' A failed structured response with no field messages saves no status for the
-                ' document.
+                ' A failed structured response saves a FAILED status for the document, with or
+                ' without field messages.
                 If TypeOf lvApiResult.Item2 Is ALROVIK_API_Response Then
                     Dim result As ALROVIK_API_Response = DirectCast(lvApiResult.Item2, ALROVIK_API_Response)
-                    If result.messages.fields.Count > 0 Then
-                        Dim lvPostData As String = JsonConvert.SerializeObject(lvSendRequest)
-                        Dim lvPostResult As String = JsonConvert.SerializeObject(result)
-                        paramManager.DoSaveToDatabase_Update_Point_Redemption_Sync_Status(paramDocumentNo, Now, Me.SyncStartDate, Now, "FAILED", lvPostResult, Me.SyncTriggerMethod.ToString, Me.SyncBy, String.Empty, String.Empty, lvPostData, "")
-                    End If
+                    Dim lvPostData As String = JsonConvert.SerializeObject(lvSendRequest)
+                    Dim lvPostResult As String = JsonConvert.SerializeObject(result)
+                    paramManager.DoSaveToDatabase_Update_Point_Redemption_Sync_Status(paramDocumentNo, Now, Me.SyncStartDate, Now, "FAILED", lvPostResult, Me.SyncTriggerMethod.ToString, Me.SyncBy, String.Empty, String.Empty, lvPostData, "")
                 ElseIf TypeOf lvApiResult.Item2 Is String Then
                     Dim result As String = DirectCast(lvApiResult.Item2, String)
                     Dim lvPostData As String = JsonConvert.SerializeObject(lvSendRequest)

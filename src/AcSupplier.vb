@@ -546,6 +546,8 @@ Public Class AcSupplier
     ''' </summary>
     Private Sub DoReinitiateData()
         Me.AcSupplierName = String.Empty
+        Me.AcCurrencyID = String.Empty
+        Me.AcTermID = String.Empty
         Me.AcTaxID = String.Empty
         Me.AcTaxIDSST = String.Empty
         Me.PurchasePriceIsGSTInclusive = False

@@ -24,19 +24,20 @@ Public Class AuthenticationAPIService
 	End Function
 
 	Private Function DoAuthenticationRequest(baseApiUrl As String) As String
-		Dim client As New Net.WebClient With {
+		Using client As New Net.WebClient With {
 			.BaseAddress = baseApiUrl
 		}
 
-		' SecurityProtocol is process-wide, so this affects every later connection in the
-		' application.
-		System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
-		Dim url As String = "oauth2/token/client_credentials"
-		' The body is empty because the credentials travel in the Basic header.
-		Dim data As String = ""
-		client.Headers.Add(HttpRequestHeader.ContentType, "application/json")
-		client.Headers.Add(HttpRequestHeader.Authorization, "Basic " & GetBased64AuthCode())
-		Return client.UploadString(url, data)
+			' SecurityProtocol is process-wide, so this affects every later connection in the
+			' application.
+			System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
+			Dim url As String = "oauth2/token/client_credentials"
+			' The body is empty because the credentials travel in the Basic header.
+			Dim data As String = ""
+			client.Headers.Add(HttpRequestHeader.ContentType, "application/json")
+			client.Headers.Add(HttpRequestHeader.Authorization, "Basic " & GetBased64AuthCode())
+			Return client.UploadString(url, data)
+		End Using
 	End Function
 
 	''' <summary>

@@ -1,5 +1,6 @@
 Imports System.Text
 Imports System.Data.SqlClient
+Imports System.Globalization
 
 Public Class BIGSAPTaskRun_Upload_ECOM_Sales_Order_PROD
     Inherits CARSAPTaskBase
@@ -91,9 +92,8 @@ Public Class BIGSAPTaskRun_Upload_ECOM_Sales_Order_PROD
                     myAcBIGEcomSalesMID = OrderMasterRow("AcBIGEcomSalesMID").ToString
                     myAcLocationID = OrderMasterRow("AcLocationID").ToString
                     ' Any exception outside the inner Try ends the whole run and skips every
-                    ' remaining order. That includes a DBNull here, a failed decimal
-                    ' conversion in the line or header mapping, or a missing result table.
-                    ' Only the service call section is handled per order.
+                    ' remaining order. That includes a DBNull here. The line and header
+                    ' mapping and the service call are handled per order.
                     myOrderDate = Convert.ToDateTime(OrderMasterRow("OrderDate"))
                     Ctr += 1
                     myCtr += 1
@@ -101,7 +101,6 @@ Public Class BIGSAPTaskRun_Upload_ECOM_Sales_Order_PROD
                     pbarMaster.Position += 1
                     lblProgress.Text = String.Format("Posting: {0} [Order Date: {1}, Location: {2}, Store: {3}] [{4}/{5} Records]", String.Empty, myOrderDate.ToString("yyyy-MM-dd"), myAcLocationID, String.Empty, myCtr.ToString("n0"), myRecCount.ToString("n0"))
                     DoAddLog(lblProgress.Text)
-                    pbarMaster.Position += 1
 
                     Application.DoEvents()
 
@@ -113,6 +112,11 @@ Public Class BIGSAPTaskRun_Upload_ECOM_Sales_Order_PROD
                             .Tables(0).TableName = "AcBIGEcomSalesD"
                             .Tables(1).TableName = "AcBIGEcomSalesMTender"
                         End With
+                        Dim myJSONRequest As String = String.Empty
+                        Dim recSalesOrderWebServices As New CaringSAP_PROD_ESTORE_Sales_Upload.DT_ECOMM_ORDER_RESPONSERecord
+                        Dim sw As New StringBuilder
+
+                        Try
 
                         ' The first result set must be the lines and the second the tenders.
                         ' The names above and these indexes depend on that order.
@@ -130,19 +134,19 @@ Public Class BIGSAPTaskRun_Upload_ECOM_Sales_Order_PROD
                                 .ItemNo = aryOrderDetailsRow("ItemNo").ToString()
                                 .ArticleCode = aryOrderDetailsRow("AcStockID").ToString
                                 .UOM = aryOrderDetailsRow("AcStockUOMID").ToString
-                                .Quantity = Convert.ToDecimal(aryOrderDetailsRow("Quantity"))
+                                .Quantity = Convert.ToDecimal(aryOrderDetailsRow("Quantity")).ToString(CultureInfo.InvariantCulture)
                                 .Site = aryOrderDetailsRow("AcLocationID").ToString
                                 ' Amounts are sent as strings with exactly two decimals, so
                                 ' 12.5 becomes "12.50" and 3.456 becomes "3.46".
-                                .TotalBeforeDiscount = Convert.ToDecimal(aryOrderDetailsRow("TotalBeforeDiscount")).ToString("F2")
-                                .TotalAfterDiscount = Convert.ToDecimal(aryOrderDetailsRow("TotalAfterDiscount")).ToString("F2")
-                                .TaxAmount = Convert.ToDecimal(aryOrderDetailsRow("TaxAmount")).ToString("F2")
+                                .TotalBeforeDiscount = Convert.ToDecimal(aryOrderDetailsRow("TotalBeforeDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                                .TotalAfterDiscount = Convert.ToDecimal(aryOrderDetailsRow("TotalAfterDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                                .TaxAmount = Convert.ToDecimal(aryOrderDetailsRow("TaxAmount")).ToString("F2", CultureInfo.InvariantCulture)
                                 .TaxCode = aryOrderDetailsRow("AcTaxID").ToString
                                 .CancelReason = aryOrderDetailsRow("CancelReason").ToString
                                 .BbyId = aryOrderDetailsRow("BonusBuyID").ToString
                                 ' BbyAmount keeps the column's plain text form and is not
                                 ' formatted to two decimals like the other amounts.
-                                .BbyAmount = aryOrderDetailsRow("BonusBuyDiscountAmount").ToString
+                                .BbyAmount = Convert.ToString(aryOrderDetailsRow("BonusBuyDiscountAmount"), CultureInfo.InvariantCulture)
                                 .Sloc = aryOrderDetailsRow("StorageLocation").ToString
                             End With
                             dtOrder_Items.Add(newOrder_Items)
@@ -157,9 +161,9 @@ Public Class BIGSAPTaskRun_Upload_ECOM_Sales_Order_PROD
                             Dim newCondition_Lines As New CaringSAP_PROD_ESTORE_Sales_Upload.DT_ECOMM_ORDERRECORDHeaderConditionLine
                             With newCondition_Lines
                                 .PaymentType = aryOrderConditionLineRow("AcBIGEcomSalesTenderTypeID").ToString
-                                ' Amount is assigned as a decimal and is not formatted as a
-                                ' string like the line totals.
-                                .Amount = Convert.ToDecimal(aryOrderConditionLineRow("Amount"))
+                                ' Amount keeps the decimal's own scale and is not formatted to
+                                ' two decimals like the line totals.
+                                .Amount = Convert.ToDecimal(aryOrderConditionLineRow("Amount")).ToString(CultureInfo.InvariantCulture)
                             End With
                             dtCondition_Lines.Add(newCondition_Lines)
                         Next
@@ -176,9 +180,9 @@ Public Class BIGSAPTaskRun_Upload_ECOM_Sales_Order_PROD
                             ' Only the date part is sent, as an eight-digit yyyyMMdd string,
                             ' so the time of the order is dropped.
                             .OrderDateTime = Convert.ToDateTime(OrderMasterRow("OrderDateTime")).ToString("yyyyMMdd")
-                            .HeaderDiscount = Convert.ToDecimal(OrderMasterRow("HeaderDiscount")).ToString("F2")
-                            .ShippingFee = Convert.ToDecimal(OrderMasterRow("ShippingFee")).ToString("F2")
-                            .CommissionAmount = Convert.ToDecimal(OrderMasterRow("CommissionAmount")).ToString("F2")
+                            .HeaderDiscount = Convert.ToDecimal(OrderMasterRow("HeaderDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                            .ShippingFee = Convert.ToDecimal(OrderMasterRow("ShippingFee")).ToString("F2", CultureInfo.InvariantCulture)
+                            .CommissionAmount = Convert.ToDecimal(OrderMasterRow("CommissionAmount")).ToString("F2", CultureInfo.InvariantCulture)
                             .Courier = OrderMasterRow("Courier").ToString
                             .CourierTracking = OrderMasterRow("CourierTracking").ToString
                             .KeyIdentifier = OrderMasterRow("AcShippingMethodID").ToString
@@ -211,14 +215,11 @@ Public Class BIGSAPTaskRun_Upload_ECOM_Sales_Order_PROD
 
 
                         '********************JSON Start*******************
-                        Dim myJSONRequest As String = Newtonsoft.Json.JsonConvert.SerializeObject(myDT_ECOMM_ORDER, mySetting)
+                        myJSONRequest = Newtonsoft.Json.JsonConvert.SerializeObject(myDT_ECOMM_ORDER, mySetting)
 
                         Dim SalesOrderWebServices As New CaringSAP_PROD_ESTORE_Sales_Upload.SI_ECOMM_ORDER_SYNC_OUTService
                         Dim SalesOrderWebServicesResult() As CaringSAP_PROD_ESTORE_Sales_Upload.DT_ECOMM_ORDER_RESPONSERecord = Nothing
-                        Dim recSalesOrderWebServices As New CaringSAP_PROD_ESTORE_Sales_Upload.DT_ECOMM_ORDER_RESPONSERecord
-                        Dim sw As New StringBuilder
 
-                        Try
                             Dim myCredentialCache As System.Net.CredentialCache = New System.Net.CredentialCache()
                             Dim myCaringCred As New System.Net.NetworkCredential(ServiceUsername, ServicePassword_Decrypted)
                             Dim strUrl As String = ServiceUrl
@@ -289,7 +290,8 @@ Public Class BIGSAPTaskRun_Upload_ECOM_Sales_Order_PROD
 
                         Catch ex As Exception
                             ' Any failure in the inner Try marks this order FAILED and the
-                            ' loop continues with the next order. Failures include a bad URL,
+                            ' loop continues with the next order. Failures include a null or
+                            ' unconvertible value in the order, a bad URL,
                             ' a credential problem, a service fault, or an error while saving
                             ' responses. sw holds only the responses formatted before the
                             ' failure.
@@ -306,9 +308,15 @@ Public Class BIGSAPTaskRun_Upload_ECOM_Sales_Order_PROD
                             CaringSAPManager.DoSaveToDatabase_Add_ECom_Sales_Orders_WebService_Response(myAcBIGEcomSalesMID, 1, "E", String.Empty, String.Empty, ex.Message, myAcBIGEcomSalesMID, String.Empty, myAcLocationID, String.Empty)
                             Call AddToTaskLog(myDate, Ctr, String.Empty, 1, 0, 1, String.Format("Location:{0};Store:{1};Date:{2};Order ID:{3};{4}{4}Error:{4}{5}", myAcLocationID, String.Empty, myOrderDate.ToString("yyyy-MM-dd"), String.Empty, vbCrLf, ex.Message), ex.Message)
                         End Try
+                    Else
+                        DoAddLog(String.Format("Unable to retrieve ECom Sales Orders Details for Order: {0}", myAcBIGEcomSalesMID))
+                        SyncErrorLog.AppendLine(lblProgress.Text)
+                        SyncErrorLog.AppendLine("Unable to retrieve ECom Sales Orders Details.")
+                        Call AddToTaskLog(myDate, Ctr, String.Empty, 1, 0, 1, String.Format("Location:{0};Store:{1};Date:{2};Order ID:{3}", myAcLocationID, String.Empty, myOrderDate.ToString("yyyy-MM-dd"), String.Empty), "Unable to retrieve ECom Sales Orders Details.")
                     End If
                 Next
 
+                lblProgress.Text = "Process completed."
             Else
                 lblProgress.Text = "Process completed with errors."
                 SyncErrorLog.AppendLine("Unable to retrieve ECom Sales Orders Header.")
@@ -316,7 +324,6 @@ Public Class BIGSAPTaskRun_Upload_ECOM_Sales_Order_PROD
                 Application.DoEvents()
             End If
 
-            lblProgress.Text = "Process completed."
             Application.DoEvents()
         Catch ex As Exception
             lblProgress.Text = "Process completed with errors."

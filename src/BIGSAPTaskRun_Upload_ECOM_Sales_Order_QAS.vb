@@ -1,5 +1,6 @@
 Imports System.Data.OleDb
 Imports System.Data.SqlClient
+Imports System.Globalization
 Imports DevExpress.XtraEditors
 
 ''' <summary>
@@ -131,7 +132,8 @@ Public Class BIGSAPTaskRun_Upload_ECOM_Sales_Order_QAS
 
                     ' These reads sit outside the per-order Try. A bad OrderDate value, such as
                     ' DBNull, makes Convert.ToDateTime throw into the outer catch, which ends the
-                    ' run for all remaining orders.
+                    ' run for all remaining orders. The item, tender and header values below are
+                    ' read inside the per-order Try.
                     sSalesOrderID = drECom("AcBIGEcomSalesMID").ToString
                     sLocationID = drECom("AcLocationID").ToString
                     dtOrderDate = Convert.ToDateTime(drECom("OrderDate"))
@@ -159,6 +161,11 @@ Public Class BIGSAPTaskRun_Upload_ECOM_Sales_Order_QAS
 
                         Dim dtECom_SalesOrderDetails As DataTable = dsECom_SalesOrderDetails.Tables(0).Copy
                         Dim dtECom_SalesOrderPayment As DataTable = dsECom_SalesOrderDetails.Tables(1).Copy
+                        Dim json_request As String = String.Empty
+                        Dim drWebServiceReponseSelected As New CaringSAP_QAS_ESTORE_Sales_Upload.DT_ECOMM_ORDER_RESPONSERecord
+                        Dim sbWebserviceResponseMessage As New System.Text.StringBuilder
+
+                        Try
 
                         '======================================================
 
@@ -176,21 +183,21 @@ Public Class BIGSAPTaskRun_Upload_ECOM_Sales_Order_QAS
                             itemRequest.ItemNo = dataroworderdetails("ItemNo").ToString
                             itemRequest.ArticleCode = dataroworderdetails("AcStockID").ToString
                             itemRequest.UOM = dataroworderdetails("AcStockUOMID").ToString
-                            ' CStr keeps the decimal's own scale and uses the current culture, so
-                            ' 2.500 is sent as "2.500". The money fields below instead use F2, so
-                            ' 12.345 becomes "12.35".
-                            itemRequest.Quantity = CStr(Convert.ToDecimal(dataroworderdetails("Quantity")))
+                            ' Quantity keeps the decimal's own scale and uses the invariant
+                            ' culture, so 2.500 is sent as "2.500". The money fields below instead
+                            ' use F2, so 12.345 becomes "12.35".
+                            itemRequest.Quantity = Convert.ToDecimal(dataroworderdetails("Quantity")).ToString(CultureInfo.InvariantCulture)
                             itemRequest.Site = dataroworderdetails("AcLocationID").ToString
 
-                            itemRequest.TotalBeforeDiscount = Convert.ToDecimal(dataroworderdetails("TotalBeforeDiscount")).ToString("F2")
-                            itemRequest.TotalAfterDiscount = Convert.ToDecimal(dataroworderdetails("TotalAfterDiscount")).ToString("F2")
-                            itemRequest.TaxAmount = Convert.ToDecimal(dataroworderdetails("TaxAmount")).ToString("F2")
+                            itemRequest.TotalBeforeDiscount = Convert.ToDecimal(dataroworderdetails("TotalBeforeDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                            itemRequest.TotalAfterDiscount = Convert.ToDecimal(dataroworderdetails("TotalAfterDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                            itemRequest.TaxAmount = Convert.ToDecimal(dataroworderdetails("TaxAmount")).ToString("F2", CultureInfo.InvariantCulture)
                             itemRequest.TaxCode = dataroworderdetails("AcTaxID").ToString
                             itemRequest.CancelReason = dataroworderdetails("CancelReason").ToString
                             itemRequest.BbyId = dataroworderdetails("BonusBuyID").ToString
                             ' Passed through in the column's own text form, unlike the
                             ' F2-formatted amounts.
-                            itemRequest.BbyAmount = dataroworderdetails("BonusBuyDiscountAmount").ToString
+                            itemRequest.BbyAmount = Convert.ToString(dataroworderdetails("BonusBuyDiscountAmount"), CultureInfo.InvariantCulture)
 
                             itemRequest.Sloc = dataroworderdetails("StorageLocation").ToString
 
@@ -210,8 +217,8 @@ Public Class BIGSAPTaskRun_Upload_ECOM_Sales_Order_QAS
 
                             paymentMethod.PaymentType = dataroworderpayments("AcBIGEcomSalesTenderTypeID").ToString
                             ' Formatted like Quantity, using the decimal's own scale and the
-                            ' current culture.
-                            paymentMethod.Amount = CStr(Convert.ToDecimal(dataroworderpayments("Amount")))
+                            ' invariant culture.
+                            paymentMethod.Amount = Convert.ToDecimal(dataroworderpayments("Amount")).ToString(CultureInfo.InvariantCulture)
 
                             paymentList.Add(paymentMethod)
 
@@ -229,9 +236,9 @@ Public Class BIGSAPTaskRun_Upload_ECOM_Sales_Order_QAS
                         CARING_EStoreHeader.Reference = drECom("Reference").ToString
                         ' Only the date part is sent; the time of day is dropped.
                         CARING_EStoreHeader.OrderDateTime = Convert.ToDateTime(drECom("OrderDateTime")).ToString("yyyyMMdd")
-                        CARING_EStoreHeader.HeaderDiscount = Convert.ToDecimal(drECom("HeaderDiscount")).ToString("F2")
-                        CARING_EStoreHeader.ShippingFee = Convert.ToDecimal(drECom("ShippingFee")).ToString("F2")
-                        CARING_EStoreHeader.CommissionAmount = Convert.ToDecimal(drECom("CommissionAmount")).ToString("F2")
+                        CARING_EStoreHeader.HeaderDiscount = Convert.ToDecimal(drECom("HeaderDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                        CARING_EStoreHeader.ShippingFee = Convert.ToDecimal(drECom("ShippingFee")).ToString("F2", CultureInfo.InvariantCulture)
+                        CARING_EStoreHeader.CommissionAmount = Convert.ToDecimal(drECom("CommissionAmount")).ToString("F2", CultureInfo.InvariantCulture)
                         CARING_EStoreHeader.Courier = drECom("Courier").ToString
                         CARING_EStoreHeader.CourierTracking = drECom("CourierTracking").ToString
                         CARING_EStoreHeader.KeyIdentifier = drECom("AcShippingMethodID").ToString
@@ -264,16 +271,10 @@ Public Class BIGSAPTaskRun_Upload_ECOM_Sales_Order_QAS
                         serializesettings.MissingMemberHandling = Newtonsoft.Json.MissingMemberHandling.Ignore
                         serializesettings.StringEscapeHandling = Newtonsoft.Json.StringEscapeHandling.Default
                         serializesettings.Formatting = Newtonsoft.Json.Formatting.Indented
-                        Dim json_request As String = Newtonsoft.Json.JsonConvert.SerializeObject(CARING_EOrder_Request, serializesettings)
+                        json_request = Newtonsoft.Json.JsonConvert.SerializeObject(CARING_EOrder_Request, serializesettings)
                         Dim ds As New CaringSAP_QAS_ESTORE_Sales_Upload.SI_ECOMM_ORDER_SYNC_OUTService
 
                         Dim dsResponse() As CaringSAP_QAS_ESTORE_Sales_Upload.DT_ECOMM_ORDER_RESPONSERecord = Nothing
-
-                        Dim drWebServiceReponseSelected As New CaringSAP_QAS_ESTORE_Sales_Upload.DT_ECOMM_ORDER_RESPONSERecord
-
-                        Dim sbWebserviceResponseMessage As New System.Text.StringBuilder
-
-                        Try
 
                             Dim myCreds As New Net.CredentialCache
                             Dim myNetcred As New Net.NetworkCredential(Me.ServiceUsername, Me.ServicePassword_Decrypted)
@@ -434,9 +435,28 @@ Public Class BIGSAPTaskRun_Upload_ECOM_Sales_Order_QAS
                         End Try
 
 
+                    Else
+
+                        Me.DoAddLog(String.Format("Unable to retrieve ECom Sales Orders Details for Order: {0}", sSalesOrderID))
+                        Me.SyncErrorLog.AppendLine(lblProgress.Text)
+                        Me.SyncErrorLog.AppendLine("Unable to retrieve ECom Sales Orders Details.")
+
+                        ' '' Add descriptive details
+                        Me.AddToTaskLog(sSyncID,
+                                            iCount,
+                                            String.Empty,
+                                            1,
+                                            0,
+                                            1,
+                                            String.Format("Location:{0};Store:{1};Date:{2};Order ID:{3}", sLocationID, String.Empty, dtOrderDate.ToString("yyyy-MM-dd"), String.Empty),
+                                            "Unable to retrieve ECom Sales Orders Details.")
+
                     End If
 
                 Next
+
+                Me.lblProgress.Text = "Process completed."
+                Application.DoEvents()
 
             Else
 
@@ -446,9 +466,6 @@ Public Class BIGSAPTaskRun_Upload_ECOM_Sales_Order_QAS
                 Application.DoEvents()
 
             End If
-
-            Me.lblProgress.Text = "Process completed."
-            Application.DoEvents()
 
         Catch ex As Exception
             Me.lblProgress.Text = "Process completed with errors."

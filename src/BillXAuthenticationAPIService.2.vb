@@ -15,6 +15,7 @@ Public Class BillXAuthenticationAPIService
         Me.ApiUrl = pApiUrl
         Username = pUsername
         Password = pPassword
+        ApiKey = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(pUsername & ":" & pPassword))
     End Sub
 
     ''' <summary>
@@ -37,27 +38,28 @@ Public Class BillXAuthenticationAPIService
     End Function
 
     Private Function DoAuthenticationRequest(baseApiUrl As String) As String
-        Dim api = New Net.WebClient With {
+        Using api = New Net.WebClient With {
             .BaseAddress = baseApiUrl
         }
 
-        ' This setting applies to the whole process, so it must be set before UploadString opens
-        ' the connection.
-        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
+            ' This setting applies to the whole process, so it must be set before UploadString opens
+            ' the connection.
+            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
-        Dim relativeApiUrl As String = "oauth2/token/client_credentials"
-        Dim body As String = ""
+            Dim relativeApiUrl As String = "oauth2/token/client_credentials"
+            Dim body As String = ""
 
-        '======================================
-        'Add headers to the HTTP request
-        '======================================
-        api.Headers.Add(System.Net.HttpRequestHeader.ContentType, "application/json")
-        ' ApiKey goes in unchanged after "Basic ", so it must already be in the form the header
-        ' needs.
-        api.Headers.Add(System.Net.HttpRequestHeader.Authorization, "Basic " & ApiKey)
+            '======================================
+            'Add headers to the HTTP request
+            '======================================
+            api.Headers.Add(System.Net.HttpRequestHeader.ContentType, "application/json")
+            ' ApiKey goes in unchanged after "Basic ", so it must already be in the form the header
+            ' needs.
+            api.Headers.Add(System.Net.HttpRequestHeader.Authorization, "Basic " & ApiKey)
 
-        ' Get response
-        Return api.UploadString(relativeApiUrl, body)
+            ' Get response
+            Return api.UploadString(relativeApiUrl, body)
+        End Using
     End Function
 
 End Class

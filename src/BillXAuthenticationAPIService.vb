@@ -4,8 +4,8 @@ Imports System.Net.Http
 Imports System.Net.Http.Headers
 
 ''' <summary>
-''' Requests an OAuth2 client-credentials token. Only ApiKey goes into the request; Username and
-''' Password are stored but not sent.
+''' Requests an OAuth2 client-credentials token. Only ApiKey goes into the request; the username
+''' and password constructor builds it from them.
 ''' </summary>
 Public Class BillXAuthenticationAPIService
     Property Username As String
@@ -17,6 +17,7 @@ Public Class BillXAuthenticationAPIService
         Me.ApiUrl = pApiUrl
         Me.Username = pUsername
         Me.Password = pPassword
+        Me.ApiKey = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(pUsername & ":" & pPassword))
     End Sub
 
     Public Sub New(pApiUrl As String, pApiKey As String)
@@ -33,25 +34,27 @@ Public Class BillXAuthenticationAPIService
     End Function
 
     Private Function DoAuthenticationRequest(baseApiUrl As String) As String
-        Dim client As New WebClient With {.BaseAddress = baseApiUrl}
+        Using client As New WebClient With {.BaseAddress = baseApiUrl}
 
-        ' This sets TLS 1.2 for the whole process, not just this client.
-        System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
-        Dim action As String = "oauth2/token/client_credentials"
-        Dim body As String = ""
-        client.Headers.Add(HttpRequestHeader.ContentType, "application/json")
-        ' ApiKey follows "Basic " exactly as given; no encoding is done here.
-        client.Headers.Add(HttpRequestHeader.Authorization, "Basic " & Me.ApiKey)
-        ' UploadString with an empty body sends a POST. The relative action replaces the last
-        ' segment of BaseAddress unless ApiUrl ends with "/".
-        Dim result As String = client.UploadString(action, body)
+            ' This sets TLS 1.2 for the whole process, not just this client.
+            System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
+            Dim action As String = "oauth2/token/client_credentials"
+            Dim body As String = ""
+            client.Headers.Add(HttpRequestHeader.ContentType, "application/json")
+            ' ApiKey follows "Basic " exactly as given; no encoding is done here.
+            client.Headers.Add(HttpRequestHeader.Authorization, "Basic " & Me.ApiKey)
+            ' UploadString with an empty body sends a POST. The relative action replaces the last
+            ' segment of BaseAddress unless ApiUrl ends with "/".
+            Dim result As String = client.UploadString(action, body)
 
-        Return result
+            Return result
+        End Using
     End Function
 End Class
 
 Public Class BillX_POST_ApiAuthentication_Result
     Property success As Integer
+    <Newtonsoft.Json.JsonProperty("error")>
     Property _error As Object
     Property data As TokenData
 

@@ -18,19 +18,20 @@ Public Class BillXGetCategoriesAPIService
     Private Function GetCategories() As String
         ' The trailing slash keeps the merchant ID as a path segment. A base of "api/" and
         ' merchant 42 give "api/42/galsaroGetCategories".
-        Dim weService = New Net.WebClient With {
+        Using weService = New Net.WebClient With {
             .BaseAddress = String.Format("{0}{1}/", _baseApiUrl, _merchantID)
         }
 
-        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
+            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
-        Dim relativeApiUrl As String = "galsaroGetCategories"
-        weService.Headers.Add(System.Net.HttpRequestHeader.ContentType, "application/json")
+            Dim relativeApiUrl As String = "galsaroGetCategories"
+            weService.Headers.Add(System.Net.HttpRequestHeader.ContentType, "application/json")
 
-        weService.AddBearerTokenAuthentication(_bearerToken)
+            weService.AddBearerTokenAuthentication(_bearerToken)
 
-        ' The empty body is still sent as a POST.
-        Return weService.UploadString(relativeApiUrl, String.Empty)
+            ' The empty body is still sent as a POST.
+            Return weService.UploadString(relativeApiUrl, String.Empty)
+        End Using
 
     End Function
 End Class

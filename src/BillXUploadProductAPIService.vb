@@ -34,17 +34,18 @@ Public Class BillXUploadProductAPIService
         If UploadProductAPI Is Nothing Then Throw New ArgumentException("UploadProductAPI is Nothing. Cannot upload product without UploadProductAPI information.")
 
         System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
-        Dim client As New WebClient With {.BaseAddress = _baseApiUrl & String.Format("{0}/", _merchantID), .Encoding = Encoding.UTF8}
+        Using client As New WebClient With {.BaseAddress = _baseApiUrl & String.Format("{0}/", _merchantID), .Encoding = Encoding.UTF8}
 
-        Dim ser = New JsonSerializerSettings With {.StringEscapeHandling = StringEscapeHandling.EscapeNonAscii}
+            Dim ser = New JsonSerializerSettings With {.StringEscapeHandling = StringEscapeHandling.EscapeNonAscii}
 
-        Dim action As String = "galsaroUploadProduct"
-        ' Indented only adds whitespace; the content is the same as compact output.
-        Dim body As String = JsonConvert.SerializeObject(UploadProductAPI, Formatting.Indented, ser)
-        client.Headers.Add(HttpRequestHeader.ContentType, "application/json")
-        client.AddBearerTokenAuthentication(Me._bearerToken)
-        Dim result As String = client.UploadString(action, body)
+            Dim action As String = "galsaroUploadProduct"
+            ' Indented only adds whitespace; the content is the same as compact output.
+            Dim body As String = JsonConvert.SerializeObject(UploadProductAPI, Formatting.Indented, ser)
+            client.Headers.Add(HttpRequestHeader.ContentType, "application/json")
+            client.AddBearerTokenAuthentication(Me._bearerToken)
+            Dim result As String = client.UploadString(action, body)
 
-        Return result
+            Return result
+        End Using
     End Function
 End Class

@@ -34,18 +34,19 @@ Public Class BillXUploadProductPriceAPIService
         If UploadProductPriceAPI Is Nothing Then Throw New ArgumentException("UploadProductPriceAPI is Nothing. Cannot upload product price without UploadProductPriceAPI information.")
 
         System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
-        Dim client As New WebClient With {.BaseAddress = _baseApiUrl & String.Format("{0}/", _merchantID), .Encoding = Encoding.UTF8}
+        Using client As New WebClient With {.BaseAddress = _baseApiUrl & String.Format("{0}/", _merchantID), .Encoding = Encoding.UTF8}
 
-        Dim ser = New JsonSerializerSettings With {.StringEscapeHandling = StringEscapeHandling.EscapeNonAscii}
+            Dim ser = New JsonSerializerSettings With {.StringEscapeHandling = StringEscapeHandling.EscapeNonAscii}
 
-        Dim action As String = "galsaroUploadPrice"
-        Dim body As String = JsonConvert.SerializeObject(UploadProductPriceAPI, Formatting.Indented, ser)
-        client.Headers.Add(HttpRequestHeader.ContentType, "application/json")
-        client.AddBearerTokenAuthentication(Me._bearerToken)
-        ' This is a POST to merchant/galsaroUploadPrice. An HTTP error status throws WebException
-        ' rather than returning text.
-        Dim result As String = client.UploadString(action, body)
+            Dim action As String = "galsaroUploadPrice"
+            Dim body As String = JsonConvert.SerializeObject(UploadProductPriceAPI, Formatting.Indented, ser)
+            client.Headers.Add(HttpRequestHeader.ContentType, "application/json")
+            client.AddBearerTokenAuthentication(Me._bearerToken)
+            ' This is a POST to merchant/galsaroUploadPrice. An HTTP error status throws WebException
+            ' rather than returning text.
+            Dim result As String = client.UploadString(action, body)
 
-        Return result
+            Return result
+        End Using
     End Function
 End Class

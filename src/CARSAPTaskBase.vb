@@ -357,7 +357,7 @@ Public Class CARSAPTaskBase
     Public Function GetLastSyncDateByType() As Date
         ' Stays 3000-01-01 when no row comes back or any error is raised, including a NULL
         ' LastSyncDate that Convert rejects, so a "changed since" filter built on it matches
-        ' nothing.
+        ' nothing; an error also marks the run Failed and goes to SyncErrorLog.
         Dim LastSyncDate As New Date(3000, 1, 1)
         Dim sqlConn As New SqlConnection(myDBConnection.DBConnectionString)
 
@@ -376,6 +376,8 @@ Public Class CARSAPTaskBase
                 If sqlDT.Rows.Count > 0 Then LastSyncDate = Convert.ToDateTime(sqlDT.Rows(0)("LastSyncDate"))
             End Using
         Catch ex As Exception
+            SyncStatus = SyncStatusEnum.Failed
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine(ex.Message)
         Finally
             sqlConn.Close()
         End Try
@@ -456,6 +458,8 @@ Public Class CARSAPTaskBase
                 cmd.ExecuteNonQuery()
             End With
         Catch ex As Exception
+            SyncStatus = SyncStatusEnum.Failed
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine(ex.Message)
         Finally
             SQLConn.Close()
         End Try

@@ -116,7 +116,7 @@ Public Class CARSAPTaskManager
         DoTask_CARING_IMPORT_ARTICLE_DELTA = False
 
         Try
-            Dim myTask As New CARSAPTaskRun_Import_Article
+            Dim myTask As New CARSAPTaskRun_Import_Article_Delta
 
             myTask.pbarMaster = pbarMaster
             myTask.lblProgress = lblProgress

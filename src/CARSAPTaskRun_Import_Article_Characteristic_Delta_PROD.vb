@@ -71,8 +71,8 @@ Public Class CARSAPTaskRun_Import_Article_Characteristic_Delta_PROD
 
             Try
 
-                ' If this query fails, the table stays empty, so no article is requested and the
-                ' run still ends as completed.
+                ' If this query fails, the error is passed to the outer catch and the run ends
+                ' with errors.
                 Using da As New SqlDataAdapter("SELECT DISTINCT AcStockID FROM Acvw_AcStockCompany WHERE EditDate >= @LastSyncDate ORDER BY AcStockID", myConnection)
                     da.SelectCommand.CommandType = CommandType.Text
 
@@ -82,7 +82,7 @@ Public Class CARSAPTaskRun_Import_Article_Characteristic_Delta_PROD
                     da.Fill(dtCARING_PROD_Article)
                 End Using
             Catch ex As Exception
-
+                Throw
             Finally
                 myConnection.Close()
             End Try
@@ -128,6 +128,7 @@ Public Class CARSAPTaskRun_Import_Article_Characteristic_Delta_PROD
 
 
                 ' Build Data Table
+                myDatatable.Clear()
                 If Not ResponseWrapper Is Nothing Then
 
                     For Each dataroworderheader In ResponseWrapper
@@ -135,8 +136,8 @@ Public Class CARSAPTaskRun_Import_Article_Characteristic_Delta_PROD
                         ' ItemNo restarts at 1 for each article in the response.
                         Dim iRowCounter As Integer = 1
 
-                        ' If Characteristics is Nothing, this loop throws into the outer catch and
-                        ' the run ends.
+                        ' If Characteristics is Nothing, this article entry is skipped.
+                        If dataroworderheader.Characteristics Is Nothing Then Continue For
                         For Each dataroworderdetails In dataroworderheader.Characteristics
                             Dim datarow As DataRow
 

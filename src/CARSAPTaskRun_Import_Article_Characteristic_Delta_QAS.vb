@@ -69,13 +69,13 @@ Public Class CARSAPTaskRun_Import_Article_Characteristic_Delta_QAS
                     daTemp.Fill(dtTemp)
                 End Using
             Catch ex As Exception
-
+                Throw
             Finally
                 myConnection.Close()
             End Try
 
-            ' If the query failed, dtTemp stays empty and the run continues with zero
-            ' articles.
+            ' If the query failed, the error passes to the outer Catch and the run ends
+            ' there.
             Dim MaxRows As Integer = dtTemp.Rows.Count
             Dim CurrentRow As Integer = 0
 
@@ -119,7 +119,7 @@ Public Class CARSAPTaskRun_Import_Article_Characteristic_Delta_QAS
 
                 If returnValue IsNot Nothing Then
                     For Each objRes As DT_Article_Characteristics_ResponseArticle In returnValue
-                        For Each objCar As DT_Article_Characteristics_ResponseArticleCharacteristic In objRes.Characteristics
+                        For Each objCar As DT_Article_Characteristics_ResponseArticleCharacteristic In If(objRes.Characteristics, New DT_Article_Characteristics_ResponseArticleCharacteristic() {})
                             ' Only the four ingredient keys are kept.
                             If {"ZCAR_INGREDIENT1", "ZCAR_INGREDIENT2", "ZCAR_INGREDIENT3", "ZCAR_INGREDIENT4"}.Contains(objCar.Key) Then
 

@@ -108,7 +108,7 @@ Public Class CARSAPTaskRun_Import_Article_Characteristic_QAS
 
                 If returnValue IsNot Nothing Then
                     For Each objRes As DT_Article_Characteristics_ResponseArticle In returnValue
-                        For Each objCar As DT_Article_Characteristics_ResponseArticleCharacteristic In objRes.Characteristics
+                        For Each objCar As DT_Article_Characteristics_ResponseArticleCharacteristic In If(objRes.Characteristics, New DT_Article_Characteristics_ResponseArticleCharacteristic() {})
                             ' Any characteristic key outside these four is discarded.
                             If {"ZCAR_INGREDIENT1", "ZCAR_INGREDIENT2", "ZCAR_INGREDIENT3", "ZCAR_INGREDIENT4"}.Contains(objCar.Key) Then
 

@@ -78,7 +78,7 @@ Public Class CARSAPTaskRun_Import_Article_MAP_DEV
                 mySIService.Credentials = mySvcCredentials
                 myRequestResponseList = mySIService.SI_MAP_Changes_Sync_Out(myRequestPayload)
 
-                If myRequestResponseList IsNot Nothing Then
+                If myRequestResponseList IsNot Nothing AndAlso myRequestResponseList.Length > 0 Then
                     Dim myDataTable As DataTable = ToDataTable(Of WelviDex_DEV_Article_MAP.DT_MAP_Changes_ResponseResponse)(myRequestResponseList.ToList)
                     With myDataTable
                         ' The renames let Merge match these columns to dtAcCARArticleMAP by name.

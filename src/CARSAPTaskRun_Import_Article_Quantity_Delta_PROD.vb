@@ -89,7 +89,7 @@ Public Class CARSAPTaskRun_Import_Article_Quantity_Delta_PROD
                 results = clnt.SI_Inventory_Status_Sync_Out(param1)
 
                 ' For this particular web service, the result holds the stock quantity information
-                If Not results Is Nothing Then
+                If Not results Is Nothing AndAlso results.Length > 0 Then
                     ' The columns are renamed to the delta table's names because Merge below
                     ' matches columns by name.
                     Dim ds_Results As DataTable = ToDataTable(results.ToList())
@@ -154,7 +154,7 @@ Public Class CARSAPTaskRun_Import_Article_Quantity_Delta_PROD
                         AddToTaskLog(attempt_process_start_time, attempt_sequence_no, current_location_id, 0, 0, 0, results(0).Message, String.Empty)
                     End If
                 Else
-                    ' A Nothing reply is still logged, with zero counts and no message.
+                    ' A Nothing or empty reply is still logged, with zero counts and no message.
                     AddToTaskLog(attempt_process_start_time, attempt_sequence_no, current_location_id, 0, 0, 0, String.Empty, String.Empty)
                 End If
             Next

@@ -93,7 +93,7 @@ Public Class CARSAPTaskRun_Import_Article_Quantity_PROD
 
                 Dim DT_Inventory_Status_Resp() As CaringSAP_PROD_Quantity_EStore.DT_Inventory_Status_ResponseResponse = WSSI_INVENTORY_STS_SYNC_OUT.SI_Inventory_Status_Sync_Out(DT_Inventory_Status_Req)
 
-                If Not DT_Inventory_Status_Resp Is Nothing Then
+                If Not DT_Inventory_Status_Resp Is Nothing AndAlso DT_Inventory_Status_Resp.Length > 0 Then
                     ' ArticleCode is cut to its last 8 characters and AvaiStockQty becomes
                     ' Decimal. The renames below must match the balance table's column names so
                     ' Merge lines the columns up.

@@ -92,7 +92,7 @@ Public Class CARSAPTaskRun_Import_Article_Quantity_QAS
 
                 Dim DT_Inventory_Status_Resp() As CaringSAP_QAS_Quantity_EStore.DT_Inventory_Status_ResponseResponse = WSSI_INVENTORY_STS_SYNC_OUT.SI_Inventory_Status_Sync_Out(DT_Inventory_Status_Req)
 
-                If Not DT_Inventory_Status_Resp Is Nothing Then
+                If Not DT_Inventory_Status_Resp Is Nothing AndAlso DT_Inventory_Status_Resp.Length > 0 Then
                     ' Article codes keep their last 8 characters and the quantity column is
                     ' Decimal. The new names must match the balance table so Merge aligns the
                     ' columns by name.
@@ -160,7 +160,7 @@ Public Class CARSAPTaskRun_Import_Article_Quantity_QAS
                     End If
 
                 Else
-                    ' A null reply is still logged for the location, with zero counts.
+                    ' A null or empty reply is still logged for the location, with zero counts.
                     AddToTaskLog(strTaskLogTransDateTime, intFileSequence, strLocationID, 0, 0, 0, String.Empty, String.Empty)
                 End If
 

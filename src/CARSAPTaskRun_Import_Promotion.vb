@@ -181,6 +181,8 @@ Public Class CARSAPTaskRun_Import_Promotion
                 If Not SAPMgr.DoSaveToDatabase_AcCARPromoBuyItemsBulk(DetailError1) Then
                     Throw New Exception(DetailError1)
                 End If
+            Else
+                dtFileListing_BuyItem.Clear()
             End If
 
             '----Processing of Promotion Get Item ----
@@ -240,6 +242,8 @@ Public Class CARSAPTaskRun_Import_Promotion
                 If Not SAPMgr.DoSaveToDatabase_AcCARPromoGetItemsBulk(DetailError1) Then
                     Throw New Exception(DetailError1)
                 End If
+            Else
+                dtFileListing_GetItem.Clear()
             End If
 
             'start doing the promo table changes

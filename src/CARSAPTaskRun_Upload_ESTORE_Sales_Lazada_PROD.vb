@@ -5,6 +5,7 @@ Imports System.Reflection
 Imports System.Web.Services.Protocols
 Imports System.Net
 Imports System.Text
+Imports System.Globalization
 Imports GalsaRoBoostAPI
 
 Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Lazada_PROD
@@ -106,15 +107,21 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Lazada_PROD
                     Me.lblProgress.Text = String.Format("Posting: {0} [Order Date: {1}, Location: {2}, Store: {3}] [{4}/{5} Records]", LZD_OrderId, Orderdate.ToString("yyyy-MM-dd"), AcLocationID, AcLazadaStoreID, vProcess.ToString("n0"), vTotalRows.ToString("n0"))
                     Me.DoAddLog(Me.lblProgress.Text)
 
-                    pbarMaster.Position += 1
                     Application.DoEvents()
 
                     Dim vDtbLazadaSalesDetails As DataSet = Nothing
-                    ' If the details cannot be read, this order gets no sync status, response row
-                    ' or task-log row.
+                    ' If the details cannot be read, this order gets no sync status or response
+                    ' row.
                     If (vCARSAPManagerLocal.DoGetLazadaSalesReadyUploadDetails(vAcCARLazadaSalesMID, vDtbLazadaSalesDetails) = True) Then
                         vDtbLazadaSalesDetails.Tables(0).TableName = "AcCARLazadaSalesD"
                         Dim vDtbLazadaSalesDetailsCopy As DataTable = vDtbLazadaSalesDetails.Tables(0).Copy()
+                        Dim vSerializedParentDT_ECOMM_ORDERRECORD As String = String.Empty
+                        ' Created up front so msgTy can be read when the service returns no
+                        ' records or throws. After the loop it holds the last record.
+                        Dim sM1 As New CaringSAP_PROD_ESTORE_Sales_Upload.DT_ECOMM_ORDER_RESPONSERecord
+                        Dim sMsgNoSum As New StringBuilder
+
+                        Try
 
                         Dim vListItem As New List(Of CaringSAP_PROD_ESTORE_Sales_Upload.DT_ECOMM_ORDERRECORDItem)
                         'Loop thru Details
@@ -126,11 +133,11 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Lazada_PROD
                             dET_ECOMM_ORDERITEM.UOM = rec("AcStockUOMID").ToString()
                             ' Quantity keeps the value's own decimal places, while the amounts
                             ' below are fixed at two. Example: 12.5 becomes "12.50".
-                            dET_ECOMM_ORDERITEM.Quantity = CStr(Convert.ToDecimal(rec("Quantity")))
+                            dET_ECOMM_ORDERITEM.Quantity = Convert.ToDecimal(rec("Quantity")).ToString(CultureInfo.InvariantCulture)
                             dET_ECOMM_ORDERITEM.Site = rec("AcLocationID").ToString()
-                            dET_ECOMM_ORDERITEM.TotalBeforeDiscount = Convert.ToDecimal(rec("TotalBeforeDiscount")).ToString("F2") ''0.00
-                            dET_ECOMM_ORDERITEM.TotalAfterDiscount = Convert.ToDecimal(rec("TotalAfterDiscount")).ToString("F2") ''0.00
-                            dET_ECOMM_ORDERITEM.TaxAmount = Convert.ToDecimal(rec("TaxAmount")).ToString("F2") ''0.00
+                            dET_ECOMM_ORDERITEM.TotalBeforeDiscount = Convert.ToDecimal(rec("TotalBeforeDiscount")).ToString("F2", CultureInfo.InvariantCulture) ''0.00
+                            dET_ECOMM_ORDERITEM.TotalAfterDiscount = Convert.ToDecimal(rec("TotalAfterDiscount")).ToString("F2", CultureInfo.InvariantCulture) ''0.00
+                            dET_ECOMM_ORDERITEM.TaxAmount = Convert.ToDecimal(rec("TaxAmount")).ToString("F2", CultureInfo.InvariantCulture) ''0.00
                             dET_ECOMM_ORDERITEM.TaxCode = rec("AcTaxID").ToString()
                             dET_ECOMM_ORDERITEM.CancelReason = rec("CancelReason").ToString()
                             vListItem.Add(dET_ECOMM_ORDERITEM)
@@ -144,9 +151,9 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Lazada_PROD
                         dT_ECOMM_ORDERRECORDHeader.Reference = dr("Reference").ToString()
                         ' Only the date is sent. The time of day is dropped.
                         dT_ECOMM_ORDERRECORDHeader.OrderDateTime = Convert.ToDateTime(dr("OrderDateTime")).ToString("yyyyMMdd")
-                        dT_ECOMM_ORDERRECORDHeader.HeaderDiscount = Convert.ToDecimal(dr("HeaderDiscount")).ToString("F2")
-                        dT_ECOMM_ORDERRECORDHeader.ShippingFee = Convert.ToDecimal(dr("ShippingFee")).ToString("F2")
-                        dT_ECOMM_ORDERRECORDHeader.CommissionAmount = Convert.ToDecimal(dr("CommissionAmount")).ToString("F2")
+                        dT_ECOMM_ORDERRECORDHeader.HeaderDiscount = Convert.ToDecimal(dr("HeaderDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                        dT_ECOMM_ORDERRECORDHeader.ShippingFee = Convert.ToDecimal(dr("ShippingFee")).ToString("F2", CultureInfo.InvariantCulture)
+                        dT_ECOMM_ORDERRECORDHeader.CommissionAmount = Convert.ToDecimal(dr("CommissionAmount")).ToString("F2", CultureInfo.InvariantCulture)
                         dT_ECOMM_ORDERRECORDHeader.Courier = dr("Courier").ToString()
                         dT_ECOMM_ORDERRECORDHeader.CourierTracking = dr("CourierTracking").ToString()
                         With dT_ECOMM_ORDERRECORD
@@ -167,18 +174,13 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Lazada_PROD
 
                         ' This JSON is only stored with the sync status. The service call below
                         ' sends vOrder itself over SOAP.
-                        Dim vSerializedParentDT_ECOMM_ORDERRECORD As String = JsonConvert.SerializeObject(vOrder, jsonSettings)
+                        vSerializedParentDT_ECOMM_ORDERRECORD = JsonConvert.SerializeObject(vOrder, jsonSettings)
 
                         ''******End: JsonConvert*********'
 
                         Dim service As New CaringSAP_PROD_ESTORE_Sales_Upload.SI_ECOMM_ORDER_SYNC_OUTService
                         Dim result As CaringSAP_PROD_ESTORE_Sales_Upload.DT_ECOMM_ORDER_RESPONSERecord() = Nothing
-                        ' Created up front so msgTy can be read when the service returns no
-                        ' records or throws. After the loop it holds the last record.
-                        Dim sM1 As New CaringSAP_PROD_ESTORE_Sales_Upload.DT_ECOMM_ORDER_RESPONSERecord
-                        Dim sMsgNoSum As New StringBuilder
 
-                        Try
                             Dim myCache As New CredentialCache()
                             Dim myCred As New System.Net.NetworkCredential(Me.ServiceUsername, Me.ServicePassword_Decrypted)
                             Dim vUri As String = Me.ServiceUrl
@@ -255,6 +257,11 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Lazada_PROD
 
                             AddToTaskLog(vSyncStartDate, vRowNumber, LZD_OrderId, 1, 0, 1, String.Format("Location:{0};Store:{1};Date:{2};Order ID:{3};{4}{4}Error:{4}{5}", AcLocationID, AcLazadaStoreID, Orderdate.ToString("yyyy-MM-dd"), LZD_OrderId, vbNewLine, ex.Message), ex.Message)
                         End Try
+                    Else
+                        Me.DoAddLog(String.Format("Unable to retrieve Lazada Sales Details for Order ID: {0}", LZD_OrderId))
+                        Me.SyncErrorLog.AppendLine(lblProgress.Text)
+                        Me.SyncErrorLog.AppendLine("Unable to retrieve Lazada Sales Details.")
+                        AddToTaskLog(vSyncStartDate, vRowNumber, LZD_OrderId, 1, 0, 1, String.Format("Location:{0};Store:{1};Date:{2};Order ID:{3}", AcLocationID, AcLazadaStoreID, Orderdate.ToString("yyyy-MM-dd"), LZD_OrderId), "Unable to retrieve Lazada Sales Details.")
                     End If
 
                 Next
@@ -263,6 +270,7 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Lazada_PROD
                 Me.SyncErrorLog.AppendLine("Unable to retrieve Lazada Sales Header.")
                 Me.SyncErrorLog.AppendLine(vErrMsg)
                 Application.DoEvents()
+                Return
             End If
 
             lblProgress.Text = "Process completed."

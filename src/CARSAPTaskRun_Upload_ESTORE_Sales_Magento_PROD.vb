@@ -1,4 +1,5 @@
 Imports System.Data.SqlClient
+Imports System.Globalization
 
 Imports System.Reflection
 Imports Newtonsoft.Json
@@ -123,8 +124,9 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_PROD : Inherits CARSAPTas
                 pbarMaster.Position = 0
 
                 ' Anything thrown in this loop outside the per-order Try below leaves the loop.
-                ' That covers reading the columns, loading details and building the request. The
-                ' outer Catch logs it, and the remaining orders are not processed in this run.
+                ' That covers reading the key columns and loading details; the request is built
+                ' inside the per-order Try. The outer Catch logs it, and the remaining orders are
+                ' not processed in this run.
                 For Each dr As DataRow In dt.Rows
                     strAcCARMagentoSalesMID = dr("AcCARMagentoSalesMID").ToString
                     strAcLocationID = dr("AcLocationID").ToString
@@ -138,12 +140,11 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_PROD : Inherits CARSAPTas
                     lblProgress.Text = String.Format("Posting: {0} [Order Date: {1}, Location: {2}] [{3}/{4} Records]", strAcCARMagentoSalesMID, dtmOrderDate.ToString("yyyy-MM-dd"), strAcLocationID, processedRows.ToString("n0"), totalRows.ToString("n0"))
                     DoAddLog(lblProgress.Text)
 
-                    pbarMaster.Position += 1
                     Application.DoEvents()
 
                     Dim dsHeaderDetails As DataSet = Nothing
-                    ' When details cannot be loaded, the order is skipped with no log entry and no
-                    ' status update.
+                    ' When details cannot be loaded, the order is skipped with no status update;
+                    ' the failure is logged.
                     If myCaringSAPManager.DoGetMagentoSalesReadyUploadDetails(strAcCARMagentoSalesMID, dsHeaderDetails) Then
 
                         ' The details query fixes the table order: item lines first, tenders
@@ -155,6 +156,11 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_PROD : Inherits CARSAPTas
 
                         Dim dt_AcCARMagentoSalesD As DataTable = dsHeaderDetails.Tables(0).Copy()
                         Dim dt_AcCARMagentoSalesMTender As DataTable = dsHeaderDetails.Tables(1).Copy()
+                        Dim strJSON_Request_String As String = String.Empty
+                        Dim DT_ECOMM_ORDER_RESPONSE_Record As New CaringSAP_PROD_ESTORE_Sales_Upload.DT_ECOMM_ORDER_RESPONSERecord
+                        Dim sbResponseMessage As New System.Text.StringBuilder
+
+                        Try
 
                         Dim DT_ECOMM_ORDERRECORD_ItemList As New List(Of CaringSAP_PROD_ESTORE_Sales_Upload.DT_ECOMM_ORDERRECORDItem)
                         ' An empty filter selects every row, and the second argument sorts by
@@ -167,22 +173,22 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_PROD : Inherits CARSAPTas
                             objItem.ItemNo = drItem("ItemNo").ToString
                             objItem.ArticleCode = drItem("AcStockID").ToString
                             objItem.UOM = drItem("AcStockUOMID").ToString
-                            ' CStr keeps the decimal's own scale instead of a fixed format: 2.000
-                            ' stays "2.000" and 2.5 stays "2.5". The text uses the current
-                            ' culture's decimal separator.
-                            objItem.Quantity = CStr(Convert.ToDecimal(drItem("Quantity")))
+                            ' ToString keeps the decimal's own scale instead of a fixed format: 2.000
+                            ' stays "2.000" and 2.5 stays "2.5". The text uses the invariant
+                            ' culture's decimal point.
+                            objItem.Quantity = Convert.ToDecimal(drItem("Quantity")).ToString(CultureInfo.InvariantCulture)
                             ' Every line takes its site from the header's location, not from the
                             ' line row.
                             objItem.Site = strAcLocationID
 
                             With objItem
-                                .TotalBeforeDiscount = Convert.ToDecimal(drItem("TotalBeforeDiscount")).ToString("F2")
+                                .TotalBeforeDiscount = Convert.ToDecimal(drItem("TotalBeforeDiscount")).ToString("F2", CultureInfo.InvariantCulture)
                             End With
                             With objItem
-                                .TotalAfterDiscount = Convert.ToDecimal(drItem("TotalAfterDiscount")).ToString("F2")
+                                .TotalAfterDiscount = Convert.ToDecimal(drItem("TotalAfterDiscount")).ToString("F2", CultureInfo.InvariantCulture)
                             End With
                             With objItem
-                                .TaxAmount = Convert.ToDecimal(drItem("TaxAmount")).ToString("F2")
+                                .TaxAmount = Convert.ToDecimal(drItem("TaxAmount")).ToString("F2", CultureInfo.InvariantCulture)
                                 .TaxCode = drItem("AcTaxID").ToString
                             End With
                             With objItem
@@ -191,7 +197,7 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_PROD : Inherits CARSAPTas
                             With objItem
                                 ' VoucherAmount is passed as the raw column text without number
                                 ' formatting, and DBNull becomes an empty string.
-                                .VoucherAmount = drItem("VoucherAmount").ToString
+                                .VoucherAmount = Convert.ToString(drItem("VoucherAmount"), CultureInfo.InvariantCulture)
                             End With
                             DT_ECOMM_ORDERRECORD_ItemList.Add(objItem)
                         Next
@@ -201,7 +207,7 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_PROD : Inherits CARSAPTas
 
                             Dim objHeaderCondLine As New CaringSAP_PROD_ESTORE_Sales_Upload.DT_ECOMM_ORDERRECORDHeaderConditionLine
                             objHeaderCondLine.PaymentType = drTender("AcCARSAPSalesTenderTypeID").ToString
-                            objHeaderCondLine.Amount = CStr(Convert.ToDecimal(drTender("Amount")))
+                            objHeaderCondLine.Amount = Convert.ToDecimal(drTender("Amount")).ToString(CultureInfo.InvariantCulture)
 
                             DT_ECOMM_ORDERRECORD_HeaderCondition.Add(objHeaderCondLine)
                         Next
@@ -228,21 +234,21 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_PROD : Inherits CARSAPTas
 
                             ' These conversions have no DBNull check, so LoyPntsAwarded,
                             ' EligibleAmount, EligibleQuantity, LoyPntsRedeemed and LoyPntsTotal
-                            ' must hold values. A DBNull throws InvalidCastException, which ends
-                            ' the run through the outer Catch. "F0" rounds to whole points with
-                            ' midpoints away from zero, so 12.5 becomes "13". "F2" gives two
+                            ' must hold values. A DBNull throws InvalidCastException, which fails
+                            ' this order through the per-order Catch. "F0" rounds to whole points
+                            ' with midpoints away from zero, so 12.5 becomes "13". "F2" gives two
                             ' places (3.456 becomes "3.46") and "F3" gives three (2 becomes
-                            ' "2.000"), using the current culture's separator.
-                            .LoyPntsAwarded = Convert.ToDecimal(dr("LoyPntsAwarded")).ToString("F0")
-                            .EligibleAmount = Convert.ToDecimal(dr("EligibleAmount")).ToString("F2")
-                            .EligibleQuantity = Convert.ToDecimal(dr("EligibleQuantity")).ToString("F3")
+                            ' "2.000"), using the invariant culture's decimal point.
+                            .LoyPntsAwarded = Convert.ToDecimal(dr("LoyPntsAwarded")).ToString("F0", CultureInfo.InvariantCulture)
+                            .EligibleAmount = Convert.ToDecimal(dr("EligibleAmount")).ToString("F2", CultureInfo.InvariantCulture)
+                            .EligibleQuantity = Convert.ToDecimal(dr("EligibleQuantity")).ToString("F3", CultureInfo.InvariantCulture)
 
                             If IsDBNull(dr("EligibleQuanUOM")) = False Then
                                 .EligibleQuanUOM = dr("EligibleQuanUOM").ToString
                             End If
 
-                            .LoyPntsRedeemed = Convert.ToDecimal(dr("LoyPntsRedeemed")).ToString("F0")
-                            .LoyPntsTotal = Convert.ToDecimal(dr("LoyPntsTotal")).ToString("F0")
+                            .LoyPntsRedeemed = Convert.ToDecimal(dr("LoyPntsRedeemed")).ToString("F0", CultureInfo.InvariantCulture)
+                            .LoyPntsTotal = Convert.ToDecimal(dr("LoyPntsTotal")).ToString("F0", CultureInfo.InvariantCulture)
 
                             If IsDBNull(dr("CustCardHoldName")) = False Then
                                 .CustCardHoldName = dr("CustCardHoldName").ToString
@@ -287,9 +293,9 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_PROD : Inherits CARSAPTas
                             .OrderDateTime = Convert.ToDateTime(dr("OrderDateTime")).ToString("yyyyMMdd")
                             ' HeaderDiscount, ShippingFee and CommissionAmount are also converted
                             ' without a DBNull check and are sent with two decimals.
-                            .HeaderDiscount = Convert.ToDecimal(dr("HeaderDiscount")).ToString("F2")
-                            .ShippingFee = Convert.ToDecimal(dr("ShippingFee")).ToString("F2")
-                            .CommissionAmount = Convert.ToDecimal(dr("CommissionAmount")).ToString("F2")
+                            .HeaderDiscount = Convert.ToDecimal(dr("HeaderDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                            .ShippingFee = Convert.ToDecimal(dr("ShippingFee")).ToString("F2", CultureInfo.InvariantCulture)
+                            .CommissionAmount = Convert.ToDecimal(dr("CommissionAmount")).ToString("F2", CultureInfo.InvariantCulture)
                             .Courier = dr("Courier").ToString
                             .CourierTracking = dr("CourierTracking").ToString
                             ' W2SLocation stays Nothing when the column is DBNull.
@@ -330,15 +336,10 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_PROD : Inherits CARSAPTas
                         ' DT_ECOMM_ORDER itself. The string is only stored with the sync status.
                         ' Properties left as Nothing are omitted, and the indented layout keeps
                         ' the stored text readable.
-                        Dim strJSON_Request_String As String = JsonConvert.SerializeObject(DT_ECOMM_ORDER, objSerializer)
+                        strJSON_Request_String = JsonConvert.SerializeObject(DT_ECOMM_ORDER, objSerializer)
 
                         Dim objBC_Upload As New CaringSAP_PROD_ESTORE_Sales_Upload.SI_ECOMM_ORDER_SYNC_OUTService
                         Dim returnMessageList As CaringSAP_PROD_ESTORE_Sales_Upload.DT_ECOMM_ORDER_RESPONSERecord() = Nothing
-
-                        Dim DT_ECOMM_ORDER_RESPONSE_Record As New CaringSAP_PROD_ESTORE_Sales_Upload.DT_ECOMM_ORDER_RESPONSERecord
-                        Dim sbResponseMessage As New System.Text.StringBuilder
-
-                        Try
 
                             Dim myCredential As CredentialCache = New CredentialCache()
                             Dim myInCredential As NetworkCredential = New NetworkCredential(ServiceUsername, ServicePassword_Decrypted)
@@ -403,8 +404,8 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_PROD : Inherits CARSAPTas
                                 AddToTaskLog(paramSyncStart, intTotalRecords, strAcCARMagentoSalesMID, 1, 0, 1, String.Format("Location:{0};Date:{1};Order ID:{2}", strAcLocationID, dtmOrderDate.ToString("yyyy-MM-dd"), strMG_Order_ID), sbResponseMessage.ToString)
                             End If
                         Catch ex As Exception
-                            ' A failure in the call or in saving the reply ends only this order
-                            ' and the loop goes on. The order is stored as FAILED with the
+                            ' A failure in building the request, the call or saving the reply
+                            ' ends only this order and the loop goes on. The order is stored as FAILED with the
                             ' exception text, gets one response row of type "E" and gets a failed
                             ' task-log entry.
                             DoAddLog(String.Format("Error:{0}", ex.Message))
@@ -418,8 +419,14 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_PROD : Inherits CARSAPTas
                         End Try
 
 
+                    Else
+                        DoAddLog(String.Format("Unable to retrieve Magento Sales Details for Order ID: {0}", strMG_Order_ID))
+                        SyncErrorLog.AppendLine(lblProgress.Text)
+                        SyncErrorLog.AppendLine("Unable to retrieve Magento Sales Details.")
+                        AddToTaskLog(paramSyncStart, intTotalRecords, strAcCARMagentoSalesMID, 1, 0, 1, String.Format("Location:{0};Date:{1};Order ID:{2}", strAcLocationID, dtmOrderDate.ToString("yyyy-MM-dd"), strMG_Order_ID), "Unable to retrieve Magento Sales Details.")
                     End If
                 Next
+                lblProgress.Text = "Process completed."
             Else
                 lblProgress.Text = "Process completed with errors."
                 SyncErrorLog.AppendLine("Unable to retrieve Magento Sales Header.")
@@ -427,7 +434,6 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_PROD : Inherits CARSAPTas
                 Application.DoEvents()
             End If
 
-            lblProgress.Text = "Process completed."
             Application.DoEvents()
 
         Catch ex As Exception
@@ -495,12 +501,11 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_PROD : Inherits CARSAPTas
                     lblProgress.Text = String.Format("Pushing to POS: [Order Number: {0}] [Order Date: {1}, Location: {2}] [{3}/{4} Records]", strOrderNumber, dtmOrderDate.ToString("yyyy-MM-dd"), strAcLocationID, processedRows.ToString("n0"), totalRows.ToString("n0"))
                     DoAddLog(lblProgress.Text)
 
-                    pbarMaster.Position += 1
                     Application.DoEvents()
 
                     Dim dsOrderDetails As DataSet = Nothing
-                    ' When details cannot be loaded, the order is skipped with no log entry and no
-                    ' status update.
+                    ' When details cannot be loaded, the order is skipped with no status update;
+                    ' the failure is logged.
                     If myCaringSAPManager.DoGetMagentoSalesReadyPushToPOS_Details(strAcCARMagentoSalesMID, dsOrderDetails) Then
 
                         With dsOrderDetails
@@ -811,9 +816,15 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_PROD : Inherits CARSAPTas
                             SyncErrorLog.AppendLine(String.Format("Error:{0}", ex.Message))
                         End Try
 
+                    Else
+                        DoAddLog(String.Format("Unable to retrieve Magento Order Details for Order Number: {0}", strOrderNumber))
+                        SyncErrorLog.AppendLine(lblProgress.Text)
+                        SyncErrorLog.AppendLine("Unable to retrieve Magento Order Details.")
+                        AddToTaskLog(paramSyncStart, intTotalRecords, strAcCARMagentoSalesMID, 1, 0, 1, String.Format("Location:{0};Date:{1};Order ID:{2};Order Number:{3}", strAcLocationID, dtmOrderDate.ToString("yyyy-MM-dd"), strOrderID, strOrderNumber), "Unable to retrieve Magento Order Details.")
                     End If
 
                 Next
+                lblProgress.Text = "Process completed."
             Else
                 lblProgress.Text = "Process completed with errors."
                 SyncErrorLog.AppendLine("Unable to push Magento Order Header to POS.")
@@ -821,7 +832,6 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_PROD : Inherits CARSAPTas
                 Application.DoEvents()
             End If
 
-            lblProgress.Text = "Process completed."
             Application.DoEvents()
 
         Catch ex As Exception

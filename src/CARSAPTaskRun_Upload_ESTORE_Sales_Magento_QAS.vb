@@ -2,6 +2,7 @@ Imports System
 Imports System.Data
 Imports System.Text
 Imports System.Data.SqlClient
+Imports System.Globalization
 Imports System.Net
 Imports Newtonsoft.Json
 
@@ -79,9 +80,9 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_QAS
 
     ''' <summary>
     ''' Sends each ready order to the ERP web service and stores every response record, the sync
-    ''' status and a task-log entry per order. An error inside the web-service block only fails that
-    ''' order. An error in the code before that block (reading or converting columns) goes to the
-    ''' outer handler and ends the pass for all remaining orders.
+    ''' status and a task-log entry per order. An error while building or sending an order only
+    ''' fails that order. An error before that (reading the order's key columns) goes to the outer
+    ''' handler and ends the pass for all remaining orders.
     ''' </summary>
     Private Sub DoUploadSales_Magento()
         ' Captured once, so every task-log entry written in this pass carries the same timestamp
@@ -123,7 +124,7 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_QAS
                     myMagentoOrderID = myDR("MG_Order_ID").ToString
 
                     ' Counted before the details check, so an order whose details can't be read
-                    ' still uses up a sequence number in the task log.
+                    ' still has its own sequence number in the task log.
                     myCount += 1
                     myRecCount += 1
 
@@ -134,14 +135,11 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_QAS
                     lblProgress.Text = String.Format("Posting: {0} [Order Date: {1}, Location: {2}] [{3}/{4} Records]", myAcCARMagentoSalesMID, myOrderDate.ToString("yyyy-MM-dd"), myLocationCode, myRecCount.ToString("n0"), myTotalCount.ToString("n0"))
                     DoAddLog(lblProgress.Text)
 
-                    With pbarMaster
-                        .Position += 1
-                    End With
                     Application.DoEvents()
 
                     Dim myDS As DataSet = Nothing
-                    ' If the details can't be read, the order is skipped with no status update and
-                    ' no task-log entry. The DataSet is expected to hold the item lines first and
+                    ' If the details can't be read, the order is skipped with no status update; the
+                    ' failure is logged. The DataSet is expected to hold the item lines first and
                     ' the tender lines second.
                     If myCaringSAPManager.DoGetMagentoSalesReadyUploadDetails(myAcCARMagentoSalesMID, myDS) = True Then
                         With myDS
@@ -153,6 +151,12 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_QAS
                         ' from the DataSet.
                         Dim myDTItem As DataTable = myDS.Tables(0).Copy()
                         Dim myDTTender As DataTable = myDS.Tables(1).Copy()
+                        Dim myJSonString As String = String.Empty
+                        Dim myWSResult As CaringSAP_QAS_ESTORE_Sales_Upload.DT_ECOMM_ORDER_RESPONSERecord = New CaringSAP_QAS_ESTORE_Sales_Upload.DT_ECOMM_ORDER_RESPONSERecord
+                        Dim myWSResponse As StringBuilder = New StringBuilder
+
+                        ' The per-order Try covers building the order as well as sending it.
+                        Try
 
                         Dim myListItem As List(Of CaringSAP_QAS_ESTORE_Sales_Upload.DT_ECOMM_ORDERRECORDItem) = New List(Of CaringSAP_QAS_ESTORE_Sales_Upload.DT_ECOMM_ORDERRECORDItem)
                         ' Sorted by ItemNo. The sort follows the column's data type, so a text
@@ -163,22 +167,22 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_QAS
                             myDataObjectItem.ItemNo = myDRItem("ItemNo").ToString
                             myDataObjectItem.ArticleCode = myDRItem("AcStockID").ToString
                             myDataObjectItem.UOM = myDRItem("AcStockUOMID").ToString
-                            ' CStr keeps the decimal's stored scale, unlike the F2 amounts below:
-                            ' a quantity read as 2.500 is sent as "2.500".
-                            myDataObjectItem.Quantity = CStr(Convert.ToDecimal(myDRItem("Quantity")))
+                            ' ToString keeps the decimal's stored scale, unlike the F2 amounts
+                            ' below: a quantity read as 2.500 is sent as "2.500".
+                            myDataObjectItem.Quantity = Convert.ToDecimal(myDRItem("Quantity")).ToString(CultureInfo.InvariantCulture)
                             myDataObjectItem.Site = myLocationCode
 
                             ' F2 rounds to two decimals, e.g. 12.345 becomes "12.35" and 8 becomes
-                            ' "8.00". The decimal separator follows the current culture.
-                            myDataObjectItem.TotalBeforeDiscount = Convert.ToDecimal(myDRItem("TotalBeforeDiscount")).ToString("F2")
-                            myDataObjectItem.TotalAfterDiscount = Convert.ToDecimal(myDRItem("TotalAfterDiscount")).ToString("F2")
-                            myDataObjectItem.TaxAmount = Convert.ToDecimal(myDRItem("TaxAmount")).ToString("F2")
+                            ' "8.00". The decimal separator is always a point (invariant culture).
+                            myDataObjectItem.TotalBeforeDiscount = Convert.ToDecimal(myDRItem("TotalBeforeDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                            myDataObjectItem.TotalAfterDiscount = Convert.ToDecimal(myDRItem("TotalAfterDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                            myDataObjectItem.TaxAmount = Convert.ToDecimal(myDRItem("TaxAmount")).ToString("F2", CultureInfo.InvariantCulture)
                             myDataObjectItem.TaxCode = myDRItem("AcTaxID").ToString
 
                             myDataObjectItem.CancelReason = myDRItem("CancelReason").ToString
                             ' Sent exactly as stored, with no number formatting, unlike the other
                             ' amounts.
-                            myDataObjectItem.VoucherAmount = myDRItem("VoucherAmount").ToString
+                            myDataObjectItem.VoucherAmount = Convert.ToString(myDRItem("VoucherAmount"), CultureInfo.InvariantCulture)
 
                             myListItem.Add(myDataObjectItem)
                         Next
@@ -189,8 +193,8 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_QAS
                             Dim myDataObjectTenderLine As CaringSAP_QAS_ESTORE_Sales_Upload.DT_ECOMM_ORDERRECORDHeaderConditionLine = New CaringSAP_QAS_ESTORE_Sales_Upload.DT_ECOMM_ORDERRECORDHeaderConditionLine
 
                             myDataObjectTenderLine.PaymentType = myDRHeaderTenderLine("AcCARSAPSalesTenderTypeID").ToString
-                            ' CStr keeps the stored scale, e.g. 50.00 stays "50.00".
-                            myDataObjectTenderLine.Amount = CStr(Convert.ToDecimal(myDRHeaderTenderLine("Amount")))
+                            ' ToString keeps the stored scale, e.g. 50.00 stays "50.00".
+                            myDataObjectTenderLine.Amount = Convert.ToDecimal(myDRHeaderTenderLine("Amount")).ToString(CultureInfo.InvariantCulture)
 
                             myListTenderLine.Add(myDataObjectTenderLine)
                         Next
@@ -220,17 +224,17 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_QAS
 
                             ' Convert.ToDecimal throws on DBNull, so these numeric loyalty columns
                             ' must never be null. F0 rounds to a whole number: 12.5 becomes "13".
-                            .LoyPntsAwarded = Convert.ToDecimal(myDR("LoyPntsAwarded")).ToString("F0")
-                            .EligibleAmount = Convert.ToDecimal(myDR("EligibleAmount")).ToString("F2")
-                            .EligibleQuantity = Convert.ToDecimal(myDR("EligibleQuantity")).ToString("F2")
+                            .LoyPntsAwarded = Convert.ToDecimal(myDR("LoyPntsAwarded")).ToString("F0", CultureInfo.InvariantCulture)
+                            .EligibleAmount = Convert.ToDecimal(myDR("EligibleAmount")).ToString("F2", CultureInfo.InvariantCulture)
+                            .EligibleQuantity = Convert.ToDecimal(myDR("EligibleQuantity")).ToString("F2", CultureInfo.InvariantCulture)
 
 
                             If IsDBNull(myDR("EligibleQuanUOM")) = False Then
                                 .EligibleQuanUOM = myDR("EligibleQuanUOM").ToString
                             End If
 
-                            .LoyPntsRedeemed = Convert.ToDecimal(myDR("LoyPntsRedeemed")).ToString("F0")
-                            .LoyPntsTotal = Convert.ToDecimal(myDR("LoyPntsTotal")).ToString("F0")
+                            .LoyPntsRedeemed = Convert.ToDecimal(myDR("LoyPntsRedeemed")).ToString("F0", CultureInfo.InvariantCulture)
+                            .LoyPntsTotal = Convert.ToDecimal(myDR("LoyPntsTotal")).ToString("F0", CultureInfo.InvariantCulture)
                             If IsDBNull(myDR("CustCardHoldName")) = False Then
                                 .CustCardHoldName = myDR("CustCardHoldName").ToString
                             End If
@@ -268,9 +272,9 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_QAS
                             .OrderDateTime = Convert.ToDateTime(myDR("OrderDateTime")).ToString("yyyyMMdd")
 
                             ' Header amounts use the same two-decimal F2 text as the item lines.
-                            .HeaderDiscount = Convert.ToDecimal(myDR("HeaderDiscount")).ToString("F2")
-                            .ShippingFee = Convert.ToDecimal(myDR("ShippingFee")).ToString("F2")
-                            .CommissionAmount = Convert.ToDecimal(myDR("CommissionAmount")).ToString("F2")
+                            .HeaderDiscount = Convert.ToDecimal(myDR("HeaderDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                            .ShippingFee = Convert.ToDecimal(myDR("ShippingFee")).ToString("F2", CultureInfo.InvariantCulture)
+                            .CommissionAmount = Convert.ToDecimal(myDR("CommissionAmount")).ToString("F2", CultureInfo.InvariantCulture)
 
                             .Courier = myDR("Courier").ToString
                             .CourierTracking = myDR("CourierTracking").ToString
@@ -307,19 +311,13 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_QAS
                             .StringEscapeHandling = StringEscapeHandling.Default,
                             .Formatting = Formatting.Indented
                         }
-                        Dim myJSonString As String = Newtonsoft.Json.JsonConvert.SerializeObject(myJSonData, mySerializeOptions)
+                        myJSonString = Newtonsoft.Json.JsonConvert.SerializeObject(myJSonData, mySerializeOptions)
 
 
-                        ' A new proxy is created for each order. Everything from the credentials
-                        ' onward sits inside the per-order Try.
+                        ' A new proxy is created for each order.
                         Dim myWebService As CaringSAP_QAS_ESTORE_Sales_Upload.SI_ECOMM_ORDER_SYNC_OUTService = New CaringSAP_QAS_ESTORE_Sales_Upload.SI_ECOMM_ORDER_SYNC_OUTService
                         Dim myWSResults As CaringSAP_QAS_ESTORE_Sales_Upload.DT_ECOMM_ORDER_RESPONSERecord() = Nothing
 
-                        Dim myWSResult As CaringSAP_QAS_ESTORE_Sales_Upload.DT_ECOMM_ORDER_RESPONSERecord = New CaringSAP_QAS_ESTORE_Sales_Upload.DT_ECOMM_ORDER_RESPONSERecord
-
-                        Dim myWSResponse As StringBuilder = New StringBuilder
-
-                        Try
                             Dim myCredentialCache As New CredentialCache
                             Dim myNetworkCredential As NetworkCredential = New NetworkCredential(ServiceUsername, ServicePassword_Decrypted)
                             Dim myURL As String = ServiceUrl
@@ -380,8 +378,8 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_QAS
                             End If
 
                         Catch ex As Exception
-                            ' Any exception from the call or from saving its results fails only
-                            ' this order, and the loop continues with the next one.
+                            ' Any exception from building the order, the call or saving its results
+                            ' fails only this order, and the loop continues with the next one.
                             DoAddLog(String.Format("Error:{0}", ex.Message))
                             SyncErrorLog.AppendLine(lblProgress.Text)
                             SyncErrorLog.AppendLine(String.Format("Error:{0}", ex.Message))
@@ -402,8 +400,14 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_QAS
 
                         End Try
 
+                    Else
+                        DoAddLog(String.Format("Unable to retrieve Magento Sales Details for Order ID: {0}", myMagentoOrderID))
+                        SyncErrorLog.AppendLine(lblProgress.Text)
+                        SyncErrorLog.AppendLine("Unable to retrieve Magento Sales Details.")
+                        AddToTaskLog(SyncLogDate, myCount, myAcCARMagentoSalesMID, 1, 0, 1, String.Format("Location:{0};Date:{1};Order ID:{2}", myLocationCode, myOrderDate.ToString("yyyy-MM-dd"), myMagentoOrderID), "Unable to retrieve Magento Sales Details.")
                     End If
                 Next
+                lblProgress.Text = "Process completed."
             Else
                 '#Get Header Error
                 lblProgress.Text = "Process completed with errors."
@@ -413,9 +417,6 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_QAS
                 Application.DoEvents()
             End If
 
-            ' Also reached after the header-failure branch, so the label then reads "Process
-            ' completed." even though errors were logged.
-            lblProgress.Text = "Process completed."
             Application.DoEvents()
         Catch ex As Exception
             ' Reached when an error occurs outside the per-order handler. The remaining orders in
@@ -491,14 +492,11 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_QAS
                     lblProgress.Text = String.Format("Pushing to POS: [Order Number: {0}] [Order Date: {1}, Location: {2}] [{3}/{4} Records]", myMagentoIncrementID, myOrderDate.ToString("yyyy-MM-dd"), myLocationCode, myRecCount.ToString("n0"), myTotalCount.ToString("n0"))
                     DoAddLog(lblProgress.Text)
 
-                    With pbarMaster
-                        .Position += 1
-                    End With
                     Application.DoEvents()
 
                     Dim myDS As DataSet = Nothing
                     ' Details are fetched by the sales ID, not the store-order ID. If they can't
-                    ' be read, the order is skipped without status or log.
+                    ' be read, the order is skipped without status; the failure is logged.
                     If myCaringSAPManager.DoGetMagentoSalesReadyPushToPOS_Details(myAcCARMagentoSalesMID, myDS) = True Then
                         With myDS
                             .Tables(0).TableName = "AcMagentoOrderD"
@@ -850,8 +848,14 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_QAS
 
                         End Try
 
+                    Else
+                        DoAddLog(String.Format("Unable to retrieve Magento Order Details for Order Number: {0}", myMagentoIncrementID))
+                        SyncErrorLog.AppendLine(lblProgress.Text)
+                        SyncErrorLog.AppendLine("Unable to retrieve Magento Order Details.")
+                        AddToTaskLog(SyncLogDate, myCount, myAcCARMagentoSalesMID, 1, 0, 1, String.Format("Location:{0};Date:{1};Order ID:{2};Order Number:{3}", myLocationCode, myOrderDate.ToString("yyyy-MM-dd"), myMagentoOrderID, myMagentoIncrementID), "Unable to retrieve Magento Order Details.")
                     End If
                 Next
+                lblProgress.Text = "Process completed."
             Else
                 '#Get Header Error
                 lblProgress.Text = "Process completed with errors."
@@ -860,7 +864,6 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_QAS
                 Application.DoEvents()
             End If
 
-            lblProgress.Text = "Process completed."
             Application.DoEvents()
         Catch ex As Exception
             lblProgress.Text = "Process completed with errors."

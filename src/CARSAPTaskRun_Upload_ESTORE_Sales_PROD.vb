@@ -1,6 +1,7 @@
 Imports System.Data.SqlClient
 Imports System.Net
 Imports System.Text
+Imports System.Globalization
 Imports ValbeRo.WelviDex_PROD_ESTORE_Sales_Upload
 
 Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
@@ -107,7 +108,7 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
     ''' <summary>
     ''' Sends each web-shop order that is ready for upload to the ERP ordering service and saves
     ''' every reply record. It then marks the order SUCCESS or FAILED. Orders whose details call
-    ''' returns False are skipped, and nothing is written for them.
+    ''' returns False are skipped with no status written; the failure is logged.
     ''' </summary>
     Private Sub DoUploadSales_Magento()
 
@@ -161,8 +162,6 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
                     lblProgress.Text = String.Format("Posting: {0} [Order Date: {1}, Location: {2}] [{3}/{4} Records]", strSalesMID, dteOrderDate.ToString("yyyy-MM-dd"), strLocationID, intTotalRecordCtr.ToString("n0"), intTotalRecord.ToString("n0"))
                     DoAddLog(lblProgress.Text)
 
-                    pbarMaster.Position += 1
-
                     Application.DoEvents()
 
                     Dim dsSalesH_D As DataSet = Nothing
@@ -179,12 +178,17 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
 
                         Dim dtSalesUpload_1 As DataTable = dsSalesH_D.Tables(0).Copy
                         Dim dtSalesUpload_T1 As DataTable = dsSalesH_D.Tables(1).Copy
+                        Dim jsonData As String = String.Empty
+                        Dim dataResponseItem As New DT_ECOMM_ORDER_RESPONSERecord
+                        Dim SyncErrorLogHolder As New StringBuilder
+
+                        Try
 
                         Dim xmlDetails As New List(Of DT_ECOMM_ORDERRECORDItem)
                         ' Rows are ordered by ItemNo according to the column's data type. If
                         ' ItemNo is text, "10" sorts before "2". The numeric columns below are
-                        ' converted with no DBNull check, so a NULL there throws outside the
-                        ' inner Try and ends the whole loop through the outer handler.
+                        ' converted with no DBNull check, so a NULL there throws into the
+                        ' per-order Catch and fails only this order.
                         For Each childRow As DataRow In dtSalesUpload_1.Select("", "ItemNo")
                             Dim itemDetails As New DT_ECOMM_ORDERRECORDItem
                             ' ToString on a DBNull column gives an empty string, so NULL text
@@ -193,25 +197,25 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
                             itemDetails.ItemNo = childRow("ItemNo").ToString
                             itemDetails.ArticleCode = childRow("AcStockID").ToString
                             itemDetails.UOM = childRow("AcStockUOMID").ToString
-                            ' CStr on a Decimal keeps the scale read from the database. A
+                            ' ToString on a Decimal keeps the scale read from the database. A
                             ' column with three decimal places therefore sends 2 as "2.000",
                             ' while the money fields below are fixed at two places with F2.
-                            ' Both forms use the current culture, so the decimal separator
-                            ' follows the machine's regional setting.
-                            itemDetails.Quantity = CStr(Convert.ToDecimal(childRow("Quantity")))
+                            ' Both forms use the invariant culture, so the decimal separator
+                            ' is always a point whatever the machine's regional setting.
+                            itemDetails.Quantity = Convert.ToDecimal(childRow("Quantity")).ToString(CultureInfo.InvariantCulture)
                             ' Every item in this upload takes the order header's location as
                             ' Site. The Lazada and Shopee uploads read Site from each detail
                             ' row instead.
                             itemDetails.Site = strLocationID
-                            itemDetails.TotalBeforeDiscount = Convert.ToDecimal(childRow("TotalBeforeDiscount")).ToString("F2")
-                            itemDetails.TotalAfterDiscount = Convert.ToDecimal(childRow("TotalAfterDiscount")).ToString("F2")
-                            itemDetails.TaxAmount = Convert.ToDecimal(childRow("TaxAmount")).ToString("F2")
+                            itemDetails.TotalBeforeDiscount = Convert.ToDecimal(childRow("TotalBeforeDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                            itemDetails.TotalAfterDiscount = Convert.ToDecimal(childRow("TotalAfterDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                            itemDetails.TaxAmount = Convert.ToDecimal(childRow("TaxAmount")).ToString("F2", CultureInfo.InvariantCulture)
                             itemDetails.TaxCode = childRow("AcTaxID").ToString
                             itemDetails.CancelReason = childRow("CancelReason").ToString
                             ' VoucherAmount is passed as the raw column text and is not
                             ' formatted with F2, so its decimal places follow the stored
                             ' value. A NULL becomes an empty string.
-                            itemDetails.VoucherAmount = childRow("VoucherAmount").ToString
+                            itemDetails.VoucherAmount = Convert.ToString(childRow("VoucherAmount"), CultureInfo.InvariantCulture)
 
                             xmlDetails.Add(itemDetails)
 
@@ -219,12 +223,11 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
 
                         Dim xmlPriceCondition As New List(Of DT_ECOMM_ORDERRECORDHeaderConditionLine)
                         ' Each tender row becomes one payment condition, taken in ItemNo
-                        ' order. Amount goes through CStr, so it keeps its stored scale rather
-                        ' than two fixed places.
+                        ' order. Amount keeps its stored scale rather than two fixed places.
                         For Each childRow As DataRow In dtSalesUpload_T1.Select("", "ItemNo")
                             Dim itemPaymentCondition As New DT_ECOMM_ORDERRECORDHeaderConditionLine
                             itemPaymentCondition.PaymentType = childRow("AcCARSAPSalesTenderTypeID").ToString
-                            itemPaymentCondition.Amount = CStr(Convert.ToDecimal(childRow("Amount")))
+                            itemPaymentCondition.Amount = Convert.ToDecimal(childRow("Amount")).ToString(CultureInfo.InvariantCulture)
 
                             xmlPriceCondition.Add(itemPaymentCondition)
 
@@ -254,20 +257,20 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
                             ' LoyPntsAwarded, EligibleAmount, EligibleQuantity,
                             ' LoyPntsRedeemed and LoyPntsTotal are converted with no DBNull
                             ' check, so these columns must hold a value. Convert.ToDecimal
-                            ' throws on DBNull outside the inner Try, and the outer handler
-                            ' then ends the upload for every remaining order. Points are
-                            ' rounded to whole numbers with F0, so 150.6 becomes "151".
+                            ' throws on DBNull into the per-order Catch, which fails only
+                            ' this order. Points are rounded to whole numbers with F0, so
+                            ' 150.6 becomes "151".
                             ' Amounts keep two places with F2, so 12.5 becomes "12.50".
-                            .LoyPntsAwarded = Convert.ToDecimal(rowValue("LoyPntsAwarded")).ToString("F0")
-                            .EligibleAmount = Convert.ToDecimal(rowValue("EligibleAmount")).ToString("F2")
-                            .EligibleQuantity = Convert.ToDecimal(rowValue("EligibleQuantity")).ToString("F2")
+                            .LoyPntsAwarded = Convert.ToDecimal(rowValue("LoyPntsAwarded")).ToString("F0", CultureInfo.InvariantCulture)
+                            .EligibleAmount = Convert.ToDecimal(rowValue("EligibleAmount")).ToString("F2", CultureInfo.InvariantCulture)
+                            .EligibleQuantity = Convert.ToDecimal(rowValue("EligibleQuantity")).ToString("F2", CultureInfo.InvariantCulture)
 
                             If IsDBNull(rowValue("EligibleQuanUOM")) = False Then
                                 .EligibleQuanUOM = rowValue("EligibleQuanUOM").ToString
                             End If
 
-                            .LoyPntsRedeemed = Convert.ToDecimal(rowValue("LoyPntsRedeemed")).ToString("F0")
-                            .LoyPntsTotal = Convert.ToDecimal(rowValue("LoyPntsTotal")).ToString("F0")
+                            .LoyPntsRedeemed = Convert.ToDecimal(rowValue("LoyPntsRedeemed")).ToString("F0", CultureInfo.InvariantCulture)
+                            .LoyPntsTotal = Convert.ToDecimal(rowValue("LoyPntsTotal")).ToString("F0", CultureInfo.InvariantCulture)
 
                             If IsDBNull(rowValue("CustCardHoldName")) = False Then
                                 .CustCardHoldName = rowValue("CustCardHoldName").ToString
@@ -309,9 +312,9 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
                             ' separators. The loyalty card dates above use yyyy-MM-dd, so one
                             ' request carries both formats.
                             .OrderDateTime = Convert.ToDateTime(rowValue("OrderDateTime")).ToString("yyyyMMdd")
-                            .HeaderDiscount = Convert.ToDecimal(rowValue("HeaderDiscount")).ToString("F2")
-                            .ShippingFee = Convert.ToDecimal(rowValue("ShippingFee")).ToString("F2")
-                            .CommissionAmount = Convert.ToDecimal(rowValue("CommissionAmount")).ToString("F2")
+                            .HeaderDiscount = Convert.ToDecimal(rowValue("HeaderDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                            .ShippingFee = Convert.ToDecimal(rowValue("ShippingFee")).ToString("F2", CultureInfo.InvariantCulture)
+                            .CommissionAmount = Convert.ToDecimal(rowValue("CommissionAmount")).ToString("F2", CultureInfo.InvariantCulture)
                             .Courier = rowValue("Courier").ToString
                             .CourierTracking = rowValue("CourierTracking").ToString
                             ' W2SLocation is set only when AcLocationIDW2S is not NULL. The
@@ -348,14 +351,11 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
                         ' settings alters only what is stored. With NullValueHandling.Ignore,
                         ' loyalty and header fields that were never set are left out of the
                         ' copy instead of being written as null.
-                        Dim jsonData As String = Newtonsoft.Json.JsonConvert.SerializeObject(xmlData, jsonSettings)
+                        jsonData = Newtonsoft.Json.JsonConvert.SerializeObject(xmlData, jsonSettings)
 
                         Dim xmlSvc As New SI_ECOMM_ORDER_SYNC_OUTService
                         Dim dataResponse() As DT_ECOMM_ORDER_RESPONSERecord = Nothing
-                        Dim dataResponseItem As New DT_ECOMM_ORDER_RESPONSERecord
-                        Dim SyncErrorLogHolder As New StringBuilder
 
-                        Try
                             Dim xmlCredCache As CredentialCache = New CredentialCache()
                             Dim xmlCred As New NetworkCredential(ServiceUsername, ServicePassword_Decrypted)
 
@@ -436,10 +436,10 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
                             DoAddLog(String.Format("Error:{0}", ex.Message))
                             Me.SyncErrorLog.AppendLine(lblProgress.Text)
                             Me.SyncErrorLog.AppendLine(String.Format("Error:{0}", ex.Message))
-                            ' Errors from the URL, from the service call or from the saves
-                            ' above all end up here. The reply count is passed as 0 and the
-                            ' message fields as empty strings. jsonData is still stored,
-                            ' because it was built before the Try began.
+                            ' Errors from building the order, from the URL, from the service
+                            ' call or from the saves above all end up here. The reply count is
+                            ' passed as 0 and the message fields as empty strings. jsonData is
+                            ' stored when it was built before the failure.
                             myProcess.DoSaveToDatabase_Update_Magento_Sales_Sync_Status(strSalesMID,
                                                                                  Now,
                                                                                  SyncStartDate,
@@ -457,10 +457,16 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
                             AddToTaskLog(strTrxStartDateTime, intRecordCount, strSalesMID, 1, 0, 1, String.Format("Location:{0};Date:{1};Order ID:{2};{3}{3}Error:{3}{4}", strLocationID, dteOrderDate.ToString("yyyy-MM-dd"), strMGOrderID, vbCrLf, ex.Message), ex.Message)
                         End Try
 
+                    Else
+                        DoAddLog(String.Format("Unable to retrieve Magento Sales Details for Order ID: {0}", strMGOrderID))
+                        Me.SyncErrorLog.AppendLine(lblProgress.Text)
+                        Me.SyncErrorLog.AppendLine("Unable to retrieve Magento Sales Details.")
+                        AddToTaskLog(strTrxStartDateTime, intRecordCount, strSalesMID, 1, 0, 1, String.Format("Location:{0};Date:{1};Order ID:{2}", strLocationID, dteOrderDate.ToString("yyyy-MM-dd"), strMGOrderID), "Unable to retrieve Magento Sales Details.")
                     End If
 
                 Next
 
+                lblProgress.Text = "Process completed."
             Else
 
                 lblProgress.Text = "Process completed with errors."
@@ -471,7 +477,6 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
 
             End If
 
-            lblProgress.Text = "Process completed."
             Application.DoEvents()
 
         Catch ex As Exception
@@ -536,8 +541,6 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
                     lblProgress.Text = String.Format("Posting: {0} [Order Date: {1}, Location: {2}, Store: {3}] [{4}/{5} Records]", LZD_OrderId, dteOrderDate.ToString("yyyy-MM-dd"), strLocationID, strStoreID, intTotalRecordCtr.ToString("n0"), intTotalRecord.ToString("n0"))
                     DoAddLog(lblProgress.Text)
 
-                    pbarMaster.Position += 1
-
                     Application.DoEvents()
 
                     Dim dsSalesH_D As DataSet = Nothing
@@ -549,27 +552,31 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
                         dsSalesH_D.Tables(0).TableName = "AcCARLazadaSalesD"
 
                         Dim dtSalesUpload_1 As DataTable = dsSalesH_D.Tables(0).Copy
+                        Dim jsonData As String = String.Empty
+                        Dim dataResponseItem As New DT_ECOMM_ORDER_RESPONSERecord
+                        Dim SyncErrorLogHolder As New StringBuilder
+
+                        Try
 
                         Dim xmlDetails As New List(Of DT_ECOMM_ORDERRECORDItem)
                         ' Rows are ordered by ItemNo according to the column's data type, so a
                         ' text column puts "10" before "2". A NULL in any numeric column below
-                        ' throws outside the inner Try and ends the loop through the outer
-                        ' handler.
+                        ' throws into the per-order Catch and fails only this order.
                         For Each childRow As DataRow In dtSalesUpload_1.Select("", "ItemNo")
                             Dim itemDetails As New DT_ECOMM_ORDERRECORDItem
                             itemDetails.ItemNo = childRow("ItemNo").ToString
                             itemDetails.ArticleCode = childRow("AcStockID").ToString
                             itemDetails.UOM = childRow("AcStockUOMID").ToString
-                            ' CStr keeps the stored scale, so a three-place column sends 2 as
-                            ' "2.000". The money fields below are fixed at two places. Both
-                            ' follow the current culture's decimal separator.
-                            itemDetails.Quantity = CStr(Convert.ToDecimal(childRow("Quantity")))
+                            ' ToString keeps the stored scale, so a three-place column sends 2
+                            ' as "2.000". The money fields below are fixed at two places. Both
+                            ' use the invariant culture's decimal point.
+                            itemDetails.Quantity = Convert.ToDecimal(childRow("Quantity")).ToString(CultureInfo.InvariantCulture)
                             ' Site is read from each detail row, not from the header, so the
                             ' items of one order can carry different sites.
                             itemDetails.Site = childRow("AcLocationID").ToString
-                            itemDetails.TotalBeforeDiscount = Convert.ToDecimal(childRow("TotalBeforeDiscount")).ToString("F2")
-                            itemDetails.TotalAfterDiscount = Convert.ToDecimal(childRow("TotalAfterDiscount")).ToString("F2")
-                            itemDetails.TaxAmount = Convert.ToDecimal(childRow("TaxAmount")).ToString("F2")
+                            itemDetails.TotalBeforeDiscount = Convert.ToDecimal(childRow("TotalBeforeDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                            itemDetails.TotalAfterDiscount = Convert.ToDecimal(childRow("TotalAfterDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                            itemDetails.TaxAmount = Convert.ToDecimal(childRow("TaxAmount")).ToString("F2", CultureInfo.InvariantCulture)
                             itemDetails.TaxCode = childRow("AcTaxID").ToString
                             itemDetails.CancelReason = childRow("CancelReason").ToString
 
@@ -589,9 +596,9 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
                             ' Only the calendar day is kept, written as yyyyMMdd with no
                             ' separators, and the time of day is dropped.
                             .OrderDateTime = Convert.ToDateTime(rowValue("OrderDateTime")).ToString("yyyyMMdd")
-                            .HeaderDiscount = Convert.ToDecimal(rowValue("HeaderDiscount")).ToString("F2")
-                            .ShippingFee = Convert.ToDecimal(rowValue("ShippingFee")).ToString("F2")
-                            .CommissionAmount = Convert.ToDecimal(rowValue("CommissionAmount")).ToString("F2")
+                            .HeaderDiscount = Convert.ToDecimal(rowValue("HeaderDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                            .ShippingFee = Convert.ToDecimal(rowValue("ShippingFee")).ToString("F2", CultureInfo.InvariantCulture)
+                            .CommissionAmount = Convert.ToDecimal(rowValue("CommissionAmount")).ToString("F2", CultureInfo.InvariantCulture)
                             .Courier = rowValue("Courier").ToString
                             .CourierTracking = rowValue("CourierTracking").ToString
                         End With
@@ -615,14 +622,11 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
                         ' status. The SOAP call below sends xmlData itself, so these settings
                         ' alter only what is stored. Fields that were never set are left out
                         ' of the copy.
-                        Dim jsonData As String = Newtonsoft.Json.JsonConvert.SerializeObject(xmlData, jsonSettings)
+                        jsonData = Newtonsoft.Json.JsonConvert.SerializeObject(xmlData, jsonSettings)
 
                         Dim xmlSvc As New SI_ECOMM_ORDER_SYNC_OUTService
                         Dim dataResponse() As DT_ECOMM_ORDER_RESPONSERecord = Nothing
-                        Dim dataResponseItem As New DT_ECOMM_ORDER_RESPONSERecord
-                        Dim SyncErrorLogHolder As New StringBuilder
 
-                        Try
                             Dim xmlCredCache As CredentialCache = New CredentialCache()
                             Dim xmlCred As New NetworkCredential(ServiceUsername, ServicePassword_Decrypted)
 
@@ -698,10 +702,10 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
                             DoAddLog(String.Format("Error:{0}", ex.Message))
                             Me.SyncErrorLog.AppendLine(lblProgress.Text)
                             Me.SyncErrorLog.AppendLine(String.Format("Error:{0}", ex.Message))
-                            ' Errors from the URL, from the service call or from the saves
-                            ' above all end up here. The reply count is passed as 0 and the
-                            ' message fields as empty strings. jsonData is still stored,
-                            ' because it was built before the Try began.
+                            ' Errors from building the order, from the URL, from the service
+                            ' call or from the saves above all end up here. The reply count is
+                            ' passed as 0 and the message fields as empty strings. jsonData is
+                            ' stored when it was built before the failure.
                             myProcess.DoSaveToDatabase_Update_Lazada_Sales_Sync_Status(strSalesMID,
                                                                                  Now,
                                                                                  SyncStartDate,
@@ -718,10 +722,16 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
                             AddToTaskLog(strTrxStartDateTime, intRecordCount, LZD_OrderId, 1, 0, 1, String.Format("Location:{0};Store:{1};Date:{2};Order ID:{3};{4}{4}Error:{4}{5}", strLocationID, strStoreID, dteOrderDate.ToString("yyyy-MM-dd"), LZD_OrderId, vbCrLf, ex.Message), ex.Message)
                         End Try
 
+                    Else
+                        DoAddLog(String.Format("Unable to retrieve Lazada Sales Details for Order ID: {0}", LZD_OrderId))
+                        Me.SyncErrorLog.AppendLine(lblProgress.Text)
+                        Me.SyncErrorLog.AppendLine("Unable to retrieve Lazada Sales Details.")
+                        AddToTaskLog(strTrxStartDateTime, intRecordCount, LZD_OrderId, 1, 0, 1, String.Format("Location:{0};Store:{1};Date:{2};Order ID:{3}", strLocationID, strStoreID, dteOrderDate.ToString("yyyy-MM-dd"), LZD_OrderId), "Unable to retrieve Lazada Sales Details.")
                     End If
 
                 Next
 
+                lblProgress.Text = "Process completed."
             Else
 
                 lblProgress.Text = "Process completed with errors."
@@ -732,7 +742,6 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
 
             End If
 
-            lblProgress.Text = "Process completed."
             Application.DoEvents()
 
         Catch ex As Exception
@@ -797,8 +806,6 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
                     lblProgress.Text = String.Format("Posting: {0} [Order Date: {1}, Location: {2}, Store: {3}] [{4}/{5} Records]", SHP_OrderSN, dteOrderDate.ToString("yyyy-MM-dd"), strLocationID, strStoreID, intTotalRecordCtr.ToString("n0"), intTotalRecord.ToString("n0"))
                     DoAddLog(lblProgress.Text)
 
-                    pbarMaster.Position += 1
-
                     Application.DoEvents()
 
                     Dim dsSalesH_D As DataSet = Nothing
@@ -810,27 +817,31 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
                         dsSalesH_D.Tables(0).TableName = "AcCARShopeeSalesD"
 
                         Dim dtSalesUpload_1 As DataTable = dsSalesH_D.Tables(0).Copy
+                        Dim jsonData As String = String.Empty
+                        Dim dataResponseItem As New DT_ECOMM_ORDER_RESPONSERecord
+                        Dim SyncErrorLogHolder As New StringBuilder
+
+                        Try
 
                         Dim xmlDetails As New List(Of DT_ECOMM_ORDERRECORDItem)
                         ' Rows are ordered by ItemNo according to the column's data type, so a
                         ' text column puts "10" before "2". A NULL in any numeric column below
-                        ' throws outside the inner Try and ends the loop through the outer
-                        ' handler.
+                        ' throws into the per-order Catch and fails only this order.
                         For Each childRow As DataRow In dtSalesUpload_1.Select("", "ItemNo")
                             Dim itemDetails As New DT_ECOMM_ORDERRECORDItem
                             itemDetails.ItemNo = childRow("ItemNo").ToString
                             itemDetails.ArticleCode = childRow("AcStockID").ToString
                             itemDetails.UOM = childRow("AcStockUOMID").ToString
-                            ' CStr keeps the stored scale, so a three-place column sends 2 as
-                            ' "2.000". The money fields below are fixed at two places. Both
-                            ' follow the current culture's decimal separator.
-                            itemDetails.Quantity = CStr(Convert.ToDecimal(childRow("Quantity")))
+                            ' ToString keeps the stored scale, so a three-place column sends 2
+                            ' as "2.000". The money fields below are fixed at two places. Both
+                            ' use the invariant culture's decimal point.
+                            itemDetails.Quantity = Convert.ToDecimal(childRow("Quantity")).ToString(CultureInfo.InvariantCulture)
                             ' Site is read from each detail row, not from the header, so the
                             ' items of one order can carry different sites.
                             itemDetails.Site = childRow("AcLocationID").ToString
-                            itemDetails.TotalBeforeDiscount = Convert.ToDecimal(childRow("TotalBeforeDiscount")).ToString("F2")
-                            itemDetails.TotalAfterDiscount = Convert.ToDecimal(childRow("TotalAfterDiscount")).ToString("F2")
-                            itemDetails.TaxAmount = Convert.ToDecimal(childRow("TaxAmount")).ToString("F2")
+                            itemDetails.TotalBeforeDiscount = Convert.ToDecimal(childRow("TotalBeforeDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                            itemDetails.TotalAfterDiscount = Convert.ToDecimal(childRow("TotalAfterDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                            itemDetails.TaxAmount = Convert.ToDecimal(childRow("TaxAmount")).ToString("F2", CultureInfo.InvariantCulture)
                             itemDetails.TaxCode = childRow("AcTaxID").ToString
                             itemDetails.CancelReason = childRow("CancelReason").ToString
 
@@ -850,9 +861,9 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
                             ' Only the calendar day is kept, written as yyyyMMdd with no
                             ' separators, and the time of day is dropped.
                             .OrderDateTime = Convert.ToDateTime(rowValue("OrderDateTime")).ToString("yyyyMMdd")
-                            .HeaderDiscount = Convert.ToDecimal(rowValue("HeaderDiscount")).ToString("F2")
-                            .ShippingFee = Convert.ToDecimal(rowValue("ShippingFee")).ToString("F2")
-                            .CommissionAmount = Convert.ToDecimal(rowValue("CommissionAmount")).ToString("F2")
+                            .HeaderDiscount = Convert.ToDecimal(rowValue("HeaderDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                            .ShippingFee = Convert.ToDecimal(rowValue("ShippingFee")).ToString("F2", CultureInfo.InvariantCulture)
+                            .CommissionAmount = Convert.ToDecimal(rowValue("CommissionAmount")).ToString("F2", CultureInfo.InvariantCulture)
                             .Courier = rowValue("Courier").ToString
                             .CourierTracking = rowValue("CourierTracking").ToString
                         End With
@@ -876,14 +887,11 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
                         ' status. The SOAP call below sends xmlData itself, so these settings
                         ' alter only what is stored. Fields that were never set are left out
                         ' of the copy.
-                        Dim jsonData As String = Newtonsoft.Json.JsonConvert.SerializeObject(xmlData, jsonSettings)
+                        jsonData = Newtonsoft.Json.JsonConvert.SerializeObject(xmlData, jsonSettings)
 
                         Dim xmlSvc As New SI_ECOMM_ORDER_SYNC_OUTService
                         Dim dataResponse() As DT_ECOMM_ORDER_RESPONSERecord = Nothing
-                        Dim dataResponseItem As New DT_ECOMM_ORDER_RESPONSERecord
-                        Dim SyncErrorLogHolder As New StringBuilder
 
-                        Try
                             Dim xmlCredCache As CredentialCache = New CredentialCache()
                             Dim xmlCred As New NetworkCredential(ServiceUsername, ServicePassword_Decrypted)
 
@@ -958,10 +966,10 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
                             DoAddLog(String.Format("Error:{0}", ex.Message))
                             Me.SyncErrorLog.AppendLine(lblProgress.Text)
                             Me.SyncErrorLog.AppendLine(String.Format("Error:{0}", ex.Message))
-                            ' Errors from the URL, from the service call or from the saves
-                            ' above all end up here. The reply count is passed as 0 and the
-                            ' message fields as empty strings. jsonData is still stored,
-                            ' because it was built before the Try began.
+                            ' Errors from building the order, from the URL, from the service
+                            ' call or from the saves above all end up here. The reply count is
+                            ' passed as 0 and the message fields as empty strings. jsonData is
+                            ' stored when it was built before the failure.
                             myProcess.DoSaveToDatabase_Update_Shopee_Sales_Sync_Status(strSalesMID,
                                                                                  Now,
                                                                                  SyncStartDate,
@@ -978,10 +986,16 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
                             AddToTaskLog(strTrxStartDateTime, intRecordCount, SHP_OrderSN, 1, 0, 1, String.Format("Location:{0};Store:{1};Date:{2};Order ID:{3};{4}{4}Error:{4}{5}", strLocationID, strStoreID, dteOrderDate.ToString("yyyy-MM-dd"), SHP_OrderSN, vbCrLf, ex.Message), ex.Message)
                         End Try
 
+                    Else
+                        DoAddLog(String.Format("Unable to retrieve Shopee Sales Details for Order ID: {0}", SHP_OrderSN))
+                        Me.SyncErrorLog.AppendLine(lblProgress.Text)
+                        Me.SyncErrorLog.AppendLine("Unable to retrieve Shopee Sales Details.")
+                        AddToTaskLog(strTrxStartDateTime, intRecordCount, SHP_OrderSN, 1, 0, 1, String.Format("Location:{0};Store:{1};Date:{2};Order ID:{3}", strLocationID, strStoreID, dteOrderDate.ToString("yyyy-MM-dd"), SHP_OrderSN), "Unable to retrieve Shopee Sales Details.")
                     End If
 
                 Next
 
+                lblProgress.Text = "Process completed."
             Else
 
                 lblProgress.Text = "Process completed with errors."
@@ -992,7 +1006,6 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
 
             End If
 
-            lblProgress.Text = "Process completed."
             Application.DoEvents()
 
         Catch ex As Exception
@@ -1009,7 +1022,8 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
     ''' <summary>
     ''' Sends each web-shop order that is ready for the POS to its pickup store's POS. It
     ''' creates or cancels the order there according to Operation and saves the result. Orders
-    ''' whose details call returns False are skipped, and nothing is written for them.
+    ''' whose details call returns False are skipped with no status written; the failure is
+    ''' logged.
     ''' </summary>
     Private Sub DoPushOrdersToPOS_Magento()
 
@@ -1069,8 +1083,6 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
                     pbarMaster.Position += 1
                     lblProgress.Text = String.Format("Pushing to POS: [Order Number: {0}] [Order Date: {1}, Location: {2}] [{3}/{4} Records]", strMGIncrementID, dteOrderDate.ToString("yyyy-MM-dd"), strLocationID, intTotalRecordCtr.ToString("n0"), intTotalRecord.ToString("n0"))
                     DoAddLog(lblProgress.Text)
-
-                    pbarMaster.Position += 1
 
                     Application.DoEvents()
 
@@ -1417,10 +1429,16 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
                             Me.SyncErrorLog.AppendLine(String.Format("Error:{0}", ex.Message))
                         End Try
 
+                    Else
+                        DoAddLog(String.Format("Unable to retrieve Magento Order Details for Order Number: {0}", strMGIncrementID))
+                        Me.SyncErrorLog.AppendLine(lblProgress.Text)
+                        Me.SyncErrorLog.AppendLine("Unable to retrieve Magento Order Details.")
+                        AddToTaskLog(strTrxStartDateTime, intRecordCount, strReference, 1, 0, 1, String.Format("Location:{0};Date:{1};Order ID:{2};Order Number:{3}", strLocationID, dteOrderDate.ToString("yyyy-MM-dd"), strMGOrderID, strMGIncrementID), "Unable to retrieve Magento Order Details.")
                     End If
 
                 Next
 
+                lblProgress.Text = "Process completed."
             Else
 
                 lblProgress.Text = "Process completed with errors."
@@ -1431,7 +1449,6 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
 
             End If
 
-            lblProgress.Text = "Process completed."
             Application.DoEvents()
 
         Catch ex As Exception

@@ -1,6 +1,7 @@
 Imports System.Data.SqlClient
 Imports System.Net
 Imports System.Text
+Imports System.Globalization
 Imports ValbeRo.WelviDex_QAS_ESTORE_Sales_Upload
 Imports Newtonsoft.Json
 
@@ -115,11 +116,10 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
 
             Dim dtMagentoSalesM As DataTable = Nothing
             Dim strMsg As String = String.Empty
-            ' Only the web-service block below has its own Try. Everything else in this loop runs
-            ' under the outer Try, including reading the details and building the request. A
-            ' conversion failure there, such as Convert.ToDecimal on a DBNull loyalty or header
-            ' amount, ends the whole Magento pass, and the orders after it in this table are not
-            ' tried.
+            ' Building the request and the web-service call share a per-order Try. A conversion
+            ' failure there, such as Convert.ToDecimal on a DBNull loyalty or header amount,
+            ' fails only that order. Reading the header row and the details runs under the outer
+            ' Try, so a failure there ends the whole Magento pass.
             If mySalesManager.DoGetMagentoSalesReadyUploadHeader(dtMagentoSalesM, strMsg) = True Then
 
                 dtMagentoSalesM.TableName = "AcCARMagentoSalesM"
@@ -149,16 +149,15 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                     lblProgress.Text = String.Format("Posting: {0} [Order Date: {1}, Location: {2}] [{3}/{4} Records]", ThisMG_QAS_ESTORE_Sales_MID, ThisOrderDate.ToString("yyyy-MM-dd"), ThisLocationID, CurrentCount.ToString("n0"), TotalSyncCount.ToString("n0"))
                     DoAddLog(lblProgress.Text)
 
-                    pbarMaster.Position += 1
                     ' DoEvents processes the UI message queue so the label and progress bar
                     ' repaint while this loop holds the UI thread. Any other UI event handler can
                     ' also run at this point.
                     Application.DoEvents()
 
                     Dim dsMagentoSales As DataSet = Nothing
-                    ' If the details call returns False, the order is passed over. No status row,
-                    ' response row or task-log entry is written for it, and the sequence number it
-                    ' took above is left unused.
+                    ' If the details call returns False, the order is passed over. No status row
+                    ' or response row is written for it; the failure is logged under the sequence
+                    ' number it took above.
                     If mySalesManager.DoGetMagentoSalesReadyUploadDetails(ThisMG_QAS_ESTORE_Sales_MID, dsMagentoSales) = True Then
                         With dsMagentoSales
                             ' The details call must return the sales lines in the first table and
@@ -168,6 +167,11 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                             .Tables(1).TableName = "AcCARMagentoSalesMTender"
                             Dim dtProd As DataTable = dsMagentoSales.Tables(0).Copy
                             Dim dtTender As DataTable = dsMagentoSales.Tables(1).Copy
+                            Dim s As String = String.Empty
+                            Dim objMyRetMsgRecord As New WelviDex_QAS_ESTORE_Sales_Upload.DT_ECOMM_ORDER_RESPONSERecord
+                            Dim strAllRemarks As StringBuilder = New StringBuilder
+
+                            Try
 
                             Dim listItems As List(Of DT_ECOMM_ORDERRECORDItem) = New List(Of DT_ECOMM_ORDERRECORDItem)
                             ' An empty filter returns every row, and the sort string orders them
@@ -180,19 +184,19 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                                     .ArticleCode = myItem.Item("AcStockID").ToString
                                     .UOM = myItem.Item("AcStockUOMID").ToString
                                     ' Quantity has no fixed format, so the text keeps the
-                                    ' decimal's stored scale and uses the current culture's
-                                    ' separator. A 2 stored as 2.000 goes out as "2.000", while
+                                    ' decimal's stored scale and uses the invariant culture's
+                                    ' point. A 2 stored as 2.000 goes out as "2.000", while
                                     ' the amounts below are always fixed at two places.
-                                    .Quantity = CStr(Convert.ToDecimal(myItem.Item("Quantity")))
+                                    .Quantity = Convert.ToDecimal(myItem.Item("Quantity")).ToString(CultureInfo.InvariantCulture)
                                     ' Every Magento line takes the header's location as its Site.
                                     ' Lazada and Shopee read each line's own AcLocationID instead.
                                     .Site = ThisLocationID
                                     ' F2 rounds amounts to two decimals and pads short ones, so
-                                    ' 12.5 becomes "12.50" and 3.456 becomes "3.46". The current
+                                    ' 12.5 becomes "12.50" and 3.456 becomes "3.46". The invariant
                                     ' culture supplies the decimal separator.
-                                    .TotalBeforeDiscount = Convert.ToDecimal(myItem.Item("TotalBeforeDiscount")).ToString("F2")
-                                    .TotalAfterDiscount = Convert.ToDecimal(myItem.Item("TotalAfterDiscount")).ToString("F2")
-                                    .TaxAmount = Convert.ToDecimal(myItem.Item("TaxAmount")).ToString("F2")
+                                    .TotalBeforeDiscount = Convert.ToDecimal(myItem.Item("TotalBeforeDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                                    .TotalAfterDiscount = Convert.ToDecimal(myItem.Item("TotalAfterDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                                    .TaxAmount = Convert.ToDecimal(myItem.Item("TaxAmount")).ToString("F2", CultureInfo.InvariantCulture)
                                     .TaxCode = myItem.Item("AcTaxID").ToString
                                     ' A DBNull cancel reason becomes an empty string, not Nothing.
                                     ' It is therefore still written out, unlike the guarded
@@ -202,7 +206,7 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                                     ' two-decimal format used for the other amounts. A DBNull
                                     ' becomes an empty string, because DBNull.ToString returns
                                     ' String.Empty.
-                                    .VoucherAmount = myItem.Item("VoucherAmount").ToString
+                                    .VoucherAmount = Convert.ToString(myItem.Item("VoucherAmount"), CultureInfo.InvariantCulture)
                                 End With
                                 listItems.Add(newItem)
                             Next
@@ -215,7 +219,7 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                                 Dim newItem As New DT_ECOMM_ORDERRECORDHeaderConditionLine
                                 With newItem
                                     .PaymentType = myTender.Item("AcCARSAPSalesTenderTypeID").ToString
-                                    .Amount = CStr(Convert.ToDecimal(myTender.Item("Amount")))
+                                    .Amount = Convert.ToDecimal(myTender.Item("Amount")).ToString(CultureInfo.InvariantCulture)
                                 End With
                                 listTender.Add(newItem)
                             Next
@@ -245,14 +249,14 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                                 ' LoyPntsTotal must be filled for every order. The text fields
                                 ' around them are guarded. F0 rounds points to whole numbers, so
                                 ' 120.6 becomes "121".
-                                .LoyPntsAwarded = Convert.ToDecimal(myRow.Item("LoyPntsAwarded")).ToString("F0")
-                                .EligibleAmount = Convert.ToDecimal(myRow.Item("EligibleAmount")).ToString("F2")
-                                .EligibleQuantity = Convert.ToDecimal(myRow.Item("EligibleQuantity")).ToString("F2")
+                                .LoyPntsAwarded = Convert.ToDecimal(myRow.Item("LoyPntsAwarded")).ToString("F0", CultureInfo.InvariantCulture)
+                                .EligibleAmount = Convert.ToDecimal(myRow.Item("EligibleAmount")).ToString("F2", CultureInfo.InvariantCulture)
+                                .EligibleQuantity = Convert.ToDecimal(myRow.Item("EligibleQuantity")).ToString("F2", CultureInfo.InvariantCulture)
                                 If IsDBNull(myRow.Item("EligibleQuanUOM")) = False Then
                                     .EligibleQuanUOM = myRow.Item("EligibleQuanUOM").ToString
                                 End If
-                                .LoyPntsRedeemed = Convert.ToDecimal(myRow.Item("LoyPntsRedeemed")).ToString("F0")
-                                .LoyPntsTotal = Convert.ToDecimal(myRow.Item("LoyPntsTotal")).ToString("F0")
+                                .LoyPntsRedeemed = Convert.ToDecimal(myRow.Item("LoyPntsRedeemed")).ToString("F0", CultureInfo.InvariantCulture)
+                                .LoyPntsTotal = Convert.ToDecimal(myRow.Item("LoyPntsTotal")).ToString("F0", CultureInfo.InvariantCulture)
                                 If IsDBNull(myRow.Item("CustCardHoldName")) = False Then
                                     .CustCardHoldName = myRow.Item("CustCardHoldName").ToString
                                 End If
@@ -286,9 +290,9 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                                 ' month and day and drops the time of day, even though the field
                                 ' and the column are named OrderDateTime.
                                 .OrderDateTime = Convert.ToDateTime(myRow.Item("OrderDateTime")).ToString("yyyyMMdd")
-                                .HeaderDiscount = Convert.ToDecimal(myRow.Item("HeaderDiscount")).ToString("F2")
-                                .ShippingFee = Convert.ToDecimal(myRow.Item("ShippingFee")).ToString("F2")
-                                .CommissionAmount = Convert.ToDecimal(myRow.Item("CommissionAmount")).ToString("F2")
+                                .HeaderDiscount = Convert.ToDecimal(myRow.Item("HeaderDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                                .ShippingFee = Convert.ToDecimal(myRow.Item("ShippingFee")).ToString("F2", CultureInfo.InvariantCulture)
+                                .CommissionAmount = Convert.ToDecimal(myRow.Item("CommissionAmount")).ToString("F2", CultureInfo.InvariantCulture)
                                 .Courier = myRow.Item("Courier").ToString
                                 .CourierTracking = myRow.Item("CourierTracking").ToString
                                 ' The W2S location is set only when the column has a value.
@@ -331,7 +335,7 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                             ' The SOAP call sends the object o itself, so these settings affect
                             ' only the stored text. Ignoring nulls drops unset loyalty, W2S and
                             ' array fields from that copy.
-                            Dim s As String = JsonConvert.SerializeObject(o, serializer)
+                            s = JsonConvert.SerializeObject(o, serializer)
 
                             ' A new proxy is created for each order, so credentials and settings
                             ' are applied again on every call.
@@ -339,10 +343,6 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
 
                             Dim objMyRetMsg As WelviDex_QAS_ESTORE_Sales_Upload.DT_ECOMM_ORDER_RESPONSERecord() = Nothing
 
-                            Dim objMyRetMsgRecord As New WelviDex_QAS_ESTORE_Sales_Upload.DT_ECOMM_ORDER_RESPONSERecord
-                            Dim strAllRemarks As StringBuilder = New StringBuilder
-
-                            Try
                                 Dim myCredentialCache As CredentialCache = New CredentialCache()
                                 Dim myCredentials As NetworkCredential = New NetworkCredential(Me.ServiceUsername, Me.ServicePassword_Decrypted)
                                 Dim myUrlString As String = Me.ServiceUrl
@@ -459,9 +459,15 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                             End Try
 
                         End With
+                    Else
+                        DoAddLog($"Unable to retrieve Magento Sales Details for Order ID: {ThisMG_Order_ID}")
+                        SyncErrorLog.AppendLine(lblProgress.Text)
+                        SyncErrorLog.AppendLine("Unable to retrieve Magento Sales Details.")
+                        AddToTaskLog(strLogDateStamp, intLogCount, ThisMG_QAS_ESTORE_Sales_MID, 1, 0, 1, $"Location:{ThisLocationID};Date:{ThisOrderDate.ToString("yyyy-MM-dd")};Order ID:{ThisMG_Order_ID}", "Unable to retrieve Magento Sales Details.")
                     End If
 
                 Next
+                lblProgress.Text = "Process completed."
             Else
                 lblProgress.Text = "Process completed with errors."
                 SyncErrorLog.AppendLine("Unable to retrieve Magento Sales Header.")
@@ -469,7 +475,6 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                 Application.DoEvents()
             End If
 
-            lblProgress.Text = "Process completed."
             Application.DoEvents()
 
         Catch ex As Exception
@@ -510,8 +515,8 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
 
             Dim dtLazadaSalesM As DataTable = Nothing
             Dim strMsg As String = String.Empty
-            ' As with Magento, only the web-service block has a per-order Try. A DBNull in a
-            ' header or line amount stops the Lazada pass at that order through the outer catch.
+            ' As with Magento, building the request and the web-service call share a per-order
+            ' Try, so a DBNull in a header or line amount fails only that order.
             If mySalesManager.DoGetLazadaSalesReadyUploadHeader(dtLazadaSalesM, strMsg) = True Then
 
                 dtLazadaSalesM.TableName = "AcCARLazadaSalesM"
@@ -537,7 +542,6 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                     pbarMaster.Position += 1
                     lblProgress.Text = String.Format("Posting: {0} [Order Date: {1}, Location: {2}, Store: {3}] [{4}/{5} Records]", ThisLZD_Order_ID, ThisOrderDate.ToString("yyyy-MM-dd"), ThisLocationID, ThisStoreID, CurrentCount.ToString("n0"), TotalSyncCount.ToString("n0"))
                     DoAddLog(lblProgress.Text)
-                    pbarMaster.Position += 1
                     Application.DoEvents()
 
                     Dim dsLazadaSales As DataSet = Nothing
@@ -545,6 +549,11 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                         With dsLazadaSales
                             .Tables(0).TableName = "AcCARLazadaSalesD"
                             Dim dtProd As DataTable = dsLazadaSales.Tables(0).Copy
+                            Dim s As String = String.Empty
+                            Dim objMyRetMsgRecord As New WelviDex_QAS_ESTORE_Sales_Upload.DT_ECOMM_ORDER_RESPONSERecord
+                            Dim strAllRemarks As StringBuilder = New StringBuilder
+
+                            Try
 
                             Dim listItems As List(Of DT_ECOMM_ORDERRECORDItem) = New List(Of DT_ECOMM_ORDERRECORDItem)
                             For Each myItem As DataRow In dtProd.Select("", "ItemNo")
@@ -553,13 +562,13 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                                     .ItemNo = myItem.Item("ItemNo").ToString
                                     .ArticleCode = myItem.Item("AcStockID").ToString
                                     .UOM = myItem.Item("AcStockUOMID").ToString
-                                    .Quantity = CStr(Convert.ToDecimal(myItem.Item("Quantity")))
+                                    .Quantity = Convert.ToDecimal(myItem.Item("Quantity")).ToString(CultureInfo.InvariantCulture)
                                     ' For Lazada, Site comes from the detail line, so the lines of
                                     ' one order may carry different sites.
                                     .Site = myItem.Item("AcLocationID").ToString
-                                    .TotalBeforeDiscount = Convert.ToDecimal(myItem.Item("TotalBeforeDiscount")).ToString("F2")
-                                    .TotalAfterDiscount = Convert.ToDecimal(myItem.Item("TotalAfterDiscount")).ToString("F2")
-                                    .TaxAmount = Convert.ToDecimal(myItem.Item("TaxAmount")).ToString("F2")
+                                    .TotalBeforeDiscount = Convert.ToDecimal(myItem.Item("TotalBeforeDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                                    .TotalAfterDiscount = Convert.ToDecimal(myItem.Item("TotalAfterDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                                    .TaxAmount = Convert.ToDecimal(myItem.Item("TaxAmount")).ToString("F2", CultureInfo.InvariantCulture)
                                     .TaxCode = myItem.Item("AcTaxID").ToString
                                     .CancelReason = myItem.Item("CancelReason").ToString
                                 End With
@@ -576,9 +585,9 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                                 .Customer = myRow.Item("AcCustomerID").ToString
                                 .Reference = myRow.Item("Reference").ToString
                                 .OrderDateTime = Convert.ToDateTime(myRow.Item("OrderDateTime")).ToString("yyyyMMdd")
-                                .HeaderDiscount = Convert.ToDecimal(myRow.Item("HeaderDiscount")).ToString("F2")
-                                .ShippingFee = Convert.ToDecimal(myRow.Item("ShippingFee")).ToString("F2")
-                                .CommissionAmount = Convert.ToDecimal(myRow.Item("CommissionAmount")).ToString("F2")
+                                .HeaderDiscount = Convert.ToDecimal(myRow.Item("HeaderDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                                .ShippingFee = Convert.ToDecimal(myRow.Item("ShippingFee")).ToString("F2", CultureInfo.InvariantCulture)
+                                .CommissionAmount = Convert.ToDecimal(myRow.Item("CommissionAmount")).ToString("F2", CultureInfo.InvariantCulture)
                                 .Courier = myRow.Item("Courier").ToString
                                 .CourierTracking = myRow.Item("CourierTracking").ToString
 
@@ -600,16 +609,12 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                             serializer.Formatting = Formatting.Indented
                             ' This JSON copy is stored with the Lazada sync status only. The
                             ' request itself is sent as the object o.
-                            Dim s As String = JsonConvert.SerializeObject(o, serializer)
+                            s = JsonConvert.SerializeObject(o, serializer)
 
                             Dim wsCARING_ECOMM_ORDER_SYNC_OUTService As WelviDex_QAS_ESTORE_Sales_Upload.SI_ECOMM_ORDER_SYNC_OUTService = New WelviDex_QAS_ESTORE_Sales_Upload.SI_ECOMM_ORDER_SYNC_OUTService
 
                             Dim objMyRetMsg As WelviDex_QAS_ESTORE_Sales_Upload.DT_ECOMM_ORDER_RESPONSERecord() = Nothing
 
-                            Dim objMyRetMsgRecord As New WelviDex_QAS_ESTORE_Sales_Upload.DT_ECOMM_ORDER_RESPONSERecord
-                            Dim strAllRemarks As StringBuilder = New StringBuilder
-
-                            Try
                                 Dim myCredentialCache As CredentialCache = New CredentialCache()
                                 Dim myCredentials As NetworkCredential = New NetworkCredential(Me.ServiceUsername, Me.ServicePassword_Decrypted)
                                 Dim myUrlString As String = Me.ServiceUrl
@@ -705,9 +710,15 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                             End Try
 
                         End With
+                    Else
+                        DoAddLog($"Unable to retrieve Lazada Sales Details for Order ID: {ThisLZD_Order_ID}")
+                        SyncErrorLog.AppendLine(lblProgress.Text)
+                        SyncErrorLog.AppendLine("Unable to retrieve Lazada Sales Details.")
+                        AddToTaskLog(strLogDateStamp, intLogCount, ThisLZD_Order_ID, 1, 0, 1, $"Location:{ThisLocationID};Store:{ThisStoreID};Date:{ThisOrderDate.ToString("yyyy-MM-dd")};Order ID:{ThisLZD_Order_ID}", "Unable to retrieve Lazada Sales Details.")
                     End If
 
                 Next
+                lblProgress.Text = "Process completed."
             Else
                 lblProgress.Text = "Process completed with errors."
                 SyncErrorLog.AppendLine("Unable to retrieve Lazada Sales Header.")
@@ -715,7 +726,6 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                 Application.DoEvents()
             End If
 
-            lblProgress.Text = "Process completed."
             Application.DoEvents()
 
         Catch ex As Exception
@@ -756,8 +766,8 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
 
             Dim dtShopeeSalesM As DataTable = Nothing
             Dim strMsg As String = String.Empty
-            ' As with Magento, only the web-service block has a per-order Try. A DBNull in a
-            ' header or line amount stops the Shopee pass at that order through the outer catch.
+            ' As with Magento, building the request and the web-service call share a per-order
+            ' Try, so a DBNull in a header or line amount fails only that order.
             If mySalesManager.DoGetShopeeSalesReadyUploadHeader(dtShopeeSalesM, strMsg) = True Then
 
                 dtShopeeSalesM.TableName = "AcCARShopeeSalesM"
@@ -781,7 +791,6 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                     pbarMaster.Position += 1
                     lblProgress.Text = String.Format("Posting: {0} [Order Date: {1}, Location: {2}, Store: {3}] [{4}/{5} Records]", ThisSHP_Order_ID, ThisOrderDate.ToString("yyyy-MM-dd"), ThisLocationID, ThisStoreID, CurrentCount.ToString("n0"), TotalSyncCount.ToString("n0"))
                     DoAddLog(lblProgress.Text)
-                    pbarMaster.Position += 1
                     Application.DoEvents()
 
                     Dim dsShopeeSales As DataSet = Nothing
@@ -789,6 +798,11 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                         With dsShopeeSales
                             .Tables(0).TableName = "AcCARShopeeSalesD"
                             Dim dtProd As DataTable = dsShopeeSales.Tables(0).Copy
+                            Dim s As String = String.Empty
+                            Dim objMyRetMsgRecord As New WelviDex_QAS_ESTORE_Sales_Upload.DT_ECOMM_ORDER_RESPONSERecord
+                            Dim strAllRemarks As StringBuilder = New StringBuilder
+
+                            Try
 
                             Dim listItems As List(Of DT_ECOMM_ORDERRECORDItem) = New List(Of DT_ECOMM_ORDERRECORDItem)
                             For Each myItem As DataRow In dtProd.Select("", "ItemNo")
@@ -797,13 +811,13 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                                     .ItemNo = myItem.Item("ItemNo").ToString
                                     .ArticleCode = myItem.Item("AcStockID").ToString
                                     .UOM = myItem.Item("AcStockUOMID").ToString
-                                    .Quantity = CStr(Convert.ToDecimal(myItem.Item("Quantity")))
+                                    .Quantity = Convert.ToDecimal(myItem.Item("Quantity")).ToString(CultureInfo.InvariantCulture)
                                     ' For Shopee, Site comes from the detail line, so the lines of
                                     ' one order may carry different sites.
                                     .Site = myItem.Item("AcLocationID").ToString
-                                    .TotalBeforeDiscount = Convert.ToDecimal(myItem.Item("TotalBeforeDiscount")).ToString("F2")
-                                    .TotalAfterDiscount = Convert.ToDecimal(myItem.Item("TotalAfterDiscount")).ToString("F2")
-                                    .TaxAmount = Convert.ToDecimal(myItem.Item("TaxAmount")).ToString("F2")
+                                    .TotalBeforeDiscount = Convert.ToDecimal(myItem.Item("TotalBeforeDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                                    .TotalAfterDiscount = Convert.ToDecimal(myItem.Item("TotalAfterDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                                    .TaxAmount = Convert.ToDecimal(myItem.Item("TaxAmount")).ToString("F2", CultureInfo.InvariantCulture)
                                     .TaxCode = myItem.Item("AcTaxID").ToString
                                     .CancelReason = myItem.Item("CancelReason").ToString
                                 End With
@@ -820,9 +834,9 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                                 .Customer = myRow.Item("AcCustomerID").ToString
                                 .Reference = myRow.Item("Reference").ToString
                                 .OrderDateTime = Convert.ToDateTime(myRow.Item("OrderDateTime")).ToString("yyyyMMdd")
-                                .HeaderDiscount = Convert.ToDecimal(myRow.Item("HeaderDiscount")).ToString("F2")
-                                .ShippingFee = Convert.ToDecimal(myRow.Item("ShippingFee")).ToString("F2")
-                                .CommissionAmount = Convert.ToDecimal(myRow.Item("CommissionAmount")).ToString("F2")
+                                .HeaderDiscount = Convert.ToDecimal(myRow.Item("HeaderDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                                .ShippingFee = Convert.ToDecimal(myRow.Item("ShippingFee")).ToString("F2", CultureInfo.InvariantCulture)
+                                .CommissionAmount = Convert.ToDecimal(myRow.Item("CommissionAmount")).ToString("F2", CultureInfo.InvariantCulture)
                                 .Courier = myRow.Item("Courier").ToString
                                 .CourierTracking = myRow.Item("CourierTracking").ToString
 
@@ -844,16 +858,12 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                             serializer.Formatting = Formatting.Indented
                             ' This JSON copy is stored with the Shopee sync status only. The
                             ' request itself is sent as the object o.
-                            Dim s As String = JsonConvert.SerializeObject(o, serializer)
+                            s = JsonConvert.SerializeObject(o, serializer)
 
                             Dim wsCARING_ECOMM_ORDER_SYNC_OUTService As WelviDex_QAS_ESTORE_Sales_Upload.SI_ECOMM_ORDER_SYNC_OUTService = New WelviDex_QAS_ESTORE_Sales_Upload.SI_ECOMM_ORDER_SYNC_OUTService
 
                             Dim objMyRetMsg As WelviDex_QAS_ESTORE_Sales_Upload.DT_ECOMM_ORDER_RESPONSERecord() = Nothing
 
-                            Dim objMyRetMsgRecord As New WelviDex_QAS_ESTORE_Sales_Upload.DT_ECOMM_ORDER_RESPONSERecord
-                            Dim strAllRemarks As StringBuilder = New StringBuilder
-
-                            Try
                                 Dim myCredentialCache As CredentialCache = New CredentialCache()
                                 Dim myCredentials As NetworkCredential = New NetworkCredential(Me.ServiceUsername, Me.ServicePassword_Decrypted)
                                 Dim myUrlString As String = Me.ServiceUrl
@@ -948,9 +958,15 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                             End Try
 
                         End With
+                    Else
+                        DoAddLog($"Unable to retrieve Shopee Sales Details for Order ID: {ThisSHP_Order_ID}")
+                        SyncErrorLog.AppendLine(lblProgress.Text)
+                        SyncErrorLog.AppendLine("Unable to retrieve Shopee Sales Details.")
+                        AddToTaskLog(strLogDateStamp, intLogCount, ThisSHP_Order_ID, 1, 0, 1, $"Location:{ThisLocationID};Store:{ThisStoreID};Date:{ThisOrderDate.ToString("yyyy-MM-dd")};Order ID:{ThisSHP_Order_ID}", "Unable to retrieve Shopee Sales Details.")
                     End If
 
                 Next
+                lblProgress.Text = "Process completed."
             Else
                 lblProgress.Text = "Process completed with errors."
                 SyncErrorLog.AppendLine("Unable to retrieve Shopee Sales Header.")
@@ -958,7 +974,6 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                 Application.DoEvents()
             End If
 
-            lblProgress.Text = "Process completed."
             Application.DoEvents()
 
         Catch ex As Exception
@@ -1029,7 +1044,6 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                     lblProgress.Text = String.Format("Pushing to POS: [Order Number: {0}] [Order Date: {1}, Location: {2}] [{3}/{4} Records]", ThisMG_Increment_ID, ThisOrderDate.ToString("yyyy-MM-dd"), ThisLocationID, CurrentCount.ToString("n0"), TotalSyncCount.ToString("n0"))
                     DoAddLog(lblProgress.Text)
 
-                    pbarMaster.Position += 1
                     Application.DoEvents()
 
                     Dim dsMagentoSales As DataSet = Nothing
@@ -1048,7 +1062,7 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                             Dim objSmartPosO2OAPI_CustomerMagentoOrder As New SmartPosO2OAPI_CustomerMagentoOrder
                             Dim objSmartPosO2OAPI_CustomerMagentoOrder_DocumentHeader As New SmartPosO2OAPI_CustomerMagentoOrder_DocumentHeader
 
-                            ' Unlike the upload methods, this Try covers the building of the
+                            ' As in the upload methods, this Try covers the building of the
                             ' request, so a bad column fails only this order. Its catch writes
                             ' only to the error log, with no sync status and no task-log entry.
                             Try
@@ -1375,9 +1389,15 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                             End Try
 
                         End With
+                    Else
+                        DoAddLog($"Unable to retrieve Magento Order Details for Order Number: {ThisMG_Increment_ID}")
+                        SyncErrorLog.AppendLine(lblProgress.Text)
+                        SyncErrorLog.AppendLine("Unable to retrieve Magento Order Details.")
+                        AddToTaskLog(strLogDateStamp, intLogCount, MG_Sales_MID, 1, 0, 1, $"Location:{ThisLocationID};Date:{ThisOrderDate.ToString("yyyy-MM-dd")};Order ID:{ThisMG_Order_ID};Order Number:{ThisMG_Increment_ID}", "Unable to retrieve Magento Order Details.")
                     End If
 
                 Next
+                lblProgress.Text = "Process completed."
             Else
                 ' If the header query fails, nothing is pushed, and its message goes to the error
                 ' log.
@@ -1387,7 +1407,6 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                 Application.DoEvents()
             End If
 
-            lblProgress.Text = "Process completed."
             Application.DoEvents()
 
         Catch ex As Exception

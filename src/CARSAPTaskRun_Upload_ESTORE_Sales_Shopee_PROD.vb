@@ -1,4 +1,5 @@
 Imports System.Data.SqlClient
+Imports System.Globalization
 
 Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Shopee_PROD
     Inherits CARSAPTaskBase
@@ -108,7 +109,6 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Shopee_PROD
                     lblProgress.Text = String.Format("Posting: {0} [Order Date: {1}, Location: {2}, Store: {3}] [{4}/{5} Records]", tmpSHP_OrderSN, tmpOrderDate.ToString("yyyy-MM-dd"), tmpAcLocationID, tmpAcShopeeStoreID, tmpCount.ToString("n0"), rowCount.ToString("n0"))
                     DoAddLog(lblProgress.Text)
 
-                    pbarMaster.Position += 1
                     ' Lets the form repaint between orders, since the whole upload runs on the UI
                     ' thread.
                     Application.DoEvents()
@@ -117,13 +117,17 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Shopee_PROD
                     ' Start creating XML Sync Message
 
                     Dim dsAcCARShopeeSalesD As DataSet = Nothing
-                    ' Steps from here up to the inner Try are outside it, so a failure while
-                    ' building the order ends the whole loop through the outer Catch. When this
-                    ' returns False, no status is written and no task log entry is made for the
-                    ' order.
+                    ' The order is built inside the inner Try, so a failure while building it
+                    ' marks only this order FAILED. When this returns False, no status is
+                    ' written; the failure goes to the error log and the task log.
                     If myCaringSAPManager.DoGetShopeeSalesReadyUploadDetails(tmpAcCARShopeeSalesMID, dsAcCARShopeeSalesD) Then
 
                         dsAcCARShopeeSalesD.Tables(0).TableName = "AcCARShopeeSalesD"
+                        Dim jsonOrder As String = String.Empty
+                        Dim oResponse As New CaringSAP_PROD_ESTORE_Sales_Upload.DT_ECOMM_ORDER_RESPONSERecord
+                        Dim sbResponseMessage As New System.Text.StringBuilder
+
+                        Try
 
                         ' make a new copy for the Shopee Sales Detail
                         Dim dtAcCARShopeeSalesDFiltered As DataTable = dsAcCARShopeeSalesD.Tables(0).Copy
@@ -140,14 +144,14 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Shopee_PROD
                             oSalesItem.ItemNo = rowD("ItemNo").ToString
                             oSalesItem.ArticleCode = rowD("AcStockID").ToString
                             oSalesItem.UOM = rowD("AcStockUOMID").ToString
-                            ' CStr keeps the scale the decimal carries, so 2.000 becomes "2.000",
+                            ' ToString keeps the scale the decimal carries, so 2.000 becomes "2.000",
                             ' while the amounts below are fixed at two places, so 12.5 becomes
-                            ' "12.50". Both use the current culture's decimal separator.
-                            oSalesItem.Quantity = CStr(Convert.ToDecimal(rowD("Quantity")))
+                            ' "12.50". Both use the invariant culture's decimal point.
+                            oSalesItem.Quantity = Convert.ToDecimal(rowD("Quantity")).ToString(CultureInfo.InvariantCulture)
                             oSalesItem.Site = rowD("AcLocationID").ToString
-                            oSalesItem.TotalBeforeDiscount = Convert.ToDecimal(rowD("TotalBeforeDiscount")).ToString("F2")
-                            oSalesItem.TotalAfterDiscount = Convert.ToDecimal(rowD("TotalAfterDiscount")).ToString("F2")
-                            oSalesItem.TaxAmount = Convert.ToDecimal(rowD("TaxAmount")).ToString("F2")
+                            oSalesItem.TotalBeforeDiscount = Convert.ToDecimal(rowD("TotalBeforeDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                            oSalesItem.TotalAfterDiscount = Convert.ToDecimal(rowD("TotalAfterDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                            oSalesItem.TaxAmount = Convert.ToDecimal(rowD("TaxAmount")).ToString("F2", CultureInfo.InvariantCulture)
                             oSalesItem.TaxCode = rowD("AcTaxID").ToString
                             oSalesItem.CancelReason = rowD("CancelReason").ToString
 
@@ -164,9 +168,9 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Shopee_PROD
                         oCaringECOMM_ORDERRECORDHeader.Reference = rowAcCARShopeeSalesM("Reference").ToString
                         ' Only the date is sent; the time of day in OrderDateTime is dropped.
                         oCaringECOMM_ORDERRECORDHeader.OrderDateTime = Convert.ToDateTime(rowAcCARShopeeSalesM("OrderDateTime")).ToString("yyyyMMdd")
-                        oCaringECOMM_ORDERRECORDHeader.HeaderDiscount = Convert.ToDecimal(rowAcCARShopeeSalesM("HeaderDiscount")).ToString("F2")
-                        oCaringECOMM_ORDERRECORDHeader.ShippingFee = Convert.ToDecimal(rowAcCARShopeeSalesM("ShippingFee")).ToString("F2")
-                        oCaringECOMM_ORDERRECORDHeader.CommissionAmount = Convert.ToDecimal(rowAcCARShopeeSalesM("CommissionAmount")).ToString("F2")
+                        oCaringECOMM_ORDERRECORDHeader.HeaderDiscount = Convert.ToDecimal(rowAcCARShopeeSalesM("HeaderDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                        oCaringECOMM_ORDERRECORDHeader.ShippingFee = Convert.ToDecimal(rowAcCARShopeeSalesM("ShippingFee")).ToString("F2", CultureInfo.InvariantCulture)
+                        oCaringECOMM_ORDERRECORDHeader.CommissionAmount = Convert.ToDecimal(rowAcCARShopeeSalesM("CommissionAmount")).ToString("F2", CultureInfo.InvariantCulture)
                         oCaringECOMM_ORDERRECORDHeader.Courier = rowAcCARShopeeSalesM("Courier").ToString
                         oCaringECOMM_ORDERRECORDHeader.CourierTracking = rowAcCARShopeeSalesM("CourierTracking").ToString
 
@@ -195,15 +199,11 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Shopee_PROD
                         Dim myOrders As CaringSAP_PROD_ESTORE_Sales_Upload.DT_ECOMM_ORDER = oCaringECOMM_ORDER
                         ' This JSON is kept only as a stored copy for the status row. The web
                         ' service call sends the myOrders object itself, not this string.
-                        Dim jsonOrder As String = Newtonsoft.Json.JsonConvert.SerializeObject(myOrders, JSONSerializationOptions)
+                        jsonOrder = Newtonsoft.Json.JsonConvert.SerializeObject(myOrders, JSONSerializationOptions)
 
                         ' Sending the Data here
                         Dim myCaringWebService As New CaringSAP_PROD_ESTORE_Sales_Upload.SI_ECOMM_ORDER_SYNC_OUTService
                         Dim myCaringWebServiceResponse() As CaringSAP_PROD_ESTORE_Sales_Upload.DT_ECOMM_ORDER_RESPONSERecord = Nothing
-                        Dim oResponse As New CaringSAP_PROD_ESTORE_Sales_Upload.DT_ECOMM_ORDER_RESPONSERecord
-                        Dim sbResponseMessage As New System.Text.StringBuilder
-
-                        Try
 
                             Dim objCredential As System.Net.CredentialCache = New System.Net.CredentialCache() 'start object credential 
                             Dim objNetCredential As System.Net.NetworkCredential = New System.Net.NetworkCredential(ServiceUsername, ServicePassword_Decrypted) 'start object
@@ -315,11 +315,17 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Shopee_PROD
                         End Try
 
 
+                    Else
+                        DoAddLog(String.Format("Unable to retrieve Shopee Sales Details for Order ID: {0}", tmpSHP_OrderSN))
+                        SyncErrorLog.AppendLine(lblProgress.Text)
+                        SyncErrorLog.AppendLine("Unable to retrieve Shopee Sales Details.")
+                        AddToTaskLog(NowStartTime, TotalSyncRecords, tmpSHP_OrderSN, 1, 0, 1, String.Format("Location:{0};Store:{1};Date:{2};Order ID:{3}", tmpAcLocationID, tmpAcShopeeStoreID, tmpOrderDate.ToString("yyyy-MM-dd"), tmpSHP_OrderSN), "Unable to retrieve Shopee Sales Details.")
                     End If
 
 
                 Next
 
+                lblProgress.Text = "Process completed."
             Else
                 lblProgress.Text = "Process completed with errors."
                 SyncErrorLog.AppendLine("Unable to retrieve Shopee Sales Header.")
@@ -328,7 +334,6 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Shopee_PROD
 
             End If
 
-            lblProgress.Text = "Process completed."
 
             Application.DoEvents()
 

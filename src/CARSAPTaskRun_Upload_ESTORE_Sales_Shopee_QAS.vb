@@ -4,6 +4,7 @@ Imports DevExpress.Office.CustomMarkerShapes
 Imports Newtonsoft.Json
 Imports System.Reflection
 Imports System.Text
+Imports System.Globalization
 Imports DevExpress.XtraRichEdit.Layout
 Imports DevExpress.Office.History
 Imports sap_ws = ValbeRo.WelviDex_QAS_ESTORE_Sales_Upload
@@ -95,23 +96,28 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Shopee_QAS
                     sStoreID = dr("AcShopeeStoreID").ToString
                     sOrderDate = Convert.ToDateTime(dr("OrderDate"))
                     sOrderID = dr("SHP_OrderSN").ToString
-                    ' Counts header rows, so orders skipped for missing details leave gaps in the
-                    ' task log numbering.
+                    ' Counts header rows, so each order's task log entry has its own number.
                     iLogCount += 1
                     iCount += 1
                     Me.pbarMaster.Position += 1
                     Me.lblProgress.Text = String.Format("Posting: {0} [Order Date: {1}, Location: {2}, Store: {3}] [{4}/{5} Records]", sOrderID, sOrderDate.ToString("yyyy-MM-dd"), sLocationID, sStoreID, iCount.ToString("n0"), iTotalCount.ToString("n0"))
 
                     Me.DoAddLog(Me.lblProgress.Text)
-                    Me.pbarMaster.Position += 1
                     Application.DoEvents()
 
                     Dim ds As DataSet = Nothing
-                    ' If the details cannot be read, the order gets no status update and no task
-                    ' log entry. It is left as it was.
+                    ' If the details cannot be read, the order gets no status update and is left
+                    ' as it was; the failure goes to the error log and the task log.
                     If md.DoGetShopeeSalesReadyUploadDetails(sDOCID, ds) Then
                         ds.Tables(0).TableName = "AcCARShopeeSalesD"
                         Dim dt_detail As DataTable = ds.Tables(0).Copy
+                        Dim sMsgIn As String = String.Empty
+                        Dim response As New sap_ws.DT_ECOMM_ORDER_RESPONSERecord
+                        Dim sb_msg = New StringBuilder
+
+                        ' A failure here is recorded against this order only, and the loop goes on
+                        ' to the next order. Errors outside this block end the whole run instead.
+                        Try
 
                         Dim dt_items = New List(Of sap_ws.DT_ECOMM_ORDERRECORDItem)
                         With dt_detail
@@ -123,13 +129,13 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Shopee_QAS
                                 sdata.ArticleCode = dr_detail.Item("AcStockID").ToString
                                 sdata.UOM = dr_detail.Item("AcStockUOMID").ToString
                                 ' Unlike the amounts below, quantity is not fixed to two decimals.
-                                sdata.Quantity = CStr(Convert.ToDecimal(dr_detail.Item("Quantity")))
+                                sdata.Quantity = Convert.ToDecimal(dr_detail.Item("Quantity")).ToString(CultureInfo.InvariantCulture)
                                 sdata.Site = dr_detail.Item("AcLocationID").ToString
                                 ' Amounts are sent as text with exactly two decimals, e.g. 12.5
                                 ' becomes "12.50".
-                                sdata.TotalBeforeDiscount = Convert.ToDecimal(dr_detail.Item("TotalBeforeDiscount")).ToString("F2")
-                                sdata.TotalAfterDiscount = Convert.ToDecimal(dr_detail.Item("TotalAfterDiscount")).ToString("F2")
-                                sdata.TaxAmount = Convert.ToDecimal(dr_detail.Item("TaxAmount")).ToString("F2")
+                                sdata.TotalBeforeDiscount = Convert.ToDecimal(dr_detail.Item("TotalBeforeDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                                sdata.TotalAfterDiscount = Convert.ToDecimal(dr_detail.Item("TotalAfterDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                                sdata.TaxAmount = Convert.ToDecimal(dr_detail.Item("TaxAmount")).ToString("F2", CultureInfo.InvariantCulture)
                                 sdata.TaxCode = dr_detail.Item("AcTaxID").ToString
                                 sdata.CancelReason = dr_detail.Item("CancelReason").ToString
                                 dt_items.Add(sdata)
@@ -147,9 +153,9 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Shopee_QAS
                             headerg.Reference = .Item("Reference").ToString
                             ' Only the date part is sent; the time of day is dropped.
                             headerg.OrderDateTime = Convert.ToDateTime(.Item("OrderDateTime")).ToString("yyyyMMdd")
-                            headerg.HeaderDiscount = Convert.ToDecimal(.Item("HeaderDiscount")).ToString("F2")
-                            headerg.ShippingFee = Convert.ToDecimal(.Item("ShippingFee")).ToString("F2")
-                            headerg.CommissionAmount = Convert.ToDecimal(.Item("CommissionAmount")).ToString("F2")
+                            headerg.HeaderDiscount = Convert.ToDecimal(.Item("HeaderDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                            headerg.ShippingFee = Convert.ToDecimal(.Item("ShippingFee")).ToString("F2", CultureInfo.InvariantCulture)
+                            headerg.CommissionAmount = Convert.ToDecimal(.Item("CommissionAmount")).ToString("F2", CultureInfo.InvariantCulture)
                             headerg.Courier = .Item("Courier").ToString
                             headerg.CourierTracking = .Item("CourierTracking").ToString
                         End With
@@ -173,17 +179,11 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Shopee_QAS
                         jSetting.StringEscapeHandling = StringEscapeHandling.Default
                         jSetting.Formatting = Formatting.Indented
 
-                        Dim sMsgIn As String = JsonConvert.SerializeObject(microgt, jSetting)
+                        sMsgIn = JsonConvert.SerializeObject(microgt, jSetting)
 
                         Dim sapSvc = New sap_ws.SI_ECOMM_ORDER_SYNC_OUTService()
                         Dim results As sap_ws.DT_ECOMM_ORDER_RESPONSERecord() = Nothing
-                        Dim response As New sap_ws.DT_ECOMM_ORDER_RESPONSERecord
-                        Dim sb_msg = New StringBuilder
 
-
-                        ' A failure here is recorded against this order only, and the loop goes on
-                        ' to the next order. Errors outside this block end the whole run instead.
-                        Try
                             Dim networkCredentials As New System.Net.CredentialCache()
                             Dim networkCredential As New System.Net.NetworkCredential(Me.ServiceUsername, Me.ServicePassword_Decrypted)
                             Dim webUrl As String = Me.ServiceUrl
@@ -264,6 +264,11 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Shopee_QAS
                                                                                     sDOCID, sOrderID, sLocationID, sStoreID)
                             Me.AddToTaskLog(sStartDateTime, iLogCount, sOrderID, 1, 0, 1, String.Format("Location:{0};Store:{1};Date:{2};Order ID:{3};{4}{4}Error:{4}{5}", sLocationID, sStoreID, sOrderDate.ToString("yyyy-MM-dd"), sOrderID, vbCrLf, ex.Message), ex.Message)
                         End Try
+                    Else
+                        Me.DoAddLog(String.Format("Unable to retrieve Shopee Sales Details for Order ID: {0}", sOrderID))
+                        Me.SyncErrorLog.AppendLine(Me.lblProgress.Text)
+                        Me.SyncErrorLog.AppendLine("Unable to retrieve Shopee Sales Details.")
+                        Me.AddToTaskLog(sStartDateTime, iLogCount, sOrderID, 1, 0, 1, String.Format("Location:{0};Store:{1};Date:{2};Order ID:{3}", sLocationID, sStoreID, sOrderDate.ToString("yyyy-MM-dd"), sOrderID), "Unable to retrieve Shopee Sales Details.")
                     End If
                 Next
             Else

@@ -7,6 +7,7 @@ Imports DevExpress.XtraRichEdit
 Imports DevExpress.Utils.Crypto
 Imports System.Text
 Imports System.Net
+Imports System.Globalization
 
 ''' <summary>
 ''' Posts ready TikTok sales orders, one at a time, to the ERP order-sync service and records every
@@ -120,10 +121,15 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_TikTok_PROD
 
 
                     Dim dsSalesDetails As DataSet = Nothing
-                    ' If the details cannot be read, nothing is posted, saved or logged for this
-                    ' order, and the loop moves on.
+                    ' If the details cannot be read, nothing is posted or saved for this order;
+                    ' the failure is logged and the loop moves on.
                     If SAPManager.DoGetTikTokSalesReadyUploadDetails(strStoreSalesMID, dsSalesDetails) Then
                         dsSalesDetails.Tables(0).TableName = "AcCARTikTokSalesD"
+                        Dim strJSON As String = String.Empty
+                        Dim objFinalResponse As New CaringSAP_PROD_ESTORE_Sales_Upload.DT_ECOMM_ORDER_RESPONSERecord
+                        Dim responsePDMessage As New System.Text.StringBuilder
+
+                        Try
 
                         '-------------------------------------------------------------JSON Experiment---------------------------------------
                         Dim dt As DataTable = dsSalesDetails.Tables(0).Copy
@@ -135,18 +141,17 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_TikTok_PROD
                             objNewEStoreSalesDetlsRecord.ItemNo = drDetlsTemp("ItemNo").ToString
                             objNewEStoreSalesDetlsRecord.ArticleCode = drDetlsTemp("AcStockID").ToString
                             objNewEStoreSalesDetlsRecord.UOM = drDetlsTemp("AcStockUOMID").ToString
-                            ' These conversions run outside the per-order Try, so a DBNull or
-                            ' unconvertible value here jumps to the outer Catch and ends the run
-                            ' for all remaining orders.
-                            objNewEStoreSalesDetlsRecord.Quantity = CStr(Convert.ToDecimal(drDetlsTemp("Quantity")))
+                            ' These conversions run inside the per-order Try, so a DBNull or
+                            ' unconvertible value here is recorded against this order only.
+                            objNewEStoreSalesDetlsRecord.Quantity = Convert.ToDecimal(drDetlsTemp("Quantity")).ToString(CultureInfo.InvariantCulture)
                             objNewEStoreSalesDetlsRecord.Site = drDetlsTemp("AcLocationID").ToString
 
                             With objNewEStoreSalesDetlsRecord
-                                ' "F2" rounds to two decimals using the current culture's
+                                ' "F2" rounds to two decimals using the invariant culture's
                                 ' separator, e.g. 1234.5 becomes "1234.50".
-                                .TotalBeforeDiscount = Convert.ToDecimal(drDetlsTemp("TotalBeforeDiscount")).ToString("F2")
-                                .TotalAfterDiscount = Convert.ToDecimal(drDetlsTemp("TotalAfterDiscount")).ToString("F2")
-                                .TaxAmount = Convert.ToDecimal(drDetlsTemp("TaxAmount")).ToString("F2")
+                                .TotalBeforeDiscount = Convert.ToDecimal(drDetlsTemp("TotalBeforeDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                                .TotalAfterDiscount = Convert.ToDecimal(drDetlsTemp("TotalAfterDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                                .TaxAmount = Convert.ToDecimal(drDetlsTemp("TaxAmount")).ToString("F2", CultureInfo.InvariantCulture)
                                 .TaxCode = drDetlsTemp("AcTaxID").ToString
                                 .CancelReason = drDetlsTemp("CancelReason").ToString
                             End With
@@ -164,9 +169,9 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_TikTok_PROD
                             ' Only the date part is sent, as eight digits in yyyyMMdd form; the
                             ' time is dropped.
                             .OrderDateTime = Convert.ToDateTime(row("OrderDateTime")).ToString("yyyyMMdd")
-                            .HeaderDiscount = Convert.ToDecimal(row("HeaderDiscount")).ToString("F2")
-                            .ShippingFee = Convert.ToDecimal(row("ShippingFee")).ToString("F2")
-                            .CommissionAmount = Convert.ToDecimal(row("CommissionAmount")).ToString("F2")
+                            .HeaderDiscount = Convert.ToDecimal(row("HeaderDiscount")).ToString("F2", CultureInfo.InvariantCulture)
+                            .ShippingFee = Convert.ToDecimal(row("ShippingFee")).ToString("F2", CultureInfo.InvariantCulture)
+                            .CommissionAmount = Convert.ToDecimal(row("CommissionAmount")).ToString("F2", CultureInfo.InvariantCulture)
                             .Courier = row("Courier").ToString
                             .CourierTracking = row("CourierTracking").ToString
                         End With
@@ -193,17 +198,14 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_TikTok_PROD
                         settings.Formatting = 1   'Indented / "Pretty" 
                         ' strJSON is only stored with the sync status for reference; the service
                         ' call below sends the object itself, not this text.
-                        Dim strJSON As String = JsonConvert.SerializeObject(objNewCARTikTokSales, settings)
+                        strJSON = JsonConvert.SerializeObject(objNewCARTikTokSales, settings)
 
                         '------------------------------------------------------------------------------------------------------------------
 
                         'Web Service for TikTok Sales
                         Dim objSalesReqClient As New CaringSAP_PROD_ESTORE_Sales_Upload.SI_ECOMM_ORDER_SYNC_OUTService
                         Dim objAPIResponse() As CaringSAP_PROD_ESTORE_Sales_Upload.DT_ECOMM_ORDER_RESPONSERecord = Nothing
-                        Dim objFinalResponse As New CaringSAP_PROD_ESTORE_Sales_Upload.DT_ECOMM_ORDER_RESPONSERecord
-                        Dim responsePDMessage As New System.Text.StringBuilder
 
-                        Try
                             Dim myCache As New CredentialCache
                             Dim cred As New NetworkCredential(ServiceUsername, ServicePassword_Decrypted)
                             ' The credential is registered for Basic authentication under
@@ -282,10 +284,18 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_TikTok_PROD
                             AddToTaskLog(strSyncStartDate, lngRecordCntr, strOrderID, 1, 0, 1, String.Format("Location:{0};Store:{1};Date:{2};Order ID:{3};{4}{4}Error:{4}{5}",
                                                                                                        strAcLocationID, strAcTikTokStoreID, datOrderDate.ToString("yyyy-MM-dd"), strOrderID, vbCrLf, ex.Message), ex.Message)
                         End Try
+                    Else
+                        DoAddLog(String.Format("Unable to retrieve TikTok Sales Details for Order ID: {0}", strOrderID))
+                        SyncErrorLog.AppendLine(lblProgress.Text)
+                        SyncErrorLog.AppendLine("Unable to retrieve TikTok Sales Details.")
+                        AddToTaskLog(strSyncStartDate, lngRecordCntr, strOrderID, 1, 0, 1, String.Format("Location:{0};Store:{1};Date:{2};Order ID:{3}",
+                                                                                               strAcLocationID, strAcTikTokStoreID, datOrderDate.ToString("yyyy-MM-dd"), strOrderID), "Unable to retrieve TikTok Sales Details.")
                     End If
 
 
                 Next
+                lblProgress.Text = (String.Format("Process completed."))
+                Application.DoEvents()
             Else
                 lblProgress.Text = "Process completed with errors."
                 SyncErrorLog.AppendLine("Unable to retrieve TikTok Sales Header.")
@@ -293,8 +303,6 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_TikTok_PROD
                 Application.DoEvents()
             End If
 
-            lblProgress.Text = (String.Format("Process completed."))
-            Application.DoEvents()
 
         Catch ex As Exception
             ' Reaching here stops the loop; the logged location is that of the order being handled

@@ -1,4 +1,5 @@
 Imports System.Data.SqlClient
+Imports System.Globalization
 Imports ValbeRo.CaringSAP
 Imports ValbeRo.WelviDex_QAS_POS_CashBankIn_Upload
 Imports Newtonsoft.Json
@@ -21,9 +22,9 @@ Public Class CARSAPTaskRun_Upload_POS_Cash_Bank_In_QAS
     End Sub
 
     ''' <summary>
-    ''' Each row is sent in its own try block, so a web service or response error marks only that
-    ''' row FAILED and the loop moves on. An error while reading a row's fields escapes to the outer
-    ''' catch and ends the run, leaving the later rows unsent.
+    ''' Each row is built and sent in its own try block, so a bad field value, a web service or a
+    ''' response error marks only that row FAILED and the loop moves on. An empty BusinessDate
+    ''' escapes to the outer catch and ends the run, leaving the later rows unsent.
     ''' </summary>
     Protected Overrides Sub DoSyncData()
         MyBase.DoSyncData()
@@ -55,8 +56,8 @@ Public Class CARSAPTaskRun_Upload_POS_Cash_Bank_In_QAS
                 For Each dr As DataRow In dt.Rows
                     strDocumentNo = dr("DocumentNo").ToString()
                     _location = dr("AcLocationID").ToString()
-                    ' Convert.ToDateTime, ToInt32 and ToDecimal throw on DBNull, so an empty date,
-                    ' ItemNo or Amount column stops the whole run, not just this row.
+                    ' Convert.ToDateTime throws on DBNull, so an empty BusinessDate stops the whole
+                    ' run, not just this row. The other conversions run inside the row's Try below.
                     _date = Convert.ToDateTime(dr("BusinessDate"))
 
                     strAcCARPOSCashBankInMID = dr("AcCARPOSCashBankInMID").ToString()
@@ -64,14 +65,6 @@ Public Class CARSAPTaskRun_Upload_POS_Cash_Bank_In_QAS
                     Dim _trans_type As String = dr("TransactionType").ToString()
                     Dim _pos As String = dr("AcTerminalID").ToString()
                     Dim _receipt As String = dr("ReceiptNo").ToString()
-                    Dim _bank_in_date As Date = Convert.ToDateTime(dr("BankInDate"))
-                    Dim _begin_time As Date = Convert.ToDateTime(dr("BeginTime"))
-                    Dim _end_time As Date = Convert.ToDateTime(dr("EndTime"))
-                    Dim _person As String = dr("AcPersonalID").ToString()
-                    Dim _item_no As Integer = Convert.ToInt32(dr("ItemNo"))
-                    Dim _bank_in_type As String = dr("AcCARSAPCashBankInTypeID").ToString()
-                    Dim _cash_amt As Decimal = Convert.ToDecimal(dr("Amount"))
-                    Dim _misc As String = dr("Reference").ToString()
 
                     ' Used as the running sequence number of the task log entries.
                     intTotalRecordCount += 1
@@ -81,7 +74,6 @@ Public Class CARSAPTaskRun_Upload_POS_Cash_Bank_In_QAS
                     pbarMaster.Position += 1
                     lblProgress.Text = String.Format("Posting: {0} [Business Date: {1}, Location: {2}] [{3}/{4} Records]", strDocumentNo, _date.ToString("yyyy-MM-dd"), _location, intRunningNo.ToString("n0"), intTotalRecords.ToString("n0"))
                     DoAddLog(lblProgress.Text)
-                    pbarMaster.Position += 1
                     ' Lets the label and progress bar repaint while this loop runs on the UI
                     ' thread.
                     Application.DoEvents()
@@ -90,6 +82,17 @@ Public Class CARSAPTaskRun_Upload_POS_Cash_Bank_In_QAS
                     ' Created up front so the catch below can still read it when the call throws
                     ' before a response is assigned.
                     Dim response_json As New DT_FinancialTransaction_GPOS_Response
+                    Dim json_request As String = String.Empty
+
+                    Try
+                    Dim _bank_in_date As Date = Convert.ToDateTime(dr("BankInDate"))
+                    Dim _begin_time As Date = Convert.ToDateTime(dr("BeginTime"))
+                    Dim _end_time As Date = Convert.ToDateTime(dr("EndTime"))
+                    Dim _person As String = dr("AcPersonalID").ToString()
+                    Dim _item_no As Integer = Convert.ToInt32(dr("ItemNo"))
+                    Dim _bank_in_type As String = dr("AcCARSAPCashBankInTypeID").ToString()
+                    Dim _cash_amt As Decimal = Convert.ToDecimal(dr("Amount"))
+                    Dim _misc As String = dr("Reference").ToString()
 
                     'financial movement
                     Dim list_FinancialMovement As New List(Of DT_FinancialTransaction_GPOSTransactionItem)
@@ -98,8 +101,8 @@ Public Class CARSAPTaskRun_Upload_POS_Cash_Bank_In_QAS
                     record_FinancialMovement.ItemNo = _item_no.ToString() 'DT_FinancialTransaction_GPOS_String
                     record_FinancialMovement.FinancialType = _bank_in_type 'DT_FinancialTransaction_GPOS_String
                     ' F2 always gives two decimals, e.g. 1234.5 becomes "1234.50"; the decimal
-                    ' separator follows the current culture.
-                    record_FinancialMovement.Amount = _cash_amt.ToString("F2") 'DT_FinancialTransaction_GPOS_String
+                    ' separator is always a point (invariant culture).
+                    record_FinancialMovement.Amount = _cash_amt.ToString("F2", CultureInfo.InvariantCulture) 'DT_FinancialTransaction_GPOS_String
                     ' Every movement is sent in MYR, whatever the source row holds.
                     record_FinancialMovement.Currency = "MYR" 'DT_FinancialTransaction_GPOS_String
                     record_FinancialMovement.Reference = _misc
@@ -128,9 +131,8 @@ Public Class CARSAPTaskRun_Upload_POS_Cash_Bank_In_QAS
 
                     ' This JSON is stored with the sync status as the request record. It is built
                     ' from the same list as the SOAP call, with null members left out.
-                    Dim json_request As String = Newtonsoft.Json.JsonConvert.SerializeObject(list_FinancialTransaction, New JsonSerializerSettings With {.NullValueHandling = NullValueHandling.Ignore, .MissingMemberHandling = MissingMemberHandling.Ignore, .StringEscapeHandling = StringEscapeHandling.Default, .Formatting = Formatting.Indented})
+                    json_request = Newtonsoft.Json.JsonConvert.SerializeObject(list_FinancialTransaction, New JsonSerializerSettings With {.NullValueHandling = NullValueHandling.Ignore, .MissingMemberHandling = MissingMemberHandling.Ignore, .StringEscapeHandling = StringEscapeHandling.Default, .Formatting = Formatting.Indented})
 
-                    Try
                         Dim ccMyCred As System.Net.CredentialCache
                         Dim ncMyTwinCred As System.Net.NetworkCredential
 
@@ -166,7 +168,7 @@ Public Class CARSAPTaskRun_Upload_POS_Cash_Bank_In_QAS
                         Dim ex_status As String = String.Empty
                         Dim ex_msgid As String = String.Empty
 
-                        If response_json.Response IsNot Nothing Then
+                        If response_json IsNot Nothing AndAlso response_json.Response IsNot Nothing Then
                             ex_status = response_json.Response.Status
                             ex_msgid = response_json.Response.MessageID
                         End If
@@ -180,6 +182,8 @@ Public Class CARSAPTaskRun_Upload_POS_Cash_Bank_In_QAS
                         AddToTaskLog(strThisLogDatetime, intTotalRecordCount, strAcCARPOSCashBankInMID, 1, 0, 1, $"Location:{_location};Date:{_date.ToString("yyyy-MM-dd")};ReceiptNo:{_receipt};Response Status:{ex_status};Response Message ID:{ex_msgid};Exception:{ex.Message}", String.Empty)
                     End Try
                 Next
+
+                lblProgress.Text = "Process completed."
             Else
                 'Failed
                 lblProgress.Text = "Process completed with errors."
@@ -189,8 +193,6 @@ Public Class CARSAPTaskRun_Upload_POS_Cash_Bank_In_QAS
 
                 Application.DoEvents()
             End If
-
-            lblProgress.Text = "Process completed."
 
             Application.DoEvents()
         Catch ex As Exception

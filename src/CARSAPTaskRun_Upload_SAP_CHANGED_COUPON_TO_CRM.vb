@@ -1,4 +1,5 @@
 Imports System.Data.SqlClient
+Imports System.Globalization
 Imports Newtonsoft.Json
 
 ''' <summary>
@@ -105,7 +106,6 @@ Public Class CARSAPTaskRun_Upload_SAP_CHANGED_COUPON_TO_CRM
                     lblProgress.Text = String.Format("Posting: {0} [Coupun Batch ID: {1}] [{2}/{3} Records]", BonusBuyNumber, AcCouponBatchID, i.ToString("n0"), rowCount.ToString("n0"))
                     ' Each batch is logged once as it starts, before any call to INCard.
                     DoAddLog(lblProgress.Text)
-                    pbarMaster.Position += 1
                     ' The loop runs on the calling thread, so pumping pending messages here lets
                     ' the label and bar repaint between batches.
                     Application.DoEvents()
@@ -175,9 +175,8 @@ Public Class CARSAPTaskRun_Upload_SAP_CHANGED_COUPON_TO_CRM
                         Dim InputOvrdAwdExpiryDay As Integer = Convert.ToInt32(drINCardVoucherPlan("InputOvrdAwdExpiryDay"))
                         Dim InputAwdInExpiry As Integer = Convert.ToInt32(drINCardVoucherPlan("InputAwdInExpiry"))
 
-                        ' These decimals are later sent with a plain ToString, which uses the
-                        ' current culture's decimal separator. 12.5 becomes "12.5" under an
-                        ' English culture and "12,5" under a culture that uses a comma.
+                        ' These decimals are later sent with the invariant culture, so 12.5 is
+                        ' always sent as "12.5" whatever the current culture's decimal separator.
                         Dim InputVoucherValue As Decimal = Convert.ToDecimal(drINCardVoucherPlan("InputVoucherValue"))
                         Dim InputVoucherUnit As String = drINCardVoucherPlan("InputVoucherUnit").ToString
                         Dim InputMinSpendAmount As Decimal = Convert.ToDecimal(drINCardVoucherPlan("InputMinSpendAmount"))
@@ -253,10 +252,10 @@ Public Class CARSAPTaskRun_Upload_SAP_CHANGED_COUPON_TO_CRM
                                     .OvrdAwdExpiryEn = InputOvrdAwdExpiryEn.ToString,
                                     .OvrdAwdExpiryDay = InputOvrdAwdExpiryDay.ToString,
                                     .AwdInExpiry = InputAwdInExpiry.ToString,
-                                    .VoucherValue = InputVoucherValue.ToString,
+                                    .VoucherValue = InputVoucherValue.ToString(CultureInfo.InvariantCulture),
                                     .VoucherUnit = InputVoucherUnit,
-                                    .MinSpendAmount = InputMinSpendAmount.ToString,
-                                    .MaxDisAmount = InputMaxDisAmount.ToString,
+                                    .MinSpendAmount = InputMinSpendAmount.ToString(CultureInfo.InvariantCulture),
+                                    .MaxDisAmount = InputMaxDisAmount.ToString(CultureInfo.InvariantCulture),
                                     .RewardTitle = InputRewardTitle,
                                     .RewardDesc1 = InputRewardDesc1,
                                     .RewardDesc2 = InputRewardDesc2,
@@ -402,10 +401,10 @@ Public Class CARSAPTaskRun_Upload_SAP_CHANGED_COUPON_TO_CRM
                                     .OvrdAwdExpiryEn = InputOvrdAwdExpiryEn.ToString,
                                     .OvrdAwdExpiryDay = InputOvrdAwdExpiryDay.ToString,
                                     .AwdInExpiry = InputAwdInExpiry.ToString,
-                                    .VoucherValue = InputVoucherValue.ToString,
+                                    .VoucherValue = InputVoucherValue.ToString(CultureInfo.InvariantCulture),
                                     .VoucherUnit = InputVoucherUnit,
-                                    .MinSpendAmount = InputMinSpendAmount.ToString,
-                                    .MaxDisAmount = InputMaxDisAmount.ToString,
+                                    .MinSpendAmount = InputMinSpendAmount.ToString(CultureInfo.InvariantCulture),
+                                    .MaxDisAmount = InputMaxDisAmount.ToString(CultureInfo.InvariantCulture),
                                     .RewardTitle = InputRewardTitle,
                                     .RewardDesc1 = InputRewardDesc1,
                                     .RewardDesc2 = InputRewardDesc2,
@@ -537,10 +536,10 @@ Public Class CARSAPTaskRun_Upload_SAP_CHANGED_COUPON_TO_CRM
                                     .OvrdAwdExpiryEn = InputOvrdAwdExpiryEn.ToString,
                                     .OvrdAwdExpiryDay = InputOvrdAwdExpiryDay.ToString,
                                     .AwdInExpiry = InputAwdInExpiry.ToString,
-                                    .VoucherValue = InputVoucherValue.ToString,
+                                    .VoucherValue = InputVoucherValue.ToString(CultureInfo.InvariantCulture),
                                     .VoucherUnit = InputVoucherUnit,
-                                    .MinSpendAmount = InputMinSpendAmount.ToString,
-                                    .MaxDisAmount = InputMaxDisAmount.ToString,
+                                    .MinSpendAmount = InputMinSpendAmount.ToString(CultureInfo.InvariantCulture),
+                                    .MaxDisAmount = InputMaxDisAmount.ToString(CultureInfo.InvariantCulture),
                                     .RewardTitle = InputRewardTitle,
                                     .RewardDesc1 = InputRewardDesc1,
                                     .RewardDesc2 = InputRewardDesc2,
@@ -668,10 +667,10 @@ Public Class CARSAPTaskRun_Upload_SAP_CHANGED_COUPON_TO_CRM
                                     .OvrdAwdExpiryEn = InputOvrdAwdExpiryEn.ToString,
                                     .OvrdAwdExpiryDay = InputOvrdAwdExpiryDay.ToString,
                                     .AwdInExpiry = InputAwdInExpiry.ToString,
-                                    .VoucherValue = InputVoucherValue.ToString,
+                                    .VoucherValue = InputVoucherValue.ToString(CultureInfo.InvariantCulture),
                                     .VoucherUnit = InputVoucherUnit,
-                                    .MinSpendAmount = InputMinSpendAmount.ToString,
-                                    .MaxDisAmount = InputMaxDisAmount.ToString,
+                                    .MinSpendAmount = InputMinSpendAmount.ToString(CultureInfo.InvariantCulture),
+                                    .MaxDisAmount = InputMaxDisAmount.ToString(CultureInfo.InvariantCulture),
                                     .RewardTitle = InputRewardTitle,
                                     .RewardDesc1 = InputRewardDesc1,
                                     .RewardDesc2 = InputRewardDesc2,
@@ -811,10 +810,10 @@ Public Class CARSAPTaskRun_Upload_SAP_CHANGED_COUPON_TO_CRM
                                         .OvrdAwdExpiryEn = InputOvrdAwdExpiryEn.ToString,
                                         .OvrdAwdExpiryDay = InputOvrdAwdExpiryDay.ToString,
                                         .AwdInExpiry = InputAwdInExpiry.ToString,
-                                        .VoucherValue = InputVoucherValue.ToString,
+                                        .VoucherValue = InputVoucherValue.ToString(CultureInfo.InvariantCulture),
                                         .VoucherUnit = InputVoucherUnit,
-                                        .MinSpendAmount = InputMinSpendAmount.ToString,
-                                        .MaxDisAmount = InputMaxDisAmount.ToString,
+                                        .MinSpendAmount = InputMinSpendAmount.ToString(CultureInfo.InvariantCulture),
+                                        .MaxDisAmount = InputMaxDisAmount.ToString(CultureInfo.InvariantCulture),
                                         .RewardTitle = InputRewardTitle,
                                         .RewardDesc1 = InputRewardDesc1,
                                         .RewardDesc2 = InputRewardDesc2,
@@ -946,10 +945,10 @@ Public Class CARSAPTaskRun_Upload_SAP_CHANGED_COUPON_TO_CRM
                                         .OvrdAwdExpiryEn = InputOvrdAwdExpiryEn.ToString,
                                         .OvrdAwdExpiryDay = InputOvrdAwdExpiryDay.ToString,
                                         .AwdInExpiry = InputAwdInExpiry.ToString,
-                                        .VoucherValue = InputVoucherValue.ToString,
+                                        .VoucherValue = InputVoucherValue.ToString(CultureInfo.InvariantCulture),
                                         .VoucherUnit = InputVoucherUnit,
-                                        .MinSpendAmount = InputMinSpendAmount.ToString,
-                                        .MaxDisAmount = InputMaxDisAmount.ToString,
+                                        .MinSpendAmount = InputMinSpendAmount.ToString(CultureInfo.InvariantCulture),
+                                        .MaxDisAmount = InputMaxDisAmount.ToString(CultureInfo.InvariantCulture),
                                         .RewardTitle = InputRewardTitle,
                                         .RewardDesc1 = InputRewardDesc1,
                                         .RewardDesc2 = InputRewardDesc2,
@@ -1074,10 +1073,10 @@ Public Class CARSAPTaskRun_Upload_SAP_CHANGED_COUPON_TO_CRM
                                         .OvrdAwdExpiryEn = InputOvrdAwdExpiryEn.ToString,
                                         .OvrdAwdExpiryDay = InputOvrdAwdExpiryDay.ToString,
                                         .AwdInExpiry = InputAwdInExpiry.ToString,
-                                        .VoucherValue = InputVoucherValue.ToString,
+                                        .VoucherValue = InputVoucherValue.ToString(CultureInfo.InvariantCulture),
                                         .VoucherUnit = InputVoucherUnit,
-                                        .MinSpendAmount = InputMinSpendAmount.ToString,
-                                        .MaxDisAmount = InputMaxDisAmount.ToString,
+                                        .MinSpendAmount = InputMinSpendAmount.ToString(CultureInfo.InvariantCulture),
+                                        .MaxDisAmount = InputMaxDisAmount.ToString(CultureInfo.InvariantCulture),
                                         .RewardTitle = InputRewardTitle,
                                         .RewardDesc1 = InputRewardDesc1,
                                         .RewardDesc2 = InputRewardDesc2,
@@ -1208,10 +1207,10 @@ Public Class CARSAPTaskRun_Upload_SAP_CHANGED_COUPON_TO_CRM
                                         .OvrdAwdExpiryEn = InputOvrdAwdExpiryEn.ToString,
                                         .OvrdAwdExpiryDay = InputOvrdAwdExpiryDay.ToString,
                                         .AwdInExpiry = InputAwdInExpiry.ToString,
-                                        .VoucherValue = InputVoucherValue.ToString,
+                                        .VoucherValue = InputVoucherValue.ToString(CultureInfo.InvariantCulture),
                                         .VoucherUnit = InputVoucherUnit,
-                                        .MinSpendAmount = InputMinSpendAmount.ToString,
-                                        .MaxDisAmount = InputMaxDisAmount.ToString,
+                                        .MinSpendAmount = InputMinSpendAmount.ToString(CultureInfo.InvariantCulture),
+                                        .MaxDisAmount = InputMaxDisAmount.ToString(CultureInfo.InvariantCulture),
                                         .RewardTitle = InputRewardTitle,
                                         .RewardDesc1 = InputRewardDesc1,
                                         .RewardDesc2 = InputRewardDesc2,
@@ -1372,10 +1371,10 @@ Public Class CARSAPTaskRun_Upload_SAP_CHANGED_COUPON_TO_CRM
                                     .SetParameter("AwdInExpiry", val.AwdInExpiry, True)
                                     ' INCard's amounts must convert to Decimal, or this batch ends
                                     ' in the Catch.
-                                    .SetParameter("VoucherValue", Convert.ToDecimal(val.VoucherValue))
+                                    .SetParameter("VoucherValue", Convert.ToDecimal(val.VoucherValue, CultureInfo.InvariantCulture))
                                     .SetParameter("VoucherUnit", val.VoucherUnit, True)
-                                    .SetParameter("MinSpendAmount", Convert.ToDecimal(val.MinSpendAmount))
-                                    .SetParameter("MaxDisAmount", Convert.ToDecimal(val.MaxDisAmount))
+                                    .SetParameter("MinSpendAmount", Convert.ToDecimal(val.MinSpendAmount, CultureInfo.InvariantCulture))
+                                    .SetParameter("MaxDisAmount", Convert.ToDecimal(val.MaxDisAmount, CultureInfo.InvariantCulture))
                                     .SetParameter("RewardTitle", val.RewardTitle, True)
                                     .SetParameter("RewardDesc1", val.RewardDesc1, True)
                                     .SetParameter("RewardDesc2", val.RewardDesc2, True)
@@ -1562,7 +1561,9 @@ Public Class CARSAPTaskRun_Upload_SAP_CHANGED_COUPON_TO_CRM
                                 End With
 
                                 ' Runs the whole script for one returned batch in a single call.
-                                caringSAPManager.DoINCardVoucher_UpdateCouponBatchInfo(strSQL.ToString, NewErr)
+                                If Not caringSAPManager.DoINCardVoucher_UpdateCouponBatchInfo(strSQL.ToString, NewErr) Then
+                                    Throw New Exception(NewErr)
+                                End If
                             Next
                         End If
 

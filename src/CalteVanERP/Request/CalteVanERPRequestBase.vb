@@ -64,7 +64,7 @@ Namespace CalteVanERP.Request
 
         Protected Function DoJsonSerialize(jsonObject As Object) As String
             Dim settings = GetJsonSerializerSetting()
-            Return JsonConvert.SerializeObject(jsonObject)
+            Return JsonConvert.SerializeObject(jsonObject, settings)
         End Function
 
         ''' <summary>

@@ -34,7 +34,7 @@ Namespace CalteVanERP.Request
                     Dim name As String = GetShippingMethodRequestParam.name
                     Dim phone As String = GetShippingMethodRequestParam.phone
                     RequestUrlOptionalParam = String.Format("&email={0}&name={1}&phone={2}",
-                                      email, name, phone)
+                                      WebUtility.UrlEncode(email), WebUtility.UrlEncode(name), WebUtility.UrlEncode(phone))
                 End If
                 RequestUrl = BaseUrl & RequestUrl & RequestUrlSuffix & RequestUrlOptionalParam
                 CalteVanERPDebug.RequestUrl = RequestUrl

@@ -23,8 +23,8 @@ Namespace CalteVanERP.Request
                 ' Set Request URL
                 Dim page As Integer = GetItemListParam.page
                 Dim limit As Integer = GetItemListParam.limit
-                Dim item_name As String = GetItemListParam.item_name
-                Dim isku As String = GetItemListParam.isku
+                Dim item_name As String = WebUtility.UrlEncode(GetItemListParam.item_name)
+                Dim isku As String = WebUtility.UrlEncode(GetItemListParam.isku)
                 Dim is_kit As String = GetItemListParam.is_kit
 
                 ' All five keys are always sent, and a Nothing string becomes an empty value. For

@@ -52,7 +52,9 @@ Namespace CalteVanERP.Request
                 ' "&price_from=&price_to=&product_type=&name=&sku=A1&brand=".
                 If Not optionalParam Is Nothing Then optionalParameterString = _
                     String.Format("&price_from={0}&price_to={1}&product_type={2}&name={3}&sku={4}&brand={5}",
-                                  price_from, price_to, product_type, name, sku, brand)
+                                  WebUtility.UrlEncode(price_from), WebUtility.UrlEncode(price_to),
+                                  WebUtility.UrlEncode(product_type), WebUtility.UrlEncode(name),
+                                  WebUtility.UrlEncode(sku), WebUtility.UrlEncode(brand))
                 If Not optionalParam Is Nothing AndAlso Not String.IsNullOrEmpty(optionalParam.update_date_from) Then optionalParameterString &=
                     String.Format("&update_date_from={0}&update_date_to={1}",
                                   Uri.EscapeDataString(optionalParam.update_date_from), Uri.EscapeDataString(If(optionalParam.update_date_to, String.Empty)))

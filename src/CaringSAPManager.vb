@@ -684,8 +684,10 @@ Partial Public Class CaringSAPManager
    With .Columns.Add("MinValue", GetType(Decimal))
     .AllowDBNull = False
     .DefaultValue = 0
+   End With
 
-    ldt.Columns.Add("MaxLimit", GetType(Decimal)).AllowDBNull = False
+   With .Columns.Add("MaxLimit", GetType(Decimal))
+    .AllowDBNull = False
     .DefaultValue = 0
    End With
 
@@ -732,8 +734,9 @@ Partial Public Class CaringSAPManager
    With .Columns.Add("NonCoExist", GetType(String))
     .MaxLength = 1
     .AllowDBNull = True
+   End With
 
-    ldt.Columns.Add("Member", GetType(String))
+   With .Columns.Add("Member", GetType(String))
     .MaxLength = 2
     .AllowDBNull = True
    End With
@@ -914,8 +917,10 @@ Partial Public Class CaringSAPManager
    With .Columns.Add("MinValue", GetType(Decimal))
     .AllowDBNull = False
     .DefaultValue = 0
+   End With
 
-    ldt.Columns.Add("MaxLimit", GetType(Decimal)).AllowDBNull = False
+   With .Columns.Add("MaxLimit", GetType(Decimal))
+    .AllowDBNull = False
     .DefaultValue = 0
    End With
 
@@ -960,8 +965,9 @@ Partial Public Class CaringSAPManager
    With .Columns.Add("NonCoExist", GetType(String))
     .MaxLength = 1
     .AllowDBNull = True
+   End With
 
-    ldt.Columns.Add("Member", GetType(String))
+   With .Columns.Add("Member", GetType(String))
     .MaxLength = 2
     .AllowDBNull = True
    End With

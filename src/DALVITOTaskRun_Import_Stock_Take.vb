@@ -9,6 +9,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Take
     Inherits WMSBCSTaskBase
 
     Private myConnection As New SqlConnection
+    Private myTransaction As SqlTransaction
     Private strStoreProcName_MasterData As String = "pfDALVITOImportStockTakeM"
     Private strStoreProcName_DetailData As String = "pfDALVITOImportStockTakeD"
 
@@ -30,6 +31,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Take
         ' AddToDocumentMaster.
         myConnection = New SqlConnection(myDBConnection.DBConnectionString)
         myConnection.Open()
+        Try
 
         Dim strImportFile_Arr As String()
         ' Only *.ib files directly in ImportPath are read, and subfolders are ignored.
@@ -51,6 +53,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Take
             pbarMaster.Position = 0
 
             Dim myFileStream As New StreamReader(strImportFile, System.Text.Encoding.UTF8)
+            Try
             Dim strFileLine As String
             Dim strFileColumnList As String()
             ' Row 1 is the first non-blank line. It fills the header and is also saved as detail
@@ -93,7 +96,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Take
                                 SyncStatus = SyncStatusEnum.Failed
                                 SyncErrorLog.AppendLine($"{"Incorrect Date format"} : {strFileColumnList(4).ToString}")
                             End If
-                            If .DocDt >= #12:00:00 PM# Then
+                            If .DocDt.TimeOfDay >= New TimeSpan(12, 0, 0) Then
                                 .DocDt = .DocDt.AddDays(1).Date
                             Else
                                 .DocDt = .DocDt.Date
@@ -242,11 +245,12 @@ Public Class WMSBCSTaskRun_Import_Stock_Take
                 Application.DoEvents()
                 ' The header is written first, then the detail batch. Posting runs only after both
                 ' succeed.
+                myTransaction = myConnection.BeginTransaction()
                 AddToDocumentMaster(objAcStockTakeM)
 
                 ' A timeout of 600 seconds (10 minutes) allows for large files, because all lines
                 ' run as one batch.
-                Dim myCommandInsertDetail As New SqlCommand(sbScript.ToString, myConnection) With {
+                Dim myCommandInsertDetail As New SqlCommand(sbScript.ToString, myConnection, myTransaction) With {
                     .CommandType = CommandType.Text,
                     .CommandTimeout = 600
                 }
@@ -258,11 +262,12 @@ Public Class WMSBCSTaskRun_Import_Stock_Take
                 CommandPost.SetParameter("DocumentNo", objAcStockTakeM.StockTakeNo, True)
                 sbScriptPost.AppendLine(CommandPost.GenerateScript(False))
 
-                Dim myCommandPost As New SqlCommand(sbScriptPost.ToString, myConnection) With {
+                Dim myCommandPost As New SqlCommand(sbScriptPost.ToString, myConnection, myTransaction) With {
                     .CommandType = CommandType.Text,
                     .CommandTimeout = 600
                 }
                 myCommandPost.ExecuteNonQuery()
+                myTransaction.Commit()
 
 
                 ' Success is logged with an error count of 0 before the file is moved to the
@@ -272,10 +277,15 @@ Public Class WMSBCSTaskRun_Import_Stock_Take
                 MoveFile(strImportFile, TaskStatus.Processed)
 
             End If
+            Finally
+                myFileStream.Dispose()
+            End Try
 
         Next
 
-        myConnection.Close()
+        Finally
+            myConnection.Close()
+        End Try
 
         pbarMaster.Position = pbarMaster.Properties.Maximum
 
@@ -313,7 +323,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Take
     ''' Writes the header through the master stored procedure. DocumentType is not passed to it.
     ''' </summary>
     Private Sub AddToDocumentMaster(ByVal paramStockTakeM As AcStockTakeM)
-        Dim myCommand As New SqlCommand(strStoreProcName_MasterData, myConnection) With {
+        Dim myCommand As New SqlCommand(strStoreProcName_MasterData, myConnection, myTransaction) With {
             .CommandType = CommandType.StoredProcedure,
             .CommandTimeout = 600
         }

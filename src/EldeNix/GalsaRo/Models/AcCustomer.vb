@@ -680,9 +680,10 @@ Namespace EldeNix.DynaMod.Models
                         Me.AcTaxID = .Rows(0).Item("AcTaxID").ToString
                         Me.AcTaxIDSST = .Rows(0).Item("AcTaxIDSST").ToString
                         Me.IsMember = .Rows(0).Item("IsMember").ToString.Equals("Y")
-                        ' A null expiry date makes Convert.ToDateTime throw and stops the load,
-                        ' whether or not the customer is a member.
-                        Me.MemberExpireDate = Convert.ToDateTime(.Rows(0).Item("MemberExpireDate"))
+                        ' A null expiry date leaves MemberExpireDate as it is and the load goes on.
+                        If Not IsDBNull(.Rows(0).Item("MemberExpireDate")) Then
+                            Me.MemberExpireDate = Convert.ToDateTime(.Rows(0).Item("MemberExpireDate"))
+                        End If
                         Me.MemberNo = .Rows(0).Item("MemberNo").ToString
                         Me.PriceCode = .Rows(0).Item("PriceCode").ToString
 
@@ -813,6 +814,7 @@ Namespace EldeNix.DynaMod.Models
             ' shows an expiry of today.
             Me.MemberExpireDate = Date.Today
             Me.MemberNo = String.Empty
+            Me.PriceCode = String.Empty
 
 
             ' The setters only store the value, so assigning the backing fields directly here has

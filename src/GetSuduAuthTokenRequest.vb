@@ -37,17 +37,18 @@ Public Class GetSuduAuthTokenRequest
 
             ' Method, ContentType and ContentLength must be set before the request stream is
             ' opened. HttpWebRequest throws if they are changed afterwards.
-            Dim newStream = HttpWebRequest.GetRequestStream()
+            Using newStream = HttpWebRequest.GetRequestStream()
 
-            newStream.Write(byteArray, 0, byteArray.Length)
+                newStream.Write(byteArray, 0, byteArray.Length)
+            End Using
 
 
             ' GetResponse throws WebException on an error status, so error bodies go to the outer
             ' Catch and are never parsed.
-            Dim responseStream = HttpWebRequest.GetResponse().GetResponseStream()
-                Dim reader = New StreamReader(responseStream)
-                Dim responseBody = reader.ReadToEnd()
-                reader.Close()
+            Dim responseBody As String
+            Using response = HttpWebRequest.GetResponse(), responseStream = response.GetResponseStream(), reader = New StreamReader(responseStream)
+                responseBody = reader.ReadToEnd()
+            End Using
 
             If Not responseBody Is Nothing Then
                 Try

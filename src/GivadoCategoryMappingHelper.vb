@@ -6,11 +6,15 @@ Public Class GivadoCategoryMappingHelper
         SetupDataSet()
     End Sub
     ''' <summary>
-    ''' Adds a table with no columns. New already calls this, so a second call fails because the
-    ''' table name is taken.
+    ''' Adds the mapping table with its four key columns. New already calls this, so a second call
+    ''' fails because the table name is taken.
     ''' </summary>
     Public Sub SetupDataSet()
-        dsSetup.Tables.Add(_CategoryMappingName)
+        Dim oTable As DataTable = dsSetup.Tables.Add(_CategoryMappingName)
+        oTable.Columns.Add("AcShoppe2GoStoreID", GetType(String))
+        oTable.Columns.Add("AcStockCategoryID", GetType(String))
+        oTable.Columns.Add("AcStockBrandID", GetType(String))
+        oTable.Columns.Add("AcStockGroupID", GetType(String))
     End Sub
     ''' <summary>
     ''' Returns the first row matching all four keys, or Nothing when none match.

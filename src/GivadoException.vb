@@ -24,7 +24,10 @@ Public Class GivadoException
             ' with an unknown length (-1) or an empty one adds no body line.
             If we.Response IsNot Nothing AndAlso we.Response.ContentLength > 0 Then
                 Dim responseBody As String = ""
-                responseBody = New StreamReader(we.Response.GetResponseStream()).ReadToEnd()
+                Using reader As New StreamReader(we.Response.GetResponseStream())
+                    responseBody = reader.ReadToEnd()
+                End Using
+                we.Response.Close()
                 sb.AppendLine("Response body: " & responseBody)
             End If
         End If

@@ -1434,10 +1434,10 @@ Public Class ImportStockCompany
 
     ''' <summary>
     ''' Reads the HQ system-setting row and fills every field from it or from fixed defaults. If no
-    ''' HQ row exists, or any step throws, the fields not yet assigned keep their type defaults:
+    ''' HQ row exists, the fields keep their type defaults:
     ''' Nothing for strings, 0 for decimals, and #1/1/0001# for dates. That includes
-    ''' AcStockCompanyID, so a caller cannot tell success from failure except by checking the
-    ''' fields.
+    ''' AcStockCompanyID, so a caller can tell that case only by checking the
+    ''' fields. If any step throws, the exception is passed on to the caller.
     ''' </summary>
     Sub New(ByVal paramMyConnection As SqlConnection)
         With paramMyConnection
@@ -1449,9 +1449,9 @@ Public Class ImportStockCompany
             ' including when it ends early. The caller must not rely on that connection object
             ' afterwards.
             Using paramMyConnection
-                ' Any exception inside this block is caught and not rethrown. Examples are a
+                ' Any exception inside this block is caught and rethrown. Examples are a
                 ' failed open, a failed query, or a missing column name in Row(...). Construction
-                ' then completes with only the fields assigned before the failure.
+                ' then fails instead of completing with only some fields assigned.
                 Try
                     paramMyConnection.Open()
                     Dim SQLScript As SymeTra
@@ -1687,6 +1687,7 @@ Public Class ImportStockCompany
 
                     End If
                 Catch ex As Exception
+                    Throw
                 End Try
             End Using
         End With

@@ -113,10 +113,10 @@ Public Class SmartIntegrationTaskRun_LANRONEX_IMPORT_STOCK
 
                         ' UploadValues posts the four fields as a form-encoded body, not as JSON.
                         Dim response As Byte() = wc.UploadValues(strSvcUrl, "POST", strNV)
-                        ' Encoding.Default is the machine's ANSI code page on .NET Framework, so
-                        ' non-ASCII text in descriptions depends on the machine's regional
+                        ' The service returns UTF-8 JSON, so the bytes are decoded as UTF-8 and
+                        ' non-ASCII text in descriptions does not depend on the machine's regional
                         ' settings.
-                        Dim responseInString As String = System.Text.Encoding.Default.GetString(response)
+                        Dim responseInString As String = System.Text.Encoding.UTF8.GetString(response)
 
                         JsonResponseLogContent.AppendLine(responseInString)
                         JsonResponseLogContent.AppendLine(String.Empty)
@@ -351,7 +351,7 @@ Public Class SmartIntegrationTaskRun_LANRONEX_IMPORT_STOCK
 
                                     ' Logged only after all three tables for this location are
                                     ' saved.
-                                    AddToTaskLog(strStartTime, iLogTransNum, strAcLocationID, iCount, iTotalRecords, 0, String.Empty, String.Empty)
+                                    AddToTaskLog(strStartTime, iLogTransNum, strAcLocationID, iCount - 1, iTotalRecords, 0, String.Empty, String.Empty)
                                 Else
                                     lblProgress.Text = $"No records found. Status: {objWebResponse.message} (Location: {strAcLocationID})"
                                     DoAddLog(lblProgress.Text)

@@ -198,8 +198,8 @@ Public Class MyWavePowerBITaskBase
 
     ''' <summary>
     ''' Returns the LastSyncDate stored for this project and task. It returns the 3000-01-01 marker
-    ''' when no row exists or when anything fails, including an open failure, because the exception
-    ''' is swallowed.
+    ''' when no row exists or the stored value is null. Any other failure, including an open failure,
+    ''' sets SyncStatus to Failed and is thrown to the caller.
     ''' </summary>
     Public Function GetLastSyncDateByType() As DateTime
 
@@ -225,7 +225,10 @@ Public Class MyWavePowerBITaskBase
             End Using
 
 
+        Catch ex As InvalidCastException
         Catch ex As Exception
+            Me.SyncStatus = SyncStatusEnum.Failed
+            Throw
         Finally
             myConn.Close()
         End Try

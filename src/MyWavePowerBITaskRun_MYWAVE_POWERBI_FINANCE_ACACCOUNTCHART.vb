@@ -97,12 +97,11 @@ Public Class MyWavePowerBITaskRun_MYWAVE_POWERBI_FINANCE_ACACCOUNTCHART
             ' Maximum 0 and Position 0 leave the progress bar empty once the upload is done.
             Me.pbarMaster.Position = 0
             '
-            status = True
-            Me.lblProgress.Text = "Process completed."
+            Me.lblProgress.Text = If(status, "Process completed.", "Process completed with errors.")
             Application.DoEvents()
-            Me.SyncStatus = SyncStatusEnum.Success
+            Me.SyncStatus = If(status, SyncStatusEnum.Success, SyncStatusEnum.Failed)
             '
-            Me.AddToTaskLog(TaskListID, requestSysId, status, Me.lblProgress.Text, Me.MyMyWavePowerBI_API_Credentials.APIEndPoint, requestBodyString, responseString, myWavePowerBI_API_Response.status, myWavePowerBI_API_Response.message, myWavePowerBI_API_Response.api, myWavePowerBI_API_Response.reason, myWavePowerBI_API_Response.errorCode, myWavePowerBI_API_Response.developerMessage)
+            Me.AddToTaskLog(TaskListID, requestSysId, status, Me.lblProgress.Text, Me.MyMyWavePowerBI_API_Credentials.APIEndPoint, requestBodyString, responseString, myWavePowerBI_FinanceAPI_Response.status, myWavePowerBI_FinanceAPI_Response.message, myWavePowerBI_FinanceAPI_Response.api, myWavePowerBI_FinanceAPI_Response.reason, myWavePowerBI_FinanceAPI_Response.errorCode, myWavePowerBI_FinanceAPI_Response.developerMessage)
             '
         Catch ex As Exception
             status = False

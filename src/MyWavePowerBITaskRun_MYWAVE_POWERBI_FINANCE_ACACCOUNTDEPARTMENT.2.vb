@@ -46,6 +46,7 @@ Public Class MyWavePowerBITaskRun_MYWAVE_POWERBI_FINANCE_ACACCOUNTDEPARTMENT
             If Not DoGet_AcAccountDepartment_RequestBody(AcMyWavePowerBIProjectMID, tmpRequest, tmpRecordCount2, tmpMessage2) Then
                 Throw New Exception(tmpMessage2)
             End If
+            tmpRecordCount = tmpRecordCount2
 
 
             ' Malformed JSON from the helper throws here, and the Catch still logs the request
@@ -87,11 +88,11 @@ Public Class MyWavePowerBITaskRun_MYWAVE_POWERBI_FINANCE_ACACCOUNTDEPARTMENT
             pbarMaster.Properties.Maximum = 0
             pbarMaster.Position = 0
 
-            tmpSuccess = True
+            tmpAPIResponse = tmpAPIResponse2
 
-            lblProgress.Text = "Process completed."
+            lblProgress.Text = If(tmpSuccess, "Process completed.", "Process completed with errors.")
             Application.DoEvents()
-            SyncStatus = SyncStatusEnum.Success
+            SyncStatus = If(tmpSuccess, SyncStatusEnum.Success, SyncStatusEnum.Failed)
             AddToTaskLog(tmpStartDate, tmpRecordCount, tmpSuccess, lblProgress.Text, MyMyWavePowerBI_API_Credentials.APIEndPoint, tmpRequest, tmpResponse, tmpAPIResponse.status, tmpAPIResponse.message, tmpAPIResponse.api, tmpAPIResponse.reason, tmpAPIResponse.errorCode, tmpAPIResponse.developerMessage)
 
         Catch ex As Exception

@@ -45,6 +45,7 @@ Public Class MyWavePowerBITaskRun_MYWAVE_POWERBI_FINANCE_ACACCOUNTSPECIALTYPE
             If Not DoGet_AcAccountSpecialType_RequestBody(AcMyWavePowerBIProjectMID, tmpRequest, tmpRecordCount2, tmpMessage2) Then
                 Throw New Exception(tmpMessage2)
             End If
+            tmpRecordCount = tmpRecordCount2
 
 
             ' Converts the JSON body to the typed request CallApi expects. Malformed JSON throws
@@ -84,11 +85,14 @@ Public Class MyWavePowerBITaskRun_MYWAVE_POWERBI_FINANCE_ACACCOUNTSPECIALTYPE
             End If
             ' Serialized after both branches so the task log keeps failure responses as well.
             tmpResponse = JsonConvert.SerializeObject(tmpAPIResponse2, Formatting.Indented)
+            tmpAPIResponse = tmpAPIResponse2
 
             pbarMaster.Properties.Maximum = 0
             pbarMaster.Position = 0
 
-            tmpSuccess = True
+            If Not tmpSuccess Then
+                Throw New Exception(lblProgress.Text)
+            End If
 
             lblProgress.Text = "Process completed."
             Application.DoEvents()

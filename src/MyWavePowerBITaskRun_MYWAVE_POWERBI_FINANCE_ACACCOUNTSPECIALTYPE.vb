@@ -71,6 +71,7 @@ Public Class MyWavePowerBITaskRun_MYWAVE_POWERBI_FINANCE_ACACCOUNTSPECIALTYPE
             ' status is still False when passed in, so only the return value decides the
             ' branch below.
             status = pintApi.CallApi(oRequestBody, status, myWavePowerBI_FinanceAPI_Response, requestException)
+            myWavePowerBI_API_Response = myWavePowerBI_FinanceAPI_Response
             If status = True Then
                 Me.lblProgress.Text = $"Success..."
                 Me.DoAddLog(Me.lblProgress.Text)
@@ -97,10 +98,9 @@ Public Class MyWavePowerBITaskRun_MYWAVE_POWERBI_FINANCE_ACACCOUNTSPECIALTYPE
             ' Maximum 0 and Position 0 leave the progress bar empty once the upload is done.
             Me.pbarMaster.Position = 0
             '
-            status = True
-            Me.lblProgress.Text = "Process completed."
+            Me.lblProgress.Text = If(status, "Process completed.", "Process completed with errors.")
             Application.DoEvents()
-            Me.SyncStatus = SyncStatusEnum.Success
+            Me.SyncStatus = If(status, SyncStatusEnum.Success, SyncStatusEnum.Failed)
             '
             Me.AddToTaskLog(TaskListID, requestSysId, status, Me.lblProgress.Text, Me.MyMyWavePowerBI_API_Credentials.APIEndPoint, requestBodyString, responseString, myWavePowerBI_API_Response.status, myWavePowerBI_API_Response.message, myWavePowerBI_API_Response.api, myWavePowerBI_API_Response.reason, myWavePowerBI_API_Response.errorCode, myWavePowerBI_API_Response.developerMessage)
             '

@@ -105,11 +105,14 @@ Public Class MyWavePowerBITaskRun_MYWAVE_POWERBI_FINANCE_ACCOMPANY
             ' Set only after the call returns, so a run that fails earlier logs an empty response
             ' body.
             MyResponseBody = JsonConvert.SerializeObject(ResponseObj, Formatting.Indented)
+            MyWavePowerBI_ResponseObj = ResponseObj
             Me.pbarMaster.Properties.Maximum = 0
             Me.pbarMaster.Position = 0
-            ' Reached whether or not the upload succeeded. The task log and Me.SyncStatus record
-            ' success unless an exception was thrown, and an API failure shows only in the
-            ' progress messages and the response body.
+            ' A failed upload is thrown to the Catch, so the task log and Me.SyncStatus record it
+            ' as a failure. Past this point the upload succeeded.
+            If SyncStatus = False Then
+                Throw New Exception(Me.lblProgress.Text)
+            End If
             SyncStatus = True
             Me.lblProgress.Text = "Process completed."
             Application.DoEvents()

@@ -82,6 +82,7 @@ Public Class MyWavePowerBITaskRun_MYWAVE_POWERBI_FINANCE_ACFISCALYEAR
             Dim ErrorMessage As String = String.Empty
             SyncStatus = MYWAVE_POWERBI_FINANCEAPIManagerObj.CallApi(MyWavePowerBI_AcFiscalYear_Request, SyncStatus,
                                                           ResponseObj, ErrorMessage)
+            MyWavePowerBI_ResponseObj = ResponseObj
             If SyncStatus = True Then
                 Me.lblProgress.Text = String.Format("Success...")
                 Me.DoAddLog(Me.lblProgress.Text)
@@ -108,15 +109,15 @@ Public Class MyWavePowerBITaskRun_MYWAVE_POWERBI_FINANCE_ACFISCALYEAR
             Me.pbarMaster.Properties.Maximum = 0
             Me.pbarMaster.Position = 0
             ' Reached whether or not the upload succeeded. The task log and Me.SyncStatus record
-            ' success unless an exception was thrown, and an API failure shows only in the
-            ' progress messages and the response body.
-            SyncStatus = True
-            Me.lblProgress.Text = "Process completed."
+            ' the result of the upload call, and its failure details show in the progress
+            ' messages and the response body.
+            Me.lblProgress.Text = If(SyncStatus, "Process completed.", "Process completed with errors.")
             Application.DoEvents()
 
             'Setup sync status
             '-----------------------------------------------
-            Me.SyncStatus = MyWavePowerBITaskBase.SyncStatusEnum.Success
+            Me.SyncStatus = If(SyncStatus, MyWavePowerBITaskBase.SyncStatusEnum.Success,
+                               MyWavePowerBITaskBase.SyncStatusEnum.Failed)
 
             'DO NOT USE "finally"...
             'This solve the SGAccessError problem. To explain: the progress bar does not stop and continues keep on running

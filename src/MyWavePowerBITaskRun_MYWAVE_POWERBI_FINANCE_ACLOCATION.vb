@@ -42,6 +42,7 @@ Partial Public Class MyWavePowerBITaskRun_MYWAVE_POWERBI_FINANCE_ACLOCATION
             If DoGet_AcLocation_RequestBody(Me.AcMyWavePowerBIProjectMID, strRequest_RequestBody, intTotalRowsRequestBody, strException) = False Then
                 Throw New Exception(strException)
             End If
+            intTotalRowsFetched = intTotalRowsRequestBody
 
             ' The body arrives as JSON text and is parsed into the typed request for CallApi. The
             ' raw text is kept for the task log.
@@ -59,6 +60,7 @@ Partial Public Class MyWavePowerBITaskRun_MYWAVE_POWERBI_FINANCE_ACLOCATION
             ' CallApi sets IsSuccess and returns the same flag, so boolIsSuccess ends up holding
             ' it either way.
             boolIsSuccess = MyAPIManager.CallApi(MyMyWavePowerBI_FinanceAPI_AcLocation_Request, boolIsSuccess, objResponse, strRequestException2)
+            MyMyWavePowerBI_API_Response = objResponse
 
             If boolIsSuccess = True Then
                 Me.lblProgress.Text = $"Success..."
@@ -87,7 +89,7 @@ Partial Public Class MyWavePowerBITaskRun_MYWAVE_POWERBI_FINANCE_ACLOCATION
             Me.pbarMaster.Properties.Maximum = Nothing
             Me.pbarMaster.Position = Nothing
 
-            boolIsSuccess = True
+            If boolIsSuccess = False Then Throw New Exception(Me.lblProgress.Text)
 
             Me.lblProgress.Text = "Process completed."
             Application.DoEvents()

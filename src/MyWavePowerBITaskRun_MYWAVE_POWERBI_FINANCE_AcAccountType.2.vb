@@ -58,6 +58,7 @@ Public Class MyWavePowerBITaskRun_MYWAVE_POWERBI_FINANCE_ACACCOUNTTYPE
             If DoGet_AcAccountType_RequestBody(Me.AcMyWavePowerBIProjectMID, tempRequestBodyMessage, tempExpectedRecord, tempErrorMessage) = False Then
                 Throw New Exception(tempErrorMessage)
             End If
+            tempRecordCount = tempExpectedRecord
 
             ' Malformed JSON makes JsonConvert throw, which also ends in the Catch.
             Dim myMyWavePowerBI_FinanceAPI_Request = JsonConvert.DeserializeObject(Of MyWavePowerBI_FinanceAPI_AcAccountType_Request)(tempRequestBodyMessage)
@@ -79,6 +80,7 @@ Public Class MyWavePowerBITaskRun_MYWAVE_POWERBI_FINANCE_ACACCOUNTTYPE
 
             ' tempIsSuccess is still False when passed in; the return value replaces it.
             tempIsSuccess = myMyWavePowerBI_API_Mgr.CallApi(myMyWavePowerBI_FinanceAPI_Request, tempIsSuccess, tempReturnResponse, tempCallApiErrorMessage)
+            tempResponseBodyMessage = tempReturnResponse
             If tempIsSuccess Then
                 lblProgress.Text = String.Format("Success...")
                 DoAddLog(lblProgress.Text)
@@ -107,12 +109,15 @@ Public Class MyWavePowerBITaskRun_MYWAVE_POWERBI_FINANCE_ACACCOUNTTYPE
             'Syncing result
             pbarMaster.Properties.Maximum = 0
             pbarMaster.Position = 0
-            tempIsSuccess = True
             ' This text becomes the task-log message below, so changing it changes the logged
             ' text.
             lblProgress.Text = "Process completed."
             Application.DoEvents()
-            Me.SyncStatus = SyncStatusEnum.Success
+            If tempIsSuccess Then
+                Me.SyncStatus = SyncStatusEnum.Success
+            Else
+                Me.SyncStatus = SyncStatusEnum.Failed
+            End If
             '-------------------------------- To modify --------------------------------
 
             'Update Task Log

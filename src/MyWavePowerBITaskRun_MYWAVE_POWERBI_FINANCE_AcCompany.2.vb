@@ -58,6 +58,7 @@ Public Class MyWavePowerBITaskRun_MYWAVE_POWERBI_FINANCE_ACCOMPANY
             If DoGet_AcCompany_RequestBody(Me.AcMyWavePowerBIProjectMID, tempRequestBodyMessage, tempExpectedRecord, tempErrorMessage) = False Then
                 Throw New Exception(tempErrorMessage)
             End If
+            tempRecordCount = tempExpectedRecord
 
             ' Malformed JSON makes JsonConvert throw, which also ends in the Catch.
             Dim myMyWavePowerBI_FinanceAPI_Request = JsonConvert.DeserializeObject(Of MyWavePowerBI_FinanceAPI_AcCompany_Request)(tempRequestBodyMessage)
@@ -107,20 +108,19 @@ Public Class MyWavePowerBITaskRun_MYWAVE_POWERBI_FINANCE_ACCOMPANY
             'Syncing result
             pbarMaster.Properties.Maximum = 0
             pbarMaster.Position = 0
-            tempIsSuccess = True
             ' This text becomes the task-log message below, so changing it changes the logged
             ' text.
             lblProgress.Text = "Process completed."
             Application.DoEvents()
-            Me.SyncStatus = SyncStatusEnum.Success
+            Me.SyncStatus = If(tempIsSuccess, SyncStatusEnum.Success, SyncStatusEnum.Failed)
             '-------------------------------- To modify --------------------------------
 
             'Update Task Log
             Me.AddToTaskLog(tempAcSyncDateTimeStart, tempRecordCount,
                             tempIsSuccess, lblProgress.Text, Me.MyMyWavePowerBI_API_Credentials.APIEndPoint,
                             tempRequestBodyMessage, tempResponseJsonMessage,
-                            tempResponseBodyMessage.status, tempResponseBodyMessage.message, tempResponseBodyMessage.api,
-                            tempResponseBodyMessage.reason, tempResponseBodyMessage.errorCode, tempResponseBodyMessage.developerMessage)
+                            tempReturnResponse.status, tempReturnResponse.message, tempReturnResponse.api,
+                            tempReturnResponse.reason, tempReturnResponse.errorCode, tempReturnResponse.developerMessage)
 
         Catch ex As Exception
             tempIsSuccess = False

@@ -58,6 +58,7 @@ Public Class MyWavePowerBITaskRun_MYWAVE_POWERBI_FINANCE_ACFISCALMONTH
             If DoGet_AcFiscalMonth_RequestBody(Me.AcMyWavePowerBIProjectMID, tempRequestBodyMessage, tempExpectedRecord, tempErrorMessage) = False Then
                 Throw New Exception(tempErrorMessage)
             End If
+            tempRecordCount = tempExpectedRecord
 
             ' Malformed JSON makes JsonConvert throw, which also ends in the Catch.
             Dim myMyWavePowerBI_FinanceAPI_Request = JsonConvert.DeserializeObject(Of MyWavePowerBI_FinanceAPI_AcFiscalMonth_Request)(tempRequestBodyMessage)
@@ -102,17 +103,17 @@ Public Class MyWavePowerBITaskRun_MYWAVE_POWERBI_FINANCE_ACFISCALMONTH
 
             'Serialize Json
             tempResponseJsonMessage = JsonConvert.SerializeObject(tempReturnResponse, Formatting.Indented)
+            tempResponseBodyMessage = tempReturnResponse
 
 
             'Syncing result
             pbarMaster.Properties.Maximum = 0
             pbarMaster.Position = 0
-            tempIsSuccess = True
             ' This text becomes the task-log message below, so changing it changes the logged
             ' text.
             lblProgress.Text = "Process completed."
             Application.DoEvents()
-            Me.SyncStatus = SyncStatusEnum.Success
+            Me.SyncStatus = If(tempIsSuccess, SyncStatusEnum.Success, SyncStatusEnum.Failed)
             '-------------------------------- To modify --------------------------------
 
             'Update Task Log

@@ -79,7 +79,9 @@ Public Class MyWavePowerBITaskRun_MYWAVE_POWERBI_FINANCE_ACFISCALYEAR
 
             ' tempIsSuccess is still False when passed in; the return value replaces it.
             tempIsSuccess = myMyWavePowerBI_API_Mgr.CallApi(myMyWavePowerBI_FinanceAPI_Request, tempIsSuccess, tempReturnResponse, tempCallApiErrorMessage)
+            tempResponseBodyMessage = tempReturnResponse
             If tempIsSuccess Then
+                tempRecordCount = tempExpectedRecord
                 lblProgress.Text = String.Format("Success...")
                 DoAddLog(lblProgress.Text)
                 Application.DoEvents()
@@ -107,12 +109,11 @@ Public Class MyWavePowerBITaskRun_MYWAVE_POWERBI_FINANCE_ACFISCALYEAR
             'Syncing result
             pbarMaster.Properties.Maximum = 0
             pbarMaster.Position = 0
-            tempIsSuccess = True
             ' This text becomes the task-log message below, so changing it changes the logged
             ' text.
-            lblProgress.Text = "Process completed."
+            lblProgress.Text = If(tempIsSuccess, "Process completed.", "Process completed with errors.")
             Application.DoEvents()
-            Me.SyncStatus = SyncStatusEnum.Success
+            Me.SyncStatus = If(tempIsSuccess, SyncStatusEnum.Success, SyncStatusEnum.Failed)
             '-------------------------------- To modify --------------------------------
 
             'Update Task Log

@@ -74,6 +74,7 @@ Public Class MyWavePowerBI_API_Manager
             IsSuccess = False
             boolReturn = False
             paramRequestException = ex.Message
+            If ex.Response IsNot Nothing Then ex.Response.Close()
         End Try
 
         Return boolReturn

@@ -3,6 +3,7 @@
 ''' </summary>
 Public Class POST_ApiAuthentication_Result
 	Public Property success As Integer
+	<Newtonsoft.Json.JsonProperty("error")>
 	Public Property _error As Object
 	Public Property data As TokenData
 

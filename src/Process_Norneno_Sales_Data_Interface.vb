@@ -220,21 +220,21 @@ Public Class Process_Norneno_Sales_Data_Interface
                 sb.AppendLine("Customer Code, Shop Code, Shop Name, Transaction Date, Article No, Size, Quantity, Selling Price, EAN 13 Code, Receipt Numbers, Norneno CRM Number")
                 For Each _dr As DataRow In dtDataInterface.Rows
                     With sb
-                        ' Values are written as-is with ToString, so dates and numbers follow the
-                        ' machine's current culture.
-                        .AppendFormat("{0},", _dr("CustomerCode").ToString)
-                        .AppendFormat("{0},", _dr("ShopCode").ToString)
-                        .AppendFormat("{0},", _dr("ShopName").ToString)
-                        .AppendFormat("{0},", _dr("TransactionDate").ToString)
-                        .AppendFormat("{0},", _dr("ArticleNo").ToString)
-                        .AppendFormat("{0},", _dr("Size").ToString)
-                        .AppendFormat("{0},", _dr("Quantity").ToString)
-                        .AppendFormat("{0},", _dr("SellingPrice").ToString)
-                        .AppendFormat("{0},", _dr("EAN13Code").ToString)
-                        .AppendFormat("{0},", _dr("ReceiptNumbers").ToString)
+                        ' Values are converted with ToString, so dates and numbers follow the
+                        ' machine's current culture, and are quoted when they hold a separator.
+                        .AppendFormat("{0},", CsvField(_dr("CustomerCode").ToString))
+                        .AppendFormat("{0},", CsvField(_dr("ShopCode").ToString))
+                        .AppendFormat("{0},", CsvField(_dr("ShopName").ToString))
+                        .AppendFormat("{0},", CsvField(_dr("TransactionDate").ToString))
+                        .AppendFormat("{0},", CsvField(_dr("ArticleNo").ToString))
+                        .AppendFormat("{0},", CsvField(_dr("Size").ToString))
+                        .AppendFormat("{0},", CsvField(_dr("Quantity").ToString))
+                        .AppendFormat("{0},", CsvField(_dr("SellingPrice").ToString))
+                        .AppendFormat("{0},", CsvField(_dr("EAN13Code").ToString))
+                        .AppendFormat("{0},", CsvField(_dr("ReceiptNumbers").ToString))
                         ' The last field ends the record with a line break instead of a trailing
                         ' comma.
-                        .AppendLine(String.Format("{0}", _dr("NornenoCRMNumber").ToString))
+                        .AppendLine(String.Format("{0}", CsvField(_dr("NornenoCRMNumber").ToString)))
                     End With
                 Next
                 ' Overwrites any earlier file with the same name. A franchisee with no rows still
@@ -441,6 +441,14 @@ Public Class Process_Norneno_Sales_Data_Interface
 
         Call SetProgressText("Process completed.")
     End Sub
+
+    ' Wraps a CSV value in quotes, doubling inner quotes, when it holds a comma, quote or line break.
+    Private Function CsvField(paramValue As String) As String
+        If paramValue.IndexOfAny(New Char() {","c, """"c, ControlChars.Cr, ControlChars.Lf}) >= 0 Then
+            Return """" & paramValue.Replace("""", """""") & """"
+        End If
+        Return paramValue
+    End Function
 
     ' Method to set progress text
     Protected Sub SetProgressText(paramText As String)

@@ -72,6 +72,7 @@ SELECT TOP 1
             .BaseUrl = baseUrl,
             .SendSystem = sendSystem,
             .AccessToken = accessToken,
+            .RefreshToken = row("OMSRefreshToken").ToString(),
             .TokenCreateDate = tokenCreateDate,
             .OMSUsername = omsUsername,
             .OMSPassword = omsPassword,

@@ -3,9 +3,14 @@ Imports System.Net.Http.Headers
 Namespace QuavilorOMSAPI
 Public Class QuavilorHttpClient
     ''' <summary>
-    ''' Created on first use and then shared by every request in the process.
+    ''' Created on first use and then shared by every call of the overload without a token.
     ''' </summary>
     Private Shared _HttpClient As Net.Http.HttpClient
+
+    ''' <summary>
+    ''' Handler shared by the per-token clients so connections are still pooled.
+    ''' </summary>
+    Private Shared _AuthHandler As Net.Http.HttpMessageHandler
 
     Friend Shared Function GetHttpClientInstance()
         If (_HttpClient Is Nothing) Then
@@ -20,22 +25,17 @@ Public Class QuavilorHttpClient
     End Function
 
     Friend Shared Function GetHttpClientInstance(authentication As String)
-        If (_HttpClient Is Nothing) Then
-            _HttpClient = New Net.Http.HttpClient(New HttpLoggingHandler(New Net.Http.HttpClientHandler))
-            _HttpClient.DefaultRequestHeaders.Accept.Add(New MediaTypeWithQualityHeaderValue("application/json")) 'add the json as bodytype.
-            _HttpClient.Timeout = TimeSpan.FromSeconds(120)
+        If (_AuthHandler Is Nothing) Then
+            _AuthHandler = New HttpLoggingHandler(New Net.Http.HttpClientHandler)
         End If
+        Dim client = New Net.Http.HttpClient(_AuthHandler, False)
+        client.DefaultRequestHeaders.Accept.Add(New MediaTypeWithQualityHeaderValue("application/json")) 'add the json as bodytype.
+        client.Timeout = TimeSpan.FromSeconds(120)
 
-        ' Removing the old value first means the shared client carries only the latest token.
-        If _HttpClient.DefaultRequestHeaders.Contains("Authorization") = True Then
-            _HttpClient.DefaultRequestHeaders.Remove("Authorization")
-        End If
+        ' This token is a default header of this client only, so other calls do not share it.
+        client.DefaultRequestHeaders.Add("Authorization", "Bearer " & authentication)
 
-        ' Being a default header, this token is also sent by later calls that use the
-        ' parameterless overload.
-        _HttpClient.DefaultRequestHeaders.Add("Authorization", "Bearer " & authentication)
-
-        Return _HttpClient
+        Return client
     End Function
 
 End Class

@@ -153,6 +153,7 @@ Namespace QuavilorOMSAPI.Request
             Dim request = New HttpRequestMessage(HttpMethod.Post, uri)
             Dim reqContent = New StringContent(jsonStr)
 
+            reqContent.Headers.ContentType = New MediaTypeHeaderValue("application/json")
             request.Content = reqContent
 
             Dim response = Await httpClient.SendAsync(request)

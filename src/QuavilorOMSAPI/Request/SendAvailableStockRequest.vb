@@ -41,40 +41,42 @@ Namespace QuavilorOMSAPI.Request
         End Function
 
         Public Async Function DoRequest(requestBody As SendAvailableStock_RequestBody) As Task(Of SendAvailableStock_Response)
-            Dim httpClient As HttpClient = SendAvailableStockRequest.GetHttpClientInstance(Me.AccessToken)
+            Using httpClient As HttpClient = SendAvailableStockRequest.GetHttpClientInstance(Me.AccessToken)
 
-            Dim Url As String = Me.BaseUrl + apiEndPoint
-            Dim reqUri As New Uri(Url)
+                Dim Url As String = Me.BaseUrl + apiEndPoint
+                Dim reqUri As New Uri(Url)
 
-            ' Serialized with default settings, so JSON property names and null members follow the
-            ' POCO as declared.
-            Dim jsonBody As String = JsonConvert.SerializeObject(requestBody)
+                ' Serialized with default settings, so JSON property names and null members follow the
+                ' POCO as declared.
+                Dim jsonBody As String = JsonConvert.SerializeObject(requestBody)
 
-            ' StringContent encodes UTF-8 when no encoding is given. The next line swaps its
-            ' default text/plain type for application/json without a charset.
-            Dim strContent As New StringContent(jsonBody)
-            strContent.Headers.ContentType = New Headers.MediaTypeHeaderValue("application/json")
+                ' StringContent encodes UTF-8 when no encoding is given. The next line swaps its
+                ' default text/plain type for application/json without a charset.
+                Dim strContent As New StringContent(jsonBody)
+                strContent.Headers.ContentType = New Headers.MediaTypeHeaderValue("application/json")
 
-            Dim httpRequest As New HttpRequestMessage(HttpMethod.Post, reqUri)
-            httpRequest.Content = strContent
+                Dim httpRequest As New HttpRequestMessage(HttpMethod.Post, reqUri)
+                httpRequest.Content = strContent
 
-            Dim httpResponse As HttpResponseMessage = Await httpClient.SendAsync(httpRequest)
-            ' Rejected stock lists surface here as an exception, never as a returned response.
-            If Not httpResponse.IsSuccessStatusCode() Then
-                Throw New QuavilorOMSAPI_WebException("Failed to send stock availability to OMS", httpResponse)
-            End If
-            Dim responseBody As String = Await httpResponse.Content.ReadAsStringAsync().ConfigureAwait(False)
-            Dim response As SendAvailableStock_Response
-            Try
-                response = JsonConvert.DeserializeObject(Of SendAvailableStock_Response)(responseBody)
-            Catch ex As JsonReaderException
-                Dim strb As New StringBuilder
-                ' AppendLine leaves a trailing newline at the end of the exception message.
-                strb.AppendLine("Response body is not a valid JSON. See inner exception for detail. Error Sending Stock Availability List.")
-                Throw New QuavilorOMSAPI_WebException(strb.ToString, httpResponse, ex)
-            End Try
+                Dim httpResponse As HttpResponseMessage = Await httpClient.SendAsync(httpRequest)
+                ' Rejected stock lists surface here as an exception, never as a returned response.
+                If Not httpResponse.IsSuccessStatusCode() Then
+                    Throw New QuavilorOMSAPI_WebException("Failed to send stock availability to OMS", httpResponse)
+                End If
+                Dim responseBody As String = Await httpResponse.Content.ReadAsStringAsync().ConfigureAwait(False)
+                Dim response As SendAvailableStock_Response
+                Try
+                    response = JsonConvert.DeserializeObject(Of SendAvailableStock_Response)(responseBody)
+                Catch ex As JsonReaderException
+                    Dim strb As New StringBuilder
+                    ' AppendLine leaves a trailing newline at the end of the exception message.
+                    strb.AppendLine("Response body is not a valid JSON. See inner exception for detail. Error Sending Stock Availability List.")
+                    Throw New QuavilorOMSAPI_WebException(strb.ToString, httpResponse, ex)
+                End Try
 
-            Return response
+                httpResponse.Dispose()
+                Return response
+            End Using
         End Function
 
     End Class

@@ -101,8 +101,8 @@ Public Class RFIDAntzTaskBase
     End Sub
 
     ''' <summary>
-    ''' Any error is swallowed here. It only sets SyncStatus to Failed in memory, after the write
-    ''' was tried, so that Failed status is never stored.
+    ''' An error sets SyncStatus to Failed in memory, after the write was tried, so that Failed
+    ''' status is never stored; the error is added to SyncErrorLog for the caller.
     ''' </summary>
     Protected Sub DoUpdateProcessLog()
         Dim cUpdateConn As New SqlConnection(myDBConnection.DBConnectionString)
@@ -136,6 +136,7 @@ Public Class RFIDAntzTaskBase
 
         Catch ex As Exception
             SyncStatus = SyncStatusEnum.Failed
+            SyncErrorLog.AppendLine(ex.Message)
         Finally
             cUpdateConn.Close()
         End Try
@@ -172,6 +173,8 @@ Public Class RFIDAntzTaskBase
 
             End Using
         Catch ex As Exception
+            SyncStatus = SyncStatusEnum.Failed
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine(ex.Message)
         Finally
             cUpdateConn.Close()
         End Try
@@ -224,8 +227,8 @@ Public Class RFIDAntzTaskBase
     End Sub
 
     ''' <summary>
-    ''' Records the sync result of one serial number against its document. Failures are swallowed,
-    ''' so the caller can't tell whether the row was written.
+    ''' Records the sync result of one serial number against its document. A failure marks the run
+    ''' Failed and is added to SyncErrorLog.
     ''' </summary>
     Public Sub UpdateAcRFIDAntzSerialSalesM(paramRFIDSerialNumber As String, paramDocumentNo As String,
                                           paramSyncStatus As String, paramResponseMessage As String, paramRequestMessageJson As String,
@@ -250,6 +253,8 @@ Public Class RFIDAntzTaskBase
             cUpdateCmd.ExecuteNonQuery()
 
         Catch ex As Exception
+            SyncStatus = SyncStatusEnum.Failed
+            SyncErrorLog.AppendLine(ex.Message)
         Finally
             cUpdateConn.Close()
         End Try
@@ -286,6 +291,8 @@ Public Class RFIDAntzTaskBase
             cUpdateCmd.ExecuteNonQuery()
 
         Catch ex As Exception
+            SyncStatus = SyncStatusEnum.Failed
+            SyncErrorLog.AppendLine(ex.Message)
         Finally
             cUpdateConn.Close()
         End Try

@@ -120,16 +120,21 @@ Public Class RFIDAntzTaskRun_Create_Ecom_Order
 
                 Try
 
+                    APIResponse = String.Empty
+
                     ' The whole OrderRequest is the body; refno travels only inside it, not in the
                     ' URL.
                     APIRequest = JsonConvert.SerializeObject(rowx, Formatting.Indented)
 
                     APIEndPoint = RFIDAntzAPIURL + "ECommOrder"
 
-                    Dim requestContent As New StringContent(APIRequest, Encoding.UTF8, "application/json")
+                    Using requestContent As New StringContent(APIRequest, Encoding.UTF8, "application/json")
 
-                    Dim GetResponse = API.PostAsync(APIEndPoint, requestContent).GetAwaiter().GetResult()
-                    APIResponse = GetResponse.Content.ReadAsStringAsync().GetAwaiter().GetResult()
+                        Using GetResponse = API.PostAsync(APIEndPoint, requestContent).GetAwaiter().GetResult()
+                            APIResponse = GetResponse.Content.ReadAsStringAsync().GetAwaiter().GetResult()
+                        End Using
+
+                    End Using
 
                     Dim apiResult = JsonConvert.DeserializeObject(Of ApiResponse)(APIResponse)
                     ' A reply with no responseDetail entries writes no status, and the call is
@@ -149,6 +154,10 @@ Public Class RFIDAntzTaskRun_Create_Ecom_Order
 
                     End If
 
+                    ' Only an order that completed without an exception gets this entry; a failed
+                    ' order is logged in the catch below.
+                    AddToTaskLog(APIName, APIEndPoint, APIName, String.Empty, APIResponse, APIRequest)
+
                 Catch ex As Exception
 
                     ' One failing order marks the run failed, but the loop goes on.
@@ -158,10 +167,6 @@ Public Class RFIDAntzTaskRun_Create_Ecom_Order
                     AddToTaskLog(APIName, APIEndPoint, APIName, ex.Message, APIResponse, APIRequest)
 
                 End Try
-
-                ' This runs whether or not the Try failed, so a failed order gets a second log
-                ' entry with empty error text.
-                AddToTaskLog(APIName, APIEndPoint, APIName, String.Empty, APIResponse, APIRequest)
 
             Next
 

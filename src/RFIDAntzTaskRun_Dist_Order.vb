@@ -70,6 +70,7 @@ Public Class RFIDAntzTaskRun_Delete_Dist_Order
 
             For Each rw As DataRow In dt.Rows
                 Try
+                    paramJSONResponse = String.Empty
                     paramAPILink = TaskManager.RFIDAntzAPIURL & "DistOrder?refno=" & rw("DocumentNo").ToString
 
                     Dim request As New System.Net.Http.HttpRequestMessage(System.Net.Http.HttpMethod.Delete, paramAPILink)
@@ -103,6 +104,7 @@ Public Class RFIDAntzTaskRun_Delete_Dist_Order
                         End If
                     End If
 
+                    AddToTaskLog(paramOperation, paramAPILink, paramOperation, String.Empty, paramJSONResponse, paramJSONRequest)
 
                 Catch ex As Exception
                     ' One failed row marks the whole run Failed, but the loop carries on with the
@@ -115,15 +117,9 @@ Public Class RFIDAntzTaskRun_Delete_Dist_Order
                                                  Date.Now.Date, timeLog, DateTime.Now, DateTime.MinValue)
 
 
-                    ' Failed rows get this entry with the error message, plus the entry after the
-                    ' Try block.
+                    ' Failed rows get this entry with the error message.
                     AddToTaskLog(paramOperation, paramAPILink, paramOperation, ex.Message, paramJSONResponse, paramJSONRequest)
                 End Try
-
-                ' This runs for every row, including rows that failed. The link, request and
-                ' response variables keep the last assigned values, which may come from an earlier
-                ' row if this row threw before overwriting them.
-                AddToTaskLog(paramOperation, paramAPILink, paramOperation, String.Empty, paramJSONResponse, paramJSONRequest)
             Next
         End Using
 
@@ -198,6 +194,7 @@ Public Class RFIDAntzTaskRun_Void_Ecom_Order
 
             For Each rw As DataRow In dt.Rows
                 Try
+                    paramJSONResponse = String.Empty
                     paramAPILink = TaskManager.RFIDAntzAPIURL & "ECommOrder?refno=" & rw("DocumentNo").ToString
 
                     ' The void request is identical to the delete request. The two are only
@@ -226,6 +223,7 @@ Public Class RFIDAntzTaskRun_Void_Ecom_Order
                         End If
                     End If
 
+                    AddToTaskLog(paramOperation, paramAPILink, paramOperation, String.Empty, paramJSONResponse, paramJSONRequest)
 
                 Catch ex As Exception
                     SyncStatus = SyncStatusEnum.Failed
@@ -238,9 +236,6 @@ Public Class RFIDAntzTaskRun_Void_Ecom_Order
 
                     AddToTaskLog(paramOperation, paramAPILink, paramOperation, ex.Message, paramJSONResponse, paramJSONRequest)
                 End Try
-
-                ' This runs for every row, so failed rows are logged twice.
-                AddToTaskLog(paramOperation, paramAPILink, paramOperation, String.Empty, paramJSONResponse, paramJSONRequest)
             Next
         End Using
 
@@ -315,6 +310,7 @@ Public Class RFIDAntzTaskRun_Delete_Ecom_Order
 
             For Each rw As DataRow In dt.Rows
                 Try
+                    paramJSONResponse = String.Empty
                     paramAPILink = TaskManager.RFIDAntzAPIURL & "ECommOrder?refno=" & rw("DocumentNo").ToString
 
                     Dim request As New System.Net.Http.HttpRequestMessage(System.Net.Http.HttpMethod.Delete, paramAPILink)
@@ -341,6 +337,7 @@ Public Class RFIDAntzTaskRun_Delete_Ecom_Order
                         End If
                     End If
 
+                    AddToTaskLog(paramOperation, paramAPILink, paramOperation, String.Empty, paramJSONResponse, paramJSONRequest)
 
                 Catch ex As Exception
                     SyncStatus = SyncStatusEnum.Failed
@@ -353,9 +350,6 @@ Public Class RFIDAntzTaskRun_Delete_Ecom_Order
 
                     AddToTaskLog(paramOperation, paramAPILink, paramOperation, ex.Message, paramJSONResponse, paramJSONRequest)
                 End Try
-
-                ' This runs for every row, so failed rows are logged twice.
-                AddToTaskLog(paramOperation, paramAPILink, paramOperation, String.Empty, paramJSONResponse, paramJSONRequest)
             Next
         End Using
 
@@ -463,6 +457,7 @@ Public Class RFIDAntzTaskRun_Update_Dist_Order
             ' in any row, such as a null quantity, is raised here, outside the per-order Try.
             For Each rw In finalList
                 Try
+                    paramJSONResponse = String.Empty
 
                     ' The indented JSON is both the request body and what gets stored in the log.
                     paramJSONRequest = Newtonsoft.Json.JsonConvert.SerializeObject(rw.OrderRequest, Newtonsoft.Json.Formatting.Indented)
@@ -495,6 +490,7 @@ Public Class RFIDAntzTaskRun_Update_Dist_Order
                         End If
                     End If
 
+                    AddToTaskLog(paramOperation, paramAPILink, paramOperation, String.Empty, paramJSONResponse, paramJSONRequest)
 
                 Catch ex As Exception
                     ' Exceptions record DateTime.MinValue instead of the edit date, unlike a
@@ -509,9 +505,6 @@ Public Class RFIDAntzTaskRun_Update_Dist_Order
 
                     AddToTaskLog(paramOperation, paramAPILink, paramOperation, ex.Message, paramJSONResponse, paramJSONRequest)
                 End Try
-
-                ' This runs for every order, so failed orders get two log entries.
-                AddToTaskLog(paramOperation, paramAPILink, paramOperation, String.Empty, paramJSONResponse, paramJSONRequest)
             Next
         End Using
 

@@ -64,6 +64,7 @@ Public Class RFIDAntzTaskRun_Void_Ecom_Order
             ' Each document has its own Try. One failure marks the whole run Failed, but the
             ' remaining documents are still sent.
             For Each row As DataRow In myDataTable.Rows
+                responseData = String.Empty
                 Try
 
                     vURL = TaskManager.RFIDAntzAPIURL & "ECommOrder?refno=" & row("DocumentNo").ToString()
@@ -83,15 +84,13 @@ Public Class RFIDAntzTaskRun_Void_Ecom_Order
                             UpdateAcRFIDAntzSalesOrderM(row("DocumentNo").ToString(), vOperation, "FAILED", responseData, requestData, Date.Now.Date, vSyncStartDateTimeStamp, Date.Now, Nothing)
                         End If
                     End If
+                    Me.AddToTaskLog(vOperation, vURL, vOperation, String.Empty, responseData, requestData)
                 Catch ex As Exception
                     SyncStatus = SyncStatusEnum.Failed
                     SyncErrorLog.AppendLine(ex.Message)
                     UpdateAcRFIDAntzSalesOrderM(row("DocumentNo").ToString(), vOperation, "FAILED", responseData, requestData, Date.Now.Date, vSyncStartDateTimeStamp, Date.Now, Nothing)
                     Me.AddToTaskLog(vOperation, vURL, vOperation, ex.Message, responseData, requestData)
                 End Try
-                ' This entry is written for every document, after any error entry from the
-                ' Catch.
-                Me.AddToTaskLog(vOperation, vURL, vOperation, String.Empty, responseData, requestData)
             Next
         End Using
     End Sub
@@ -155,6 +154,7 @@ Public Class RFIDAntzTaskRun_Delete_Ecom_Order
             ' Add API key to headers
             client.DefaultRequestHeaders.Add("x-api-key", TaskManager.RFIDAntzAPIKey)
             For Each row As DataRow In myDataTable.Rows
+                responseData = String.Empty
                 Try
 
                     vURL = TaskManager.RFIDAntzAPIURL & "ECommOrder?refno=" & row("DocumentNo").ToString()
@@ -172,13 +172,13 @@ Public Class RFIDAntzTaskRun_Delete_Ecom_Order
                             UpdateAcRFIDAntzSalesOrderM(row("DocumentNo").ToString(), vOperation, "FAILED", responseData, requestData, Date.Now.Date, vSyncStartDateTimeStamp, Date.Now, Nothing)
                         End If
                     End If
+                    Me.AddToTaskLog(vOperation, vURL, vOperation, String.Empty, responseData, requestData)
                 Catch ex As Exception
                     SyncStatus = SyncStatusEnum.Failed
                     SyncErrorLog.AppendLine(ex.Message)
                     UpdateAcRFIDAntzSalesOrderM(row("DocumentNo").ToString(), vOperation, "FAILED", responseData, requestData, Date.Now.Date, vSyncStartDateTimeStamp, Date.Now, Nothing)
                     Me.AddToTaskLog(vOperation, vURL, vOperation, ex.Message, responseData, requestData)
                 End Try
-                Me.AddToTaskLog(vOperation, vURL, vOperation, String.Empty, responseData, requestData)
             Next
         End Using
     End Sub

@@ -106,6 +106,7 @@ Public Class RFIDAntzTaskRun_Post_Mark_Sold
                     ' This is reset for each row, so each serial's log date is the time its own
                     ' request started.
                     BatchLogDDate = Date.Now
+                    APIResponse = String.Empty
                     SumbitList.Clear()
                     ' A database null serial becomes an empty string here and is sent as such.
                     singleSerial = rowx.Item("RFIDSerialNumber").ToString

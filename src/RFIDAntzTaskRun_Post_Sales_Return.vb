@@ -74,6 +74,7 @@ Public Class RFIDAntzTaskRun_Post_Sales_Return
                     ' Reset for each row so the logged start and end times cover this serial
                     ' alone.
                     startDateTime = Date.Now
+                    RFIDAntzResult = String.Empty
 
                     ' The same list is reused for every row and Listing holds a reference to it,
                     ' so it must be cleared here and serialized before the next row clears it

@@ -78,6 +78,7 @@ Public Class RFIDAntzTaskRun_Update_Dist_Order
             ' Convert.ToInt32 rounds a Decimal half to even, so 2.5 becomes 2 and 3.5 becomes
             ' 4.
             For Each groupedOrderRequest In orderRequests
+                responseData = String.Empty
                 Try
                     ' The indented JSON is both sent and stored as requestData, so the logged
                     ' body matches the one sent.
@@ -99,14 +100,13 @@ Public Class RFIDAntzTaskRun_Update_Dist_Order
                             UpdateAcRFIDAntzSalesOrderM(groupedOrderRequest.OrderRequest.refno, vOperation, "FAILED", responseData, requestData, Date.Now.Date, vSyncStartDateTimeStamp, Date.Now, groupedOrderRequest.DocumentEditDate)
                         End If
                     End If
+                    Me.AddToTaskLog(vOperation, vURL, vOperation, String.Empty, responseData, requestData)
                 Catch ex As Exception
                     SyncStatus = SyncStatusEnum.Failed
                     SyncErrorLog.AppendLine(ex.Message)
                     UpdateAcRFIDAntzSalesOrderM(groupedOrderRequest.OrderRequest.refno, vOperation, "FAILED", responseData, requestData, Date.Now.Date, vSyncStartDateTimeStamp, Date.Now, Nothing)
                     Me.AddToTaskLog(vOperation, vURL, vOperation, ex.Message, responseData, requestData)
                 End Try
-                ' This entry is written for every order, after any error entry from the Catch.
-                Me.AddToTaskLog(vOperation, vURL, vOperation, String.Empty, responseData, requestData)
             Next
         End Using
     End Sub

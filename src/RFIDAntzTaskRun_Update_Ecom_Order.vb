@@ -126,6 +126,8 @@ Public Class RFIDAntzTaskRun_Update_Ecom_Order
 
                 Try
 
+                    APIResponse = String.Empty
+
                     ' Only OrderRequest is sent; DocumentEditDate is kept for the status update.
                     APIRequest = JsonConvert.SerializeObject(rowx.OrderRequest, Formatting.Indented)
 
@@ -154,25 +156,21 @@ Public Class RFIDAntzTaskRun_Update_Ecom_Order
 
                     End If
 
+                    AddToTaskLog(APIName, APIEndPoint, APIName, String.Empty, APIResponse, APIRequest)
+
                 Catch ex As Exception
 
                     ' One failing document marks the whole run failed, but the loop carries on
                     ' with the next one.
                     SyncStatus = SyncStatusEnum.Failed
                     SyncErrorLog.AppendLine(ex.Message)
-                    ' Date.MinValue replaces the group's edit date here. APIRequest and
-                    ' APIResponse still hold their last values, which may belong to an earlier
-                    ' document if the failure came before they were set.
+                    ' Date.MinValue replaces the group's edit date here. APIRequest still holds
+                    ' its last value, which may belong to an earlier document if the failure came
+                    ' before it was set. APIResponse is empty when no reply was read.
                     UpdateAcRFIDAntzSalesOrderM(rowx.OrderRequest.refno, APIName, "FAILED", APIResponse, APIRequest, Date.Now.Date, BatchLogDDate, Date.Now, Date.MinValue)
                     AddToTaskLog(APIName, APIEndPoint, APIName, ex.Message, APIResponse, APIRequest)
 
                 End Try
-
-                ' This runs after both success and failure, so a failed document is logged twice;
-                ' the second entry has empty error text.
-                AddToTaskLog(APIName, APIEndPoint, APIName, String.Empty, APIResponse, APIRequest)
-
-
 
             Next
 

@@ -63,7 +63,7 @@ Public Class SQLAccountingTaskBase
 
     Public Function GetLastSyncDateByType() As Date
         ' Returned unchanged when no row comes back or the query throws, so callers get 1 Jan 3000
-        ' rather than an error.
+        ' rather than an error; a failure also marks the run Failed and goes to SyncErrorLog.
         Dim dtRet As Date = New Date(3000, 1, 1)
         Dim myAcDBConnection As SqlClient.SqlConnection = New SqlClient.SqlConnection(myDBConnection.DBConnectionString)
 
@@ -85,6 +85,8 @@ Public Class SQLAccountingTaskBase
                 End If
             End Using
         Catch ex As Exception
+            SyncStatus = SyncStatusEnum.Failed
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine(ex.Message)
         Finally
             myAcDBConnection.Close()
         End Try
@@ -114,9 +116,10 @@ Public Class SQLAccountingTaskBase
                 myAcCommand.ExecuteNonQuery()
             End Using
         Catch ex As Exception
-            ' This only changes the status in memory; the failed write means nothing about this
-            ' run is recorded.
+            ' The failed write means nothing about this run is recorded in the database; the cause
+            ' is added to the error log that the task manager reads back.
             SyncStatus = SyncStatusEnum.Failed
+            SyncErrorLog.AppendLine(ex.Message)
         Finally
             myAcDBConnection.Close()
         End Try

@@ -601,9 +601,9 @@ Public Class SQLAccountingTaskRun_Upload_Cash_Sales
                                 oARCNDetail.FindField("Disc").AsString = String.Empty
 
                                 oARCNDetail.FindField("TaxAmt").AsFloat = 0
-                                ' Amount is the negated AmountDiscount, the same expression
-                                ' the cash-sale discount line uses.
-                                oARCNDetail.FindField("Amount").AsFloat = -1D * CDec(drData("AmountDiscount"))
+                                ' Amount is AmountDiscount as stored, the sign flip of the
+                                ' cash-sale discount line.
+                                oARCNDetail.FindField("Amount").AsFloat = CDec(drData("AmountDiscount"))
 
                                 oARCNDetail.FindField("Project").AsString = strAcLocationID
                                 oARCNDetail.FindField("Location").AsString = strAcLocationID
@@ -735,8 +735,8 @@ Public Class SQLAccountingTaskRun_Upload_Cash_Sales
         Dim dtDocKey As DataTable = Nothing
         Dim dtDocKey_strErrorMsg As String = String.Empty
         ' Matches the payment numbers built in DoCreate_AR_PM, such as "CS001__1". Quotes are
-        ' doubled so the number stays a literal inside the SQL text.
-        Dim dtDocKey_strSQL As String = String.Format("SELECT DocKey FROM AR_PM WHERE DocNo Like '{0}__%' ORDER BY DocNo", strDocumentNo.Replace("'", "''"))
+        ' doubled and LIKE wildcards escaped so the number stays a literal inside the SQL text.
+        Dim dtDocKey_strSQL As String = String.Format("SELECT DocKey FROM AR_PM WHERE DocNo Like '{0}\_\_%' ESCAPE '\' ORDER BY DocNo", strDocumentNo.Replace("'", "''").Replace("\", "\\").Replace("_", "\_").Replace("%", "\%"))
 
         dtDocKey = MySQLAccountingManager.DoQueryToDatatable(dtDocKey_strSQL, dtDocKey_strErrorMsg)
 
@@ -757,7 +757,7 @@ Public Class SQLAccountingTaskRun_Upload_Cash_Sales
         Dim dtDocKey As DataTable = Nothing
         Dim dtDocKey_strErrorMsg As String = String.Empty
         ' Same match as DoDelete_AR_PM, applied to refund numbers.
-        Dim dtDocKey_strSQL As String = String.Format("SELECT DocKey FROM AR_CF WHERE DocNo Like '{0}__%' ORDER BY DocNo", strDocumentNo.Replace("'", "''"))
+        Dim dtDocKey_strSQL As String = String.Format("SELECT DocKey FROM AR_CF WHERE DocNo Like '{0}\_\_%' ESCAPE '\' ORDER BY DocNo", strDocumentNo.Replace("'", "''").Replace("\", "\\").Replace("_", "\_").Replace("%", "\%"))
 
         dtDocKey = MySQLAccountingManager.DoQueryToDatatable(dtDocKey_strSQL, dtDocKey_strErrorMsg)
 

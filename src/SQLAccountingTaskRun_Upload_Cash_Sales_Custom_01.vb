@@ -507,10 +507,9 @@ Public Class SQLAccountingTaskRun_Upload_Cash_Sales_Custom_01
                                 objDetail.FindField("UnitPrice").AsFloat = fAmountDiscount
                                 objDetail.FindField("Disc").AsString = String.Empty
                                 objDetail.FindField("TaxAmt").AsFloat = 0
-                                ' Unlike the other extra lines in the credit note, the bill
-                                ' discount is not sign-flipped. It posts -fAmountDiscount in both
-                                ' document types.
-                                objDetail.FindField("Amount").AsFloat = -fAmountDiscount
+                                ' Like the other extra lines in the credit note, the bill
+                                ' discount is sign-flipped relative to the cash sale.
+                                objDetail.FindField("Amount").AsFloat = fAmountDiscount
                                 objDetail.FindField("Project").AsString = strAcLocationID
                                 objDetail.FindField("Location").AsString = strAcLocationID
                                 objDetail.Post
@@ -653,7 +652,7 @@ Public Class SQLAccountingTaskRun_Upload_Cash_Sales_Custom_01
         ' Payment documents are numbered as the sale number followed by "__" and a counter (see
         ' DoCreate_AR_PM), which this pattern covers. Single quotes are doubled because the number
         ' is placed inside a SQL string literal.
-        Dim strSQL As String = String.Format("SELECT DocKey FROM AR_PM WHERE DocNo Like '{0}__%' ORDER BY DocNo", strDocumentNo.Replace("'", "''"))
+        Dim strSQL As String = String.Format("SELECT DocKey FROM AR_PM WHERE DocNo Like '{0}\_\_%' ESCAPE '\' ORDER BY DocNo", strDocumentNo.Replace("\", "\\").Replace("_", "\_").Replace("%", "\%").Replace("'", "''"))
         dt = MySQLAccountingManager.DoQueryToDatatable(strSQL, strRETURNDocKey)
         For Each dRow As DataRow In dt.Rows
             Dim objBizObjects As Object = MyComServer.BizObjects.Find("AR_PM")
@@ -671,7 +670,7 @@ Public Class SQLAccountingTaskRun_Upload_Cash_Sales_Custom_01
         Dim dt As DataTable = Nothing
 
         Dim strRETURNDocKey As String = String.Empty
-        Dim strSQL As String = String.Format("SELECT DocKey FROM AR_CF WHERE DocNo Like '{0}__%' ORDER BY DocNo", strDocumentNo.Replace("'", "''"))
+        Dim strSQL As String = String.Format("SELECT DocKey FROM AR_CF WHERE DocNo Like '{0}\_\_%' ESCAPE '\' ORDER BY DocNo", strDocumentNo.Replace("\", "\\").Replace("_", "\_").Replace("%", "\%").Replace("'", "''"))
         dt = MySQLAccountingManager.DoQueryToDatatable(strSQL, strRETURNDocKey)
         For Each dRow As DataRow In dt.Rows
             Dim objBizObjects As Object = MyComServer.BizObjects.Find("AR_CF")

@@ -48,6 +48,7 @@ Public Class MyWavePowerBITaskRun_MYWAVE_POWERBI_FINANCE_ACACCOUNTCHART
             If Not DoGet_AcAccountChart_RequestBody(AcMyWavePowerBIProjectMID, tmpRequest, tmpRecordCount2, tmpMessage2) Then
                 Throw New Exception(tmpMessage2)
             End If
+            tmpRecordCount = tmpRecordCount2
 
 
             Dim stud1Request = JsonConvert.DeserializeObject(Of MyWavePowerBI_FinanceAPI_AcAccountChart_Request)(tmpRequest)
@@ -85,15 +86,19 @@ Public Class MyWavePowerBITaskRun_MYWAVE_POWERBI_FINANCE_ACACCOUNTCHART
             End If
             ' Done after both branches so a failed call's response also reaches the task log.
             tmpResponse = JsonConvert.SerializeObject(tmpAPIResponse2, Formatting.Indented)
+            tmpAPIResponse = tmpAPIResponse2
 
             pbarMaster.Properties.Maximum = 0
             pbarMaster.Position = 0
 
-            tmpSuccess = True
-
-            lblProgress.Text = "Process completed."
+            If tmpSuccess Then
+                lblProgress.Text = "Process completed."
+                SyncStatus = SyncStatusEnum.Success
+            Else
+                lblProgress.Text = "Process completed with errors."
+                SyncStatus = SyncStatusEnum.Failed
+            End If
             Application.DoEvents()
-            SyncStatus = SyncStatusEnum.Success
             AddToTaskLog(tmpStartDate, tmpRecordCount, tmpSuccess, lblProgress.Text, MyMyWavePowerBI_API_Credentials.APIEndPoint, tmpRequest, tmpResponse, tmpAPIResponse.status, tmpAPIResponse.message, tmpAPIResponse.api, tmpAPIResponse.reason, tmpAPIResponse.errorCode, tmpAPIResponse.developerMessage)
 
         Catch ex As Exception

@@ -245,8 +245,9 @@ Public Class WmsAndPartnerJobTests
     End Sub
 
     <Fact>
-    Public Sub MyWavePowerBILocationPush_PostsTheLocationsWithBasicAuth_AndLogsTheReply()
-        Using myApi As New JobHttpSink(Function(r) Tuple.Create(200, "{""status"":""OK"",""message"":""1 row""}")), myDb As New ScriptedDatabase()
+    Public Sub MyWavePowerBILocationPush_PostsTheLocationsWithBasicAuth_LogsTheReply_AndRecordsARefusedUploadAsFailed()
+        Dim intCall As Integer = 0
+        Using myApi As New JobHttpSink(Function(r) If(Interlocked.Increment(intCall) = 1, Tuple.Create(200, "{""status"":""OK"",""message"":""1 row""}"), Tuple.Create(400, "{""status"":""ERROR""}"))), myDb As New ScriptedDatabase()
             Dim dtLocations As DataTable = JobTestData.NewTable("AcLocationID,AcCompanyID,AcLocationDesc,CreateDate,EditDate,Stamp,IsActive,Latitude,Longitude,OpeningDate",
                                                                 {"L1", "C1", "Main", "2025-01-02", "2025-02-03", "1", "Y", 3.139D, 101.687D, DBNull.Value})
             For Each strColumn As String In ("Address1,Address2,Address3,Address4,Phone1,Phone2,Fax,Contact1,Contact2,Attention,CreateBy,EditBy,AcLocationZoneID,AcLocationRegionID,AcLocationAreaID,AcLocationSizeID,AcLocationLevelID,AcLocationStateID,AcLocationCountryID,MobileNo1,MobileNo2,AreaManager,BranchManager,LocationGPSUrl,LocationCompanyName,LocationRegistrationNo,LocationTaxGstRegistrationNo,LocationTaxSVTRegistrationNo,LocationTaxSLTRegistrationNo,POSReceiptText01,POSReceiptText02,POSReceiptText03," &
@@ -285,6 +286,12 @@ Public Class WmsAndPartnerJobTests
             Assert.Equal("2025-03-01 10:00:00", JobTestData.ValueOf(myDb.Requests.Single(Function(r) r.StartsWith("pfSyncMyWaveAcLocationSelect")), "LastSyncDate"))
             Dim strLog As String = myDb.Requests.Single(Function(r) r.Contains("pfAcMyWavePowerBIProjectTaskLogMAddNewUpdateExists"))
             Assert.Contains("""status"": ""OK""", strLog)
+
+            ' A refused upload is recorded as failed; the log takes the reply's fields and the record count.
+            Assert.True(myManager.DoTask_MYWAVE_POWERBI_FINANCE_ACLOCATION())
+            Dim myLogs = myDb.Requests.Where(Function(r) r.Contains("pfAcMyWavePowerBIProjectTaskLogMAddNewUpdateExists")).ToList()
+            Assert.Equal({"Y OK 1 row 1", "N   1"}, myLogs.Select(Function(r) String.Join(" ", {"ProcessIsSuccess", "ResponseStatusCode", "ResponseStatusMessage", "ProcessBatchSeq"}.Select(Function(n) JobTestData.ValueOf(r, n)))))
+            Assert.Equal({"Success", "Failed"}, myDb.Requests.Where(Function(r) r.StartsWith("pfSetAcMyWavePowerBIProjectTaskAsProcessLog")).Select(Function(r) JobTestData.ValueOf(r, "SyncStatus")))
         End Using
     End Sub
 

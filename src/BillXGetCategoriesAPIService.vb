@@ -21,18 +21,19 @@ Public Class BillXGetCategoriesAPIService
         ' The merchant ID becomes a path segment ending in "/", so the action resolves under it.
         ' Base "api/" and merchant "12" give "api/12/galsaroGetCategories", but only if
         ' _baseApiUrl ends with "/".
-        Dim client As New WebClient With {.BaseAddress = _baseApiUrl & String.Format("{0}/", _merchantID)}
+        Using client As New WebClient With {.BaseAddress = _baseApiUrl & String.Format("{0}/", _merchantID)}
 
-        System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
-        Dim action As String = "galsaroGetCategories"
-        Dim body As String = String.Empty
-        client.Headers.Add(HttpRequestHeader.ContentType, "application/json")
-        client.AddBearerTokenAuthentication(Me._bearerToken)
-        ' This is a POST with an empty body. An HTTP error status throws WebException here instead
-        ' of returning text.
-        Dim result As String = client.UploadString(action, body)
+            System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
+            Dim action As String = "galsaroGetCategories"
+            Dim body As String = String.Empty
+            client.Headers.Add(HttpRequestHeader.ContentType, "application/json")
+            client.AddBearerTokenAuthentication(Me._bearerToken)
+            ' This is a POST with an empty body. An HTTP error status throws WebException here instead
+            ' of returning text.
+            Dim result As String = client.UploadString(action, body)
 
-        Return result
+            Return result
+        End Using
     End Function
 End Class
 

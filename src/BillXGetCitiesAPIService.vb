@@ -19,18 +19,19 @@ Public Class BillXGetCitiesAPIService
     Private Function GetCities() As String
         ' Unlike categories, there is no merchant segment: the action resolves directly under
         ' _baseApiUrl, which needs a trailing "/".
-        Dim client As New WebClient With {.BaseAddress = _baseApiUrl}
+        Using client As New WebClient With {.BaseAddress = _baseApiUrl}
 
-        System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
-        Dim action As String = "galsaroGetCities"
-        Dim body As String = String.Empty
-        client.Headers.Add(HttpRequestHeader.ContentType, "application/json")
-        client.AddBearerTokenAuthentication(Me._bearerToken)
-        ' This is a POST with an empty body. An HTTP error status raises WebException to the
-        ' caller.
-        Dim result As String = client.UploadString(action, body)
+            System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
+            Dim action As String = "galsaroGetCities"
+            Dim body As String = String.Empty
+            client.Headers.Add(HttpRequestHeader.ContentType, "application/json")
+            client.AddBearerTokenAuthentication(Me._bearerToken)
+            ' This is a POST with an empty body. An HTTP error status raises WebException to the
+            ' caller.
+            Dim result As String = client.UploadString(action, body)
 
-        Return result
+            Return result
+        End Using
     End Function
 End Class
 

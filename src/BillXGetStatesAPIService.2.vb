@@ -15,22 +15,23 @@ Public Class BillXGetStatesAPIService
     End Function
 
     Private Function GetStates() As String
-        Dim weService = New Net.WebClient With {
+        Using weService = New Net.WebClient With {
             .BaseAddress = _baseApiUrl
         }
 
-        ' This setting applies to the whole process, so it is set before the request that must use
-        ' TLS 1.2.
-        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
+            ' This setting applies to the whole process, so it is set before the request that must use
+            ' TLS 1.2.
+            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
-        Dim relativeApiUrl As String = "galsaroGetStates"
-        weService.Headers.Add(System.Net.HttpRequestHeader.ContentType, "application/json")
+            Dim relativeApiUrl As String = "galsaroGetStates"
+            weService.Headers.Add(System.Net.HttpRequestHeader.ContentType, "application/json")
 
-        weService.AddBearerTokenAuthentication(_bearerToken)
+            weService.AddBearerTokenAuthentication(_bearerToken)
 
-        ' UploadString sends a POST even with an empty body. The base address is used as given,
-        ' with no merchant segment.
-        Return weService.UploadString(relativeApiUrl, String.Empty)
+            ' UploadString sends a POST even with an empty body. The base address is used as given,
+            ' with no merchant segment.
+            Return weService.UploadString(relativeApiUrl, String.Empty)
+        End Using
 
     End Function
 

@@ -19,16 +19,17 @@ Public Class BillXGetStatesAPIService
     Private Function GetStates() As String
         ' There is no merchant segment, so _baseApiUrl alone must end with "/" for the action to
         ' append.
-        Dim client As New WebClient With {.BaseAddress = _baseApiUrl}
+        Using client As New WebClient With {.BaseAddress = _baseApiUrl}
 
-        System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
-        Dim action As String = "galsaroGetStates"
-        Dim body As String = String.Empty
-        client.Headers.Add(HttpRequestHeader.ContentType, "application/json")
-        client.AddBearerTokenAuthentication(Me._bearerToken)
-        ' An HTTP error status throws WebException; it is not caught here.
-        Dim result As String = client.UploadString(action, body)
+            System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
+            Dim action As String = "galsaroGetStates"
+            Dim body As String = String.Empty
+            client.Headers.Add(HttpRequestHeader.ContentType, "application/json")
+            client.AddBearerTokenAuthentication(Me._bearerToken)
+            ' An HTTP error status throws WebException; it is not caught here.
+            Dim result As String = client.UploadString(action, body)
 
-        Return result
+            Return result
+        End Using
     End Function
 End Class

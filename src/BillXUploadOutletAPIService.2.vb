@@ -35,20 +35,21 @@ Public Class BillXUploadOutletAPIService
 
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
-        Dim weService = New Net.WebClient With {
+        Using weService = New Net.WebClient With {
             .BaseAddress = String.Format("{0}{1}/", _baseApiUrl, _merchantID),
             .Encoding = Encoding.UTF8
         }
 
-        Dim relativeApiUrl As String = "galsaroUploadOutlet"
-        ' Default settings leave non-ASCII characters unescaped, so the UTF8 Encoding above
-        ' decides their bytes.
-        Dim param = JsonConvert.SerializeObject(UploadOutletAPI)
+            Dim relativeApiUrl As String = "galsaroUploadOutlet"
+            ' Default settings leave non-ASCII characters unescaped, so the UTF8 Encoding above
+            ' decides their bytes.
+            Dim param = JsonConvert.SerializeObject(UploadOutletAPI)
 
-        weService.Headers.Add(System.Net.HttpRequestHeader.ContentType, "application/json")
+            weService.Headers.Add(System.Net.HttpRequestHeader.ContentType, "application/json")
 
-        weService.AddBearerTokenAuthentication(_bearerToken)
+            weService.AddBearerTokenAuthentication(_bearerToken)
 
-        Return weService.UploadString(relativeApiUrl, param)
+            Return weService.UploadString(relativeApiUrl, param)
+        End Using
     End Function
 End Class

@@ -37,16 +37,17 @@ Public Class BillXUploadOutletAPIService
         System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         ' UTF8 makes the body's non-ASCII characters go out as UTF-8 bytes rather than in
         ' WebClient's default encoding.
-        Dim client As New WebClient With {.BaseAddress = _baseApiUrl & String.Format("{0}/", _merchantID), .Encoding = Encoding.UTF8}
-        Dim action As String = "galsaroUploadOutlet"
-        ' Default settings leave non-ASCII as raw characters, unlike the product and price
-        ' uploads.
-        Dim body As String = JsonConvert.SerializeObject(UploadOutletAPI)
-        client.Headers.Add(HttpRequestHeader.ContentType, "application/json")
-        client.AddBearerTokenAuthentication(Me._bearerToken)
-        Dim result As String = client.UploadString(action, body)
+        Using client As New WebClient With {.BaseAddress = _baseApiUrl & String.Format("{0}/", _merchantID), .Encoding = Encoding.UTF8}
+            Dim action As String = "galsaroUploadOutlet"
+            ' Default settings leave non-ASCII as raw characters, unlike the product and price
+            ' uploads.
+            Dim body As String = JsonConvert.SerializeObject(UploadOutletAPI)
+            client.Headers.Add(HttpRequestHeader.ContentType, "application/json")
+            client.AddBearerTokenAuthentication(Me._bearerToken)
+            Dim result As String = client.UploadString(action, body)
 
-        Return result
+            Return result
+        End Using
     End Function
 
 End Class

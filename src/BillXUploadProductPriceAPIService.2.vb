@@ -34,23 +34,24 @@ Public Class BillXUploadProductPriceAPIService
 
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
-        Dim weService = New Net.WebClient With {
+        Using weService = New Net.WebClient With {
             .BaseAddress = String.Format("{0}{1}/", _baseApiUrl, _merchantID),
             .Encoding = Encoding.UTF8
         }
 
-        Dim settings As New JsonSerializerSettings()
-        settings.StringEscapeHandling = StringEscapeHandling.EscapeNonAscii
+            Dim settings As New JsonSerializerSettings()
+            settings.StringEscapeHandling = StringEscapeHandling.EscapeNonAscii
 
-        Dim relativeApiUrl As String = "galsaroUploadPrice"
-        ' Indented output adds only whitespace and leaves the payload content the same.
-        Dim param = JsonConvert.SerializeObject(UploadProductPriceAPI, Formatting.Indented, settings)
+            Dim relativeApiUrl As String = "galsaroUploadPrice"
+            ' Indented output adds only whitespace and leaves the payload content the same.
+            Dim param = JsonConvert.SerializeObject(UploadProductPriceAPI, Formatting.Indented, settings)
 
-        weService.Headers.Add(System.Net.HttpRequestHeader.ContentType, "application/json")
+            weService.Headers.Add(System.Net.HttpRequestHeader.ContentType, "application/json")
 
-        weService.AddBearerTokenAuthentication(_bearerToken)
+            weService.AddBearerTokenAuthentication(_bearerToken)
 
-        Return weService.UploadString(relativeApiUrl, param)
+            Return weService.UploadString(relativeApiUrl, param)
+        End Using
     End Function
 
 

@@ -223,6 +223,7 @@ Public Class BillX_POST_ApiAuthentication_Result
     ''' success is an Integer flag, not a Boolean, in every result record.
     ''' </summary>
     Public Property success As Integer
+    <Newtonsoft.Json.JsonProperty("error")>
     Public Property _error As Object
     Public Property data As TokenData
 End Class
@@ -235,6 +236,7 @@ Public Class BillX_POST_ApiGetCategories_Result
         Public Property name As String
     End Class
     Public Property success As Integer
+    <Newtonsoft.Json.JsonProperty("error")>
     Public Property _error As Object
     Public Property data As CategoryData()
 End Class
@@ -246,6 +248,7 @@ Public Class BillX_POST_ApiGetCities_Result
         Public Property city As String
     End Class
     Public Property success As Integer
+    <Newtonsoft.Json.JsonProperty("error")>
     Public Property _error As Object
     Public Property data As CityData()
 End Class
@@ -259,6 +262,7 @@ Public Class BillX_POST_ApiGetStates_Result
         Public Property code As String
     End Class
     Public Property success As Integer
+    <Newtonsoft.Json.JsonProperty("error")>
     Public Property _error As Object
     Public Property data As StateData()
 End Class
@@ -338,6 +342,7 @@ End Class
 Public Class BillX_POST_Upload_Result
 
     Public Property success As Integer
+    <Newtonsoft.Json.JsonProperty("error")>
     Public Property _error As Object()
     Public Property data As Object()
 

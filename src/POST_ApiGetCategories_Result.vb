@@ -1,5 +1,6 @@
 Public Class POST_ApiGetCategories_Result
 	Public Property success As Integer
+	<Newtonsoft.Json.JsonProperty("error")>
 	Public Property _error As Object
 	''' <summary>
 	''' Remains Nothing if the response omits data.

@@ -39,6 +39,7 @@ End Class
 
 Public Class BillX_POST_ApiGetCategories_Result
     Property success As Integer
+    <Newtonsoft.Json.JsonProperty("error")>
     Property _error As Object
     Property data As CategoryData()
 

@@ -37,6 +37,7 @@ End Class
 
 Public Class BillX_POST_ApiGetCities_Result
     Property success As Integer
+    <Newtonsoft.Json.JsonProperty("error")>
     Property _error As Object
     Property data As CityData()
 

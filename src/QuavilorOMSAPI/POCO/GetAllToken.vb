@@ -81,8 +81,7 @@ Namespace QuavilorOMSAPI.Request
 
 
             Dim requestMessage As New HttpRequestMessage(HttpMethod.Post, queryUri)
-            ' No encoding or media type is given, so the content goes out as UTF-8 text/plain.
-            requestMessage.Content = New StringContent(requestBody)
+            requestMessage.Content = New StringContent(requestBody, Text.Encoding.UTF8, "application/json")
 
             Dim responseMessage = Await client.SendAsync(requestMessage)
             ' The status is checked before the body is read, so the failed response is passed into

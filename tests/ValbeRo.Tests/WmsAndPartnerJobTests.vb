@@ -245,6 +245,59 @@ Public Class WmsAndPartnerJobTests
     End Sub
 
     <Fact>
+    Public Sub AlrovikPointRedemptionUpload_WaitsForEachPost_AndRecordsAFailureWithOnlyGlobalMessages()
+        Using myApi As New JobHttpSink(
+                Function(r)
+                    If r.Contains("/auth/token") Then Return Tuple.Create(200, "{""success"":true,""entity"":""TOKEN1""}")
+                    If r.Contains("""storePosTrans"":""D2""") Then Return Tuple.Create(400, "{""success"":false,""messages"":{""globals"":[{""id"":""g"",""message"":""Store closed""}]}}")
+                    Return Tuple.Create(200, "{""success"":true,""entity"":""OK""}")
+                End Function), myDb As New ScriptedDatabase()
+            myDb.Answer("FROM AcALROVIKStore", JobTestData.NewTable("BaseUrl,ClientID,ClientPassword,GetAccessTokenEndPoint,CreateDirectSalesEndPoint",
+                                                                    {myApi.BaseUrl.TrimEnd("/"c), "client", "pw", "auth/token", "sales/direct"}))
+            Dim dtHeaders As DataTable = JobTestData.NewTable("AcALROVIKSalesItemTypeID,DocumentNo,AcLocationID,DocumentDate,TransStartTime,TransEndTime,Store,SalesCapture,SalesType,DeliveryType,StockLocation,DeliveryMemo,CustName,CustContact,CustAddress,SalesTransDate,StorePosNum,StorePosTrans,TransDate,CashierID,TotalTender,RoundingAmt,ChangeAmt,StaffID,MemberNo,EarnPoints,BonusPoints,PosSalesType,Salesperson")
+            For Each strDocument As String In {"D1", "D2"}
+                dtHeaders.Rows.Add("C2", strDocument, "L1", "2025-03-01", "2025-03-01 10:00:05", "2025-03-01 10:04:30", "ST1", "A", "S", "D", "L1", "", "Ann", "", "", "2025-03-01", "P1", strDocument, "2025-03-01", "U1", "5.50", "0", "0", "", "M1", "0", "0", "N", "")
+            Next
+            myDb.Answer("pfGetAcALROVIKPointRedemptionMReadyUpload", dtHeaders)
+            myDb.Answer("pfGetAcALROVIKPointRedemptionDetailsReadyUploadByDocumentNo",
+                        JobTestData.NewTable("ItemNo,SalesDetType,ItemCode,Barcode,QtySold,UnitSellBefDiscount,UnitSellAfterDisc,ExtSalesAmt,ExtNetSalesAmt,VatAmt,VatCode,VatRate,PrivilegeMember,PriceOverwrite,BatchNo,ExpiryDate",
+                                             {"1", "S", "I1", "B1", "1", 5.5D, 5.5D, 5.5D, 5.5D, "0", "V0", "0", "N", "N", "", ""}),
+                        JobTestData.NewTable("AcALROVIKSalesDiscountTypeID,DocumentNo,ItemNo,ItemNoDiscount,DiscountType,DiscountAmount,DiscountTransNo,DiscountCouponNo,DiscountVoucherNo,PromoDesc,PromoRule"))
+            Dim myManager As New ALROVIKTaskManager(JobTestData.NewConnection(myDb)) With {
+                .AcCompanyID = "C1", .AcALROVIKProjectMID = "P1", .SyncBy = "PROCESS MANAGER", .SyncErrorLog = New StringBuilder,
+                .pbarMaster = New DevExpress.XtraEditors.ProgressBarControl, .lblProgress = New DevExpress.XtraEditors.LabelControl}
+
+            Assert.True(myManager.DoTask_UPLOAD_POINT_REDEMPTION())
+
+            ' Both posts are done when the task returns, and the refused one has its FAILED row.
+            Assert.Equal(2, myApi.Requests.Where(Function(r) r.StartsWith("POST /sales/direct")).Count())
+            Dim myStatus = myDb.Requests.Where(Function(r) r.StartsWith("pfAcALROVIKPointRedemptionMUpdateSyncStatus")).ToList()
+            Assert.Equal({"D1 SUCCESS", "D2 FAILED"}, myStatus.Select(Function(r) JobTestData.ValueOf(r, "DocumentNo") & " " & JobTestData.ValueOf(r, "SyncStatus")))
+            Assert.Contains("Store closed", JobTestData.ValueOf(myStatus(1), "SyncLog"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AlrovikSalesRecon_AStoreWithoutASyncDate_DoesNotStopTheNextStore()
+        Using myDb As New ScriptedDatabase()
+            Dim strTwoDaysAgo As String = Date.Today.AddDays(-2).ToString("yyyy-MM-dd")
+            myDb.Answer("FROM AcALROVIKStore", JobTestData.NewTable("AcALROVIKStoreID,BaseUrl,ClientID,ClientPassword,GetAccessTokenEndPoint,SalesReconEndPoint,StoreCode,SalesReconSyncDate",
+                                                                    {"S1", "", "", "", "", "", "ST1", DBNull.Value},
+                                                                    {"S2", "", "", "", "", "", "ST2", strTwoDaysAgo}))
+            Dim myManager As New ALROVIKTaskManager(JobTestData.NewConnection(myDb)) With {
+                .AcCompanyID = "C1", .AcALROVIKProjectMID = "P1", .SyncBy = "PROCESS MANAGER", .SyncErrorLog = New StringBuilder,
+                .pbarMaster = New DevExpress.XtraEditors.ProgressBarControl, .lblProgress = New DevExpress.XtraEditors.LabelControl}
+
+            Assert.True(myManager.DoTask_REQUEST_SALES_RECON())
+
+            ' S1 is skipped and logged; S2 still gets its two days up to yesterday.
+            Dim myUpdates = myDb.Requests.Where(Function(r) r.Contains("UPDATE AcALROVIKStore SET SalesReconSyncDate")).ToList()
+            Assert.Equal({"S2", "S2"}, myUpdates.Select(Function(r) JobTestData.ValueOf(r, "StoreID")))
+            Assert.Equal("Failed", JobTestData.ValueOf(myDb.Requests.Last(Function(r) r.StartsWith("pfSetAcALROVIKProjectTaskAsProcessLog")), "SyncStatus"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub MyWavePowerBILocationPush_PostsTheLocationsWithBasicAuth_LogsTheReply_AndRecordsARefusedUploadAsFailed()
         Dim intCall As Integer = 0
         Using myApi As New JobHttpSink(Function(r) If(Interlocked.Increment(intCall) = 1, Tuple.Create(200, "{""status"":""OK"",""message"":""1 row""}"), Tuple.Create(400, "{""status"":""ERROR""}"))), myDb As New ScriptedDatabase()

@@ -96,9 +96,9 @@ Public Class CARSAPTaskRun_Import_Article_Quantity_Delta_QAS
 
                 Dim response() As ValbeRo.WelviDex_QAS_Quantity_EStore.DT_Inventory_Status_ResponseResponse = proxy.SI_Inventory_Status_Sync_Out(req)
 
-                ' A Nothing response is logged as zero records, and the loop moves on to the next
-                ' location.
-                If Not response Is Nothing Then
+                ' A Nothing or empty response is logged as zero records, and the loop moves on to
+                ' the next location.
+                If Not response Is Nothing AndAlso response.Length > 0 Then
 
                     ' Convert the entire object to Datatable
                     Dim dt As DataTable = ToDataTable(Of ValbeRo.WelviDex_QAS_Quantity_EStore.DT_Inventory_Status_ResponseResponse)(response.ToList)
@@ -127,9 +127,7 @@ Public Class CARSAPTaskRun_Import_Article_Quantity_Delta_QAS
                         .dtAcCARArticleLocationBalanceDelta.AcceptChanges()
 
                         ' ToDataTable stores a Nothing article code as DBNull, so a null first row
-                        ' is read as a message-only reply whose Message is logged. An empty
-                        ' response array has no row 0, so the exception ends the whole run through
-                        ' the outer Catch.
+                        ' is read as a message-only reply whose Message is logged.
                         If Not IsDBNull(dt.Rows(0).Item("AcStockID")) Then
                             '==============================================================
                             '  SET ALL STATUS FOR OTHER THAN 01,02,03,04,05 TO 05

@@ -89,7 +89,7 @@ Public Class CARSAPTaskRun_Import_Article_MAP_Delta_PROD
 
                 Dim oRes As PelderixSAP_PROD_Article_MAP.DT_MAP_Changes_ResponseResponse() = oWS.SI_MAP_Changes_Sync_Out(oReq)
 
-                If Not oRes Is Nothing Then
+                If Not oRes Is Nothing AndAlso oRes.Length > 0 Then
                     Dim dtReceived As DataTable = ToDataTable(oRes.ToList)
                     With dtReceived
                         ' Merge pairs columns by name, so the reply's names must match the

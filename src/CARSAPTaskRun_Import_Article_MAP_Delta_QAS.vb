@@ -84,7 +84,7 @@ Public Class CARSAPTaskRun_Import_Article_MAP_Delta_QAS
                 mySIService.Credentials = mySvcCredentials
                 myRequestResponseList = mySIService.SI_MAP_Changes_Sync_Out(myRequestPayload)
 
-                If myRequestResponseList IsNot Nothing Then
+                If myRequestResponseList IsNot Nothing AndAlso myRequestResponseList.Length > 0 Then
                     Dim myDataTable As DataTable = ToDataTable(Of WelviDex_QAS_Article_MAP.DT_MAP_Changes_ResponseResponse)(myRequestResponseList.ToList)
                     With myDataTable
                         ' The renames let Merge match these columns to dtAcCARArticleMAPDelta by

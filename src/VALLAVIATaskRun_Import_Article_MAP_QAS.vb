@@ -67,7 +67,7 @@ Public Class CARSAPTaskRun_Import_Article_MAP_QAS
                 Dim ressvr As WelviDex_QAS_Article_MAP.DT_MAP_Changes_ResponseResponse() = s.SI_MAP_Changes_Sync_Out(t)
 
                 'Storing result to the datatable
-                If Not ressvr Is Nothing Then
+                If Not ressvr Is Nothing AndAlso ressvr.Length > 0 Then
                     Dim objDT As DataTable = ToDataTable(Of WelviDex_QAS_Article_MAP.DT_MAP_Changes_ResponseResponse)(ressvr.ToList)
 
                     With objDT

@@ -152,13 +152,15 @@ Public Class CARSAPTaskRun_Import_Promotion_Delta
             DoAddLog(lblProgress.Text)
             Application.DoEvents()
 
-            ' Buy item rows are written only when this run loaded header rows. The buy item files
-            ' are still moved to Processed below.
+            ' Buy item rows are written only when this run loaded header rows. Otherwise the buy
+            ' item files stay in the import folder for a later run.
             If BOProcess.dtAcCARPromoHeaderDelta.Rows.Count > 0 Then
                 Dim ErrorMsgDt_dtAcCARPromoBuyItemsDelta As String = String.Empty
                 If Not BOProcess.DoSaveToDatabase_AcCARPromoBuyItemsDelta(ErrorMsgDt_dtAcCARPromoBuyItemsDelta) Then
                     Throw New Exception(ErrorMsgDt_dtAcCARPromoBuyItemsDelta)
                 End If
+            Else
+                dtPromoBuyItemFiles.Clear()
             End If
 
             strPattern = "*PromoGetItem*.final"
@@ -211,6 +213,8 @@ Public Class CARSAPTaskRun_Import_Promotion_Delta
                 If Not BOProcess.DoSaveToDatabase_AcCARPromoGetItemsDelta(ErrorMsgDt_dtAcCARPromoGetItemsDelta) Then
                     Throw New Exception(ErrorMsgDt_dtAcCARPromoGetItemsDelta)
                 End If
+            Else
+                dtPromoGetItemFiles.Clear()
             End If
 
 

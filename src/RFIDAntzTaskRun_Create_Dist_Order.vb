@@ -97,6 +97,8 @@ Public Class RFIDAntzTaskRun_Create_Dist_Order
 
                 Try
 
+                    APIResponse = String.Empty
+
                     APIRequest = JsonConvert.SerializeObject(rowx, Formatting.Indented)
 
                     APIEndPoint = RFIDAntzAPIURL + "DistOrder"

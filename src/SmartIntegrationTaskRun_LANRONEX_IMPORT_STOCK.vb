@@ -105,7 +105,7 @@ Public Class SmartIntegrationTaskRun_LANRONEX_IMPORT_STOCK
                         Dim responseData As Byte() = client.UploadValues(apiUrl, "POST", postData)
 
                         ' Convert the response to a string
-                        Dim responseString = System.Text.Encoding.Default.GetString(responseData)
+                        Dim responseString = System.Text.Encoding.UTF8.GetString(responseData)
 
                         ' Keep the response for the log
                         responseLog.AppendLine(responseString)
@@ -328,7 +328,7 @@ Public Class SmartIntegrationTaskRun_LANRONEX_IMPORT_STOCK
 
                                     ' This records one task-log entry for each location that
                                     ' downloaded successfully.
-                                    AddToTaskLog(LogStartTime, LogTotalRecords, xLocationID, currentCount, transactionCount, 0, String.Empty, String.Empty)
+                                    AddToTaskLog(LogStartTime, LogTotalRecords, xLocationID, currentCount - 1, transactionCount, 0, String.Empty, String.Empty)
                                 Else
                                     lblProgress.Text = $"No records found. Status: {apiResponse.message} (Location: {xLocationID})"
                                     DoAddLog(lblProgress.Text)

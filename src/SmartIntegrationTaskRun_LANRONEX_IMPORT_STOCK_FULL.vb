@@ -103,7 +103,7 @@ Public Class SmartIntegrationTaskRun_LANRONEX_IMPORT_STOCK_FULL
                         paramValues.Add("outlet", requestData.Outlet)
 
                         Dim response = jsonClient.UploadValues(serviceMethodUrl, "POST", paramValues)
-                        Dim strJsonResult As String = System.Text.Encoding.Default.GetString(response)
+                        Dim strJsonResult As String = System.Text.Encoding.UTF8.GetString(response)
 
                         strJsonDebug.AppendLine(strJsonResult)
                         strJsonDebug.AppendLine(String.Empty)
@@ -297,7 +297,7 @@ Public Class SmartIntegrationTaskRun_LANRONEX_IMPORT_STOCK_FULL
                                     End If
 
 
-                                    AddToTaskLog(strSyncTime, intRunId, strLocation, intRowCounter, intTotalStock, 0)
+                                    AddToTaskLog(strSyncTime, intRunId, strLocation, intRowCounter - 1, intTotalStock, 0)
 
                                 Else
                                     lblProgress.Text = String.Format("No records found. Status: {0} (Location: {1})", objJsonResults.message, strLocation)

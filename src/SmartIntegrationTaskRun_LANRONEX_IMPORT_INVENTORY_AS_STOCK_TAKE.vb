@@ -97,7 +97,7 @@ Public Class SmartIntegrationTaskRun_LANRONEX_IMPORT_INVENTORY_AS_STOCK_TAKE
                         Dim vByteResult As Byte() = myClient.UploadValues(vDownloadURL, "POST", vNameValueCollection)
 
                         Dim vStrResult As String
-                        vStrResult = System.Text.Encoding.Default.GetString(vByteResult)
+                        vStrResult = System.Text.Encoding.UTF8.GetString(vByteResult)
 
                         vResponseText.AppendLine(vStrResult)
                         vResponseText.AppendLine(String.Empty)

@@ -97,6 +97,29 @@ Public Class WmsAndPartnerJobTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub WmsStockTakeImport_DatesAMorningCountOnItsDay_AndAnAfternoonCountOnTheNext()
+        Using myDb As New ScriptedDatabase()
+            myDb.Answer("FROM AcStockTakeM", JobTestData.NewTable("Result"))
+            myDb.Answer("SELECT StockCost FROM AcStockCompany", JobTestData.NewTable("StockCost", {2D}))
+            myDb.Answer("SELECT StockPrice1 FROM AcStockCompany", JobTestData.NewTable("StockPrice1", {3D}))
+            For Each strFound As String In {"FROM AcWMSBCSLocation", "FROM AcStockCompany"}
+                myDb.Answer(strFound, JobTestData.NewTable("Result", {1}))
+            Next
+            Dim strImport As String = JobTestData.NewFolder()
+            File.WriteAllLines(strImport & "A0001.ib", {"STK;ST001;WH1;CO1;20250301101500;SKU1;Item one;4;PCS"})
+            File.WriteAllLines(strImport & "B0002.ib", {"STK;ST002;WH1;CO1;20250301143000;SKU1;Item one;2;PCS"})
+            Dim myManager As WMSBCSTaskManager = NewManager(myDb)
+            myManager.ImportPath = strImport
+            myManager.IsImportFileByWMSCompanyCode = "N"
+
+            Assert.True(myManager.DoTask_IMP_STOCK_TAKE())
+
+            Dim myMasters = myDb.Requests.Where(Function(r) r.StartsWith("pfDALVITOImportStockTakeM")).ToList()
+            Assert.Equal({"ST001 2025-03-01 00:00:00", "ST002 2025-03-02 00:00:00"}, myMasters.Select(Function(r) JobTestData.ValueOf(r, "StockTakeNo") & " " & JobTestData.ValueOf(r, "DocDt")).OrderBy(Function(r) r))
+        End Using
+    End Sub
+
     ''' <summary>
     ''' The franchisee row of AcNornenoFranchisee, uploading to a local port nothing listens on.
     ''' </summary>

@@ -217,6 +217,25 @@ Public Class WmsAndPartnerJobTests
     End Sub
 
     <Fact>
+    Public Sub RfidAntzMarkSold_RecordsNoEarlierReplyForASerialWhosePostFails()
+        Using myDb As New ScriptedDatabase(), myApi As New JobHttpSink(
+                Function(r)
+                    If r.Contains("""S2""") Then Throw New IOException("connection lost")
+                    Return Tuple.Create(200, "{""responseDetail"":[{""identifier"":""S1"",""success"":true}]}")
+                End Function)
+            myDb.Answer("FROM AcRFIDAntzProjectM", JobTestData.NewTable("RFIDAntzAPIURL,RFIDAntzAPIKey,RFIDAntz_DefaultWarehouse_ID", {myApi.BaseUrl & "rfid/", "KEY1", "WH9"}))
+            myDb.Answer("pfSyncAcRFIDAntzSerialSalesMSelect", JobTestData.NewTable("RFIDSerialNumber,DocumentNo", {"S1", "D1"}, {"S2", "D2"}))
+            Dim myManager As New RFIDAntzTaskManager(JobTestData.NewConnection(myDb), New StringBuilder) With {.AcCompanyID = "C1", .AcRFIDAntzProjectMID = "P1", .SyncBy = "PROCESS MANAGER"}
+
+            Assert.True(myManager.DoTask_POST_MARK_SOLD())
+
+            Dim strFailed As String = myDb.Requests.Single(Function(r) r.StartsWith("pfUpdateAcRFIDAntzSerialSalesM") AndAlso JobTestData.ValueOf(r, "RFIDSerialNumber") = "S2")
+            Assert.Equal("FAILED", JobTestData.ValueOf(strFailed, "SyncStatus"))
+            Assert.Equal(String.Empty, JobTestData.ValueOf(strFailed, "ResponseMessage"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AlrovikPosSalesUpload_PostsEachSalesOrderWithOneToken_AndRecordsSuccessOrFieldErrors()
         Using myApi As New JobHttpSink(
                 Function(r)

@@ -134,7 +134,8 @@ Public Class WmsAndPartnerJobTests
             Using myDb As New ScriptedDatabase()
                 myDb.Answer("FROM AcNornenoFranchisee", NewFranchisee("FTP"))
                 myDb.Answer("pfGetNornenoSalesDataInterface", JobTestData.NewTable("CustomerCode,ShopCode,ShopName,TransactionDate,ArticleNo,Size,Quantity,SellingPrice,EAN13Code,ReceiptNumbers,NornenoCRMNumber",
-                                                                                  {"C01", "S1", "Shop One", "2025-03-01", "A100", "42", "2", "199.90", "9551234567890", "R1", "M9"}))
+                                                                                  {"C01", "S1", "Shop One", "2025-03-01", "A100", "42", "2", "199.90", "9551234567890", "R1", "M9"},
+                                                                                  {"C01", "S2", "Shop Two, Mall", "2025-03-01", "A100", "42", "1", "199.90", "9551234567890", "R2", "M9"}))
                 Dim dtmDocument As Date = Today.AddDays(-1)
                 Dim strFile As String = String.Format("{0}\{1}\MY_ST_C01_{2}.csv", Application.StartupPath, "Common\NORNENO\SALES DATA INTERFACE", dtmDocument.ToString("ddMMyyyy"))
                 File.Delete(strFile)
@@ -143,7 +144,8 @@ Public Class WmsAndPartnerJobTests
                 myTask.RunProcess(JobTestData.NewConnection(myDb), Process_Norneno_Sales_Data_Interface.SyncTriggerMethodEnum.Auto)
 
                 Assert.Equal({"Customer Code, Shop Code, Shop Name, Transaction Date, Article No, Size, Quantity, Selling Price, EAN 13 Code, Receipt Numbers, Norneno CRM Number",
-                              "C01,S1,Shop One,2025-03-01,A100,42,2,199.90,9551234567890,R1,M9"}, File.ReadAllLines(strFile))
+                              "C01,S1,Shop One,2025-03-01,A100,42,2,199.90,9551234567890,R1,M9",
+                              "C01,S2,""Shop Two, Mall"",2025-03-01,A100,42,1,199.90,9551234567890,R2,M9"}, File.ReadAllLines(strFile))
                 Dim myRequests As List(Of String) = myDb.Requests
                 Dim strDate As String = dtmDocument.ToString("yyyy-MM-dd 00:00:00")
                 Dim strData As String = myRequests.Single(Function(r) r.Contains("pfGetNornenoSalesDataInterface"))

@@ -30,19 +30,20 @@ Public Class UploadProductAPIService
 		If UploadProductAPI Is Nothing Then Throw New ArgumentException("UploadProductAPI is Nothing. Cannot upload product without UploadProductAPI information.")
 
 		Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
-		Dim client As New Net.WebClient With {
+		Using client As New Net.WebClient With {
 			.BaseAddress = _baseApiUrl,
 			.Encoding = System.Text.Encoding.UTF8
 		}
 
-		Dim serializerSettings As New JsonSerializerSettings
-		serializerSettings.StringEscapeHandling = StringEscapeHandling.EscapeNonAscii
+			Dim serializerSettings As New JsonSerializerSettings
+			serializerSettings.StringEscapeHandling = StringEscapeHandling.EscapeNonAscii
 
-		' The relative path is resolved against BaseAddress.
-		Dim url As String = "dynamodUploadProduct"
-		Dim data As String = JsonConvert.SerializeObject(UploadProductAPI, Formatting.Indented, serializerSettings)
-		client.Headers.Add(HttpRequestHeader.ContentType, "application/json")
-		client.AddBearerTokenAuthentication(_bearerToken)
-		Return client.UploadString(url, data)
+			' The relative path is resolved against BaseAddress.
+			Dim url As String = "dynamodUploadProduct"
+			Dim data As String = JsonConvert.SerializeObject(UploadProductAPI, Formatting.Indented, serializerSettings)
+			client.Headers.Add(HttpRequestHeader.ContentType, "application/json")
+			client.AddBearerTokenAuthentication(_bearerToken)
+			Return client.UploadString(url, data)
+		End Using
 	End Function
 End Class

@@ -31,34 +31,35 @@ Public Class UploadProductPriceAPIService
 		' SecurityProtocol is process-wide, so this affects every later connection in the
 		' application.
 		Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
-		Dim client As New Net.WebClient With {
+		Using client As New Net.WebClient With {
 			.BaseAddress = _baseApiUrl,
 			.Encoding = System.Text.Encoding.UTF8
 		}
 
-		Dim serializerSettings As New JsonSerializerSettings
-		serializerSettings.StringEscapeHandling = StringEscapeHandling.EscapeNonAscii
+			Dim serializerSettings As New JsonSerializerSettings
+			serializerSettings.StringEscapeHandling = StringEscapeHandling.EscapeNonAscii
 
-		Dim url As String = "dynamodUploadPrice"
-		Dim data As String = JsonConvert.SerializeObject(UploadProductPriceAPI, Formatting.Indented, serializerSettings)
-		client.Headers.Add(HttpRequestHeader.ContentType, "application/json")
-		client.AddBearerTokenAuthentication(_bearerToken)
-		Dim rs As String
-		' An HTTP error that carries a response returns that body, so the caller receives the
-		' service's error JSON. Failures with no response, such as timeouts, are rethrown.
-		Try
-			rs = client.UploadString(url, data)
-		Catch ex As System.Net.WebException
-			If ex.Response IsNot Nothing Then
-				Using response As Net.HttpWebResponse = DirectCast(ex.Response, Net.HttpWebResponse)
-					Using reader As IO.StreamReader = New IO.StreamReader(response.GetResponseStream())
-						rs = reader.ReadToEnd()
+			Dim url As String = "dynamodUploadPrice"
+			Dim data As String = JsonConvert.SerializeObject(UploadProductPriceAPI, Formatting.Indented, serializerSettings)
+			client.Headers.Add(HttpRequestHeader.ContentType, "application/json")
+			client.AddBearerTokenAuthentication(_bearerToken)
+			Dim rs As String
+			' An HTTP error that carries a response returns that body, so the caller receives the
+			' service's error JSON. Failures with no response, such as timeouts, are rethrown.
+			Try
+				rs = client.UploadString(url, data)
+			Catch ex As System.Net.WebException
+				If ex.Response IsNot Nothing Then
+					Using response As Net.HttpWebResponse = DirectCast(ex.Response, Net.HttpWebResponse)
+						Using reader As IO.StreamReader = New IO.StreamReader(response.GetResponseStream())
+							rs = reader.ReadToEnd()
+						End Using
 					End Using
-				End Using
-			Else
-				Throw
-			End If
-		End Try
-		Return rs
+				Else
+					Throw
+				End If
+			End Try
+			Return rs
+		End Using
 	End Function
 End Class

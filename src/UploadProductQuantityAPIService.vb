@@ -32,19 +32,20 @@ Public Class UploadProductQuantityAPIService
 		If UploadProductQuantityAPI Is Nothing Then Throw New ArgumentException("UploadProductQuanttiyAPI is Nothing. Cannot upload product without UploadProductQuantityAPI information.")
 
 		Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
-		Dim client As New Net.WebClient With {
+		Using client As New Net.WebClient With {
 			.BaseAddress = _baseApiUrl,
 			.Encoding = System.Text.Encoding.UTF8
 		}
 
-		Dim serializerSettings As New JsonSerializerSettings
-		serializerSettings.StringEscapeHandling = StringEscapeHandling.EscapeNonAscii
+			Dim serializerSettings As New JsonSerializerSettings
+			serializerSettings.StringEscapeHandling = StringEscapeHandling.EscapeNonAscii
 
-		Dim url As String = "dynamodUploadStock"
-		Dim data As String = JsonConvert.SerializeObject(UploadProductQuantityAPI, Formatting.Indented, serializerSettings)
-		client.Headers.Add(HttpRequestHeader.ContentType, "application/json")
-		client.AddBearerTokenAuthentication(_bearerToken)
-		Return client.UploadString(url, data)
+			Dim url As String = "dynamodUploadStock"
+			Dim data As String = JsonConvert.SerializeObject(UploadProductQuantityAPI, Formatting.Indented, serializerSettings)
+			client.Headers.Add(HttpRequestHeader.ContentType, "application/json")
+			client.AddBearerTokenAuthentication(_bearerToken)
+			Return client.UploadString(url, data)
+		End Using
 	End Function
 
 	''' <summary>
@@ -55,19 +56,20 @@ Public Class UploadProductQuantityAPIService
 	Private Function UploadProductQuantityList(UploadProductQuantityListAPI As List(Of POST_ApiUploadProductQuantity_Request)) As String
 		If UploadProductQuantityListAPI Is Nothing Then Throw New ArgumentException("UploadProductQuanttiyAPI is Nothing. Cannot upload product without UploadProductQuantityAPI information.")
 
-		Dim client As New Net.WebClient With {
+		Using client As New Net.WebClient With {
 			.BaseAddress = _baseApiUrl
 		}
 
-		Dim serializerSettings As New JsonSerializerSettings
-		serializerSettings.StringEscapeHandling = StringEscapeHandling.EscapeNonAscii
+			Dim serializerSettings As New JsonSerializerSettings
+			serializerSettings.StringEscapeHandling = StringEscapeHandling.EscapeNonAscii
 
-		Dim url As String = "dynamodUploadStock"
-		' The list is serialized as a bare JSON array, not wrapped in an object. An empty list
-		' sends [].
-		Dim data As String = JsonConvert.SerializeObject(UploadProductQuantityListAPI, Formatting.Indented, serializerSettings)
-		client.Headers.Add(HttpRequestHeader.ContentType, "application/json")
-		client.AddBearerTokenAuthentication(_bearerToken)
-		Return client.UploadString(url, data)
+			Dim url As String = "dynamodUploadStock"
+			' The list is serialized as a bare JSON array, not wrapped in an object. An empty list
+			' sends [].
+			Dim data As String = JsonConvert.SerializeObject(UploadProductQuantityListAPI, Formatting.Indented, serializerSettings)
+			client.Headers.Add(HttpRequestHeader.ContentType, "application/json")
+			client.AddBearerTokenAuthentication(_bearerToken)
+			Return client.UploadString(url, data)
+		End Using
 	End Function
 End Class

@@ -173,7 +173,8 @@ Public Class SmartEInvoiceTaskBase
     Public Function GetLastSyncDateByType() As DateTime
 
         ' This year-3000 value is returned when no row comes back, when LastSyncDate cannot be
-        ' converted, or when the query fails. The failure is not logged.
+        ' converted, or when the query fails. The failure marks the run Failed and goes to
+        ' SyncErrorLog.
         Dim resultData = New DateTime(3000, 1, 1)
 
         Dim myConnection = New SqlConnection(myDBConnection.DBConnectionString)
@@ -200,6 +201,8 @@ Public Class SmartEInvoiceTaskBase
             End Using
 
         Catch ex As Exception
+            SyncStatus = SyncStatusEnum.Failed
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine(ex.Message)
 
         Finally
             myConnection.Close()

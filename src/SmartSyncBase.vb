@@ -98,7 +98,8 @@ Public Class SmartSyncBase
 
     Function GetLastSyncDateByType() As Date
         ' Defaults to 1 Jan 3000 and is returned unchanged when no row is found or any error
-        ' occurs, so callers get a far-future date instead of an exception.
+        ' occurs, so callers get a far-future date instead of an exception; an error also marks
+        ' the run Failed and goes to SyncErrorLog.
         Dim vLastSyncDateByTag As Date = New Date(3000, 1, 1)
         Dim cnConnection As SqlConnection = New SqlConnection(myDBConnection.ParentDBConnectionString)
         Try
@@ -120,6 +121,8 @@ Public Class SmartSyncBase
                 End If
             End Using
         Catch ex As Exception
+            SyncStatus = SyncStatusEnum.Failed
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine(ex.Message)
 
         Finally
             cnConnection.Close()

@@ -178,6 +178,8 @@ Public Class SmartXilnexTaskBase
             End Using
 
         Catch ex As Exception
+            SyncStatus = SyncStatusEnum.Failed
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine(ex.Message)
 
         Finally
             myDBConn.Close()

@@ -190,6 +190,8 @@ Public Class WMSBCSTaskBase
                 End If
             End Using
         Catch ex As Exception
+            SyncStatus = SyncStatusEnum.Failed
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine(ex.Message)
 
         Finally
             mySQLConn.Close()

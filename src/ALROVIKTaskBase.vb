@@ -108,9 +108,10 @@ Public Class ALROVIKTaskBase
             cmd.ExecuteNonQuery()
 
         Catch ex As Exception
-            ' The log write itself failed, so this Failed status is never stored; only code
-            ' reading SyncStatus afterwards sees it.
+            ' The log write itself failed, so this Failed status is never stored; the error goes to
+            ' SyncErrorLog for the caller.
             SyncStatus = SyncStatusEnum.Failed
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine(ex.Message)
         Finally
             mySQLConn.Close()
         End Try
@@ -177,6 +178,8 @@ Public Class ALROVIKTaskBase
             cmd.ExecuteNonQuery()
 
         Catch ex As Exception
+            SyncStatus = SyncStatusEnum.Failed
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine(ex.Message)
         Finally
             mySQLConn.Close()
         End Try

@@ -346,9 +346,10 @@ Public Class CARSAPTaskBase
                 cmd.ExecuteNonQuery()
             End With
         Catch ex As Exception
-            ' This only changes the in-memory status after the log write has failed; the
-            ' database row does not get this value.
+            ' The log write has failed, so the database row does not get this status; the error
+            ' goes to SyncErrorLog for the caller.
             SyncStatus = SyncStatusEnum.Failed
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine(ex.Message)
         Finally
             SQLConn.Close()
         End Try

@@ -186,7 +186,7 @@ Public Class RFIDAntzTaskBase
     ''' <summary>
     ''' Writes one log row per processed file. The counts are passed as strings. ProcessStartTime is
     ''' the run's start, so every file in one run shares it, while ProcessEndTime is the moment of
-    ''' this call. Errors are swallowed.
+    ''' this call. An error marks the run Failed and goes to SyncErrorLog.
     ''' </summary>
     Public Sub AddToTaskLog(paramFileName As String, paramRecordPresented As String, paramRecordProcessed As String, paramRecordRejected As String, paramRecordLog As String, paramProcessedFileContent As String)
         Dim cUpdateConn As New SqlConnection(myDBConnection.DBConnectionString)
@@ -219,6 +219,8 @@ Public Class RFIDAntzTaskBase
             cUpdateCmd.ExecuteNonQuery()
 
         Catch ex As Exception
+            SyncStatus = SyncStatusEnum.Failed
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine(ex.Message)
         Finally
             cUpdateConn.Close()
         End Try

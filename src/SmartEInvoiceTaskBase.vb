@@ -159,9 +159,10 @@ Public Class SmartEInvoiceTaskBase
             myCommand.ExecuteNonQuery()
 
         Catch ex As Exception
-            ' This changes SyncStatus only in memory. The run record was not written, so the
-            ' status is not stored anywhere.
+            ' The run record was not written, so this status is not stored; the error goes to
+            ' SyncErrorLog for the caller.
             Me.SyncStatus = SyncStatusEnum.Failed
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine(ex.Message)
 
         Finally
             myConnection.Close()

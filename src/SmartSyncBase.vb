@@ -201,9 +201,10 @@ Public Class SmartSyncBase
 
             End Using
         Catch ex As Exception
-            ' A failed log write only changes the in-memory status. Nothing about this run reaches
-            ' the head-office log.
+            ' After a failed log write nothing about this run reaches the head-office log; the
+            ' error goes to SyncErrorLog for the caller.
             SyncStatus = SyncStatusEnum.Failed
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine(ex.Message)
 
         Finally
             cn.Close()

@@ -141,9 +141,10 @@ Public Class SmartXilnexTaskBase
 
             myDBCmd.ExecuteNonQuery()
         Catch ex As Exception
-            ' If the log write fails, the only sign is SyncStatus becoming Failed. No other record
-            ' of the run is written.
+            ' If the log write fails, no record of the run is written; SyncStatus becomes Failed
+            ' and the error goes to SyncErrorLog for the caller.
             SyncStatus = SyncStatusEnum.Failed
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine(ex.Message)
         Finally
             myDBConn.Close()
         End Try
@@ -337,6 +338,8 @@ Public Class SmartXilnexTaskBase
 
             myDBCmd.ExecuteNonQuery()
         Catch ex As Exception
+            SyncStatus = SyncStatusEnum.Failed
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine(ex.Message)
 
         Finally
             myDBConn.Close()

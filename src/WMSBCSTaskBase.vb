@@ -160,6 +160,7 @@ Public Class WMSBCSTaskBase
             cmd.ExecuteNonQuery()
         Catch ex As Exception
             SyncStatus = SyncStatusEnum.Failed
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine(ex.Message)
         Finally
             mySQLConn.Close()
         End Try
@@ -477,7 +478,8 @@ Public Class WMSBCSTaskBase
         Return paramItemPrice
     End Function
     ''' <summary>
-    ''' Write failures are swallowed, so a missing task log row does not stop the sync.
+    ''' A write failure marks the run Failed and goes to SyncErrorLog; a missing task log row does
+    ''' not stop the sync.
     ''' </summary>
     Public Sub AddToTaskLog(paramFileName As String, paramRecordPresented As Integer, paramRecordProcessed As Integer, paramRecordRejected As Integer, paramRecordLog As String, paramProcessedFileContent As String)
         Dim mySQLConn As SqlConnection = New SqlConnection(Me.myDBConnection.DBConnectionString)
@@ -513,6 +515,8 @@ Public Class WMSBCSTaskBase
 
             sqlcmd.ExecuteNonQuery()
         Catch ex As Exception
+            SyncStatus = SyncStatusEnum.Failed
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine(ex.Message)
 
         Finally
             mySQLConn.Close()

@@ -663,6 +663,7 @@ Public Class SmartLazadaOPManager
             Do While sr.Peek() >= 0
                 strResponse = sr.ReadToEnd()
             Loop
+            response.Close()
 
             paramJsonResult = strResponse
             paramRequestUrl = RequestURLCommand
@@ -771,6 +772,7 @@ Public Class SmartLazadaOPManager
             Do While sr.Peek() >= 0
                 strResponse = sr.ReadToEnd()
             Loop
+            response.Close()
 
             paramJsonResult = strResponse
             paramRequestUrl = RequestURLCommand
@@ -869,6 +871,7 @@ Public Class SmartLazadaOPManager
             Do While sr.Peek() >= 0
                 strResponse = sr.ReadToEnd()
             Loop
+            response.Close()
 
             paramJsonResult = strResponse
             paramRequestUrl = RequestURLCommand
@@ -1028,6 +1031,7 @@ Public Class SmartLazadaOPManager
             Do While sr.Peek() >= 0
                 strResponse = sr.ReadToEnd()
             Loop
+            response.Close()
 
             paramJsonResult = strResponse
             paramRequestUrl = RequestURLCommand
@@ -1133,6 +1137,7 @@ Public Class SmartLazadaOPManager
                 Do While sr.Peek() >= 0
                     strResponse = sr.ReadToEnd()
                 Loop
+                response.Close()
 
                 paramJsonResult = strResponse
                 paramRequestUrl = RequestURLCommand
@@ -1242,6 +1247,7 @@ Public Class SmartLazadaOPManager
             Do While sr.Peek() >= 0
                 strResponse = sr.ReadToEnd()
             Loop
+            response.Close()
 
             paramJsonResult = strResponse
             paramRequestUrl = RequestURLCommand
@@ -1339,6 +1345,7 @@ Public Class SmartLazadaOPManager
             Do While sr.Peek() >= 0
                 strResponse = sr.ReadToEnd()
             Loop
+            response.Close()
 
             paramJsonResult = strResponse
             paramRequestUrl = RequestURLCommand
@@ -1438,6 +1445,7 @@ Public Class SmartLazadaOPManager
             Do While sr.Peek() >= 0
                 strResponse = sr.ReadToEnd()
             Loop
+            response.Close()
 
             paramJsonResult = strResponse
             paramRequestUrl = RequestURLCommand
@@ -1535,6 +1543,7 @@ Public Class SmartLazadaOPManager
             Do While sr.Peek() >= 0
                 strResponse = sr.ReadToEnd()
             Loop
+            response.Close()
 
             paramJsonResult = strResponse
             paramRequestUrl = RequestURLCommand
@@ -1697,6 +1706,7 @@ Public Class SmartLazadaOPManager
                 Do While sr.Peek() >= 0
                     strResponse = sr.ReadToEnd()
                 Loop
+                response.Close()
 
                 paramJsonResult = strResponse
                 paramRequestUrl = RequestURLCommand
@@ -1785,6 +1795,7 @@ Public Class SmartLazadaOPManager
             Do While sr.Peek() >= 0
                 strResponse = sr.ReadToEnd()
             Loop
+            response.Close()
 
             paramJsonResult = strResponse
             paramRequestUrl = RequestURLCommand
@@ -1906,6 +1917,7 @@ Public Class SmartLazadaOPManager
             Do While sr.Peek() >= 0
                 strResponse = sr.ReadToEnd()
             Loop
+            response.Close()
 
             Dim SerializerSettings As New JsonSerializerSettings
             SerializerSettings.NullValueHandling = NullValueHandling.Ignore
@@ -2011,6 +2023,7 @@ Public Class SmartLazadaOPManager
             Do While sr.Peek() >= 0
                 strResponse = sr.ReadToEnd()
             Loop
+            response.Close()
             paramJsonResult = strResponse
             paramRequestUrl = RequestURLCommand
 
@@ -2120,6 +2133,7 @@ Public Class SmartLazadaOPManager
             Do While sr.Peek() >= 0
                 strResponse = sr.ReadToEnd()
             Loop
+            response.Close()
 
             Dim SerializerSettings As New JsonSerializerSettings
             SerializerSettings.NullValueHandling = NullValueHandling.Ignore
@@ -2232,6 +2246,7 @@ Public Class SmartLazadaOPManager
             Do While sr.Peek() >= 0
                 strResponse = sr.ReadToEnd()
             Loop
+            response.Close()
 
             Dim SerializerSettings As New JsonSerializerSettings
             SerializerSettings.NullValueHandling = NullValueHandling.Ignore
@@ -2325,6 +2340,7 @@ Public Class SmartLazadaOPManager
             Do While sr.Peek() >= 0
                 strResponse = sr.ReadToEnd()
             Loop
+            response.Close()
 
             paramJsonResult = strResponse
             paramRequestUrl = RequestURLCommand
@@ -2424,6 +2440,7 @@ Public Class SmartLazadaOPManager
             Do While sr.Peek() >= 0
                 strResponse = sr.ReadToEnd()
             Loop
+            response.Close()
 
             paramJsonResult = strResponse
             paramRequestUrl = RequestURLCommand
@@ -2657,6 +2674,7 @@ Public Class SmartLazadaOPManager
             Do While sr.Peek() >= 0
                 strResponse = sr.ReadToEnd()
             Loop
+            response.Close()
 
             paramJsonResult = strResponse
             paramRequestUrl = RequestURLCommand
@@ -2754,6 +2772,7 @@ Public Class SmartLazadaOPManager
             Do While sr.Peek() >= 0
                 strResponse = sr.ReadToEnd()
             Loop
+            response.Close()
 
             paramJsonResult = strResponse
             paramRequestUrl = RequestURLCommand
@@ -2952,6 +2971,7 @@ Public Class SmartLazadaOPManager
             Do While sr.Peek() >= 0
                 strResponse = sr.ReadToEnd()
             Loop
+            response.Close()
 
             paramJsonResult = strResponse
             paramRequestUrl = RequestURLCommand
@@ -3054,6 +3074,7 @@ Public Class SmartLazadaOPManager
             Do While sr.Peek() >= 0
                 strResponse = sr.ReadToEnd()
             Loop
+            response.Close()
 
             paramJsonResult = strResponse
             paramRequestUrl = RequestURLCommand
@@ -3155,6 +3176,7 @@ Public Class SmartLazadaOPManager
             Do While sr.Peek() >= 0
                 strResponse = sr.ReadToEnd()
             Loop
+            response.Close()
 
             paramJsonResult = strResponse
             paramRequestUrl = RequestURLCommand
@@ -3268,6 +3290,7 @@ Public Class SmartLazadaOPManager
             Do While sr.Peek() >= 0
                 strResponse = sr.ReadToEnd()
             Loop
+            response.Close()
 
             paramJsonResult = strResponse
             paramRequestUrl = RequestURLCommand

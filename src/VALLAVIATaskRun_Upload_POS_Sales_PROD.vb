@@ -85,7 +85,6 @@ Public Class CARSAPTaskRun_Upload_POS_Sales_PROD
                     Me.pbarMaster.Position += 1
                     Me.lblProgress.Text = String.Format("Posting: {0} [Document Date: {1}, Location: {2}] [{3}/{4} Records]", strDocNo, dtDocDate.ToString("yyyy-MM-dd"), strLocationID, intCounter1.ToString("n0"), intCount1.ToString("n0"))
                     Me.DoAddLog(Me.lblProgress.Text)
-                    Me.pbarMaster.Position += 1
                     ' Pumps pending window messages so the label and progress bar repaint while
                     ' this loop runs on the UI thread.
                     Application.DoEvents()
@@ -359,6 +358,7 @@ Public Class CARSAPTaskRun_Upload_POS_Sales_PROD
 
                 Next
 
+                Me.lblProgress.Text = "Process completed."
             Else
                 Me.lblProgress.Text = "Process completed with errors."
                 Me.SyncErrorLog.AppendLine("Unable to retrieve POS Sales Header.")
@@ -367,7 +367,6 @@ Public Class CARSAPTaskRun_Upload_POS_Sales_PROD
 
             End If
 
-            Me.lblProgress.Text = "Process completed."
             Application.DoEvents()
 
         Catch ex As Exception
@@ -440,7 +439,6 @@ Public Class CARSAPTaskRun_Upload_POS_Sales_PROD
                     Me.pbarMaster.Position += 1
                     Me.lblProgress.Text = String.Format("Posting: {0} [Document Date: {1}, Location: {2}] [{3}/{4} Records]", strDocNo, dtDocDate.ToString("yyyy-MM-dd"), strLocationID, intCounter1.ToString("n0"), intCount1.ToString("n0"))
                     Me.DoAddLog(Me.lblProgress.Text)
-                    Me.pbarMaster.Position += 1
                     Application.DoEvents()
 
                     'Get Sales Details...
@@ -666,6 +664,7 @@ Public Class CARSAPTaskRun_Upload_POS_Sales_PROD
 
                 Next
 
+                Me.lblProgress.Text = "Process completed."
             Else
                 Me.lblProgress.Text = "Process completed with errors."
                 Me.SyncErrorLog.AppendLine("Unable to retrieve POS Sales Deposit Refund/Forfeit Header.")
@@ -674,7 +673,6 @@ Public Class CARSAPTaskRun_Upload_POS_Sales_PROD
 
             End If
 
-            Me.lblProgress.Text = "Process completed."
             Application.DoEvents()
 
         Catch ex As Exception

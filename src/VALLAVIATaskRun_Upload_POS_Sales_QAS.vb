@@ -96,7 +96,6 @@ Public Class CARSAPTaskRun_Upload_POS_Sales_QAS
                     lblProgress.Text = String.Format("Posting: {0} [Document Date: {1}, Location: {2}] [{3}/{4} Records]", strDocumentNo, dtDocDate.ToString("yyyy-MM-dd"), strLocationID, intCurCount.ToString("n0"), intRecCount.ToString("n0"))
                     DoAddLog(lblProgress.Text)
 
-                    pbarMaster.Position += 1
                     ' Lets the form repaint the label and progress bar between documents while the
                     ' loop runs.
                     Application.DoEvents()
@@ -369,6 +368,7 @@ Public Class CARSAPTaskRun_Upload_POS_Sales_QAS
 
                     End If
                 Next
+                lblProgress.Text = "Process completed."
             Else
                 lblProgress.Text = "Process completed with errors."
                 SyncErrorLog.AppendLine("Unable to retrieve POS Sales Header.")
@@ -377,7 +377,6 @@ Public Class CARSAPTaskRun_Upload_POS_Sales_QAS
 
             End If
 
-            lblProgress.Text = "Process completed."
             Application.DoEvents()
 
         Catch ex As Exception
@@ -444,7 +443,6 @@ Public Class CARSAPTaskRun_Upload_POS_Sales_QAS
                     lblProgress.Text = String.Format("Posting: {0} [Document Date: {1}, Location: {2}] [{3}/{4} Records]", strDocumentNo, dtDocDate.ToString("yyyy-MM-dd"), strLocationID, intCurCount.ToString("n0"), intRecCount.ToString("n0"))
                     DoAddLog(lblProgress.Text)
 
-                    pbarMaster.Position += 1
                     Application.DoEvents()
 
                     Dim dsPosting As DataSet = Nothing
@@ -648,6 +646,7 @@ Public Class CARSAPTaskRun_Upload_POS_Sales_QAS
 
                     End If
                 Next
+                lblProgress.Text = "Process completed."
             Else
                 lblProgress.Text = "Process completed with errors."
                 SyncErrorLog.AppendLine("Unable to retrieve POS Sales Deposit Refund/Forfeit Header.")
@@ -656,7 +655,6 @@ Public Class CARSAPTaskRun_Upload_POS_Sales_QAS
 
             End If
 
-            lblProgress.Text = "Process completed."
             Application.DoEvents()
 
         Catch ex As Exception

@@ -102,7 +102,6 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Lazada_QAS
                     pbarMaster.Position += 1
                     lblProgress.Text = String.Format("Posting: {0} [Order Date: {1}, Location: {2}, Store: {3}] [{4}/{5} Records]", LZD_OrderId, OrderDate.ToString("yyyy-MM-dd"), AcLocationID, AcLazadaStoreID, RecordCurCnts.ToString("n0"), RecordMaxCnts.ToString("n0"))
                     DoAddLog(lblProgress.Text)
-                    pbarMaster.Position += 1
 
                     Application.DoEvents()
 
@@ -236,6 +235,7 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Lazada_QAS
                         End Try
                     End If
                 Next
+                lblProgress.Text = "Process completed."
             Else
                 lblProgress.Text = "Process completed with errors."
                 SyncErrorLog.AppendLine("Unable to retrieve Lazada Sales Header.")
@@ -243,7 +243,6 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Lazada_QAS
                 Application.DoEvents()
             End If
 
-            lblProgress.Text = "Process completed."
             Application.DoEvents()
 
         Catch ex As Exception

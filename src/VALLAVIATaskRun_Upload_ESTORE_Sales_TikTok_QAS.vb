@@ -116,7 +116,6 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_TikTok_QAS
                     pbarMaster.Position += 1
                     lblProgress.Text = String.Format("Posting: {0} [Order Date: {1}, Location: {2}, Store: {3}] [{4}/{5} Records]", strTT_OrderID, dtOrderDate.ToString("yyyy-MM-dd"), strAcLocationID, strAcTikTokStoreID, iCountRecord.ToString("n0"), iTotalRecord.ToString("n0"))
                     DoAddLog(lblProgress.Text)
-                    pbarMaster.Position += 1
                     ' DoEvents lets the label, progress bar and log repaint while this loop keeps
                     ' running.
                     Application.DoEvents()
@@ -293,6 +292,7 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_TikTok_QAS
 
                 Next
 
+                lblProgress.Text = "Process completed."
             Else
                 lblProgress.Text = "Process completed with errors."
 
@@ -303,7 +303,6 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_TikTok_QAS
 
             End If
 
-            lblProgress.Text = "Process completed."
             Application.DoEvents()
         Catch ex As Exception
 

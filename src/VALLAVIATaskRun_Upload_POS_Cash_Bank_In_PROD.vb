@@ -85,7 +85,6 @@ Public Class CARSAPTaskRun_Upload_POS_Cash_Bank_In_PROD
 
                     DoAddLog(lblProgress.Text)
 
-                    pbarMaster.Position += 1
                     Application.DoEvents()
 
 
@@ -182,6 +181,7 @@ Public Class CARSAPTaskRun_Upload_POS_Cash_Bank_In_PROD
                     End Try
                 Next
 
+                lblProgress.Text = "Process completed."
             Else
                 lblProgress.Text = "Process completed with errors."
 
@@ -192,7 +192,6 @@ Public Class CARSAPTaskRun_Upload_POS_Cash_Bank_In_PROD
 
             End If
 
-            lblProgress.Text = "Process completed."
             Application.DoEvents()
         Catch ex As Exception
 

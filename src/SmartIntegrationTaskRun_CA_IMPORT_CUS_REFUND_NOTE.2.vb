@@ -79,7 +79,6 @@ Partial Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
 
                 lblProgress.Text = String.Format("Rows detected: {0}", dsExcel.Tables(0).Rows.Count.ToString("n0"))
                 DoAddLog(lblProgress.Text)
-                pbarMaster.Position = pbarMaster.Position + 1
                 Application.DoEvents()
 
 

@@ -89,7 +89,6 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_LOCATION
                 ' table, this throws and the run ends as Failed.
                 lblProgress.Text = String.Format("Rows detected: {0}", tdsImportedExcel.Tables(0).Rows.Count.ToString("n0"))
                 DoAddLog(lblProgress.Text)
-                pbarMaster.Position += 1
                 Application.DoEvents()
 
                 '===========================================================================================================================================================

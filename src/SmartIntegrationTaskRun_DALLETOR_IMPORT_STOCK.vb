@@ -107,7 +107,6 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_STOCK
                 ' Only the first table of the imported workbook is read, here and below.
                 lblProgress.Text = $"Rows detected: {ds.Tables(0).Rows.Count.ToString("n0")}"
                 Me.DoAddLog(lblProgress.Text)
-                pbarMaster.Position += 1
                 Application.DoEvents()
 
                 Dim ImportSB As New StringBuilder

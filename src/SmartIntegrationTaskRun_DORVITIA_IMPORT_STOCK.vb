@@ -102,7 +102,6 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_STOCK
 
                 lblProgress.Text = $"Rows detected: {ds.Tables.Item(0).Rows.Count.ToString("n0")}"
                 DoAddLog(lblProgress.Text)
-                pbarMaster.Position += 1
                 Application.DoEvents()
 
                 'check excel columns

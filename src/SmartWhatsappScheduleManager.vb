@@ -357,10 +357,10 @@ Public Class SmartWhatsappScheduleManager
 #Region "Submit Whatsapp application"
 
     ''' <summary>
-    ''' Because this is Async Sub, callers cannot await it. An exception raised after the first
-    ''' Await goes to the synchronization context, not to the caller.
+    ''' Waits for each send to finish, so the caller records the schedule only after the numbers
+    ''' were sent to, and an exception raised here reaches the caller.
     ''' </summary>
-    Public Async Sub DoReport_SendWhatsapp()
+    Public Sub DoReport_SendWhatsapp()
 
         Try
             Dim BodyMessage As String = DoReportMailMergeData(WhatsappHeader.WhatsAppMessageBodyText)
@@ -399,7 +399,7 @@ Public Class SmartWhatsappScheduleManager
                 For Each eachWhatsappNum As String In recipientNumList
                     ' Sends one at a time in list order, with numbers from Whatsapp_TO first and
                     ' then recipient numbers.
-                    oSendWhatsappResult = Await DoSendAsync(_oSqlConn, WhatsappHeader.FileNameAttachment_FullName, BodyMessage, eachWhatsappNum)
+                    oSendWhatsappResult = Task.Run(Function() DoSendAsync(_oSqlConn, WhatsappHeader.FileNameAttachment_FullName, BodyMessage, eachWhatsappNum)).GetAwaiter().GetResult()
 
                     If oSendWhatsappResult.isSuccess = False Then
                         Dim errorMessage As String = $"Failed to send whatsapp to the number [{eachWhatsappNum}"

@@ -390,10 +390,8 @@ Public Class SmartEInvoiceEmailScheduleManager
         If EmailHeader.MyCompanyEmailSetting.AuthMethod.Equals("Basic") Then
             DoReport_SendEmail_Using_BasicAuth(paramEnableEmailSendWithEmptyData, paramIsRptMaster_MasterData_RecordExists)
         ElseIf EmailHeader.MyCompanyEmailSetting.AuthMethod.Equals("OAuth2") Then
-            ' The OAuth2 and ServiceApi senders are Async Sub. This call returns as soon as
-            ' the first Await yields, so the caller cannot wait for the send to finish or
-            ' catch its exceptions here. The header fields those senders update after sending
-            ' are also set later than the return.
+            ' The OAuth2 and ServiceApi senders wait for the send to finish, so a failed send
+            ' throws to the caller, and the header fields they update are set before they return.
             DoReport_SendEmail_Using_OAuth2(paramEnableEmailSendWithEmptyData, paramIsRptMaster_MasterData_RecordExists)
         ElseIf EmailHeader.MyCompanyEmailSetting.AuthMethod.Equals("ServiceApi") Then
             DoReport_SendEmail_Using_ServiceApi(paramEnableEmailSendWithEmptyData, paramIsRptMaster_MasterData_RecordExists)
@@ -716,7 +714,7 @@ Public Class SmartEInvoiceEmailScheduleManager
     End Sub
 
     ' OAuth2 authentication via SmartEmailManager
-    Private Async Sub DoReport_SendEmail_Using_OAuth2(paramEnableEmailSendWithEmptyData As Boolean,
+    Private Sub DoReport_SendEmail_Using_OAuth2(paramEnableEmailSendWithEmptyData As Boolean,
                                                          paramIsRptMaster_MasterData_RecordExists As Boolean)
         Dim myOutgoingMailServerSMTP As String = Me.EmailHeader.OutgoingMailServerSMTP
         Dim myLoginUserName As String = Me.EmailHeader.LoginUserName
@@ -831,7 +829,7 @@ Public Class SmartEInvoiceEmailScheduleManager
             Dim oSendEmailResult As Object = Nothing
             Try
                 If mySendEmail Then
-                    oSendEmailResult = Await myUseEmailManager.SendEmailAsync(Me.EmailHeader.MyCompanyEmailSetting.MyAcEmailOAuthClient,
+                    oSendEmailResult = Task.Run(Function() myUseEmailManager.SendEmailAsync(Me.EmailHeader.MyCompanyEmailSetting.MyAcEmailOAuthClient,
                                                                               Me.EmailHeader.MyCompanyEmailSetting.MyAcEmailOAuthToken,
                                                                               oSmartEmailMessage,
                                                                               "common",
@@ -842,9 +840,9 @@ Public Class SmartEInvoiceEmailScheduleManager
                                                                               3,
                                                                               500,
                                                                               telemetryCallback,
-                                                                              _dbConnection)
+                                                                              _dbConnection)).GetAwaiter().GetResult()
                 ElseIf paramIsRptMaster_MasterData_RecordExists Then
-                    oSendEmailResult = Await myUseEmailManager.SendEmailAsync(Me.EmailHeader.MyCompanyEmailSetting.MyAcEmailOAuthClient,
+                    oSendEmailResult = Task.Run(Function() myUseEmailManager.SendEmailAsync(Me.EmailHeader.MyCompanyEmailSetting.MyAcEmailOAuthClient,
                                                                               Me.EmailHeader.MyCompanyEmailSetting.MyAcEmailOAuthToken,
                                                                               oSmartEmailMessage,
                                                                               "common",
@@ -855,7 +853,7 @@ Public Class SmartEInvoiceEmailScheduleManager
                                                                               3,
                                                                               500,
                                                                               telemetryCallback,
-                                                                              _dbConnection)
+                                                                              _dbConnection)).GetAwaiter().GetResult()
                 End If
                 ' oSendEmailResult is Object, so Success and ErrorMessage are late-bound. A
                 ' result type without those members fails at run time with
@@ -884,7 +882,7 @@ Public Class SmartEInvoiceEmailScheduleManager
     End Sub
 
     ' Email service API via SmartEmailManager
-    Private Async Sub DoReport_SendEmail_Using_ServiceApi(paramEnableEmailSendWithEmptyData As Boolean,
+    Private Sub DoReport_SendEmail_Using_ServiceApi(paramEnableEmailSendWithEmptyData As Boolean,
                                                      paramIsRptMaster_MasterData_RecordExists As Boolean)
 
         Dim myOutgoingMailServerSMTP As String = Me.EmailHeader.OutgoingMailServerSMTP
@@ -996,21 +994,21 @@ Public Class SmartEInvoiceEmailScheduleManager
             Dim oSendEmailResult As Object = Nothing
             Try
                 If mySendEmail Then
-                    oSendEmailResult = Await myUseEmailManager.SendEmailViaServiceAsync(Me.EmailHeader.MyCompanyEmailSetting.MyAcEmailServiceClient,
+                    oSendEmailResult = Task.Run(Function() myUseEmailManager.SendEmailViaServiceAsync(Me.EmailHeader.MyCompanyEmailSetting.MyAcEmailServiceClient,
                                                                                         oSmartEmailMessage,
                                                                                         Nothing,
                                                                                         3,
                                                                                         500,
                                                                                         telemetryCallback,
-                                                                                        _dbConnection)
+                                                                                        _dbConnection)).GetAwaiter().GetResult()
                 ElseIf paramIsRptMaster_MasterData_RecordExists Then
-                    oSendEmailResult = Await myUseEmailManager.SendEmailViaServiceAsync(Me.EmailHeader.MyCompanyEmailSetting.MyAcEmailServiceClient,
+                    oSendEmailResult = Task.Run(Function() myUseEmailManager.SendEmailViaServiceAsync(Me.EmailHeader.MyCompanyEmailSetting.MyAcEmailServiceClient,
                                                                                         oSmartEmailMessage,
                                                                                         Nothing,
                                                                                         3,
                                                                                         500,
                                                                                         telemetryCallback,
-                                                                                        _dbConnection)
+                                                                                        _dbConnection)).GetAwaiter().GetResult()
                 End If
                 If Not oSendEmailResult Is Nothing Then
                     If Not oSendEmailResult.Success Then

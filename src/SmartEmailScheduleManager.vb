@@ -380,7 +380,7 @@ Public Class SmartEmailScheduleManager
         ElseIf EmailHeader.MyCompanyEmailSetting.AuthMethod.Equals("OAuth2") Then
             DoReport_SendEmail_Using_OAuth2(paramEnableEmailSendWithEmptyData, paramIsRptMaster_MasterData_RecordExists)
         ElseIf EmailHeader.MyCompanyEmailSetting.AuthMethod.Equals("ServiceApi") Then
-            DoReport_SendEmail_Using_ServiceApi(paramEnableEmailSendWithEmptyData, paramIsRptMaster_MasterData_RecordExists)
+            DoReport_SendEmail_Using_ServiceApi(paramEnableEmailSendWithEmptyData, paramIsRptMaster_MasterData_RecordExists).GetAwaiter().GetResult()
         Else 'DEFAULT TO BASIC AUTH IF METHOD NOT DEFINED
             DoReport_SendEmail_Using_BasicAuth(paramEnableEmailSendWithEmptyData, paramIsRptMaster_MasterData_RecordExists)
         End If
@@ -596,13 +596,14 @@ Public Class SmartEmailScheduleManager
     End Function
 
     ' ========================================================================
-    ' METHOD 2: OAuth2 Authentication using Microsoft Office 365 SMTP (ASYNC)
+    ' METHOD 2: OAuth2 Authentication using Microsoft Office 365 SMTP
     ' ========================================================================
     ''' <summary>
-    ''' Async version - SMTP.SEND.XAUTH2
-    ''' Send email using OAuth 2.0 authentication (Modern OAuth - Xoauth2) with async/await
+    ''' SMTP.SEND.XAUTH2
+    ''' Send email using OAuth 2.0 authentication (Modern OAuth - Xoauth2), waiting for the send
+    ''' to finish
     ''' </summary>
-    Private Async Sub DoReport_SendEmail_Using_OAuth2(ByVal paramEnableEmailSendWithEmptyData As Boolean, ByVal paramIsRptMaster_MasterData_RecordExists As Boolean)
+    Private Sub DoReport_SendEmail_Using_OAuth2(ByVal paramEnableEmailSendWithEmptyData As Boolean, ByVal paramIsRptMaster_MasterData_RecordExists As Boolean)
         Try
             ' Send email to MailBee.NET SMTP client (for bulk sending and preparation)
             Dim sSmtpServerAddress As String = EmailHeader.OutgoingMailServerSMTP
@@ -759,7 +760,7 @@ Public Class SmartEmailScheduleManager
                 ' records exist. When neither holds, SEND_STATUS stays Nothing and no failure is
                 ' raised.
                 If VALIDATE_SENDEMAIL_SMARTACC_CONDITION Then
-                    SEND_STATUS = Await oSmartEmailManager.SendEmailAsync(EmailHeader.MyCompanyEmailSetting.MyAcEmailOAuthClient,
+                    SEND_STATUS = Task.Run(Function() oSmartEmailManager.SendEmailAsync(EmailHeader.MyCompanyEmailSetting.MyAcEmailOAuthClient,
                                         EmailHeader.MyCompanyEmailSetting.MyAcEmailOAuthToken,
                                         EMAIL_QUEUE_OBJECT,
                                         "common",
@@ -767,10 +768,10 @@ Public Class SmartEmailScheduleManager
                                         Nothing,
                                         Nothing,
                                         Nothing,
-                                         3, 500, TELEMETRY_SUBROUTINE, _dbConnection)
+                                         3, 500, TELEMETRY_SUBROUTINE, _dbConnection)).GetAwaiter().GetResult()
                 Else
                     If paramIsRptMaster_MasterData_RecordExists Then
-                        SEND_STATUS = Await oSmartEmailManager.SendEmailAsync(EmailHeader.MyCompanyEmailSetting.MyAcEmailOAuthClient,
+                        SEND_STATUS = Task.Run(Function() oSmartEmailManager.SendEmailAsync(EmailHeader.MyCompanyEmailSetting.MyAcEmailOAuthClient,
                                         EmailHeader.MyCompanyEmailSetting.MyAcEmailOAuthToken,
                                         EMAIL_QUEUE_OBJECT,
                                         "common",
@@ -778,7 +779,7 @@ Public Class SmartEmailScheduleManager
                                         Nothing,
                                         Nothing,
                                         Nothing,
-                                         3, 500, TELEMETRY_SUBROUTINE, _dbConnection)
+                                         3, 500, TELEMETRY_SUBROUTINE, _dbConnection)).GetAwaiter().GetResult()
                     End If
                 End If
 
@@ -804,11 +805,11 @@ Public Class SmartEmailScheduleManager
     End Sub
 
     ' ========================================================================
-    ' METHOD 3: Service API (RESTful) Authentication (ASYNC)
+    ' METHOD 3: Service API (RESTful) Authentication
     ' ========================================================================
 
     ''' <summary>
-    ''' Async version - SMTP.SEND.SERVICE
+    ''' SMTP.SEND.SERVICE. The send is waited for, so the returned task is already complete.
     ''' Send email using RESTful Service API (OAuth2 via API service, Direct invocation)
     ''' ServiceApi: External API service handles authentication & SMTP relay
     ''' Pattern: Acount send email to ServiceApi, ServiceApi relay to Microsoft.Graph
@@ -959,12 +960,12 @@ Public Class SmartEmailScheduleManager
                 ' Same send rule as the other paths. When nothing is sent, SEND_STATUS stays
                 ' Nothing and the check below passes.
                 If VALIDATE_SENDEMAIL_SMARTACC_CONDITION Then
-                    SEND_STATUS = Await oSmartEmailManager.SendEmailViaServiceAsync(EmailHeader.MyCompanyEmailSetting.MyAcEmailServiceClient,
-                        EMAIL_QUEUE_OBJECT, Nothing, 3, 500, TELEMETRY_SUBROUTINE, _dbConnection)
+                    SEND_STATUS = Task.Run(Function() oSmartEmailManager.SendEmailViaServiceAsync(EmailHeader.MyCompanyEmailSetting.MyAcEmailServiceClient,
+                        EMAIL_QUEUE_OBJECT, Nothing, 3, 500, TELEMETRY_SUBROUTINE, _dbConnection)).GetAwaiter().GetResult()
                 Else
                     If paramIsRptMaster_MasterData_RecordExists Then
-                        SEND_STATUS = Await oSmartEmailManager.SendEmailViaServiceAsync(EmailHeader.MyCompanyEmailSetting.MyAcEmailServiceClient,
-                        EMAIL_QUEUE_OBJECT, Nothing, 3, 500, TELEMETRY_SUBROUTINE, _dbConnection)
+                        SEND_STATUS = Task.Run(Function() oSmartEmailManager.SendEmailViaServiceAsync(EmailHeader.MyCompanyEmailSetting.MyAcEmailServiceClient,
+                        EMAIL_QUEUE_OBJECT, Nothing, 3, 500, TELEMETRY_SUBROUTINE, _dbConnection)).GetAwaiter().GetResult()
                     End If
                 End If
 

@@ -244,8 +244,6 @@ Public Class SmartIntegrationTaskRun_LANRONEX_EXPORT_POS_CASH_SALES
             lblProgress.Text = "Process completed."
             Application.DoEvents()
 
-            SyncStatus = SyncStatusEnum.Success
-
         Catch ex As Exception
             lblProgress.Text = "Process completed with errors."
             SyncErrorLog.AppendLine(ex.Message)

@@ -266,7 +266,6 @@ Public Class SmartIntegrationTaskRun_LANRONEX_EXPORT_POS_CASH_SALES_CONFIRM
 
             lblProgress.Text = "Process completed."
             Application.DoEvents()
-            Me.SyncStatus = SyncStatusEnum.Success
 
         Catch ex As Exception
             lblProgress.Text = "Process completed with errors."

@@ -163,15 +163,15 @@ Public Class Process_Norneno_Inventory_Snapshot_Data_Interface
 
                     With oStringBuilder
 
-                        .AppendFormat("{0},", CsvField(oDrDataInterface("CustomerCode").ToString))
-                        .AppendFormat("{0},", CsvField(oDrDataInterface("ShopCode").ToString))
-                        .AppendFormat("{0},", CsvField(oDrDataInterface("ShopName").ToString))
-                        .AppendFormat("{0},", CsvField(oDrDataInterface("ReceivedDate").ToString))
-                        .AppendFormat("{0},", CsvField(oDrDataInterface("EAN13Code").ToString))
-                        .AppendFormat("{0},", CsvField(oDrDataInterface("PostingDate").ToString))
-                        .AppendFormat("{0},", CsvField(oDrDataInterface("ArticleNo").ToString))
-                        .AppendFormat("{0},", CsvField(oDrDataInterface("Size").ToString))
-                        .AppendLine(String.Format("{0}", CsvField(oDrDataInterface("Quantity").ToString)))
+                        .AppendFormat("{0},", Process_Norneno_Sales_Data_Interface.CsvField(oDrDataInterface("CustomerCode").ToString))
+                        .AppendFormat("{0},", Process_Norneno_Sales_Data_Interface.CsvField(oDrDataInterface("ShopCode").ToString))
+                        .AppendFormat("{0},", Process_Norneno_Sales_Data_Interface.CsvField(oDrDataInterface("ShopName").ToString))
+                        .AppendFormat("{0},", Process_Norneno_Sales_Data_Interface.CsvField(oDrDataInterface("ReceivedDate").ToString))
+                        .AppendFormat("{0},", Process_Norneno_Sales_Data_Interface.CsvField(oDrDataInterface("EAN13Code").ToString))
+                        .AppendFormat("{0},", Process_Norneno_Sales_Data_Interface.CsvField(oDrDataInterface("PostingDate").ToString))
+                        .AppendFormat("{0},", Process_Norneno_Sales_Data_Interface.CsvField(oDrDataInterface("ArticleNo").ToString))
+                        .AppendFormat("{0},", Process_Norneno_Sales_Data_Interface.CsvField(oDrDataInterface("Size").ToString))
+                        .AppendLine(String.Format("{0}", Process_Norneno_Sales_Data_Interface.CsvField(oDrDataInterface("Quantity").ToString)))
 
                     End With
 
@@ -353,13 +353,6 @@ Public Class Process_Norneno_Inventory_Snapshot_Data_Interface
         End Try
 
     End Sub
-
-    Private Function CsvField(paramValue As String) As String
-        If paramValue.IndexOfAny(New Char() {","c, """"c, ControlChars.Cr, ControlChars.Lf}) >= 0 Then
-            Return """" & paramValue.Replace("""", """""") & """"
-        End If
-        Return paramValue
-    End Function
 
     Protected Overridable Sub DoProcess_AfterRun()
         SyncEndDate = Now

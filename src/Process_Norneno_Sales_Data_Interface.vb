@@ -443,7 +443,7 @@ Public Class Process_Norneno_Sales_Data_Interface
     End Sub
 
     ' Wraps a CSV value in quotes, doubling inner quotes, when it holds a comma, quote or line break.
-    Private Function CsvField(paramValue As String) As String
+    Friend Shared Function CsvField(paramValue As String) As String
         If paramValue.IndexOfAny(New Char() {","c, """"c, ControlChars.Cr, ControlChars.Lf}) >= 0 Then
             Return """" & paramValue.Replace("""", """""") & """"
         End If

@@ -70,10 +70,9 @@ Public Class SQLAccountingTaskRun_Upload_Currency
                 Dim AcCurrencyID As String = r("AcCurrencyID").ToString
                 Dim AcCurrencyDesc As String = r("AcCurrencyDesc").ToString
                 Dim AcCurrencySymbol As String = r("CurrencySymbol").ToString
-                ' Convert.ToDecimal throws on a DBNull rate, which stops this record and every
-                ' record after it.
-                Dim AcCurrencyBuyingRate As Decimal = Convert.ToDecimal(r("BankBuyRate"))
-                Dim AcCurrencySellingRate As Decimal = Convert.ToDecimal(r("BankSellRate"))
+                ' A DBNull rate is not converted; the matching field is left unset on a new record.
+                Dim AcCurrencyBuyingRate As Decimal = If(IsDBNull(r("BankBuyRate")), 0D, Convert.ToDecimal(r("BankBuyRate")))
+                Dim AcCurrencySellingRate As Decimal = If(IsDBNull(r("BankSellRate")), 0D, Convert.ToDecimal(r("BankSellRate")))
 
                 ' A DBNull key means the code does not exist yet; otherwise the key opens the
                 ' existing record for editing.
@@ -84,8 +83,8 @@ Public Class SQLAccountingTaskRun_Upload_Currency
                     BizDataSet.FindField("Code").value = AcCurrencyID
                     BizDataSet.FindField("Description").value = AcCurrencyDesc
                     BizDataSet.FindField("Symbol").value = AcCurrencySymbol
-                    BizDataSet.FindField("BuyingRate").value = AcCurrencyBuyingRate
-                    BizDataSet.FindField("SellingRate").value = AcCurrencySellingRate
+                    If Not IsDBNull(r("BankBuyRate")) Then BizDataSet.FindField("BuyingRate").value = AcCurrencyBuyingRate
+                    If Not IsDBNull(r("BankSellRate")) Then BizDataSet.FindField("SellingRate").value = AcCurrencySellingRate
                     BizDataSet.FindField("Color").value = 0
                 Else
                     BizObj.Params.Find("Code").Value = valObj

@@ -227,6 +227,8 @@ Public Class SQLAccountingTaskRun_Upload_Customer_Invoice
             ' Such a failure stops all remaining invoices.
             SyncStatus = SyncStatusEnum.Failed
             SyncErrorLog.AppendLine(ex.Message)
+        Finally
+            scn.Dispose()
         End Try
 
     End Sub

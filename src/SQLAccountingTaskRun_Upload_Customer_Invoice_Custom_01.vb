@@ -252,6 +252,8 @@ Public Class SQLAccountingTaskRun_Upload_Customer_Invoice_Custom_01
         Catch ex As Exception
             SyncStatus = SyncStatusEnum.Failed
             SyncErrorLog.AppendLine(ex.Message)
+        Finally
+            cn.Dispose()
         End Try
 
 

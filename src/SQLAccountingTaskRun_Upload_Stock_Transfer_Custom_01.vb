@@ -175,6 +175,9 @@ Public Class SQLAccountingTaskRun_Upload_Stock_Transfer_Custom_01
         Catch ex As Exception
             Me.SyncStatus = SyncStatusEnum.Failed
             SyncErrorLog.AppendLine(ex.Message)
+        Finally
+            cnChk.Close()
+            cnChk.Dispose()
         End Try
 
     End Sub

@@ -50,10 +50,9 @@ Public Class SmartAccStringCollection
         End Get
         Set(value As String)
             Me.Clear()
-            ' Split(Nothing) splits on any whitespace, not only the line feeds the getter
-            ' writes, so items containing spaces come back split, and adjacent separators give
-            ' empty items.
-            Me.AddRange(value.Split(Nothing))
+            ' Split on the line feeds the getter writes, so items containing spaces stay
+            ' whole, and adjacent separators give empty items.
+            Me.AddRange(value.Split(ControlChars.Lf))
         End Set
     End Property
 

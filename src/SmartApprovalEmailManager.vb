@@ -496,8 +496,8 @@ Public Class SmartApprovalEmailManager
           oServer = oSmtp.SmtpServers.Add(oSetting.OutgoingMailServerSMTP, oSetting.OutgoingMailServerPort, 1)
         End If
         oServer.Timeout = oSetting.MailServerTimeout_Seconds
-        ' When SSL is enabled, STARTTLS is used only if the server offers it.
-        If oSetting.EnableSSL Then oServer.SslMode = SslStartupMode.UseStartTlsIfSupported
+        ' When SSL is enabled, STARTTLS is required, and the send fails if the server does not offer it.
+        If oSetting.EnableSSL Then oServer.SslMode = SslStartupMode.UseStartTls
         oSmtp.Send()
       End If
 

@@ -92,8 +92,11 @@ Public Class SmartAutoApprovalCutOffManager
 
                 ' The bar is scaled to one step per returned row.
                 pbarMaster.Properties.Maximum = vTotalRows
+                pbarMaster.Position = 0
 
                 For Each vItemRow As DataRow In vdtTodayPO.Rows
+                    pbarMaster.Position += 1
+                    Application.DoEvents()
                     ' A failure on one document is recorded and the loop moves on to the next row.
                     ' Commands already executed for that row are not undone here.
                     Try
@@ -180,6 +183,7 @@ Public Class SmartAutoApprovalCutOffManager
             ' processed.
             SyncErrorLog.AppendLine(ex.Message)
         Finally
+            myConnection.Close()
             ' Runs even after a failure, so the bar always shows complete.
             pbarMaster.Properties.Maximum = 100
             pbarMaster.Position = 100

@@ -43,9 +43,9 @@ Public Class SmartCalteVanERPHelper
         Return AList
     End Function
     ''' <summary>
-    ''' Fetches one product and saves it with its variants. Every error is absorbed here, from a
-    ''' non-numeric ID in CInt to a failed SQL call, so the caller gets no sign that nothing was
-    ''' saved.
+    ''' Fetches one product and saves it with its variants. Every error, from a non-numeric ID in
+    ''' CInt to a failed SQL call, is passed on to the caller, so the caller can tell that the
+    ''' product was not saved.
     ''' </summary>
     Public Sub DownloadAndSaveProductByID(ByVal paramStoreID As String, ByVal paramCompanyID As String, ByVal paramProductID As String, ByVal paramConnection As SqlConnection)
         Dim responseFullProduct As New GetProductByID_ResponseParam
@@ -226,7 +226,7 @@ Public Class SmartCalteVanERPHelper
                 prData = Nothing
             End If
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 

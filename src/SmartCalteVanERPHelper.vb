@@ -153,7 +153,7 @@ Public Class SmartCalteVanERPHelper
                 getItemByIDResponse = Nothing
             End If
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub
@@ -186,6 +186,7 @@ Public Class SmartCalteVanERPHelper
             End While
         Catch ex As Exception
             myHasMoreRecords = False
+            Throw
         End Try
 
         Return objectList
@@ -519,6 +520,10 @@ Public Class SmartCalteVanERPHelper
                 End While
             Catch ex As Exception
                 myHasMoreRecords = False
+                For Each objTransaction In objectList
+                    itemListDict.Remove(JsonSerializerHelper.SerializeJson(New MD5KeyClass(myStore.AcCalteVanERPStoreID, objTransaction.item_id)))
+                Next
+                Throw
             End Try
         Next
 
@@ -636,6 +641,10 @@ Public Class SmartCalteVanERPHelper
             End While
         Catch ex As Exception
             myHasMoreRecords = False
+            For Each objTransaction In objectList
+                orderListDict.Remove(JsonSerializerHelper.SerializeJson(New MD5KeyClass(myStore.AcCalteVanERPStoreID, objTransaction.order_id)))
+            Next
+            Throw
         End Try
 
         Return objectList
@@ -963,17 +972,29 @@ Public Class SmartCalteVanERPHelper
                                 myCommand.SetParameter("SGE_Special_Date_End", "1899-01-01", True)
                             End If
 
-                            With myPage.dimension
-                                myCommand.SetParameter("SGE_Dimension_Length", .length)
-                                myCommand.SetParameter("SGE_Dimension_Width", .width)
-                                myCommand.SetParameter("SGE_Dimension_Height", .height)
-                                myCommand.SetParameter("SGE_Dimension_Unit", .dimension_unit, True)
-                            End With
+                            If myPage.dimension IsNot Nothing Then
+                                With myPage.dimension
+                                    myCommand.SetParameter("SGE_Dimension_Length", .length)
+                                    myCommand.SetParameter("SGE_Dimension_Width", .width)
+                                    myCommand.SetParameter("SGE_Dimension_Height", .height)
+                                    myCommand.SetParameter("SGE_Dimension_Unit", .dimension_unit, True)
+                                End With
+                            Else
+                                myCommand.SetParameter("SGE_Dimension_Length", 0)
+                                myCommand.SetParameter("SGE_Dimension_Width", 0)
+                                myCommand.SetParameter("SGE_Dimension_Height", 0)
+                                myCommand.SetParameter("SGE_Dimension_Unit", String.Empty, True)
+                            End If
 
-                            With myPage.weight
-                                myCommand.SetParameter("SGE_Weight", .weight, True)
-                                myCommand.SetParameter("SGE_Weight_Unit", .weight_unit, True)
-                            End With
+                            If myPage.weight IsNot Nothing Then
+                                With myPage.weight
+                                    myCommand.SetParameter("SGE_Weight", .weight, True)
+                                    myCommand.SetParameter("SGE_Weight_Unit", .weight_unit, True)
+                                End With
+                            Else
+                                myCommand.SetParameter("SGE_Weight", 0)
+                                myCommand.SetParameter("SGE_Weight_Unit", String.Empty, True)
+                            End If
 
                             myCommand.SetParameter("SGE_Quantity", myPage.quantity)
                             myCommand.SetParameter("SGE_Quantity", myPage.quantity)

@@ -121,7 +121,7 @@ Public Class SmartCalteVanManager
                 Case CalteVanAPI.ChannelAPI_GetChannel
                     result = "/getchannel"
                 Case CalteVanAPI.CustomerAPI_GetCustomer
-                    result = "/getcustomer"
+                    result = "/getcustomers"
                 Case CalteVanAPI.CustomerAPI_GetCustomerGroup
                     result = "/getcustomergroup"
                 Case CalteVanAPI.MarketplaceAPI_UpdateMarketplaceInventory
@@ -219,8 +219,6 @@ Public Class SmartCalteVanManager
                 Catch ex As Exception
                     result = False
                 End Try
-
-                result = True
             End Using
 
         Catch ex As Exception
@@ -415,6 +413,7 @@ Public Class SmartCalteVanManager
                     Catch ex As Exception
                         keepGoing = False
                         result = False
+                        resultString = Nothing
                     End Try
 
                     Try
@@ -674,6 +673,7 @@ Public Class SmartCalteVanManager
                     Catch ex As Exception
                         keepGoing = False
                         result = False
+                        resultString = Nothing
                     End Try
 
                     Try
@@ -858,6 +858,7 @@ Public Class SmartCalteVanManager
                 response.Close()
 
             Catch ex As Exception
+                resultJSON.AppendLine(ex.Message)
                 result = False
             End Try
 
@@ -970,6 +971,7 @@ Public Class SmartCalteVanManager
                     Catch ex As Exception
                         keepGoing = False
                         result = False
+                        resultString = Nothing
                     End Try
 
                     Try
@@ -1116,6 +1118,7 @@ Public Class SmartCalteVanManager
                     Catch ex As Exception
                         keepGoing = False
                         result = False
+                        resultString = Nothing
                     End Try
 
                     Try

@@ -232,8 +232,6 @@ Public Class SmartCalteVanManager
                     rtnResult = False
                 End Try
 
-                rtnResult = True
-
             End Using
 
         Catch ex As Exception
@@ -1187,8 +1185,9 @@ Public Class SmartCalteVanManager
 
         Dim strJsonResult As New System.Text.StringBuilder
 
-        ' The URL is built in a local; paramRequestUrl is not assigned in this method.
+        ' The URL is built in a local and copied to paramRequestUrl.
         strRequestUrl = String.Format("{0}", Me.MyAPIUrl(SmartCalteVanManager.CalteVanAPI.MarketplaceAPI_UpdateMarketplaceInventory))
+        paramRequestUrl = strRequestUrl
 
         Try
             System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12

@@ -117,7 +117,7 @@ Public Class SmartClientEmbeddedDB
             ' a caller held before saving belongs to the old set and no longer reflects the file.
             Instance.RefreshProperty()
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 

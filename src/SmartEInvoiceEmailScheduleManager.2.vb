@@ -363,9 +363,9 @@ Public Class SmartEInvoiceEmailScheduleManager
         server.Timeout = mailServerTimeout
 
         If enableSSL = True Then
-            ' The connection is encrypted only if the server offers STARTTLS; otherwise the
-            ' session goes on unencrypted.
-            server.SslMode = MailBee.Security.SslStartupMode.UseStartTlsIfSupported
+            ' The connection is encrypted with STARTTLS; if the server does not offer it, the
+            ' session fails rather than going on unencrypted.
+            server.SslMode = MailBee.Security.SslStartupMode.UseStartTls
         End If
 
         ' These limits govern batch sending across connections and threads. Send below delivers

@@ -423,9 +423,9 @@ Public Class SmartEInvoiceEmailScheduleManager
         End If
         oServer.Timeout = myMailServerTimeout
         If myEnableSSL Then
-            ' With STARTTLS only if supported, a server that does not offer it receives the
-            ' mail unencrypted.
-            oServer.SslMode = MailBee.Security.SslStartupMode.UseStartTlsIfSupported
+            ' STARTTLS is required, so a server that does not offer it fails the send instead
+            ' of receiving the mail unencrypted.
+            oServer.SslMode = MailBee.Security.SslStartupMode.UseStartTls
         End If
 
         ' These throttling settings are repeated in all three senders. Change them together to

@@ -31,7 +31,7 @@ Public Class SmartEInvoiceLib
                 odt = cmd.ExecuteDataTable(conn)
                 conn.Close()
             Catch ex As Exception
-
+                Throw
             End Try
 
             Return odt
@@ -98,7 +98,7 @@ Public Class SmartEInvoiceLib
 
                 conn.Close()
             Catch ex As Exception
-
+                Throw
             End Try
 
             Return retAcEInvoiceTransactionMID
@@ -566,13 +566,13 @@ Public Class SmartEInvoiceLib
                 Dim odt As DataTable = cmd.ExecuteDataTable(conn)
                 If odt.Rows.Count > 0 Then
                     Dim paramAcEInvoiceDocumentStatusID As String = odt.Rows(0)("AcEInvoiceDocumentStatusID").ToString
-                    If paramAcEInvoiceDocumentStatusID = "Valid" Then
+                    If paramAcEInvoiceDocumentStatusID = "Valid" Or paramAcEInvoiceDocumentStatusID = "Submitted" Then
                         result = False
                     End If
                 End If
                 conn.Close()
             Catch ex As Exception
-
+                result = False
             End Try
         End Using
 

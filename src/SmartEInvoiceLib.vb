@@ -62,6 +62,7 @@ Public Class SmartEInvoiceLib
                 End If
                 lsql_con.Close()
             Catch ex As Exception
+                Throw
             End Try
             Return ldt_Temp
         End Using
@@ -78,7 +79,7 @@ Public Class SmartEInvoiceLib
                 ldt_Temp = lSqlCommand.ExecuteDataTable(lsql_con)
                 lsql_con.Close()
             Catch ex As Exception
-
+                Throw
             End Try
             Return ldt_Temp
         End Using
@@ -166,6 +167,7 @@ Public Class SmartEInvoiceLib
                 End If
                 lsql_con.Close()
             Catch ex As Exception
+                Throw
             End Try
             Return lc_Temp
         End Using
@@ -658,6 +660,7 @@ Public Class SmartEInvoiceLib
                 End If
                 lsql_con.Close()
             Catch ex As Exception
+                lb_Temp = False
             End Try
             Return lb_Temp
         End Using

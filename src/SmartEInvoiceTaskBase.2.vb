@@ -305,8 +305,11 @@ Public Class SmartEInvoiceTaskBase
             End With
         Catch ex As Exception
             ' This is set only after the write has failed, so the Failed status reaches no stored
-            ' row. It is visible only to code reading SyncStatus after RunProcess.
+            ' row. It and the message are visible to code reading SyncStatus and SyncErrorLog after
+            ' RunProcess, and the message is also added to the process log box.
             Me.SyncStatus = SyncStatusEnum.Failed
+            Me.SyncErrorLog.AppendLine(ex.Message.ToString)
+            Me.DoAddLog(ex.Message.ToString)
         Finally
             cn.Close()
         End Try

@@ -853,9 +853,10 @@ Public Class SmartEInvoiceTaskBase
 
                 Dim fileInfo As New FileInfo(pdfPath)
 
-                ' A new archive is started only when adding this file would exceed the limit. The
-                ' file itself always goes into the current archive afterwards.
-                If currentBytes + fileInfo.Length > maxBytes Then
+                ' A new archive is started only when the current one holds files and adding this
+                ' file would exceed the limit. The file itself always goes into the current archive
+                ' afterwards.
+                If currentBytes > 0 AndAlso currentBytes + fileInfo.Length > maxBytes Then
                     zip.Dispose()
                     zipIndex += 1
                     zipPath = Path.Combine(pdfFolder, folderName & "_" & zipIndex & ".zip")
@@ -897,6 +898,7 @@ Public Class SmartEInvoiceTaskBase
 
         Catch ex As Exception
             SyncErrorLog.AppendLine(ex.Message.ToString)
+            zip.Dispose()
 
         Finally
 

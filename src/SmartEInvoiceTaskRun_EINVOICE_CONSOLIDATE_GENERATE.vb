@@ -286,10 +286,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_CONSOLIDATE_GENERATE
 
                 n_Remark = sbLog.ToString()
                 n_ToDateTime = Now
-                ' n_FromDateTime is set once before the loop, so each duration runs from the start
-                ' of the whole run. For example, tasks ending 2 s and 5 s after the start log 2000
-                ' and 5000 ms.
-                Dim n_TimeDifference = n_ToDateTime - n_FromDateTime
+                ' Each duration runs from this task's own start, so it covers that task alone.
+                Dim n_TimeDifference = n_ToDateTime - taskStartDateTime
 
                 ' ================================================================================================
                 ' Update Task Log
@@ -302,7 +300,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_CONSOLIDATE_GENERATE
                                      0,
                                      String.Empty,
                                      String.Empty,
-                                     n_FromDateTime,
+                                     taskStartDateTime,
                                      n_ToDateTime,
                                      Convert.ToInt64(n_TimeDifference.TotalMilliseconds))
             Next

@@ -109,7 +109,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
 
     ''' <summary>
     ''' Signs and submits eligible invoices, polls their status up to three times, fetches invalid
-    ''' reasons, and saves each step. Any exception ends the whole run through the outer Catch.
+    ''' reasons, and saves each step. A signing failure skips only its row, and any other exception
+    ''' that reaches the outer Catch ends the whole run.
     ''' </summary>
     Private Async Sub DoGetSubmissionEInvoice()
         lblProgress.Text = $"Processing Get Submission E-Invoice..."
@@ -237,10 +238,13 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
                             TransactionDocumentString = MyInvoisUtil.GenerateDocumentWithDigitalSignature(myTransaction, IsUseTaxpayerSoftcert, SoftCertFileName, SoftCertFilePassword)
 
                         Catch ex As Exception
-                            ' This rethrow is not handled inside the row loop. It reaches the
-                            ' outer Catch, which stops all remaining rows in this run and reports
-                            ' the error with the login-failure text.
-                            Throw New Exception($"Failed to generate document.{vbCrLf}{vbCrLf}Error: {ex.Message}")
+                            ' A signing error is reported and only this row is skipped. The
+                            ' remaining rows in this run are still processed.
+                            lblProgress.Text = $"Failed to generate document.{vbCrLf}{vbCrLf}Error: {ex.Message}"
+                            DoAddLog_InvokeIfRequired(lblProgress.Text)
+                            SyncErrorLog.AppendLine(lblProgress.Text)
+                            SyncStatus = SyncStatusEnum.Failed
+                            Continue For
                         End Try
 
                         ' Step 1: Convert document string to Base64
@@ -362,8 +366,10 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
                                 ' FlowID stays "Submitted". That skips polling, and on the next
                                 ' run it makes the row eligible for resubmission.
                                 myTransaction.EInvoiceSubmissionResponseErrorHttpStatusCode = myResponse.StatusCode.ToString
-                                myTransaction.EInvoiceSubmissionResponseErrorCode = myResponse.ErrorResponse.error.code
-                                myTransaction.EInvoiceSubmissionResponseErrorMessage = myResponse.ErrorResponse.error.message
+                                If myResponse.ErrorResponse IsNot Nothing AndAlso myResponse.ErrorResponse.error IsNot Nothing Then
+                                    myTransaction.EInvoiceSubmissionResponseErrorCode = myResponse.ErrorResponse.error.code
+                                    myTransaction.EInvoiceSubmissionResponseErrorMessage = myResponse.ErrorResponse.error.message
+                                End If
 
                                 myTransaction.AcEInvoiceDocumentFlowID = "Submitted"
                                 myTransaction.AcEInvoiceDocumentStatusID = "Invalid"
@@ -374,7 +380,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
                                 DoAddLog_InvokeIfRequired(lblProgress.Text)
                                 System.Windows.Forms.Application.DoEvents()
 
-                                If myResponse.ErrorResponse.error.details IsNot Nothing Then
+                                If myResponse.ErrorResponse IsNot Nothing AndAlso myResponse.ErrorResponse.error IsNot Nothing AndAlso myResponse.ErrorResponse.error.details IsNot Nothing Then
 
                                     For Each detail In myResponse.ErrorResponse.error.details
                                         logTransMessage.AppendLine($"Detail Error Code: {detail.code} with Message: {detail.message}")
@@ -770,7 +776,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
 
                         ' This pause is skipped only when Exit For or Continue For left the pass.
                         ' It still runs after the third attempt.
-                        System.Threading.Thread.Sleep(3000)
+                        Await System.Threading.Tasks.Task.Delay(3000)
 
                     Next
 

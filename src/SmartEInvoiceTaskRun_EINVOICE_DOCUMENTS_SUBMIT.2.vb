@@ -48,12 +48,13 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
             If myEInvoiceApiManager.TaxpayerSoftCertFileName <> String.Empty Then
                 Dim softCertFilePath As String = Path.Combine(AppContext.BaseDirectory, myEInvoiceApiManager.TaxpayerSoftCertFileName)
                 ' The old file is deleted first so the written file matches the current
-                ' attachment. A TPS delete failure is silent. The following File.Exists check then
+                ' attachment. A TPS delete failure is logged. The following File.Exists check then
                 ' skips the write and keeps the old file.
                 If File.Exists(softCertFilePath) Then
                     Try
                         File.Delete(softCertFilePath)
                     Catch ex As Exception
+                        Call DoAddLog_InvokeIfRequired(String.Format("Failed to delete existing Taxpayer Soft Cert file.{0}{0}Error: {1}", vbCrLf, ex.Message))
                     End Try
                 End If
 
@@ -67,6 +68,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                             File.WriteAllBytes(softCertFilePath, myEInvoiceApiManager.TaxpayerSoftCertFileAttachment)
                         End If
                     Catch ex As Exception
+                        Call DoAddLog_InvokeIfRequired(String.Format("Failed to write Taxpayer Soft Cert file.{0}{0}Error: {1}", vbCrLf, ex.Message))
                     End Try
                 End If
             End If
@@ -79,12 +81,9 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                     Try
                         File.Delete(softCertFilePath)
                     Catch ex As Exception
-                        ' This branch shows a modal box on delete failure, which holds this task
-                        ' until the box is closed. The write is then skipped because the old file
-                        ' still exists.
-                        MessageBox.Show(String.Format("Failed to delete existing Intermediary Soft Cert file.{0}{0}Error: {1}", vbCrLf, ex.Message),
-                                        "Extract Intermediary Soft Cert File",
-                                        vbOKOnly, vbInformation)
+                        ' This branch logs the delete failure. The write is then skipped because
+                        ' the old file still exists.
+                        Call DoAddLog_InvokeIfRequired(String.Format("Failed to delete existing Intermediary Soft Cert file.{0}{0}Error: {1}", vbCrLf, ex.Message))
                     End Try
                 End If
 
@@ -232,12 +231,13 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
 
                             myMinifiedJson = MyInvoisUtil.GenerateDocumentWithDigitalSignature(myTransaction, isTaxPayerLogin, certFileFullName, certPassword)
                         Catch ex As Exception
-                            ' This rethrow is not caught inside the document loop. It ends the
-                            ' whole pass in the outer Catch, which reports it with the
-                            ' login-failure text. No submit update or task-log entry is written
-                            ' for this document, and the remaining pending documents are not
-                            ' reached.
-                            Throw New Exception(String.Format("Failed to generate document.{0}{0}Error: {1}", vbCrLf, ex.Message))
+                            ' The failure is logged and this document is skipped; the pass
+                            ' goes on with the remaining pending documents. No submit update or
+                            ' task-log entry is written for this document.
+                            Call DoAddLog_InvokeIfRequired(String.Format("Failed to generate document.{0}{0}Error: {1}", vbCrLf, ex.Message))
+                            SyncErrorLog.AppendLine(ex.Message)
+                            SyncStatus = SyncStatusEnum.Failed
+                            Continue For
                         End Try
 
                         ' The Base64 body and the SHA-256 hash are both taken from the same
@@ -333,8 +333,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
 
                                     ' A rejection sets status and overall status to Invalid. That
                                     ' makes the poll condition false and the exit check true on
-                                    ' the first turn, so no GetSubmission call is made before the
-                                    ' reason fetch.
+                                    ' the first turn, so no GetSubmission call is made.
                                     For Each myRejectedDocument As MyInvoisRejectedDocument In submitDocumentResponse.Data.rejectedDocuments
                                         myTransaction.EInvoiceSubmissionDocumentIsRejected = "Y"
                                         myTransaction.EInvoiceSubmissionDocumentRejectedErrorCode = myRejectedDocument.error.code
@@ -352,11 +351,13 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                                     Next
                                 Else
                                     ' The error path sets status Invalid, so polling is skipped,
-                                    ' but the Invalid reason fetch after the loop still runs. Flow
-                                    ' stays Submitted rather than Rejected.
+                                    ' and the reason fetch after the loop is skipped because the
+                                    ' flow is not Validated - Failed. Flow stays Submitted rather than Rejected.
                                     myTransaction.EInvoiceSubmissionResponseErrorHttpStatusCode = submitDocumentResponse.StatusCode.ToString
-                                    myTransaction.EInvoiceSubmissionResponseErrorCode = submitDocumentResponse.ErrorResponse.error.code
-                                    myTransaction.EInvoiceSubmissionResponseErrorMessage = submitDocumentResponse.ErrorResponse.error.message
+                                    If submitDocumentResponse.ErrorResponse IsNot Nothing AndAlso submitDocumentResponse.ErrorResponse.error IsNot Nothing Then
+                                        myTransaction.EInvoiceSubmissionResponseErrorCode = submitDocumentResponse.ErrorResponse.error.code
+                                        myTransaction.EInvoiceSubmissionResponseErrorMessage = submitDocumentResponse.ErrorResponse.error.message
+                                    End If
                                     myTransaction.AcEInvoiceDocumentFlowID = "Submitted"
                                     myTransaction.AcEInvoiceDocumentStatusID = "Invalid"
                                     myTransaction.AcEInvoiceDocumentOverallStatusID = "Invalid"
@@ -367,7 +368,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                                     Call DoAddLog_InvokeIfRequired(lblProgress.Text)
                                     Application.DoEvents()
 
-                                    If submitDocumentResponse.ErrorResponse.error.details IsNot Nothing Then
+                                    If submitDocumentResponse.ErrorResponse IsNot Nothing AndAlso submitDocumentResponse.ErrorResponse.error IsNot Nothing AndAlso submitDocumentResponse.ErrorResponse.error.details IsNot Nothing Then
                                         For Each myErrorDetail As MyInvoisStandardError In submitDocumentResponse.ErrorResponse.error.details
                                             myLogStringBuilder.AppendLine(String.Format("Detail Error Code: {0} with Message: {1}", myErrorDetail.code, myErrorDetail.message))
                                         Next
@@ -729,11 +730,10 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                         System.Threading.Thread.Sleep(3000)
                     Next
 
-                    ' This runs for every Invalid document, whether it became Invalid by
-                    ' rejection, by an error response or by polling. It uses
-                    ' EInvoiceValidationUUID as it stands at this point. Only the log and process
-                    ' fields are written.
-                    If myTransaction.AcEInvoiceDocumentStatusID = "Invalid" Then
+                    ' This runs for every document that polling found Invalid; a rejection or an
+                    ' error response has no validated document, so its flow keeps this from
+                    ' running. Only the log and process fields are written.
+                    If myTransaction.AcEInvoiceDocumentStatusID = "Invalid" AndAlso myTransaction.AcEInvoiceDocumentFlowID = "Validated - Failed" Then
                         Try
                             lblProgress.Text = String.Format(String.Format("Getting Invalid Document reason..."))
                             Call DoAddLog_InvokeIfRequired(lblProgress.Text)
@@ -782,7 +782,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
             End If
 
         Catch ex As Exception
-            ' Any exception escaping the pass lands here, including document-generation failures,
+            ' Any exception escaping the pass lands here
             ' and is reported with the login-failure text. The sync is marked Failed, and one
             ' task-log entry is written with empty request and response data.
             taskRunSuccessBool = False
@@ -1037,7 +1037,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                                     Next
                                 Else
                                     ' On the error path the status becomes Invalid, which skips
-                                    ' polling but still triggers the reason fetch after the loop.
+                                    ' polling; the flow is not Validated - Failed, so no reason fetch follows.
                                     myTransaction.EInvoiceSubmissionResponseErrorHttpStatusCode = submitDocumentResponse.StatusCode.ToString
                                     myTransaction.EInvoiceSubmissionResponseErrorCode = submitDocumentResponse.ErrorResponse.error.code
                                     myTransaction.EInvoiceSubmissionResponseErrorMessage = submitDocumentResponse.ErrorResponse.error.message
@@ -1376,9 +1376,9 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                         System.Threading.Thread.Sleep(3000)
                     Next
 
-                    ' This runs for any Invalid record, however it became Invalid, and writes only
-                    ' the log and process fields.
-                    If myTransaction.AcEInvoiceDocumentStatusID = "Invalid" Then
+                    ' This runs for any record that polling found Invalid, and writes only the log
+                    ' and process fields.
+                    If myTransaction.AcEInvoiceDocumentStatusID = "Invalid" AndAlso myTransaction.AcEInvoiceDocumentFlowID = "Validated - Failed" Then
                         Try
                             lblProgress.Text = String.Format(String.Format("Getting Invalid Document reason..."))
                             Call DoAddLog_InvokeIfRequired(lblProgress.Text)

@@ -38,8 +38,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
     ''' <summary>
     ''' Writes the soft certificate for the current login option into the application base directory
     ''' under its configured name, replacing any earlier copy. Nothing is written when the name is
-    ''' empty or the attachment is Nothing. All errors are swallowed except a failed intermediary
-    ''' delete.
+    ''' empty or the attachment is Nothing. A failed delete, or a failed taxpayer write, is added to
+    ''' the log; other errors are swallowed.
     ''' </summary>
     Private Function DoExtractSoftCertFile(myEInvoiceApiManager As SmartEInvoiceRestApiClientManager) As Boolean
         ' Always write fresh each run, delete existing file if exists
@@ -52,6 +52,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                     Try
                         File.Delete(filePath)
                     Catch ex As Exception
+                        DoAddLog_InvokeIfRequired($"Failed to delete existing Taxpayer Soft Cert file.{vbCrLf}{vbCrLf}Error: {ex.Message}")
                     End Try
                 End If
                 ' Checked again because a failed delete leaves the old file, which is then kept
@@ -63,6 +64,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                             File.WriteAllBytes(filePath, myEInvoiceApiManager.TaxpayerSoftCertFileAttachment)
                         End If
                     Catch ex As Exception
+                        DoAddLog_InvokeIfRequired($"Failed to write Taxpayer Soft Cert file.{vbCrLf}{vbCrLf}Error: {ex.Message}")
                     End Try
                 End If
             End If
@@ -73,10 +75,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                     Try
                         File.Delete(filePath)
                     Catch ex As Exception
-                        ' Only the intermediary branch reports a failed delete, and
-                        ' MessageBox.Show waits until someone dismisses it. The taxpayer branch
-                        ' ignores the same failure.
-                        MessageBox.Show($"Failed to delete existing Intermediary Soft Cert file.{vbCrLf}{vbCrLf}Error: {ex.Message}", "Extract Intermediary Soft Cert File", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                        ' A failed delete is added to the log and the run continues.
+                        DoAddLog_InvokeIfRequired($"Failed to delete existing Intermediary Soft Cert file.{vbCrLf}{vbCrLf}Error: {ex.Message}")
                     End Try
                 End If
                 ' As in the taxpayer branch, a file that survived the delete is left in place.
@@ -124,8 +124,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
         Dim myLogResponseStatusCode As Integer = 0
         Dim myLogResponseHeaders As String = String.Empty
         Dim myLogResponseContent As String = String.Empty
-        ' Set once per pass, not per document, so every AddToTaskLog duration is measured from the
-        ' start of the pass. Documents finishing at 2 s and 5 s log 2000 and 5000 ms.
+        ' Set once per pass; the failure row in the outer handler measures its duration from the
+        ' start of the pass, while each document row uses its own start time.
         Dim myLogTimeStart_Calc As Date = Now
         Dim myLogTimeEnd_Calc As Date = Now
         ' Written as the process and request author on every update this pass makes.
@@ -272,6 +272,14 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                         .document = documentBase64
                     }
 
+                            Dim myDocLogTimeStart_Calc As Date = Now
+                            myLogRequestUrl = String.Empty
+                            myLogRequestHeaders = String.Empty
+                            myLogRequestContent = String.Empty
+                            myLogResponseStatusCode = 0
+                            myLogResponseHeaders = String.Empty
+                            myLogResponseContent = String.Empty
+
                             ' Each request carries exactly one document, and its result lands on
                             ' this one transaction.
                             Dim docs As New MyInvoisSubmitDocumentRequest() With {
@@ -354,10 +362,9 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                                         SmartEInvoiceTransaction.EInvoiceSubmissionDocumentRejectedErrorCode = rejectedDoc.error.code
                                         SmartEInvoiceTransaction.EInvoiceSubmissionDocumentRejectedErrorMessage = rejectedDoc.error.message
                                         SmartEInvoiceTransaction.AcEInvoiceDocumentFlowID = "Rejected"
-                                        ' Invalid here skips polling but still leads to the
-                                        ' document-details lookup after it, which reads
-                                        ' EInvoiceValidationUUID; this branch leaves that field as
-                                        ' it was.
+                                        ' Invalid here skips polling, and the flow "Rejected"
+                                        ' keeps the document-details lookup after it from
+                                        ' running.
                                         SmartEInvoiceTransaction.AcEInvoiceDocumentStatusID = "Invalid"
                                         SmartEInvoiceTransaction.AcEInvoiceDocumentOverallStatusID = "Invalid"
                                         logMessage.AppendLine("Document rejected.")
@@ -381,8 +388,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                                 Else
                                     ' A non-success HTTP response leaves flow "Submitted" with
                                     ' status Invalid, unlike a portal rejection, which sets flow
-                                    ' "Rejected". Invalid stops polling and leads to the details
-                                    ' lookup below.
+                                    ' "Rejected". Invalid stops polling, and the flow keeps the
+                                    ' details lookup below from running.
                                     SmartEInvoiceTransaction.EInvoiceSubmissionResponseErrorHttpStatusCode = mySubmissionResponse.StatusCode.ToString()
                                     If mySubmissionResponse IsNot Nothing AndAlso mySubmissionResponse.ErrorResponse IsNot Nothing AndAlso mySubmissionResponse.ErrorResponse.error IsNot Nothing Then
                                         SmartEInvoiceTransaction.EInvoiceSubmissionResponseErrorCode = mySubmissionResponse.ErrorResponse.error.code
@@ -458,13 +465,13 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                                 myLogApiName = logMessage.ToString()
                                 myLogIsSuccess = isSuccessTask
                                 myLogTimeEnd_Calc = Now
-                                Dim myTaskSpan As TimeSpan = myLogTimeEnd_Calc - myLogTimeStart_Calc
+                                Dim myTaskSpan As TimeSpan = myLogTimeEnd_Calc - myDocLogTimeStart_Calc
                                 ' One task log row is written per submitted document. The myLog
-                                ' request and response variables belong to the whole pass, so when
-                                ' a submit throws before they are assigned, this row repeats the
-                                ' previous document's values. Documents that skip submission write
+                                ' request and response variables are cleared before each submit,
+                                ' so when a submit throws before they are assigned, this row
+                                ' carries empty values. Documents that skip submission write
                                 ' no row here.
-                                AddToTaskLog(myLogTimeStartText, CountTotalNumberOfRecordCreated, myLogIsSuccess, myLogApiName, myLogRequestUrl, myLogRequestMethod, myLogRequestHeaders, myLogRequestContent, myLogResponseStatusCode, myLogResponseHeaders, myLogResponseContent, myLogTimeStart_Calc, myLogTimeEnd_Calc, Convert.ToInt64(myTaskSpan.TotalMilliseconds))
+                                AddToTaskLog(myLogTimeStartText, CountTotalNumberOfRecordCreated, myLogIsSuccess, myLogApiName, myLogRequestUrl, myLogRequestMethod, myLogRequestHeaders, myLogRequestContent, myLogResponseStatusCode, myLogResponseHeaders, myLogResponseContent, myDocLogTimeStart_Calc, myLogTimeEnd_Calc, Convert.ToInt64(myTaskSpan.TotalMilliseconds))
                             End Try
 
                         End If
@@ -658,10 +665,10 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
 
                                         If SubmissionRes.Data.documentSummary.Count = 0 Then
                                             logMessage.AppendLine("Get Submission get success response, but with empty document summary returned.")
-                                            ' Continue For still runs the Finally update. It then
-                                            ' starts the next attempt at once, skipping the exit
-                                            ' check and the 3000 ms pause below, so three empty
-                                            ' summaries in a row end polling with no wait.
+                                            ' Continue For still runs the Finally update. It skips
+                                            ' the exit check and the pause below, so the 3000 ms
+                                            ' pause is taken here before the next attempt.
+                                            Await System.Threading.Tasks.Task.Delay(3000)
                                             Continue For
                                         Else
                                             logMessage.AppendLine("Get Submission get success response.")
@@ -769,11 +776,11 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                         Next
 
 
-                        ' Reached both when polling ends in Invalid and directly after a rejected
-                        ' or failed submit, since those set Invalid and skip polling. For a
-                        ' document found Invalid during polling, the details are fetched a second
-                        ' time here.
-                        If SmartEInvoiceTransaction.AcEInvoiceDocumentStatusID = "Invalid" Then
+                        ' Reached when polling ends in Invalid. A rejected or failed submit also
+                        ' sets Invalid but has no validated document, so its flow keeps this
+                        ' lookup from running. For a document found Invalid during polling, the
+                        ' details are fetched a second time here.
+                        If SmartEInvoiceTransaction.AcEInvoiceDocumentStatusID = "Invalid" AndAlso SmartEInvoiceTransaction.AcEInvoiceDocumentFlowID = "Validated - Failed" Then
 
                             ' Get Document Details
                             Try
@@ -1077,8 +1084,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                                     Next
 
                                     ' Runs after the accepted loop, so a rejection overrides an
-                                    ' acceptance; Invalid skips polling and leads to the details
-                                    ' lookup.
+                                    ' acceptance; Invalid skips polling, and the flow keeps the
+                                    ' details lookup from running.
                                     For Each rejectedDoc In mySubmissionResponse.Data.rejectedDocuments
                                         SmartEInvoiceTransaction.EInvoiceSubmissionDocumentIsRejected = "Y"
                                         SmartEInvoiceTransaction.EInvoiceSubmissionDocumentRejectedErrorCode = rejectedDoc.error.code
@@ -1447,9 +1454,9 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                         Next
 
 
-                        ' Reached after polling ends in Invalid, or directly after a rejected or
-                        ' failed submit.
-                        If SmartEInvoiceTransaction.AcEInvoiceDocumentStatusID = "Invalid" Then
+                        ' Reached after polling ends in Invalid; a rejected or failed submit has
+                        ' no validated document, so its flow keeps this lookup from running.
+                        If SmartEInvoiceTransaction.AcEInvoiceDocumentStatusID = "Invalid" AndAlso SmartEInvoiceTransaction.AcEInvoiceDocumentFlowID = "Validated - Failed" Then
 
                             ' Get Document Details
                             Try

@@ -58,12 +58,17 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CASH_SALES
             Dim sqlDetail As String = "SELECT * FROM AcEInvoiceEmailScheduleD WHERE 1 = 2"
             Dim sqlDetail_ReportQuery As String = "SELECT * FROM AcEInvoiceEmailScheduleDReportQuery WHERE 1 = 2"
             Using MyNewConnection As New SqlClient.SqlConnection(myDBConnection.DBConnectionString)
+                MyNewConnection.Open()
+                Dim MyTransaction As SqlClient.SqlTransaction = MyNewConnection.BeginTransaction()
                 Dim adapterMaster As New SqlClient.SqlDataAdapter(sqlMaster, MyNewConnection)
                 Dim SqlCommandBuilderMaster As New SqlClient.SqlCommandBuilder(adapterMaster)
                 Dim adapterDetail As New SqlClient.SqlDataAdapter(sqlDetail, MyNewConnection)
                 Dim SqlCommandBuilderDetail As New SqlClient.SqlCommandBuilder(adapterDetail)
                 Dim adapterDetail_dt_ReportQuery As New SqlClient.SqlDataAdapter(sqlDetail_ReportQuery, MyNewConnection)
                 Dim SqlCommandBuilder_dt_ReportQuery As New SqlClient.SqlCommandBuilder(adapterDetail_dt_ReportQuery)
+                adapterMaster.SelectCommand.Transaction = MyTransaction
+                adapterDetail.SelectCommand.Transaction = MyTransaction
+                adapterDetail_dt_ReportQuery.SelectCommand.Transaction = MyTransaction
                 Dim dt As New DataTable("AcEInvoiceEmailScheduleM")
                 adapterMaster.Fill(dt)
                 Dim dtDetail As New DataTable("AcEInvoiceEmailScheduleD")
@@ -163,9 +168,16 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CASH_SALES
                 Next
                 ' Master rows are written first, then detail rows, then report query rows. The
                 ' child rows carry AcEInvoiceEmailScheduleMID from the master.
+                adapterMaster.InsertCommand = SqlCommandBuilderMaster.GetInsertCommand()
+                adapterMaster.InsertCommand.Transaction = MyTransaction
+                adapterDetail.InsertCommand = SqlCommandBuilderDetail.GetInsertCommand()
+                adapterDetail.InsertCommand.Transaction = MyTransaction
+                adapterDetail_dt_ReportQuery.InsertCommand = SqlCommandBuilder_dt_ReportQuery.GetInsertCommand()
+                adapterDetail_dt_ReportQuery.InsertCommand.Transaction = MyTransaction
                 adapterMaster.Update(dt)
                 adapterDetail.Update(dtDetail)
                 adapterDetail_dt_ReportQuery.Update(dtDetail_ReportQuery)
+                MyTransaction.Commit()
             End Using
             ' The result is True only if all three Update calls finish. Any exception returns
             ' False with its message in paramError, and the caller turns that into a thrown
@@ -814,7 +826,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CASH_SALES
                     Dim AcEInvoiceEmailScheduleM As New SmartAcc.DynaMod.Models.EInvoiceEmailSchedule.AcEInvoiceEmailScheduleM
                     With AcEInvoiceEmailScheduleM
                         .AcEInvoiceEmailScheduleMID = Guid.NewGuid().ToString()
-                        .AcEInvoiceEmailMID = Guid.NewGuid().ToString()  'DEBUG PURPOSE
+                        .AcEInvoiceEmailMID = AcEInvoiceEmailMID
                         .AcEInvoiceTaskMID = AcEInvoiceTaskMID
                         .AcEInvoiceProjectMID = AcEInvoiceProjectMID
                         .AcLocationID = AcLocationID

@@ -894,6 +894,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CASH_SALES
             ' One ProcessDate serves the whole batch, so all documents get the same process and
             ' start times.
             Dim ProcessDate As DateTime = Now
+            Dim DocumentEmptyDataFlags As New Dictionary(Of SmartEInvoiceEmailScheduleHeader, Tuple(Of Boolean, Boolean))
 
             For Each myDataRow As DataRow In myDataTable.Rows
                 Dim myEmailScheduleManager = New SmartEInvoiceEmailScheduleManager(myDataRow, FmyConnection)
@@ -988,6 +989,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CASH_SALES
                     ' A header is added only when its build succeeds. A document whose build fails
                     ' gets no zip, no email and no status update in this function.
                     SmartEInvoiceEmailScheduleHeaderList.Add(myEmailScheduleManager.EmailHeader)
+                    DocumentEmptyDataFlags(myEmailScheduleManager.EmailHeader) = Tuple.Create(EnableEmailSendWithEmptyData, HasNumericValue)
 
                 Catch ex As Exception
                     DoAddLog(ex.Message)
@@ -1035,15 +1037,18 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CASH_SALES
                             myZipSmartEInvoiceEmailScheduleManager.IsCustomScript = True
                             myZipSmartEInvoiceEmailScheduleManager.IsCustomScriptEnableConsoEmail = True
                             myZipSmartEInvoiceEmailScheduleManager.strEInvoiceDateConcat = SendEmailEInvoiceDateConcat
-                            ' The empty-data flags used here are the ones left by the last fetched
-                            ' row, not flags worked out per zip.
+                            ' The empty-data flags used here are worked out from the documents in
+                            ' this zip.
+                            If myInternal_SmartEInvoiceEmailScheduleHeaderList.Count > 0 Then
+                                EnableEmailSendWithEmptyData = myInternal_SmartEInvoiceEmailScheduleHeaderList.Any(Function(x) DocumentEmptyDataFlags(x).Item1)
+                                HasNumericValue = myInternal_SmartEInvoiceEmailScheduleHeaderList.Any(Function(x) DocumentEmptyDataFlags(x).Item2)
+                            End If
                             myZipSmartEInvoiceEmailScheduleManager.DoReport_SendEmail(EnableEmailSendWithEmptyData, HasNumericValue, True, FileZipPath)
                             SendEmailBatchID += 1
                             '//Record down these sending emails
                             DoAddLog($"  Saving record state...")
-                            ' Every document in the zip gets the same log text, decided by the
-                            ' shared flags. Each document keeps its own FileBatchID as
-                            ' AcEmailBatchID.
+                            ' Each document's log text is decided by its own flags. Each document
+                            ' keeps its own FileBatchID as AcEmailBatchID.
                             For Each item In myInternal_SmartEInvoiceEmailScheduleHeaderList
                                 Dim myDataTable_AcEInvoiceEmailScheduleD = New DataTable
                                 Dim mySqlStmt_AcEInvoiceEmailScheduleD = "SELECT * FROM AcEInvoiceEmailScheduleD WHERE AcEInvoiceEmailScheduleMID = @AcEInvoiceEmailScheduleMID AND ItemNo = @ItemNo"
@@ -1079,10 +1084,10 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CASH_SALES
                                             myRowData("EmailProcessDateTime") = ProcessDate
                                             myRowData("EmailSendStartDate") = ProcessDate
                                             myRowData("EmailSendEndDate") = Now
-                                            If EnableEmailSendWithEmptyData = True Then
+                                            If DocumentEmptyDataFlags(item).Item1 = True Then
                                                 myRowData("EmailProcessLog") = "Email sent successfully."
                                             Else
-                                                If HasNumericValue = True Then
+                                                If DocumentEmptyDataFlags(item).Item2 = True Then
                                                     myRowData("EmailProcessLog") = "Email sent successfully."
                                                 Else
                                                     myRowData("EmailProcessLog") = "No email sent due to empty data."
@@ -1216,8 +1221,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CASH_SALES
                 '  <Customize_MailTo></Customize_MailTo>
                 '  <CustomFileName>Customize_EInvoice_{DocumentNo}_{DocumentType}</CustomFileName>
                 '</CustomScript>
-                EnableConsolidateEmail = IIf(Boolean.TryParse(GetXmlValue(Me.CustomScript, "ConsolidateEmail"), EnableConsolidateEmail), True, False)
-                EnableCustomizeEmailTo = IIf(Boolean.TryParse(GetXmlValue(Me.CustomScript, "IsCustomize_MailTo"), EnableCustomizeEmailTo), True, False)
+                Boolean.TryParse(GetXmlValue(Me.CustomScript, "ConsolidateEmail"), EnableConsolidateEmail)
+                Boolean.TryParse(GetXmlValue(Me.CustomScript, "IsCustomize_MailTo"), EnableCustomizeEmailTo)
                 CustomizeEmailTo = GetXmlValue(Me.CustomScript, "Customize_MailTo")
                 CustomizeFileName = GetXmlValue(Me.CustomScript, "CustomFileName")
                 ' The folder is
@@ -1364,10 +1369,13 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CASH_SALES
                     Dim ExportPath As String = String.Format("{0}\Email\Schedule\EInvoice\{1}", Application.StartupPath, FReportObjectID)
                     Dim ExportExtension As String = ".pdf"
                     Dim ExportFileName As String = String.Empty
-                    ' Without a custom name, the report title becomes the file name, so every
-                    ' document of the task gets the same name.
+                    ' Without a custom name, the report title becomes the file name. In consolidated
+                    ' mode the document number is appended so each PDF keeps its own name.
                     If String.IsNullOrEmpty(CustomizeFileName) Then
                         ExportFileName = SmartLib.DoFileNameAutoCorrection(nReportTitle)
+                        If EnableConsolidateEmail = True Then
+                            ExportFileName = SmartLib.DoFileNameAutoCorrection($"{nReportTitle}_{DocumentNumber}")
+                        End If
                     Else
                         ExportFileName = SmartLib.DoFileNameAutoCorrection(DoFileNameByMergeToken(DocumentType, DocumentNumber, CustomizeFileName))
                     End If
@@ -1456,14 +1464,15 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CASH_SALES
             Me.SyncStatus = SyncStatusEnum.Success
         Catch ex As Exception
             ProcessLogStatus = False
+            ProcessLogError = ex.Message
             lblProgress.Text = "Process completed with errors."
             Me.SyncErrorLog.AppendLine(ex.Message)
             Me.SyncStatus = SyncStatusEnum.Failed
             Application.DoEvents()
             ProcessEndTime = Now
             Dim tsAPIDocument = ProcessEndTime - ProcessStartTime
-            ' The task log is written only on this failure path, and ProcessLogError is still
-            ' empty here. The message itself goes to SyncErrorLog.
+            ' The task log is written only on this failure path, and ProcessLogError holds the
+            ' exception message, which also goes to SyncErrorLog.
             AddToTaskLog(WorkFlowStart, ProcessLogMID, ProcessLogStatus, ProcessLogError, String.Empty, String.Empty, String.Empty, String.Empty, 0, String.Empty, String.Empty, ProcessStartTime, ProcessEndTime, Convert.ToInt64(tsAPIDocument.TotalMilliseconds))
         End Try
 

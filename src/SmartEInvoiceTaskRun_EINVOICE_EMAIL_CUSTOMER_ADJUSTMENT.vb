@@ -90,15 +90,19 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_ADJUSTMENT
             strSQL_M = "SELECT * FROM AcEInvoiceEmailScheduleM WHERE 1 = 2"
             strSQL_D = "SELECT * FROM AcEInvoiceEmailScheduleD WHERE 1 = 2"
             strSQL_DS = "SELECT * FROM AcEInvoiceEmailScheduleDReportQuery WHERE 1 = 2"
-            ' The connection is never opened explicitly here. Fill and Update open a closed
-            ' connection themselves and close it again, and the Using block disposes it on every
-            ' path.
+            ' The connection is opened here and all three inserts share one transaction. The Using
+            ' block disposes it on every path, which rolls back anything not committed.
             Using sqlConn As SqlConnection = New SqlConnection(myDBConnection.DBConnectionString)
+                sqlConn.Open()
+                Dim sqlTrans As SqlTransaction = sqlConn.BeginTransaction()
                 sqlAdapter_M = New SqlDataAdapter(strSQL_M, sqlConn)
+                sqlAdapter_M.SelectCommand.Transaction = sqlTrans
                 Dim sqlCommand_M = New SqlCommandBuilder(sqlAdapter_M)
                 sqlAdapter_D = New SqlDataAdapter(strSQL_D, sqlConn)
+                sqlAdapter_D.SelectCommand.Transaction = sqlTrans
                 Dim sqlCommand_D = New SqlCommandBuilder(sqlAdapter_D)
                 sqlAdapter_DS = New SqlDataAdapter(strSQL_DS, sqlConn)
+                sqlAdapter_DS.SelectCommand.Transaction = sqlTrans
                 Dim sqlCommand_DS = New SqlCommandBuilder(sqlAdapter_DS)
 
                 sqlDataTable_M = New DataTable("AcEInvoiceEmailScheduleM")
@@ -213,12 +217,18 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_ADJUSTMENT
                 Next
 
                 ' Master, detail and report-query rows are written in that order by three separate
-                ' Update calls with no transaction around them. If the detail or report-query
-                ' insert fails, the master row is already stored and the caller only receives the
-                ' error text.
+                ' Update calls inside one transaction. If the detail or report-query insert fails,
+                ' nothing is committed and the caller receives the error text.
+                sqlAdapter_M.InsertCommand = sqlCommand_M.GetInsertCommand()
+                sqlAdapter_M.InsertCommand.Transaction = sqlTrans
+                sqlAdapter_D.InsertCommand = sqlCommand_D.GetInsertCommand()
+                sqlAdapter_D.InsertCommand.Transaction = sqlTrans
+                sqlAdapter_DS.InsertCommand = sqlCommand_DS.GetInsertCommand()
+                sqlAdapter_DS.InsertCommand.Transaction = sqlTrans
                 sqlAdapter_M.Update(sqlDataTable_M)
                 sqlAdapter_D.Update(sqlDataTable_D)
                 sqlAdapter_DS.Update(sqlDataTable_DS)
+                sqlTrans.Commit()
             End Using
 
             DoSaveToDatabase = True
@@ -562,7 +572,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_ADJUSTMENT
                 ' EmailSendStartDate mark when this schedule began.
                 Dim EmailProcessDateTimeStart As DateTime = Now
                 intItemProcessedCount = intItemProcessedCount + 1
-                lblProgress.Text = String.Format("Sending scheduled email: {0} scheduled on {1} for report [{2}]...[{3}/{4}]", AcEInvoiceEmailScheduleMID, ScheduleDateTime.ToString("yyyy-MM-dd hh:mm:ss"), ReportTitle, intItemProcessedCount.ToString, intItemToProcessTotalCount.ToString)
+                lblProgress.Text = String.Format("Sending scheduled email: {0} scheduled on {1} for report [{2}]...[{3}/{4}]", AcEInvoiceEmailScheduleMID, ScheduleDateTime.ToString("yyyy-MM-dd HH:mm:ss"), ReportTitle, intItemProcessedCount.ToString, intItemToProcessTotalCount.ToString)
                 DoAddLog(lblProgress.Text)
                 pbarMaster.Position += 1
                 ' DoEvents lets the form repaint the label and progress bar during this blocking
@@ -817,6 +827,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_ADJUSTMENT
             pbarMaster.Properties.Maximum = intItemToProcessTotalCount
 
             Dim listEInvoiceEmailScheduleHeader = New List(Of SmartEInvoiceEmailScheduleHeader)
+            Dim dictSendEmail As New Dictionary(Of SmartEInvoiceEmailScheduleHeader, Boolean)
             Dim strDocumentType As String = String.Empty
             Dim EnableEmailSendWithEmptyData As Boolean = True
             Dim IsEnabledMasterData As Boolean = False
@@ -837,8 +848,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_ADJUSTMENT
                 Dim DocumentType As String = drScheduleList("DocumentType").ToString
                 Dim FileNameAttachment As String = drScheduleList("FileNameAttachment").ToString
 
-                ' These two flags are overwritten for each schedule. The send stage after the loop
-                ' uses the values left by the last schedule processed.
+                ' These two flags are overwritten for each schedule. Their outcome is recorded per
+                ' schedule once its report is built.
                 EnableEmailSendWithEmptyData = IIf(drScheduleList("EnableEmailSendWithEmptyData").ToString = "Y", True, False)
                 IsEnabledMasterData = False
 
@@ -914,6 +925,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_ADJUSTMENT
                     ' Only schedules whose report was built without error are collected. No state
                     ' is written for a schedule that fails in this loop.
                     listEInvoiceEmailScheduleHeader.Add(myEInvoiceEmailScheduleManager.EmailHeader)
+                    dictSendEmail(myEInvoiceEmailScheduleManager.EmailHeader) = EnableEmailSendWithEmptyData OrElse IsEnabledMasterData
 
                 Catch ex As Exception
                     DoAddLog(ex.Message)
@@ -964,7 +976,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_ADJUSTMENT
                             myEInvoiceEmailScheduleManager_temp.strEInvoiceDateConcat = strEInvoiceDateConcat
                             ' True together with the zip path sends the zip as the attachment
                             ' instead of a single report.
-                            myEInvoiceEmailScheduleManager_temp.DoReport_SendEmail(EnableEmailSendWithEmptyData, IsEnabledMasterData, True, zipFilePath)
+                            Dim blnSendZip As Boolean = listEInvoiceEmailScheduleHeaderByAttachmentZipFileName.Any(Function(x) dictSendEmail(x))
+                            myEInvoiceEmailScheduleManager_temp.DoReport_SendEmail(False, blnSendZip, True, zipFilePath)
                             intCount = intCount + 1
 
                             '------------------
@@ -1008,14 +1021,10 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_ADJUSTMENT
                                         drEInvoiceEmail("EmailProcessDateTime") = EmailProcessDateTimeStart
                                         drEInvoiceEmail("EmailSendStartDate") = EmailProcessDateTimeStart
                                         drEInvoiceEmail("EmailSendEndDate") = Now
-                                        If EnableEmailSendWithEmptyData = True Then
+                                        If dictSendEmail(myEInvoiceEmailScheduleHeader) = True Then
                                             drEInvoiceEmail("EmailProcessLog") = String.Format("Email sent successfully.")
                                         Else
-                                            If IsEnabledMasterData = True Then
-                                                drEInvoiceEmail("EmailProcessLog") = String.Format("Email sent successfully.")
-                                            Else
-                                                drEInvoiceEmail("EmailProcessLog") = String.Format("No email sent due to empty data.")
-                                            End If
+                                            drEInvoiceEmail("EmailProcessLog") = String.Format("No email sent due to empty data.")
                                         End If
                                         drEInvoiceEmail("EmailRetrySendCount") = 0
                                         drEInvoiceEmail("AcEmailBatchID") = myEInvoiceEmailScheduleHeader.FileBatchID
@@ -1389,6 +1398,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_ADJUSTMENT
 
         Catch ex As Exception
             blnIsSuccess = False
+            strErrorLog = ex.Message
             lblProgress.Text = String.Format("Process completed with errors.")
             SyncErrorLog.AppendLine(ex.Message)
             SyncStatus = SyncStatusEnum.Failed

@@ -634,7 +634,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_CREDIT_NOTE
                 ' progress text shows.
                 myEmailSuccessRowCount = myEmailSuccessRowCount + 1
 
-                lblProgress.Text = String.Format("Sending scheduled email: {0} scheduled on {1} for report [{2}]...[{3}/{4}]", myAcEInvoiceEmailScheduleMID, myScheduleDateTime.ToString("yyyy-MM-dd hh:mm:ss"), myReportTitle, myEmailSuccessRowCount.ToString, myTotalRowCount.ToString)
+                lblProgress.Text = String.Format("Sending scheduled email: {0} scheduled on {1} for report [{2}]...[{3}/{4}]", myAcEInvoiceEmailScheduleMID, myScheduleDateTime.ToString("yyyy-MM-dd HH:mm:ss"), myReportTitle, myEmailSuccessRowCount.ToString, myTotalRowCount.ToString)
                 DoAddLog(lblProgress.Text)
 
                 pbarMaster.Position += 1

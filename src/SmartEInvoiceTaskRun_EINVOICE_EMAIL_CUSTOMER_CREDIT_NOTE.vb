@@ -174,11 +174,18 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_CREDIT_NOTE
                 Next
 
                 ' The header is inserted first, then the details, then the report queries.
-                ' Each Update commits on its own. If a later one throws, rows already written
-                ' stay in the database and the method returns False with the message.
-                da_AcEInvoiceEmailScheduleM.Update(dt_AcEInvoiceEmailScheduleM)
-                da_AcEInvoiceEmailScheduleD.Update(dt_AcEInvoiceEmailScheduleD)
-                da_AcEInvoiceEmailScheduleDReportQuery.Update(dt_AcEInvoiceEmailScheduleDReportQuery)
+                ' All three run in one transaction. If a later one throws, rows already written
+                ' are rolled back and the method returns False with the message.
+                cn.Open()
+                Using tran As SqlTransaction = cn.BeginTransaction()
+                    da_AcEInvoiceEmailScheduleM.SelectCommand.Transaction = tran
+                    da_AcEInvoiceEmailScheduleD.SelectCommand.Transaction = tran
+                    da_AcEInvoiceEmailScheduleDReportQuery.SelectCommand.Transaction = tran
+                    da_AcEInvoiceEmailScheduleM.Update(dt_AcEInvoiceEmailScheduleM)
+                    da_AcEInvoiceEmailScheduleD.Update(dt_AcEInvoiceEmailScheduleD)
+                    da_AcEInvoiceEmailScheduleDReportQuery.Update(dt_AcEInvoiceEmailScheduleDReportQuery)
+                    tran.Commit()
+                End Using
             End Using
 
             Result = True
@@ -833,9 +840,11 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_CREDIT_NOTE
             pbarMaster.Properties.Maximum = RowCount
 
             Dim myList_SmartEInvoiceEmailScheduleHeader As New List(Of SmartEInvoiceEmailScheduleHeader)
-            ' These two flags sit outside the loop and are overwritten by every row. After the
-            ' loop they hold the values of the last row processed, and those values are what
-            ' every zip email and its saved log text use.
+            Dim myDictionary_EnableEmailSendWithEmptyData As New Dictionary(Of SmartEInvoiceEmailScheduleHeader, Boolean)
+            Dim myDictionary_IsSendWithData As New Dictionary(Of SmartEInvoiceEmailScheduleHeader, Boolean)
+            ' These two flags sit outside the loop and are overwritten by every row. Each
+            ' built document's values are kept, and each zip sets the flags again from its
+            ' own documents before its email is sent and its log text saved.
             Dim EnableEmailSendWithEmptyData As Boolean = True
             Dim IsSendWithData As Boolean = False
             ' One timestamp covers the whole batch, so every document saved below shares the
@@ -936,6 +945,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_CREDIT_NOTE
                     ' throws is logged, left out of every zip, and its schedule row is not
                     ' updated in this method, so it keeps its earlier state.
                     myList_SmartEInvoiceEmailScheduleHeader.Add(mySmartEInvoiceEmailScheduleManager.EmailHeader)
+                    myDictionary_EnableEmailSendWithEmptyData(mySmartEInvoiceEmailScheduleManager.EmailHeader) = EnableEmailSendWithEmptyData
+                    myDictionary_IsSendWithData(mySmartEInvoiceEmailScheduleManager.EmailHeader) = IsSendWithData
                 Catch ex As Exception
                     DoAddLog(ex.Message)
                     SyncErrorLog.AppendLine(ex.Message)
@@ -953,7 +964,6 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_CREDIT_NOTE
                 If MaxDocNoPerZipFile > 0 Then
                     Dim AttachmentZipFileName As String = ""
 
-                    Try
                         Dim ZipFileCounter As Integer = 1
                         ' The zips are ordered by the number left after the prefix is removed,
                         ' not by text. For example, P1, P2 and P10 sort as 1, 2, 10 instead of
@@ -970,6 +980,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_CREDIT_NOTE
                         Dim TotalZipFile As Integer = files.Count
                         For Each f As String In files
                             AttachmentZipFileName = f
+                            Dim IsZipEmailSent As Boolean = False
+                            Try
 
                             ' Documents are matched to a zip by comparing with =, so each
                             ' header's AttachmentZipFileName must be the same full path text
@@ -994,7 +1006,10 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_CREDIT_NOTE
                                 .IsCustomScriptEnableConsoEmail = True,
                                 .strEInvoiceDateConcat = InvoiceNumbersText
                             }
+                            EnableEmailSendWithEmptyData = currentDocs.Any(Function(x) myDictionary_EnableEmailSendWithEmptyData(x))
+                            IsSendWithData = currentDocs.Any(Function(x) myDictionary_IsSendWithData(x))
                             mySmartEInvoiceEmailScheduleManager.DoReport_SendEmail(EnableEmailSendWithEmptyData, IsSendWithData, True, f)
+                            IsZipEmailSent = True
                             ZipFileCounter += 1
 
                             DoAddLog("  Saving record state...")
@@ -1038,8 +1053,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_CREDIT_NOTE
                                         drUpdate("EmailSendStartDate") = EmailProcessDateTime
                                         drUpdate("EmailSendEndDate") = Now()
 
-                                        ' Uses the flags left by the last processed row, not
-                                        ' each document's own values.
+                                        ' Uses the flags taken from this zip's documents,
+                                        ' which decided the send.
                                         If EnableEmailSendWithEmptyData Then
                                             drUpdate("EmailProcessLog") = "Email sent successfully."
                                         Else
@@ -1057,15 +1072,13 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_CREDIT_NOTE
                                     End If
                                 End Using
                             Next
-                        Next
-                        DoAddLog("  Process completed.")
                     Catch ex As Exception
                         DoAddLog(ex.Message)
                         SyncErrorLog.AppendLine(ex.Message)
 
                         'update failed status
                         Dim failedDocs = myList_SmartEInvoiceEmailScheduleHeader _
-                            .Where(Function(x) x.AttachmentZipFileName = AttachmentZipFileName) _
+                            .Where(Function(x) Not IsZipEmailSent AndAlso x.AttachmentZipFileName = AttachmentZipFileName) _
                             .ToList()
 
                         For Each MyRowsItem As SmartEInvoiceEmailScheduleHeader In failedDocs
@@ -1114,6 +1127,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_CREDIT_NOTE
                             End Using
                         Next
                     End Try
+                        Next
+                        DoAddLog("  Process completed.")
                 End If
             End If
         Catch ex As Exception
@@ -1167,8 +1182,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_CREDIT_NOTE
 
         Try
             If String.IsNullOrEmpty(CustomScript) = False Then
-                IsConsolidateEmail = IIf(Boolean.TryParse(GetXmlValue(CustomScript, "ConsolidateEmail"), IsConsolidateEmail), True, False)
-                IsCustomerEmail = IIf(Boolean.TryParse(GetXmlValue(CustomScript, "IsCustomize_MailTo"), IsCustomerEmail), True, False)
+                Boolean.TryParse(GetXmlValue(CustomScript, "ConsolidateEmail"), IsConsolidateEmail)
+                Boolean.TryParse(GetXmlValue(CustomScript, "IsCustomize_MailTo"), IsCustomerEmail)
                 IsCustomerEmailAddress = GetXmlValue(CustomScript, "Customize_MailTo")
                 CustomFileName = GetXmlValue(CustomScript, "CustomFileName")
                 ' Each consolidated run gets its own folder, named with a second-resolution
@@ -1311,12 +1326,12 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_CREDIT_NOTE
                     Dim ReportExportPath As String = String.Format("{0}\Email\Schedule\EInvoice\{1}", Application.StartupPath, FReportObjectID)
                     Dim DefaultExtension As String = ".pdf"
                     Dim AutoFileName As String = String.Empty
-                    ' Without CustomFileName, every document of a task gets the same name
-                    ' taken from ReportTitle. In the consolidated run folder those documents
-                    ' therefore share one path. With CustomFileName, the document type and
-                    ' number are merged in, which gives each document its own name.
+                    ' Without CustomFileName, the name is taken from ReportTitle. In a
+                    ' consolidated run the document number is appended, so each document
+                    ' keeps its own path in the run folder. With CustomFileName, the document
+                    ' type and number are merged in, which gives each document its own name.
                     If String.IsNullOrEmpty(CustomFileName) Then
-                        AutoFileName = SmartLib.DoFileNameAutoCorrection(ReportTitle)
+                        AutoFileName = SmartLib.DoFileNameAutoCorrection(If(IsConsolidateEmail, String.Format("{0}_{1}", ReportTitle, DocumentNumber), ReportTitle))
                     Else
                         AutoFileName = SmartLib.DoFileNameAutoCorrection(DoFileNameByMergeToken(DocumentType, DocumentNumber, CustomFileName))
                     End If
@@ -1416,6 +1431,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_CREDIT_NOTE
             Success = False
             lblProgress.Text = "Process completed with errors."
             SyncErrorLog.AppendLine(ex.Message)
+            ErrorText = ex.Message
             SyncStatus = SyncStatusEnum.Failed
             Application.DoEvents()
 

@@ -53,17 +53,22 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_DEBIT_NOTE
       Dim vSQLSelectAcEInvoiceEmailScheduleDReportQuery As String = "SELECT * FROM AcEInvoiceEmailScheduleDReportQuery WHERE 1 = 2"
 
       Using vConn As SqlClient.SqlConnection = New SqlClient.SqlConnection(myDBConnection.DBConnectionString)
+        vConn.Open()
+        Dim vTran As SqlClient.SqlTransaction = vConn.BeginTransaction()
         Dim vDaAcEInvoiceEmailScheduleM As SqlClient.SqlDataAdapter
         Dim vDaAcEInvoiceEmailScheduleD As SqlClient.SqlDataAdapter
         Dim vDaAcEInvoiceEmailScheduleDReportQuery As SqlClient.SqlDataAdapter
 
         vDaAcEInvoiceEmailScheduleM = New SqlClient.SqlDataAdapter(vSQLSelectAcEInvoiceEmailScheduleM, vConn)
+        vDaAcEInvoiceEmailScheduleM.SelectCommand.Transaction = vTran
         Dim vCbAcEInvoiceEmailScheduleM = New SqlClient.SqlCommandBuilder(vDaAcEInvoiceEmailScheduleM)
 
         vDaAcEInvoiceEmailScheduleD = New SqlClient.SqlDataAdapter(vSQLSelectAcEInvoiceEmailScheduleD, vConn)
+        vDaAcEInvoiceEmailScheduleD.SelectCommand.Transaction = vTran
         Dim vCbAcEInvoiceEmailScheduleD = New SqlClient.SqlCommandBuilder(vDaAcEInvoiceEmailScheduleD)
 
         vDaAcEInvoiceEmailScheduleDReportQuery = New SqlClient.SqlDataAdapter(vSQLSelectAcEInvoiceEmailScheduleDReportQuery, vConn)
+        vDaAcEInvoiceEmailScheduleDReportQuery.SelectCommand.Transaction = vTran
         Dim vCbAcEInvoiceEmailScheduleDReportQuery = New SqlClient.SqlCommandBuilder(vDaAcEInvoiceEmailScheduleDReportQuery)
 
         Dim vDtAcEInvoiceEmailScheduleM As DataTable = New DataTable("AcEInvoiceEmailScheduleM")
@@ -169,11 +174,12 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_DEBIT_NOTE
         Next
 
         ' The header is written first, then the detail rows and report queries that carry its
-        ' AcEInvoiceEmailScheduleMID. The connection is never opened here; each Update opens and
-        ' closes it itself.
+        ' AcEInvoiceEmailScheduleMID. All three inserts run in one transaction that is committed
+        ' only after the last Update.
         vDaAcEInvoiceEmailScheduleM.Update(vDtAcEInvoiceEmailScheduleM)
         vDaAcEInvoiceEmailScheduleD.Update(vDtAcEInvoiceEmailScheduleD)
         vDaAcEInvoiceEmailScheduleDReportQuery.Update(vDtAcEInvoiceEmailScheduleDReportQuery)
+        vTran.Commit()
       End Using
 
       result = True
@@ -566,7 +572,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_DEBIT_NOTE
 
         RowCount += 1
 
-        lblProgress.Text = $"Sending scheduled email: {vAcEInvoiceEmailScheduleMID} scheduled on {vScheduleDateTime.ToString("yyyy-MM-dd hh:mm:ss")} for report [{vReportTitle}]...[{RowCount.ToString}/{TotalCount.ToString}]"
+        lblProgress.Text = $"Sending scheduled email: {vAcEInvoiceEmailScheduleMID} scheduled on {vScheduleDateTime.ToString("yyyy-MM-dd HH:mm:ss")} for report [{vReportTitle}]...[{RowCount.ToString}/{TotalCount.ToString}]"
         DoAddLog(lblProgress.Text)
 
         pbarMaster.Position += 1
@@ -898,7 +904,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_DEBIT_NOTE
           Dim vAcEInvoiceEmailScheduleM As AcEInvoiceEmailScheduleM = New AcEInvoiceEmailScheduleM
           With vAcEInvoiceEmailScheduleM
             .AcEInvoiceEmailScheduleMID = Guid.NewGuid.ToString
-            .AcEInvoiceEmailMID = Guid.NewGuid.ToString
+            .AcEInvoiceEmailMID = vAcEInvoiceEmailMID
             .AcEInvoiceTaskMID = vAcEInvoiceTaskMID
             .AcEInvoiceProjectMID = vAcEInvoiceProjectMID
             .AcLocationID = vAcLocationID
@@ -1013,6 +1019,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_DEBIT_NOTE
 
     Catch ex As Exception
       vHasError = True
+      vErrorMessage = ex.Message
       lblProgress.Text = "Process completed with errors."
       SyncErrorLog.AppendLine(ex.Message)
       SyncStatus = SyncStatusEnum.Failed

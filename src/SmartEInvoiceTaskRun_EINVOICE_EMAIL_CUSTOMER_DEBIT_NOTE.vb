@@ -1411,6 +1411,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_DEBIT_NOTE
 
         Catch ex As Exception
             logHasRunError = False
+            logErrorMessage = ex.Message
 
             lblProgress.Text = "Process completed with errors."
             SyncErrorLog.AppendLine(ex.Message)

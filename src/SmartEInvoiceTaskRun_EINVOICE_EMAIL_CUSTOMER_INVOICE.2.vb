@@ -621,7 +621,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_INVOICE
 
                 intSyncRowCount += 1
 
-                lblProgress.Text = String.Format("Sending scheduled email: {0} scheduled on {1} for report [{2}]...[{3}/{4}]", strAcEInvoiceEmailScheduleMID, dtScheduleDateTime.ToString("yyyy-MM-dd hh:mm:ss"), strReportTitle, intSyncRowCount.ToString, intTotalSyncRowCount.ToString)
+                lblProgress.Text = String.Format("Sending scheduled email: {0} scheduled on {1} for report [{2}]...[{3}/{4}]", strAcEInvoiceEmailScheduleMID, dtScheduleDateTime.ToString("yyyy-MM-dd HH:mm:ss"), strReportTitle, intSyncRowCount.ToString, intTotalSyncRowCount.ToString)
                 DoAddLog(lblProgress.Text)
                 pbarMaster.Position += 1
 
@@ -993,7 +993,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_INVOICE
                     Dim MyAcEInvoiceEmailScheduleMParam As New SmartAcc.DynaMod.Models.EInvoiceEmailSchedule.AcEInvoiceEmailScheduleM
                     With MyAcEInvoiceEmailScheduleMParam
                         .AcEInvoiceEmailScheduleMID = Guid.NewGuid.ToString
-                        .AcEInvoiceEmailMID = Guid.NewGuid.ToString
+                        .AcEInvoiceEmailMID = strAcEInvoiceEmailMID
                         .AcEInvoiceTaskMID = strAcEInvoiceTaskMID
                         .AcEInvoiceProjectMID = strAcEInvoiceProjectMID
                         .AcLocationID = strAcLocationID
@@ -1118,6 +1118,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_INVOICE
             SyncStatus = SyncStatusEnum.Success
         Catch ex As Exception
             bolIsSyncError = False
+            strSyncErrorMessage = ex.Message
             lblProgress.Text = String.Format("Process completed with errors.")
             SyncErrorLog.AppendLine(ex.Message)
             SyncStatus = SyncStatusEnum.Failed

@@ -1550,6 +1550,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_INVOICE
             ' The failure is written to the task log with the elapsed time in milliseconds.
             ' Successful runs are not written to the task log here.
             logNotCompleted = False
+            logException = ex.Message
 
             lblProgress.Text = "Process completed with errors."
             SyncErrorLog.AppendLine(ex.Message)

@@ -836,6 +836,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_RECEIPT
 
         Catch ex As Exception
             SyncErrorLog.AppendLine(ex.Message)
+            SyncStatus = SyncStatusEnum.Failed
         Finally
             ' The connection is closed and the label reset whether or not the loop failed.
             myConnection.Close()
@@ -863,6 +864,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_RECEIPT
         Try
             FmyConnection.Open()
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
         End Try
 
         Dim LogDateNow As String = Now.ToString("yyyy-MM-dd HH:mm:ss.fff")

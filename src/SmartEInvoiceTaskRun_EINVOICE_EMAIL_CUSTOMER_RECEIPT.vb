@@ -821,12 +821,13 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_RECEIPT
             pbarMaster.Properties.Maximum = schedTaskTotalCount
 
             Dim reportEmailSendList As New List(Of SmartEInvoiceEmailScheduleHeader)
-            ' After the build loop, EnableEmailSendWithEmptyData and HasData_MasterData hold the
-            ' values of the last pending row processed. Those values decide every zip's send and
-            ' its log text. If that last row failed before its MasterData query ran,
-            ' HasData_MasterData stays False.
+            ' Each built row's EnableEmailSendWithEmptyData and HasData_MasterData are kept per
+            ' header. Before each zip is sent, both are set from the rows in that zip (True if any
+            ' row has it), and they decide that zip's send and its log text.
             Dim EnableEmailSendWithEmptyData As Boolean = True
             Dim HasData_MasterData As Boolean = False
+            Dim enableByHeader As New Dictionary(Of SmartEInvoiceEmailScheduleHeader, Boolean)
+            Dim hasDataByHeader As New Dictionary(Of SmartEInvoiceEmailScheduleHeader, Boolean)
             ' One start time is shared by all rows of this run, so every row gets the same process
             ' and send start times.
             Dim EmailProcessDateTimeStart As DateTime = Now
@@ -941,6 +942,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_RECEIPT
                     ' Only headers whose build finished join the list. A row whose build threw is
                     ' logged, but no status is written onto its detail row here.
                     reportEmailSendList.Add(reportEmailSend.EmailHeader)
+                    enableByHeader(reportEmailSend.EmailHeader) = EnableEmailSendWithEmptyData
+                    hasDataByHeader(reportEmailSend.EmailHeader) = HasData_MasterData
 
                 Catch ex As Exception
                     DoAddLog(ex.Message)
@@ -985,6 +988,11 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_RECEIPT
                             ' and formatted yyyyMMdd with "_" between them. Two receipts on one
                             ' day and one on another give two date parts.
                             Dim strEInvoiceDateConcat As String = String.Join("_", curSendAttReportEMailSendList.Select(Function(x) x.EInvoiceDate.ToString("yyyyMMdd")).Distinct().OrderBy(Function(x) x))
+
+                            If curSendAttReportEMailSendList.Count > 0 Then
+                                EnableEmailSendWithEmptyData = curSendAttReportEMailSendList.Any(Function(x) enableByHeader(x))
+                                HasData_MasterData = curSendAttReportEMailSendList.Any(Function(x) hasDataByHeader(x))
+                            End If
 
                             DoAddLog(String.Format("  Sending email [{0}/{1}...", zipFileCount, totalFile))
                             ' Recipients and message settings for every zip come from the first
@@ -1397,6 +1405,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_RECEIPT
 
         Catch ex As Exception
             TaskHasError = False
+            TaskErrorLog = ex.Message
             lblProgress.Text = "Process completed with errors."
             SyncErrorLog.AppendLine(ex.Message)
             SyncStatus = SyncStatusEnum.Failed

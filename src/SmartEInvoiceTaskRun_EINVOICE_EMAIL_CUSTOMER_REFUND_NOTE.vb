@@ -169,10 +169,27 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_REFUND_NOTE
                 Next
 
                 ' The header is written before the detail and query rows that carry its
-                ' AcEInvoiceEmailScheduleMID. Each Update runs on its own.
-                daAcEInvoiceEmailScheduleM.Update(dtAcEInvoiceEmailScheduleM)
-                daAcEInvoiceEmailScheduleD.Update(dtAcEInvoiceEmailScheduleD)
-                daAcEInvoiceEmailScheduleDReportQuery.Update(dtAcEInvoiceEmailScheduleDReportQuery)
+                ' AcEInvoiceEmailScheduleMID. All three Updates run in one transaction.
+                myConnection.Open()
+                Dim myTransaction As SqlTransaction = myConnection.BeginTransaction()
+                Try
+                    daAcEInvoiceEmailScheduleM.SelectCommand.Transaction = myTransaction
+                    daAcEInvoiceEmailScheduleD.SelectCommand.Transaction = myTransaction
+                    daAcEInvoiceEmailScheduleDReportQuery.SelectCommand.Transaction = myTransaction
+                    daAcEInvoiceEmailScheduleM.InsertCommand = cmAcEInvoiceEmailScheduleM.GetInsertCommand()
+                    daAcEInvoiceEmailScheduleM.InsertCommand.Transaction = myTransaction
+                    daAcEInvoiceEmailScheduleD.InsertCommand = cmAcEInvoiceEmailScheduleD.GetInsertCommand()
+                    daAcEInvoiceEmailScheduleD.InsertCommand.Transaction = myTransaction
+                    daAcEInvoiceEmailScheduleDReportQuery.InsertCommand = cmAcEInvoiceEmailScheduleDReportQuery.GetInsertCommand()
+                    daAcEInvoiceEmailScheduleDReportQuery.InsertCommand.Transaction = myTransaction
+                    daAcEInvoiceEmailScheduleM.Update(dtAcEInvoiceEmailScheduleM)
+                    daAcEInvoiceEmailScheduleD.Update(dtAcEInvoiceEmailScheduleD)
+                    daAcEInvoiceEmailScheduleDReportQuery.Update(dtAcEInvoiceEmailScheduleDReportQuery)
+                    myTransaction.Commit()
+                Catch
+                    myTransaction.Rollback()
+                    Throw
+                End Try
             End Using
 
             ' True is returned only when all three updates complete. Otherwise the exception
@@ -567,7 +584,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_REFUND_NOTE
                 ' time of the save.
                 Dim myStartDate As DateTime = Now
                 mI += 1
-                lblProgress.Text = $"Sending scheduled email: {myAcEInvoiceEmailScheduleMID} scheduled on {myScheduleDateTime.ToString("yyyy-MM-dd hh:mm:ss")} for report [{myReportTitle}]...[{mI.ToString}/{mC.ToString}]"
+                lblProgress.Text = $"Sending scheduled email: {myAcEInvoiceEmailScheduleMID} scheduled on {myScheduleDateTime.ToString("yyyy-MM-dd HH:mm:ss")} for report [{myReportTitle}]...[{mI.ToString}/{mC.ToString}]"
                 DoAddLog(lblProgress.Text)
                 pbarMaster.Position += 1
                 ' Lets the form repaint the label and progress bar during the long blocking loop.
@@ -773,6 +790,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_REFUND_NOTE
             Next
         Catch ex As Exception
             SyncErrorLog.AppendLine(ex.Message)
+            SyncStatus = SyncStatusEnum.Failed
         Finally
             ' Always closes the connection and resets the label, even when fetching pending rows
             ' failed.
@@ -796,7 +814,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_REFUND_NOTE
         Try
             FmyConnection.Open()
         Catch ex As Exception
-
+            Me.SyncErrorLog.AppendLine(ex.Message)
         End Try
         ' Millisecond precision with a 24-hour clock. This id is only used by AddToTaskLog in the
         ' failure path.
@@ -1004,6 +1022,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_REFUND_NOTE
             SyncStatus = SyncStatusEnum.Success
         Catch ex As Exception
             myHasError = False
+            myErrorLog = ex.Message
             lblProgress.Text = $"Process completed with errors."
             Me.SyncErrorLog.AppendLine(ex.Message)
             SyncStatus = SyncStatusEnum.Failed

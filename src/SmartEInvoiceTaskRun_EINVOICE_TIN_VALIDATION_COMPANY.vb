@@ -87,6 +87,14 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_TIN_VALIDATION_COMPANY
 
 
                         logStartDate = Now
+                        logRequestUrl = String.Empty
+                        logMethod = String.Empty
+                        logRequestHeader = String.Empty
+                        logRequestBody = String.Empty
+                        logResponseHeaders = String.Empty
+                        logResponseBody = String.Empty
+                        logStatusCode = 0
+                        logTimeSpentMs = 0
                         ' Each row is validated with its own TIN, ID type and ID value from the
                         ' select procedure.
                         Dim apiResponse = Await myAPIClientManager.myAPIClient.ValidateTaxpayerTin(entry1_TIN, entry2_IDType, entry3_IDValue)
@@ -141,8 +149,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_TIN_VALIDATION_COMPANY
 
                         End If
 
-                        ' The log variables carry over between rows. A field the response leaves
-                        ' as Nothing keeps the previous row's value instead of resetting to empty.
+                        ' The log variables are reset for each row. A field the response leaves
+                        ' as Nothing is logged as empty.
                         Me.AddToTaskLog(logSyncDate,
                                         logLineNum, logIsError, logErrorMsg, logRequestUrl,
                                         logMethod, logRequestHeader, logRequestBody, logStatusCode,
@@ -213,6 +221,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_TIN_VALIDATION_COMPANY
 
         Catch ex As Exception
             logIsError = True
+            logErrorMsg = ex.Message
             Me.lblProgress.Text = "Process completed with errors."
             Me.SyncErrorLog.AppendLine(ex.Message)
             Me.SyncStatus = SyncStatusEnum.Failed
@@ -232,6 +241,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_TIN_VALIDATION_COMPANY
                             logEndDate, Convert.ToInt64(logTimeSpent.TotalMilliseconds)
                            )
 
+        Finally
+            lmsmyConnection.Dispose()
         End Try
     End Sub
 

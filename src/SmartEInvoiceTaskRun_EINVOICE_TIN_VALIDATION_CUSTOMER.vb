@@ -293,7 +293,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_TIN_VALIDATION_CUSTOMER
             Me.AddToTaskLog(RunStartDate,
                             EInvoiceTaskMID,
                             IsLoginSuccess,
-                            ExceptionMsg,
+                            ex.Message,
                             String.Empty,
                             String.Empty,
                             String.Empty,

@@ -123,8 +123,16 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_TIN_VALIDATION_LOCATION
                         Dim response As SmartEInvoiceRestClient.SmartEInvoiceRestClient.MyInvoisApiResponse(Of SmartEInvoiceRestClient.SmartEInvoiceRestClient.MyInvoisTaxpayerTINValidationResponse, String) = Await myAPIClientMgr.myAPIClient.ValidateTaxpayerTin(p_EInvoiceRegTIN, p_EInvoiceRegType, p_EInvoiceRegNumber)
 
 
-                        ' These variables live outside the loop. A field that comes back Nothing
-                        ' keeps the value set by an earlier location.
+                        ' These variables live outside the loop, so they are cleared for each
+                        ' location. A field that comes back Nothing stays empty.
+                        apiRequestUrl = String.Empty
+                        apiRequestMethod = String.Empty
+                        apiRequestHeaders = String.Empty
+                        apiRequestContent = String.Empty
+                        apiResponseHeader = String.Empty
+                        apiResponseBody = String.Empty
+                        apiResponseHttpStatusCode = 0
+                        apiDurationMS = 0
                         If Not IsNothing(response.RequestUrl) Then apiRequestUrl = response.RequestUrl
                         If Not IsNothing(response.RequestMethod) Then apiRequestMethod = response.RequestMethod
                         If Not IsNothing(response.RequestHeaders) Then apiRequestHeaders = response.RequestHeaders

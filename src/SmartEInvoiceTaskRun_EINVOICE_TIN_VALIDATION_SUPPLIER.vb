@@ -126,6 +126,14 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_TIN_VALIDATION_SUPPLIER : Inherits Sm
                 myTaxpayerTIN = myDR("EInvoiceRegTIN").ToString
                 Dim myRegType As String = myDR("EInvoiceRegType").ToString
                 Dim myRegNumber As String = myDR("EInvoiceRegNumber").ToString
+                myTaskLog_RequestUrl = String.Empty
+                myTaskLog_RequestMethod = String.Empty
+                myTaskLog_RequestHeaders = String.Empty
+                myTaskLog_RequestBody = String.Empty
+                myTaskLog_ResponseHeaders = String.Empty
+                myTaskLog_ResponseBody = String.Empty
+                myTaskLog_ResponseCode = 0
+                myTaskLog_ElaspedMiliseconds = 0
 
                 myProcessStartTime = Now
                 ' "n0" groups thousands by the current culture, e.g. 1234 as "1,234".
@@ -205,6 +213,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_TIN_VALIDATION_SUPPLIER : Inherits Sm
 
         Catch ex As Exception
             myTaskLog_Success = False
+            myTaskLog_ErrorDesc = ex.Message
             Me.lblProgress.Text = "Process completed with errors."
             Me.SyncErrorLog.AppendLine(ex.Message)
             Me.SyncStatus = SyncStatusEnum.Failed

@@ -144,9 +144,13 @@ Public Class SmartExcelLib
                 End If
 
                 Dim ndr = Dt.NewRow
-                ' Values are copied by position: the i-th kept column takes source column i - 1.
-                For i = 1 To Dt.Columns.Count
-                    ndr(i - 1) = sdr(i - 1)
+                ' Each kept column takes the value of the source column that gave its header.
+                Dim k As Integer = 0
+                For Each dc As DataColumn In FDatasetImported.Tables("Sheet1").Columns
+                    If Not String.IsNullOrEmpty(dr(dc).ToString) Then
+                        ndr(k) = sdr(dc)
+                        k += 1
+                    End If
                 Next
                 Dt.Rows.Add(ndr)
             Next
@@ -251,8 +255,12 @@ Public Class SmartExcelLib
                         End If
 
                         Dim ndr = Dt.NewRow
-                        For i As Integer = 0 To Dt.Columns.Count - 1
-                            ndr(i) = sdr(i)
+                        Dim k As Integer = 0
+                        For Each dc As DataColumn In sourceTable.Columns
+                            If Not String.IsNullOrEmpty(dr(dc).ToString) Then
+                                ndr(k) = sdr(dc)
+                                k += 1
+                            End If
                         Next
                         Dt.Rows.Add(ndr)
                     Next

@@ -33,7 +33,7 @@ Public Class SmartFileLogger
             ' Append starts at the end of the file, so earlier entries are kept.
             Using fs As New FileStream(LOG_DIRECTORY & logFile, FileMode.Append, FileAccess.Write)
                 Using sw As New StreamWriter(fs)
-                    sw.Write($"{DateTime.Now.ToString("yyyy-MM-dd hh:mm:ss")} - {title} - {msg}" & vbCrLf)
+                    sw.Write($"{DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss")} - {title} - {msg}" & vbCrLf)
                     sw.Close()
                 End Using
                 fs.Close()

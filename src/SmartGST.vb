@@ -180,8 +180,9 @@ Public Class SmartGST
             xSqlCommand.Parameters.AddWithValue("@AcCompanyID", paramAcCompanyID)
 
             ' A company with no system setting row keeps the "MYS" default.
-            If xSqlCommand.ExecuteScalar IsNot Nothing Then
-                xResult = xSqlCommand.ExecuteScalar.ToString
+            Dim xValue As Object = xSqlCommand.ExecuteScalar
+            If xValue IsNot Nothing AndAlso Not IsDBNull(xValue) Then
+                xResult = xValue.ToString
             Else
                 xResult = "MYS"
             End If

@@ -478,10 +478,11 @@ Public Class SmartIntegrationLib
                     oTransaction.ExecuteNonQuery()
                 Next
 
+                bIsOK = True
                 oDbConn.Close()
 
             Catch ep As Exception
-
+                bIsOK = False
             End Try
 
         End Using
@@ -515,10 +516,11 @@ Public Class SmartIntegrationLib
                     oTransaction.ExecuteNonQuery()
                 Next
 
+                bIsOK = True
                 oDbConn.Close()
 
             Catch ep As Exception
-
+                bIsOK = False
             End Try
 
         End Using

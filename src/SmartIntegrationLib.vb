@@ -102,7 +102,7 @@ Public Class SmartIntegrationLib
         Using SQLConn As New SqlConnection(paramAcDbConnection.DBConnectionString)
             Try
                 SQLConn.Open()
-                Dim cmd As New SymeTra("SELECT AcStockID FROM AcStockCompany WHERE AcStockID = @AcStockID#s AND AcStockUOMID = @AcStockUOMID#s")
+                Dim cmd As New SymeTra("SELECT AcStockID FROM AcStockCompany WHERE AcStockID = @AcStockID#s")
                 cmd.SetParameter("AcStockID", paramAcStockID, True)
                 isExists = cmd.ExecuteDataTable(SQLConn).Rows.Count > 0
                 SQLConn.Close()
@@ -808,7 +808,7 @@ Public Class SmartIntegrationLib
     ''' Runs the import procedure once per ID on a single open connection. The ID is also used as
     ''' the salesman name, and group "NA" is assigned. IsUpdateIfExists "N" asks the procedure not
     ''' to change salesmen that already exist. Because the Try wraps the whole loop, one failing ID
-    ''' stops the remaining IDs silently. An empty list only opens and closes the connection.
+    ''' stops the remaining IDs and the result is False. An empty list only opens and closes the connection.
     ''' </summary>
     Public Shared Function DoAddSalesmans(ByVal lstSalesmanIDs As List(Of String), paramAcDbConnection As AcDBConnection) As Boolean
         Dim returnValue As Boolean = False
@@ -843,6 +843,7 @@ Public Class SmartIntegrationLib
                     sqlCmd.ExecuteNonQuery()
 
                 Next
+                returnValue = True
                 dbConnection.Close()
             Catch ex As Exception
 
@@ -877,6 +878,7 @@ Public Class SmartIntegrationLib
                     sqlCmd.ExecuteNonQuery()
 
                 Next
+                returnValue = True
                 dbConnection.Close()
             Catch ex As Exception
 

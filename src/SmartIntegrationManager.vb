@@ -108,7 +108,7 @@ Public Class SmartIntegrationManager
         Dim dcTEMPAcSupplierName = vTEMPdtAcLANRONEXStock.Columns.Add("AcSupplierName", GetType(String)) : dcTEMPAcSupplierName.MaxLength = 100 : dcTEMPAcSupplierName.AllowDBNull = True
         Dim dcTEMPDptNo = vTEMPdtAcLANRONEXStock.Columns.Add("DptNo", GetType(String)) : dcTEMPDptNo.MaxLength = 20 : dcTEMPDptNo.AllowDBNull = True
         Dim dcTEMPDpt_Name = vTEMPdtAcLANRONEXStock.Columns.Add("Dpt_Name", GetType(String)) : dcTEMPDpt_Name.MaxLength = 100 : dcTEMPDpt_Name.AllowDBNull = True
-        Dim dcTEMPClssNo = vTEMPdtAcLANRONEXStock.Columns.Add("ClssNo", GetType(String)) : dcTEMPDptNo.MaxLength = 20 : dcTEMPDptNo.AllowDBNull = True
+        Dim dcTEMPClssNo = vTEMPdtAcLANRONEXStock.Columns.Add("ClssNo", GetType(String)) : dcTEMPClssNo.MaxLength = 20 : dcTEMPClssNo.AllowDBNull = True
         Dim dcTEMPClss_Name = vTEMPdtAcLANRONEXStock.Columns.Add("Clss_Name", GetType(String)) : dcTEMPClss_Name.MaxLength = 100 : dcTEMPClss_Name.AllowDBNull = True
         Dim dcTEMPAcStockBrandID = vTEMPdtAcLANRONEXStock.Columns.Add("AcStockBrandID", GetType(String)) : dcTEMPAcStockBrandID.MaxLength = 20 : dcTEMPAcStockBrandID.AllowDBNull = True
         Dim dcTEMPAcStockBrandDesc = vTEMPdtAcLANRONEXStock.Columns.Add("AcStockBrandDesc", GetType(String)) : dcTEMPAcStockBrandDesc.MaxLength = 100 : dcTEMPAcStockBrandDesc.AllowDBNull = True

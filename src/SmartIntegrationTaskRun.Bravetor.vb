@@ -61,9 +61,9 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_INVOICE
             ' error is then caught and returned in paramError.
             Dim strSelectCmdAcCusInvoiceD As String = "SELECT * FROM AcCusInvoiceD WHERE 1 = 2"
 
-            ' The connection is left closed on purpose. Fill and Update each open it and close it
-            ' again themselves. End Using disposes it on both the normal path and the exception
-            ' path.
+            ' The connection is left closed for Fill, which opens it and closes it again itself.
+            ' It is opened before the two Update calls so that both run in one transaction.
+            ' End Using disposes it on both the normal path and the exception path.
             Using cn As New SqlConnection(myDBConnection.DBConnectionString)
 
                 ' Only Fill and Update use this adapter. No UpdateCommand or DeleteCommand is ever
@@ -585,10 +585,16 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_INVOICE
                 ' builder derived from the SELECT. Here that means exactly one header row. Header
                 ' and details are saved by two separate Update calls. The header goes first
                 ' because every detail row carries the same AcCusInvoiceMID.
-                myDataAdapterAcCusInvoiceM.Update(myDataTableAcCusInvoiceM)
-                ' This runs only if the header insert did not throw. An empty detail list makes
-                ' this call send nothing.
-                myDataAdapterAcCusInvoiceD.Update(myDataTableAcCusInvoiceD)
+                cn.Open()
+                Using myTransaction As SqlTransaction = cn.BeginTransaction()
+                    myDataAdapterAcCusInvoiceM.SelectCommand.Transaction = myTransaction
+                    myDataAdapterAcCusInvoiceD.SelectCommand.Transaction = myTransaction
+                    myDataAdapterAcCusInvoiceM.Update(myDataTableAcCusInvoiceM)
+                    ' This runs only if the header insert did not throw. An empty detail list makes
+                    ' this call send nothing.
+                    myDataAdapterAcCusInvoiceD.Update(myDataTableAcCusInvoiceD)
+                    myTransaction.Commit()
+                End Using
 
             End Using
 
@@ -601,8 +607,8 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_INVOICE
             ' cannot accept, a connection failure, or a database error. The message goes back
             ' through the ByRef paramError and the function returns False.
             paramError = ex.Message
-            ' If the header insert succeeded before the detail insert failed, the header row is
-            ' already written when this returns.
+            ' If the header insert succeeded before the detail insert failed, the uncommitted
+            ' transaction is rolled back, so no header row is left written when this returns.
             Return False
 
         End Try

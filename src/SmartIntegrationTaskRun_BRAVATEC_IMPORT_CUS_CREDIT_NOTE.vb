@@ -196,9 +196,9 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_CREDIT_NOTE
                         dtExcel = (From row In dtExcel.AsEnumerable
                                    Group row By grp = New With
                                                 {
-                                                    .AcCusCreditNoteMID = row("AcCusCreditNoteMID"),
-                                                    .DocumentDate = row("DocumentDate"),
-                                                    .TaxType = row("TaxType")
+                                                    Key .AcCusCreditNoteMID = row("AcCusCreditNoteMID"),
+                                                    Key .DocumentDate = row("DocumentDate"),
+                                                    Key .TaxType = row("TaxType")
                                                 } Into Group
                                    Select Group.First).CopyToDataTable
 
@@ -980,7 +980,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_CREDIT_NOTE
                     FMyAcCusCreditNoteD.AcTaxID = sTaxType
                     FMyAcCusCreditNoteD.ItemIsGSTInclusive = sItemIsGSTInclusive
                     FMyAcCusCreditNoteD.ItemIsCapitalGoods = "N"
-                    FMyAcCusCreditNoteD.ItemGSTPercent = 0.0
+                    FMyAcCusCreditNoteD.ItemGSTPercent = decItemGSTPercent
                     FMyAcCusCreditNoteD.ItemUnitPriceInput = FMyAcCusCreditNoteD.ItemUnitPrice
                     ' The WithGST unit price, gross and discount add the AcTax percent. At 6
                     ' percent a unit price of 50.00 gives 53.00 and a gross of 100.00 gives
@@ -1707,6 +1707,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_CREDIT_NOTE
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
         Dim myFieldList As List(Of String) = FExpectedColumnList
+        myFieldList.Clear()
         myFieldList.Add("AcCusCreditNoteMID")
         myFieldList.Add("DocumentDate")
         myFieldList.Add("ItemRemark1")

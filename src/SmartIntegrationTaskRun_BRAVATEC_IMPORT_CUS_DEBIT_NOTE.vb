@@ -204,10 +204,10 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_DEBIT_NOTE
                         Dim grouped = AcCusDebitNoteMDv.AsEnumerable() _
             .GroupBy(Function(row)
                          Return New With {
-.AcCusDebitNoteMID = CType(row("AcCusDebitNoteMID"), Object),
-.DocumentDate = CType(row("DocumentDate"), Object),
-.TaxType = CType(row("TaxType"), Object),
-.MatchDocumentNo = CType(row("MatchDocumentNo"), Object)
+Key .AcCusDebitNoteMID = CType(row("AcCusDebitNoteMID"), Object),
+Key .DocumentDate = CType(row("DocumentDate"), Object),
+Key .TaxType = CType(row("TaxType"), Object),
+Key .MatchDocumentNo = CType(row("MatchDocumentNo"), Object)
 }
                      End Function) _
             .Select(Function(grp) grp.First())
@@ -1198,7 +1198,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_DEBIT_NOTE
             Dim lStrSql_AcCusDebitNoteD As String = "SELECT * FROM AcCusDebitNoteD WHERE 1 = 2"
 
             ' This is a separate connection from myConnection. The adapters open and close it
-            ' during Fill and Update.
+            ' during Fill. It is opened before the inserts, which run in one transaction.
             Using lMyConn As New SqlClient.SqlConnection(myDBConnection.DBConnectionString)
 
                 Dim daAcCusDebitNoteM As New SqlClient.SqlDataAdapter(lStrSql_AcCusDebitNoteM, lMyConn)
@@ -1756,8 +1756,16 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_DEBIT_NOTE
 
                 ' The header is inserted before its lines. Keep this order when adding tables that
                 ' refer to the header.
-                daAcCusDebitNoteM.Update(AcCusDebitNoteMDT)
-                daAcCusDebitNoteD.Update(AcCusDebitNoteDDT)
+                lMyConn.Open()
+                daAcCusDebitNoteM.InsertCommand = cbAcCusDebitNoteM.GetInsertCommand()
+                daAcCusDebitNoteD.InsertCommand = cbAcCusDebitNoteD.GetInsertCommand()
+                Using lMyTrans As SqlClient.SqlTransaction = lMyConn.BeginTransaction()
+                    daAcCusDebitNoteM.InsertCommand.Transaction = lMyTrans
+                    daAcCusDebitNoteD.InsertCommand.Transaction = lMyTrans
+                    daAcCusDebitNoteM.Update(AcCusDebitNoteMDT)
+                    daAcCusDebitNoteD.Update(AcCusDebitNoteDDT)
+                    lMyTrans.Commit()
+                End Using
 
             End Using
 
@@ -1814,6 +1822,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_DEBIT_NOTE
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
         With FExpectedColumnList
+            .Clear()
             .Add("AcCusDebitNoteMID")
             .Add("DocumentDate")
             .Add("ItemRemark1")

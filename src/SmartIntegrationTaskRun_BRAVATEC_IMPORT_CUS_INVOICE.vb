@@ -99,6 +99,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_INVOICE
                 ' Catch.
                 SyncStatus = SyncStatusEnum.Success
 
+                Dim isSkipFile As Boolean = False
                 FileCount += 1
                 mySyncCount += 1
 
@@ -201,8 +202,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_INVOICE
                         Dim SamePK As IEnumerable(Of DataRow) =
                                 (From row In dtCusInvoiceMFromExcel Select row).GroupBy(
                                     Function(row) New With {Key .AcCusInvoiceMID = row("AcCusInvoiceMID"),
-                                                            Key .DocumentDate = row("DocumentDate"),
-                                                            Key .TaxType = row("TaxType")}).Select(Function(grp) grp.First())
+                                                            Key .DocumentDate = row("DocumentDate")}).Select(Function(grp) grp.First())
                         ' Only the first row of each group is kept. Lines that differ only in
                         ' their buyer e-invoice columns collapse into one, and just the first
                         ' line's buyer values are saved. CopyToDataTable throws on an empty
@@ -210,10 +210,10 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_INVOICE
                         ' this same sheet.
                         dtCusInvoiceMFromExcel = SamePK.CopyToDataTable()
 
-                        ' The grouping key includes DocumentDate and TaxType. More than one group
-                        ' therefore means that lines of the same document disagree on date or tax
-                        ' type, not only that the ID repeats. Such a document is skipped as a
-                        ' whole, and the run is then reported as failed.
+                        ' The grouping key includes DocumentDate. More than one group therefore
+                        ' means that lines of the same document disagree on date, not only that
+                        ' the ID repeats. Such a document is skipped as a whole, and the run is
+                        ' then reported as failed.
                         If dtCusInvoiceMFromExcel.Rows.Count > 1 Then
                             ' Should not exists duplicate pk in Excel
                             DoAddLog("----------------------------------------------------------------------------------------------------")
@@ -222,6 +222,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_INVOICE
                             Application.DoEvents()
 
                             blSyncStatus = True
+                            isSkipFile = True
 
                         Else
                             For Each rowMaster As DataRow In dtCusInvoiceMFromExcel.Rows
@@ -276,7 +277,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_INVOICE
                                     Dim ItemTaxAmount As Decimal = 0
                                     Dim AcEInvoiceItemClassificationID As String = rowDetail("AcEInvoiceItemClassificationID").ToString
 
-                                    If Not String.IsNullOrEmpty(rowDetail("ItemTaxAmount").ToString) Then Convert.ToDecimal(rowDetail("ItemTaxAmount"))
+                                    If Not String.IsNullOrEmpty(rowDetail("ItemTaxAmount").ToString) Then ItemTaxAmount = Convert.ToDecimal(rowDetail("ItemTaxAmount"))
                                     ' Convert.ToDecimal uses the current culture for text cells
                                     ' and throws on text that is not a number. That exception is
                                     ' not caught here, so it ends the run in the outer Catch
@@ -319,6 +320,8 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_INVOICE
                                     ' Something wrong, should not keep processing further
                                     DoAddLog("----------------------------------------------------------------------------------------------------")
                                     DoAddLog(ErrorMsg)
+                                    SyncErrorLog.AppendLine($"{DocumentNumber}: {ErrorMsg}")
+                                    blSyncStatus = True
                                     DoAddLog("----------------------------------------------------------------------------------------------------" & vbNewLine)
 
                                     isHasError = False
@@ -385,11 +388,9 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_INVOICE
                     If Not IO.Directory.Exists(processedFolder) Then IO.Directory.CreateDirectory(processedFolder)
                     Try
                         IO.File.Copy(SupportFile, IO.Path.Combine(processedFolder, IO.Path.GetFileName(SupportFile)), True)
-                        ' blSyncStatus is set only in the duplicate-key case and is never reset
-                        ' inside the file loop. Once any document in the run has been skipped that
-                        ' way, this file and every later file are copied to Processed but left in
-                        ' the import folder. They are read again on the next run.
-                        If Not blSyncStatus Then IO.File.Delete(SupportFile)
+                        ' A file with a document skipped for the duplicate key is copied to
+                        ' Processed but left in the import folder, to be read again next run.
+                        If Not isSkipFile Then IO.File.Delete(SupportFile)
                     Catch ex As Exception
                         ' A failure here is written only to the screen log, not to SyncErrorLog.
                         DoAddLog(ex.Message)
@@ -400,9 +401,8 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_INVOICE
 
             Next
 
-            ' The run ends as Failed only when a duplicate-key document was skipped. Documents
-            ' that failed validation leave the status at Success, and their files are in the Error
-            ' folder.
+            ' The run ends as Failed when a duplicate-key document was skipped or a document
+            ' failed validation (its file is in the Error folder).
             If Not blSyncStatus Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()
@@ -940,9 +940,8 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_INVOICE
                         myNewCusInvoiceD.AcTaxID = ItemTaxType
                         myNewCusInvoiceD.ItemIsGSTInclusive = ItemTaxExempted
                         myNewCusInvoiceD.ItemIsCapitalGoods = "N"
-                        ' This is stored as 0 even though the looked-up percent is used below.
-                        ' EInvoiceItemTaxRate copies this field, so it is 0 as well.
-                        myNewCusInvoiceD.ItemGSTPercent = 0
+                        ' This stores the looked-up percent. EInvoiceItemTaxRate copies this field.
+                        myNewCusInvoiceD.ItemGSTPercent = ItemGSTPercent
                         myNewCusInvoiceD.ItemUnitPriceInput = myNewCusInvoiceD.ItemUnitPrice
                         ' The price, gross and discount with GST add the AcTax percent without
                         ' rounding; for example, 100.00 at 6 gives 106.00. The line's tax amount
@@ -954,20 +953,16 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_INVOICE
                         myNewCusInvoiceD.ItemGrossTotalWithoutGST = myNewCusInvoiceD.ItemGrossTotal
                         myNewCusInvoiceD.ItemDiscountAmountWithGST = myNewCusInvoiceD.ItemDiscountAmount + (myNewCusInvoiceD.ItemDiscountAmount * ItemGSTPercent / 100)
                         myNewCusInvoiceD.ItemDiscountAmountWithoutGST = myNewCusInvoiceD.ItemDiscountAmount
-                        ' This check is exact, with no rounding and no tolerance. The unrounded
-                        ' price × quantity, less the discount, plus the sheet's tax amount must
-                        ' equal the sheet's ItemTotalPrice to the last digit. Example: 3 × 3.335 =
-                        ' 10.005 with no discount or tax passes the rounded check above against
-                        ' 10.01, but fails here because 10.005 is not 10.01. Only lines whose
-                        ' price × quantity has at most two decimals, or whose sheet value carries
-                        ' the same unrounded figure, get through.
-                        If (myNewCusInvoiceD.ItemTotalPrice + myItemTaxAmount) - ItemTotalPrice <> 0 Then
+                        ' The price × quantity, less the discount, plus the sheet's tax amount,
+                        ' rounded to two places, must be within 0.01 of the sheet's ItemTotalPrice,
+                        ' as in the check above.
+                        If Math.Abs(Math.Round(myNewCusInvoiceD.ItemTotalPrice + myItemTaxAmount, 2, MidpointRounding.AwayFromZero) - ItemTotalPrice) > 0.01D Then
                             isHasError = True
                             ErrorMsg = "The value of Item Total Price is incorrect. Import failed."
                             Exit Function
                         End If
-                        ' The total with tax adds the sheet's tax amount. By the exact check
-                        ' above, it equals the sheet's ItemTotalPrice.
+                        ' The total with tax adds the sheet's tax amount. It is not rounded and
+                        ' may differ slightly from the sheet's ItemTotalPrice.
                         myNewCusInvoiceD.ItemTotalPriceWithGST = myNewCusInvoiceD.ItemTotalPrice + myItemTaxAmount
                         myNewCusInvoiceD.ItemTotalPriceWithoutGST = myNewCusInvoiceD.ItemTotalPrice
                         myNewCusInvoiceD.ItemGSTAmount = myItemTaxAmount
@@ -1130,7 +1125,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_INVOICE
             Dim sqlD As String = "SELECT * FROM AcCusInvoiceD WHERE 1 = 2"
 
             ' This method uses its own connection, separate from myConnection. The adapters open
-            ' and close it for Fill and Update.
+            ' and close it for Fill; it is opened explicitly for the Update calls.
             Using myDBConnection As SqlConnection = New SqlConnection(Me.myDBConnection.DBConnectionString)
 
                 Dim daM As SqlDataAdapter = New SqlDataAdapter(sqlM, myDBConnection)
@@ -1663,11 +1658,18 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_INVOICE
                 Next
                 ' End ADD DETAIL
 
+                ' The master row is written before its lines, in one transaction. If the line
+                ' insert fails, disposing the connection rolls the master insert back and False is
+                ' returned.
+                myDBConnection.Open()
+                Dim myTransaction As SqlTransaction = myDBConnection.BeginTransaction()
+                daM.SelectCommand.Transaction = myTransaction
+                daD.SelectCommand.Transaction = myTransaction
+                sbM.GetInsertCommand().Transaction = myTransaction
+                sbD.GetInsertCommand().Transaction = myTransaction
                 daM.Update(myDataTableM)
-                ' The master row is written before its lines. The two updates share no
-                ' transaction. If the line insert fails, the master row stays in AcCusInvoiceM and
-                ' False is returned.
                 daD.Update(myDataTableD)
+                myTransaction.Commit()
 
             End Using
 
@@ -1724,12 +1726,12 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_INVOICE
     End Function
 
     ''' <summary>
-    ''' Appends the required column names to FExpectedColumnList without clearing it first, so each
-    ''' call adds all of the names again.
+    ''' Clears FExpectedColumnList and fills it with the required column names.
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
 
         With FExpectedColumnList
+            .Clear()
             .Add("AcCusInvoiceMID")
             .Add("DocumentDate")
             .Add("ItemRemark1")

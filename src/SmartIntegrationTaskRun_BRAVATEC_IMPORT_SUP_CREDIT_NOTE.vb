@@ -108,6 +108,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_CREDIT_NOTE
             For Each sFile In myFiles
                 ' Reset for each file, but the status set after the loop replaces it.
                 Me.SyncStatus = SyncStatusEnum.Success
+                Dim isSkipFile As Boolean = False
                 FileCounter += 1
                 i += 1
 
@@ -249,9 +250,10 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_CREDIT_NOTE
                             DoAddLog("----------------------------------------------------------------------------------------------------" & vbCrLf)
                             Application.DoEvents()
                             ' isSkip is declared once per run, outside the file loop. Setting it
-                            ' here affects how every later file is moved and the final status, not
-                            ' only this document.
+                            ' here affects the final status of the run; isSkipFile keeps only this
+                            ' file in the import folder.
                             isSkip = True
+                            isSkipFile = True
                             Continue For
                         Else
 
@@ -441,11 +443,10 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_CREDIT_NOTE
                     End If
                     Try
                         File.Copy(sFile, Path.Combine(sImportPathProcessed, Path.GetFileName(sFile)), True)
-                        ' When isSkip is True, the file is copied to Processed but also left in
-                        ' the import folder, so the next run reads it again. isSkip is never
-                        ' cleared within a run, so every later file that reaches this branch is
-                        ' also left in place.
-                        If isSkip = False Then
+                        ' When a document in this file was skipped, the file is copied to
+                        ' Processed but also left in the import folder, so the next run reads it
+                        ' again.
+                        If isSkipFile = False Then
                             File.Delete(sFile)
                         End If
                     Catch ex As Exception
@@ -1148,7 +1149,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_CREDIT_NOTE
                     mySupCreditNoteD.ItemDiscountAmountWithGST = mySupCreditNoteD.ItemDiscountAmount + ((mySupCreditNoteD.ItemDiscountAmount * ItemTaxPercent) / 100)
                     mySupCreditNoteD.ItemDiscountAmountWithoutGST = mySupCreditNoteD.ItemDiscountAmount
 
-                    If (mySupCreditNoteD.ItemTotalPrice + ItemTaxAmount - ItemTotalPriceinExcel) <> 0 Then
+                    If Math.Abs(Math.Round(mySupCreditNoteD.ItemTotalPrice + ItemTaxAmount, 2, MidpointRounding.AwayFromZero) - ItemTotalPriceinExcel) > 0.01D Then
                         isHasError = True
                         ErrorMsg = "The value of Item Total Price is incorrect. Import failed."
                         Exit Function
@@ -1244,9 +1245,9 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_CREDIT_NOTE
                 mySupCreditNoteM.DocumentLocalItemTaxTotal = mySupCreditNoteDList.Sum(Function(x) x.ItemLocalTaxAmount)
                 mySupCreditNoteM.DocumentLocalItemTotalPrice = mySupCreditNoteDList.Sum(Function(x) x.ItemLocalTotalPrice)
                 mySupCreditNoteM.DocumentLocalDiscountAmount = 0
-                mySupCreditNoteM.DocumentLocalNetAmount = mySupCreditNoteM.DocumentNetAmount
+                mySupCreditNoteM.DocumentLocalNetAmount = mySupCreditNoteDList.Sum(Function(x) x.ItemLocalTotalPriceWithGST)
                 mySupCreditNoteM.DocumentLocalCentBalance = 0
-                mySupCreditNoteM.DocumentLocalFinalAmount = mySupCreditNoteM.DocumentNetAmount
+                mySupCreditNoteM.DocumentLocalFinalAmount = mySupCreditNoteM.DocumentLocalNetAmount
                 mySupCreditNoteM.DocumentItemAppliedAmount = mySupCreditNoteM.DocumentItemAppliedAmount
                 mySupCreditNoteM.DocumentUnappliedAmount = mySupCreditNoteM.DocumentUnappliedAmount
 
@@ -1929,8 +1930,22 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_CREDIT_NOTE
                 ' The header is written before its lines. If the header insert throws, for example
                 ' on a document number that already exists, no lines are written and the message
                 ' comes back in paramError.
-                MyAdapterAcSupCreditNoteM.Update(MyTableSupCreditNoteM)
-                MyAdapterAcSupCreditNoteD.Update(MyTableSupCreditNoteD)
+                myConnection.Open()
+                Dim myTransaction As SqlClient.SqlTransaction = myConnection.BeginTransaction()
+                Try
+                    MyAdapterAcSupCreditNoteM.SelectCommand.Transaction = myTransaction
+                    MyAdapterAcSupCreditNoteD.SelectCommand.Transaction = myTransaction
+                    MyAdapterAcSupCreditNoteM.InsertCommand = myCommandBuilderAcSupCreditNoteM.GetInsertCommand()
+                    MyAdapterAcSupCreditNoteM.InsertCommand.Transaction = myTransaction
+                    MyAdapterAcSupCreditNoteD.InsertCommand = myCommandBuilderAcSupCreditNoteD.GetInsertCommand()
+                    MyAdapterAcSupCreditNoteD.InsertCommand.Transaction = myTransaction
+                    MyAdapterAcSupCreditNoteM.Update(MyTableSupCreditNoteM)
+                    MyAdapterAcSupCreditNoteD.Update(MyTableSupCreditNoteD)
+                    myTransaction.Commit()
+                Catch
+                    myTransaction.Rollback()
+                    Throw
+                End Try
             End Using
 
             Success = True
@@ -1992,6 +2007,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_CREDIT_NOTE
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
         With FExpectedColumnList
+            .Clear()
             .Add("AcSupCreditNoteMID")
             .Add("DocumentDate")
             .Add("CurrencyCode")

@@ -162,6 +162,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_DEBIT_NOTE : Inherits S
                         Catch ex As Exception
                             SyncErrorLog.AppendLine($"Failed to move file to {vErrorPath}. {ex.Message}")
                         End Try
+                        Continue For
                     End If
 
                     ' One entry per distinct document number. Each entry becomes at most one saved
@@ -1115,11 +1116,11 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_DEBIT_NOTE : Inherits S
                 mySupDebitNoteM.DocumentLocalItemTaxTotal = mySupDebitNoteD.Sum(Function(x) x.ItemLocalTaxAmount)
                 mySupDebitNoteM.DocumentLocalItemTotalPrice = mySupDebitNoteD.Sum(Function(x) x.ItemLocalTotalPrice)
                 mySupDebitNoteM.DocumentLocalDiscountAmount = 0.0
-                ' Copied from DocumentNetAmount with no CurrencyRate applied, unlike the Local
-                ' sums around it; the final amount below follows the same rule.
-                mySupDebitNoteM.DocumentLocalNetAmount = mySupDebitNoteM.DocumentNetAmount
+                ' Summed from the local line totals including tax, like the Local sums around it;
+                ' the final amount below equals it.
+                mySupDebitNoteM.DocumentLocalNetAmount = mySupDebitNoteD.Sum(Function(x) x.ItemLocalTotalPriceWithGST)
                 mySupDebitNoteM.DocumentLocalCentBalance = 0.0
-                mySupDebitNoteM.DocumentLocalFinalAmount = mySupDebitNoteM.DocumentNetAmount
+                mySupDebitNoteM.DocumentLocalFinalAmount = mySupDebitNoteM.DocumentLocalNetAmount
                 mySupDebitNoteM.DocumentItemGrossTotalWithGST = mySupDebitNoteD.Sum(Function(x) x.ItemGrossTotalWithGST)
                 mySupDebitNoteM.DocumentItemGrossTotalWithoutGST = mySupDebitNoteD.Sum(Function(x) x.ItemGrossTotalWithoutGST)
                 mySupDebitNoteM.DocumentItemDiscountAmountWithGST = mySupDebitNoteD.Sum(Function(x) x.ItemDiscountAmountWithGST)
@@ -1774,6 +1775,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_DEBIT_NOTE : Inherits S
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
         With Me.FExpectedColumnList
+            .Clear()
             'Header Table
             .Add("AcSupDebitNoteMID")
             .Add("DocumentDate")

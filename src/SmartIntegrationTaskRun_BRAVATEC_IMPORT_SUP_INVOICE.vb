@@ -129,6 +129,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_INVOICE
                 Application.DoEvents()
 
                 Dim sbError As New StringBuilder
+                Dim isFileHasErrorDuringImport As Boolean = False
 
                 Dim linq As New SmartExcelLib()
 
@@ -166,6 +167,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_INVOICE
                     Catch ex As Exception
                         SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", myErrorPath, ex.Message))
                     End Try
+                    Continue For
                 End If
                 'Group by No very important
                 Dim DocumentNoList = (From row As DataRow In dsExcelImported.Tables(0).Rows
@@ -219,13 +221,13 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_INVOICE
                             ' grouping gives more than one header row for the number, for example
                             ' mixed TaxType values. No part of the document is saved. Setting
                             ' isHasErrorDuringImport makes the run end as Failed. It also leaves
-                            ' this file, and every later file of the run, in the import folder
-                            ' after its copy to Processed.
+                            ' this file in the import folder after its copy to Processed.
                             DoAddLog("----------------------------------------------------------------------------------------------------")
                             DoAddLog(String.Format("Record skipped due to Duplicate AcSupInvoiceMID within the Excel: {0}", DocumentNo))
                             DoAddLog("----------------------------------------------------------------------------------------------------" + vbCrLf)
                             Application.DoEvents()
                             isHasErrorDuringImport = True
+                            isFileHasErrorDuringImport = True
                         Else
 
                             ' Runs at most once, since a document with more than one header row
@@ -411,14 +413,12 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_INVOICE
                     End If
                     Try
                         ' Copied with overwrite, as for Error; whether the original is then
-                        ' deleted depends on the run-wide flag below.
+                        ' deleted depends on the per-file flag below.
                         IO.File.Copy(iFile, IO.Path.Combine(myProcessedPath, IO.Path.GetFileName(iFile)), True)
-                        ' isHasErrorDuringImport is set per run, not per file, and nothing in the
-                        ' loop clears it. After the first skipped document, every later file is
-                        ' still copied to Processed but is also left in the import folder, so the
-                        ' next run reads it again. On that run its documents that were saved are
-                        ' skipped as already existing.
-                        If isHasErrorDuringImport = False Then
+                        ' A file with a skipped document is still copied to Processed but is also
+                        ' left in the import folder, so the next run reads it again. On that run
+                        ' its documents that were saved are skipped as already existing.
+                        If isFileHasErrorDuringImport = False Then
                             IO.File.Delete(iFile)
                         End If
 
@@ -948,7 +948,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_INVOICE
                     Dim myItemQty As Decimal = 0D
                     Dim myItemUnitPrice As Decimal = 0D
                     Dim myItemDiscountType As String = String.Empty
-                    Dim myItemDiscountAmount As Decimal = CDec(rowCusInvoiceD("ItemDiscountAmount"))
+                    Dim myItemDiscountAmount As Decimal = 0D
                     Dim myAcTaxID As String = "N"
                     Dim myEInvoiceClassification As String = rowCusInvoiceD("AcEInvoiceItemClassificationID").ToString
                     ' PadLeft makes the code at least two characters, so a cell read as the number
@@ -1162,14 +1162,12 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_INVOICE
                     myAcSupInvoiceD.ItemDiscountAmountWithoutGST = myAcSupInvoiceD.ItemDiscountAmount
 
                     '2026-01-30: ItemTotalPrice already excluded GST
-                    Dim chkTotalPrice As Decimal = myAcSupInvoiceD.ItemTotalPrice + myItemGSTAmount - myItemTotalPrice
-                    ' Unlike the rounded checks above, this check has no tolerance and compares
-                    ' unrounded values. ItemTotalPrice here is price × quantity − discount without
-                    ' rounding, so the sheet total must match it to every decimal. Example: 3 ×
-                    ' 3.335 = 10.005 passes the rounded total check against a sheet value of
-                    ' 10.01, but fails here because 10.005 − 10.01 is not 0. It reports the same
-                    ' message as the rounded total check.
-                    If chkTotalPrice <> 0 Then
+                    Dim chkTotalPrice As Decimal = Math.Round(myAcSupInvoiceD.ItemTotalPrice + myItemGSTAmount, 2, MidpointRounding.AwayFromZero) - myItemTotalPrice
+                    ' Like the rounded total check above, the computed total is rounded to 2
+                    ' places and compared with the sheet total using the same 0.01 tolerance.
+                    ' Example: 3 × 3.335 = 10.005 rounds to 10.01 and passes against a sheet
+                    ' value of 10.01. It reports the same message as the rounded total check.
+                    If Math.Abs(chkTotalPrice) > 0.01D Then
                         isHasError = True
                         ErrorMsg = "The value of Item Total Price is incorrect. Import failed."
                         Exit Function
@@ -1296,9 +1294,9 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_INVOICE
                 myAcSupInvoiceM.DocumentLocalItemTaxTotal = myAcSupInvoiceDList.Sum(Function(x) x.ItemLocalTaxAmount)
                 myAcSupInvoiceM.DocumentLocalItemTotalPrice = myAcSupInvoiceDList.Sum(Function(x) x.ItemLocalTotalPrice)
                 myAcSupInvoiceM.DocumentLocalDiscountAmount = 0D
-                myAcSupInvoiceM.DocumentLocalNetAmount = myAcSupInvoiceM.DocumentNetAmount
+                myAcSupInvoiceM.DocumentLocalNetAmount = myAcSupInvoiceDList.Sum(Function(x) x.ItemLocalTotalPriceWithGST)
                 myAcSupInvoiceM.DocumentLocalCentBalance = 0D
-                myAcSupInvoiceM.DocumentLocalFinalAmount = myAcSupInvoiceM.DocumentNetAmount
+                myAcSupInvoiceM.DocumentLocalFinalAmount = myAcSupInvoiceM.DocumentLocalNetAmount
 
                 '2022-02-07 Imeplement GST_CL_14 SRCA(C)
                 myAcSupInvoiceM.DocumentItemGrossTotalWithGST = myAcSupInvoiceDList.Sum(Function(x) x.ItemGrossTotalWithGST)
@@ -1338,7 +1336,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_INVOICE
                 myAcSupInvoiceM.EInvoiceDocumentTaxExemptionDetails = String.Empty
                 myAcSupInvoiceM.EInvoiceDocumentAmountExemptedFromTax = 0
 
-                myAcSupInvoiceM.EInvoiceTotalDiscountValue = myAcSupInvoiceM.DocumentLocalItemDiscountTotalWithoutGST
+                myAcSupInvoiceM.EInvoiceTotalDiscountValue = myAcSupInvoiceM.DocumentItemDiscountAmountWithoutGST
                 myAcSupInvoiceM.EInvoiceTotalFeeChargeAmount = 0
                 myAcSupInvoiceM.EInvoiceRoundingAmount = 0
 
@@ -1377,8 +1375,8 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_INVOICE
     End Function
 
     ''' <summary>
-    ''' Inserts one header and its lines on a connection of its own, through adapters that open and
-    ''' close it. Any exception returns False with its message in paramError.
+    ''' Inserts one header and its lines on a connection of its own, in a single transaction. Any
+    ''' exception returns False with its message in paramError.
     ''' </summary>
     Private Function DoSaveToDatabase(ByRef paramMyAcSupInvoiceM As AcSupInvoiceM, ByRef paramMyAcSupInvoiceD As List(Of AcSupInvoiceD), ByRef paramError As String, ByRef paramAcSupInvoiceMFromExcel As DataTable) As Boolean
 
@@ -1997,12 +1995,22 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_INVOICE
                 Next
 
                 ' The header row is inserted first, then the lines, which carry its
-                ' AcSupInvoiceMID. No transaction spans the two updates, so a failure while
-                ' inserting the lines leaves the header saved, and a later run skips the document
-                ' as already existing.
-                da.Update(dt)
+                ' AcSupInvoiceMID. One transaction spans the two updates, so a failure while
+                ' inserting the lines also undoes the header.
+                db.Open()
+                Using tx As SqlTransaction = db.BeginTransaction()
+                    da.SelectCommand.Transaction = tx
+                    da.InsertCommand = cb.GetInsertCommand()
+                    da.InsertCommand.Transaction = tx
+                    daD.SelectCommand.Transaction = tx
+                    daD.InsertCommand = cbD.GetInsertCommand()
+                    daD.InsertCommand.Transaction = tx
 
-                daD.Update(dtD)
+                    da.Update(dt)
+
+                    daD.Update(dtD)
+                    tx.Commit()
+                End Using
             End Using
 
             VReturn = True
@@ -2053,6 +2061,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_INVOICE
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
         With FExpectedColumnList
+            .Clear()
             .Add("AcSupInvoiceMID")
             .Add("SupplierInvoiceNumber")
             .Add("DocumentDate")

@@ -621,9 +621,9 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_CREDIT_NOTE
 
                 drCusCreditNote.DocumentLocalItemTotalPrice = drCusCreditNoteD.Sum(Function(x) x.ItemLocalTotalPrice)
                 drCusCreditNote.DocumentLocalDiscountAmount = 0
-                drCusCreditNote.DocumentLocalNetAmount = drCusCreditNote.DocumentNetAmount
+                drCusCreditNote.DocumentLocalNetAmount = drCusCreditNoteD.Sum(Function(x) x.ItemLocalTotalPriceWithGST)
                 drCusCreditNote.DocumentLocalCentBalance = 0
-                drCusCreditNote.DocumentLocalFinalAmount = drCusCreditNote.DocumentNetAmount
+                drCusCreditNote.DocumentLocalFinalAmount = drCusCreditNote.DocumentLocalNetAmount
 
                 drCusCreditNote.DocumentItemGrossTotalWithGST = drCusCreditNoteD.Sum(Function(x) x.ItemGrossTotalWithGST)
                 drCusCreditNote.DocumentItemGrossTotalWithoutGST = drCusCreditNoteD.Sum(Function(x) x.ItemGrossTotalWithoutGST)
@@ -647,7 +647,7 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_CREDIT_NOTE
                 drCusCreditNote.EInvoiceDocumentTotalTaxableAmountPerTaxType = 0
                 drCusCreditNote.EInvoiceDocumentTaxExemptionDetails = String.Empty
                 drCusCreditNote.EInvoiceDocumentAmountExemptedFromTax = 0
-                drCusCreditNote.EInvoiceTotalDiscountValue = drCusCreditNote.DocumentLocalItemDiscountTotalWithoutGST
+                drCusCreditNote.EInvoiceTotalDiscountValue = drCusCreditNote.DocumentItemDiscountAmountWithoutGST
                 drCusCreditNote.EInvoiceTotalFeeChargeAmount = 0
                 drCusCreditNote.EInvoiceRoundingAmount = 0
 

@@ -25,8 +25,8 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_CREDIT_NOTE
             Dim sQueryD = "SELECT * FROM AcCusCreditNoteD WHERE 1 = 2"
 
             ' The connection is closed and disposed when the Using block ends, including when an
-            ' exception leaves it early. Fill and Update open and close it on their own, so it is
-            ' never opened explicitly here.
+            ' exception leaves it early. Fill opens and closes it on its own. It is opened
+            ' explicitly only before the Update calls, so that both run in one transaction.
             Using sqlconn As New SqlClient.SqlConnection(myDBConnection.DBConnectionString)
 
                 Dim sqlAdapterM As New SqlClient.SqlDataAdapter(sQueryM, sqlconn)
@@ -567,11 +567,19 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_CREDIT_NOTE
                 Next
                 'Line
 
-                sqlAdapterM.Update(sDataTableM)
-                ' The detail rows are sent after the header rows, so each line is inserted after
-                ' the header it points to. If AcCusCreditNoteD enforces a key to the header,
-                ' swapping the two Update calls would make the detail inserts fail.
-                sqlAdapterD.Update(sDataTableD)
+                sqlconn.Open()
+                ' The header and line inserts share one transaction. If any insert throws, the
+                ' transaction is disposed without Commit and everything is rolled back.
+                Using sqlTran As SqlClient.SqlTransaction = sqlconn.BeginTransaction()
+                    sqlAdapterM.SelectCommand.Transaction = sqlTran
+                    sqlAdapterD.SelectCommand.Transaction = sqlTran
+                    sqlAdapterM.Update(sDataTableM)
+                    ' The detail rows are sent after the header rows, so each line is inserted after
+                    ' the header it points to. If AcCusCreditNoteD enforces a key to the header,
+                    ' swapping the two Update calls would make the detail inserts fail.
+                    sqlAdapterD.Update(sDataTableD)
+                    sqlTran.Commit()
+                End Using
 
             End Using
 

@@ -71,6 +71,7 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_DEBIT_NOTE
                 ' test it. A failure left over from the previous file would otherwise skip every
                 ' later file.
                 SyncStatus = SyncStatusEnum.Success
+                Dim isFileDuplicate As Boolean = False
 
                 currentCount += 1
                 tempCurrentImport += 1
@@ -160,8 +161,8 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_DEBIT_NOTE
                         SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", pathError, ex.Message))
                     End Try
 
-                    ' After the loop, the final status depends only on isError, so this per-file
-                    ' value does not decide the outcome of the pass.
+                    ' At the end of each file, this per-file value is carried into isError, which
+                    ' decides the outcome of the pass.
                     SyncStatus = SyncStatusEnum.Failed
 
                 Else
@@ -351,10 +352,10 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_DEBIT_NOTE
                                         DoAddLog("----------------------------------------------------------------------------------------------------" & vbCrLf)
                                         Application.DoEvents()
                                         ' Duplicates do not set isMoveToError, so the file still
-                                        ' goes to Processed. isError is never cleared during the
-                                        ' pass, so from now on every processed file is only
-                                        ' copied, the original stays, and the pass ends as Failed.
+                                        ' goes to Processed. This file is only copied and its
+                                        ' original stays, and the pass ends as Failed.
                                         isError = True
+                                        isFileDuplicate = True
                                         Continue For
                                     End If
 
@@ -501,6 +502,7 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_DEBIT_NOTE
                             ' The flag is cleared here so the next file starts unmarked. The move
                             ' follows the same copy-then-delete rule as the invalid-format case.
                             If (isMoveToError = True) Then
+                                isError = True
                                 If Not Directory.Exists(pathError) Then Directory.CreateDirectory(pathError)
                                 Try
                                     File.Copy(sFile, System.IO.Path.Combine(pathError, Path.GetFileName(sFile)), True)
@@ -515,10 +517,12 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_DEBIT_NOTE
                                 Try
                                     File.Copy(sFile, System.IO.Path.Combine(pathProcessed, Path.GetFileName(sFile)), True)
                                     ' The source is removed only if no duplicate document has been
-                                    ' seen during this pass.
-                                    If Not isError Then File.Delete(sFile)
+                                    ' seen in this file.
+                                    If Not isFileDuplicate Then File.Delete(sFile)
                                 Catch ex As Exception
                                     DoAddLog(ex.Message)
+                                    SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", pathProcessed, ex.Message))
+                                    SyncStatus = SyncStatusEnum.Failed
                                     Application.DoEvents()
                                 End Try
                             End If
@@ -529,6 +533,7 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_DEBIT_NOTE
                     End If
 
                 End If
+                If SyncStatus = SyncStatusEnum.Failed Then isError = True
             Next
 
             ' The final status of the pass is decided here, from isError alone.

@@ -677,9 +677,9 @@ Partial Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_DEBIT_NOTE
                 newDebitNoteM.DocumentLocalItemTotalPrice = newDebitNoteD.Sum(Function(x) x.ItemLocalTotalPrice)
 
                 newDebitNoteM.DocumentLocalDiscountAmount = 0
-                newDebitNoteM.DocumentLocalNetAmount = newDebitNoteM.DocumentNetAmount
+                newDebitNoteM.DocumentLocalNetAmount = newDebitNoteD.Sum(Function(x) x.ItemLocalTotalPriceWithGST)
                 newDebitNoteM.DocumentLocalCentBalance = 0
-                newDebitNoteM.DocumentLocalFinalAmount = newDebitNoteM.DocumentNetAmount
+                newDebitNoteM.DocumentLocalFinalAmount = newDebitNoteM.DocumentLocalNetAmount
                 newDebitNoteM.DocumentItemGrossTotalWithGST = newDebitNoteD.Sum(Function(x) x.ItemGrossTotalWithGST)
                 newDebitNoteM.DocumentItemGrossTotalWithoutGST = newDebitNoteD.Sum(Function(x) x.ItemGrossTotalWithoutGST)
                 newDebitNoteM.DocumentItemDiscountAmountWithGST = newDebitNoteD.Sum(Function(x) x.ItemDiscountAmountWithGST)
@@ -699,7 +699,7 @@ Partial Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_DEBIT_NOTE
                 newDebitNoteM.EInvoiceDocumentTotalTaxableAmountPerTaxType = 0
                 newDebitNoteM.EInvoiceDocumentTaxExemptionDetails = String.Empty
                 newDebitNoteM.EInvoiceDocumentAmountExemptedFromTax = 0
-                newDebitNoteM.EInvoiceTotalDiscountValue = newDebitNoteM.DocumentLocalItemDiscountTotalWithoutGST
+                newDebitNoteM.EInvoiceTotalDiscountValue = newDebitNoteM.DocumentItemDiscountAmountWithoutGST
                 newDebitNoteM.EInvoiceTotalFeeChargeAmount = 0
                 newDebitNoteM.EInvoiceRoundingAmount = 0
                 ' Total tax is the sum of the TaxAmt column across the lines.

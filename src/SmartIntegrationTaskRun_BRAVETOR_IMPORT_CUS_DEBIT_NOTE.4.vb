@@ -55,9 +55,9 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_DEBIT_NOTE
             Dim M_Cmd = "SELECT * FROM AcCusDebitNoteM WHERE 1 = 2"
             Dim D_Cmd = "SELECT * FROM AcCusDebitNoteD WHERE 1 = 2"
 
-            ' Fill and Update open this connection when it is closed and close it again
-            ' afterwards, so no explicit Open is needed. The Using block disposes it even when an
-            ' exception jumps to the Catch.
+            ' Fill opens this connection when it is closed and closes it again afterwards. It is
+            ' opened explicitly before the inserts so both run in one transaction. The Using
+            ' block disposes it even when an exception jumps to the Catch.
             Using SQLDBConn As New SqlClient.SqlConnection(myDBConnection.DBConnectionString)
                 Dim M_DA As New SqlDataAdapter(M_Cmd, SQLDBConn)
                 ' SqlCommandBuilder builds the INSERT from the SELECT above when Update runs, so
@@ -590,14 +590,24 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_DEBIT_NOTE
                 Next
 
                 ' The header is written before the lines, so any line that refers to the header
-                ' key reaches the database after the header row exists. Each Update call runs on
-                ' its own with no shared transaction. If the line insert throws, the header row
-                ' stays saved and the method still returns False.
-                M_DA.Update(M_DataTable)
-                ' All line rows go through one Update call, which sends one INSERT per added row
-                ' and stops at the first one that fails. The rows sent before that failure are
-                ' already written.
-                D_DA.Update(D_DataTable)
+                ' key reaches the database after the header row exists. Both Update calls share
+                ' one transaction. If the line insert throws, the transaction is rolled back when
+                ' disposed, so the header row is not kept and the method returns False.
+                SQLDBConn.Open()
+                Using SQLTrans As SqlTransaction = SQLDBConn.BeginTransaction()
+                    M_DA.SelectCommand.Transaction = SQLTrans
+                    D_DA.SelectCommand.Transaction = SQLTrans
+                    M_DA.InsertCommand = M_CB.GetInsertCommand()
+                    M_DA.InsertCommand.Transaction = SQLTrans
+                    D_DA.InsertCommand = D_CB.GetInsertCommand()
+                    D_DA.InsertCommand.Transaction = SQLTrans
+                    M_DA.Update(M_DataTable)
+                    ' All line rows go through one Update call, which sends one INSERT per added row
+                    ' and stops at the first one that fails. The rows sent before that failure are
+                    ' rolled back with the header.
+                    D_DA.Update(D_DataTable)
+                    SQLTrans.Commit()
+                End Using
             End Using
 
             ' Reached only after both Update calls return without an exception.

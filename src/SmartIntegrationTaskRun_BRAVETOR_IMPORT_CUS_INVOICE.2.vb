@@ -35,6 +35,7 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_INVOICE
         Dim eInvoiceClient = New SmartEInvoiceRestApiClientManager(AcCompanyID, myDBConnection)
 
         Dim isHasTaxError As Boolean = False
+        Dim isRunHasError As Boolean = False
 
         Try
             Dim myIntegrationMgr As New SmartIntegrationManager(myDBConnection.DBConnectionString)
@@ -64,6 +65,7 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_INVOICE
             For Each filePath In allFiles
                 ' reset all the global variables that will affct the detailed log.
                 SyncStatus = SyncStatusEnum.Success
+                isHasTaxError = False
 
                 currentFileCount += 1
                 currentRowIndex = currentRowIndex + 1
@@ -479,6 +481,7 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_INVOICE
                             ' isMoveToError is cleared after the move, so the next file starts
                             ' without it.
                             If isMoveToError Then
+                                isRunHasError = True
                                 '' Move Error File Into ErrorFolder
                                 If Not Directory.Exists(errorMovedFolder) Then
                                     Directory.CreateDirectory(errorMovedFolder)
@@ -517,9 +520,10 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_INVOICE
                     End If
                 End If
 
+                If SyncStatus = SyncStatusEnum.Failed OrElse isHasTaxError Then isRunHasError = True
             Next
 
-            If isHasTaxError = False Then
+            If isRunHasError = False Then
                 lblProgress.Text = $"Process completed."
                 System.Windows.Forms.Application.DoEvents()
                 SyncStatus = SyncStatusEnum.Success

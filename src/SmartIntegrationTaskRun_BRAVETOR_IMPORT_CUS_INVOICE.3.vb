@@ -727,9 +727,9 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_INVOICE
                 drNewM.DocumentLocalItemTotalPrice = arrayAcCusInvoiceD.Sum(Function(x) x.ItemLocalTotalPrice)
 
                 drNewM.DocumentLocalDiscountAmount = 0
-                drNewM.DocumentLocalNetAmount = drNewM.DocumentNetAmount
+                drNewM.DocumentLocalNetAmount = arrayAcCusInvoiceD.Sum(Function(x) x.ItemLocalTotalPriceWithGST)
                 drNewM.DocumentLocalCentBalance = 0
-                drNewM.DocumentLocalFinalAmount = drNewM.DocumentNetAmount
+                drNewM.DocumentLocalFinalAmount = drNewM.DocumentLocalNetAmount
 
                 'Added on 31072023 for global tax change
                 drNewM.DocumentItemGrossTotalWithGST = arrayAcCusInvoiceD.Sum(Function(x) x.ItemGrossTotalWithGST)
@@ -762,7 +762,7 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_INVOICE
                 drNewM.EInvoiceDocumentTotalTaxableAmountPerTaxType = 0
                 drNewM.EInvoiceDocumentTaxExemptionDetails = String.Empty
                 drNewM.EInvoiceDocumentAmountExemptedFromTax = 0
-                drNewM.EInvoiceTotalDiscountValue = drNewM.DocumentLocalItemDiscountTotalWithoutGST
+                drNewM.EInvoiceTotalDiscountValue = drNewM.DocumentItemDiscountAmountWithoutGST
                 drNewM.EInvoiceTotalFeeChargeAmount = 0
                 drNewM.EInvoiceRoundingAmount = 0
                 ' The e-invoice tax total equals the sum of imported line tax amounts in document

@@ -116,6 +116,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_CREDIT_NOTE
                 ' the file, so it is reset for every file. Without the reset, one bad file would
                 ' cause every later file in the run to be skipped.
                 SyncStatus = SyncStatusEnum.Success
+                Dim fileHasDuplicate As Boolean = False
                 counter = counter + 1
                 tCount = tCount + 1
 
@@ -210,6 +211,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_CREDIT_NOTE
                         ' This Failed value applies to the current file only. The final status
                         ' after the loop is decided by hasError.
                         SyncStatus = SyncStatusEnum.Failed
+                        hasError = True
 
                     Else
                         ' To handle if the Location ID does not exists 
@@ -243,6 +245,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_CREDIT_NOTE
                         ' ID has already been logged, so one run reports all missing locations at
                         ' once.
                         If SyncStatus = SyncStatusEnum.Failed Then
+                            hasError = True
                             Continue For
                         End If
 
@@ -272,6 +275,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_CREDIT_NOTE
                         ' Same rule as for locations: a file with an unknown supplier is left
                         ' where it is and is not moved to Error.
                         If SyncStatus = SyncStatusEnum.Failed Then
+                            hasError = True
                             Continue For
                         End If
 
@@ -426,11 +430,11 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_CREDIT_NOTE
                                     DoAddLog("----------------------------------------------------------------------------------------------------" & vbNewLine)
                                     Application.DoEvents()
 
-                                    ' hasError stays set for the rest of the run. Every file
-                                    ' handled from now on is copied to Processed but not deleted
-                                    ' from the watched folder, and the run ends as Failed.
+                                    ' hasError makes the run end as Failed. This file is copied
+                                    ' to Processed but not deleted from the watched folder.
                                     ' isMoveToError is not set, so this file does not go to Error.
                                     hasError = True
+                                    fileHasDuplicate = True
                                     Continue For
                                 End If
 
@@ -623,6 +627,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_CREDIT_NOTE
                         ' existing.
                         If isMoveToError Then
                             ' Move to Error folder
+                            hasError = True
 
                             ' Create the subfolders if they don't exist
                             If Not Directory.Exists(errorFolder) Then
@@ -648,17 +653,17 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_CREDIT_NOTE
                             End If
 
                             ' The file is always copied to Processed, overwriting a file of the
-                            ' same name. It is deleted from the watched folder only while hasError
-                            ' is still False, and hasError covers the whole run, not just this
-                            ' file. A file left behind is read again next run, and its saved
-                            ' documents are then skipped as already existing.
+                            ' same name. It is deleted from the watched folder only when this
+                            ' file had no duplicate document. A file left behind is read again
+                            ' next run, and its saved documents are then skipped as already
+                            ' existing.
                             Try
 
                                 ' Copy and then delete the file into the Processed folder
                                 File.Copy(filePath, Path.Combine(processedFolder, Path.GetFileName(filePath)), True)
 
                                 ' Delete the file from the original folder if there were no errors
-                                If hasError = False Then
+                                If fileHasDuplicate = False Then
                                     File.Delete(filePath)
                                 End If
 
@@ -677,8 +682,8 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_CREDIT_NOTE
 
             Next
 
-            ' The final status depends only on hasError, which only the in-file duplicate check
-            ' sets. It replaces any Failed value left by the per-file checks earlier in the run.
+            ' The final status depends only on hasError, which is set by an in-file duplicate and
+            ' by any file that fails its checks or goes to Error.
             If hasError = False Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()
@@ -829,7 +834,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_CREDIT_NOTE
                 crNote.DocumentLocalItemDiscountTotalWithoutGST = 0
                 ' Posting accounts, department and job come from company settings. The sheet has
                 ' no account columns.
-                crNote.AccountNoTrade = SmartCompanySetting1.AccountNoTradeDebtorControl
+                crNote.AccountNoTrade = SmartCompanySetting1.AccountNoTradeCreditorControl
                 crNote.AcAccountDepartmentID = SmartCompanySetting1.AcAccountDepartmentID
                 crNote.AcAccountJobID = SmartCompanySetting1.AcAccountJobID
                 crNote.AccountNoDiscount = SmartCompanySetting1.AccountNoSalesDiscount
@@ -951,7 +956,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_CREDIT_NOTE
 
                 ' Buyer Information (Get from CompanySetting)
                 crNote.EInvoiceRegName_Buyer = SmartCompanySetting1.EInvoiceRegName
-                crNote.EInvoiceSupplierIsMalaysian = SmartCompanySetting1.EInvoiceIsMalaysian
+                crNote.EInvoiceSupplierIsMalaysian = If(Supplier1.EInvoiceIsSelfBilledSupplier = "N", SmartCompanySetting1.EInvoiceIsMalaysian, Supplier1.EInvoiceIsMalaysian)
                 crNote.EInvoiceRegTIN_Buyer = SmartCompanySetting1.EInvoiceRegTIN
                 crNote.EInvoiceRegNumber_Buyer = SmartCompanySetting1.EInvoiceRegNumber
                 crNote.EInvoiceBuyerIsMalaysian = SmartCompanySetting1.EInvoiceIsMalaysian
@@ -1394,9 +1399,9 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_CREDIT_NOTE
                 crNote.DocumentLocalItemTaxTotal = acSupCreditNoteDtlList.Sum(Function(x) x.ItemLocalTaxAmount)
                 crNote.DocumentLocalItemTotalPrice = acSupCreditNoteDtlList.Sum(Function(x) x.ItemLocalTotalPrice)
                 crNote.DocumentLocalDiscountAmount = 0
-                crNote.DocumentLocalNetAmount = crNote.DocumentNetAmount
+                crNote.DocumentLocalNetAmount = acSupCreditNoteDtlList.Sum(Function(x) x.ItemLocalTotalPriceWithGST)
                 crNote.DocumentLocalCentBalance = 0
-                crNote.DocumentLocalFinalAmount = crNote.DocumentNetAmount
+                crNote.DocumentLocalFinalAmount = crNote.DocumentLocalNetAmount
                 crNote.DocumentItemAppliedAmount = crNote.DocumentItemAppliedAmount
                 crNote.DocumentUnappliedAmount = crNote.DocumentUnappliedAmount
                 crNote.DocumentItemGrossTotalWithGST = acSupCreditNoteDtlList.Sum(Function(x) x.ItemGrossTotalWithGST)
@@ -1434,7 +1439,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_CREDIT_NOTE
                 crNote.EInvoiceDocumentTotalTaxableAmountPerTaxType = 0
                 crNote.EInvoiceDocumentTaxExemptionDetails = String.Empty
                 crNote.EInvoiceDocumentAmountExemptedFromTax = 0
-                crNote.EInvoiceTotalDiscountValue = crNote.DocumentLocalItemDiscountTotalWithoutGST
+                crNote.EInvoiceTotalDiscountValue = crNote.DocumentItemDiscountAmountWithoutGST
                 crNote.EInvoiceTotalFeeChargeAmount = 0
                 crNote.EInvoiceRoundingAmount = 0
 
@@ -2090,6 +2095,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_CREDIT_NOTE
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
         With FExpectedColumnList
+            .Clear()
 
             .Add("Document Date") 'Column1  
             .Add("Document Number")  'Column2

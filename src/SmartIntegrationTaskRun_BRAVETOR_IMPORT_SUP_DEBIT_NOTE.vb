@@ -139,7 +139,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_DEBIT_NOTE
                         ' Only these columns are trimmed, and only when the sheet has them; DBNull
                         ' cells stay DBNull. Trimming Document Number here means "DN1 " and "DN1"
                         ' are grouped as one document further down.
-                        Dim defaultTrimColumns() As String = {"Document Number", "Supplier ID", "Supplier Name", "Document Reference", "Match Document No", "Document Remark", "Stock ID", "Item Remark 1", "UOM ID", "LocationID", "Classification", "EInvoiceRefNumberCustom", "Tax", "Tax Type ID"}
+                        Dim defaultTrimColumns() As String = {"Document Number", "Supplier ID", "Supplier Name", "Document Reference", "Match Document No", "Document Remark", "Stock ID", "Item Remark 1", "UOM ID", "Location ID", "Classification", "EInvoiceRefNumberCustom", "Tax", "Tax Type ID"}
                         ' Loop through each column name in defaultTrimColumns, trim the value and set it back into the row, if the column name exists in ofirstTable.Columns
                         For Each orow As DataRow In ofirstTable.Rows
                             For Each colName As String In defaultTrimColumns
@@ -1325,9 +1325,9 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_DEBIT_NOTE
                 defAcSupDebitNoteM.DocumentLocalItemTaxTotal = defAcSupDebitNoteD.Sum(Function(x) x.ItemLocalTaxAmount)
                 defAcSupDebitNoteM.DocumentLocalItemTotalPrice = defAcSupDebitNoteD.Sum(Function(x) x.ItemLocalTotalPrice)
                 defAcSupDebitNoteM.DocumentLocalDiscountAmount = 0
-                defAcSupDebitNoteM.DocumentLocalNetAmount = defAcSupDebitNoteM.DocumentNetAmount
+                defAcSupDebitNoteM.DocumentLocalNetAmount = defAcSupDebitNoteD.Sum(Function(x) x.ItemLocalTotalPriceWithGST)
                 defAcSupDebitNoteM.DocumentLocalCentBalance = 0
-                defAcSupDebitNoteM.DocumentLocalFinalAmount = defAcSupDebitNoteM.DocumentNetAmount
+                defAcSupDebitNoteM.DocumentLocalFinalAmount = defAcSupDebitNoteM.DocumentLocalNetAmount
                 defAcSupDebitNoteM.DocumentItemGrossTotalWithGST = defAcSupDebitNoteD.Sum(Function(x) x.ItemGrossTotalWithGST)
                 defAcSupDebitNoteM.DocumentItemGrossTotalWithoutGST = defAcSupDebitNoteD.Sum(Function(x) x.ItemGrossTotalWithoutGST)
                 defAcSupDebitNoteM.DocumentItemDiscountAmountWithGST = defAcSupDebitNoteD.Sum(Function(x) x.ItemDiscountAmountWithGST)
@@ -1407,8 +1407,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_DEBIT_NOTE
                 Dim myBuilderD As New SqlClient.SqlCommandBuilder(dpAdapterD)
 
                 Dim dsM As New DataTable("AcSupDebitNoteM")
-                ' Fill opens and closes the connection itself when it is closed, and Update does
-                ' the same below.
+                ' Fill opens and closes the connection itself when it is closed.
                 Call dpAdapterM.Fill(dsM)
 
                 Dim dsD As New DataTable("AcSupDebitNoteD")
@@ -1942,10 +1941,16 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_DEBIT_NOTE
 
                 '===============================================================================================
 
-                Call dpAdapterM.Update(dsM)
-                ' Lines are inserted only after the master insert has returned. If that insert
-                ' throws, no line is written.
-                Call dpAdapterD.Update(dsD)
+                cn.Open()
+                Using tx As SqlClient.SqlTransaction = cn.BeginTransaction()
+                    dpAdapterM.SelectCommand.Transaction = tx
+                    dpAdapterD.SelectCommand.Transaction = tx
+                    Call dpAdapterM.Update(dsM)
+                    ' Lines are inserted only after the master insert has returned. If that insert
+                    ' throws, no line is written.
+                    Call dpAdapterD.Update(dsD)
+                    tx.Commit()
+                End Using
 
             End Using
 
@@ -2005,6 +2010,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_DEBIT_NOTE
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
         With FExpectedColumnList
+            .Clear()
             .Add("Document Date")
             .Add("Document Number")
             .Add("Supplier ID")

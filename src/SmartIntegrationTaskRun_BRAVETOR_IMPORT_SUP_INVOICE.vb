@@ -111,6 +111,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_INVOICE : Inherits Smar
                 ' it to decide whether to stop. Without the reset, one failed file would stop
                 ' every file after it.
                 Me.SyncStatus = SyncStatusEnum.Success
+                Dim isFileHasSkipped As Boolean = False
                 FileProcessedCount += 1
                 RecordCount += 1
 
@@ -392,6 +393,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_INVOICE : Inherits Smar
                                     DoAddLog("----------------------------------------------------------------------------------------------------" & vbCrLf)
                                     Application.DoEvents()
                                     isHasSkipped = True
+                                    isFileHasSkipped = True
                                     Continue For
                                 Else
                                     ' dtHeader holds exactly one row here. This loop runs once,
@@ -587,7 +589,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_INVOICE : Inherits Smar
                         ' When a skip is flagged, the file is copied to Processed but also kept in
                         ' the import folder, so the next pass reads it again. Its saved documents
                         ' are then skipped as existing.
-                        If isHasSkipped = False Then
+                        If isFileHasSkipped = False Then
                             File.Delete(XlsFileName)
                         End If
 
@@ -662,7 +664,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_INVOICE : Inherits Smar
                 ' Formatting as dd/MM/yyyy and parsing back with the fixed formats keeps only day,
                 ' month and year. A value carrying 14:30 becomes midnight of the same day. Text
                 ' that Parse rejects throws and is reported through paramError.
-                SupInvoiceMDate = DateTime.ParseExact(SupInvoiceMDate.ToString("dd/MM/yyyy").Trim(), DateFormats, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.AllowWhiteSpaces)
+                SupInvoiceMDate = DateTime.ParseExact(SupInvoiceMDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture).Trim(), DateFormats, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.AllowWhiteSpaces)
                 Dim LocationID As String = row("Location ID").ToString()
                 Dim SupplierID As String = row("Supplier ID").ToString()
                 Dim AcTermID As String = "CASH" 'debugging
@@ -1304,9 +1306,9 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_INVOICE : Inherits Smar
                 myAcSupInvoiceM.DocumentLocalItemTaxTotal = myAcSupInvoiceD_List.Sum(Function(x) x.ItemLocalTaxAmount)
                 myAcSupInvoiceM.DocumentLocalItemTotalPrice = myAcSupInvoiceD_List.Sum(Function(x) x.ItemLocalTotalPrice)
                 myAcSupInvoiceM.DocumentLocalDiscountAmount = 0D
-                myAcSupInvoiceM.DocumentLocalNetAmount = myAcSupInvoiceM.DocumentNetAmount
+                myAcSupInvoiceM.DocumentLocalNetAmount = myAcSupInvoiceD_List.Sum(Function(x) x.ItemLocalTotalPriceWithGST)
                 myAcSupInvoiceM.DocumentLocalCentBalance = 0D
-                myAcSupInvoiceM.DocumentLocalFinalAmount = myAcSupInvoiceM.DocumentNetAmount
+                myAcSupInvoiceM.DocumentLocalFinalAmount = myAcSupInvoiceM.DocumentLocalNetAmount
 
                 myAcSupInvoiceM.DocumentItemGrossTotalWithGST = myAcSupInvoiceD_List.Sum(Function(x) x.ItemGrossTotalWithGST)
                 myAcSupInvoiceM.DocumentItemGrossTotalWithoutGST = myAcSupInvoiceD_List.Sum(Function(x) x.ItemGrossTotalWithoutGST)
@@ -1410,8 +1412,8 @@ ExitUpdateModuleAccessGroup:
             Dim strSupInvoice_M As String = "SELECT * FROM AcSupInvoiceM WHERE 1 = 2"
             Dim strSupInvoice_D As String = "SELECT * FROM AcSupInvoiceD WHERE 1 = 2"
 
-            ' This connection is separate from the class-level one. Fill and Update open it when
-            ' it is closed and close it again afterwards.
+            ' This connection is separate from the class-level one. Fill opens it when it is
+            ' closed and closes it again afterwards; it is opened again for the inserts.
             Using myConnection As New SqlConnection(myDBConnection.DBConnectionString)
                 Dim SupInvoice_MAdapter As New SqlDataAdapter(strSupInvoice_M, myConnection)
                 ' The builder derives the INSERT from the SELECT. Table columns not set below go
@@ -1946,9 +1948,22 @@ ExitUpdateModuleAccessGroup:
                     dtAcSupInvoiceD.Rows.Add(dr)
                 Next
 
-                ' The master is written first, then the lines, both on this one connection.
-                SupInvoice_MAdapter.Update(dtAcSupInvoiceM)
-                SupInvoice_DAdapter.Update(dtAcSupInvoiceD)
+                ' The master is written first, then the lines, both on this one connection and in
+                ' one transaction.
+                Dim SupInvoice_MInsertCmd As SqlCommand = SupInvoice_MAdapterCmdBuilder.GetInsertCommand()
+                Dim SupInvoice_DInsertCmd As SqlCommand = SupInvoice_DAdapterCmdBuilder.GetInsertCommand()
+                myConnection.Open()
+                Using myTransaction As SqlTransaction = myConnection.BeginTransaction()
+                    SupInvoice_MAdapter.SelectCommand.Transaction = myTransaction
+                    SupInvoice_DAdapter.SelectCommand.Transaction = myTransaction
+                    SupInvoice_MInsertCmd.Transaction = myTransaction
+                    SupInvoice_DInsertCmd.Transaction = myTransaction
+                    SupInvoice_MAdapter.InsertCommand = SupInvoice_MInsertCmd
+                    SupInvoice_DAdapter.InsertCommand = SupInvoice_DInsertCmd
+                    SupInvoice_MAdapter.Update(dtAcSupInvoiceM)
+                    SupInvoice_DAdapter.Update(dtAcSupInvoiceD)
+                    myTransaction.Commit()
+                End Using
 
 
             End Using

@@ -959,7 +959,7 @@ Public Class SmartIntegrationTaskRun_Bridador_IMPORT_CASH_SALES
                         .ItemTotalWithGST = .ItemTotal + myTaxAmount
                         .ItemTotalWithoutGST = .ItemTotal
                         .ItemGSTAmount = myTaxAmount
-                        .ItemLocalGSTAmount = myTaxAmount * .ItemLocalGSTAmount
+                        .ItemLocalGSTAmount = myTaxAmount
 
                         ' An empty account from the stock master falls back to the company sales
                         ' account.
@@ -1056,8 +1056,8 @@ Public Class SmartIntegrationTaskRun_Bridador_IMPORT_CASH_SALES
                     Dim myAcCSMPaymentDetail As New AcCSMPayment
                     Dim myAcPayment As New AcPayment
 
-                    ' A failed lookup returns Nothing, and reading PaymentType below then throws,
-                    ' failing the whole document. An unknown code returns a blank payment whose
+                    ' A failed lookup throws, failing the whole document with the lookup's own
+                    ' message. An unknown code returns a blank payment whose
                     ' empty type counts under AmountOther.
                     myAcPayment = GetAcPayment(myAcPaymentCode, myDBConnection)
 
@@ -1206,7 +1206,8 @@ Public Class SmartIntegrationTaskRun_Bridador_IMPORT_CASH_SALES
             Dim mySQL_PAYMENT = "SELECT * FROM AcCSMPayment WHERE 1 = 2"
 
             ' Its own connection, separate from the myConnection field, which this local name
-            ' hides inside the block. The adapters open and close it around Fill and Update.
+            ' hides inside the block. The adapters open and close it around Fill; it is held open
+            ' for the Update calls.
             Using myConnection = New SqlConnection(myDBConnection.DBConnectionString)
                 Dim myAdapterMaster As New SqlDataAdapter(mySQL_HEADER, myConnection)
                 Dim mycmdBuilderMaster As New SqlCommandBuilder(myAdapterMaster)
@@ -1754,11 +1755,21 @@ Public Class SmartIntegrationTaskRun_Bridador_IMPORT_CASH_SALES
                     myDtPayment.Rows.Add(myNewPaymentRow)
                 Next
 
-                ' Header rows are written first, then lines, then payments. Each Update runs on
-                ' its own, and no transaction spans the three.
-                myAdapterMaster.Update(myDtMaster)
-                myAdapterDetail.Update(myDtDetail)
-                myAdapterPayment.Update(myDtPayment)
+                ' Header rows are written first, then lines, then payments. One transaction spans
+                ' the three, so a failure in any of them keeps none.
+                myAdapterMaster.InsertCommand = mycmdBuilderMaster.GetInsertCommand()
+                myAdapterDetail.InsertCommand = mycmdBuilderDetail.GetInsertCommand()
+                myAdapterPayment.InsertCommand = myBuilderPayment.GetInsertCommand()
+                myConnection.Open()
+                Using myTrans = myConnection.BeginTransaction()
+                    myAdapterMaster.InsertCommand.Transaction = myTrans
+                    myAdapterDetail.InsertCommand.Transaction = myTrans
+                    myAdapterPayment.InsertCommand.Transaction = myTrans
+                    myAdapterMaster.Update(myDtMaster)
+                    myAdapterDetail.Update(myDtDetail)
+                    myAdapterPayment.Update(myDtPayment)
+                    myTrans.Commit()
+                End Using
 
 
             End Using
@@ -1940,7 +1951,7 @@ Public Class SmartIntegrationTaskRun_Bridador_IMPORT_CASH_SALES
     End Function
 
     ''' <summary>
-    ''' Returns a blank AcPayment when no row matches and Nothing when the query throws. With
+    ''' Returns a blank AcPayment when no row matches and passes on the exception when the query throws. With
     ''' several rows the last one wins.
     ''' </summary>
     Private Function GetAcPayment(paramAcPaymentCode As String, paramAcDbConnection As AcDBConnection) As AcPayment
@@ -1961,7 +1972,7 @@ Public Class SmartIntegrationTaskRun_Bridador_IMPORT_CASH_SALES
                 Next
                 cn.Close()
             Catch ex As Exception
-                result = Nothing
+                Throw
             End Try
         End Using
         Return result

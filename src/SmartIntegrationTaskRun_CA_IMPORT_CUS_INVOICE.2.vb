@@ -76,6 +76,7 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
 
             Dim vCounter As Integer = 0
             Dim vTotal As Integer = 0
+            Dim vHasFailedFile As Boolean = False
 
             Dim vFolderPath = ImportPath
             Dim FileFormat As String = FileFormatFileName
@@ -160,6 +161,7 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
                         SyncErrorLog.AppendLine($"Failed to move file to {errorFolder}. {ex.Message}")
                     End Try
 
+                    vHasFailedFile = True
                     ' Goes on to the next file. Nothing from this file is imported.
                     Continue For
                 End If
@@ -305,12 +307,12 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
                                     ' ToTable with distinct set to True leaves one row for each
                                     ' distinct combination of header columns. If the lines of one
                                     ' document disagree on any of them, such as Document Remark or
-                                    ' CompanyName, more than one header row comes back and the
-                                    ' loop below runs once for each.
+                                    ' CompanyName, more than one header row comes back, and the
+                                    ' loop below stops after its first pass.
                                     Dim dtAcCusInvoiceM = dvExcelContent.ToTable(True, myColumnsM)
 
 
-                                    ' Each pass calculates, saves and posts. See DoCalculate for
+                                    ' One pass calculates, saves and posts. See DoCalculate for
                                     ' how several header rows are handled.
                                     For Each newRow As DataRow In dtAcCusInvoiceM.Rows
 
@@ -466,6 +468,9 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
                                             Throw New Exception(myPostingError)
                                         End If
 
+                                        ' The document number is saved once, whatever the number
+                                        ' of header rows.
+                                        Exit For
                                     Next
 
                                 Else
@@ -510,11 +515,14 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
                     End If
                 End If
 
+                If SyncStatus = SyncStatusEnum.Failed Then
+                    vHasFailedFile = True
+                End If
             Next
 
             lblProgress.Text = $"Process completed."
             Application.DoEvents()
-            SyncStatus = SyncStatusEnum.Success
+            SyncStatus = If(vHasFailedFile, SyncStatusEnum.Failed, SyncStatusEnum.Success)
         Catch ex As Exception
             lblProgress.Text = $"Process completed with errors."
             ' Any exception that reaches here ends processing of all remaining files. Only the
@@ -1112,10 +1120,10 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
                 MyCusInvoiceM.DocumentItemTotalPrice = MyCusInvoiceD.Sum(Function(x) x.ItemTotalPrice)
                 MyCusInvoiceM.DocumentDiscountType = String.Empty
                 MyCusInvoiceM.DocumentDiscountAmount = 0
-                ' The net and final amounts are line totals without the TaxAmt values. Example:
-                ' lines of 45.00 and 30.00 with tax of 2.70 and 1.80 give a net and final amount
-                ' of 75.00 and a GST amount of 4.50.
-                MyCusInvoiceM.DocumentNetAmount = MyCusInvoiceD.Sum(Function(x) x.ItemTotalPriceWithGST)
+                ' The net and final amounts are line totals plus the TaxAmt values of tax-exclusive
+                ' lines. Example: exclusive lines of 45.00 and 30.00 with tax of 2.70 and 1.80 give
+                ' a net and final amount of 79.50 and a GST amount of 4.50.
+                MyCusInvoiceM.DocumentNetAmount = MyCusInvoiceD.Sum(Function(x) x.ItemTotalPriceWithGST + If(x.ItemIsGSTInclusive = "Y", 0D, x.ItemGSTAmount))
                 MyCusInvoiceM.DocumentCentBalance = 0
                 MyCusInvoiceM.DocumentFinalAmount = MyCusInvoiceM.DocumentNetAmount
                 MyCusInvoiceM.DocumentLocalItemTotalPrice = MyCusInvoiceD.Sum(Function(x) x.ItemLocalTotalPrice)
@@ -1157,8 +1165,8 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
 
                 ' TotalIncludingTax = TotalExcludingTax - TotalDiscount + FeeCharge + TotalSVTAmount
                 MyCusInvoiceM.EInvoiceTotalIncludingTax = MyCusInvoiceM.EInvoiceTotalExcludingTax + MyCusInvoiceM.DocumentItemGSTAmount
-                ' Payable is the document final amount. In the example above it is 75.00, while
-                ' the total including tax is 79.50.
+                ' Payable is the document final amount. In the example above it is 79.50, as is
+                ' the total including tax.
                 MyCusInvoiceM.EInvoiceTotalPayableAmount = MyCusInvoiceM.DocumentFinalAmount
 
 
@@ -1198,7 +1206,8 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
             Dim mySQLM As String = "SELECT * FROM AcCusInvoiceM WHERE 1 = 2"
             Dim mySQLD As String = "SELECT * FROM AcCusInvoiceD WHERE 1 = 2"
 
-            ' The connection is never opened here. Fill and Update open and close it themselves.
+            ' The connection is opened here and holds one transaction for the master and detail
+            ' inserts.
             Using myConn As New SqlClient.SqlConnection(myDBConnection.DBConnectionString)
 
 
@@ -1209,6 +1218,11 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
 
                 Dim myAdapterD As New SqlClient.SqlDataAdapter(mySQLD, myConn)
                 Dim myCMDItem = New SqlClient.SqlCommandBuilder(myAdapterD)
+
+                myConn.Open()
+                Dim myTrans As SqlClient.SqlTransaction = myConn.BeginTransaction()
+                myAdapterM.SelectCommand.Transaction = myTrans
+                myAdapterD.SelectCommand.Transaction = myTrans
 
                 Dim dtM As New DataTable("AcCusInvoiceM")
                 myAdapterM.Fill(dtM)
@@ -1726,10 +1740,15 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
 
                 Next
                 '---------------
+                myAdapterM.InsertCommand = myCMD.GetInsertCommand()
+                myAdapterM.InsertCommand.Transaction = myTrans
+                myAdapterD.InsertCommand = myCMDItem.GetInsertCommand()
+                myAdapterD.InsertCommand.Transaction = myTrans
                 myAdapterM.Update(dtM)
-                ' Details go in after the master row. Each Update sends its own statements and no
-                ' transaction is opened here, so a detail failure leaves the master row saved.
+                ' Details go in after the master row. Both run in one transaction, so a detail
+                ' failure rolls back the master row when the connection is disposed.
                 myAdapterD.Update(dtD)
+                myTrans.Commit()
 
             End Using
 

@@ -78,6 +78,7 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
                 '//------------------------------------------------------------------------------------------------------------------------------
                 Me.SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Success
                 '//------------------------------------------------------------------------------------------------------------------------------
+                Dim bFileSkip As Boolean = False
                 cntFileProcessing += 1
                 RecordCount += 1
                 '//##########################################################################################################################
@@ -117,6 +118,8 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
                         Me.SyncErrorLog.AppendLine($"{strColumnName}")
                     Next
                     DoAddLog(ErrorString.ToString)
+                    bSkip = True
+                    Continue For
                 End If
 
                 '////////////////////////////////////////////////////////////////////////////////////////////////////////////////////////////////////////////////////////////////////////////////////
@@ -213,7 +216,7 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
                                 ' repaint between the slow steps.
                                 Application.DoEvents()
                                 ' An invoice number that already exists is skipped untouched.
-                                ' This skip does not set bSkip, so a file whose documents were
+                                ' This skip does not set bFileSkip, so a file whose documents were
                                 ' all saved earlier is still deleted at the end. Running the
                                 ' same file again therefore adds nothing for numbers already
                                 ' saved.
@@ -284,7 +287,7 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
                                     If pi_Header.Rows.Count > 1 Then
                                         ' Reached when the header table keeps more than one
                                         ' row for this number. The document is not built or
-                                        ' saved. bSkip is set so the file is kept and the run
+                                        ' saved. bSkip and bFileSkip are set so the file is kept and the run
                                         ' finishes as Failed. The other document numbers in
                                         ' the same file are still processed.
                                         Me.DoAddLog("----------------------------------------------------------------------------------------------------")
@@ -292,9 +295,10 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
                                         Me.DoAddLog($"----------------------------------------------------------------------------------------------------{vbCrLf}")
                                         Application.DoEvents()
                                         ' bSkip is declared once for the whole run, not per
-                                        ' file. Once it is set, no later file in this run is
-                                        ' deleted either, and the run ends as Failed.
+                                        ' file, and makes the run end as Failed. bFileSkip
+                                        ' keeps only this file in the folder.
                                         bSkip = True
+                                        bFileSkip = True
                                     Else
                                         For Each row As DataRow In pi_Header.Rows
                                             Dim strDocumentDate As String = row("Document Date").ToString
@@ -470,7 +474,7 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
 
                             '//------------------------------------------------------------------------------------------------------------------------------------------------------------------------------
                             Try
-                                If Not bSkip Then
+                                If Not bFileSkip Then
                                     ' Reached only after every document in the file was saved
                                     ' and posted, or skipped as existing. A failed delete is
                                     ' only logged and the run continues. The file is then read
@@ -486,10 +490,14 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
                     End If
                 End If
 
+                If Me.SyncStatus = SyncStatusEnum.Failed Then
+                    bSkip = True
+                End If
+
             Next
 
-            ' The final status comes only from bSkip. It overwrites whatever per-file status
-            ' the location, customer and stock checks set.
+            ' The final status comes only from bSkip, which a file that failed its column,
+            ' location, customer or stock check has also set.
             If bSkip = False Then
                 Me.lblProgress.Text = "Process completed."
 
@@ -1179,8 +1187,8 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
             Dim sqlSelectM As String = "SELECT * FROM AcCusInvoiceM WHERE 1 = 2"                  '--(1) 
             Dim sqlSelectD As String = "SELECT * FROM AcCusInvoiceD WHERE 1 = 2"                  '--(1) 
 
-            ' Uses its own connection. Fill and Update open and close it themselves when it is
-            ' closed.
+            ' Uses its own connection. Fill opens and closes it itself; it is opened for the
+            ' inserts, which run in one transaction.
             Using conn As New SqlConnection(myDBConnection.DBConnectionString)
 
                 '--(4) SqlAdapter(s)
@@ -1792,8 +1800,16 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
                 '==================================================================================
 
                 '--(6) Save datatable into SQL Server database
-                daM.Update(dt)
-                daD.Update(dt1)
+                daM.InsertCommand = cmdBuilderM.GetInsertCommand()
+                daD.InsertCommand = cmdBuilderD.GetInsertCommand()
+                conn.Open()
+                Using tran As SqlTransaction = conn.BeginTransaction()
+                    daM.InsertCommand.Transaction = tran
+                    daD.InsertCommand.Transaction = tran
+                    daM.Update(dt)
+                    daD.Update(dt1)
+                    tran.Commit()
+                End Using
 
             End Using
 
@@ -1844,10 +1860,11 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
 
     ''' <summary>
     ''' Lists every column the sheet must contain. DoSyncData calls this at the start of each
-    ''' run, and each call adds to the field list without clearing it.
+    ''' run, and each call clears the field list before adding to it.
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
         With FExpectedColumnList
+            .Clear()
             .Add("Document Date")
             .Add("Document Number")
             .Add("Customer ID")

@@ -57,6 +57,7 @@ Partial Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
                 ' The status is reset for each file, so a validation failure only skips the
                 ' current file. The final status at the end of the run is taken from bError alone.
                 SyncStatus = SyncStatusEnum.Success
+                Dim bFileError As Boolean = False
 
                 Cnt += 1
                 iRowCount_Total += 1
@@ -96,6 +97,8 @@ Partial Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
                         SyncErrorLog.AppendLine($"{columnName}")
                     Next
                     DoAddLog(sbError.ToString)
+                    bError = True
+                    Continue For
                 End If
 
 
@@ -127,6 +130,7 @@ Partial Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
                 Next
 
                 If SyncStatus = SyncStatusEnum.Failed Then
+                    bError = True
                     ' This Continue For moves to the next file. A file that fails validation is
                     ' not deleted, and the master data sync below does not run for it.
                     Continue For
@@ -152,6 +156,7 @@ Partial Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
                 Next
 
                 If SyncStatus = SyncStatusEnum.Failed Then
+                    bError = True
                     Continue For
                 End If
 
@@ -176,6 +181,7 @@ Partial Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
                 Next
 
                 If SyncStatus = SyncStatusEnum.Failed Then
+                    bError = True
                     Continue For
                 End If
 
@@ -204,6 +210,7 @@ Partial Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
                 Next
 
                 If SyncStatus = SyncStatusEnum.Failed Then
+                    bError = True
                     Continue For
                 End If
 
@@ -288,8 +295,8 @@ Partial Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
                                     Select grp.First).CopyToDataTable
 
                         ' More than one header row means the sheet holds conflicting headers under
-                        ' one number. The document is skipped and bError is set, which keeps the
-                        ' file on disk. The remaining documents in the file are still processed.
+                        ' one number. The document is skipped and bError and bFileError are set;
+                        ' bFileError keeps the file on disk. The remaining documents in the file are still processed.
                         If dtMaster.Rows.Count > 1 Then
                             DoAddLog("----------------------------------------------------------------------------------------------------")
                             DoAddLog($"Record skipped due to Duplicate Document Number within the Excel: {sDocumentNumber}")
@@ -297,6 +304,7 @@ Partial Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
                             Application.DoEvents()
 
                             bError = True
+                            bFileError = True
                             Continue For
                         End If
 
@@ -433,11 +441,11 @@ Partial Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
                 Next
 
 
-                ' bError is set once for the whole run and never cleared per file. After any
-                ' skipped duplicate, neither that file nor any later file is deleted.
+                ' bFileError is cleared for each file. A file with a skipped duplicate is not
+                ' deleted; later clean files still are.
                 Try
                     'step 1. check for any errors.
-                    If bError = False Then
+                    If bFileError = False Then
                         IO.File.Delete(IncomingFile)
                     End If
                 Catch ex As Exception
@@ -454,8 +462,8 @@ Partial Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()
 
-                ' A run with no skipped duplicates reports success, even if some files were
-                ' skipped by validation.
+                ' A run with no skipped duplicates and no files skipped by validation reports
+                ' success.
                 SyncStatus = SyncStatusEnum.Success
             Else
                 lblProgress.Text = "Process completed with errors."

@@ -233,7 +233,8 @@ Partial Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
                 objAcCusRefundNoteM.EInvoiceDate = strDocumentDate
                 ' Keeps the document's calendar date but takes the time of day from the moment of
                 ' the run.
-                objAcCusRefundNoteM.EInvoiceDateTime = New Date(strDocumentDate.Year, strDocumentDate.Month, strDocumentDate.Day, Now.Hour, Now.Minute, Now.Second)
+                Dim runTime As Date = Now
+                objAcCusRefundNoteM.EInvoiceDateTime = New Date(strDocumentDate.Year, strDocumentDate.Month, strDocumentDate.Day, runTime.Hour, runTime.Minute, runTime.Second)
                 objAcCusRefundNoteM.EInvoiceIssuerDigitalSignature = String.Empty
                 objAcCusRefundNoteM.AcEInvoiceCurrencyID = objSmartCompanySystemSetting.AcCurrencyID
                 objAcCusRefundNoteM.EInvoiceCurrencyRate = 1

@@ -28,14 +28,14 @@ Partial Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
             Dim vSQLQueryD = "SELECT * FROM AcCusRefundNoteD WHERE 1 = 2"
             Dim vSQLQueryPay = "SELECT * FROM AcCusRefundNotePay WHERE 1 = 2"
 
-            ' Fill and Update open the closed connection themselves and close it again. Using
-            ' disposes the connection before the Catch block runs, including after a failure.
+            ' Fill opens the closed connection itself and closes it again. The inserts run on the
+            ' connection opened below, inside one transaction. Using disposes the connection
+            ' before the Catch block runs, including after a failure.
             Using vMyDBConnection As New SqlConnection(myDBConnection.DBConnectionString)
                 Dim vSQLAdapterM As New SqlDataAdapter(vSQLQueryM, vMyDBConnection)
                 ' The builder attaches to the adapter and supplies the INSERT command used by
                 ' Update. It needs a single-table SELECT, which is why each table has its own
-                ' adapter and builder. The builder is not referenced again, but it must be created
-                ' before Update is called.
+                ' adapter and builder. Its INSERT command is taken below, before Update is called.
                 Dim vSQLCmdBuilderM As New SqlCommandBuilder(vSQLAdapterM)
 
                 Dim vSQLAdapterD As New SqlDataAdapter(vSQLQueryD, vMyDBConnection)
@@ -492,12 +492,25 @@ Partial Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
                 vDataTablePay.Rows.Add(vDataRowPay)
 
                 ' Inserts run in this order so the header row exists before detail and payment
-                ' rows that carry its AcCusRefundNoteMID. Each Update commits on its own, so if a
-                ' later call throws, rows written by an earlier call stay in the database and the
-                ' method still returns False.
-                vSQLAdapterM.Update(vDataTableM)
-                vSQLAdapterD.Update(vDataTableD)
-                vSQLAdapterPay.Update(vDataTablePay)
+                ' rows that carry its AcCusRefundNoteMID. All three share one transaction, so if a
+                ' later call throws, nothing is committed and the method returns False.
+                vMyDBConnection.Open()
+                Using vTransaction As SqlTransaction = vMyDBConnection.BeginTransaction()
+                    vSQLAdapterM.SelectCommand.Transaction = vTransaction
+                    vSQLAdapterD.SelectCommand.Transaction = vTransaction
+                    vSQLAdapterPay.SelectCommand.Transaction = vTransaction
+                    vSQLAdapterM.InsertCommand = vSQLCmdBuilderM.GetInsertCommand()
+                    vSQLAdapterM.InsertCommand.Transaction = vTransaction
+                    vSQLAdapterD.InsertCommand = vSQLCmdBuilderD.GetInsertCommand()
+                    vSQLAdapterD.InsertCommand.Transaction = vTransaction
+                    vSQLAdapterPay.InsertCommand = vSQLCmdBuilderPay.GetInsertCommand()
+                    vSQLAdapterPay.InsertCommand.Transaction = vTransaction
+
+                    vSQLAdapterM.Update(vDataTableM)
+                    vSQLAdapterD.Update(vDataTableD)
+                    vSQLAdapterPay.Update(vDataTablePay)
+                    vTransaction.Commit()
+                End Using
             End Using
             ' Reached only when all three Update calls returned without throwing.
             DoSaveToDatabase = True

@@ -64,9 +64,7 @@ Partial Public Class SmartTaskProcessor
                 ' The database name is logged first, so the lines after it can be matched to the
                 ' company database they ran against.
                 DoAddLog(String.Format("Task: Database: {0}", databaseName))
-                ' The hh pattern gives a 12-hour clock with no AM/PM marker, so 09:00 and 21:00
-                ' log the same. The end line in Finally uses the same pattern.
-                DoAddLog(String.Format("Task: {0} begin {1}...", taskType, Now.ToString("dd-MM-yyyy hh:mm:ss")))
+                DoAddLog(String.Format("Task: {0} begin {1}...", taskType, Now.ToString("dd-MM-yyyy HH:mm:ss")))
                 Application.DoEvents()
 
                 ' Dispatch compares the TaskType text with the string form of each enum value, in
@@ -3317,7 +3315,7 @@ Partial Public Class SmartTaskProcessor
                 Dim elapsedTime As String = String.Format("{0}:{1}:{2}", timeSpent.Hours.ToString("00"), timeSpent.Minutes.ToString("00"), timeSpent.Seconds.ToString("00"))
                 ' This end line is written in Finally, so it appears for every row that entered
                 ' the Try, including failed ones.
-                DoAddLog(String.Format("Task: {0} end {1}...", taskType, Now.ToString("dd-MM-yyyy hh:mm:ss"), elapsedTime))
+                DoAddLog(String.Format("Task: {0} end {1}...", taskType, Now.ToString("dd-MM-yyyy HH:mm:ss"), elapsedTime))
                 DoAddLog(String.Format("Total Elapsed Time {0}", elapsedTime))
                 DoAddLog("----------------------------------------------------------------------------------------------------")
                 ' The row is marked processed in every outcome: success, a logged failure, an

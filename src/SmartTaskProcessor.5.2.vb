@@ -74,9 +74,7 @@ Partial Public Class SmartTaskProcessor
                 ' The database line is written before the begin line so that each task's block
                 ' in the log opens with the database it ran against.
                 DoAddLog(String.Format("Task: Database: {0}", currDatabaseName))
-                ' "hh" is the 12-hour clock with no AM/PM marker, so 14:05:09 is logged as
-                ' 02:05:09. The end line in Finally uses the same format.
-                DoAddLog(String.Format("Task: {0} begin {1}...", TaskType, Now().ToString("dd-MM-yyyy hh:mm:ss")))
+                DoAddLog(String.Format("Task: {0} begin {1}...", TaskType, Now().ToString("dd-MM-yyyy HH:mm:ss")))
                 Application.DoEvents()
 
                 'Beg of Implement Task Processing Routine
@@ -3991,8 +3989,7 @@ Partial Public Class SmartTaskProcessor
                 ElapsedTime = Now.Subtract(FromDateTime)
                 TotElapsedTime = String.Format("{0}:{1}:{2}", ElapsedTime.Hours.ToString("00"), ElapsedTime.Minutes.ToString("00"), ElapsedTime.Seconds.ToString("00"))
 
-                ' The end line uses the same 12-hour "hh" format as the begin line.
-                DoAddLog(String.Format("Task: {0} end {1}...", TaskType, Now().ToString("dd-MM-yyyy hh:mm:ss"), TotElapsedTime))
+                DoAddLog(String.Format("Task: {0} end {1}...", TaskType, Now().ToString("dd-MM-yyyy HH:mm:ss"), TotElapsedTime))
                 DoAddLog(String.Format("Total Elapsed Time {0}", TotElapsedTime))
                 DoAddLog("----------------------------------------------------------------------------------------------------")
 

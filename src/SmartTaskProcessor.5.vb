@@ -73,14 +73,14 @@ Partial Public Class SmartTaskProcessor
                     Await coon.OpenAsync()
                     LogTask($"Task: Database: {DBDatabaseName}", False, "")
 
-                    LogTask($"Task: {AcTaskID} begin {SDAcTaskBegin:dd-MM-yyyy hh:mm:ss}", False, "")
+                    LogTask($"Task: {AcTaskID} begin {SDAcTaskBegin:dd-MM-yyyy HH:mm:ss}", False, "")
 
                     Await HandleTaskLogicAsync(coon, AcTaskID, dr, DBDatabaseName)
                 Catch ex As Exception
                     LogTask($"Error: {ex.Message}", True, DBDatabaseName)
                 Finally
                     Dim ElapsedTime As TimeSpan = Now.Subtract(SDAcTaskBegin)
-                    LogTask($"Task: {AcTaskID} end {Now:dd-MM-yyyy hh:mm:ss}, Total Elapsed Time {ElapsedTime:hh\:mm\:ss}", False, "")
+                    LogTask($"Task: {AcTaskID} end {Now:dd-MM-yyyy HH:mm:ss}, Total Elapsed Time {ElapsedTime:hh\:mm\:ss}", False, "")
 
                     LogTask("----------------------------------------------------------------------------------------------------", False, "")
 

@@ -1006,12 +1006,19 @@ Public Class SmartEmailScheduleRecipient
     Public Property Email As String
     Public Property AcCompanyID As String
     ''' <summary>
-    ''' Semicolons in Email are turned into commas so the "To" list uses one separator. Example:
-    ''' "b@y;c@y" becomes "Ann &lt;b@y,c@y&gt;".
+    ''' Each semicolon-separated address in Email gets its own name entry, comma-separated. Example:
+    ''' "b@y;c@y" becomes "Ann &lt;b@y&gt;, Ann &lt;c@y&gt;".
     ''' </summary>
     Public ReadOnly Property EmailWithName As String
         Get
-            Return String.Format("{0} <{1}>", AcEmailRecipientName, Email.Replace(";", ","))
+            Dim lstAddresses As New List(Of String)
+            For Each sAddress As String In Email.Split(";"c)
+                If sAddress.Trim <> String.Empty Then
+                    lstAddresses.Add(String.Format("{0} <{1}>", AcEmailRecipientName, sAddress.Trim))
+                End If
+            Next
+            If lstAddresses.Count = 0 Then Return String.Format("{0} <{1}>", AcEmailRecipientName, Email)
+            Return String.Join(", ", lstAddresses)
         End Get
     End Property
 

@@ -258,8 +258,7 @@ Public Class SmartAutoReplenishManager
 
         Try
             ' Every query in this class, including the SymeTra calls, runs on this one
-            ' connection, and it is opened only here. A second call on the same instance while the
-            ' connection is still open makes Open throw, and that run ends in the outer catch.
+            ' connection, and it is opened only here.
             myConnection.Open()
 
             ' Declare data object for query
@@ -512,6 +511,7 @@ Public Class SmartAutoReplenishManager
         Catch ex As Exception
             SyncErrorLog.AppendLine(ex.Message)
         Finally
+            myConnection.Close()
             ' Runs even when the connection fails to open. Every DO_Create_* on this instance
             ' appends to SuccessfulGenDocumentNo, and it is not cleared here. When nothing was
             ' generated it is Nothing, and the log gets an empty line.

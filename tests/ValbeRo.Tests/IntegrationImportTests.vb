@@ -264,6 +264,14 @@ Public Class IntegrationImportTests
         Assert.Contains("b.csv [2/2 files]", myResult.ProcessLog)
     End Sub
 
+    <Fact>
+    Public Sub BRAVETOR_Customer_ReadsEachColumnUnderItsHeader_PastAColumnWithAnEmptyHeader()
+        ' The first column has an empty header cell, so it is left out; the named columns after it keep their own values.
+        Dim myResult As ImportResult = DoRunWithColumns(Function(m) m.DoTask_BRAVETOR_IMPORT_CUSTOMER(),
+                                                        Function(c) MakeRows({""}.Concat(c).Concat({"EInvoiceRegEmail", "EInvoiceAddressLine1", "EInvoiceAddressLine2", "EInvoiceAddressPostalZone"}).ToList(), New Dictionary(Of String, String) From {{"", "NOTE"}, {"AcCustomerID", "CUS1"}}))
+        Assert.Contains("Processing document: CUS1", myResult.ProcessLog)
+    End Sub
+
 End Class
 
 <CollectionDefinition("Company settings cache", DisableParallelization:=True)>

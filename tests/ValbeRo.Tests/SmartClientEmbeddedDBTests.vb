@@ -34,4 +34,17 @@ Public Class SmartClientEmbeddedDBTests
         File.Delete(strFile)
     End Sub
 
+    <Fact>
+    Public Sub DoSaveXML_AFileThatCannotBeWritten_ThrowsTheError()
+        Dim myDB As SmartClientEmbeddedDB = SmartClientEmbeddedDB.Instance()
+        Dim strOldFile As String = myDB.DatasetFile
+        ' A folder that does not exist: the write fails.
+        myDB.DatasetFile = Path.Combine(Path.GetTempPath(), "ValbeRo-" & Guid.NewGuid().ToString("N"), "ValbeRo.dat")
+        Try
+            Assert.ThrowsAny(Of IOException)(Sub() myDB.DoSaveXML())
+        Finally
+            myDB.DatasetFile = strOldFile
+        End Try
+    End Sub
+
 End Class

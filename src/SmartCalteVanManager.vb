@@ -105,9 +105,8 @@ Public Class SmartCalteVanManager
         End Get
     End Property
     ''' <summary>
-    ''' Returns the path without the base. For CustomerAPI_GetCustomer this table gives
-    ''' "/getcustomer" while MyAPIUrl gives "/getcustomers"; the request methods here build their
-    ''' URLs only through MyAPIUrl.
+    ''' Returns the path without the base. The request methods here build their URLs only through
+    ''' MyAPIUrl.
     ''' </summary>
     Public ReadOnly Property MyAPIName(ByVal paramCalteVanAPI As CalteVanAPI) As String
         Get
@@ -140,7 +139,7 @@ Public Class SmartCalteVanManager
                 Case CalteVanAPI.ChannelAPI_GetChannel
                     rtnAPIName = "/getchannel"
                 Case CalteVanAPI.CustomerAPI_GetCustomer
-                    rtnAPIName = "/getcustomer"
+                    rtnAPIName = "/getcustomers"
                 Case CalteVanAPI.CustomerAPI_GetCustomerGroup
                     rtnAPIName = "/getcustomergroup"
                 Case CalteVanAPI.MarketplaceAPI_UpdateMarketplaceInventory
@@ -394,6 +393,7 @@ Public Class SmartCalteVanManager
                     Catch ex As Exception
                         isPerformAction = False
                         rtnResult = False
+                        responseData = Nothing
                         Exit Try
                     End Try
 
@@ -640,6 +640,7 @@ Public Class SmartCalteVanManager
                     Catch ex As Exception
                         isPerformAction = False
                         rtnResult = False
+                        responseData = Nothing
                         Exit Try
                     End Try
 
@@ -756,7 +757,7 @@ Public Class SmartCalteVanManager
     ''' <summary>
     ''' paramSuccessResponse is the product sent as the PUT body to "/updateproduct/{id}"; it is not
     ''' filled from the reply. paramJsonResult gets text only when the server reports failure or the
-    ''' outer catch runs, so on success it is empty.
+    ''' request fails, so on success it is empty.
     ''' </summary>
     Public Function UpdateProductByProductID(ByRef paramSuccessResponse As SmartCalteVan_ProductAPI_UpdateProduct_Product,
                                           ByVal paramProductID As String,
@@ -850,6 +851,7 @@ Public Class SmartCalteVanManager
                 response.Close()
             Catch ex As Exception
                 LogToFile("Exception: " & ex.Message)
+                strJsonResult.AppendLine(ex.Message)
                 rtnResult = False
             End Try
 
@@ -978,6 +980,7 @@ Public Class SmartCalteVanManager
                     Catch ex As Exception
                         isPerformAction = False
                         rtnResult = False
+                        responseData = Nothing
                         Exit Try
                     End Try
 
@@ -1118,6 +1121,7 @@ Public Class SmartCalteVanManager
                     Catch ex As Exception
                         isPerformActidion = False
                         rtnResult = False
+                        responseData = Nothing
                         Exit Try
                     End Try
 

@@ -126,4 +126,31 @@ Public Class CalteVanTests
         End Using
     End Function
 
+    <Fact>
+    Public Sub Products_AFailedPageDownload_EndsPagingWithoutRereadingTheLastPage()
+        Using myServer As New LocalHttpServer(Function(r) If(r.Path.EndsWith("/1"), LocalHttpServer.Ok("{""success"":true,""data"":[{""id"":""77""}]}"),
+                                                             Tuple.Create(500, "{""message"":""server error""}")))
+            Dim myManager As SmartCalteVanManager = NewStoreManager(myServer)
+            Dim lstPages As New List(Of SmartCalteVan_ProductAPI_GetProducts)
+
+            Dim blnResult As Boolean = myManager.GetProducts(lstPages, String.Empty, String.Empty, String.Empty)
+
+            Assert.Equal({"/api/getproductsbypage/1", "/api/getproductsbypage/2"}, myServer.Requests.Select(Function(r) r.Path).ToArray())
+            Assert.False(blnResult)
+            Assert.Equal("77", lstPages.Single().Data.Single().Id)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UpdateProduct_AnHttpErrorGivesItsMessage()
+        Using myServer As New LocalHttpServer(Function(r) Tuple.Create(500, "{""message"":""server error""}"))
+            Dim myManager As SmartCalteVanManager = NewStoreManager(myServer)
+            Dim myProduct As New SmartCalteVan_ProductAPI_UpdateProduct_Product With {.model = "SKU-77", .price = "12.50", .quantity = 6}
+            Dim strErrors As String = String.Empty
+
+            Assert.False(myManager.UpdateProductByProductID(myProduct, "77", String.Empty, strErrors))
+            Assert.Contains("500", strErrors)
+        End Using
+    End Sub
+
 End Class

@@ -39,6 +39,7 @@ Public Class SmartCalteVanERPHelper
             End While
         Catch ex As Exception
             myHasMoreRecords = False
+            Throw
         End Try
 
         Return objectList
@@ -78,6 +79,7 @@ Public Class SmartCalteVanERPHelper
                 End While
             Catch ex As Exception
                 myHasMoreRecords = False
+                Throw
             End Try
         Next
 
@@ -583,6 +585,10 @@ Public Class SmartCalteVanERPHelper
 
         Catch ex As Exception
             myHasMoreRecords = False
+            For Each objTransaction In objectList
+                productListDict.Remove(JsonSerializerHelper.SerializeJson(New MD5KeyClass(myStore.AcCalteVanERPStoreID, objTransaction.product_id)))
+            Next
+            Throw
         End Try
 
         Return objectList

@@ -122,7 +122,7 @@ Public Class SmartEInvoiceLib
                 End If
                 lsql_con.Close()
             Catch ex As Exception
-
+                Throw
             End Try
             Return lc_Temp
         End Using
@@ -655,7 +655,7 @@ Public Class SmartEInvoiceLib
                 lSqlCommand.SetParameter("DocumentNumber", paramDocumentNumber)
                 Dim ldt_Temp As DataTable = lSqlCommand.ExecuteDataTable(lsql_con)
                 If ldt_Temp.Rows.Count > 0 AndAlso
-                    ldt_Temp.Rows(0)("AcEInvoiceDocumentStatusID").ToString = "Valid" Then
+                    (ldt_Temp.Rows(0)("AcEInvoiceDocumentStatusID").ToString = "Valid" Or ldt_Temp.Rows(0)("AcEInvoiceDocumentStatusID").ToString = "Submitted") Then
                     lb_Temp = False
                 End If
                 lsql_con.Close()

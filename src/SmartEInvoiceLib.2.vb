@@ -52,7 +52,7 @@ Public Class SmartEInvoiceLib
                 odt = cmd.ExecuteDataTable(conn)
                 conn.Close()
             Catch ex As Exception
-
+                Throw
             End Try
 
             Return odt
@@ -147,7 +147,7 @@ Public Class SmartEInvoiceLib
 
                 conn.Close()
             Catch ex As Exception
-
+                Throw
             End Try
 
             Return retEInvoiceValidationUUID

@@ -186,9 +186,10 @@ Public Class MyWavePowerBITaskBase
             myCmd.ExecuteNonQuery()
 
         Catch myEx As Exception
-            ' A failure here only sets SyncStatus to Failed. The exception text is not added to
-            ' SyncErrorLog, and the stored LastSyncDate stays at its previous value.
+            ' The stored LastSyncDate stays at its previous value; the error goes to SyncErrorLog
+            ' for the caller.
             Me.SyncStatus = SyncStatusEnum.Failed
+            If Me.SyncErrorLog IsNot Nothing Then Me.SyncErrorLog.AppendLine(myEx.Message)
 
         Finally
             myConn.Close()

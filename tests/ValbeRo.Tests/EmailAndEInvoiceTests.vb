@@ -527,4 +527,25 @@ Public Class EmailAndEInvoiceTests
         End Sub
     End Class
 
+    <Fact>
+    Public Sub EInvoiceSubmit_SubmitsNoDocumentWhoseLinesCannotBeRead()
+        DoRunAsOnUiThread(
+            Sub()
+                Using myDb As New ScriptedDatabase(), myService As JobHttpSink = NewMyInvois(Function(r) Tuple.Create(202, "{""submissionUID"":""SUB1"",""acceptedDocuments"":[{""uuid"":""UUID1"",""invoiceCodeNumber"":""INV-001""}],""rejectedDocuments"":[]}"))
+                    myDb.Answer("pfGetAcEInvoiceStoreForEInvoiceProcess", NewEInvoiceStore(myService.BaseUrl))
+                    myDb.Answer("pfGetEInvoiceTransactionForPendingSubmission", JobTestData.NewTable("DocumentType,DocumentNumber,AcLocationID", {"Customer Invoice", "INV-001", "L1"}))
+                    myDb.Answer("pfGetAcEInvoiceTransactionMByDocumentNumber&&'INV-001'", NewTransaction("M1", "INV-001", "", ""))
+                    myDb.Fail("pfGetAcEInvoiceTransactionDByDocumentNumber", "Lines unavailable")
+
+                    Dim myManager As SmartEInvoiceTaskManager = NewEInvoiceManager(myDb)
+                    Assert.True(myManager.DoTask_EINVOICE_DOCUMENTS_SUBMIT())
+                    DoPumpUntil(Function() myManager.SyncErrorLog.ToString.Contains("Lines unavailable") OrElse myDb.Requests.Any(Function(r) r.Contains("_SubmitDocument_Update 'M1'")), 20)
+
+                    ' The document is not sent without its lines, and the error is reported.
+                    Assert.DoesNotContain(myService.Requests, Function(r) r.StartsWith("POST /api/v1.0/documentsubmissions"))
+                    Assert.Contains("Lines unavailable", myManager.SyncErrorLog.ToString)
+                End Using
+            End Sub)
+    End Sub
+
 End Class

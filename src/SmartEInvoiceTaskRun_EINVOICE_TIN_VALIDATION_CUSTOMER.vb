@@ -119,6 +119,14 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_TIN_VALIDATION_CUSTOMER
 
                         '20240420 get start date for add log later.
                         StartDate = Now
+                        RequestUrl = String.Empty
+                        RequestMethod = String.Empty
+                        RequestHeaders = String.Empty
+                        RequestBody = String.Empty
+                        Headers = String.Empty
+                        Body = String.Empty
+                        StatusCode = 0
+                        TimeSpentMs = 0
 
                         '20240420 show validating result on label.
                         Me.lblProgress.Text = String.Format("Validating Customer TIN {0} [{1}/{2}]...",
@@ -204,9 +212,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_TIN_VALIDATION_CUSTOMER
                                         FinishDate,
                                         TimeSpentMs
                                         )
-                        ' The stored status uses the local StatusCode, which can hold an earlier
-                        ' customer's code if this result left it unset. For example, 200 stores
-                        ' "Y" and 404 stores "N".
+                        ' The stored status uses the local StatusCode, which is reset for each
+                        ' customer. For example, 200 stores "Y" and 404 stores "N".
                         myNewStatus = "N"
                         If StatusCode = 200 Then
                             myNewStatus = "Y"

@@ -213,6 +213,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_TIN_VALIDATION_LOCATION
 
         Catch ex As Exception
             taskLogIsSuccess = False
+            taskRefKey01 = ex.Message
             Me.lblProgress.Text = "Process completed with errors."
             Me.SyncErrorLog.AppendLine(ex.Message)
             Me.SyncStatus = SyncStatusEnum.Failed

@@ -55,7 +55,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
                     Try
                         System.IO.File.Delete(filePath)
                     Catch ex As Exception
-
+                        DoAddLog_InvokeIfRequired($"Failed to delete existing Taxpayer Soft Cert file.{vbCrLf}{vbCrLf}Error: {ex.Message}")
                     End Try
                 End If
 
@@ -69,7 +69,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
                         End If
 
                     Catch ex As Exception
-
+                        DoAddLog_InvokeIfRequired($"Failed to write Taxpayer Soft Cert file.{vbCrLf}{vbCrLf}Error: {ex.Message}")
                     End Try
                 End If
             End If
@@ -84,9 +84,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
                     Try
                         System.IO.File.Delete(filePath)
                     Catch ex As Exception
-                        ' MessageBox.Show is modal, so this run pauses until the message is
-                        ' dismissed.
-                        MessageBox.Show($"Failed to delete existing Intermediary Soft Cert file.{vbCrLf}{vbCrLf}Error: {ex.Message}", "Extract Intermediary Soft Cert File", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                        ' A failed delete is added to the log and the run continues.
+                        DoAddLog_InvokeIfRequired($"Failed to delete existing Intermediary Soft Cert file.{vbCrLf}{vbCrLf}Error: {ex.Message}")
                     End Try
                 End If
 
@@ -259,6 +258,14 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
                             .codeNumber = DocumentNumber_Internal,
                             .document = base64Document}
 
+                        Dim logTransRowStart As DateTime = Now
+                        logTransInfo = String.Empty
+                        logTransInfoDescr = String.Empty
+                        logTransValue = String.Empty
+                        logTransErrorCode = 0
+                        logTransValueDescr = String.Empty
+                        logTransErrorDetailDescr = String.Empty
+
                         ' Each request carries exactly one document, so every row costs one submit
                         ' call.
                         Dim mySubmitDocumentRequest As New MyInvoisSubmitDocumentRequest With {.documents = New List(Of MyInvoisDocument) From {myDocument}}
@@ -296,8 +303,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
                             End If
 
                             ' These fields describe the HTTP exchange of this submit only. They
-                            ' are not reset between rows, so a later entry shows them only after
-                            ' its own submit has run.
+                            ' are cleared before each submit, so a submit that throws logs them
+                            ' empty.
                             logTransInfo = myResponse.RequestUrl
                             logTransInfoDescr = myResponse.RequestHeaders
                             logTransValue = myTransaction.EInvoiceSubmissionRequestBody
@@ -343,8 +350,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
 
                                 ' The rejected loop runs after the accepted loop, so if both lists
                                 ' held entries, the Invalid/Rejected values set here would win.
-                                ' Status Invalid stops polling, and the details fetch after the
-                                ' loop is then attempted.
+                                ' Status Invalid stops polling, and the flow "Rejected" keeps the
+                                ' details fetch after the loop from running.
                                 For Each rejectedDocument In myResponse.Data.rejectedDocuments
                                     myTransaction.EInvoiceSubmissionDocumentIsRejected = "Y"
                                     myTransaction.EInvoiceSubmissionDocumentRejectedErrorCode = rejectedDocument.error.code
@@ -445,12 +452,9 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
 
                                 logTransEnd = Now
                                 ' One task log entry is written per submitted row, under the
-                                ' running index logTransIdx. logTransStart is set once when the
-                                ' method starts, so the duration covers the whole run so far. For
-                                ' example, a start at 10:00:00.000 and a row logged at
-                                ' 10:00:07.500 gives 7500 ms. Rows that are only polled add no
-                                ' entry here.
-                                AddToTaskLog(logTransStartDateText, logTransIdx, logTransStatus, logTransDescr, logTransInfo, logTransProcDescr, logTransInfoDescr, logTransValue, logTransErrorCode, logTransValueDescr, logTransErrorDetailDescr, logTransStart, logTransEnd, Convert.ToInt64(((logTransEnd - logTransStart).TotalMilliseconds)))
+                                ' running index logTransIdx. The duration runs from this row's own
+                                ' start. Rows that are only polled add no entry here.
+                                AddToTaskLog(logTransStartDateText, logTransIdx, logTransStatus, logTransDescr, logTransInfo, logTransProcDescr, logTransInfoDescr, logTransValue, logTransErrorCode, logTransValueDescr, logTransErrorDetailDescr, logTransRowStart, logTransEnd, Convert.ToInt64(((logTransEnd - logTransRowStart).TotalMilliseconds)))
                                 '------------------------------------------------------------------------------
                             End With
 
@@ -657,11 +661,12 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
 
                                     ' An empty summary leaves every document field as it was.
                                     ' Continue For skips both the Valid/Invalid exit check and the
-                                    ' 3000 ms pause, so the next attempt starts at once. The
+                                    ' pause below, so the 3000 ms pause is taken here. The
                                     ' Finally below still runs and saves this attempt before the
                                     ' loop moves on.
                                     If myResponse.Data.documentSummary.Count = 0 Then
                                         logTransMessage.AppendLine("Get Submission get success response, but with empty document summary returned.")
+                                        Await System.Threading.Tasks.Task.Delay(3000)
                                         Continue For
                                     End If
                                     logTransMessage.AppendLine("Get Submission get success response.")
@@ -780,11 +785,10 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
 
                     Next
 
-                    ' This runs once after polling, whether Invalid came from the portal's
-                    ' validation or from a failed or rejected submission. It looks up details by
-                    ' EInvoiceValidationUUID, which holds the summary uuid if polling ran, or the
-                    ' accepted uuid from submission otherwise.
-                    If myTransaction.AcEInvoiceDocumentStatusID = "Invalid" Then
+                    ' This runs once after polling found the document Invalid. A failed or rejected
+                    ' submission has no validated document, so its flow keeps this from running.
+                    ' It looks up details by EInvoiceValidationUUID, the summary uuid.
+                    If myTransaction.AcEInvoiceDocumentStatusID = "Invalid" AndAlso myTransaction.AcEInvoiceDocumentFlowID = "Validated - Failed" Then
 
                         Try
 
@@ -995,10 +999,13 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
                             TransactionDocumentString = MyInvoisUtil.GenerateDocumentWithDigitalSignature(myTransaction, IsUseTaxpayerSoftcert, SoftCertFileName, SoftCertFilePassword)
 
                         Catch ex As Exception
-                            ' A signing error leaves the row loop and lands in the outer Catch.
-                            ' The rest of the consolidated rows are then not processed in this
-                            ' run.
-                            Throw New Exception($"Failed to generate document.{vbCrLf}{vbCrLf}Error: {ex.Message}")
+                            ' A signing error is reported and only this row is skipped. The
+                            ' remaining consolidated rows in this run are still processed.
+                            lblProgress.Text = $"Failed to generate document.{vbCrLf}{vbCrLf}Error: {ex.Message}"
+                            DoAddLog_InvokeIfRequired(lblProgress.Text)
+                            SyncErrorLog.AppendLine(lblProgress.Text)
+                            SyncStatus = SyncStatusEnum.Failed
+                            Continue For
                         End Try
 
                         ' Step 1: Convert document string to Base64
@@ -1012,6 +1019,14 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
                             .documentHash = sha256Hash,
                             .codeNumber = DocumentNumber_Internal,
                             .document = base64Document}
+
+                        Dim logTransRowStart As DateTime = Now
+                        logTransInfo = String.Empty
+                        logTransInfoDescr = String.Empty
+                        logTransValue = String.Empty
+                        logTransErrorCode = 0
+                        logTransValueDescr = String.Empty
+                        logTransErrorDetailDescr = String.Empty
 
                         ' Each consolidated record is sent as its own single-document request.
                         Dim mySubmitDocumentRequest As New MyInvoisSubmitDocumentRequest With {.documents = New List(Of MyInvoisDocument) From {myDocument}}
@@ -1045,8 +1060,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
                                 myTransaction.EInvoiceSubmissionResponseBody = myResponse.Body
                             End If
 
-                            ' The task log fields are filled from this submit's exchange and carry
-                            ' over until the next submit replaces them.
+                            ' The task log fields are cleared before each submit and filled from
+                            ' this submit's exchange.
                             logTransInfo = myResponse.RequestUrl
                             logTransInfoDescr = myResponse.RequestHeaders
                             logTransValue = myTransaction.EInvoiceSubmissionRequestBody
@@ -1115,8 +1130,10 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
                                 ' An HTTP failure marks the document Invalid with FlowID
                                 ' "Submitted". Polling is skipped, and the next run resubmits it.
                                 myTransaction.EInvoiceSubmissionResponseErrorHttpStatusCode = myResponse.StatusCode.ToString
-                                myTransaction.EInvoiceSubmissionResponseErrorCode = myResponse.ErrorResponse.error.code
-                                myTransaction.EInvoiceSubmissionResponseErrorMessage = myResponse.ErrorResponse.error.message
+                                If myResponse.ErrorResponse IsNot Nothing AndAlso myResponse.ErrorResponse.error IsNot Nothing Then
+                                    myTransaction.EInvoiceSubmissionResponseErrorCode = myResponse.ErrorResponse.error.code
+                                    myTransaction.EInvoiceSubmissionResponseErrorMessage = myResponse.ErrorResponse.error.message
+                                End If
 
                                 myTransaction.AcEInvoiceDocumentFlowID = "Submitted"
                                 myTransaction.AcEInvoiceDocumentStatusID = "Invalid"
@@ -1127,7 +1144,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
                                 DoAddLog_InvokeIfRequired(lblProgress.Text)
                                 System.Windows.Forms.Application.DoEvents()
 
-                                If myResponse.ErrorResponse.error.details IsNot Nothing Then
+                                If myResponse.ErrorResponse IsNot Nothing AndAlso myResponse.ErrorResponse.error IsNot Nothing AndAlso myResponse.ErrorResponse.error.details IsNot Nothing Then
 
                                     For Each detail In myResponse.ErrorResponse.error.details
                                         logTransMessage.AppendLine($"Detail Error Code: {detail.code} with Message: {detail.message}")
@@ -1188,9 +1205,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
 
                                 logTransEnd = Now
                                 ' One entry is written per submitted consolidated record. The
-                                ' duration counts from the method's start, not from this row, so
-                                ' each later row reports a larger figure.
-                                AddToTaskLog(logTransStartDateText, logTransIdx, logTransStatus, logTransDescr, logTransInfo, logTransProcDescr, logTransInfoDescr, logTransValue, logTransErrorCode, logTransValueDescr, logTransErrorDetailDescr, logTransStart, logTransEnd, Convert.ToInt64(((logTransEnd - logTransStart).TotalMilliseconds)))
+                                ' duration counts from this row's own start.
+                                AddToTaskLog(logTransStartDateText, logTransIdx, logTransStatus, logTransDescr, logTransInfo, logTransProcDescr, logTransInfoDescr, logTransValue, logTransErrorCode, logTransValueDescr, logTransErrorDetailDescr, logTransRowStart, logTransEnd, Convert.ToInt64(((logTransEnd - logTransRowStart).TotalMilliseconds)))
                                 '------------------------------------------------------------------------------
                             End With
 
@@ -1383,11 +1399,12 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
                                     Next
 
                                     ' An empty summary changes no document field. Continue For
-                                    ' skips the exit check and the 3000 ms pause, so the next
-                                    ' attempt follows immediately. The Finally still runs first
-                                    ' and saves this attempt.
+                                    ' skips the exit check and the pause below, so the 3000 ms
+                                    ' pause is taken here. The Finally still runs first and saves
+                                    ' this attempt.
                                     If myResponse.Data.documentSummary.Count = 0 Then
                                         logTransMessage.AppendLine("Get Submission get success response, but with empty document summary returned.")
+                                        Await System.Threading.Tasks.Task.Delay(3000)
                                         Continue For
                                     End If
                                     logTransMessage.AppendLine("Get Submission get success response.")
@@ -1497,14 +1514,13 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
 
                         ' A pause of 3000 ms also follows the last attempt unless a terminal
                         ' status exited first.
-                        System.Threading.Thread.Sleep(3000)
+                        Await System.Threading.Tasks.Task.Delay(3000)
 
                     Next
 
-                    ' This runs once after polling for any Invalid result, whether from validation
-                    ' or from submission. It uses whichever uuid EInvoiceValidationUUID last
-                    ' received.
-                    If myTransaction.AcEInvoiceDocumentStatusID = "Invalid" Then
+                    ' This runs once after polling found the document Invalid; a failed or rejected
+                    ' submission's flow keeps it from running. It uses the summary uuid.
+                    If myTransaction.AcEInvoiceDocumentStatusID = "Invalid" AndAlso myTransaction.AcEInvoiceDocumentFlowID = "Validated - Failed" Then
 
                         Try
 

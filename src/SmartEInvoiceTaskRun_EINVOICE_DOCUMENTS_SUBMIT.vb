@@ -251,12 +251,13 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                                 documentPayload = MyInvoisUtil.GenerateDocumentWithDigitalSignature(SmartEInvoiceTransaction, isTps, certFileName, filePassword, Nothing)
 
                             Catch ex As Exception
-                                ' A signing failure is rethrown out of the per-document code and
-                                ' is caught only by the outer handler. That ends the whole pass:
-                                ' the remaining rows are not processed, and the message is
-                                ' reported with the login-failure text. Only the original message
-                                ' is carried over; the inner exception is not attached.
-                                Throw New Exception($"Failed to generate document.{vbCrLf}{vbCrLf}Error: {ex.Message}")
+                                ' A signing failure is reported and only this document is
+                                ' skipped; the remaining rows of the pass are still processed.
+                                lblProgress.Text = $"Failed to generate document.{vbCrLf}{vbCrLf}Error: {ex.Message}"
+                                DoAddLog_InvokeIfRequired(lblProgress.Text)
+                                SyncErrorLog.AppendLine(lblProgress.Text)
+                                SyncStatus = SyncStatusEnum.Failed
+                                Continue For
                             End Try
 
                             ' Both values come from the same payload string. Changing the payload
@@ -766,12 +767,12 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                                            SmartEInvoiceTransaction.AcEInvoiceDocumentStatusID = "Invalid" Then
                                 Exit For
                             Else
-                                ' This sleep runs after every attempt that did not end in Valid or
+                                ' This pause runs after every attempt that did not end in Valid or
                                 ' Invalid, the last one included. It also runs when the condition
                                 ' above sent no request at all. A document that never reaches
-                                ' those states blocks the thread for 3 × 3000 = 9000 ms without
-                                ' pumping messages.
-                                System.Threading.Thread.Sleep(3000)
+                                ' those states waits 3 × 3000 = 9000 ms without blocking the
+                                ' thread.
+                                Await System.Threading.Tasks.Task.Delay(3000)
                             End If
                         Next
 
@@ -891,8 +892,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
         Dim myLogResponseStatusCode As Integer = 0
         Dim myLogResponseHeaders As String = String.Empty
         Dim myLogResponseContent As String = String.Empty
-        ' Set once per pass, so logged durations grow from the pass start: 2000 ms, then 5000 ms,
-        ' and so on.
+        ' Set once per pass; the failure row in the outer handler measures from it, while each
+        ' record row uses its own start time.
         Dim myLogTimeStart_Calc As Date = Now
         Dim myLogTimeEnd_Calc As Date = Now
         Dim myLogProcessBy As String = "Process Manager"
@@ -1002,9 +1003,13 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                                 documentPayload = MyInvoisUtil.GenerateDocumentWithDigitalSignature(SmartEInvoiceTransaction, isTps, certFileName, filePassword, Nothing)
 
                             Catch ex As Exception
-                                ' Caught only by the outer handler, which ends the consolidated
-                                ' pass for all remaining rows.
-                                Throw New Exception($"Failed to generate document.{vbCrLf}{vbCrLf}Error: {ex.Message}")
+                                ' Only this record is skipped; the remaining rows of the
+                                ' consolidated pass are still processed.
+                                lblProgress.Text = $"Failed to generate document.{vbCrLf}{vbCrLf}Error: {ex.Message}"
+                                DoAddLog_InvokeIfRequired(lblProgress.Text)
+                                SyncErrorLog.AppendLine(lblProgress.Text)
+                                SyncStatus = SyncStatusEnum.Failed
+                                Continue For
                             End Try
 
                             ' Base64 and hash must come from the same payload string, or
@@ -1018,6 +1023,14 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                         .codeNumber = documentCodeNumber,
                         .document = documentBase64
                     }
+
+                            Dim myDocLogTimeStart_Calc As Date = Now
+                            myLogRequestUrl = String.Empty
+                            myLogRequestHeaders = String.Empty
+                            myLogRequestContent = String.Empty
+                            myLogResponseStatusCode = 0
+                            myLogResponseHeaders = String.Empty
+                            myLogResponseContent = String.Empty
 
                             Dim docs As New MyInvoisSubmitDocumentRequest() With {
                         .documents = New List(Of MyInvoisDocument) From {documentObject}
@@ -1186,10 +1199,10 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                                 myLogApiName = logMessage.ToString()
                                 myLogIsSuccess = isSuccessTask
                                 myLogTimeEnd_Calc = Now
-                                Dim myTaskSpan As TimeSpan = myLogTimeEnd_Calc - myLogTimeStart_Calc
+                                Dim myTaskSpan As TimeSpan = myLogTimeEnd_Calc - myDocLogTimeStart_Calc
                                 ' One task log row per submitted record, carrying the running
-                                ' count and the time since the pass started.
-                                AddToTaskLog(myLogTimeStartText, CountTotalNumberOfRecordCreated, myLogIsSuccess, myLogApiName, myLogRequestUrl, myLogRequestMethod, myLogRequestHeaders, myLogRequestContent, myLogResponseStatusCode, myLogResponseHeaders, myLogResponseContent, myLogTimeStart_Calc, myLogTimeEnd_Calc, Convert.ToInt64(myTaskSpan.TotalMilliseconds))
+                                ' count and the time since this record started.
+                                AddToTaskLog(myLogTimeStartText, CountTotalNumberOfRecordCreated, myLogIsSuccess, myLogApiName, myLogRequestUrl, myLogRequestMethod, myLogRequestHeaders, myLogRequestContent, myLogResponseStatusCode, myLogResponseHeaders, myLogResponseContent, myDocLogTimeStart_Calc, myLogTimeEnd_Calc, Convert.ToInt64(myTaskSpan.TotalMilliseconds))
                             End Try
 
                         End If
@@ -1356,8 +1369,9 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
 
                                         If SubmissionRes.Data.documentSummary.Count = 0 Then
                                             logMessage.AppendLine("Get Submission get success response, but with empty document summary returned.")
-                                            ' Still runs the Finally update, then retries at once
-                                            ' without the 3000 ms pause.
+                                            ' Still runs the Finally update; the 3000 ms pause is
+                                            ' taken here before the next attempt.
+                                            Await System.Threading.Tasks.Task.Delay(3000)
                                             Continue For
                                         Else
                                             logMessage.AppendLine("Get Submission get success response.")
@@ -1449,7 +1463,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                             Else
                                 ' Also runs when no request was sent, so a record that never
                                 ' reaches Valid or Invalid waits 3 × 3000 = 9000 ms.
-                                System.Threading.Thread.Sleep(3000)
+                                Await System.Threading.Tasks.Task.Delay(3000)
                             End If
                         Next
 

@@ -325,7 +325,7 @@ Public Class EmailAndEInvoiceTests
                     myDb.Answer("pfGetAcEInvoiceTransactionMByDocumentNumber&&'INV-002'", NewTransaction("M2", "INV-002", "Invalid", ""))
 
                     Assert.True(NewEInvoiceManager(myDb).DoTask_EINVOICE_DOCUMENTS_SUBMIT())
-                    DoPumpUntil(Function() myDb.Requests.Any(Function(r) r.Contains("pfAcEInvoiceTransactionM_GetSubmission_Update 'M1'")) AndAlso myDb.Requests.Any(Function(r) r.Contains("pfAcEInvoiceTransactionM_GetDocumentDetails_Update 'M2'")), 20)
+                    DoPumpUntil(Function() myDb.Requests.Any(Function(r) r.Contains("pfAcEInvoiceTransactionM_GetSubmission_Update 'M1'")) AndAlso myDb.Requests.Any(Function(r) r.Contains("pfAcEInvoiceTransactionM_SubmitDocument_Update 'M2'")), 20)
 
                     ' Each document is submitted on its own.
                     Dim mySubmits As List(Of String) = myService.Requests.Where(Function(r) r.StartsWith("POST /api/v1.0/documentsubmissions")).ToList()
@@ -342,6 +342,8 @@ Public Class EmailAndEInvoiceTests
                     Assert.Contains("'Y', 'BadArgument', 'Invalid buyer'", strRejected)
                     Assert.Contains("code: CF321", strRejected)
                     Assert.DoesNotContain(myService.Requests, Function(r) r.StartsWith("GET /api/v1.0/documentsubmissions/SUB2"))
+                    ' A rejected document has no validated document whose details could replace its reasons.
+                    Assert.DoesNotContain(myService.Requests, Function(r) r.Contains("/details"))
                 End Using
             End Sub)
     End Sub
@@ -544,6 +546,24 @@ Public Class EmailAndEInvoiceTests
                     ' The document is not sent without its lines, and the error is reported.
                     Assert.DoesNotContain(myService.Requests, Function(r) r.StartsWith("POST /api/v1.0/documentsubmissions"))
                     Assert.Contains("Lines unavailable", myManager.SyncErrorLog.ToString)
+                End Using
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub EInvoiceGetSubmission_StoresAFailedSubmitWithoutAnErrorBodyAsInvalid()
+        DoRunAsOnUiThread(
+            Sub()
+                Using myDb As New ScriptedDatabase(), myService As JobHttpSink = NewMyInvois(Function(r) Tuple.Create(If(r.StartsWith("POST /api/v1.0/documentsubmissions"), 500, 404), ""))
+                    myDb.Answer("pfGetAcEInvoiceStoreForEInvoiceProcess", NewEInvoiceStore(myService.BaseUrl))
+                    myDb.Answer("pfGetEInvoiceTransactionForInProgressAccepted", JobTestData.NewTable("DocumentType,DocumentNumber", {"Customer Invoice", "INV-004"}))
+                    myDb.Answer("pfGetAcEInvoiceTransactionMByDocumentNumber&&'INV-004'", NewTransaction("M4", "INV-004", "", ""))
+
+                    Assert.True(NewEInvoiceManager(myDb).DoTask_EINVOICE_DOCUMENTS_GET_SUBMISSION())
+                    DoPumpUntil(Function() myDb.Requests.Any(Function(r) r.Contains("pfAcEInvoiceTransactionM_SubmitDocument_Update 'M4'")), 20)
+
+                    ' A server error with an empty body is still stored as an Invalid submission.
+                    Assert.Contains("'M4', 'Submitted', 'Invalid', 'Invalid'", myDb.Requests.Single(Function(r) r.Contains("_SubmitDocument_Update 'M4'")))
                 End Using
             End Sub)
     End Sub

@@ -725,9 +725,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                             Exit For
                         End If
 
-                        ' Thread.Sleep blocks whichever thread runs this continuation for 3000 ms.
-                        ' No DoEvents call runs during the wait.
-                        System.Threading.Thread.Sleep(3000)
+                        ' The 3000 ms wait is awaited, so the thread is not blocked meanwhile.
+                        Await System.Threading.Tasks.Task.Delay(3000)
                     Next
 
                     ' This runs for every document that polling found Invalid; a rejection or an
@@ -927,10 +926,12 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
 
                             myMinifiedJson = MyInvoisUtil.GenerateDocumentWithDigitalSignature(myTransaction, isTaxPayerLogin, certFileFullName, certPassword)
                         Catch ex As Exception
-                            ' This rethrow ends the whole consolidated pass in the outer Catch,
-                            ' reported with the login-failure text. No update is written for this
-                            ' record, and the remaining records are not reached.
-                            Throw New Exception(String.Format("Failed to generate document.{0}{0}Error: {1}", vbCrLf, ex.Message))
+                            ' The failure is logged and this record is skipped; the pass goes on
+                            ' with the remaining records. No update is written for this record.
+                            Call DoAddLog_InvokeIfRequired(String.Format("Failed to generate document.{0}{0}Error: {1}", vbCrLf, ex.Message))
+                            SyncErrorLog.AppendLine(ex.Message)
+                            SyncStatus = SyncStatusEnum.Failed
+                            Continue For
                         End Try
 
                         ' The body and its hash must come from the same string; altering it
@@ -1039,8 +1040,10 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                                     ' On the error path the status becomes Invalid, which skips
                                     ' polling; the flow is not Validated - Failed, so no reason fetch follows.
                                     myTransaction.EInvoiceSubmissionResponseErrorHttpStatusCode = submitDocumentResponse.StatusCode.ToString
-                                    myTransaction.EInvoiceSubmissionResponseErrorCode = submitDocumentResponse.ErrorResponse.error.code
-                                    myTransaction.EInvoiceSubmissionResponseErrorMessage = submitDocumentResponse.ErrorResponse.error.message
+                                    If submitDocumentResponse.ErrorResponse IsNot Nothing AndAlso submitDocumentResponse.ErrorResponse.error IsNot Nothing Then
+                                        myTransaction.EInvoiceSubmissionResponseErrorCode = submitDocumentResponse.ErrorResponse.error.code
+                                        myTransaction.EInvoiceSubmissionResponseErrorMessage = submitDocumentResponse.ErrorResponse.error.message
+                                    End If
                                     myTransaction.AcEInvoiceDocumentFlowID = "Submitted"
                                     myTransaction.AcEInvoiceDocumentStatusID = "Invalid"
                                     myTransaction.AcEInvoiceDocumentOverallStatusID = "Invalid"
@@ -1051,7 +1054,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                                     Call DoAddLog_InvokeIfRequired(lblProgress.Text)
                                     Application.DoEvents()
 
-                                    If submitDocumentResponse.ErrorResponse.error.details IsNot Nothing Then
+                                    If submitDocumentResponse.ErrorResponse IsNot Nothing AndAlso submitDocumentResponse.ErrorResponse.error IsNot Nothing AndAlso submitDocumentResponse.ErrorResponse.error.details IsNot Nothing Then
                                         For Each myErrorDetail As MyInvoisStandardError In submitDocumentResponse.ErrorResponse.error.details
                                             myLogStringBuilder.AppendLine(String.Format("Detail Error Code: {0} with Message: {1}", myErrorDetail.code, myErrorDetail.message))
                                         Next
@@ -1371,9 +1374,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                             Exit For
                         End If
 
-                        ' Thread.Sleep blocks the running thread for 3000 ms, and no DoEvents runs
-                        ' during the wait.
-                        System.Threading.Thread.Sleep(3000)
+                        ' The 3000 ms wait is awaited, so the thread is not blocked meanwhile.
+                        Await System.Threading.Tasks.Task.Delay(3000)
                     Next
 
                     ' This runs for any record that polling found Invalid, and writes only the log

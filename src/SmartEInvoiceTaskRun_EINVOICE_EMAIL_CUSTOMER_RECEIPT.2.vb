@@ -603,7 +603,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_RECEIPT
                 Dim EmailProcessStartDateTime As DateTime = Now
                 RowCount += 1
 
-                lblProgress.Text = String.Format("Sending scheduled email: {0} scheduled on {1} for report [{2}]...[{3}/{4}]", AcEInvoiceEmailScheduleMID, ScheduleDateTime.ToString("yyyy-MM-dd hh:mm:ss"), ReportTitle, RowCount.ToString(), RowTotal.ToString())
+                lblProgress.Text = String.Format("Sending scheduled email: {0} scheduled on {1} for report [{2}]...[{3}/{4}]", AcEInvoiceEmailScheduleMID, ScheduleDateTime.ToString("yyyy-MM-dd HH:mm:ss"), ReportTitle, RowCount.ToString(), RowTotal.ToString())
                 DoAddLog(lblProgress.Text)
 
                 pbarMaster.Position += 1

@@ -639,9 +639,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CASH_SALES
                 Dim HasNumericValue As Boolean = False
                 Dim ProcessDate As DateTime = Now
                 DocumentCount += 1
-                ' hh is the 12-hour clock with no AM/PM marker, so this text cannot tell morning
-                ' from evening. It is display and log text only.
-                lblProgress.Text = $"Sending scheduled email: {EmailScheduleMID} scheduled on {EmailScheduleDateTime.ToString("yyyy-MM-dd hh:mm:ss")} for report [{EmailReportTitle}]...[{DocumentCount.ToString}/{DocumentTotalCount.ToString}]"
+                lblProgress.Text = $"Sending scheduled email: {EmailScheduleMID} scheduled on {EmailScheduleDateTime.ToString("yyyy-MM-dd HH:mm:ss")} for report [{EmailReportTitle}]...[{DocumentCount.ToString}/{DocumentTotalCount.ToString}]"
                 DoAddLog(lblProgress.Text)
                 pbarMaster.Position += 1
                 ' DoEvents lets the form repaint the label and progress bar while this loop runs.
@@ -911,7 +909,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CASH_SALES
                 HasNumericValue = False
 
                 DocumentCount += 1
-                lblProgress.Text = $"Preparing scheduled email attachment: {EmailScheduleMID} scheduled on {EmailScheduleDateTime.ToString("yyyy-MM-dd hh:mm:ss")} for report [{EmailReportTitle}]...[{DocumentCount.ToString}/{DocumentTotalCount.ToString}]"
+                lblProgress.Text = $"Preparing scheduled email attachment: {EmailScheduleMID} scheduled on {EmailScheduleDateTime.ToString("yyyy-MM-dd HH:mm:ss")} for report [{EmailReportTitle}]...[{DocumentCount.ToString}/{DocumentTotalCount.ToString}]"
                 DoAddLog(lblProgress.Text)
                 pbarMaster.Position += 1
                 Application.DoEvents()

@@ -501,7 +501,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_ADJUSTMENT
         Dim myProcLogStart As Date = Now
         ProgressCount = ProgressCount + 1
 
-        lblProgress.Text = String.Format("Sending scheduled email: {0} scheduled on {1} for report [{2}]...[{3}/{4}]", myAcEInvoiceEmailScheduleMID, myScheduleDateTime.ToString("yyyy-MM-dd hh:mm:ss"), myReportTitle, ProgressCount.ToString, ProgressTotalCount.ToString)
+        lblProgress.Text = String.Format("Sending scheduled email: {0} scheduled on {1} for report [{2}]...[{3}/{4}]", myAcEInvoiceEmailScheduleMID, myScheduleDateTime.ToString("yyyy-MM-dd HH:mm:ss"), myReportTitle, ProgressCount.ToString, ProgressTotalCount.ToString)
         DoAddLog(lblProgress.Text)
         ' The position advances before each row is processed, so it reaches the maximum as the
         ' last row starts. DoEvents lets the form repaint during the loop.

@@ -586,7 +586,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_CREDIT_NOTE
                 ' EmailSendEndDate takes Now() when the state is saved.
                 Dim EmailProcessDateTime As Date = Now
                 RowCounter += 1
-                lblProgress.Text = String.Format("Sending scheduled email: {0} scheduled on {1} for report [{2}]...[{3}/{4}]", AcEInvoiceEmailScheduleMID, ScheduleDateTime.ToString("yyyy-MM-dd hh:mm:ss"), ReportTitle, RowCounter.ToString, RowCount.ToString)
+                lblProgress.Text = String.Format("Sending scheduled email: {0} scheduled on {1} for report [{2}]...[{3}/{4}]", AcEInvoiceEmailScheduleMID, ScheduleDateTime.ToString("yyyy-MM-dd HH:mm:ss"), ReportTitle, RowCounter.ToString, RowCount.ToString)
                 DoAddLog(lblProgress.Text)
                 pbarMaster.Position += 1
                 ' Lets the form repaint the progress label and bar between documents.
@@ -870,7 +870,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_CREDIT_NOTE
                 IsSendWithData = False
 
                 RowCounter += 1
-                lblProgress.Text = String.Format("Preparing scheduled email attachment: {0} scheduled on {1} for report [{2}]...[{3}/{4}]", AcEInvoiceEmailScheduleMID, ScheduleDateTime.ToString("yyyy-MM-dd hh:mm:ss"), ReportTitle, RowCounter.ToString, RowCount.ToString)
+                lblProgress.Text = String.Format("Preparing scheduled email attachment: {0} scheduled on {1} for report [{2}]...[{3}/{4}]", AcEInvoiceEmailScheduleMID, ScheduleDateTime.ToString("yyyy-MM-dd HH:mm:ss"), ReportTitle, RowCounter.ToString, RowCount.ToString)
                 DoAddLog(lblProgress.Text)
                 pbarMaster.Position += 1
                 Application.DoEvents()

@@ -542,7 +542,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CASH_SALES
                 Dim EnableWithEmptyData As Boolean = False
                 Dim processDateTime As Date = Now()
                 rowIndex += 1
-                lblProgress.Text = $"Sending scheduled email: {AcEInvoiceEmailScheduleMID} scheduled on {ScheduleDateTime.ToString("yyyy-MM-dd hh:mm:ss")} for report [{ReportTitle}]...[{rowIndex.ToString()}/{totalcount.ToString()}]"
+                lblProgress.Text = $"Sending scheduled email: {AcEInvoiceEmailScheduleMID} scheduled on {ScheduleDateTime.ToString("yyyy-MM-dd HH:mm:ss")} for report [{ReportTitle}]...[{rowIndex.ToString()}/{totalcount.ToString()}]"
                 DoAddLog(lblProgress.Text)
                 pbarMaster.Position += 1
                 ' DoEvents lets the form repaint the label and progress bar between schedules

@@ -575,7 +575,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_DEBIT_NOTE
                 Dim myDatetimeNow As DateTime = Now()
 
                 myItemNo = myItemNo + 1
-                lblProgress.Text = String.Format("Sending scheduled email: {0} scheduled on {1} for report [{2}]...[{3}/{4}]", myAcEInvoiceEmailScheduleMID, myScheduleDateTime.ToString("yyyy-MM-dd hh:mm:ss"), myReportTitle, myItemNo.ToString, myTotalItem.ToString)
+                lblProgress.Text = String.Format("Sending scheduled email: {0} scheduled on {1} for report [{2}]...[{3}/{4}]", myAcEInvoiceEmailScheduleMID, myScheduleDateTime.ToString("yyyy-MM-dd HH:mm:ss"), myReportTitle, myItemNo.ToString, myTotalItem.ToString)
                 DoAddLog(lblProgress.Text)
 
                 Me.pbarMaster.Position += 1
@@ -861,7 +861,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_DEBIT_NOTE
                 IS_EmailRecordCount = False
 
                 myItemNo = myItemNo + 1
-                lblProgress.Text = String.Format("Preparing scheduled email attachment: {0} scheduled on {1} for report [{2}]...[{3}/{4}]", myAcEInvoiceEmailScheduleMID, myScheduleDateTime.ToString("yyyy-MM-dd hh:mm:ss"), myReportTitle, myItemNo.ToString, myTotalItem.ToString)
+                lblProgress.Text = String.Format("Preparing scheduled email attachment: {0} scheduled on {1} for report [{2}]...[{3}/{4}]", myAcEInvoiceEmailScheduleMID, myScheduleDateTime.ToString("yyyy-MM-dd HH:mm:ss"), myReportTitle, myItemNo.ToString, myTotalItem.ToString)
                 DoAddLog(lblProgress.Text)
 
                 Me.pbarMaster.Position += 1

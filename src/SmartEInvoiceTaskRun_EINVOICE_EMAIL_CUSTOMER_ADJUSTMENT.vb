@@ -854,7 +854,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_ADJUSTMENT
                 IsEnabledMasterData = False
 
                 intItemProcessedCount = intItemProcessedCount + 1
-                lblProgress.Text = String.Format("Preparing scheduled email attachment: {0} scheduled on {1} for report [{2}]...[{3}/{4}]", AcEInvoiceEmailScheduleMID, ScheduleDateTime.ToString("yyyy-MM-dd hh:mm:ss"), ReportTitle, intItemProcessedCount.ToString, intItemToProcessTotalCount.ToString)
+                lblProgress.Text = String.Format("Preparing scheduled email attachment: {0} scheduled on {1} for report [{2}]...[{3}/{4}]", AcEInvoiceEmailScheduleMID, ScheduleDateTime.ToString("yyyy-MM-dd HH:mm:ss"), ReportTitle, intItemProcessedCount.ToString, intItemToProcessTotalCount.ToString)
                 DoAddLog(lblProgress.Text)
                 pbarMaster.Position += 1
                 Application.DoEvents()

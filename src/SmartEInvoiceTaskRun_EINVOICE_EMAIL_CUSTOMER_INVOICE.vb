@@ -636,7 +636,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_INVOICE
                 ProgressCounter += 1
                 lblProgress.Text = String.Format("Sending scheduled email: {0} scheduled on {1} for report [{2}]...[{3}/{4}]",
                                                  scheduleMID,
-                                                 scheduleDateTime.ToString("yyyy-MM-dd hh:mm:ss"),
+                                                 scheduleDateTime.ToString("yyyy-MM-dd HH:mm:ss"),
                                                  reportTitle,
                                                  ProgressCounter.ToString,
                                                  ProgressMaximum.ToString)
@@ -956,7 +956,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_INVOICE
 
                 lblProgress.Text = String.Format("Preparing scheduled email attachment: {0} scheduled on {1} for report [{2}]...[{3}/{4}]",
                                                  scheduleMID,
-                                                 scheduleDateTime.ToString("yyyy-MM-dd hh:mm:ss"),
+                                                 scheduleDateTime.ToString("yyyy-MM-dd HH:mm:ss"),
                                                  reportTitle,
                                                  ProgressCounter.ToString,
                                                  ProgressMaximum.ToString)

@@ -966,9 +966,9 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_RECEIPT
                     Dim ScheduleEmail As New AcEInvoiceEmailScheduleM
                     With ScheduleEmail
                         .AcEInvoiceEmailScheduleMID = Guid.NewGuid().ToString
-                        ' The schedule gets a fresh GUID here. The task's AcEInvoiceEmailMID
-                        ' read above is used only to select the task's documents.
-                        .AcEInvoiceEmailMID = Guid.NewGuid().ToString
+                        ' The schedule keeps the task's AcEInvoiceEmailMID read above, which also
+                        ' selects the task's documents.
+                        .AcEInvoiceEmailMID = AcEInvoiceEmailMID
                         .AcEInvoiceTaskMID = AcEInvoiceTaskMID
                         .AcEInvoiceProjectMID = AcEInvoiceProjectMID
                         .AcLocationID = AcLocationID

@@ -1329,10 +1329,10 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CASH_SALES
 
                     Dim myAcEInvoiceEmailScheduleM As New AcEInvoiceEmailScheduleM()
                     With myAcEInvoiceEmailScheduleM
-                        ' Both IDs are new GUIDs for each document. The task's AcEInvoiceEmailMID,
-                        ' held in ScheduleMID, is not stored on the header.
+                        ' The header ID is a new GUID for each document. The task's
+                        ' AcEInvoiceEmailMID, held in ScheduleMID, is stored on the header.
                         .AcEInvoiceEmailScheduleMID = System.Guid.NewGuid.ToString
-                        .AcEInvoiceEmailMID = System.Guid.NewGuid.ToString
+                        .AcEInvoiceEmailMID = ScheduleMID
                         .AcEInvoiceTaskMID = nTaskMID
                         .AcEInvoiceProjectMID = nProjectMID
                         .AcLocationID = LocationID

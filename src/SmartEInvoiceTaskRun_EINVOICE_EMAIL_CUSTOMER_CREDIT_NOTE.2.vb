@@ -984,7 +984,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_CREDIT_NOTE
 
                     With myAcEInvoiceEmailScheduleM
                         .AcEInvoiceEmailScheduleMID = Guid.NewGuid.ToString
-                        .AcEInvoiceEmailMID = Guid.NewGuid.ToString
+                        .AcEInvoiceEmailMID = myAcEInvoiceEmailMID
 
                         .AcEInvoiceTaskMID = myAcEInvoiceTaskMID
                         .AcEInvoiceProjectMID = myAcEInvoiceProjectMID

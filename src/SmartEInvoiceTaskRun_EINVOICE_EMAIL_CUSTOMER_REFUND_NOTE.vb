@@ -908,7 +908,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_REFUND_NOTE
                     Dim myAcEInvoiceEmailScheduleM As New AcEInvoiceEmailScheduleM
                     With myAcEInvoiceEmailScheduleM
                         .AcEInvoiceEmailScheduleMID = Guid.NewGuid.ToString
-                        .AcEInvoiceEmailMID = Guid.NewGuid.ToString
+                        .AcEInvoiceEmailMID = myAcEInvoiceEmailMID
                         .AcEInvoiceTaskMID = myAcEInvoiceTaskMID
                         .AcEInvoiceProjectMID = myAcEInvoiceProjectMID
                         .AcLocationID = myAcEInvoiceEmail_LocationID

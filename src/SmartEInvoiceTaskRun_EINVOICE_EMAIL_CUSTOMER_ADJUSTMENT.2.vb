@@ -858,7 +858,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_ADJUSTMENT
 
           With __AcEInvoiceEmailScheduleM
             .AcEInvoiceEmailScheduleMID = Guid.NewGuid.ToString
-            .AcEInvoiceEmailMID = Guid.NewGuid.ToString
+            .AcEInvoiceEmailMID = myAcEInvoiceEmailMID
             .AcEInvoiceTaskMID = myAcEInvoiceTaskMID
             .AcEInvoiceProjectMID = myAcEInvoiceProjectMID
             .AcLocationID = myAcLocationID

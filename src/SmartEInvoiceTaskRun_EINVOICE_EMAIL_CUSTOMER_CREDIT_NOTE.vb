@@ -1286,10 +1286,10 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_CREDIT_NOTE
                     Application.DoEvents()
 
                     With myAcEInvoiceEmailScheduleM
-                        ' Each document gets a new header ID and a new AcEInvoiceEmailMID. The
-                        ' AcEInvoiceEmailMID read from the task row is not stored.
+                        ' Each document gets a new header ID and the AcEInvoiceEmailMID read
+                        ' from the task row.
                         .AcEInvoiceEmailScheduleMID = Guid.NewGuid.ToString()
-                        .AcEInvoiceEmailMID = Guid.NewGuid.ToString()
+                        .AcEInvoiceEmailMID = AcEInvoiceEmailMID
                         .AcEInvoiceTaskMID = myAcEInvoiceTaskMID
                         .AcEInvoiceProjectMID = myAcEInvoiceProjectMID
                         .AcLocationID = AcLocationID

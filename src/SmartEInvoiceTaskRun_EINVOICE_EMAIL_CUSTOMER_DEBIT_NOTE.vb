@@ -1280,9 +1280,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_DEBIT_NOTE
                     Dim myModel As New AcEInvoiceEmailScheduleM
                     With myModel
                         .AcEInvoiceEmailScheduleMID = Guid.NewGuid.ToString
-                        ' A fresh GUID is stored for AcEInvoiceEmailMID, not the value read from
-                        ' the task row.
-                        .AcEInvoiceEmailMID = Guid.NewGuid.ToString
+                        ' AcEInvoiceEmailMID is the value read from the task row.
+                        .AcEInvoiceEmailMID = AcEInvoiceEmailMID
                         .AcEInvoiceTaskMID = AcEInvoiceTaskMID
                         .AcEInvoiceProjectMID = AcEInvoiceProjectMID
                         .AcLocationID = AcLocationID

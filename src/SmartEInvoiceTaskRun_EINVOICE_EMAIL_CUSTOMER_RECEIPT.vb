@@ -1273,9 +1273,9 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_RECEIPT
                     Dim dr_AcEInvoiceEmailScheduleM As New AcEInvoiceEmailScheduleM
                     With dr_AcEInvoiceEmailScheduleM
                         .AcEInvoiceEmailScheduleMID = Guid.NewGuid.ToString
-                        ' AcEInvoiceEmailMID gets a fresh GUID. The task's AcEInvoiceEmailMID read
-                        ' above only selects the documents.
-                        .AcEInvoiceEmailMID = Guid.NewGuid.ToString
+                        ' AcEInvoiceEmailMID is the task's value read above, which also selects
+                        ' the documents.
+                        .AcEInvoiceEmailMID = AcEInvoiceEmailMID
                         .AcEInvoiceTaskMID = AcEInvoiceTaskMID
                         .AcEInvoiceProjectMID = AcEInvoiceProjectMID
                         .AcLocationID = AcLocationID

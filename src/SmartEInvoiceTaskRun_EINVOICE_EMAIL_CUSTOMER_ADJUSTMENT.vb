@@ -1257,10 +1257,10 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_ADJUSTMENT
                     Dim myEInvoiceEmailScheduleM As New Models.EInvoiceEmailSchedule.AcEInvoiceEmailScheduleM
 
                     With myEInvoiceEmailScheduleM
-                        ' Each document gets a new master row with its own GUIDs, and each detail
-                        ' row receives a new GUID as well.
+                        ' Each document gets a new master row with its own GUID and the task row's
+                        ' AcEInvoiceEmailMID, and each detail row receives a new GUID as well.
                         .AcEInvoiceEmailScheduleMID = Guid.NewGuid.ToString
-                        .AcEInvoiceEmailMID = Guid.NewGuid.ToString
+                        .AcEInvoiceEmailMID = AcEInvoiceEmailMID
                         .AcEInvoiceTaskMID = strAcEInvoiceTaskMID
                         .AcEInvoiceProjectMID = strAcEInvoiceProjectMID
                         .AcLocationID = AcLocationID

@@ -1414,9 +1414,9 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_INVOICE
                     Dim MyAcEInvoiceEmailScheduleM As New SmartAcc.DynaMod.Models.EInvoiceEmailSchedule.AcEInvoiceEmailScheduleM
                     With MyAcEInvoiceEmailScheduleM
                         .AcEInvoiceEmailScheduleMID = Guid.NewGuid.ToString
-                        ' A new GUID is generated here instead of reusing the task row's
-                        ' AcEInvoiceEmailMID, so each schedule header gets its own value.
-                        .AcEInvoiceEmailMID = Guid.NewGuid.ToString
+                        ' The task row's AcEInvoiceEmailMID links the schedule header to its
+                        ' email setup.
+                        .AcEInvoiceEmailMID = AcEInvoiceEmailMID
                         .AcEInvoiceTaskMID = AcEInvoiceTaskMID
                         .AcEInvoiceProjectMID = AcEInvoiceProjectMID
                         .AcLocationID = AcLocationID

@@ -938,13 +938,14 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CASH_SALES
             SyncStatus = SyncStatusEnum.Success
         Catch ex As Exception
             TaskProcessResult = False
+            TaskProcessMessage = ex.Message
             lblProgress.Text = "Process completed with errors."
             SyncErrorLog.AppendLine(ex.Message)
             SyncStatus = SyncStatusEnum.Failed
             Application.DoEvents()
             TaskEndProcessDateTime = Now()
             Dim timeExecuted As TimeSpan = TaskEndProcessDateTime - TaskStartProcessDateTime
-            ' A task log entry is written here with an empty message. The duration is in
+            ' A task log entry is written here with the exception message. The duration is in
             ' milliseconds, so 2.5 seconds is logged as 2500.
             AddToTaskLog(TaskProcessDate, TaskProcessTransNo, TaskProcessResult, TaskProcessMessage, String.Empty, String.Empty, String.Empty, String.Empty, 0, String.Empty, String.Empty, TaskStartProcessDateTime, TaskEndProcessDateTime, Convert.ToInt64(timeExecuted.TotalMilliseconds))
         End Try

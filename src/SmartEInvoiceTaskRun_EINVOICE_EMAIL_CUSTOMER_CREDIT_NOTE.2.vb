@@ -1135,6 +1135,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_CREDIT_NOTE
 
         Catch ex As Exception
             myLogStatus = False
+            myLogRemark = ex.Message
             lblProgress.Text = String.Format("Process completed with errors.")
             SyncErrorLog.AppendLine(ex.Message)
             SyncStatus = SmartEInvoiceTaskBase.SyncStatusEnum.Failed

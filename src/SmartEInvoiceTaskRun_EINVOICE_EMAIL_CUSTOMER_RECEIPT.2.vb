@@ -1089,6 +1089,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_RECEIPT
 
         Catch ex As Exception
             logBool1 = False
+            logStr1 = ex.Message
 
             lblProgress.Text = String.Format("Process completed with errors.")
             SyncErrorLog.AppendLine(ex.Message)

@@ -965,7 +965,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_ADJUSTMENT
       SyncStatus = SyncStatusEnum.Success
     Catch ex As Exception
       Success = False
-      ErrorCode = String.Empty
+      ErrorCode = ex.Message
       lblProgress.Text = $"Process completed with errors."
       SyncErrorLog.AppendLine(ex.Message)
       SyncStatus = SyncStatusEnum.Failed

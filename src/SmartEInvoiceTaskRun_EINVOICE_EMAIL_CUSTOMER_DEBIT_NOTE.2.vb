@@ -1018,7 +1018,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_DEBIT_NOTE
       SyncStatus = SyncStatusEnum.Success
 
     Catch ex As Exception
-      vHasError = True
+      vHasError = False
       vErrorMessage = ex.Message
       lblProgress.Text = "Process completed with errors."
       SyncErrorLog.AppendLine(ex.Message)

@@ -65,7 +65,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CASH_SALES
             Dim mySQL_DetailReportQuery = String.Empty
             mySQL_DetailReportQuery = "SELECT * FROM AcEInvoiceEmailScheduleDReportQuery WHERE 1 = 2"
             ' A separate connection is used and disposed here. The adapters open and close it
-            ' themselves around each Fill and Update.
+            ' themselves around each Fill; the three Updates share one transaction.
             Using myDBConnectionLocal = New SqlClient.SqlConnection(myDBConnection.DBConnectionString)
                 Dim myDataAdapter = New SqlClient.SqlDataAdapter(mySQL, myDBConnectionLocal)
                 Dim myCommandBuilder As New SqlClient.SqlCommandBuilder(myDataAdapter)
@@ -181,9 +181,21 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CASH_SALES
                 ' The header is inserted first, then the details, then the report queries. Each
                 ' child row's AcEInvoiceEmailScheduleMID therefore already has its header row in
                 ' the table when it is written.
+                myDBConnectionLocal.Open()
+                Dim myTransaction As SqlClient.SqlTransaction = myDBConnectionLocal.BeginTransaction()
+                myDataAdapter.SelectCommand.Transaction = myTransaction
+                myDataAdapter.InsertCommand = myCommandBuilder.GetInsertCommand()
+                myDataAdapter.InsertCommand.Transaction = myTransaction
+                myDataAdapter_Detail.SelectCommand.Transaction = myTransaction
+                myDataAdapter_Detail.InsertCommand = myCommandBuilder_Detail.GetInsertCommand()
+                myDataAdapter_Detail.InsertCommand.Transaction = myTransaction
+                myDataAdapter_DetailReportQuery.SelectCommand.Transaction = myTransaction
+                myDataAdapter_DetailReportQuery.InsertCommand = myCommandBuilder_DetailReportQuery.GetInsertCommand()
+                myDataAdapter_DetailReportQuery.InsertCommand.Transaction = myTransaction
                 myDataAdapter.Update(myDataTable)
                 myDataAdapter_Detail.Update(myDataTable_Detail)
                 myDataAdapter_DetailReportQuery.Update(myDataTable_DetailReportQuery)
+                myTransaction.Commit()
             End Using
             nResult = True
         Catch ex As Exception

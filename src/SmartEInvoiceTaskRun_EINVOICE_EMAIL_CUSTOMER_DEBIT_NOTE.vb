@@ -193,9 +193,21 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_DEBIT_NOTE
                 Next
 
                 'Update
+                Conn.Open()
+                Dim mTransaction As SqlClient.SqlTransaction = Conn.BeginTransaction()
+                mSDA_Header.SelectCommand.Transaction = mTransaction
+                mSDA_Header.InsertCommand = mSCB_Header.GetInsertCommand()
+                mSDA_Header.InsertCommand.Transaction = mTransaction
+                mSDA_Details.SelectCommand.Transaction = mTransaction
+                mSDA_Details.InsertCommand = mSCB_Details.GetInsertCommand()
+                mSDA_Details.InsertCommand.Transaction = mTransaction
+                mSDA_DetailsReportQuery.SelectCommand.Transaction = mTransaction
+                mSDA_DetailsReportQuery.InsertCommand = mSCB_DetailsReportQuery.GetInsertCommand()
+                mSDA_DetailsReportQuery.InsertCommand.Transaction = mTransaction
                 mSDA_Header.Update(myDT_Header)
                 mSDA_Details.Update(myDT_Details)
                 mSDA_DetailsReportQuery.Update(myDT_DetailsReportQuery)
+                mTransaction.Commit()
 
             End Using
 

@@ -58,8 +58,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_RECEIPT
             Dim StrSQLDT As String = "SELECT * FROM AcEInvoiceEmailScheduleD WHERE 1 = 2"
             Dim StrSQLDTDataSource As String = "SELECT * FROM AcEInvoiceEmailScheduleDReportQuery WHERE 1 = 2"
 
-            ' The connection is never opened explicitly. Fill and Update open a closed connection
-            ' and close it again after each call.
+            ' Fill opens and closes the connection itself. It is then opened for the three
+            ' Updates, which share one transaction.
             Using cn As New SqlClient.SqlConnection(myDBConnection.DBConnectionString)
                 Dim daMaster As New SqlClient.SqlDataAdapter(StrSQLMaster, cn)
                 Dim dbMaster As New SqlClient.SqlCommandBuilder(daMaster)
@@ -175,9 +175,21 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_RECEIPT
 
                 ' The master row is written first, then the rows that carry its
                 ' AcEInvoiceEmailScheduleMID.
+                cn.Open()
+                Dim tr As SqlClient.SqlTransaction = cn.BeginTransaction()
+                daMaster.SelectCommand.Transaction = tr
+                daMaster.InsertCommand = dbMaster.GetInsertCommand()
+                daMaster.InsertCommand.Transaction = tr
+                daDT.SelectCommand.Transaction = tr
+                daDT.InsertCommand = dbDT.GetInsertCommand()
+                daDT.InsertCommand.Transaction = tr
+                daDTDataSource.SelectCommand.Transaction = tr
+                daDTDataSource.InsertCommand = dbDTDataSource.GetInsertCommand()
+                daDTDataSource.InsertCommand.Transaction = tr
                 daMaster.Update(dtMaster)
                 daDT.Update(dtDT)
                 daDTDataSource.Update(dtDTDataSource)
+                tr.Commit()
             End Using
 
             result = True

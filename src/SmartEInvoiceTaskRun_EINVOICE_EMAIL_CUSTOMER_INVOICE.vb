@@ -178,12 +178,23 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_INVOICE
                 Next
 
                 ' Rows are inserted header first, then detail, then report queries, so the
-                ' header's MID exists before the rows that carry it. Each Update runs on its own
-                ' with no shared transaction, so a failure in a later step leaves the earlier
-                ' inserts in place.
+                ' header's MID exists before the rows that carry it. All three share one
+                ' transaction, so a failure in a later step leaves no earlier insert in place.
+                FSqlConnection.Open()
+                Dim FSqlTransaction As SqlClient.SqlTransaction = FSqlConnection.BeginTransaction()
+                daHeader.SelectCommand.Transaction = FSqlTransaction
+                daHeader.InsertCommand = cmdBuilderHeader.GetInsertCommand()
+                daHeader.InsertCommand.Transaction = FSqlTransaction
+                daDetail.SelectCommand.Transaction = FSqlTransaction
+                daDetail.InsertCommand = cmdBuilderDetail.GetInsertCommand()
+                daDetail.InsertCommand.Transaction = FSqlTransaction
+                daDetailSub.SelectCommand.Transaction = FSqlTransaction
+                daDetailSub.InsertCommand = cmdBuilderDetailSub.GetInsertCommand()
+                daDetailSub.InsertCommand.Transaction = FSqlTransaction
                 daHeader.Update(DT)
                 daDetail.Update(DTDetail)
                 daDetailSub.Update(DTDetailSub)
+                FSqlTransaction.Commit()
 
             End Using
 

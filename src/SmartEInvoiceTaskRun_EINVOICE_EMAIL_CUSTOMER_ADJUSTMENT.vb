@@ -1300,11 +1300,11 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_ADJUSTMENT
                     Dim AttachmentExtension = ".pdf"
                     Dim AttachmentFileName = String.Empty
                     Dim strFileNamePattern As String = String.Empty
-                    ' Without CustomFileName, every document under a task gets the same
-                    ' title-based file name. With it, the tokens are merged with the document type
+                    ' Without CustomFileName, the name is title-based, with the document number
+                    ' added when consolidating. With it, the tokens are merged with the document type
                     ' and number. Either result is passed through the file-name correction.
                     If String.IsNullOrEmpty(CustomFileName) Then
-                        strFileNamePattern = SmartLib.DoFileNameAutoCorrection(ReportTitle)
+                        strFileNamePattern = SmartLib.DoFileNameAutoCorrection(If(EnableEmailConso, String.Format("{0}_{1}", ReportTitle, DocumentNumber), ReportTitle))
                     Else
                         strFileNamePattern = SmartLib.DoFileNameAutoCorrection(DoFileNameByMergeToken(DocumentType, DocumentNumber, CustomFileName))
                     End If

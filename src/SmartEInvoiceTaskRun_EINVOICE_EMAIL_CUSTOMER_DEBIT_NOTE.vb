@@ -1330,10 +1330,10 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_DEBIT_NOTE
                     Dim myFilePath As String = String.Format("{0}\Email\Schedule\EInvoice\{1}", Application.StartupPath, FReportObjectID)
                     Dim myFileExtension As String = ".pdf"
                     Dim myFileName As String = String.Empty
-                    ' Without a custom name, every document of a task takes the report title as
-                    ' its file name.
+                    ' Without a custom name, a document takes the report title as its file name,
+                    ' with its document number added when consolidating.
                     If String.IsNullOrEmpty(CustomFileName) Then
-                        myFileName = SmartLib.DoFileNameAutoCorrection(ReportTitle)
+                        myFileName = SmartLib.DoFileNameAutoCorrection(If(IS_EnabledBatchEmailZipfile, String.Format("{0}_{1}", ReportTitle, DocumentNumber), ReportTitle))
                     Else
                         myFileName = SmartLib.DoFileNameAutoCorrection(DoFileNameByMergeToken(DocumentType, DocumentNumber, CustomFileName))
                     End If

@@ -1463,11 +1463,11 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_INVOICE
                     Dim strFileExt As String = ".pdf"
                     Dim strFileName As String = String.Empty
 
-                    ' Without CustomFileName, the file name depends only on ReportTitle, so every
-                    ' document of one task gets the same name. With a CustomFileName, the document
+                    ' Without CustomFileName, the file name is ReportTitle, with the document number
+                    ' added in consolidated mode. With a CustomFileName, the document
                     ' type and number are merged into the template.
                     If String.IsNullOrEmpty(strCustomFileName) Then
-                        strFileName = SmartLib.DoFileNameAutoCorrection(ReportTitle)
+                        strFileName = SmartLib.DoFileNameAutoCorrection(If(IsCustomScriptEnableConsoEmail, String.Format("{0}_{1}", ReportTitle, DocumentNumber), ReportTitle))
                     Else
                         strFileName = SmartLib.DoFileNameAutoCorrection(DoFileNameByMergeToken(DocumentType, DocumentNumber, strCustomFileName))
                     End If

@@ -1327,10 +1327,10 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_RECEIPT
                     Dim strAttachmentFileExt As String = ".pdf"
                     Dim strAttachmentFileName As String = String.Empty
 
-                    ' Without a custom file name template, every document of a task takes its
-                    ' attachment name from the same ReportTitle.
+                    ' Without a custom file name template, the attachment name is ReportTitle, with
+                    ' the document number added in consolidated mode.
                     If String.IsNullOrEmpty(CustomFileName) Then
-                        strAttachmentFileName = SmartLib.DoFileNameAutoCorrection(ReportTitle)
+                        strAttachmentFileName = SmartLib.DoFileNameAutoCorrection(If(IsCustomScriptEnableConsoEmail, String.Format("{0}_{1}", ReportTitle, DocumentNumber), ReportTitle))
                     Else
                         strAttachmentFileName = SmartLib.DoFileNameAutoCorrection(DoFileNameByMergeToken(DocumentType, DocumentNumber, CustomFileName))
                     End If

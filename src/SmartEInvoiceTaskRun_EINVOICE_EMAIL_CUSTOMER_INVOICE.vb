@@ -937,11 +937,13 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_INVOICE
             pbarMaster.Properties.Maximum = ProgressMaximum
 
             Dim MyAcEInvoiceEmailScheduleMList As New List(Of SmartEInvoiceEmailScheduleHeader)
-            ' These two flags are overwritten on each source row. When the zips are sent, they
-            ' hold the values of the last row the loop reached, and the same values are used for
-            ' every zip and every status log line.
+            ' These two flags are overwritten on each source row and kept per built header.
+            ' Before each zip is sent, both are set from that zip's rows (True if any row has
+            ' it), and they decide that zip's send and its status log lines.
             Dim enableSendEmptyDataEmail As Boolean = True
             Dim emailReportContainData As Boolean = False
+            Dim dictEnableSendEmptyData As New Dictionary(Of SmartEInvoiceEmailScheduleHeader, Boolean)
+            Dim dictReportContainData As New Dictionary(Of SmartEInvoiceEmailScheduleHeader, Boolean)
             ' One timestamp is shared by every invoice and zip of this run as its process and send
             ' start time.
             Dim processDate As DateTime = Now()
@@ -1064,6 +1066,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_INVOICE
                     ' failed in the Catch below is logged, but its schedule record is not updated
                     ' by this method.
                     MyAcEInvoiceEmailScheduleMList.Add(myEmailScheduleManager.EmailHeader)
+                    dictEnableSendEmptyData(myEmailScheduleManager.EmailHeader) = enableSendEmptyDataEmail
+                    dictReportContainData(myEmailScheduleManager.EmailHeader) = emailReportContainData
 
                 Catch ex As Exception
                     DoAddLog(ex.Message)
@@ -1129,6 +1133,10 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_INVOICE
 
                             ' True together with the zip path sends the zip as one consolidated
                             ' attachment instead of a single PDF.
+                            If myAcEInvoiceEmailScheduleM_ZipFileList.Count > 0 Then
+                                enableSendEmptyDataEmail = myAcEInvoiceEmailScheduleM_ZipFileList.Any(Function(x) dictEnableSendEmptyData(x))
+                                emailReportContainData = myAcEInvoiceEmailScheduleM_ZipFileList.Any(Function(x) dictReportContainData(x))
+                            End If
                             myEmailScheduleManager.DoReport_SendEmail(enableSendEmptyDataEmail, emailReportContainData, True, zipFile)
 
                             zipIndex += 1

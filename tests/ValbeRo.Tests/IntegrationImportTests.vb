@@ -272,6 +272,28 @@ Public Class IntegrationImportTests
         Assert.Contains("Processing document: CUS1", myResult.ProcessLog)
     End Sub
 
+    <Fact>
+    Public Sub BRAVATEC_CusCreditAndDebitNote_DoNotSkipADocumentWhoseLinesAgree()
+        ' Two lines of one document with the same header values make one group. Their date ("1")
+        ' does not parse, so the run stops at the calculation, before any lookup.
+        For Each myTask As Func(Of SmartIntegrationTaskManager, Boolean) In {Function(m) m.DoTask_BRAVATEC_IMPORT_CUS_CN(), Function(m) m.DoTask_BRAVATEC_IMPORT_CUS_DN()}
+            Dim myLine As New Dictionary(Of String, String) From {{"AcCusCreditNoteMID", "DOC1"}, {"AcCusDebitNoteMID", "DOC1"}}
+            Dim myResult As ImportResult = DoRunWithColumns(myTask, Function(c) MakeRows(c, myLine, myLine))
+            Assert.Contains("Creating New Document: DOC1", myResult.ProcessLog)
+            Assert.DoesNotContain("Record skipped due to Duplicate", myResult.ProcessLog)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub BRAVATEC_CusInvoice_LeavesOnlyTheFileWithASkippedDocument()
+        Dim myColumns As List(Of String) = DoRunWithColumns(Function(m) m.DoTask_BRAVATEC_IMPORT_CUS_INVOICE(), AddressOf TwoDatesOneDocument).MissingColumns()
+        ' A later file of the same run, here one without lines, still goes to Processed.
+        Dim myResult As ImportResult = DoRunImport(Function(m) m.DoTask_BRAVATEC_IMPORT_CUS_INVOICE(), New Dictionary(Of String, List(Of String())) From {{"b.xlsx", TwoDatesOneDocument(myColumns)}, {"c.xlsx", MakeRows(myColumns)}})
+        AssertDuplicateSkipped(myResult)
+        Assert.True(myResult.IsIn("Processed", "c.xlsx"))
+        Assert.False(File.Exists(Path.Combine(myResult.ImportPath, "c.xlsx")))
+    End Sub
+
 End Class
 
 <CollectionDefinition("Company settings cache", DisableParallelization:=True)>

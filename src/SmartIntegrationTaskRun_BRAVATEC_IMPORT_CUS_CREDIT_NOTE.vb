@@ -94,6 +94,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_CREDIT_NOTE
                 ' Reset for each file, but the value that stands at the end of the run is decided
                 ' after the loop.
                 SyncStatus = SyncStatusEnum.Success
+                Dim isSkipFile As Boolean = False
 
                 iCounter += 1
                 iRecordCountProcessed += 1
@@ -211,6 +212,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_CREDIT_NOTE
                             DoAddLog("----------------------------------------------------------------------------------------------------" & vbCrLf)
                             Application.DoEvents()
                             isHasProcessError = True
+                            isSkipFile = True
 
                         Else
                             ' This loop runs once, because the duplicate check above leaves
@@ -386,11 +388,10 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_CREDIT_NOTE
 
                     Try
                         IO.File.Copy(filePath, IO.Path.Combine(ProcessedDirectory, IO.Path.GetFileName(filePath)), True)
-                        ' isHasProcessError holds for the whole run, not only for this file. Once
-                        ' any document in the run has been skipped by the duplicate check, this
-                        ' file and every later one are copied to Processed and also left in the
-                        ' import folder, so the next run reads them again.
-                        If isHasProcessError = False Then
+                        ' A file with a document skipped by the duplicate check is copied to
+                        ' Processed and also left in the import folder, so the next run reads it
+                        ' again.
+                        If isSkipFile = False Then
                             IO.File.Delete(filePath)
                         End If
 
@@ -1142,7 +1143,8 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_CREDIT_NOTE
             sSQL_M = "SELECT * FROM AcCusCreditNoteM WHERE 1 = 2"
             sSQL_D = "SELECT * FROM AcCusCreditNoteD WHERE 1 = 2"
 
-            ' The adapters open and close this connection themselves for Fill and Update.
+            ' The adapters open and close this connection themselves for Fill. It is opened
+            ' before the two updates so that both run in one transaction.
             Using fMyDB As New SqlClient.SqlConnection(myDBConnection.DBConnectionString)
                 Dim daM As New SqlClient.SqlDataAdapter(sSQL_M, fMyDB)
                 Dim cb0 As New SqlClient.SqlCommandBuilder(daM)
@@ -1651,11 +1653,17 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_CREDIT_NOTE
                     dtD.Rows.Add(drD)
                 Next
 
-                ' The header is inserted before its lines. The two updates are separate calls and
-                ' do not share one transaction, so if the line insert fails the header row stays
-                ' in the database. The caller then throws and the run stops.
-                daM.Update(dtM)
-                daD.Update(dtD)
+                ' The header is inserted before its lines, in one transaction. If the line insert
+                ' fails, the header insert is rolled back. The caller then throws and the run
+                ' stops.
+                fMyDB.Open()
+                Using myTransaction As SqlClient.SqlTransaction = fMyDB.BeginTransaction()
+                    daM.SelectCommand.Transaction = myTransaction
+                    daD.SelectCommand.Transaction = myTransaction
+                    daM.Update(dtM)
+                    daD.Update(dtD)
+                    myTransaction.Commit()
+                End Using
             End Using
 
             isPass = True

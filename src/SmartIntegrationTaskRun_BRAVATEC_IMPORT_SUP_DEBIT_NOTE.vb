@@ -82,8 +82,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_DEBIT_NOTE : Inherits S
         Dim EInvoiceApiClient As New SmartEInvoiceRestApiClientManager(AcCompanyID, myDBConnection)
 
         Try
-            ' Kept for the whole run, not reset per file. Once True, every later file is copied to
-            ' Processed but not deleted from the import folder, and the run ends as Failed.
+            ' Kept for the whole run, not reset per file. Once True, the run ends as Failed.
             Dim isHasDuplicate As Boolean = False
 
             Dim myManager As New SmartIntegrationManager(myDBConnection.DBConnectionString)
@@ -119,6 +118,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_DEBIT_NOTE : Inherits S
                     ' Reset for each file. The final status is decided after the loop, from
                     ' isHasDuplicate only.
                     SyncStatus = SyncStatusEnum.Success
+                    Dim isFileHasDuplicate As Boolean = False
                     CountFile += 1
                     postedRowCount += 1
                     lblProgress.Text = $"Processing file: {vFile} [{CountFile.ToString("n0")}/{TotalFiles.ToString("n0")} files]"
@@ -230,6 +230,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_DEBIT_NOTE : Inherits S
                                 Application.DoEvents()
 
                                 isHasDuplicate = True
+                                isFileHasDuplicate = True
 
                             Else
                                 ' Runs once, since dtHeader has exactly one row on this branch.
@@ -397,12 +398,11 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_DEBIT_NOTE : Inherits S
 
                         Try
                             File.Copy(vFile, Path.Combine(vProcessPath, Path.GetFileName(vFile)), True)
-                            ' Delete is skipped whenever any duplicate has been seen earlier in
-                            ' this run. The file then stays in the import folder as well as in
-                            ' Processed, and it is read again on the next run. On that run its
-                            ' saved documents are skipped as existing and the conflicting ones are
-                            ' skipped again.
-                            If Not isHasDuplicate Then
+                            ' Delete is skipped when a duplicate was seen in this file. The file
+                            ' then stays in the import folder as well as in Processed, and it is
+                            ' read again on the next run. On that run its saved documents are
+                            ' skipped as existing and the conflicting ones are skipped again.
+                            If Not isFileHasDuplicate Then
                                 File.Delete(vFile)
                             End If
                         Catch ex As Exception
@@ -1189,7 +1189,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_DEBIT_NOTE : Inherits S
             Dim insSupDebitNoteDQuery As String = "SELECT * FROM AcSupDebitNoteD WHERE 1 = 2"
 
             ' This connection is separate from myConnection. The adapters open and close it around
-            ' Fill and Update.
+            ' Fill; it is opened before the two updates so that both run in one transaction.
             Using dbCon As New SqlClient.SqlConnection(Me.myDBConnection.DBConnectionString)
                 'Define SqlDataAdapter and SqlCommandBuilder for each table
                 Dim cmdSupDebitNoteM As New SqlClient.SqlDataAdapter(insSupDebitNoteMQuery, dbCon)
@@ -1716,11 +1716,16 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_DEBIT_NOTE : Inherits S
 
                 'Execute DataAdapter update command
                 '----------------------------------
-                cmdSupDebitNoteM.Update(insertSupDebitNoteMDs)
-                ' Header rows are inserted before line rows, as separate statements with no
-                ' transaction around them. If the line insert fails, the header row stays saved
-                ' and DoSyncData ends the run. Later runs skip that document as already existing.
-                cmdSupDebitNoteD.Update(insertSupDebitNoteDDs)
+                ' Header rows are inserted before line rows, in one transaction. If the line
+                ' insert fails, the header insert is rolled back and DoSyncData ends the run.
+                dbCon.Open()
+                Using myTransaction As SqlClient.SqlTransaction = dbCon.BeginTransaction()
+                    cmdSupDebitNoteM.SelectCommand.Transaction = myTransaction
+                    cmdSupDebitNoteD.SelectCommand.Transaction = myTransaction
+                    cmdSupDebitNoteM.Update(insertSupDebitNoteMDs)
+                    cmdSupDebitNoteD.Update(insertSupDebitNoteDDs)
+                    myTransaction.Commit()
+                End Using
 
             End Using  'dbCon
 

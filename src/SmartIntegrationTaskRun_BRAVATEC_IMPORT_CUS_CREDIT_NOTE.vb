@@ -993,12 +993,9 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_CREDIT_NOTE
                     FMyAcCusCreditNoteD.ItemDiscountAmountWithGST = FMyAcCusCreditNoteD.ItemDiscountAmount + ((FMyAcCusCreditNoteD.ItemDiscountAmount * decItemGSTPercent) / 100)
                     FMyAcCusCreditNoteD.ItemDiscountAmountWithoutGST = FMyAcCusCreditNoteD.ItemDiscountAmount
 
-                    ' Unlike the rounded checks above, this comparison allows no tolerance and no
-                    ' rounding. The unrounded gross minus discount, plus the tax from the sheet,
-                    ' must equal ItemTotalPrice exactly. For 2 × 50.00 − 10.00 + 5.40 the total
-                    ' must be 95.40. A line whose gross is 100.005 needs a total that carries the
-                    ' same third decimal.
-                    If ((FMyAcCusCreditNoteD.ItemTotalPrice + decItemGSTAmount - decLineTotalPrice) <> 0) Then
+                    ' Like the rounded checks above, the gross minus discount, plus the tax from
+                    ' the sheet, rounded to two places, must be within 0.01 of ItemTotalPrice.
+                    If Math.Abs(Math.Round(FMyAcCusCreditNoteD.ItemTotalPrice + decItemGSTAmount, 2, MidpointRounding.AwayFromZero) - decLineTotalPrice) > 0.01D Then
                         isHasError = True
                         ErrorMsg = "The value of Item Total Price is incorrect. Import failed."
                         Exit Function

@@ -80,6 +80,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_DEBIT_NOTE
             For Each sFile As String In files
 
                 SyncStatus = SyncStatusEnum.Success
+                Dim isSkipFile As Boolean = False
 
                 curF += 1
 
@@ -215,17 +216,17 @@ Key .MatchDocumentNo = CType(row("MatchDocumentNo"), Object)
                         AcCusDebitNoteMDv = grouped.CopyToDataTable()
 
                         ' More than one group means the same document number carries conflicting
-                        ' header values. The document is not created, and disableFileDelete is
-                        ' set. The flag is never cleared during the run, so this file and every
-                        ' later file in the run is copied to Processed but left in the import
-                        ' folder. The next run therefore reads them again, and documents already
-                        ' saved from them are then skipped as existing.
+                        ' header values. The document is not created, and isSkipFile is set, so
+                        ' this file is copied to Processed but left in the import folder. The next
+                        ' run therefore reads it again, and documents already saved from it are
+                        ' then skipped as existing.
                         If AcCusDebitNoteMDv.Rows.Count > 1 Then
                             DoAddLog("----------------------------------------------------------------------------------------------------")
                             DoAddLog(String.Format("Record skipped due to Duplicate AcCusDebitNoteMID within the Excel: {0}", CpoNo))
                             DoAddLog("----------------------------------------------------------------------------------------------------" + vbCrLf)
                             System.Windows.Forms.Application.DoEvents()
                             disableFileDelete = True
+                            isSkipFile = True
                         Else
 
 
@@ -414,9 +415,9 @@ Key .MatchDocumentNo = CType(row("MatchDocumentNo"), Object)
 
                     Try
                         IO.File.Copy(sFile, System.IO.Path.Combine(sProcessFolder, IO.Path.GetFileName(sFile)), True)
-                        ' With disableFileDelete set, the file is copied to Processed but kept in
-                        ' the import folder.
-                        If disableFileDelete = False Then
+                        ' With isSkipFile set, the file is copied to Processed but kept in the
+                        ' import folder.
+                        If isSkipFile = False Then
                             IO.File.Delete(sFile)
                         End If
                     Catch ex As Exception
@@ -1043,12 +1044,9 @@ Key .MatchDocumentNo = CType(row("MatchDocumentNo"), Object)
                     myAcCusDebitNoteD.ItemGrossTotalWithoutGST = myAcCusDebitNoteD.ItemGrossTotal
                     myAcCusDebitNoteD.ItemDiscountAmountWithGST = myAcCusDebitNoteD.ItemDiscountAmount + myAcCusDebitNoteD.ItemDiscountAmount * TaxPercent / 100
                     myAcCusDebitNoteD.ItemDiscountAmountWithoutGST = myAcCusDebitNoteD.ItemDiscountAmount
-                    ' This check has no tolerance and uses the unrounded line gross, unlike the
-                    ' 0.01 check above. Unit price 3.335 and quantity 3 give 10.005. A sheet total
-                    ' of 10.01 passes the rounded check but fails here, because 10.005 - 0 + 0 is
-                    ' not exactly 10.01. The sheet total must therefore equal the unrounded gross
-                    ' minus discount plus tax.
-                    If myAcCusDebitNoteD.ItemTotalPrice + TaxAmount - ItemTotalPrice <> 0 Then
+                    ' Like the 0.01 check above, the gross minus discount plus tax, rounded to two
+                    ' places, must be within 0.01 of the sheet total.
+                    If Math.Abs(Math.Round(myAcCusDebitNoteD.ItemTotalPrice + TaxAmount, 2, MidpointRounding.AwayFromZero) - ItemTotalPrice) > 0.01D Then
                         isHasError = True
                         ErrorMsg = "The value of Item Total Price is incorrect. Import failed."
                         Exit Function

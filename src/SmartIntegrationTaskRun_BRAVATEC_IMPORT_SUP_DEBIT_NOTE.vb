@@ -1028,11 +1028,9 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_DEBIT_NOTE : Inherits S
                     myAcSupDebitNoteD.ItemDiscountAmountWithGST = (myAcSupDebitNoteD.ItemDiscountAmount + ((myAcSupDebitNoteD.ItemDiscountAmount * ItemGSTPercent) / 100))
                     myAcSupDebitNoteD.ItemDiscountAmountWithoutGST = myAcSupDebitNoteD.ItemDiscountAmount
 
-                    ' No tolerance here, unlike the 0.01 check above. The unrounded net plus tax
-                    ' must equal the Excel total exactly. Example: price 3.335, quantity 3, no
-                    ' discount or tax gives 10.005. An Excel total of 10.01 passes the rounded
-                    ' check above but fails here.
-                    If (myAcSupDebitNoteD.ItemTotalPrice + ItemGSTAmount) - ItemTotalPrice <> 0 Then
+                    ' Like the 0.01 check above, the net plus tax, rounded to two places, must be
+                    ' within 0.01 of the Excel total.
+                    If Math.Abs(Math.Round(myAcSupDebitNoteD.ItemTotalPrice + ItemGSTAmount, 2, MidpointRounding.AwayFromZero) - ItemTotalPrice) > 0.01D Then
                         isHasError = True
                         ErrorMsg = "The value of Item Total Price is incorrect. Import failed."
                         Exit Function

@@ -66,6 +66,7 @@ Inherits SmartIntegrationTaskBase
                 ' This is reset for each file. The location and customer checks below read
                 ' SyncStatus, so a failure in the previous file would otherwise block them.
                 SyncStatus = SyncStatusEnum.Success
+                Dim bFileDuplicate As Boolean = False
 
                 Cnt += 1
                 dblSuccessCount += 1
@@ -150,6 +151,7 @@ Inherits SmartIntegrationTaskBase
                         Me.SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", strErrorPath, ex.Message))
                     End Try
                     SyncStatus = SyncStatusEnum.Failed
+                    bError = True
 
                     Continue For
                 End If
@@ -342,10 +344,10 @@ Inherits SmartIntegrationTaskBase
                                     DoAddLog(String.Format("Record skipped due to Duplicate Document Number within the Excel: {0}", DocumentNumber))
                                     DoAddLog("----------------------------------------------------------------------------------------------------" + vbCrLf)
                                     Application.DoEvents()
-                                    ' bError is never cleared during the run. It makes the final
-                                    ' status Failed and leaves every later Processed file in the
-                                    ' import folder.
+                                    ' bError makes the final status Failed; this file is left in
+                                    ' the import folder after its copy to Processed.
                                     bError = True
+                                    bFileDuplicate = True
                                     Continue For
                                 End If
 
@@ -524,6 +526,7 @@ Inherits SmartIntegrationTaskBase
                         ' Set by tax validation or by DoCalculate errors in any document of this
                         ' file. It is cleared here so the next file starts clean.
                         If Me.isMoveToError Then
+                            bError = True
                             If Not Directory.Exists(strErrorPath) Then
                                 Directory.CreateDirectory(strErrorPath)
                             End If
@@ -541,9 +544,9 @@ Inherits SmartIntegrationTaskBase
                             End If
                             Try
                                 File.Copy(strFile, Path.Combine(strProcessedPath, Path.GetFileName(strFile)), True)
-                                ' If a duplicate has been found anywhere earlier in the run, the
-                                ' file is copied to Processed but also left in the import folder.
-                                If bError = False Then
+                                ' If a duplicate has been found in this file, the file is copied
+                                ' to Processed but also left in the import folder.
+                                If bFileDuplicate = False Then
                                     File.Delete(strFile)
                                 End If
                             Catch ex As Exception
@@ -553,10 +556,11 @@ Inherits SmartIntegrationTaskBase
                         End If
                     End If
                 End If
+                If Me.SyncStatus = SyncStatusEnum.Failed Then bError = True
             Next
 
-            ' Only a duplicate document number sets bError, so only that decides the status set
-            ' here.
+            ' bError is set by a duplicate document number and by any file that fails its checks or
+            ' goes to Error.
             If bError = False Then
                 Me.lblProgress.Text = "Process completed."
                 Application.DoEvents()

@@ -100,6 +100,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_DEBIT_NOTE
                 ' skips the remaining work on this file. Such a file is neither imported nor
                 ' moved, so it is read again on the next run.
                 SyncStatus = SyncStatusEnum.Success
+                Dim isFileLockedRecord As Boolean = False
 
                 InvoiceProcessCount += 1
                 iTotalImportedDocuments += 1
@@ -184,6 +185,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_DEBIT_NOTE
                     End Try
                     ' Marks this file only, and the loop continues with the next file.
                     SyncStatus = SyncStatusEnum.Failed
+                    isFoundCurrentlyLockedRecord = True
 
                     Continue For
 
@@ -412,6 +414,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_DEBIT_NOTE
                                     Application.DoEvents()
 
                                     isFoundCurrentlyLockedRecord = True
+                                    isFileLockedRecord = True
 
                                     Continue For
 
@@ -605,6 +608,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_DEBIT_NOTE
                         ' Currency Rate. The file goes to Error even though its valid documents
                         ' were saved and posted.
                         If isMoveToError Then
+                            isFoundCurrentlyLockedRecord = True
 
                             If Not Directory.Exists(errorfolder) Then
                                 Directory.CreateDirectory(errorfolder)
@@ -635,10 +639,10 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_DEBIT_NOTE
                         Try
 
                             ' Overwrite replaces an earlier file of the same name in Processed.
-                            ' Once isFoundCurrentlyLockedRecord is set, the source is copied but
+                            ' When this file had a duplicate document, the source is copied but
                             ' not deleted, so it stays in the import folder.
                             File.Copy(xfile, Path.Combine(processedfolder, Path.GetFileName(xfile)), True)
-                            If Not isFoundCurrentlyLockedRecord Then File.Delete(xfile)
+                            If Not isFileLockedRecord Then File.Delete(xfile)
 
                         Catch ex As Exception
                             ' A copy or delete failure here is only logged and does not change
@@ -649,11 +653,12 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_DEBIT_NOTE
 
                     End If
                 End If
+                If SyncStatus = SyncStatusEnum.Failed Then isFoundCurrentlyLockedRecord = True
 
             Next
 
-            ' The status set here replaces any per-file SyncStatus set above. It is Failed only
-            ' when a duplicate Document Number was found during the run.
+            ' The status set here replaces any per-file SyncStatus set above. It is Failed when a
+            ' duplicate Document Number was found or any file failed its checks or went to Error.
             If isFoundCurrentlyLockedRecord = False Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()
@@ -822,7 +827,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_DEBIT_NOTE
                     .DocumentLocalItemGrossTotalWithoutGST = 0.0
                     .DocumentLocalItemDiscountTotalWithGST = 0.0
                     .DocumentLocalItemDiscountTotalWithoutGST = 0.0
-                    .AccountNoTrade = myCompanySetting.AccountNoTradeDebtorControl
+                    .AccountNoTrade = myCompanySetting.AccountNoTradeCreditorControl
                     .AcAccountDepartmentID = myCompanySetting.AcAccountDepartmentID
                     .AcAccountJobID = myCompanySetting.AcAccountJobID
                     .AccountNoDiscount = myCompanySetting.AccountNoSalesDiscount
@@ -1350,7 +1355,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_DEBIT_NOTE
                 defAcSupDebitNoteM.EInvoiceDocumentTotalTaxableAmountPerTaxType = 0.0
                 defAcSupDebitNoteM.EInvoiceDocumentTaxExemptionDetails = String.Empty
                 defAcSupDebitNoteM.EInvoiceDocumentAmountExemptedFromTax = 0.0
-                defAcSupDebitNoteM.EInvoiceTotalDiscountValue = defAcSupDebitNoteM.DocumentLocalItemDiscountTotalWithoutGST
+                defAcSupDebitNoteM.EInvoiceTotalDiscountValue = defAcSupDebitNoteM.DocumentItemDiscountAmountWithoutGST
                 defAcSupDebitNoteM.EInvoiceTotalFeeChargeAmount = 0.0
                 defAcSupDebitNoteM.EInvoiceRoundingAmount = 0.0
                 defAcSupDebitNoteM.EInvoiceTotalTaxAmount = defAcSupDebitNoteM.DocumentItemGSTAmount

@@ -139,10 +139,8 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_INVOICE : Inherits Smar
                         Next
 
                         ' Only these columns have their values trimmed. Numeric columns such as
-                        ' Quantity, Unit Price and Amount keep their text as read. The entry
-                        ' "LocationID" has no space, so the "Location ID" column is not trimmed
-                        ' here.
-                        Dim arrExcelColumns() As String = {"Document Number", "Supplier ID", "Supplier Name", "Document Reference", "Document Remark", "Stock ID", "Item Remark 1", "UOM ID", "LocationID", "Classification", "EInvoiceRefNumberCustom", "Tax", "Tax Type ID"}
+                        ' Quantity, Unit Price and Amount keep their text as read.
+                        Dim arrExcelColumns() As String = {"Document Number", "Supplier ID", "Supplier Name", "Document Reference", "Document Remark", "Stock ID", "Item Remark 1", "UOM ID", "Location ID", "Classification", "EInvoiceRefNumberCustom", "Tax", "Tax Type ID"}
                         For Each row As DataRow In dt.Rows
                             For Each colName In arrExcelColumns
                                 If dt.Columns.Contains(colName) Then
@@ -184,6 +182,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_INVOICE : Inherits Smar
                         Me.SyncErrorLog.AppendLine($"Failed to move file to {errFolder}. {ex.Message}")
                     End Try
                     Me.SyncStatus = SyncStatusEnum.Failed
+                    isHasSkipped = True
                     Continue For
                 End If
 
@@ -214,6 +213,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_INVOICE : Inherits Smar
                 ' pass. Every distinct location is checked first, so the log names all unknown IDs
                 ' at once.
                 If Me.SyncStatus = SyncStatusEnum.Failed Then
+                    isHasSkipped = True
                     Continue For
                 End If
 
@@ -240,6 +240,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_INVOICE : Inherits Smar
                 ' An unknown supplier leaves the file in the import folder, as for locations. The
                 ' supplier check runs only when all locations were found.
                 If Me.SyncStatus = SyncStatusEnum.Failed Then
+                    isHasSkipped = True
                     Continue For
                 End If
 
@@ -569,6 +570,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_INVOICE : Inherits Smar
                 ' Any flagged error sends the whole file to Error, including documents that were
                 ' saved from it. isMoveToError is then cleared so the next file starts unflagged.
                 If isMoveToError = True Then
+                    isHasSkipped = True
                     If Not Directory.Exists(errFolder) Then
                         Directory.CreateDirectory(errFolder)
                     End If
@@ -600,9 +602,9 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_INVOICE : Inherits Smar
                 End If
             Next
 
-            ' This replaces the SyncStatus left by the last file. Here only a skipped
-            ' duplicate-header document ends the pass as Failed. Location, supplier and tax
-            ' failures of earlier files do not carry into this status.
+            ' This replaces the SyncStatus left by the last file. A skipped duplicate-header
+            ' document, or any file that failed its checks or went to Error, ends the pass as
+            ' Failed.
             If isHasSkipped = False Then
                 Me.lblProgress.Text = $"Process completed."
                 Application.DoEvents()
@@ -892,7 +894,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_INVOICE : Inherits Smar
                 'buyer : my company
 
                 myAcSupInvoiceM.EInvoiceRegName_Buyer = mySetting.EInvoiceRegName 'GetType String
-                myAcSupInvoiceM.EInvoiceSupplierIsMalaysian = mySetting.EInvoiceIsMalaysian 'GetType String
+                myAcSupInvoiceM.EInvoiceSupplierIsMalaysian = If(mySupplier.EInvoiceIsSelfBilledSupplier = "N", mySetting.EInvoiceIsMalaysian, mySupplier.EInvoiceIsMalaysian) 'GetType String
 
                 myAcSupInvoiceM.EInvoiceRegTIN_Buyer = mySetting.EInvoiceRegTIN 'GetType String
                 myAcSupInvoiceM.EInvoiceRegNumber_Buyer = mySetting.EInvoiceRegNumber 'GetType String
@@ -1353,7 +1355,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_INVOICE : Inherits Smar
                 myAcSupInvoiceM.EInvoiceDocumentTaxExemptionDetails = String.Empty 'GetType String
                 myAcSupInvoiceM.EInvoiceDocumentAmountExemptedFromTax = 0D 'GetType Decimal
                 'row['701'] - String (NonMandatory)
-                myAcSupInvoiceM.EInvoiceTotalDiscountValue = myAcSupInvoiceM.DocumentLocalItemDiscountTotalWithoutGST
+                myAcSupInvoiceM.EInvoiceTotalDiscountValue = myAcSupInvoiceM.DocumentItemDiscountAmountWithoutGST
                 'row['704'] - String (Mandatory)
                 myAcSupInvoiceM.EInvoiceTotalFeeChargeAmount = 0D
                 'row['804'] - String (NonMandatory)

@@ -156,7 +156,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_CREDIT_NOTE
                             "Document Number", "Supplier ID", "Supplier Name",
                             "Document Reference", "Document Number Original",
                             "Document Remark", "Stock ID", "Item Remark 1",
-                            "UOM ID", "LocationID", "Classification",
+                            "UOM ID", "Location ID", "Classification",
                             "EInvoiceRefNumberCustom", "Tax", "Tax Type ID"
                         }
 
@@ -1478,8 +1478,8 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_CREDIT_NOTE
     ''' <summary>
     ''' Inserts one header row and its lines through SqlDataAdapter and SqlCommandBuilder. Returns
     ''' False with the message in paramError on any exception. The header and the details are
-    ''' written by two separate Update calls with no transaction, so a failure in the details leaves
-    ''' the header row already written.
+    ''' written by two Update calls in one transaction, so a failure in the details leaves no
+    ''' header row written.
     ''' </summary>
     Private Function DoSaveToDatabase(ByRef paramMyAcSupCreditNoteM As AcSupCreditNoteM, ByRef paramMyAcSupCreditNoteD As List(Of AcSupCreditNoteD), ByRef paramError As String, ByRef paramAcSupCreditNoteMFromExcel As DataTable) As Boolean
 
@@ -2030,11 +2030,20 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_CREDIT_NOTE
 
                 Next
 
-                ' Insert the header row into the database
-                headerAdapter.Update(headerTable)
+                ' Header and detail inserts run in one transaction, so a failed line insert
+                ' leaves no header behind.
+                dbConnection.Open()
+                Using dbTransaction As SqlTransaction = dbConnection.BeginTransaction()
+                    headerAdapter.SelectCommand.Transaction = dbTransaction
+                    detailsAdapter.SelectCommand.Transaction = dbTransaction
 
-                ' Insert the detail rows into the database
-                detailsAdapter.Update(detailsTable)
+                    ' Insert the header row into the database
+                    headerAdapter.Update(headerTable)
+
+                    ' Insert the detail rows into the database
+                    detailsAdapter.Update(detailsTable)
+                    dbTransaction.Commit()
+                End Using
 
             End Using
 

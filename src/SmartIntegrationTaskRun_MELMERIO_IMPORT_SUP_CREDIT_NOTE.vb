@@ -142,7 +142,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_CREDIT_NOTE
                         Dim dtImport As DataTable = dsImport.Tables(0)
                         Dim trimColumns As String() = {"Document Number", "Supplier ID",
                                                         "Supplier Name", "Document Reference", "Document Remark",
-                                                        "Stock ID", "Item Remark 1", "UOM ID", "LocationID", "Classification", "Document Number Orig"}
+                                                        "Stock ID", "Item Remark 1", "UOM ID", "Location ID", "Classification", "Document Number Orig"}
 
                         ' Text columns are trimmed before validation and grouping, so "A1 " and
                         ' "A1" count as one document number. Only listed columns that exist and
@@ -697,7 +697,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_CREDIT_NOTE
                 myAcSupCreditNoteM.DocumentLocalItemGrossTotalWithoutGST = 0
                 myAcSupCreditNoteM.DocumentLocalItemDiscountTotalWithGST = 0
                 myAcSupCreditNoteM.DocumentLocalItemDiscountTotalWithoutGST = 0
-                myAcSupCreditNoteM.AccountNoTrade = myCompanySetting.AccountNoTradeDebtorControl
+                myAcSupCreditNoteM.AccountNoTrade = myCompanySetting.AccountNoTradeCreditorControl
                 myAcSupCreditNoteM.AcAccountDepartmentID = myCompanySetting.AcAccountDepartmentID
                 myAcSupCreditNoteM.AcAccountJobID = myCompanySetting.AcAccountJobID
                 myAcSupCreditNoteM.AccountNoDiscount = myCompanySetting.AccountNoSalesDiscount
@@ -841,7 +841,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_CREDIT_NOTE
                 ' supplier side.
                 myAcSupCreditNoteM.EInvoiceRegName_Buyer = myCompanySetting.EInvoiceRegName
 
-                myAcSupCreditNoteM.EInvoiceSupplierIsMalaysian = myCompanySetting.EInvoiceIsMalaysian
+                myAcSupCreditNoteM.EInvoiceSupplierIsMalaysian = If(cSupp.EInvoiceIsSelfBilledSupplier = "N", myCompanySetting.EInvoiceIsMalaysian, cSupp.EInvoiceIsMalaysian)
 
                 myAcSupCreditNoteM.EInvoiceRegTIN_Buyer = myCompanySetting.EInvoiceRegTIN
                 myAcSupCreditNoteM.EInvoiceRegNumber_Buyer = myCompanySetting.EInvoiceRegNumber
@@ -1300,9 +1300,9 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_CREDIT_NOTE
                     .DocumentLocalItemTotalPrice = myAcSupCreditNoteD.Sum(Function(x) x.ItemLocalTotalPrice)
 
                     .DocumentLocalDiscountAmount = 0
-                    .DocumentLocalNetAmount = .DocumentNetAmount
+                    .DocumentLocalNetAmount = myAcSupCreditNoteD.Sum(Function(x) x.ItemLocalTotalPriceWithGST)
                     .DocumentLocalCentBalance = 0
-                    .DocumentLocalFinalAmount = .DocumentNetAmount
+                    .DocumentLocalFinalAmount = .DocumentLocalNetAmount
 
                     .DocumentItemAppliedAmount = .DocumentItemAppliedAmount
                     .DocumentUnappliedAmount = .DocumentUnappliedAmount
@@ -1342,7 +1342,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_CREDIT_NOTE
                     .EInvoiceDocumentTotalTaxableAmountPerTaxType = 0
                     .EInvoiceDocumentTaxExemptionDetails = String.Empty
                     .EInvoiceDocumentAmountExemptedFromTax = 0
-                    .EInvoiceTotalDiscountValue = .DocumentLocalItemDiscountTotalWithoutGST
+                    .EInvoiceTotalDiscountValue = .DocumentItemDiscountAmountWithoutGST
                     .EInvoiceTotalFeeChargeAmount = 0
                     .EInvoiceRoundingAmount = 0
 

@@ -152,7 +152,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_DEBIT_NOTE : Inherits S
                                                "Stock ID",
                                                "Item Remark 1",
                                                "UOM ID",
-                                               "LocationID",
+                                               "Location ID",
                                                "Classification"}
 
                ' Trimming happens before the distinct and lookup steps below, so "A1 " and "A1"
@@ -667,7 +667,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_DEBIT_NOTE : Inherits S
             myAcSupDebitNoteM.DocumentLocalItemDiscountTotalWithoutGST = 0
             ' Posting accounts, department and job come from company settings for every note;
             ' no sheet column overrides them.
-            myAcSupDebitNoteM.AccountNoTrade = myCompanySetting.AccountNoTradeDebtorControl
+            myAcSupDebitNoteM.AccountNoTrade = myCompanySetting.AccountNoTradeCreditorControl
             myAcSupDebitNoteM.AcAccountDepartmentID = myCompanySetting.AcAccountDepartmentID
             myAcSupDebitNoteM.AcAccountJobID = myCompanySetting.AcAccountJobID
             myAcSupDebitNoteM.AccountNoDiscount = myCompanySetting.AccountNoSalesDiscount
@@ -1142,9 +1142,9 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_DEBIT_NOTE : Inherits S
             myAcSupDebitNoteM.DocumentLocalItemTaxTotal = myAcSupDebitNoteD.Sum(Function(x) x.ItemLocalTaxAmount)
             myAcSupDebitNoteM.DocumentLocalItemTotalPrice = myAcSupDebitNoteD.Sum(Function(x) x.ItemLocalTotalPrice)
             myAcSupDebitNoteM.DocumentLocalDiscountAmount = 0
-            myAcSupDebitNoteM.DocumentLocalNetAmount = myAcSupDebitNoteM.DocumentNetAmount
+            myAcSupDebitNoteM.DocumentLocalNetAmount = myAcSupDebitNoteD.Sum(Function(x) x.ItemLocalTotalPriceWithGST)
             myAcSupDebitNoteM.DocumentLocalCentBalance = 0
-            myAcSupDebitNoteM.DocumentLocalFinalAmount = myAcSupDebitNoteM.DocumentNetAmount
+            myAcSupDebitNoteM.DocumentLocalFinalAmount = myAcSupDebitNoteM.DocumentLocalNetAmount
             myAcSupDebitNoteM.DocumentItemGrossTotalWithGST = myAcSupDebitNoteD.Sum(Function(x) x.ItemGrossTotalWithGST)
             myAcSupDebitNoteM.DocumentItemGrossTotalWithoutGST = myAcSupDebitNoteD.Sum(Function(x) x.ItemGrossTotalWithoutGST)
             myAcSupDebitNoteM.DocumentItemDiscountAmountWithGST = myAcSupDebitNoteD.Sum(Function(x) x.ItemDiscountAmountWithGST)
@@ -1167,7 +1167,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_DEBIT_NOTE : Inherits S
             myAcSupDebitNoteM.EInvoiceDocumentTotalTaxableAmountPerTaxType = 0
             myAcSupDebitNoteM.EInvoiceDocumentTaxExemptionDetails = String.Empty
             myAcSupDebitNoteM.EInvoiceDocumentAmountExemptedFromTax = 0
-            myAcSupDebitNoteM.EInvoiceTotalDiscountValue = myAcSupDebitNoteM.DocumentLocalItemDiscountTotalWithoutGST
+            myAcSupDebitNoteM.EInvoiceTotalDiscountValue = myAcSupDebitNoteM.DocumentItemDiscountAmountWithoutGST
             myAcSupDebitNoteM.EInvoiceTotalFeeChargeAmount = 0
             myAcSupDebitNoteM.EInvoiceRoundingAmount = 0
             myAcSupDebitNoteM.EInvoiceTotalTaxAmount = myAcSupDebitNoteM.DocumentItemGSTAmount

@@ -115,7 +115,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_INVOICE
                     Dim Datatable As DataTable = ExcelData.Tables(0)
 
                     'Format data type
-                    Dim TextColumns() As String = {"Document Number", "Supplier ID", "Supplier Name", "Document Reference", "Document Remark", "Stock ID", "Item Remark 1", "UOM ID", "LocationID", "Classification"}
+                    Dim TextColumns() As String = {"Document Number", "Supplier ID", "Supplier Name", "Document Reference", "Document Remark", "Stock ID", "Item Remark 1", "UOM ID", "Location ID", "Classification"}
                     ' Trims the listed text columns so that the supplier lookups, the Document
                     ' Number filter and the grouping compare values without leading or trailing
                     ' spaces. Names not present in the sheet are skipped, and DBNull cells are
@@ -726,7 +726,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_INVOICE
                     myAcSupInvoiceM.EInvoiceRegContactNumber_Supplier = myAcSupplier.EInvoiceRegContactNumber
                 End If
                 myAcSupInvoiceM.EInvoiceRegName_Buyer = myCompanySetting.EInvoiceRegName
-                myAcSupInvoiceM.EInvoiceSupplierIsMalaysian = myCompanySetting.EInvoiceIsMalaysian
+                myAcSupInvoiceM.EInvoiceSupplierIsMalaysian = If(myAcSupplier.EInvoiceIsSelfBilledSupplier = "N", myCompanySetting.EInvoiceIsMalaysian, myAcSupplier.EInvoiceIsMalaysian)
                 myAcSupInvoiceM.EInvoiceRegTIN_Buyer = myCompanySetting.EInvoiceRegTIN
                 myAcSupInvoiceM.EInvoiceRegNumber_Buyer = myCompanySetting.EInvoiceRegNumber
                 myAcSupInvoiceM.EInvoiceBuyerIsMalaysian = myCompanySetting.EInvoiceIsMalaysian
@@ -1123,9 +1123,9 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_INVOICE
                 myAcSupInvoiceM.DocumentLocalItemTaxTotal = myAcSupInvoiceD.Sum(Function(x) x.ItemLocalTaxAmount)
                 myAcSupInvoiceM.DocumentLocalItemTotalPrice = myAcSupInvoiceD.Sum(Function(x) x.ItemLocalTotalPrice)
                 myAcSupInvoiceM.DocumentLocalDiscountAmount = 0
-                myAcSupInvoiceM.DocumentLocalNetAmount = myAcSupInvoiceM.DocumentNetAmount
+                myAcSupInvoiceM.DocumentLocalNetAmount = myAcSupInvoiceD.Sum(Function(x) x.ItemLocalTotalPriceWithGST)
                 myAcSupInvoiceM.DocumentLocalCentBalance = 0
-                myAcSupInvoiceM.DocumentLocalFinalAmount = myAcSupInvoiceM.DocumentNetAmount
+                myAcSupInvoiceM.DocumentLocalFinalAmount = myAcSupInvoiceM.DocumentLocalNetAmount
 
                 myAcSupInvoiceM.DocumentItemGrossTotalWithGST = myAcSupInvoiceD.Sum(Function(x) x.ItemGrossTotalWithGST)
                 myAcSupInvoiceM.DocumentItemGrossTotalWithoutGST = myAcSupInvoiceD.Sum(Function(x) x.ItemGrossTotalWithoutGST)
@@ -1161,7 +1161,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_INVOICE
                 myAcSupInvoiceM.EInvoiceDocumentTotalTaxableAmountPerTaxType = 0
                 myAcSupInvoiceM.EInvoiceDocumentTaxExemptionDetails = String.Empty
                 myAcSupInvoiceM.EInvoiceDocumentAmountExemptedFromTax = 0
-                myAcSupInvoiceM.EInvoiceTotalDiscountValue = myAcSupInvoiceM.DocumentLocalItemDiscountTotalWithoutGST
+                myAcSupInvoiceM.EInvoiceTotalDiscountValue = myAcSupInvoiceM.DocumentItemDiscountAmountWithoutGST
                 myAcSupInvoiceM.EInvoiceTotalFeeChargeAmount = 0
                 myAcSupInvoiceM.EInvoiceRoundingAmount = 0
                 myAcSupInvoiceM.EInvoiceTotalTaxAmount = myAcSupInvoiceM.DocumentItemGSTAmount

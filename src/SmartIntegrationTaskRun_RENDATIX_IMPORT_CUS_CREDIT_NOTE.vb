@@ -1072,9 +1072,9 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_CREDIT_NOTE : Inherits 
 				myAcCusCreditNoteM.DocumentFinalAmount = myAcCusCreditNoteM.DocumentNetAmount
 				myAcCusCreditNoteM.DocumentLocalItemTotalPrice = myAcCusCreditNoteD.Sum(Function(x) x.ItemLocalTotalPrice)
 				myAcCusCreditNoteM.DocumentLocalDiscountAmount = 0
-				myAcCusCreditNoteM.DocumentLocalNetAmount = myAcCusCreditNoteM.DocumentNetAmount
+				myAcCusCreditNoteM.DocumentLocalNetAmount = myAcCusCreditNoteD.Sum(Function(x) x.ItemLocalTotalPriceWithGST)
 				myAcCusCreditNoteM.DocumentLocalCentBalance = 0
-				myAcCusCreditNoteM.DocumentLocalFinalAmount = myAcCusCreditNoteM.DocumentNetAmount
+				myAcCusCreditNoteM.DocumentLocalFinalAmount = myAcCusCreditNoteM.DocumentLocalNetAmount
 				myAcCusCreditNoteM.DocumentItemGrossTotalWithGST = myAcCusCreditNoteD.Sum(Function(x) x.ItemGrossTotalWithGST)
 				myAcCusCreditNoteM.DocumentItemGrossTotalWithoutGST = myAcCusCreditNoteD.Sum(Function(x) x.ItemGrossTotalWithoutGST)
 				myAcCusCreditNoteM.DocumentItemDiscountAmountWithGST = myAcCusCreditNoteD.Sum(Function(x) x.ItemDiscountAmountWithGST)
@@ -1093,7 +1093,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_CREDIT_NOTE : Inherits 
 				myAcCusCreditNoteM.EInvoiceDocumentTotalTaxableAmountPerTaxType = 0
 				myAcCusCreditNoteM.EInvoiceDocumentTaxExemptionDetails = String.Empty
 				myAcCusCreditNoteM.EInvoiceDocumentAmountExemptedFromTax = 0
-				myAcCusCreditNoteM.EInvoiceTotalDiscountValue = myAcCusCreditNoteM.DocumentLocalItemDiscountTotalWithoutGST
+				myAcCusCreditNoteM.EInvoiceTotalDiscountValue = myAcCusCreditNoteM.DocumentItemDiscountAmountWithoutGST
 				myAcCusCreditNoteM.EInvoiceTotalFeeChargeAmount = 0
 				myAcCusCreditNoteM.EInvoiceRoundingAmount = 0
 				myAcCusCreditNoteM.EInvoiceTotalTaxAmount = myAcCusCreditNoteM.DocumentItemGSTAmount

@@ -1203,9 +1203,9 @@ Continue_INSERT_CUS_DEBIT_TABLE:
                 ' each round to 0.01 and sum to 0.02, while 0.02 times 0.5 is 0.01.
                 myAcCusDebitNoteM.DocumentLocalItemTotalPrice = myAcCusDebitNoteD.Sum(Function(x) x.ItemLocalTotalPrice)
                 myAcCusDebitNoteM.DocumentLocalDiscountAmount = 0
-                myAcCusDebitNoteM.DocumentLocalNetAmount = myAcCusDebitNoteM.DocumentNetAmount
+                myAcCusDebitNoteM.DocumentLocalNetAmount = myAcCusDebitNoteD.Sum(Function(x) x.ItemLocalTotalPriceWithGST)
                 myAcCusDebitNoteM.DocumentLocalCentBalance = 0
-                myAcCusDebitNoteM.DocumentLocalFinalAmount = myAcCusDebitNoteM.DocumentNetAmount
+                myAcCusDebitNoteM.DocumentLocalFinalAmount = myAcCusDebitNoteM.DocumentLocalNetAmount
 
                 myAcCusDebitNoteM.DocumentItemGrossTotalWithGST = myAcCusDebitNoteD.Sum(Function(x) x.ItemGrossTotalWithGST)
                 myAcCusDebitNoteM.DocumentItemGrossTotalWithoutGST = myAcCusDebitNoteD.Sum(Function(x) x.ItemGrossTotalWithoutGST)
@@ -1225,7 +1225,7 @@ Continue_INSERT_CUS_DEBIT_TABLE:
                 myAcCusDebitNoteM.EInvoiceDocumentTotalTaxableAmountPerTaxType = 0.0 '0.00
                 myAcCusDebitNoteM.EInvoiceDocumentTaxExemptionDetails = String.Empty
                 myAcCusDebitNoteM.EInvoiceDocumentAmountExemptedFromTax = 0.0 '0.00
-                myAcCusDebitNoteM.EInvoiceTotalDiscountValue = myAcCusDebitNoteM.DocumentLocalItemDiscountTotalWithoutGST
+                myAcCusDebitNoteM.EInvoiceTotalDiscountValue = myAcCusDebitNoteM.DocumentItemDiscountAmountWithoutGST
                 myAcCusDebitNoteM.EInvoiceTotalFeeChargeAmount = 0.0 '0.00
                 myAcCusDebitNoteM.EInvoiceRoundingAmount = 0.0 '0.00
                 myAcCusDebitNoteM.EInvoiceTotalTaxAmount = myAcCusDebitNoteM.DocumentItemGSTAmount

@@ -1119,9 +1119,9 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_INVOICE
                 tmpCusInvoiceM.DocumentFinalAmount = tmpCusInvoiceM.DocumentNetAmount
                 tmpCusInvoiceM.DocumentLocalItemTotalPrice = tmpCusInvoiceDL.Sum(Function(x) x.ItemLocalTotalPrice)
                 tmpCusInvoiceM.DocumentLocalDiscountAmount = 0
-                tmpCusInvoiceM.DocumentLocalNetAmount = tmpCusInvoiceM.DocumentNetAmount
+                tmpCusInvoiceM.DocumentLocalNetAmount = tmpCusInvoiceDL.Sum(Function(x) x.ItemLocalTotalPriceWithGST)
                 tmpCusInvoiceM.DocumentLocalCentBalance = 0
-                tmpCusInvoiceM.DocumentLocalFinalAmount = tmpCusInvoiceM.DocumentNetAmount
+                tmpCusInvoiceM.DocumentLocalFinalAmount = tmpCusInvoiceM.DocumentLocalNetAmount
                 tmpCusInvoiceM.DocumentItemGrossTotalWithGST = tmpCusInvoiceDL.Sum(Function(x) x.ItemGrossTotalWithGST)
                 tmpCusInvoiceM.DocumentItemGrossTotalWithoutGST = tmpCusInvoiceDL.Sum(Function(x) x.ItemGrossTotalWithoutGST)
                 tmpCusInvoiceM.DocumentItemDiscountAmountWithGST = tmpCusInvoiceDL.Sum(Function(x) x.ItemDiscountAmountWithGST)
@@ -1140,7 +1140,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_INVOICE
                 tmpCusInvoiceM.EInvoiceDocumentTotalTaxableAmountPerTaxType = 0
                 tmpCusInvoiceM.EInvoiceDocumentTaxExemptionDetails = String.Empty
                 tmpCusInvoiceM.EInvoiceDocumentAmountExemptedFromTax = 0
-                tmpCusInvoiceM.EInvoiceTotalDiscountValue = tmpCusInvoiceM.DocumentLocalItemDiscountTotalWithoutGST
+                tmpCusInvoiceM.EInvoiceTotalDiscountValue = tmpCusInvoiceM.DocumentItemDiscountAmountWithoutGST
                 tmpCusInvoiceM.EInvoiceTotalFeeChargeAmount = 0
                 tmpCusInvoiceM.EInvoiceRoundingAmount = 0
 

@@ -166,7 +166,7 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_CREDIT_NOTE
                     .DocumentLocalItemGrossTotalWithoutGST = 0
                     .DocumentLocalItemDiscountTotalWithGST = 0
                     .DocumentLocalItemDiscountTotalWithoutGST = 0
-                    .AccountNoTrade = supplierCompanySetting.AccountNoTradeDebtorControl
+                    .AccountNoTrade = supplierCompanySetting.AccountNoTradeCreditorControl
                     .AcAccountDepartmentID = supplierCompanySetting.AcAccountDepartmentID
                     .AcAccountJobID = supplierCompanySetting.AcAccountJobID
                     .AccountNoDiscount = supplierCompanySetting.AccountNoSalesDiscount
@@ -304,7 +304,7 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_CREDIT_NOTE
 
                     ' Buyer
                     .EInvoiceRegName_Buyer = supplierCompanySetting.EInvoiceRegName
-                    .EInvoiceSupplierIsMalaysian = supplierCompanySetting.EInvoiceIsMalaysian
+                    .EInvoiceSupplierIsMalaysian = If(AcSupplier.EInvoiceIsSelfBilledSupplier = "N", supplierCompanySetting.EInvoiceIsMalaysian, AcSupplier.EInvoiceIsMalaysian)
                     .EInvoiceRegTIN_Buyer = supplierCompanySetting.EInvoiceRegTIN
                     .EInvoiceRegNumber_Buyer = supplierCompanySetting.EInvoiceRegNumber
 
@@ -737,9 +737,9 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_CREDIT_NOTE
                     .DocumentLocalItemTaxTotal = newAcSupCreditNoteD.Sum(Function(x) x.ItemLocalTaxAmount)
                     .DocumentLocalItemTotalPrice = newAcSupCreditNoteD.Sum(Function(x) x.ItemLocalTotalPrice)
                     .DocumentLocalDiscountAmount = 0
-                    .DocumentLocalNetAmount = .DocumentNetAmount
+                    .DocumentLocalNetAmount = newAcSupCreditNoteD.Sum(Function(x) x.ItemLocalTotalPriceWithGST)
                     .DocumentLocalCentBalance = 0
-                    .DocumentLocalFinalAmount = .DocumentNetAmount
+                    .DocumentLocalFinalAmount = .DocumentLocalNetAmount
                     .DocumentItemAppliedAmount = .DocumentItemAppliedAmount
                     .DocumentUnappliedAmount = .DocumentUnappliedAmount
 
@@ -784,7 +784,7 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_CREDIT_NOTE
                     .EInvoiceDocumentTaxExemptionDetails = String.Empty
                     .EInvoiceDocumentAmountExemptedFromTax = 0
 
-                    .EInvoiceTotalDiscountValue = .DocumentLocalItemDiscountTotalWithoutGST
+                    .EInvoiceTotalDiscountValue = .DocumentItemDiscountAmountWithoutGST
                     .EInvoiceTotalFeeChargeAmount = 0
                     .EInvoiceRoundingAmount = 0
                     .EInvoiceTotalTaxAmount = .DocumentItemGSTAmount

@@ -151,7 +151,7 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_DEBIT_NOTE
                         .DocumentLocalItemDiscountTotalWithGST = 0
                         .DocumentLocalItemDiscountTotalWithoutGST = 0
 
-                        .AccountNoTrade = paramCompanySetting.AccountNoTradeDebtorControl
+                        .AccountNoTrade = paramCompanySetting.AccountNoTradeCreditorControl
                         .AcAccountDepartmentID = paramCompanySetting.AcAccountDepartmentID
                         .AcAccountJobID = paramCompanySetting.AcAccountJobID
                         ' Account numbers and the department and job are always taken from the
@@ -669,9 +669,9 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_DEBIT_NOTE
 
                         'Calculate Header Stage 7: Calculate Local Document Final Amount 
                         .DocumentLocalDiscountAmount = 0
-                        .DocumentLocalNetAmount = .DocumentNetAmount
+                        .DocumentLocalNetAmount = dataAcSupDebitNoteDList.Sum(Function(x) x.ItemLocalTotalPriceWithGST)
                         .DocumentLocalCentBalance = 0
-                        .DocumentLocalFinalAmount = .DocumentNetAmount
+                        .DocumentLocalFinalAmount = .DocumentLocalNetAmount
                         .DocumentItemGrossTotalWithGST = dataAcSupDebitNoteDList.Sum(Function(x) x.ItemGrossTotalWithGST)
                         .DocumentItemGrossTotalWithoutGST = dataAcSupDebitNoteDList.Sum(Function(x) x.ItemGrossTotalWithoutGST)
                         .DocumentItemDiscountAmountWithGST = dataAcSupDebitNoteDList.Sum(Function(x) x.ItemDiscountAmountWithGST)
@@ -695,9 +695,9 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_DEBIT_NOTE
                         .EInvoiceDocumentTotalTaxableAmountPerTaxType = 0
                         .EInvoiceDocumentTaxExemptionDetails = String.Empty
                         .EInvoiceDocumentAmountExemptedFromTax = 0
-                        ' The e-invoice discount total is taken from the summed local discount
-                        ' amounts of the lines.
-                        .EInvoiceTotalDiscountValue = .DocumentLocalItemDiscountTotalWithoutGST
+                        ' The e-invoice discount total is the summed line discounts in document
+                        ' currency, as are the other e-invoice totals.
+                        .EInvoiceTotalDiscountValue = .DocumentItemDiscountAmountWithoutGST
                         .EInvoiceTotalFeeChargeAmount = 0
                         .EInvoiceRoundingAmount = 0
                         .EInvoiceTotalTaxAmount = .DocumentItemGSTAmount

@@ -34,10 +34,8 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_INVOICE
                 ' order follows the machine's regional settings.
                 Dim DocumentDate As DateTime = DateTime.Parse(dr("Document Date").ToString())
                 ' Formatting and re-parsing drops the time of day, so only the date is kept. The
-                ' "/" in the format string is replaced by the current culture's date separator, so
-                ' this round trip relies on that separator being "/". Otherwise ParseExact throws
-                ' and the Catch returns False.
-                DocumentDate = DateTime.ParseExact(DocumentDate.ToString("dd/MM/yyyy").Trim(), dateString, System.Globalization.CultureInfo.InvariantCulture, DateTimeStyles.AllowWhiteSpaces)
+                ' invariant culture keeps "/" as the separator for the round trip.
+                DocumentDate = DateTime.ParseExact(DocumentDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture).Trim(), dateString, System.Globalization.CultureInfo.InvariantCulture, DateTimeStyles.AllowWhiteSpaces)
 
                 Dim AcLocationID As String = dr("Location ID").ToString()
                 Dim AcSupplierID As String = dr("Supplier ID").ToString()
@@ -251,9 +249,9 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_INVOICE
                     End If
                     'EInvoice - Customer 
                     .EInvoiceRegName_Buyer = _CompSet.EInvoiceRegName
-                    ' The supplier nationality flag comes from company settings in both branches,
-                    ' even when the other supplier details come from the supplier record.
-                    .EInvoiceSupplierIsMalaysian = _CompSet.EInvoiceIsMalaysian
+                    ' The supplier nationality flag follows the same branch as the other
+                    ' supplier details.
+                    .EInvoiceSupplierIsMalaysian = If(_objSupplier.EInvoiceIsSelfBilledSupplier = "N", _CompSet.EInvoiceIsMalaysian, _objSupplier.EInvoiceIsMalaysian)
                     .EInvoiceRegTIN_Buyer = _CompSet.EInvoiceRegTIN
                     .EInvoiceRegNumber_Buyer = _CompSet.EInvoiceRegNumber
                     .EInvoiceBuyerIsMalaysian = _CompSet.EInvoiceIsMalaysian
@@ -661,9 +659,9 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_INVOICE
                     .DocumentLocalItemTaxTotal = NewItemD.Sum(Function(x) x.ItemLocalTaxAmount)
                     .DocumentLocalItemTotalPrice = NewItemD.Sum(Function(x) x.ItemLocalTotalPrice)
                     .DocumentLocalDiscountAmount = 0
-                    .DocumentLocalNetAmount = .DocumentNetAmount
+                    .DocumentLocalNetAmount = NewItemD.Sum(Function(x) x.ItemLocalTotalPriceWithGST)
                     .DocumentLocalCentBalance = 0
-                    .DocumentLocalFinalAmount = .DocumentNetAmount
+                    .DocumentLocalFinalAmount = .DocumentLocalNetAmount
                     ' GST TAX------------
                     .DocumentItemGrossTotalWithGST = NewItemD.Sum(Function(x) x.ItemGrossTotalWithGST)
                     .DocumentItemGrossTotalWithoutGST = NewItemD.Sum(Function(x) x.ItemGrossTotalWithoutGST)
@@ -698,7 +696,7 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_INVOICE
                     .EInvoiceDocumentTotalTaxableAmountPerTaxType = 0
                     .EInvoiceDocumentTaxExemptionDetails = String.Empty
                     .EInvoiceDocumentAmountExemptedFromTax = 0
-                    .EInvoiceTotalDiscountValue = .DocumentLocalItemDiscountTotalWithoutGST
+                    .EInvoiceTotalDiscountValue = .DocumentItemDiscountAmountWithoutGST
                     .EInvoiceTotalFeeChargeAmount = 0
                     .EInvoiceRoundingAmount = 0
                     .EInvoiceTotalTaxAmount = .DocumentItemGSTAmount

@@ -127,7 +127,7 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_CREDIT_NOTE
                     "Document Number", "Supplier ID", "Supplier Name",
                     "Document Reference", "Document Number Original", "Document Remark",
                     "Stock ID", "Item Remark 1",
-                    "UOM ID", "LocationID", "Classification", "EInvoiceRefNumberCustom"
+                    "UOM ID", "Location ID", "Classification", "EInvoiceRefNumberCustom"
                 }
 
                     ' Only listed columns that exist are trimmed, and DBNull cells are left as

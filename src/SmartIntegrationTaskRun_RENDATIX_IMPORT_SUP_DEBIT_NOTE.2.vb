@@ -85,7 +85,7 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_DEBIT_NOTE
                     Next
 
 
-                    Dim expectedStringColList As String() = New String() {"Document Number", "Supplier ID", "Supplier Name", "Document Reference", "Match Document No", "Document Remark", "Stock ID", "Item Remark 1", "UOM ID", "LocationID", "Classification", "EInvoiceRefNumberCustom"}
+                    Dim expectedStringColList As String() = New String() {"Document Number", "Supplier ID", "Supplier Name", "Document Reference", "Match Document No", "Document Remark", "Stock ID", "Item Remark 1", "UOM ID", "Location ID", "Classification", "EInvoiceRefNumberCustom"}
 
                     For Each importRow As DataRow In dtImported.Rows
                         For Each col In expectedStringColList

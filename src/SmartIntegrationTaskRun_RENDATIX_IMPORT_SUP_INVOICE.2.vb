@@ -93,7 +93,7 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_INVOICE
 
                         ' Only listed columns that exist in the sheet are trimmed, and DBNull
                         ' cells are left as they are.
-                        Dim LineReplace As String() = {"Document Number", "Supplier ID", "Supplier Name", "Document Reference", "Document Remark", "Stock ID", "Item Remark 1", "UOM ID", "LocationID", "Classification", "EInvoiceRefNumberCustom"}
+                        Dim LineReplace As String() = {"Document Number", "Supplier ID", "Supplier Name", "Document Reference", "Document Remark", "Stock ID", "Item Remark 1", "UOM ID", "Location ID", "Classification", "EInvoiceRefNumberCustom"}
                         For Each drR As DataRow In dtData.Rows
                             For Each strFieldName As String In LineReplace
                                 If dtData.Columns.Contains(strFieldName) Then

@@ -294,6 +294,29 @@ Public Class IntegrationImportTests
         Assert.False(File.Exists(Path.Combine(myResult.ImportPath, "c.xlsx")))
     End Sub
 
+    <Fact>
+    Public Sub BRAVETOR_CusInvoice_DeletesACleanFileAfterAFileWithADuplicateDocument()
+        ' Blank locations, customers and tax cells are not looked up, so both files get to their
+        ' documents. "c" holds only a line without a document number and goes to Processed.
+        Dim myBad As ImportResult = DoRunImport(Function(m) m.DoTask_BRAVETOR_IMPORT_CUS_INVOICE(), New Dictionary(Of String, List(Of String())) From {{"a.xlsx", New List(Of String()) From {New String() {"Unknown"}, New String() {"1"}}}})
+        Dim myColumns As List(Of String) = myBad.MissingColumns().Concat({"Tax", "TaxAmt", "TaxInclusive", "Salesman ID", "TERMS", "Document Reference", "Document Remark"}).ToList()
+        Dim myBlank As New Dictionary(Of String, String) From {{"Location ID", ""}, {"Customer ID", ""}, {"Tax", ""}, {"Tax Type ID", ""}, {"TaxAmt", ""}}
+        Dim myDuplicate As List(Of String()) = MakeRows(myColumns, New Dictionary(Of String, String)(myBlank) From {{"Document Number", "DOC1"}, {"Document Date", "01/02/2024"}},
+                                                                   New Dictionary(Of String, String)(myBlank) From {{"Document Number", "DOC1"}, {"Document Date", "02/02/2024"}})
+        Dim myClean As List(Of String()) = MakeRows(myColumns, New Dictionary(Of String, String)(myBlank) From {{"Document Number", ""}})
+        Dim myResult As ImportResult = DoRunImport(Function(m) m.DoTask_BRAVETOR_IMPORT_CUS_INVOICE(), New Dictionary(Of String, List(Of String())) From {{"b.xlsx", myDuplicate}, {"c.xlsx", myClean}})
+        Assert.Contains("Record skipped due to Duplicate Document Number within the Excel: DOC1", myResult.ProcessLog)
+        Assert.True(File.Exists(Path.Combine(myResult.ImportPath, "b.xlsx")))
+        Assert.True(myResult.IsIn("Processed", "c.xlsx"))
+        Assert.False(File.Exists(Path.Combine(myResult.ImportPath, "c.xlsx")))
+    End Sub
+
+    <Fact>
+    Public Sub BRAVETOR_SupDebitNote_TrimsAPaddedLocationID()
+        AssertLocationChecked(DoRunWithColumns(Function(m) m.DoTask_BRAVETOR_IMPORT_SUP_DN(),
+                                               Function(c) MakeRows(c, New Dictionary(Of String, String) From {{"Document Number", "DOC1"}, {"Document Date", "01/02/2024"}, {"Location ID", " L1 "}})))
+    End Sub
+
 End Class
 
 <CollectionDefinition("Company settings cache", DisableParallelization:=True)>

@@ -96,6 +96,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CUS_CREDIT_NOTE
                 ' The status is reset to Success for each file, so a failed check on one file does
                 ' not stop the next.
                 SyncStatus = SyncStatusEnum.Success
+                Dim isErrorInFile As Boolean = False
 
                 iCurrRow = iCurrRow + 1
                 iSyncCount = iSyncCount + 1
@@ -296,11 +297,11 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CUS_CREDIT_NOTE
                                     DoAddLog("----------------------------------------------------------------------------------------------------" & vbCrLf)
                                     Application.DoEvents()
 
-                                    ' The document is skipped but the run goes on. Because isError
-                                    ' is set, the file is copied to Processed yet stays in the
-                                    ' import folder, so the same file is read again on the next
-                                    ' run.
+                                    ' The document is skipped but the run goes on. The file is
+                                    ' copied to Processed yet stays in the import folder, so the
+                                    ' same file is read again on the next run.
                                     isError = True
+                                    isErrorInFile = True
                                 Else
 
 
@@ -483,12 +484,10 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CUS_CREDIT_NOTE
 
                         Try
                             File.Copy(currentFile, Path.Combine(myArchivePath, Path.GetFileName(currentFile)), True)
-                            ' isError is set for the whole run and is never reset per file. After
-                            ' the first file with a duplicate document number, every later file in
-                            ' the same run is also copied to Processed but left in the import
-                            ' folder. Documents already saved from a file left in place are
-                            ' skipped on the next run by the exists check.
-                            If Not isError Then
+                            ' A file with a duplicate document number is copied to Processed but
+                            ' left in the import folder. Documents already saved from a file left
+                            ' in place are skipped on the next run by the exists check.
+                            If Not isErrorInFile Then
                                 File.Delete(currentFile)
                             End If
 

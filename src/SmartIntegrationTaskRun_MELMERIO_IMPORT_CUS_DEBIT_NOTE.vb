@@ -106,6 +106,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CUS_DEBIT_NOTE
                 ' SyncStatus is reset per file, so a file rejected for a location or customer does
                 ' not skip the checks of the next file.
                 SyncStatus = SyncStatusEnum.Success
+                Dim isHasDuplicateInFile As Boolean = False
 
                 intX = intX + 1
                 ' This counts files, not documents.
@@ -304,8 +305,8 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CUS_DEBIT_NOTE
                                 ' header value.
                                 dtAcCusDebitNoteM = enuDr.GroupBy(Function(row) New With {Key .DocumentDate = row.Item("Document Date"), Key .DocumentNumber = row.Item("Document Number")}).Select(Function(grp) grp.First).CopyToDataTable
 
-                                ' Skipping a document sets isHasDuplicate, which keeps this file
-                                ' in the import folder and makes the run end as Failed.
+                                ' Skipping a document keeps this file in the import folder and
+                                ' makes the run end as Failed.
                                 If dtAcCusDebitNoteM.Rows.Count > 1 Then
                                     DoAddLog("----------------------------------------------------------------------------------------------------")
                                     DoAddLog(String.Format("Record skipped due to Duplicate Document Number within the Excel: {0}", docNo))
@@ -313,6 +314,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CUS_DEBIT_NOTE
                                     Application.DoEvents()
 
                                     isHasDuplicate = True
+                                    isHasDuplicateInFile = True
                                 Else
 
                                     For Each drx As DataRow In dtAcCusDebitNoteM.Rows
@@ -484,10 +486,8 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CUS_DEBIT_NOTE
                             ' When any duplicate was found, the file is copied to Processed but
                             ' left in the import folder, so it is read again on the next run. Its
                             ' saved documents are then skipped as existing, and only the
-                            ' duplicates are met again. isHasDuplicate is set for the run, not per
-                            ' file, so once it is True every later file in the same run is also
-                            ' left in the import folder.
-                            If Not isHasDuplicate Then
+                            ' duplicates are met again.
+                            If Not isHasDuplicateInFile Then
                                 IO.File.Delete(myFile1)
                             End If
 

@@ -809,6 +809,7 @@ exitsub:
                 ' Status is reset for each file, so a failed check in one file does not skip the
                 ' files after it.
                 Me.SyncStatus = SyncStatusEnum.Success
+                Dim HasErrorInFile As Boolean = False
 
                 TotalFileExtracted += 1
                 LoopCount += 1
@@ -990,6 +991,7 @@ exitsub:
                             DoAddLog("----------------------------------------------------------------------------------------------------" & vbNewLine)
                             Application.DoEvents()
                             HasError = True
+                            HasErrorInFile = True
                         Else
                             ' This loop runs once: reaching it means exactly one header row is
                             ' left.
@@ -1141,13 +1143,13 @@ exitsub:
                 Next
 
                 ' The file is always copied to Processed, overwriting any copy with the same name.
-                ' The source is deleted only while HasError is False; otherwise it stays in the
+                ' The source is deleted only when this file had no duplicate; otherwise it stays in the
                 ' pickup folder as well.
                 If Not Directory.Exists(ArchivePath_Success) Then Directory.CreateDirectory(ArchivePath_Success)
 
                 Try
                     File.Copy(SourcePath, Path.Combine(ArchivePath_Success, Path.GetFileName(SourcePath)), True)
-                    If HasError = False Then
+                    If HasErrorInFile = False Then
                         File.Delete(SourcePath)
                     End If
 

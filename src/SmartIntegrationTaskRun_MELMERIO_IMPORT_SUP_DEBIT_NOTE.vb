@@ -104,6 +104,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_DEBIT_NOTE : Inherits S
             ' The status is reset for each file, so a failed location or supplier check in one
             ' file does not stop the next file's checks.
             SyncStatus = SyncStatusEnum.Success
+            Dim lb_ProcessErrorInFile As Boolean = False
 
             i += 1
             trnCount = trnCount + 1
@@ -321,6 +322,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_DEBIT_NOTE : Inherits S
                            Application.DoEvents()
 
                            lb_ProcessError = True
+                           lb_ProcessErrorInFile = True
                            Continue For
                         End If
                         '--------------------
@@ -498,10 +500,10 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_DEBIT_NOTE : Inherits S
                      Try
                         File.Copy(tFileName, Path.Combine(tProcessedPath, Path.GetFileName(tFileName)), True)
 
-                        ' While lb_ProcessError is set, a copy goes to Processed but the
+                        ' After a duplicate in this file, a copy goes to Processed but the
                         ' original stays in the import folder and is read again on the next
                         ' run. On that run its already saved notes are skipped.
-                        If lb_ProcessError = False Then
+                        If lb_ProcessErrorInFile = False Then
                            File.Delete(tFileName)
                         End If
 

@@ -97,6 +97,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_INVOICE
                 ' Reset for each file, so a failed location or supplier check in one file does not
                 ' stop the next one.
                 SyncStatus = SyncStatusEnum.Success
+                Dim isMoveFileToProcessedInFile As Boolean = False
                 FileCount1 += 1
                 cntFileProcessed += 1
 
@@ -258,11 +259,9 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_INVOICE
                                         DoAddLog("----------------------------------------------------------------------------------------------------" + vbNewLine)
                                         Application.DoEvents()
                                         ' The file is copied to Processed but left in the import
-                                        ' folder, and the run ends as Failed. The flag is declared
-                                        ' outside the file loop and never reset, so every later
-                                        ' file in the same run is also copied without being
-                                        ' deleted.
+                                        ' folder, and the run ends as Failed.
                                         isMoveFileToProcessed = True
+                                        isMoveFileToProcessedInFile = True
                                     Else
                                         '// No Duplicate Found. Proceed to the Document Creation
                                         For Each dr As DataRow In MASTER_dt.Rows
@@ -448,10 +447,10 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_INVOICE
                                 Try
                                     IO.File.Copy(singleFileToImport, Path.Combine(FFilePathProcessed, Path.GetFileName(singleFileToImport)), True)
                                     ' The source file is deleted only when no duplicate document
-                                    ' has been met earlier in this run. Otherwise the copy in
+                                    ' has been met in this file. Otherwise the copy in
                                     ' Processed and the original both remain, and the original is
                                     ' read again on the next run.
-                                    If isMoveFileToProcessed = False Then IO.File.Delete(singleFileToImport)
+                                    If isMoveFileToProcessedInFile = False Then IO.File.Delete(singleFileToImport)
 
                                 Catch ex As Exception
                                     ' A failed move to Processed is written only to the task log,

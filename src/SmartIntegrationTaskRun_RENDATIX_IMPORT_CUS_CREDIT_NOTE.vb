@@ -112,6 +112,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_CREDIT_NOTE : Inherits 
 				' Reset for each file, so a failed location or customer check in an earlier file
 				' does not block the checks for this one.
 				SyncStatus = SyncStatusEnum.Success
+				Dim isProcessFilesSuccessInFile As Boolean = False
 				i_xls_file = i_xls_file + 1
 				i += 1
 
@@ -313,6 +314,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_CREDIT_NOTE : Inherits 
 										DoAddLog("----------------------------------------------------------------------------------------------------" + vbCrLf)
 										Application.DoEvents()
 										isProcessFilesSuccess = True
+										isProcessFilesSuccessInFile = True
 									Else
 
 										' Runs exactly once, because the Else branch is reached
@@ -488,11 +490,11 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_CREDIT_NOTE : Inherits 
 						End If
 						Try
 							' Copied rather than moved, so an older file of the same name in
-							' Processed is overwritten. When isProcessFilesSuccess is True, the
+							' Processed is overwritten. After a duplicate in this file, the
 							' original stays in the import folder; the next run reads it again and
 							' skips its saved documents as existing.
 							IO.File.Copy(xls_fileName, IO.Path.Combine(txtArchivePath, IO.Path.GetFileName(xls_fileName)), True)
-							If isProcessFilesSuccess = False Then
+							If isProcessFilesSuccessInFile = False Then
 								IO.File.Delete(xls_fileName)
 							End If
 						Catch ex As Exception

@@ -105,6 +105,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_DEBIT_NOTE
                 ' Reset for each file so a failed location or customer lookup in one file does not
                 ' block the checks of the next.
                 SyncStatus = SyncStatusEnum.Success
+                Dim isErrorFoundInFile As Boolean = False
 
                 iFileCount += 1
 
@@ -364,6 +365,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_DEBIT_NOTE
                                     DoAddLog("----------------------------------------------------------------------------------------------------" & vbCrLf)
                                     Application.DoEvents()
                                     isErrorFound = True
+                                    isErrorFoundInFile = True
                                     GoTo Continue_INSERT_CUS_DEBIT_TABLE
 
                                 End If
@@ -575,7 +577,7 @@ Continue_INSERT_CUS_DEBIT_TABLE:
                             ' time are then skipped by the existence check. The copy overwrites a
                             ' file of the same name already in Processed. A failed copy or delete
                             ' is only logged and does not stop the run.
-                            If Not isErrorFound Then
+                            If Not isErrorFoundInFile Then
                                 System.IO.File.Delete(sFile)
                             End If
                         Catch ex_CopyFileToProcessed As Exception

@@ -85,6 +85,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_INVOICE
                 ' Reset per file, so a failed location or customer check in one file does not
                 ' block the files after it.
                 SyncStatus = SyncStatusEnum.Success
+                Dim hasMovedToErrorInFile As Boolean = False
 
                 tmpFileCounter += 1
                 tmpSuccessCount += 1
@@ -314,10 +315,10 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_INVOICE
                                 DoAddLog("----------------------------------------------------------------------------------------------------" + vbCrLf)
                                 System.Windows.Forms.Application.DoEvents()
 
-                                ' This flag is declared outside the file loop. It decides whether
-                                ' a file is deleted after its copy to Processed and whether the
-                                ' run ends as Failed.
+                                ' The run flag makes the run end as Failed; the file flag keeps
+                                ' this file after its copy to Processed.
                                 hasMovedToError = True
+                                hasMovedToErrorInFile = True
                                 Continue For
                             End If
 
@@ -494,7 +495,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_INVOICE
                         ' then sits in both folders.
                         IO.File.Copy(tmpFile, IO.Path.Combine(tmpProcessedPath, IO.Path.GetFileName(tmpFile)), True)
                         '20250624 - dont delete if has error
-                        If hasMovedToError = False Then
+                        If hasMovedToErrorInFile = False Then
                             IO.File.Delete(tmpFile)
                         End If
                         '--------------------------------------

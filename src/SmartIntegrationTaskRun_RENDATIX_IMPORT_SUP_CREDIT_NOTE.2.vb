@@ -75,6 +75,7 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_CREDIT_NOTE
             '------------------------------------------------------------
 
             For Each ifnImportFile In FileList
+                Dim isHasWarningInFile As Boolean = False
 
                 '---------------------------------------------
 
@@ -346,6 +347,7 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_CREDIT_NOTE
 
                                         System.Windows.Forms.Application.DoEvents()
                                         isHasWarning = True
+                                        isHasWarningInFile = True
 
                                         Continue For
 
@@ -574,9 +576,8 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_CREDIT_NOTE
 
                                     ' With a warning, the file is copied to Processed but left in
                                     ' the import folder, so the next run reads it again.
-                                    ' isHasWarning stays set for the rest of the run, so every
-                                    ' later file is also kept.
-                                    If isHasWarning = False Then
+                                    ' Only a file with a warning of its own is kept.
+                                    If isHasWarningInFile = False Then
                                         File.Delete(ifnImportFile)
                                     End If
 

@@ -55,6 +55,7 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_DEBIT_NOTE
             pbarMaster.Position = 0
             For Each sFile As String In sFiles
                 SyncStatus = SyncStatusEnum.Success
+                Dim isHasErrOrderInFile As Boolean = False
                 FileCount = FileCount + 1
 
                 iRecCount += 1
@@ -257,10 +258,10 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_DEBIT_NOTE
                                 DoAddLog(String.Format("Record skipped due to Duplicate AcSupDebitNoteMID within the Excel: {0}", docNoStr))
                                 DoAddLog("----------------------------------------------------------------------------------------------------" & vbCrLf)
                                 Application.DoEvents()
-                                ' This flag is never cleared between files. Once it is set, this
-                                ' file and every later file in the run are copied to Processed but
-                                ' kept in the import folder.
+                                ' This file is copied to Processed but kept in the import folder,
+                                ' and the run ends as Failed.
                                 isHasErrOrder = True
+                                isHasErrOrderInFile = True
                                 Continue For
                             End If
 
@@ -421,7 +422,7 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_DEBIT_NOTE
                         Try
                             ' Copy the file to the "processed" directory
                             IO.File.Copy(sFile, IO.Path.Combine(sProcessDir, IO.Path.GetFileName(sFile)), True)
-                            If isHasErrOrder = False Then
+                            If isHasErrOrderInFile = False Then
                                 IO.File.Delete(sFile)
                             End If
                         Catch ex As Exception

@@ -62,6 +62,7 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_INVOICE
                 ' Status is reset for each file, so a failed location or supplier check in one
                 ' file does not block the next file.
                 SyncStatus = SyncStatusEnum.Success
+                Dim isNeedLogInFile As Boolean = False
                 ' This counts files started, not files that succeeded, and it only feeds the
                 ' progress text.
                 intSuccessCount += 1
@@ -239,6 +240,7 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_INVOICE
                                 DoAddLog("----------------------------------------------------------------------------------------------------" & vbCrLf)
                                 Application.DoEvents()
                                 isNeedLog = True
+                                isNeedLogInFile = True
                             Else
                                 ' dtH holds exactly one row at this point, so this loop runs once.
                                 For Each drH As DataRow In dtH.Rows
@@ -392,10 +394,9 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_INVOICE
                         End If
                         Try
                             File.Copy(strFilePath, Path.Combine(processedFilePath, Path.GetFileName(strFilePath)), True)
-                            ' isNeedLog is not reset between files. After a date conflict in any
-                            ' file, every later file is also copied to Processed but kept in
-                            ' ImportPath.
-                            If Not isNeedLog Then
+                            ' After a date conflict in this file, it is copied to Processed but
+                            ' kept in ImportPath.
+                            If Not isNeedLogInFile Then
                                 File.Delete(strFilePath)
                             End If
                         Catch ex As Exception

@@ -1086,7 +1086,7 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CASH_SALES
                             .ItemTotalWithGST = .ItemTotal + tItemTaxAmount
                             .ItemTotalWithoutGST = .ItemTotal
                             .ItemGSTAmount = tItemTaxAmount
-                            .ItemLocalGSTAmount = tItemTaxAmount * .ItemLocalGSTAmount
+                            .ItemLocalGSTAmount = tItemTaxAmount
                             ' A stock item with no sales account posts to the company's
                             ' default sales account.
                             If tAccountNoSales = String.Empty Then
@@ -2108,8 +2108,8 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CASH_SALES
 
     ''' <summary>
     ''' Returns an AcPayment filled from the last matching row. When no row matches, the object
-    ''' keeps its initial property values. On an error it returns Nothing, and reading
-    ''' PaymentType from it in DoCalculate throws, which fails the document.
+    ''' keeps its initial property values. On an error it passes on the exception, which fails
+    ''' the document.
     ''' </summary>
     Private Function GetAcPayment(paramAcPaymentCode As String, paramAcDbConnection As AcDBConnection) As AcPayment
         Dim myAnswer As New AcPayment
@@ -2132,7 +2132,7 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CASH_SALES
                 tSQLConnection.Close()
 
             Catch ex As Exception
-                myAnswer = Nothing
+                Throw
             End Try
         End Using
 

@@ -1113,9 +1113,10 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
                 myAcCusInvoiceM.DocumentItemTotalPrice = myAcCusInvoiceD.Sum(Function(x) x.ItemTotalPrice)
                 myAcCusInvoiceM.DocumentDiscountType = String.Empty
                 myAcCusInvoiceM.DocumentDiscountAmount = 0
-                ' ItemTotalPriceWithGST equals the net line total, so lines of 45.00 and 20.00
-                ' give 65.00 here, and the same value flows to the final and local amounts.
-                myAcCusInvoiceM.DocumentNetAmount = myAcCusInvoiceD.Sum(Function(x) x.ItemTotalPriceWithGST)
+                ' Line totals plus the TaxAmt values of tax-exclusive lines, so exclusive lines of
+                ' 45.00 and 20.00 with tax of 3.60 and 1.60 give 70.20 here, and the same value
+                ' flows to the final and local amounts.
+                myAcCusInvoiceM.DocumentNetAmount = myAcCusInvoiceD.Sum(Function(x) x.ItemTotalPriceWithGST + If(x.ItemIsGSTInclusive = "Y", 0D, x.ItemGSTAmount))
                 myAcCusInvoiceM.DocumentCentBalance = 0
                 myAcCusInvoiceM.DocumentFinalAmount = myAcCusInvoiceM.DocumentNetAmount
                 myAcCusInvoiceM.DocumentLocalItemTotalPrice = myAcCusInvoiceD.Sum(Function(x) x.ItemLocalTotalPrice)
@@ -1156,7 +1157,7 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
                 ' Adds the TaxAmt sum. Tax amounts of 3.60 and 1.60 on the example lines give
                 ' 5.20 of tax and 70.20 in total.
                 myAcCusInvoiceM.EInvoiceTotalIncludingTax = myAcCusInvoiceM.EInvoiceTotalExcludingTax + myAcCusInvoiceM.DocumentItemGSTAmount
-                ' Payable is DocumentFinalAmount, which excludes TaxAmt: 65.00 in the example.
+                ' Payable is DocumentFinalAmount: 70.20 in the example.
                 myAcCusInvoiceM.EInvoiceTotalPayableAmount = myAcCusInvoiceM.DocumentFinalAmount
 
                 ' Assigned inside the loop, so each header row replaces the previous output.

@@ -552,10 +552,10 @@ Partial Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
                 objAcCusRefundNoteM.DocumentItemTotalPrice = lstAcDNoteD.Sum(Function(x) x.ItemTotalPrice)
                 objAcCusRefundNoteM.DocumentDiscountType = String.Empty
                 objAcCusRefundNoteM.DocumentDiscountAmount = 0
-                ' The net, final and payment amounts add up ItemTotalPriceWithGST, so they leave
-                ' out TaxAmt. Example: lines of 45.00 and 30.00 with tax 6.00 give a net and final
-                ' amount of 75.00.
-                objAcCusRefundNoteM.DocumentNetAmount = lstAcDNoteD.Sum(Function(x) x.ItemTotalPriceWithGST)
+                ' The net, final and payment amounts add up ItemTotalPriceWithGST and the TaxAmt of
+                ' tax-exclusive lines. Example: exclusive lines of 45.00 and 30.00 with tax 6.00
+                ' give a net and final amount of 81.00.
+                objAcCusRefundNoteM.DocumentNetAmount = lstAcDNoteD.Sum(Function(x) x.ItemTotalPriceWithGST + If(x.ItemIsGSTInclusive = "Y", 0D, x.ItemGSTAmount))
                 objAcCusRefundNoteM.DocumentCentBalance = 0
                 objAcCusRefundNoteM.DocumentFinalAmount = objAcCusRefundNoteM.DocumentNetAmount
 
@@ -597,16 +597,14 @@ Partial Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
                 ' DocumentDiscountAmount is always 0 here, so the total excluding tax equals the
                 ' sum of the line total prices.
                 objAcCusRefundNoteM.EInvoiceTotalExcludingTax = objAcCusRefundNoteM.DocumentItemTotalPriceWithoutGST - objAcCusRefundNoteM.DocumentDiscountAmount
-                ' Only this total adds the line tax. With the example lines it gives 75.00
-                ' excluding tax and 81.00 including tax, while the payable amount stays 75.00.
+                ' With the example lines it gives 75.00 excluding tax and 81.00 including tax.
                 objAcCusRefundNoteM.EInvoiceTotalIncludingTax = objAcCusRefundNoteM.EInvoiceTotalExcludingTax + objAcCusRefundNoteM.DocumentItemGSTAmount
-                ' This is DocumentFinalAmount, so the payable amount leaves out the line tax that
-                ' EInvoiceTotalIncludingTax adds.
+                ' This is DocumentFinalAmount: 81.00 in the example.
                 objAcCusRefundNoteM.EInvoiceTotalPayableAmount = objAcCusRefundNoteM.DocumentFinalAmount
 
                 'cal Payment
-                objAcCusRefundNoteM.DocumentPaymentAmount = lstAcDNoteD.Sum(Function(x) x.ItemTotalPriceWithGST)
-                objAcCusRefundNoteM.DocumentPaymentCurrencyAmount = lstAcDNoteD.Sum(Function(x) x.ItemTotalPriceWithGST)
+                objAcCusRefundNoteM.DocumentPaymentAmount = objAcCusRefundNoteM.DocumentFinalAmount
+                objAcCusRefundNoteM.DocumentPaymentCurrencyAmount = objAcCusRefundNoteM.DocumentFinalAmount
                 'payment
                 Dim dtBillPaymentMethodInfo As DataTable = SmartIntegrationLib.GetBillPaymentMethodInfo(strBillPaymentMethodID, myDBConnection)
                 Dim row_BillPaymentMethodInfo As DataRow = Nothing

@@ -52,6 +52,7 @@ Public Class SmartIntegrationTaskRun_Bridador_IMPORT_CASH_SALES
 
             Dim myTotalFile As Integer = 0
             Dim myTotalFileInFolder As Integer = 0
+            Dim myHasFailedFile As Boolean = False
 
             Dim myFolderToUpload As String = ImportPath
             Dim myFileFormat As String = FileFormatFileName
@@ -70,6 +71,7 @@ Public Class SmartIntegrationTaskRun_Bridador_IMPORT_CASH_SALES
             pbarMaster.Properties.Maximum = myTotalFileInFolder
             pbarMaster.Position = 0
             For Each myFile As String In myFiles
+                If SyncStatus = SyncStatusEnum.Failed Then myHasFailedFile = True
                 ' The status is reset per file, so a validation failure only holds back its own
                 ' file.
                 SyncStatus = SyncStatusEnum.Success 'reset the syncstatus as success
@@ -376,9 +378,9 @@ Public Class SmartIntegrationTaskRun_Bridador_IMPORT_CASH_SALES
 
             lblProgress.Text = $"Process completed."
             Application.DoEvents()
-            ' The run ends as Success even when files were held back or skipped. Only an exception
-            ' reaching the catch below marks it Failed.
-            SyncStatus = SyncStatusEnum.Success
+            ' A file held back by its location, customer or payment-code check marks the run
+            ' Failed.
+            If myHasFailedFile Then SyncStatus = SyncStatusEnum.Failed
 
         Catch ex As Exception
             lblProgress.Text = $"Process completed with errors."

@@ -317,6 +317,18 @@ Public Class IntegrationImportTests
                                                Function(c) MakeRows(c, New Dictionary(Of String, String) From {{"Document Number", "DOC1"}, {"Document Date", "01/02/2024"}, {"Location ID", " L1 "}})))
     End Sub
 
+    <Fact>
+    Public Sub CA_CusInvoiceAndRefundNote_LeaveAFileWithoutItsColumnsAndCheckTheNext()
+        For Each myTask As Func(Of SmartIntegrationTaskManager, Boolean) In {Function(m) m.DoTask_CA_IMPORT_CUS_INVOICE(), Function(m) m.DoTask_CA_IMPORT_CUS_REFUND_NOTE()}
+            Dim myBadRows As New List(Of String()) From {New String() {"Unknown"}, New String() {"1"}}
+            Dim myColumns As List(Of String) = DoRunImport(myTask, New Dictionary(Of String, List(Of String())) From {{"a.xlsx", myBadRows}}).MissingColumns()
+            Dim myResult As ImportResult = DoRunImport(myTask, New Dictionary(Of String, List(Of String())) From {{"a.xlsx", myBadRows}, {"b.xlsx", OneLineAtL1(myColumns)}})
+            Assert.True(File.Exists(Path.Combine(myResult.ImportPath, "a.xlsx")))
+            Assert.DoesNotContain("does not belong", myResult.ErrorLog)
+            AssertLocationChecked(myResult)
+        Next
+    End Sub
+
 End Class
 
 <CollectionDefinition("Company settings cache", DisableParallelization:=True)>

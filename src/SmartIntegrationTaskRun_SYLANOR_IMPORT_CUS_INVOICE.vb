@@ -96,6 +96,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_INVOICE
             pbarMaster.Position = 0
 
             For Each ImportFile As String In ImportFiles
+                If SyncStatus = SyncStatusEnum.Failed Then myHasError = True
+                Dim myFileHasError As Boolean = False
                 ' SyncStatus is reset for each file, so a failed location or customer check blocks
                 ' only the file it came from.
                 SyncStatus = SyncStatusEnum.Success
@@ -291,11 +293,10 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_INVOICE
                                     DoAddLog($"Record skipped due to Duplicate Document Number within the Excel: {DocumentNumber}")
                                     DoAddLog($"----------------------------------------------------------------------------------------------------{vbCrLf}")
                                     Application.DoEvents()
-                                    ' myHasError covers the whole run and is never reset for each
-                                    ' file. Once it is set, this file and every later file in the
-                                    ' run are copied to Processed but left in the import folder,
-                                    ' and the run ends as Failed.
+                                    ' myFileHasError leaves this file in the import folder after
+                                    ' its copy to Processed; myHasError ends the run as Failed.
                                     myHasError = True
+                                    myFileHasError = True
                                 Else
                                     ' At most one row is left here, so this loop runs once per
                                     ' document.
@@ -411,7 +412,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_INVOICE
                                             isMoveToError = True
                                             ' Exit For leaves the single-pass header loop, so
                                             ' processing goes on with the next document number.
-                                            ' myHasError is not touched here, so a document
+                                            ' Neither error flag is set here, so a document
                                             ' skipped this way does not by itself keep the source
                                             ' file in the import folder or mark the run as failed.
                                             Exit For
@@ -462,10 +463,10 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_INVOICE
                         Try
                             IO.File.Copy(ImportFile, IO.Path.Combine(myImportPathProcessed, IO.Path.GetFileName(ImportFile)), True)
                             ' The copy always happens. The delete happens only when no duplicate
-                            ' number has been found so far in this run. A file left behind is
+                            ' number has been found in this file. A file left behind is
                             ' imported again on the next run, where documents already saved are
                             ' skipped as existing.
-                            If myHasError = False Then
+                            If myFileHasError = False Then
                                 IO.File.Delete(ImportFile)
                             End If
                         Catch ex As Exception
@@ -479,9 +480,9 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_INVOICE
 
             Next
 
-            ' The final status is set from myHasError alone and replaces the per-file SyncStatus
-            ' left by the last file.
-            If myHasError = False Then
+            ' The run fails when a file had a duplicate number or failed its location or customer
+            ' check.
+            If myHasError = False AndAlso SyncStatus <> SyncStatusEnum.Failed Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()
                 SyncStatus = SyncStatusEnum.Success

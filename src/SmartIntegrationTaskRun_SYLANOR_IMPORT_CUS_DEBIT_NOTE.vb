@@ -87,6 +87,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_DEBIT_NOTE
             Me.pbarMaster.Position = 0
 
             For Each fFile As String In fFiles
+                If SyncStatus = SyncStatusEnum.Failed Then isError = True
+                Dim isFileError As Boolean = False
                 ' This is reset for each file, so an unknown location or customer in an earlier
                 ' file does not make later files skip at the checks below.
                 SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Success
@@ -304,10 +306,10 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_DEBIT_NOTE
                             DoAddLog($"----------------------------------------------------------------------------------------------------{vbCrLf}")
                             Application.DoEvents()
 
-                            ' isError is declared once for the whole run and is not cleared per
-                            ' file. From this point on, each remaining file is copied to Processed
-                            ' but left in the import folder, and the run ends as Failed.
+                            ' isFileError leaves this file in the import folder after its copy
+                            ' to Processed; isError ends the run as Failed.
                             isError = True
+                            isFileError = True
                         Else
                             For Each itmCusDebitNoteM As DataRow In TableBind.Rows
                                 Dim paramAcCusDebitNoteMID As String = docNo
@@ -501,12 +503,12 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_DEBIT_NOTE
                 Try
                     Dim processedFile As String = Path.Combine(processedFolder, Path.GetFileName(fFile))
                     ' The copy always overwrites a file of the same name in Processed. The
-                    ' original is deleted only while isError is still False. After a duplicate
-                    ' number anywhere earlier in this run, the original also stays in the import
-                    ' folder and is read again on the next run.
+                    ' original is deleted only while isFileError is still False. After a duplicate
+                    ' number in this file, the original also stays in the import folder and is
+                    ' read again on the next run.
                     File.Copy(fFile, processedFile, True)
 
-                    If isError = False Then
+                    If isFileError = False Then
                         File.Delete(fFile)
                     End If
                 Catch ex As Exception
@@ -517,8 +519,9 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_DEBIT_NOTE
 
             Next
 
-            ' The overall status is decided here by isError alone.
-            If isError = False Then
+            ' The run fails when a file had a duplicate number or failed its location or customer
+            ' check.
+            If isError = False AndAlso SyncStatus <> SmartIntegrationTaskBase.SyncStatusEnum.Failed Then
                 Me.lblProgress.Text = "Process completed."
                 Application.DoEvents()
 

@@ -119,6 +119,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_DEBIT_NOTE
             pbarMaster.Position = 0
 
             For Each myFile In arrOfFiles
+                If SyncStatus = SyncStatusEnum.Failed Then isHasErrorSync = True
+                Dim isFileHasError As Boolean = False
 
                 ' SyncStatus is reset per file, so a location failure in an earlier file does not
                 ' block the next one.
@@ -268,6 +270,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_DEBIT_NOTE
                                 DoAddLog("----------------------------------------------------------------------------------------------------" & vbCrLf)
                                 Application.DoEvents()
                                 isHasErrorSync = True
+                                isFileHasError = True
                             Else
 
                                 For Each row As DataRow In dt.Rows
@@ -449,10 +452,10 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_DEBIT_NOTE
                             'save to success
                             File.Copy(myFile, Path.Combine(successFilePath, Path.GetFileName(myFile)), True)
                             ' The copy to Processed is made in every case. The import file is
-                            ' deleted only while isHasErrorSync is still False. Once a duplicate
-                            ' document has been met in this run, the file also stays in the import
+                            ' deleted only while isFileHasError is still False. Once a duplicate
+                            ' document has been met in this file, the file also stays in the import
                             ' folder.
-                            If Not isHasErrorSync Then
+                            If Not isFileHasError Then
                                 ' delete the file for Import
                                 File.Delete(myFile)
                             End If
@@ -473,9 +476,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_DEBIT_NOTE
 
 #End Region
 
-            ' The final status depends on isHasErrorSync alone, and only the duplicate check sets
-            ' it.
-            If isHasErrorSync = False Then
+            ' The run fails when a file had a duplicate document or failed its location check.
+            If isHasErrorSync = False AndAlso SyncStatus <> SyncStatusEnum.Failed Then
                 lblProgress.Text = $"Process completed."
                 Application.DoEvents()
                 SyncStatus = SyncStatusEnum.Success

@@ -26,7 +26,7 @@ Namespace Global.MailBee.SmtpMail
         Friend Property AccountName As String
         Friend Property Password As String
         Friend Property AuthMethods As AuthenticationMethods
-        ''' <summary>Seconds to wait for the server; 0 keeps MailKit's default.</summary>
+        ''' <summary>Milliseconds to wait for the server; 0 keeps MailKit's default.</summary>
         Public Property Timeout As Integer
         Public Property SslMode As SslStartupMode
         ' Bulk-sending settings: the stand-in sends one message per Send and keeps them as given.
@@ -83,7 +83,7 @@ Namespace Global.MailBee.SmtpMail
             If myServer.SslMode = SslStartupMode.UseStartTls Then myOptions = SecureSocketOptions.StartTls
             If myServer.SslMode = SslStartupMode.UseStartTlsIfSupported Then myOptions = SecureSocketOptions.StartTlsWhenAvailable
             Using myClient As New MailKit.Net.Smtp.SmtpClient()
-                If myServer.Timeout > 0 Then myClient.Timeout = myServer.Timeout * 1000
+                If myServer.Timeout > 0 Then myClient.Timeout = myServer.Timeout
                 Try
                     myClient.Connect(myServer.Name, myServer.Port, myOptions)
                     If myServer.AuthMethods = AuthenticationMethods.SaslOAuth2 Then

@@ -442,7 +442,11 @@ Partial Public Class SmartSyncManager
                                 For Each product As CalteVanERP.POCO.Products In listOfProducts
                                     lblProgress.Text = String.Format("Downloading Inventory Item | iSKU: {0} [{1} / {2}]...", product.item_id, tmpCount.ToString, tmpTotalItem.ToString)
                                     Dim SGE_ItemID2 As Long = product.item_id
-                                    myCalteVanERPHelper.DownloadAndSaveItemByID(myCalteVanERPStore.AcCalteVanERPStoreID, myCalteVanERPStore.AcCompanyID, CStr(SGE_ItemID2), tmpConnection)
+                                    Try
+                                        myCalteVanERPHelper.DownloadAndSaveItemByID(myCalteVanERPStore.AcCalteVanERPStoreID, myCalteVanERPStore.AcCompanyID, CStr(SGE_ItemID2), tmpConnection)
+                                    Catch ex As Exception
+                                        strAllMessage.AppendLine(String.Format("Store ID: {0}, Item ID: {1}, {2}", myCalteVanERPStore.AcCalteVanERPStoreID, SGE_ItemID2, ex.Message))
+                                    End Try
                                 Next
                             Else
                                 ' The error may be an array or a single string. Any other token

@@ -546,7 +546,7 @@ Partial Public Class SmartSyncManager
                         End Try
 
                         ' The checkpoint is cleared after the move. If the move failed, the file
-                        ' is read again from batch 1 on the next run. Save errors are ignored.
+                        ' is read again from batch 1 on the next run.
                         Try
                             Dim lCheckPointDR As DataRow = SmartClientEmbeddedDB.Instance().GetDataRow_TableDBConnection(FAcDBConnection.AcDBConnectionID)
                             lCheckPointDR.Item("Shoppe2GoUploadProductQuantityFileName") = lFile
@@ -554,6 +554,7 @@ Partial Public Class SmartSyncManager
                             lCheckPointDR.Item("Shoppe2GoUploadProductQuantityErrorAtBatchNo") = 0
                             SmartClientEmbeddedDB.Instance().DoSaveXML()
                         Catch ex As Exception
+                            SyncErrorLog.AppendLine(ex.Message)
                         End Try
                     Else
 
@@ -573,6 +574,7 @@ Partial Public Class SmartSyncManager
                             lCheckPointDR.Item("Shoppe2GoUploadProductQuantityErrorAtBatchNo") = lCurrentBatch
                             SmartClientEmbeddedDB.Instance().DoSaveXML()
                         Catch ex As Exception
+                            SyncErrorLog.AppendLine(ex.Message)
                         End Try
 
                     End If

@@ -806,6 +806,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_DEBIT_NOTE
 
         Catch ex As Exception
             SyncErrorLog.AppendLine(ex.Message)
+            SyncStatus = SyncStatusEnum.Failed
         Finally
             myDBConnection_Final.Close()
             lblProgress.Text = "-"
@@ -846,10 +847,12 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_DEBIT_NOTE
             pbarMaster.Properties.Maximum = myTotalItem
 
             Dim myManagerProcessorList As New List(Of SmartEInvoiceEmailScheduleHeader)
+            Dim myDict_SendWhenDatasetIsZero As New Dictionary(Of SmartEInvoiceEmailScheduleHeader, Boolean)
+            Dim myDict_EmailRecordCount As New Dictionary(Of SmartEInvoiceEmailScheduleHeader, Boolean)
 
-            ' These two flags are shared across the build loop and reset per row, so after the
-            ' loop they hold the last built document's values. Every zip send and every recorded
-            ' log text uses those values.
+            ' These two flags are shared across the build loop and reset per row. Each built
+            ' document's values are kept, and each zip sets the flags again from its own
+            ' documents before its email is sent and its log text saved.
             Dim IS_SendWhenDatasetIsZero As Boolean = True
             Dim IS_EmailRecordCount As Boolean = False
 
@@ -959,6 +962,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_DEBIT_NOTE
                     ' build is logged but its schedule row is left unchanged, and it is not part
                     ' of any zip.
                     myManagerProcessorList.Add(myManagerProcessor.EmailHeader)
+                    myDict_SendWhenDatasetIsZero(myManagerProcessor.EmailHeader) = IS_SendWhenDatasetIsZero
+                    myDict_EmailRecordCount(myManagerProcessor.EmailHeader) = IS_EmailRecordCount
 
                 Catch ex As Exception
                     DoAddLog(ex.Message)
@@ -978,7 +983,6 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_DEBIT_NOTE
 
                     Dim myAttachmentZipFileName As String = ""
 
-                    Try
                         Dim mySendNo As Integer = 1
                         ' Zip files are matched by the name prefix and ordered by the number after
                         ' it, not by text. Parts 1, 2 and 10 go out as 1, 2, 10 rather than 1, 10,
@@ -994,6 +998,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_DEBIT_NOTE
 
                         For Each _FileFullName As String In myZipFiles
                             myAttachmentZipFileName = _FileFullName
+                            Dim myIsZipEmailSent As Boolean = False
+                            Try
                             ' The match is an exact string comparison against the full zip path,
                             ' so a header must hold the same path text.
                             Dim ConSoList As List(Of SmartEInvoiceEmailScheduleHeader) = myManagerProcessorList.Where(Function(x) x.AttachmentZipFileName = _FileFullName).ToList()
@@ -1013,7 +1019,10 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_DEBIT_NOTE
                             myManagerProcessorMerging.IsCustomScript = True
                             myManagerProcessorMerging.IsCustomScriptEnableConsoEmail = True
                             myManagerProcessorMerging.strEInvoiceDateConcat = myreportName
+                            IS_SendWhenDatasetIsZero = ConSoList.Any(Function(x) myDict_SendWhenDatasetIsZero(x))
+                            IS_EmailRecordCount = ConSoList.Any(Function(x) myDict_EmailRecordCount(x))
                             myManagerProcessorMerging.DoReport_SendEmail(IS_SendWhenDatasetIsZero, IS_EmailRecordCount, True, _FileFullName)
+                            myIsZipEmailSent = True
                             mySendNo += 1
 
                             DoAddLog("  Saving record state...")
@@ -1075,19 +1084,13 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_DEBIT_NOTE
                                 End Using
                             Next
 
-                        Next
-                        DoAddLog("  Process completed.")
-
                     Catch ex As Exception
                         ' Only documents in the zip being handled when the error hit are marked
-                        ' FAILED. Zips already sent keep their SUCCESS rows, and later zips are
-                        ' neither sent nor recorded in this run.
+                        ' FAILED, and only if that zip was not sent yet. Zips already sent keep
+                        ' their SUCCESS rows, and the later zips are still sent.
                         DoAddLog(ex.Message)
                         SyncErrorLog.AppendLine(ex.Message)
-                        ' If the error occurs before the first zip is taken,
-                        ' myAttachmentZipFileName is still empty, no header matches, and no row is
-                        ' marked.
-                        Dim myFailedList As List(Of SmartEInvoiceEmailScheduleHeader) = myManagerProcessorList.Where(Function(x) x.AttachmentZipFileName = myAttachmentZipFileName).ToList()
+                        Dim myFailedList As List(Of SmartEInvoiceEmailScheduleHeader) = myManagerProcessorList.Where(Function(x) Not myIsZipEmailSent AndAlso x.AttachmentZipFileName = myAttachmentZipFileName).ToList()
                         For Each item In myFailedList
 
                             Dim myDT_AcEInvoiceEmailScheduleD As New DataTable
@@ -1135,11 +1138,14 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_DEBIT_NOTE
                             End Using
                         Next
                     End Try
+                        Next
+                        DoAddLog("  Process completed.")
                 End If
             End If
 
         Catch ex As Exception
             SyncErrorLog.AppendLine(ex.Message)
+            SyncStatus = SyncStatusEnum.Failed
         Finally
             myDBConnection_Final.Close()
             lblProgress.Text = "-"
@@ -1158,9 +1164,9 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_DEBIT_NOTE
         ' This connection serves the scheduling phase only and is closed before sending starts.
         FmyConnection = New SqlClient.SqlConnection(myDBConnection.DBConnectionString)
         Try
-            ' An open failure is swallowed here.
             FmyConnection.Open()
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
         End Try
         Dim myLogDateTime As String = Now.ToString("yyyy-MM-dd HH:mm:ss.fff")
         Dim logTimeRun As Integer = 1

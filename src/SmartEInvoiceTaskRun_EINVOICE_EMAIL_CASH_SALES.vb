@@ -859,9 +859,10 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CASH_SALES
                 End Try
             Next
         Catch ex As Exception
-            ' Failures outside the per-document Try, such as the pending fetch, are only appended
-            ' to SyncErrorLog.
+            ' Failures outside the per-document Try, such as the pending fetch, are appended to
+            ' SyncErrorLog and mark the run Failed.
             SyncErrorLog.AppendLine(ex.Message)
+            SyncStatus = SyncStatusEnum.Failed
         Finally
             ' This runs on every path, so the label resets to '-' even after a failure.
             mySqlConnection.Close()
@@ -1017,7 +1018,6 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CASH_SALES
                 If FileBatchID > 0 Then
                     Dim AttachmentZipPath As String = String.Empty
 
-                    Try
                         Dim SendEmailBatchID As Integer = 1
                         '//Let's get all zip file-name belonged to current document-source,...
                         Dim AttachmentZipFiles = Directory.GetFiles(paramCustomFilePath, AttachmentZip & "*.zip") _
@@ -1030,6 +1030,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CASH_SALES
                         Dim TotalZipSendEmail As Integer = AttachmentZipFiles.Count()
                         For Each FileZipPath In AttachmentZipFiles
                             AttachmentZipPath = FileZipPath
+                            Dim IsZipEmailSent As Boolean = False
+                            Try
                             ' Headers are matched by exact string equality between
                             ' AttachmentZipFileName and the path returned by Directory.GetFiles,
                             ' which is built from paramCustomFilePath as passed. If the two forms
@@ -1054,6 +1056,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CASH_SALES
                                 HasNumericValue = myInternal_SmartEInvoiceEmailScheduleHeaderList.Any(Function(x) DocumentEmptyDataFlags(x).Item2)
                             End If
                             myZipSmartEInvoiceEmailScheduleManager.DoReport_SendEmail(EnableEmailSendWithEmptyData, HasNumericValue, True, FileZipPath)
+                            IsZipEmailSent = True
                             SendEmailBatchID += 1
                             '//Record down these sending emails
                             DoAddLog($"  Saving record state...")
@@ -1111,15 +1114,12 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CASH_SALES
                                 End Using
 
                             Next
-                        Next
-
-                        DoAddLog("  Process completed.")
                     Catch ex As Exception
                         DoAddLog(ex.Message)
                         SyncErrorLog.AppendLine(ex.Message)
                         ' AttachmentZipPath holds the last zip assigned in the loop, which is the
                         ' one being handled when the failure happened.
-                        Dim myInternal_SmartEInvoiceEmailScheduleHeaderList = SmartEInvoiceEmailScheduleHeaderList.Where(Function(x) x.AttachmentZipFileName = AttachmentZipPath).ToList()
+                        Dim myInternal_SmartEInvoiceEmailScheduleHeaderList = SmartEInvoiceEmailScheduleHeaderList.Where(Function(x) Not IsZipEmailSent AndAlso x.AttachmentZipFileName = AttachmentZipPath).ToList()
                         For Each item In myInternal_SmartEInvoiceEmailScheduleHeaderList
                             Dim myDataTable_AcEInvoiceEmailScheduleD = New DataTable
                             Dim mySqlStmt_AcEInvoiceEmailScheduleD = "SELECT * FROM AcEInvoiceEmailScheduleD WHERE AcEInvoiceEmailScheduleMID = @AcEInvoiceEmailScheduleMID AND ItemNo = @ItemNo"
@@ -1164,12 +1164,17 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CASH_SALES
                             End Using
                         Next
                     End Try
+                        Next
+
+                        DoAddLog("  Process completed.")
                 End If
             End If
 
         Catch ex As Exception
-            ' Outer failures, such as the pending fetch, are only appended to SyncErrorLog.
+            ' Outer failures, such as the pending fetch, are appended to SyncErrorLog and mark the
+            ' run Failed.
             SyncErrorLog.AppendLine(ex.Message)
+            SyncStatus = SyncStatusEnum.Failed
         Finally
             mySqlConnection.Close()
             lblProgress.Text = "-"
@@ -1186,10 +1191,10 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CASH_SALES
         Call MyBase.DoSyncData()
 
         FmyConnection = New SqlClient.SqlConnection(myDBConnection.DBConnectionString)
-        ' An Open failure is ignored and not logged here.
         Try
             FmyConnection.Open()
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
         End Try
 
         ' The millisecond timestamp identifies this run in the task log.
@@ -1469,8 +1474,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CASH_SALES
             pbarMaster.Position = 0
             lblProgress.Text = "Process completed."
             Application.DoEvents()
-            ' Success is set before any email is sent. Errors in the send step go only to
-            ' SyncErrorLog and do not change SyncStatus.
+            ' Success is set before any email is sent. A send-step failure outside its per-email
+            ' handlers, such as the pending fetch, sets it to Failed.
             Me.SyncStatus = SyncStatusEnum.Success
         Catch ex As Exception
             ProcessLogStatus = False

@@ -775,8 +775,9 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_ADJUSTMENT
             Next
         Catch ex As Exception
             ' Errors outside the per-schedule handler, such as loading the pending list, end the
-            ' run. They are recorded only in SyncErrorLog.
+            ' run. They are recorded in SyncErrorLog and mark the run Failed.
             SyncErrorLog.AppendLine(ex.Message)
+            SyncStatus = SyncStatusEnum.Failed
         Finally
             sqlConn.Close()
             lblProgress.Text = "-"
@@ -944,7 +945,6 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_ADJUSTMENT
                 ' written.
                 If intItemTotalZipFileSize > 0 Then
                     Dim strAttachmentZipFileName As String = String.Empty
-                    Try
                         Dim intCount As Integer = 1
                         ' Zip files are ordered by the number after the prefix. Names ending 1, 2
                         ' and 10 therefore sort as 1, 2, 10 rather than 1, 10, 2. A suffix that
@@ -958,6 +958,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_ADJUSTMENT
                         Dim intZipFileCount As Integer = listZipFiles.Count()
                         For Each zipFilePath In listZipFiles
                             strAttachmentZipFileName = zipFilePath
+                            Dim blnIsZipEmailSent As Boolean = False
+                            Try
                             ' Schedules are matched to a zip by exact equality with the full path
                             ' returned by GetFiles.
                             Dim listEInvoiceEmailScheduleHeaderByAttachmentZipFileName = listEInvoiceEmailScheduleHeader.Where(Function(x) x.AttachmentZipFileName = zipFilePath).ToList()
@@ -978,6 +980,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_ADJUSTMENT
                             ' instead of a single report.
                             Dim blnSendZip As Boolean = listEInvoiceEmailScheduleHeaderByAttachmentZipFileName.Any(Function(x) dictSendEmail(x))
                             myEInvoiceEmailScheduleManager_temp.DoReport_SendEmail(False, blnSendZip, True, zipFilePath)
+                            blnIsZipEmailSent = True
                             intCount = intCount + 1
 
                             '------------------
@@ -1032,9 +1035,6 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_ADJUSTMENT
                                     End If
                                 End Using
                             Next
-                        Next
-
-                        DoAddLog("  Process completed.")
 
                     Catch ex As Exception
                         DoAddLog(ex.Message)
@@ -1043,7 +1043,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_ADJUSTMENT
                         '------------------
                         '-- Update state to Email Schedule --
                         '------------------
-                        Dim listEInvoiceEmailScheduleHeaderFailed = listEInvoiceEmailScheduleHeader.Where(Function(x) x.AttachmentZipFileName = strAttachmentZipFileName).ToList()
+                        Dim listEInvoiceEmailScheduleHeaderFailed = listEInvoiceEmailScheduleHeader.Where(Function(x) Not blnIsZipEmailSent AndAlso x.AttachmentZipFileName = strAttachmentZipFileName).ToList()
                         For Each myEInvoiceEmailScheduleHeader In listEInvoiceEmailScheduleHeaderFailed
                             Dim tblEInvoiceEmail = New DataTable
                             Dim strSQL_AcEInvoiceEmailScheduleD As String = "SELECT * FROM AcEInvoiceEmailScheduleD WHERE AcEInvoiceEmailScheduleMID = @AcEInvoiceEmailScheduleMID AND ItemNo = @ItemNo"
@@ -1088,11 +1088,15 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_ADJUSTMENT
                             End Using
                         Next
                     End Try
+                        Next
+
+                        DoAddLog("  Process completed.")
                 End If
             End If
 
         Catch ex As Exception
             SyncErrorLog.AppendLine(ex.Message)
+            SyncStatus = SyncStatusEnum.Failed
         Finally
             sqlConn.Close()
             lblProgress.Text = "-"
@@ -1105,13 +1109,13 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_ADJUSTMENT
 
         Dim paramEnabledEmail = False
 
-        ' A failed open is ignored here. The task queries below use this connection, and an error
+        ' A failed open is logged here. The task queries below use this connection, and an error
         ' they raise is handled by the catch further down.
         FmyConnection = New SqlConnection(myDBConnection.DBConnectionString)
         Try
             FmyConnection.Open()
         Catch ex As Exception
-
+            SyncErrorLog.AppendLine(ex.Message)
         End Try
 
         ' This timestamp includes milliseconds and is passed to the task log as the sync key.

@@ -888,9 +888,10 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_INVOICE
             Next
 
         Catch ex As Exception
-            ' Failures in loading the pending list or the connection land here. The rows not yet
-            ' reached keep their current status.
+            ' Failures in loading the pending list or the connection land here and mark the run
+            ' Failed. The rows not yet reached keep their current status.
             SyncErrorLog.AppendLine(ex.Message)
+            SyncStatus = SyncStatusEnum.Failed
         Finally
             myConnection.Close()
             Me.lblProgress.Text = "-"
@@ -1088,7 +1089,6 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_INVOICE
                 If zipCount > 0 Then
                     Dim zipLastFile As String = ""
 
-                    Try
                         Dim zipIndex As Integer = 1
                         Dim zipMaxFile As Integer
 
@@ -1106,6 +1106,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_INVOICE
 
                         For Each zipFile In zipList
                             zipLastFile = zipFile
+                            Dim zipEmailSent As Boolean = False
+                            Try
 
                             ' The match is an exact string comparison of full paths.
                             ' AttachmentZipFileName must hold the same path text that
@@ -1138,6 +1140,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_INVOICE
                                 emailReportContainData = myAcEInvoiceEmailScheduleM_ZipFileList.Any(Function(x) dictReportContainData(x))
                             End If
                             myEmailScheduleManager.DoReport_SendEmail(enableSendEmptyDataEmail, emailReportContainData, True, zipFile)
+                            zipEmailSent = True
 
                             zipIndex += 1
 
@@ -1202,17 +1205,13 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_INVOICE
 
                             Next
 
-                        Next
-                        'Email Sent
-                        DoAddLog("  Process completed.")
-
                     Catch ex As Exception
                         DoAddLog(ex.Message)
 
                         SyncErrorLog.AppendLine(ex.Message)
 
                         'Update record status[failed]
-                        Dim myAcEInvoiceEmailScheduleM_ZipFileList = MyAcEInvoiceEmailScheduleMList.Where(Function(x) x.AttachmentZipFileName = zipLastFile).ToList
+                        Dim myAcEInvoiceEmailScheduleM_ZipFileList = MyAcEInvoiceEmailScheduleMList.Where(Function(x) Not zipEmailSent AndAlso x.AttachmentZipFileName = zipLastFile).ToList
 
                         For Each itemHeader In myAcEInvoiceEmailScheduleM_ZipFileList
                             Dim DTScheduleDetail As New DataTable
@@ -1260,12 +1259,16 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_INVOICE
                             End Using
                         Next
                     End Try
+                        Next
+                        'Email Sent
+                        DoAddLog("  Process completed.")
                 End If
 
             End If
 
         Catch ex As Exception
             SyncErrorLog.AppendLine(ex.Message)
+            SyncStatus = SyncStatusEnum.Failed
         Finally
             myConnection.Close()
             Me.lblProgress.Text = "-"
@@ -1288,11 +1291,11 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_INVOICE
         FmyConnection = New SqlClient.SqlConnection(Me.myDBConnection.DBConnectionString)
 
         Try
-            ' An open failure is swallowed here. The commands below still run against this
+            ' An open failure is logged here. The commands below still run against this
             ' connection, and any resulting error surfaces in the outer Catch.
             FmyConnection.Open()
         Catch ex As Exception
-
+            SyncErrorLog.AppendLine(ex.Message)
         End Try
 
         ' The log ID is the start time with millisecond precision.

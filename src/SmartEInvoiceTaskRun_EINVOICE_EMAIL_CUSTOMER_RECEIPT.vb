@@ -790,6 +790,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_RECEIPT
 
         Catch ex As Exception
             SyncErrorLog.AppendLine(ex.Message)
+            SyncStatus = SyncStatusEnum.Failed
         Finally
             cn.Close()
             lblProgress.Text = "-"
@@ -974,7 +975,6 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_RECEIPT
                 If fileCount > 0 Then
 
                     Dim zipFileName As String = ""
-                    Try
                         Dim zipFileCount As Integer = 1
 
                         ' The files are sorted by the number left after zipName is removed, not by
@@ -995,6 +995,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_RECEIPT
                             ' nothing and no detail row of that zip gets a status written.
                             curSendAttReportEMailSendList = reportEmailSendList.Where(Function(x) x.AttachmentZipFileName = file).ToList() ' get the report email send list according to current file name 
                             zipFileName = file ' late pass to Email Send, this is the complete pathfile                         
+                            Dim isZipEmailSent As Boolean = False
+                            Try
 
                             ' Joins the distinct document dates of the rows in this zip, sorted
                             ' and formatted yyyyMMdd with "_" between them. Two receipts on one
@@ -1016,6 +1018,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_RECEIPT
                             reportEmailSend.IsCustomScriptEnableConsoEmail = True
                             reportEmailSend.strEInvoiceDateConcat = strEInvoiceDateConcat
                             reportEmailSend.DoReport_SendEmail(EnableEmailSendWithEmptyData, HasData_MasterData, True, zipFileName)
+                            isZipEmailSent = True
                             zipFileCount += 1
 
                             DoAddLog("  Saving record state...")
@@ -1072,14 +1075,12 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_RECEIPT
                                     End With
                                 End Using
                             Next
-                        Next
-                        DoAddLog("  Process completed.")
 
                     Catch ex As Exception
                         DoAddLog(ex.Message)
                         SyncErrorLog.AppendLine(ex.Message)
 
-                        Dim failedReportEmailSendList As List(Of SmartEInvoiceEmailScheduleHeader) = reportEmailSendList.Where(Function(x) x.AttachmentZipFileName = zipFileName).ToList()
+                        Dim failedReportEmailSendList As List(Of SmartEInvoiceEmailScheduleHeader) = reportEmailSendList.Where(Function(x) Not isZipEmailSent AndAlso x.AttachmentZipFileName = zipFileName).ToList()
                         For Each rowFailed As SmartEInvoiceEmailScheduleHeader In failedReportEmailSendList
                             Dim dtEIDocHeader As New DataTable
                             Dim StrSQL_EIDocHeader As String = "SELECT * FROM AcEInvoiceEmailScheduleD WHERE AcEInvoiceEmailScheduleMID = @AcEInvoiceEmailScheduleMID AND ItemNo = @ItemNo"
@@ -1126,10 +1127,13 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_RECEIPT
                             End Using
                         Next
                     End Try
+                        Next
+                        DoAddLog("  Process completed.")
                 End If
             End If
         Catch ex As Exception
             SyncErrorLog.AppendLine(ex.Message)
+            SyncStatus = SyncStatusEnum.Failed
         Finally
             cn.Close()
             lblProgress.Text = "-"
@@ -1151,10 +1155,10 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_RECEIPT
         FmyConnection = New SqlClient.SqlConnection(myDBConnection.DBConnectionString)
 
         Try
-            ' A failure to open is ignored here, and the run goes on with FmyConnection as it is.
+            ' A failure to open is logged here, and the run goes on with FmyConnection as it is.
             FmyConnection.Open()
         Catch exOpen As Exception
-
+            SyncErrorLog.AppendLine(exOpen.Message)
         End Try
 
         Dim SchedStartExecuteDateTime As String = Now.ToString("yyyy-MM-dd HH:mm:ss.fff")

@@ -800,6 +800,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_CREDIT_NOTE
             Next
         Catch ex As Exception
             SyncErrorLog.AppendLine(ex.Message)
+            SyncStatus = SyncStatusEnum.Failed
         Finally
             ' Closed whatever happened, and the progress label is reset.
             myConnection.Close()
@@ -1133,6 +1134,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_CREDIT_NOTE
             End If
         Catch ex As Exception
             SyncErrorLog.AppendLine(ex.Message)
+            SyncStatus = SyncStatusEnum.Failed
         Finally
             myConnection.Close()
             lblProgress.Text = "-"
@@ -1152,7 +1154,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_CREDIT_NOTE
         Try
             FmyConnection.Open()
         Catch ex As Exception
-
+            SyncErrorLog.AppendLine(ex.Message)
         End Try
 
         Dim SyncStartDateTimeString As String = Now().ToString("yyyy-MM-dd HH:mm:ss.fff")
@@ -1424,8 +1426,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_CREDIT_NOTE
 
             lblProgress.Text = "Process completed."
             Application.DoEvents()
-            ' Success is set only when every task and document was queued. Failures in the
-            ' send step that follows are only appended to SyncErrorLog.
+            ' Success is set only when every task and document was queued. A failure of the
+            ' send step that follows outside its per-email handlers sets it to Failed.
             SyncStatus = SyncStatusEnum.Success
         Catch ex As Exception
             Success = False

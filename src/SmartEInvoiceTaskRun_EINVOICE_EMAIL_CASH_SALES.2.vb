@@ -719,6 +719,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CASH_SALES
             Next
         Catch ex As Exception
             SyncErrorLog.AppendLine(ex.Message)
+            SyncStatus = SyncStatusEnum.Failed
         Finally
             myNewConnection.Close()
             ' The label is reset even when the run ended with an error.
@@ -735,6 +736,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CASH_SALES
         Try
             FmyConnection.Open()
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
         End Try
         ' The 24-hour format with milliseconds is used only as the task log's process date.
         Dim TaskProcessDate As String = Now().ToString("yyyy-MM-dd HH:mm:ss.fff")

@@ -717,6 +717,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_ADJUSTMENT
 
     Catch ex As Exception
       SyncErrorLog.AppendLine(ex.Message)
+      SyncStatus = SyncStatusEnum.Failed
     Finally
       myUploadConnection.Close()
       lblProgress.Text = $"-"
@@ -733,7 +734,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_ADJUSTMENT
     Try
       FmyConnection.Open()
     Catch ex As Exception
-
+      SyncErrorLog.AppendLine(ex.Message)
     End Try
 
     ' A timestamp with milliseconds, used as the process ID in the task log.

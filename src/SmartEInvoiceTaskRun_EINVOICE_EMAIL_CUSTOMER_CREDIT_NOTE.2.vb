@@ -846,6 +846,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_CREDIT_NOTE
 
         Catch ex As Exception
             SyncErrorLog.AppendLine(ex.Message)
+            SyncStatus = SmartEInvoiceTaskBase.SyncStatusEnum.Failed
             ' The Finally block still runs, closing the connection and resetting the label.
             Exit Function
         Finally
@@ -872,10 +873,10 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_CREDIT_NOTE
         DoSyncDocumentRecords()
 
         FmyConnection = New SqlConnection(myDBConnection.DBConnectionString)
-        ' A failed open is not reported at this point.
         Try
             FmyConnection.Open()
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
         End Try
 
         ' Milliseconds are kept so separate runs get distinct task log dates.

@@ -783,6 +783,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_DEBIT_NOTE
 
     Catch ex As Exception
       SyncErrorLog.AppendLine(ex.Message)
+      SyncStatus = SyncStatusEnum.Failed
     Finally
       ' This runs on success and failure alike, so the shared connection is always closed.
       vConn.Close()
@@ -798,13 +799,13 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_DEBIT_NOTE
   Protected Overrides Async Sub DoSyncData()
     MyBase.DoSyncData()
 
-    ' The connection is replaced on each run. An error from Open is ignored here, and the queries
+    ' The connection is replaced on each run. An error from Open is logged here, and the queries
     ' below use this connection.
     FmyConnection = New SqlClient.SqlConnection(myDBConnection.DBConnectionString)
     Try
       FmyConnection.Open()
     Catch ex As Exception
-
+      SyncErrorLog.AppendLine(ex.Message)
     End Try
 
     ' A timestamp with milliseconds serves as this run's log ID.

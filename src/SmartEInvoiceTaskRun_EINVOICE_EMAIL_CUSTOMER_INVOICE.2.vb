@@ -851,9 +851,10 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_INVOICE
                 End Try
             Next
         Catch ex As Exception
-            ' Errors that reach here end the run for all remaining emails and are kept only in
-            ' SyncErrorLog.
+            ' Errors that reach here end the run for all remaining emails, are kept in
+            ' SyncErrorLog and mark the run Failed.
             SyncErrorLog.AppendLine(ex.Message)
+            SyncStatus = SyncStatusEnum.Failed
         Finally
             MyConnection.Close()
             lblProgress.Text = "-"
@@ -878,12 +879,11 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_INVOICE
         ASyncData()
 
         FmyConnection = New SqlConnection(myDBConnection.DBConnectionString)
-        ' A failure to open is swallowed here, so any error surfaces, if at all, from the
-        ' queries below.
+        ' A failure to open is logged here; the queries below still run on this connection.
         Try
             FmyConnection.Open()
         Catch ex As Exception
-
+            SyncErrorLog.AppendLine(ex.Message)
         End Try
 
         '#General Information

@@ -182,7 +182,8 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CUS_CREDIT_NOTE
                     End Try
 
                     ' A file with missing columns gets no location, customer or document
-                    ' processing.
+                    ' processing, and the run ends as Failed.
+                    isError = True
                     Continue For
                 End If
 
@@ -419,6 +420,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CUS_CREDIT_NOTE
                                             ErrorMsg = ""
 
                                             isMoveToError = True
+                                            isError = True
 
                                             ' Leaving the loop skips save and post for this
                                             ' document only. Both flags are cleared first, so the
@@ -501,11 +503,12 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CUS_CREDIT_NOTE
                     End If
 
                 End If
-
+                If SyncStatus = SyncStatusEnum.Failed Then isError = True
             Next
 
 
-            ' The final status is set from isError alone, once all files are done.
+            ' The final status is set from isError alone, once all files are done. isError is set
+            ' by a duplicate document, a missing tax code and any file that fails its checks.
             If Not isError Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()
@@ -1245,8 +1248,8 @@ ExitProcess:
             masterSQL = "SELECT * FROM AcCusCreditNoteM WHERE 1 = 2"
             detailSQL = "SELECT * FROM AcCusCreditNoteD WHERE 1 = 2"
 
-            ' The save opens its own connection, and the adapters open and close it around Fill
-            ' and Update.
+            ' The save opens its own connection. The adapters open and close it around Fill; it is
+            ' opened before the two Update calls so that both run in one transaction.
             Using saveConnection As New SqlConnection(myDBConnection.DBConnectionString)
                 Dim da As New SqlDataAdapter(masterSQL, saveConnection)
                 Dim sqlBU1 As New SqlCommandBuilder(da)
@@ -1774,8 +1777,14 @@ ExitProcess:
 
                 ' The master row is written before its lines, so the master exists when the detail
                 ' rows that carry its AcCusCreditNoteMID are inserted.
-                da.Update(dt)
-                daDetail.Update(dtDetail)
+                saveConnection.Open()
+                Using saveTransaction As SqlTransaction = saveConnection.BeginTransaction()
+                    da.SelectCommand.Transaction = saveTransaction
+                    daDetail.SelectCommand.Transaction = saveTransaction
+                    da.Update(dt)
+                    daDetail.Update(dtDetail)
+                    saveTransaction.Commit()
+                End Using
 
             End Using
 

@@ -182,6 +182,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CUS_DEBIT_NOTE
                     Catch ex As Exception
                         SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", myErrorPath, ex.Message))
                     End Try
+                    isHasDuplicate = True
                     Continue For
                 End If
 
@@ -420,6 +421,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CUS_DEBIT_NOTE
                                             isHasError = False
                                             ErrorMsg = ""
                                             isMoveToError = True
+                                            isHasDuplicate = True
 
                                             Exit For
                                         End If
@@ -499,12 +501,12 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CUS_DEBIT_NOTE
                     End If
 
                 End If
-
+                If SyncStatus = SyncStatusEnum.Failed Then isHasDuplicate = True
             Next
 
-            ' The final status depends only on isHasDuplicate. A file rejected for an unknown
-            ' location or customer sets SyncStatus to Failed only while that file is handled, and
-            ' the value is overwritten here.
+            ' The final status depends only on isHasDuplicate. Besides a duplicate document, it is
+            ' set by a missing tax code and by any file rejected for its columns or for an unknown
+            ' location or customer.
             If Not isHasDuplicate Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()
@@ -1181,8 +1183,9 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CUS_DEBIT_NOTE
             Dim mySQL As String = "SELECT * FROM AcCusDebitNoteM WHERE 1 = 2"
             Dim mySQLD As String = "SELECT * FROM AcCusDebitNoteD WHERE 1 = 2"
 
-            ' This local connection hides the class field of the same name. Fill and Update open a
-            ' closed connection and close it again, so no explicit Open is needed.
+            ' This local connection hides the class field of the same name. Fill opens a closed
+            ' connection and closes it again; it is opened before the two Update calls so that
+            ' both run in one transaction.
             Using myConnection As New SqlClient.SqlConnection(myDBConnection.DBConnectionString)
                 Dim daMaster As New SqlClient.SqlDataAdapter(mySQL, myConnection)
                 Dim cbMaster As New SqlClient.SqlCommandBuilder(daMaster)
@@ -1856,8 +1859,14 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CUS_DEBIT_NOTE
 
                 ' The master row is written before the detail rows, so the header already exists
                 ' when its lines, which carry the same AcCusDebitNoteMID, are inserted.
-                daMaster.Update(dtMaster)
-                daDetail.Update(dtDetail)
+                myConnection.Open()
+                Using myTransaction As SqlClient.SqlTransaction = myConnection.BeginTransaction()
+                    daMaster.SelectCommand.Transaction = myTransaction
+                    daDetail.SelectCommand.Transaction = myTransaction
+                    daMaster.Update(dtMaster)
+                    daDetail.Update(dtDetail)
+                    myTransaction.Commit()
+                End Using
 
             End Using
 

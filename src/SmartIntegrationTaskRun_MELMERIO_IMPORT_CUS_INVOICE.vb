@@ -888,6 +888,7 @@ exitsub:
                     End Try
 
                     ' The GoTo jumps to the end of the file loop, so the next file is processed.
+                    HasError = True
                     GoTo ChecnMyLocid
 
                 End If
@@ -1096,9 +1097,9 @@ exitsub:
                                 ' unknown tax code makes DoCalculate jump past its result
                                 ' assignment, so it returns False with an empty paramError.
                                 ' Checking the flag first logs the message and skips this document
-                                ' instead of throwing an exception with no text. This path leaves
-                                ' HasError unset, so the file is still archived and removed
-                                ' afterwards.
+                                ' instead of throwing an exception with no text. This path sets
+                                ' HasError, so the run ends as Failed, but leaves HasErrorInFile
+                                ' unset, so the file is still archived and removed afterwards.
                                 If isHasError = True Then
                                     DoAddLog("----------------------------------------------------------------------------------------------------")
                                     DoAddLog(ErrorMsg)
@@ -1106,6 +1107,7 @@ exitsub:
                                     isHasError = False
                                     ErrorMsg = ""
                                     isMoveToError = True
+                                    HasError = True
                                     Exit For
                                 End If
 
@@ -1159,9 +1161,11 @@ exitsub:
                 End Try
 
 ChecnMyLocid:
+                If Me.SyncStatus = SyncStatusEnum.Failed Then HasError = True
             Next
 
-            ' The final status depends on HasError alone.
+            ' The final status depends on HasError alone, which a duplicate document, a missing
+            ' tax code and any file that fails its checks set.
             If HasError = False Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()
@@ -1734,10 +1738,16 @@ ChecnMyLocid:
                 Next
 
                 ' The header is inserted before the lines so that line rows naming this
-                ' AcCusInvoiceMID follow an existing header. The two updates are not wrapped in a
-                ' transaction, so a failure on the lines leaves the header row saved.
-                daM.Update(dtM)
-                daD.Update(dtD)
+                ' AcCusInvoiceMID follow an existing header. The two updates run in one
+                ' transaction, so a failure on the lines leaves no header row saved.
+                myConn.Open()
+                Using myTrans As SqlClient.SqlTransaction = myConn.BeginTransaction()
+                    daM.SelectCommand.Transaction = myTrans
+                    daD.SelectCommand.Transaction = myTrans
+                    daM.Update(dtM)
+                    daD.Update(dtD)
+                    myTrans.Commit()
+                End Using
 
             End Using
 

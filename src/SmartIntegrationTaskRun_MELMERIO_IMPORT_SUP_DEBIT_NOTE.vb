@@ -200,6 +200,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_DEBIT_NOTE : Inherits S
                Catch tmpEx As Exception
                   SyncErrorLog.AppendLine($"Failed to move file to {tErrorPath}. {tmpEx.Message}")
                End Try
+               lb_ProcessError = True
                Continue For
             End If
 
@@ -481,6 +482,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_DEBIT_NOTE : Inherits S
 
                   ' isMoveToError is set when a document in this file had a zero currency rate.
                   If isMoveToError = True Then
+                     lb_ProcessError = True
 
                      If Directory.Exists(tErrorPath) = False Then Directory.CreateDirectory(tErrorPath)
 
@@ -515,11 +517,11 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_DEBIT_NOTE : Inherits S
                   End If
                End If
             End If
-
+            If SyncStatus = SyncStatusEnum.Failed Then lb_ProcessError = True
          Next
 
-         ' Only lb_ProcessError decides the final status here, and it is set when a note was
-         ' skipped for mixed dates.
+         ' Only lb_ProcessError decides the final status here. It is set when a note was skipped
+         ' for mixed dates and by any file that fails its checks or goes to Error.
          If lb_ProcessError = False Then
             lblProgress.Text = "Process completed."
             Application.DoEvents()
@@ -1226,7 +1228,8 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_DEBIT_NOTE : Inherits S
          Dim mySQL_Detail = "SELECT * FROM AcSupDebitNoteD WHERE 1 = 2"
 
          ' This connection is separate from myConnection, and Using closes it even when an
-         ' exception is thrown. Fill opens and closes it on its own while it is closed.
+         ' exception is thrown. Fill opens and closes it on its own while it is closed. It is
+         ' opened before the inserts so that both run in one transaction.
          Using sqlMyConn As New SqlConnection(myDBConnection.DBConnectionString)
 
             Dim daMaster As New SqlClient.SqlDataAdapter(mySQL_Master, sqlMyConn)
@@ -1796,9 +1799,15 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_DEBIT_NOTE : Inherits S
             Next
 
             ' The header is inserted first, then the lines, each by its own Update call on this
-            ' connection.
-            daMaster.Update(dtAcSupDebitNoteM)
-            daDetail.Update(dtAcSupDebitNoteD)
+            ' connection, both in one transaction.
+            sqlMyConn.Open()
+            Using sqlMyTrans As SqlTransaction = sqlMyConn.BeginTransaction()
+               daMaster.SelectCommand.Transaction = sqlMyTrans
+               daDetail.SelectCommand.Transaction = sqlMyTrans
+               daMaster.Update(dtAcSupDebitNoteM)
+               daDetail.Update(dtAcSupDebitNoteD)
+               sqlMyTrans.Commit()
+            End Using
 
          End Using
 

@@ -164,6 +164,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_INVOICE
                     Catch ex As Exception
                         SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", FFilePathError, ex.Message))
                     End Try
+                    isMoveFileToProcessed = True
 
                 Else
                     ' Reaching this branch means Tables(0) exists and has every expected column.
@@ -426,6 +427,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_INVOICE
                             ' It is cleared after the move so that the next file starts without
                             ' it.
                             If isMoveToError = True Then
+                                isMoveFileToProcessed = True
                                 '// Move to Error
                                 If Not Directory.Exists(FFilePathError) Then
                                     Directory.CreateDirectory(FFilePathError)
@@ -468,11 +470,12 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_INVOICE
 
                 End If
 
-
+                If SyncStatus = SyncStatusEnum.Failed Then isMoveFileToProcessed = True
             Next
 
             ' Reached only when no exception escaped the file loop. The status chosen here
-            ' replaces whatever value SyncStatus took inside the loop.
+            ' replaces whatever value SyncStatus took inside the loop; isMoveFileToProcessed is
+            ' set by a duplicate document and by any file that fails its checks or goes to Error.
             If isMoveFileToProcessed = False Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()
@@ -1205,7 +1208,8 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_INVOICE
 
         '### BEGIN SECTION: Insert data to database ###
         Try
-            ' The adapters open and close this connection themselves during Fill and Update.
+            ' The adapters open and close this connection themselves during Fill. It is opened
+            ' before the two Update calls so that both run in one transaction.
             Using myAcSupInvoiceMConn As New SqlConnection(myDBConnection.DBConnectionString)
                 Dim myAcSupInvoiceMAdapter As New SqlDataAdapter(AcSupInvoiceMTableName, myAcSupInvoiceMConn) : Dim MyAcSupInvoiceMCmd As New SqlCommandBuilder(myAcSupInvoiceMAdapter)
                 Dim myAcSupInvoiceDAdapter As New SqlDataAdapter(AcSupInvoiceDTableName, myAcSupInvoiceMConn) : Dim MyAcSupInvoiceDCmd As New SqlCommandBuilder(myAcSupInvoiceDAdapter)
@@ -1744,7 +1748,12 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_INVOICE
                 '*** END SECTION: Insert data to database ***
 
                 '*** BEGIN SECTION: Update data to database ***
-                myAcSupInvoiceMAdapter.Update(myAcSupInvoiceMDt) : myAcSupInvoiceDAdapter.Update(myAcSupInvoiceDDt)
+                myAcSupInvoiceMConn.Open()
+                Using myAcSupInvoiceTrans As SqlTransaction = myAcSupInvoiceMConn.BeginTransaction()
+                    myAcSupInvoiceMAdapter.SelectCommand.Transaction = myAcSupInvoiceTrans : myAcSupInvoiceDAdapter.SelectCommand.Transaction = myAcSupInvoiceTrans
+                    myAcSupInvoiceMAdapter.Update(myAcSupInvoiceMDt) : myAcSupInvoiceDAdapter.Update(myAcSupInvoiceDDt)
+                    myAcSupInvoiceTrans.Commit()
+                End Using
 
             End Using
 

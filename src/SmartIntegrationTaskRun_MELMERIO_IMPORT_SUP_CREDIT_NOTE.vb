@@ -88,6 +88,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_CREDIT_NOTE
             Try
                 Dim mySmartIntegrationManager As SmartIntegrationManager = New SmartIntegrationManager(myDBConnection.DBConnectionString)
                 Dim isHasImportError As Boolean = False
+                Dim isRunHasError As Boolean = False
                 Dim iLoopCount As Integer = 0
                 Dim iTotalFiles As Integer = 0
                 Dim FileNames As String = ImportPath
@@ -194,6 +195,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_CREDIT_NOTE
                             SyncErrorLog.AppendLine($"Failed to move file to {ErrorFileDirectory}. {ex.Message}")
                         End Try
 
+                        isRunHasError = True
                         Continue For
                     End If
 
@@ -251,6 +253,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_CREDIT_NOTE
                     ' A file rejected by the location or supplier check is neither imported nor
                     ' moved. It stays in the import folder and is read again on the next run.
                     If Me.SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Failed Then
+                        isRunHasError = True
                         'continue to check second file
                         Continue For
                     End If
@@ -508,6 +511,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_CREDIT_NOTE
                     ' isMoveToError is set only by the zero currency rate path inside the document
                     ' loop.
                     If isMoveToError = True Then
+                        isRunHasError = True
                         If Not IO.Directory.Exists(ErrorFileDirectory) Then
                             IO.Directory.CreateDirectory(ErrorFileDirectory)
                         End If
@@ -548,10 +552,10 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_CREDIT_NOTE
 
                 Next
 
-                ' The final status depends only on isHasImportError, which only the
-                ' duplicate-header skip sets. Files rejected by the location or supplier check, or
-                ' sent to Error for a zero rate, do not by themselves leave the run marked Failed.
-                If isHasImportError = False Then
+                ' The final status depends on isHasImportError, which the duplicate-header skip
+                ' sets, and on isRunHasError, which files rejected by the column, location or
+                ' supplier check, or sent to Error for a zero rate, set.
+                If isHasImportError = False AndAlso isRunHasError = False Then
                     lblProgress.Text = "Process completed."
                     Application.DoEvents()
 
@@ -1401,7 +1405,8 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_CREDIT_NOTE
             Dim mSQLM As String = "SELECT * FROM AcSupCreditNoteM WHERE 1 = 2"
             Dim mSQLD As String = "SELECT * FROM AcSupCreditNoteD WHERE 1 = 2"
 
-            ' Fill and Update open and close this connection themselves as needed.
+            ' Fill opens and closes this connection itself as needed. It is opened before the two
+            ' Update calls so that both run in one transaction.
             Using conn As New SqlConnection(myDBConnection.DBConnectionString)
                 Dim adapterM As New SqlDataAdapter(mSQLM, conn)
                 Dim builderM As New SqlCommandBuilder(adapterM)
@@ -1812,11 +1817,16 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_CREDIT_NOTE
                 Next
 
                 'for update data using dataAdapter
-                adapterM.Update(mySOM)
-                ' The header was already inserted by the previous Update with no transaction
-                ' around both. A failure while inserting the lines therefore leaves the header row
-                ' in the database.
-                adapterD.Update(mySOD)
+                conn.Open()
+                Using trans As SqlTransaction = conn.BeginTransaction()
+                    adapterM.SelectCommand.Transaction = trans
+                    adapterD.SelectCommand.Transaction = trans
+                    adapterM.Update(mySOM)
+                    ' The header and the lines are inserted in one transaction. A failure while
+                    ' inserting the lines therefore leaves no header row in the database.
+                    adapterD.Update(mySOD)
+                    trans.Commit()
+                End Using
             End Using
 
             isSuccess = True

@@ -73,10 +73,9 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_CREDIT_NOTE : Inherits 
 		' the handler at the end of this method, which stops the whole run. The current file is
 		' neither archived nor moved to Error, and later files are not read until the next run.
 		Try
-			' Set to True only when a document number appears with more than one Document Date. It
-			' is not reset per file. Once set, this file and every later file of the run are
-			' copied to Processed but left in the import folder, and the run ends with status
-			' Failed.
+			' Set to True when a document number appears with more than one Document Date, a
+			' currency rate is zero, or a file fails its column, location or customer check. It is
+			' not reset per file, and the run then ends with status Failed.
 			Dim isProcessFilesSuccess As Boolean = False
 
 
@@ -188,6 +187,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_CREDIT_NOTE : Inherits 
 					Catch ex As Exception
 						Me.SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", txtErrorPath, ex.Message))
 					End Try
+					isProcessFilesSuccess = True
 					' Continue to next file
 					Continue For
 				End If
@@ -440,6 +440,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_CREDIT_NOTE : Inherits 
 												isHasError = False
 												ErrorMsg = ""
 												isMoveToError = True
+												isProcessFilesSuccess = True
 												Exit For
 											ElseIf blnResult = False Then
 												Throw New Exception(strErrorCalculate)
@@ -507,11 +508,11 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_CREDIT_NOTE : Inherits 
 
 					End If
 				End If
+				If SyncStatus = SyncStatusEnum.Failed Then isProcessFilesSuccess = True
 			Next
 
-			' Only the duplicate-date case changes the final status. Files stopped by an unknown
-			' location or customer, and documents skipped for a zero currency rate, still end the
-			' run as Success here, because SyncStatus is overwritten.
+			' The duplicate-date case, a zero currency rate and files stopped by their columns or
+			' by an unknown location or customer end the run as Failed.
 			If isProcessFilesSuccess = False Then
 				lblProgress.Text = "Process completed."
 				Application.DoEvents()
@@ -1131,7 +1132,8 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_CREDIT_NOTE : Inherits 
 			' below is new, and Update issues inserts only.
 			Dim txtSQLM As String = "SELECT * FROM AcCusCreditNoteM WHERE 1 = 2"
 			Dim txtSQLD As String = "SELECT * FROM AcCusCreditNoteD WHERE 1 = 2"
-			' The data adapters open and close this connection themselves for Fill and Update.
+			' The data adapters open and close this connection themselves for Fill. It is opened
+			' before the two Update calls so that both run in one transaction.
 			Using cn As New SqlClient.SqlConnection(myDBConnection.DBConnectionString)
 				Dim daM As New SqlClient.SqlDataAdapter(txtSQLM, cn)
 				' The command builder derives the INSERT from the single-table SELECT, so each
@@ -1628,11 +1630,16 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_CREDIT_NOTE : Inherits 
 					dtD.Rows.Add(drD)
 				Next
 
-				' The master row is inserted before its lines, and each Update runs on its own. If
-				' the line insert fails, the master row is already stored, and the existence check
-				' in DoSyncData skips that document on later runs.
-				daM.Update(dtM)
-				daD.Update(dtD)
+				' The master row is inserted before its lines, both in one transaction. If the line
+				' insert fails, the master row is rolled back with it.
+				cn.Open()
+				Using tran As SqlClient.SqlTransaction = cn.BeginTransaction()
+					daM.SelectCommand.Transaction = tran
+					daD.SelectCommand.Transaction = tran
+					daM.Update(dtM)
+					daD.Update(dtD)
+					tran.Commit()
+				End Using
 			End Using
 			bolReturn = True
 		Catch ex As Exception

@@ -74,8 +74,9 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_DEBIT_NOTE
 
         Try
 
-            ' Declared once for the whole run and set only when a duplicate document number is
-            ' found. It decides both whether processed files are deleted and the final status.
+            ' Declared once for the whole run and set when a duplicate document number is found,
+            ' a currency rate is zero, or a file fails its column, location or customer check. It
+            ' decides the final status.
             Dim isErrorFound As Boolean = False
             Dim oSmartIntegrationManager As New SmartIntegrationManager(myDBConnection.DBConnectionString)
 
@@ -204,6 +205,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_DEBIT_NOTE
                         SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", sErrorFolderToMove, ex_CopyFileToError.Message))
                     End Try
 
+                    isErrorFound = True
                     Continue For
 
                 End If
@@ -511,6 +513,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_DEBIT_NOTE
                                         ErrorMsg = ""
 
                                         isMoveToError = True
+                                        isErrorFound = True
 
                                         Exit For
 
@@ -588,7 +591,7 @@ Continue_INSERT_CUS_DEBIT_TABLE:
                     End If
 
                 End If
-
+                If SyncStatus = SyncStatusEnum.Failed Then isErrorFound = True
             Next
 
             If Not isErrorFound Then
@@ -1799,10 +1802,16 @@ Continue_INSERT_CUS_DEBIT_TABLE:
                     dtAcCusDebitNoteD.Rows.Add(rowNewAcCusDebitNoteD)
                 Next
 
-                ' The header row is written before its line rows. Each Update opens and closes the
-                ' connection itself, since it is never opened here.
-                daAcCusDebitNoteD.Update(dtAcCusDebitNoteM)
-                daAcCusDebitNoteM.Update(dtAcCusDebitNoteD)
+                ' The header row is written before its line rows, both in one transaction on this
+                ' connection, which is opened here for the two Update calls.
+                oConnection.Open()
+                Using oTransaction As SqlClient.SqlTransaction = oConnection.BeginTransaction()
+                    daAcCusDebitNoteD.SelectCommand.Transaction = oTransaction
+                    daAcCusDebitNoteM.SelectCommand.Transaction = oTransaction
+                    daAcCusDebitNoteD.Update(dtAcCusDebitNoteM)
+                    daAcCusDebitNoteM.Update(dtAcCusDebitNoteD)
+                    oTransaction.Commit()
+                End Using
 
             End Using
 

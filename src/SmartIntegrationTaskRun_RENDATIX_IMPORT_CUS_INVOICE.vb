@@ -169,6 +169,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_INVOICE
                     Catch ex As Exception
                         Me.SyncErrorLog.AppendLine($"Failed to move file to {tmpErrorPath}. {ex.Message}")
                     End Try
+                    hasMovedToError = True
                     '--------------------------------
                 End If
 
@@ -432,6 +433,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_INVOICE
                                     isHasError = False
                                     ErrorMsg = ""
                                     isMoveToError = True
+                                    hasMovedToError = True
                                     ' Leaves the single-row header loop, so nothing is saved or
                                     ' posted for this document; the outer loop goes on with the
                                     ' next Document Number.
@@ -506,10 +508,11 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_INVOICE
 
                 End If
 
+                If SyncStatus = SyncStatusEnum.Failed Then hasMovedToError = True
             Next
 
-            ' The end status depends only on whether a duplicate Document Number was seen anywhere
-            ' in the run.
+            ' The end status depends on whether a duplicate Document Number or a zero currency rate
+            ' was seen anywhere in the run, or a file failed its column, location or customer check.
             If hasMovedToError = False Then
                 lblProgress.Text = $"Process completed."
                 System.Windows.Forms.Application.DoEvents()
@@ -1194,7 +1197,8 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_INVOICE
             Dim strSQL_AcCusInvoiceD As String = "SELECT * FROM AcCusInvoiceD WHERE 1 = 2"
 
             ' This local connection hides the class field. The adapters open and close it
-            ' themselves.
+            ' themselves for Fill; it is opened before the two Update calls so that both run in
+            ' one transaction.
             Using myConnection As New SqlConnection(myDBConnection.DBConnectionString)
                 Dim da_CusInvoiceM As New SqlDataAdapter(strSQL_AcCusInvoiceM, myConnection)
                 Dim cb_CusInvoiceM As New SqlCommandBuilder(da_CusInvoiceM)
@@ -1723,10 +1727,16 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_INVOICE
                     dt_CusInvoiceD.Rows.Add(drD)
                 Next
 
-                ' The header is inserted before its lines. The two updates are separate commands
-                ' with no shared transaction, so a failure on the lines leaves the header saved.
-                da_CusInvoiceM.Update(dt_CusInvoiceM)
-                da_CusInvoiceD.Update(dt_CusInvoiceD)
+                ' The header is inserted before its lines. The two updates share one transaction,
+                ' so a failure on the lines leaves no header saved.
+                myConnection.Open()
+                Using myTransaction As SqlTransaction = myConnection.BeginTransaction()
+                    da_CusInvoiceM.SelectCommand.Transaction = myTransaction
+                    da_CusInvoiceD.SelectCommand.Transaction = myTransaction
+                    da_CusInvoiceM.Update(dt_CusInvoiceM)
+                    da_CusInvoiceD.Update(dt_CusInvoiceD)
+                    myTransaction.Commit()
+                End Using
 
             End Using
 

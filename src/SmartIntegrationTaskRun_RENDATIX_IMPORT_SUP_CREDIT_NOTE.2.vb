@@ -194,6 +194,7 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_CREDIT_NOTE
                         SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", errorPath, ex.Message))
 
                     End Try
+                    isHasWarning = True
 
                 Else   '-- If Me.IsValidExcelColumns(myDataSet) = False Then
 
@@ -543,6 +544,7 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_CREDIT_NOTE
                             '----------------------------------------------------------------------------------------------------
 
                             If isMoveToError Then
+                                isHasWarning = True
 
                                 ' The file goes to Error even when some of its documents were
                                 ' saved and posted.
@@ -590,11 +592,12 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_CREDIT_NOTE
                         End If
                     End If
                 End If   '-- If Me.IsValidExcelColumns(myDataSet) = False Then
+                If SyncStatus = SyncStatusEnum.Failed Then isHasWarning = True
 
             Next
 
-            ' Only isHasWarning decides the final status. A per-file Failed from a location or
-            ' supplier check is not carried into it.
+            ' Only isHasWarning decides the final status. A per-file Failed from a column, location
+            ' or supplier check, or a file sent to Error, is carried into it.
             If isHasWarning = False Then
 
                 lblProgress.Text = "Process completed."

@@ -30,8 +30,9 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_CREDIT_NOTE
             Dim strSQLD As String = "SELECT * FROM AcSupCreditNoteD WHERE 1 = 2"
 
             ' The Using block disposes the connection on every exit, including when an exception
-            ' jumps to the Catch. The connection is never opened here. Fill and Update each open
-            ' it because it is closed when they start, and each closes it again when done.
+            ' jumps to the Catch. Fill opens it because it is closed when Fill starts, and closes
+            ' it again when done. It is opened here before the two Update calls so that both run
+            ' in one transaction.
             Using con As New SqlClient.SqlConnection(myDBConnection.DBConnectionString)
                 Dim sdaM As New SqlClient.SqlDataAdapter(strSQLM, con)
                 ' Creating the SqlCommandBuilder attaches it to sdaM. When sdaM.Update runs, it
@@ -626,14 +627,20 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_CREDIT_NOTE
                 Next
 
                 ' Header rows go first and line rows follow on the next line. The two Update calls
-                ' run one after the other with no transaction around them. If the line insert
-                ' throws, the header row has already been sent and is not removed here. Within one
-                ' table, Update stops at the first row that fails and throws, and that exception
-                ' is caught below.
-                sdaM.Update(dtM)
-                ' If paramMyAcSupCreditNoteD is empty, dtD has no rows and this call sends
-                ' nothing. The header is still saved on its own.
-                sdaD.Update(dtD)
+                ' run one after the other in one transaction. If the line insert throws, the
+                ' transaction is disposed without Commit and the header row is rolled back. Within
+                ' one table, Update stops at the first row that fails and throws, and that
+                ' exception is caught below.
+                con.Open()
+                Using sqlTran As SqlClient.SqlTransaction = con.BeginTransaction()
+                    sdaM.SelectCommand.Transaction = sqlTran
+                    sdaD.SelectCommand.Transaction = sqlTran
+                    sdaM.Update(dtM)
+                    ' If paramMyAcSupCreditNoteD is empty, dtD has no rows and this call sends
+                    ' nothing. The header is still saved on its own.
+                    sdaD.Update(dtD)
+                    sqlTran.Commit()
+                End Using
 
             End Using
 

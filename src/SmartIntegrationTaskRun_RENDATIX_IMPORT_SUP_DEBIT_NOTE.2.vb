@@ -133,6 +133,7 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_DEBIT_NOTE
                         SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", sErrorDir, ex.Message))
                     End Try
 
+                    isHasErrOrder = True
                     Continue For
 
                 End If
@@ -163,6 +164,7 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_DEBIT_NOTE
                 ' on the next run.
                 If SyncStatus = SyncStatusEnum.Failed Then
 
+                    isHasErrOrder = True
                     Continue For
 
                 Else
@@ -190,6 +192,7 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_DEBIT_NOTE
                     Next
 
                     If SyncStatus = SyncStatusEnum.Failed Then
+                        isHasErrOrder = True
                         Continue For
                     End If
 
@@ -401,6 +404,7 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_DEBIT_NOTE
                     ' whole file goes to Error even if other documents in it were saved and
                     ' posted.
                     If isMoveToError = True Then
+                        isHasErrOrder = True
                         'Move file to error folder and Add Log to SyncErrorLog
                         If Not IO.Directory.Exists(sErrorDir) Then
                             IO.Directory.CreateDirectory(sErrorDir)
@@ -433,8 +437,8 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_DEBIT_NOTE
                 End If
             Next
 
-            ' The final status depends only on isHasErrOrder. Location, supplier and calculation
-            ' failures, and files moved to Error, leave the run reported as Success.
+            ' The final status depends only on isHasErrOrder, which a duplicate document, a column,
+            ' location or supplier failure and a file moved to Error set.
             If isHasErrOrder = False Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()

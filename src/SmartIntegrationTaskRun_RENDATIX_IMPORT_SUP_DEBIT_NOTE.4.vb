@@ -50,8 +50,9 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_DEBIT_NOTE
                 ' The DataTable name is only a label. The table the INSERT targets comes from the
                 ' SELECT text, not from this name.
                 objTableM = New DataTable("AcSupDebitNoteM")
-                ' The connection is never opened explicitly. Fill and Update open it when it is
-                ' closed and close it again after each call.
+                ' Fill opens the connection when it is closed and closes it again after each call.
+                ' It is opened explicitly before the two Update calls so both run in one
+                ' transaction.
                 objAdapterM.Fill(objTableM)
 
                 objTableD = New DataTable("AcSupDebitNoteD")
@@ -587,13 +588,20 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_DEBIT_NOTE
 
                 ' Header rows are sent before detail rows, so any detail row that points to the
                 ' header by AcSupDebitNoteMID finds it already in the database. The two calls are
-                ' not wrapped in a transaction. If the detail insert fails, the header row stays
-                ' saved while the method reports False through mySuccess and paramError.
-                objAdapterM.Update(objTableM)
-                ' Each added detail row is sent as its own INSERT. At the first row that fails,
-                ' the adapter throws: rows before it stay saved and rows after it are not sent.
-                ' With an empty detail list this call sends nothing and returns normally.
-                objAdapterD.Update(objTableD)
+                ' wrapped in one transaction. If the detail insert fails, the header row is rolled
+                ' back while the method reports False through mySuccess and paramError.
+                connection.Open()
+                Using transaction As SqlTransaction = connection.BeginTransaction()
+                    objAdapterM.SelectCommand.Transaction = transaction
+                    objAdapterD.SelectCommand.Transaction = transaction
+                    objAdapterM.Update(objTableM)
+                    ' Each added detail row is sent as its own INSERT. At the first row that fails,
+                    ' the adapter throws: rows before it are rolled back with the header and rows
+                    ' after it are not sent. With an empty detail list this call sends nothing and
+                    ' returns normally.
+                    objAdapterD.Update(objTableD)
+                    transaction.Commit()
+                End Using
 
             End Using
 

@@ -135,6 +135,7 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_INVOICE
                     Catch ex As Exception
                         SyncErrorLog.AppendLine($"Failed to move file to {errorPath}. {ex.Message}")
                     End Try
+                    isNeedLog = True
                     Continue For
                 End If
 
@@ -375,6 +376,7 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_INVOICE
                     ' The whole file goes to Error if any one of its documents had a calculation
                     ' error, even though its other documents were created.
                     If isMoveToError = True Then
+                        isNeedLog = True
                         'Move to error Folder
                         If Not (Directory.Exists(errorPath)) Then
                             Directory.CreateDirectory(errorPath)
@@ -406,10 +408,11 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_INVOICE
                     End If
 
                 End If
+                If SyncStatus = SyncStatusEnum.Failed Then isNeedLog = True
             Next
 
-            ' The overall status depends only on isNeedLog. Files moved to Error or left behind by
-            ' failed checks do not change it, because the per-file status is overwritten here.
+            ' The overall status depends only on isNeedLog, which a date conflict, a file moved to
+            ' Error and a file left behind by failed checks set.
             If isNeedLog = False Then
                 lblProgress.Text = $"Process completed."
                 Application.DoEvents()

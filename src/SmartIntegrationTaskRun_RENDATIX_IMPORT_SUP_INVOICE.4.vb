@@ -29,9 +29,10 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_INVOICE
             Dim my_sql_import_m As String = "SELECT * FROM AcSupInvoiceM WHERE 1 = 2"
             Dim my_sql_import_d As String = "SELECT * FROM AcSupInvoiceD WHERE 1 = 2"
 
-            ' Fill and Update open the connection themselves when it is closed and close it again
-            ' when they finish. The Using block disposes it even when an exception leaves the
-            ' block early.
+            ' Fill opens the connection itself when it is closed and closes it again when it
+            ' finishes. It is opened before the two Update calls so that both run in one
+            ' transaction. The Using block disposes it even when an exception leaves the block
+            ' early.
             Using MyConnection As New SqlConnection(myDBConnection.DBConnectionString)
                 Dim daAcSupInvoiceM As New SqlDataAdapter(my_sql_import_m, MyConnection)
                 Dim daAcSupInvoiceD As New SqlDataAdapter(my_sql_import_d, MyConnection)
@@ -472,14 +473,19 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_INVOICE
 
                 ' The header is written before its lines, so each detail insert runs after the
                 ' AcSupInvoiceMID it carries is already in the header table. The two updates run
-                ' as separate calls with no transaction around them. If the detail update throws,
-                ' the header row stays written, and the method still returns False with the
-                ' message.
-                daAcSupInvoiceM.Update(MyTableM)
-                ' Update sends each added detail row as its own INSERT, in the order the rows were
-                ' added. On the first failing row it throws and stops, and the rows sent before it
-                ' remain in the database.
-                daAcSupInvoiceD.Update(MyTableD)
+                ' in one transaction. If the detail update throws, the header row is rolled back,
+                ' and the method returns False with the message.
+                MyConnection.Open()
+                Using MyTransaction As SqlTransaction = MyConnection.BeginTransaction()
+                    daAcSupInvoiceM.SelectCommand.Transaction = MyTransaction
+                    daAcSupInvoiceD.SelectCommand.Transaction = MyTransaction
+                    daAcSupInvoiceM.Update(MyTableM)
+                    ' Update sends each added detail row as its own INSERT, in the order the rows were
+                    ' added. On the first failing row it throws and stops, and the rows sent before it
+                    ' are rolled back with the header.
+                    daAcSupInvoiceD.Update(MyTableD)
+                    MyTransaction.Commit()
+                End Using
 
 
             End Using

@@ -551,6 +551,8 @@ Inherits SmartIntegrationTaskBase
                                 End If
                             Catch ex As Exception
                                 DoAddLog(ex.Message)
+                                Me.SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", strProcessedPath, ex.Message))
+                                Me.SyncStatus = SyncStatusEnum.Failed
                                 Application.DoEvents()
                             End Try
                         End If

@@ -510,9 +510,11 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_INVOICE
                                     End If
 
                                 Catch ex As Exception
-                                    ' A failed move to Processed is only logged, not added to
-                                    ' SyncErrorLog as the Error branch does.
+                                    ' A failed move to Processed is added to SyncErrorLog as the
+                                    ' Error branch does, and fails the file.
                                     DoAddLog(ex.Message)
+                                    SyncErrorLog.AppendLine($"Failed to move file to {processedMovedFolder}. {ex.Message}")
+                                    SyncStatus = SyncStatusEnum.Failed
                                     Application.DoEvents()
                                 End Try
                             End If

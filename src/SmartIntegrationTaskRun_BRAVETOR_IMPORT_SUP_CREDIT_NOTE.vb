@@ -668,9 +668,12 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_CREDIT_NOTE
                                 End If
 
                             Catch ex As Exception
-                                ' A failed copy or delete is only logged. The file stays where it
-                                ' is and the status is not changed.
+                                ' A failed copy or delete is logged and fails the run. The file
+                                ' stays where it is.
                                 DoAddLog(ex.Message)
+                                SyncErrorLog.AppendLine($"Failed to move file to {processedFolder}. {ex.Message}")
+                                SyncStatus = SyncStatusEnum.Failed
+                                hasError = True
                                 Application.DoEvents()
                             End Try
 

@@ -645,9 +645,10 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_DEBIT_NOTE
                             If Not isFileLockedRecord Then File.Delete(xfile)
 
                         Catch ex As Exception
-                            ' A copy or delete failure here is only logged and does not change
-                            ' SyncStatus.
+                            ' A copy or delete failure here is logged and fails the file.
                             DoAddLog(ex.Message)
+                            SyncErrorLog.AppendLine($"Failed to move file to {processedfolder}. {ex.Message}")
+                            SyncStatus = SyncStatusEnum.Failed
                             Application.DoEvents()
                         End Try
 

@@ -597,6 +597,9 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_INVOICE : Inherits Smar
 
                     Catch ex As Exception
                         DoAddLog(ex.Message)
+                        SyncErrorLog.AppendLine($"Failed to move file to {DanFolder}. {ex.Message}")
+                        Me.SyncStatus = SyncStatusEnum.Failed
+                        isHasSkipped = True
                         Application.DoEvents()
                     End Try
                 End If

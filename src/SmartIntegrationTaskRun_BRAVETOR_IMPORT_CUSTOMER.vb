@@ -40,6 +40,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUSTOMER : Inherits SmartIn
         'Executing
         Try
             Dim MyIntegrationManager As New SmartIntegrationManager(myDBConnection.DBConnectionString)
+            Dim isRunHasError As Boolean = False
             Dim MyExcelImporter As SmartExcelLib
             Dim MyTotal = 0
             Dim MyIndex = 0
@@ -62,8 +63,8 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUSTOMER : Inherits SmartIn
 
             'Loop files
             For Each MyFileName In MyExcelFileNameList
-                ' The status is reset per file, but the final value is set once after the loop or
-                ' in the Catch.
+                ' The status is reset per file. A Failed file is carried into isRunHasError, which
+                ' sets the final value after the loop; the Catch sets it too.
                 Me.SyncStatus = SyncStatusEnum.Success
 
                 MyIndex += 1 : MyMaxRecord += 1
@@ -144,6 +145,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUSTOMER : Inherits SmartIn
                         ' A failed move is logged; the file is skipped either way.
                         Me.SyncErrorLog.AppendLine($"Failed to move file to {MyErrorPath}. {ex.Message}")
                     End Try
+                    isRunHasError = True
                     Continue For
                 End If
                 'End
@@ -215,21 +217,29 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUSTOMER : Inherits SmartIn
                     File.Copy(MyFileName, MyProcessedFileName, True)
                     File.Delete(MyFileName)
                 Catch ex As Exception
-                    ' A failed move to Processed is only logged. The customers were already saved,
-                    ' so the file would be read again next run, and its customers would then be
-                    ' skipped as existing.
+                    ' A failed move to Processed is logged and fails the file. The customers were
+                    ' already saved, so the file would be read again next run, and its customers
+                    ' would then be skipped as existing.
                     Me.DoAddLog(ex.Message)
+                    Me.SyncErrorLog.AppendLine($"Failed to move file to {MyProcessedPath}. {ex.Message}")
+                    Me.SyncStatus = SyncStatusEnum.Failed
                     Global.System.Windows.Forms.Application.DoEvents()
                 End Try
+                If Me.SyncStatus = SyncStatusEnum.Failed Then isRunHasError = True
             Next
 
             'Done
-            Me.lblProgress.Text = "Process completed."
-            Global.System.Windows.Forms.Application.DoEvents()
-
-            ' Success here means no exception was raised. SyncErrorLog can still list files
-            ' rejected for missing columns.
-            Me.SyncStatus = SyncStatusEnum.Success
+            ' Success here means no exception was raised and no file was rejected for missing
+            ' columns or failed its move to Processed.
+            If isRunHasError = False Then
+                Me.lblProgress.Text = "Process completed."
+                Global.System.Windows.Forms.Application.DoEvents()
+                Me.SyncStatus = SyncStatusEnum.Success
+            Else
+                Me.lblProgress.Text = "Process completed with errors."
+                Me.SyncStatus = SyncStatusEnum.Failed
+                Global.System.Windows.Forms.Application.DoEvents()
+            End If
         Catch ex As Exception
             Me.lblProgress.Text = "Process completed with errors."
             Me.SyncStatus = SyncStatusEnum.Failed

@@ -117,6 +117,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_CREDIT_NOTE
                     ' supplier checks below, so it is reset for each file. Without this, one file
                     ' with an unknown location would make every later file stop at that check.
                     Me.SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Success
+                    Dim isHasImportErrorInFile As Boolean = False
 
                     iLoopCount += 1
                     LogCount += 1
@@ -313,8 +314,8 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_CREDIT_NOTE
                                 .Select(Function(grp) grp.First()) _
                                 .CopyToDataTable()
 
-                            ' The skip sets isHasImportError. That marks the whole run as Failed
-                            ' at the end, and from here on no file is deleted after being copied
+                            ' The skip sets isHasImportError, which marks the whole run as Failed
+                            ' at the end, and keeps this file in the import folder after its copy
                             ' to Processed.
                             If mDt.Rows.Count > 1 Then
                                 DoAddLog("----------------------------------------------------------------------------------------------------")
@@ -324,6 +325,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_CREDIT_NOTE
                                 Application.DoEvents()
 
                                 isHasImportError = True
+                                isHasImportErrorInFile = True
                                 Continue For
                             End If
 
@@ -537,10 +539,9 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_CREDIT_NOTE
                             ' Processed.
                             IO.File.Copy(sFile, IO.Path.Combine(SuccessFileDirectory, IO.Path.GetFileName(sFile)), True)
 
-                            ' isHasImportError is set once per run and never cleared per file.
-                            ' After any duplicate skip, this file and every later one is copied to
-                            ' Processed and also left in the import folder.
-                            If isHasImportError = False Then
+                            ' After a duplicate skip in this file, it is copied to Processed and
+                            ' also left in the import folder.
+                            If isHasImportErrorInFile = False Then
                                 IO.File.Delete(sFile)
                             End If
 

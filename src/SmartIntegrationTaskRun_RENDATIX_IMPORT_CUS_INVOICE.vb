@@ -170,6 +170,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_INVOICE
                         Me.SyncErrorLog.AppendLine($"Failed to move file to {tmpErrorPath}. {ex.Message}")
                     End Try
                     hasMovedToError = True
+                    Continue For
                     '--------------------------------
                 End If
 

@@ -1032,7 +1032,7 @@ Key .MatchDocumentNo = CType(row("MatchDocumentNo"), Object)
                     myAcCusDebitNoteD.AcTaxID = TaxTypeCode
                     myAcCusDebitNoteD.ItemIsGSTInclusive = IsGSTInclusive
                     myAcCusDebitNoteD.ItemIsCapitalGoods = "N"
-                    myAcCusDebitNoteD.ItemGSTPercent = 0
+                    myAcCusDebitNoteD.ItemGSTPercent = TaxPercent
 
                     myAcCusDebitNoteD.ItemUnitPriceInput = myAcCusDebitNoteD.ItemUnitPrice
                     ' The with-GST unit, gross and discount amounts add the AcTax rate to the

@@ -1139,7 +1139,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_INVOICE
                     myAcSupInvoiceD.ItemIsGSTInclusive = myAcTaxID
 
                     myAcSupInvoiceD.ItemIsCapitalGoods = "N"
-                    myAcSupInvoiceD.ItemGSTPercent = 0D
+                    myAcSupInvoiceD.ItemGSTPercent = myItemTaxPercent
 
                     ' The WithGST amounts below are worked out from the AcTax percent, not from
                     ' the sheet's ItemTaxAmount. At 6 percent, unit price 50.00 gives 53.00, gross

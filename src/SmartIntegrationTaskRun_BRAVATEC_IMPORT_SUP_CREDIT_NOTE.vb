@@ -636,7 +636,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_CREDIT_NOTE
 
                 ' Ledger accounts, department and job all come from company settings; nothing in
                 ' the sheet selects them.
-                mySupCreditNoteM.AccountNoTrade = mySetting.AccountNoTradeDebtorControl
+                mySupCreditNoteM.AccountNoTrade = mySetting.AccountNoTradeCreditorControl
 
                 mySupCreditNoteM.AcAccountDepartmentID = mySetting.AcAccountDepartmentID
                 mySupCreditNoteM.AcAccountJobID = mySetting.AcAccountJobID
@@ -1138,7 +1138,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_CREDIT_NOTE
                     mySupCreditNoteD.AcTaxID = TaxType
                     mySupCreditNoteD.ItemIsGSTInclusive = ItemTaxInput
                     mySupCreditNoteD.ItemIsCapitalGoods = "N"
-                    mySupCreditNoteD.ItemGSTPercent = 0
+                    mySupCreditNoteD.ItemGSTPercent = ItemTaxPercent
                     mySupCreditNoteD.ItemUnitPriceInput = mySupCreditNoteD.ItemUnitPrice
                     ' The with-tax variants add TaxPercent on top of the net figure. Example: unit
                     ' price 10 at 6 percent gives 10.60, and a gross of 200 gives 212.
@@ -1297,7 +1297,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_CREDIT_NOTE
                 mySupCreditNoteM.EInvoiceDocumentAmountExemptedFromTax = 0
 
 
-                mySupCreditNoteM.EInvoiceTotalDiscountValue = mySupCreditNoteM.DocumentLocalItemDiscountTotalWithoutGST
+                mySupCreditNoteM.EInvoiceTotalDiscountValue = mySupCreditNoteM.DocumentItemDiscountAmountWithoutGST
                 mySupCreditNoteM.EInvoiceTotalFeeChargeAmount = 0
                 mySupCreditNoteM.EInvoiceRoundingAmount = 0
                 ' The e-invoice tax total is the sum of the line tax amounts taken from the sheet.

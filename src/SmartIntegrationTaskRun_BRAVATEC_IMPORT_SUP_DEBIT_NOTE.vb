@@ -577,7 +577,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_DEBIT_NOTE : Inherits S
                 mySupDebitNoteM.DocumentLocalItemDiscountTotalWithGST = 0.0
                 mySupDebitNoteM.DocumentLocalItemDiscountTotalWithoutGST = 0.0
 
-                mySupDebitNoteM.AccountNoTrade = myCompany.AccountNoTradeDebtorControl
+                mySupDebitNoteM.AccountNoTrade = myCompany.AccountNoTradeCreditorControl
                 mySupDebitNoteM.AcAccountDepartmentID = myCompany.AcAccountDepartmentID
                 mySupDebitNoteM.AcAccountJobID = myCompany.AcAccountJobID
                 mySupDebitNoteM.AccountNoDiscount = myCompany.AccountNoSalesDiscount
@@ -1014,9 +1014,8 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_DEBIT_NOTE : Inherits S
                     myAcSupDebitNoteD.AcTaxID = taxType
                     myAcSupDebitNoteD.ItemIsGSTInclusive = ItemIsCapitalGoods
                     myAcSupDebitNoteD.ItemIsCapitalGoods = "N"
-                    ' Saved as 0 whatever the AcTax rate is. The looked-up rate only feeds the
-                    ' checks and the WithGST amounts, and EInvoiceItemTaxRate below copies this 0.
-                    myAcSupDebitNoteD.ItemGSTPercent = 0
+                    ' Saved as the looked-up AcTax rate. EInvoiceItemTaxRate below copies it.
+                    myAcSupDebitNoteD.ItemGSTPercent = ItemGSTPercent
                     myAcSupDebitNoteD.ItemUnitPriceInput = myAcSupDebitNoteD.ItemUnitPrice
                     ' Adds the AcTax percentage on top of the amount. At 8 percent, unit price 10
                     ' gives 10.8, gross 30 gives 32.4, and the discount of 5 below gives 5.4.
@@ -1141,7 +1140,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_DEBIT_NOTE : Inherits S
                 mySupDebitNoteM.EInvoiceDocumentTotalTaxableAmountPerTaxType = 0
                 mySupDebitNoteM.EInvoiceDocumentTaxExemptionDetails = String.Empty
                 mySupDebitNoteM.EInvoiceDocumentAmountExemptedFromTax = 0
-                mySupDebitNoteM.EInvoiceTotalDiscountValue = mySupDebitNoteM.DocumentLocalItemDiscountTotalWithoutGST
+                mySupDebitNoteM.EInvoiceTotalDiscountValue = mySupDebitNoteM.DocumentItemDiscountAmountWithoutGST
                 mySupDebitNoteM.EInvoiceTotalFeeChargeAmount = 0
                 mySupDebitNoteM.EInvoiceRoundingAmount = 0
                 mySupDebitNoteM.EInvoiceTotalTaxAmount = mySupDebitNoteM.DocumentItemGSTAmount

@@ -73,6 +73,7 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_CREDIT_NOTE
                 ' previous file's location or customer check would make this file skip at the
                 ' first status test.
                 Me.SyncStatus = SyncStatusEnum.Success
+                Dim isSkipFile As Boolean = False
                 myFileCount += 1
                 myCount += 1
 
@@ -293,8 +294,8 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_CREDIT_NOTE
 
                         ' More than one header row means the same document number appears with
                         ' more than one Document Date. Such a document is logged and skipped, with
-                        ' no partial save. It also sets print_error, which affects how the file is
-                        ' moved and the final status.
+                        ' no partial save. It also sets print_error, which affects the final
+                        ' status, and isSkipFile, which keeps only this file in the import folder.
                         If myImportedTable.Rows.Count > 1 Then
                             Me.DoAddLog("----------------------------------------------------------------------------------------------------")
                             Me.DoAddLog(String.Format("Record skipped due to Duplicate Document Number within the Excel: {0}", myDocID))
@@ -302,6 +303,7 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_CREDIT_NOTE
                             Application.DoEvents()
 
                             print_error = True
+                            isSkipFile = True
                         Else
                             ' After the duplicate check exactly one header row remains, so this
                             ' loop runs once per document.
@@ -463,10 +465,10 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_CREDIT_NOTE
                 Try
                     ' Overwrite is on, so a same-named file already in Processed is replaced.
                     File.Copy(myFile, Path.Combine(myProcessedPath, Path.GetFileName(myFile)), True)
-                    ' When print_error is set, the file is copied to Processed but also left in
-                    ' the import folder, so the next run reads it again. Documents already saved
-                    ' from it are then skipped by the existence check.
-                    If Not print_error Then
+                    ' When a document in this file was skipped, the file is copied to Processed
+                    ' but also left in the import folder, so the next run reads it again.
+                    ' Documents already saved from it are then skipped by the existence check.
+                    If Not isSkipFile Then
                         File.Delete(myFile)
                     End If
 
@@ -1145,8 +1147,8 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_CREDIT_NOTE
         Return bol_result
     End Function
     ''' <summary>
-    ''' Inserts one master row and its detail rows through SqlCommandBuilder on a new connection.
-    ''' Any exception is returned as False with its message in paramError.
+    ''' Inserts one master row and its detail rows through SqlCommandBuilder on a new connection,
+    ''' in one transaction. Any exception is returned as False with its message in paramError.
     ''' </summary>
     Private Function DoSaveToDatabase(ByRef paramMyAcCusCreditNoteM As AcCusCreditNoteM, ByRef paramMyAcCusCreditNoteD As List(Of AcCusCreditNoteD), ByRef paramError As String, ByRef paramAcCusCreditNoteMFromExcel As DataTable) As Boolean
         Dim myresult As Boolean = False
@@ -1171,8 +1173,8 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_CREDIT_NOTE
                 Dim AcCusCreditNoteDBuilder = New SqlCommandBuilder(myCMDBuilder_AcCusCreditNoteD)
 
                 Dim dtAcCusCreditNoteM As New DataTable("AcCusCreditNoteM")
-                ' Fill opens and closes the connection itself, so no explicit Open is needed in
-                ' this method.
+                ' Fill opens and closes the connection itself. It is opened before the two updates
+                ' so that both run in one transaction.
                 myCMDBuilder_AcCusCreditNoteM.Fill(dtAcCusCreditNoteM)
 
                 Dim dtAcCusCreditNoteD As New DataTable("AcCusCreditNoteD")
@@ -1671,9 +1673,16 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_CREDIT_NOTE
                 Next
 
                 ' The master is written before its details, because the details carry its
-                ' AcCusCreditNoteMID. Each Update opens and closes the connection itself.
-                myCMDBuilder_AcCusCreditNoteM.Update(dtAcCusCreditNoteM)
-                myCMDBuilder_AcCusCreditNoteD.Update(dtAcCusCreditNoteD)
+                ' AcCusCreditNoteMID. Both run in one transaction, so if the detail insert fails
+                ' the master insert is rolled back.
+                myConnection.Open()
+                Using myTransaction As SqlTransaction = myConnection.BeginTransaction()
+                    myCMDBuilder_AcCusCreditNoteM.SelectCommand.Transaction = myTransaction
+                    myCMDBuilder_AcCusCreditNoteD.SelectCommand.Transaction = myTransaction
+                    myCMDBuilder_AcCusCreditNoteM.Update(dtAcCusCreditNoteM)
+                    myCMDBuilder_AcCusCreditNoteD.Update(dtAcCusCreditNoteD)
+                    myTransaction.Commit()
+                End Using
 
             End Using
 

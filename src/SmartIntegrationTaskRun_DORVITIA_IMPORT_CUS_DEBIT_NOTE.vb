@@ -98,6 +98,7 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_DEBIT_NOTE
                 ' Without the reset, one file with an unknown location would make every later file
                 ' skip its import.
                 Me.SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Success
+                Dim isSkipFile As Boolean = False
 
                 currentFileCount += 1
                 currentRecordCount += 1
@@ -288,9 +289,10 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_DEBIT_NOTE
                                     DoAddLog("----------------------------------------------------------------------------------------------------" & vbCrLf)
                                     Application.DoEvents()
                                     ' FoundError is never cleared inside the file loop. Once set,
-                                    ' this file and every later file in the run are copied to
-                                    ' Processed but not deleted, and the run ends as Failed.
+                                    ' the run ends as Failed; isSkipFile keeps only this file in
+                                    ' the import folder after its copy to Processed.
                                     FoundError = True
+                                    isSkipFile = True
                                 Else
                                     ' Runs exactly once, since the check above leaves a single
                                     ' header row.
@@ -418,7 +420,7 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_DEBIT_NOTE
                             Else
                                 ' Existing documents do not set FoundError. A file whose notes are
                                 ' all present is still deleted after the copy to Processed, unless
-                                ' FoundError was set earlier in the run.
+                                ' a document of this file was skipped above.
                                 DoAddLog(String.Format("Record skipped due to Document already exists: {0}", currentDocNo))
                                 Application.DoEvents()
                             End If
@@ -431,11 +433,11 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_DEBIT_NOTE
 
                         Try
                             ' The copy always runs, with overwrite. The original is deleted only
-                            ' while no duplicate-date document has been found in the run. If the
+                            ' when no duplicate-date document was found in this file. If the
                             ' copy throws, the delete is not reached and the file stays in the
                             ' import folder.
                             IO.File.Copy(currentFilePath, IO.Path.Combine(dirProcessed, IO.Path.GetFileName(currentFilePath)), True)
-                            If FoundError = False Then
+                            If isSkipFile = False Then
                                 IO.File.Delete(currentFilePath)
                             End If
                         Catch ex As Exception
@@ -1140,8 +1142,8 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_DEBIT_NOTE
             Dim sqlSelect = "SELECT * FROM AcCusDebitNoteM WHERE 1 = 2"
             Dim sqlSelectD = "SELECT * FROM AcCusDebitNoteD WHERE 1 = 2"
 
-            ' A separate connection from myConnection. Fill and Update open and close it
-            ' themselves.
+            ' A separate connection from myConnection. Fill opens and closes it itself; it is
+            ' opened before the two updates so that both run in one transaction.
             Using objConn As New SqlClient.SqlConnection(Me.myDBConnection.DBConnectionString)
 
                 Dim sqlDA As New SqlClient.SqlDataAdapter(sqlSelect, objConn)
@@ -1666,11 +1668,16 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_DEBIT_NOTE
 
                 Next
 
-                ' Header first, then lines. Each Update runs on its own with no transaction around
-                ' the pair. If the line insert fails, the header row is already written and the
-                ' method still returns False.
-                sqlDA.Update(dtM)
-                sqlDAD.Update(dtD)
+                ' Header first, then lines, in one transaction. If the line insert fails, the
+                ' header insert is rolled back and the method returns False.
+                objConn.Open()
+                Using objTrans As SqlClient.SqlTransaction = objConn.BeginTransaction()
+                    sqlDA.SelectCommand.Transaction = objTrans
+                    sqlDAD.SelectCommand.Transaction = objTrans
+                    sqlDA.Update(dtM)
+                    sqlDAD.Update(dtD)
+                    objTrans.Commit()
+                End Using
 
             End Using
 

@@ -73,6 +73,7 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_INVOICE
                 ' Status is reset per file, so a location or customer failure in one file does not
                 ' skip the next.
                 SyncStatus = SyncStatusEnum.Success
+                Dim vSkipFile As Boolean = False
                 vFilePathCount += 1
                 vRowCount += 1
 
@@ -263,9 +264,10 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_INVOICE
                         ' no row. This ends the run through the outer Catch.
                         vProductDetailTable = vDocumentNumberGroupArr.CopyToDataTable
 
-                        ' A skipped duplicate sets vErrorExist, so the file is copied to Processed
-                        ' but also left in the import folder. On the next run, documents already
-                        ' saved are skipped by the existence check and only the rest are retried.
+                        ' A skipped duplicate sets vErrorExist and vSkipFile, so the run ends as
+                        ' Failed and this file is copied to Processed but also left in the import
+                        ' folder. On the next run, documents already saved are skipped by the
+                        ' existence check and only the rest are retried.
                         If vProductDetailTable.Rows.Count > 1 Then
                             DoAddLog("----------------------------------------------------------------------------------------------------")
                             DoAddLog(String.Format("Record skipped due to Duplicate Document Number within the Excel: {0}", vDocumentNumber))
@@ -274,6 +276,7 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_INVOICE
                             Application.DoEvents()
 
                             vErrorExist = True
+                            vSkipFile = True
                             Continue For
                         End If
 
@@ -406,10 +409,10 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_INVOICE
                 If Not IO.Directory.Exists(vProcessedFolder) Then IO.Directory.CreateDirectory(vProcessedFolder)
                 Try
                     IO.File.Copy(vFilePath, IO.Path.Combine(vProcessedFolder, IO.Path.GetFileName(vFilePath)), True)
-                    ' The source file is deleted only when vErrorExist is False. Otherwise it
+                    ' The source file is deleted only when vSkipFile is False. Otherwise it
                     ' stays in the import folder and is read again next run, while its copy in
                     ' Processed is overwritten.
-                    If Not vErrorExist Then
+                    If Not vSkipFile Then
                         IO.File.Delete(vFilePath)
                     End If
                 Catch ex As Exception
@@ -1095,7 +1098,7 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_INVOICE
 
     ''' <summary>
     ''' Inserts one header row and its lines through SqlCommandBuilder-generated INSERTs on a new
-    ''' connection. Any exception is returned in paramError with False.
+    ''' connection, in one transaction. Any exception is returned in paramError with False.
     ''' </summary>
     Private Function DoSaveToDatabase(ByRef paramMyAcCusInvoiceM As SmartAcc.DynaMod.Models.AcCusInvoiceM, ByRef paramMyAcCusInvoiceD As List(Of SmartAcc.DynaMod.Models.AcCusInvoiceD), ByRef paramError As String, ByRef paramAcCusInvoiceMFromExcel As DataTable) As Boolean
         Dim vResult As Boolean = False
@@ -1115,8 +1118,8 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_INVOICE
                 Dim cbD As SqlCommandBuilder = New SqlCommandBuilder(vSQLAdapterD)
 
                 Dim vDataTableM As New DataTable("AcCusInvoiceM")
-                ' Fill and Update open the closed connection themselves and close it again
-                ' afterwards.
+                ' Fill opens the closed connection itself and closes it again afterwards. It is
+                ' opened before the two updates so that both run in one transaction.
                 vSQLAdapterM.Fill(vDataTableM)
 
                 Dim vDataTableD As New DataTable("AcCusInvoiceD")
@@ -1635,9 +1638,16 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_INVOICE
                 Next
 
                 ' The header is written before the lines, so the lines are inserted after their
-                ' AcCusInvoiceMID row exists.
-                vSQLAdapterM.Update(vDataTableM)
-                vSQLAdapterD.Update(vDataTableD)
+                ' AcCusInvoiceMID row exists. If the line insert fails, the header insert is
+                ' rolled back.
+                vSQLConnection.Open()
+                Using vSQLTransaction As SqlTransaction = vSQLConnection.BeginTransaction()
+                    vSQLAdapterM.SelectCommand.Transaction = vSQLTransaction
+                    vSQLAdapterD.SelectCommand.Transaction = vSQLTransaction
+                    vSQLAdapterM.Update(vDataTableM)
+                    vSQLAdapterD.Update(vDataTableD)
+                    vSQLTransaction.Commit()
+                End Using
 
             End Using
 

@@ -120,6 +120,7 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_CREDIT_NOTE
                 ' The status is reset for each file. The final status for the run is set after the
                 ' loop.
                 SyncStatus = SyncStatusEnum.Success
+                Dim hasFileDuplicates As Boolean = False
 
                 intTotalFileProcess += 1
                 intTotalItemCount += 1
@@ -229,10 +230,11 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_CREDIT_NOTE
                             DoAddLog(String.Format("Record skipped due to Duplicate AcCusCreditnoteMID within the Excel: {0}", strDocNo))
                             DoAddLog("----------------------------------------------------------------------------------------------------" & vbNewLine)
                             Application.DoEvents()
-                            ' hasDuplicates belongs to the whole run and is only ever set to True.
-                            ' After the first duplicate, every later file is also copied to
-                            ' Processed without being deleted, and the run ends as Failed.
+                            ' hasDuplicates belongs to the whole run and makes it end as Failed.
+                            ' hasFileDuplicates keeps only this file in the import folder after
+                            ' its copy to Processed.
                             hasDuplicates = True
+                            hasFileDuplicates = True
                         Else
 
                             For Each myDRForHead As DataRow In dtHead.Rows
@@ -425,7 +427,7 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_CREDIT_NOTE
                         ' in the import folder, so the next run reads it again. Its other notes
                         ' are then skipped as already existing, and only the duplicate is reported
                         ' again.
-                        If Not hasDuplicates Then
+                        If Not hasFileDuplicates Then
                             IO.File.Delete(strFilePath)
                         End If
                     Catch ex As Exception
@@ -1032,13 +1034,10 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_CREDIT_NOTE
                     myResultDetail.ItemDiscountAmountWithGST = myResultDetail.ItemDiscountAmount + ((myResultDetail.ItemDiscountAmount * decTaxPercent) / 100)
                     myResultDetail.ItemDiscountAmountWithoutGST = myResultDetail.ItemDiscountAmount
 
-                    ' This check has no tolerance and no rounding: the unrounded gross total minus
-                    ' discount plus the sheet's tax must equal the sheet's ItemTotalPrice exactly.
-                    ' A line can pass the 0.01 check above and still fail here. For price 10.00,
-                    ' quantity 3, discount 2.00 and tax 1.68 the sheet must hold exactly 29.68,
-                    ' not 29.67. For price 0.335, quantity 3 and no discount or tax, the gross is
-                    ' 1.005, so the sheet total must be 1.005, not 1.01.
-                    If (myResultDetail.ItemTotalPrice + dItemTaxAmount) - decItemTotalPicePriceCusCredtiNote <> 0 Then
+                    ' Like the 0.01 check above, the gross total minus discount plus the sheet's
+                    ' tax, rounded to two places, must be within 0.01 of the sheet's
+                    ' ItemTotalPrice.
+                    If Math.Abs(Math.Round(myResultDetail.ItemTotalPrice + dItemTaxAmount, 2, MidpointRounding.AwayFromZero) - decItemTotalPicePriceCusCredtiNote) > 0.01D Then
                         isHasError = True
                         ErrorMsg = "The value of Item Total Price is incorrect. Import failed."
                         Exit Function
@@ -1186,8 +1185,8 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_CREDIT_NOTE
 
             Using conn As SqlClient.SqlConnection = New SqlClient.SqlConnection(myDBConnection.DBConnectionString)
 
-                ' Fill and Update open and close the connection themselves, so it is never opened
-                ' explicitly here.
+                ' Fill opens and closes the connection itself. It is opened before the two updates
+                ' so that both run in one transaction.
                 Dim daM As New SqlClient.SqlDataAdapter(strSelectMSql, conn)
                 Dim cmdM As New SqlClient.SqlCommandBuilder(daM)
 
@@ -1698,9 +1697,15 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_CREDIT_NOTE
                     tableD.Rows.Add(drD)
                 Next
 
-                ' Update data to database
-                daM.Update(tableM)
-                daD.Update(tableD)
+                ' Update data to database, header and lines in one transaction
+                conn.Open()
+                Using trans As SqlClient.SqlTransaction = conn.BeginTransaction()
+                    daM.SelectCommand.Transaction = trans
+                    daD.SelectCommand.Transaction = trans
+                    daM.Update(tableM)
+                    daD.Update(tableD)
+                    trans.Commit()
+                End Using
 
             End Using
 

@@ -100,6 +100,7 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_DEBIT_NOTE
                 ' *****************************************************************
                 For Each SourceFilePath In myFiles
                     SyncStatus = SyncStatusEnum.Success
+                    Dim isFileWithError As Boolean = False
 
                     FileCount += 1
                     i += 1
@@ -199,7 +200,7 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_DEBIT_NOTE
                             ' More than one surviving row means the sheet uses one document number
                             ' with conflicting header values. The document is logged and skipped,
                             ' nothing is saved for it, and isWithError stays raised for the rest
-                            ' of the run.
+                            ' of the run; isFileWithError keeps only this file in the import folder.
                             If DocumentsTable.Rows.Count > 1 Then
                                 DoAddLog($"----------------------------------------------------------------------------------------------------")
                                 DoAddLog($"Record skipped due to Duplicate AcCusDebitNoteMID within the Excel: {g_DocNo}")
@@ -208,6 +209,7 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_DEBIT_NOTE
                                 Application.DoEvents()
 
                                 isWithError = True
+                                isFileWithError = True
                             Else
                                 '/HEADER
                                 For Each xrow As DataRow In DocumentsTable.Rows
@@ -404,11 +406,9 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_DEBIT_NOTE
                         End If
                         Try
                             File.Copy(SourceFilePath, Path.Combine(ProcessedDirectory, Path.GetFileName(SourceFilePath)), True)
-                            ' isWithError is raised by any duplicate document earlier in the run
-                            ' and is not cleared between files. From that point on, each file is
-                            ' copied to Processed but also left in the import folder, where the
-                            ' next run reads it again.
-                            If isWithError = False Then File.Delete(SourceFilePath)
+                            ' A file with a duplicate document is copied to Processed but also
+                            ' left in the import folder, where the next run reads it again.
+                            If isFileWithError = False Then File.Delete(SourceFilePath)
                         Catch ex As Exception
                             DoAddLog(ex.Message)
                             Application.DoEvents()
@@ -996,12 +996,9 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_DEBIT_NOTE
                     newAcCusDebitNoteD.ItemGrossTotalWithoutGST = newAcCusDebitNoteD.ItemGrossTotal
                     newAcCusDebitNoteD.ItemDiscountAmountWithGST = newAcCusDebitNoteD.ItemDiscountAmount + ((newAcCusDebitNoteD.ItemDiscountAmount * xTaxPercent) / 100)
                     newAcCusDebitNoteD.ItemDiscountAmountWithoutGST = newAcCusDebitNoteD.ItemDiscountAmount
-                    ' This comparison has no tolerance and uses the unrounded quantity times unit
-                    ' price. A line can pass the 0.01 checks above and still fail here. With
-                    ' quantity 3, unit price 33.333, no discount, no tax and a matching gross, the
-                    ' gross is 99.999. An entered total of 100.00 passes the rounded check but not
-                    ' this one, while an entered 99.999 passes both.
-                    If newAcCusDebitNoteD.ItemTotalPrice + xItemTaxAmount - InputItemTotalPrice <> 0 Then
+                    ' Like the 0.01 checks above, the net plus tax, rounded to two places, must be
+                    ' within 0.01 of the entered total.
+                    If Math.Abs(Math.Round(newAcCusDebitNoteD.ItemTotalPrice + xItemTaxAmount, 2, MidpointRounding.AwayFromZero) - InputItemTotalPrice) > 0.01D Then
                         isHasError = True
                         ErrorMsg = "The value of Item Total Price is incorrect. Import failed."
                         Exit Function
@@ -1136,7 +1133,8 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_DEBIT_NOTE
             mySQLD = "SELECT * FROM AcCusDebitNoteD WHERE 1 = 2"
 
             ' This local connection shadows the class field myConnection. The adapters open and
-            ' close it themselves during Fill and Update.
+            ' close it themselves during Fill; it is opened before the two updates so that both
+            ' run in one transaction.
             Using myConnection As New SqlClient.SqlConnection(myDBConnection.DBConnectionString)
                 Dim masterDataAdapter As New SqlClient.SqlDataAdapter(mySQLM, myConnection)
                 Dim masterCB As New SqlClient.SqlCommandBuilder(masterDataAdapter)
@@ -1652,10 +1650,16 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_DEBIT_NOTE
                     detailDataTable.Rows.Add(detailRow)
 
                 Next
-                ' The header is written before its lines. The two updates share no transaction, so
-                ' if the line insert fails, the header row already written stays in the table.
-                masterDataAdapter.Update(masterDataTable)
-                detailDataAdapter.Update(detailDataTable)
+                ' The header is written before its lines, in one transaction, so if the line
+                ' insert fails, the header insert is rolled back.
+                myConnection.Open()
+                Using myTransaction As SqlClient.SqlTransaction = myConnection.BeginTransaction()
+                    masterDataAdapter.SelectCommand.Transaction = myTransaction
+                    detailDataAdapter.SelectCommand.Transaction = myTransaction
+                    masterDataAdapter.Update(masterDataTable)
+                    detailDataAdapter.Update(detailDataTable)
+                    myTransaction.Commit()
+                End Using
             End Using
             success = True
         Catch ex As Exception

@@ -69,6 +69,7 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_INVOICE
             pbarMaster.Position = 0
             For Each sourceFile In detectedFiles
                 Me.SyncStatus = SyncStatusEnum.Success
+                Dim isFileHasCancel As Boolean = False
 
                 myFileCount = myFileCount + 1
                 myCount = myCount + 1
@@ -178,6 +179,7 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_INVOICE
                             DoAddLog("----------------------------------------------------------------------------------------------------" & vbCrLf)
                             Application.DoEvents()
                             isHasCancel = True
+                            isFileHasCancel = True
                         Else
 
                             For Each headerRow As DataRow In headerDT.Rows
@@ -335,7 +337,7 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_INVOICE
                     End If
                     Try
                         File.Copy(sourceFile, Path.Combine(destProcessedPath, Path.GetFileName(sourceFile)), True)
-                        If Not isHasCancel Then
+                        If Not isFileHasCancel Then
                             File.Delete(sourceFile)
                         End If
 
@@ -899,7 +901,7 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_INVOICE
                         .ItemDiscountAmountWithGST = .ItemDiscountAmount + (.ItemDiscountAmount * myItemTaxPercent / 100)
                         .ItemDiscountAmountWithoutGST = .ItemDiscountAmount
 
-                        If (.ItemTotalPrice + myItemTaxAmount) - TotalPrice <> 0 Then
+                        If Math.Abs(Math.Round(.ItemTotalPrice + myItemTaxAmount, 2, MidpointRounding.AwayFromZero) - TotalPrice) > 0.01D Then
                             Me.isHasError = True
                             Me.ErrorMsg = "The value of Item Total Price is incorrect. Import failed."
                             GoTo StopCalculate
@@ -1610,8 +1612,14 @@ StopCalculate:
 
                     tblAcCusInvoiceD.Rows.Add(myNewRowAcCusInvoiceD)
                 Next
-                daAcCusInvoiceM.Update(tblAcCusInvoiceM)
-                daAcCusInvoiceD.Update(tblAcCusInvoiceD)
+                cn.Open()
+                Using tr As SqlClient.SqlTransaction = cn.BeginTransaction()
+                    daAcCusInvoiceM.SelectCommand.Transaction = tr
+                    daAcCusInvoiceD.SelectCommand.Transaction = tr
+                    daAcCusInvoiceM.Update(tblAcCusInvoiceM)
+                    daAcCusInvoiceD.Update(tblAcCusInvoiceD)
+                    tr.Commit()
+                End Using
 
             End Using
 

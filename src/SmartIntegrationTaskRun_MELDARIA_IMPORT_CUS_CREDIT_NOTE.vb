@@ -84,6 +84,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_CREDIT_NOTE
             pbarMaster.Position = 0
             For Each itm As String In vSourceFiles
                 SyncStatus = SyncStatusEnum.Success
+                Dim IsFileAborted As Boolean = False
                 ' Counts files started, not files that succeeded. It is the 1-based position shown
                 ' in the progress text.
                 iSuccessCount += 1
@@ -230,12 +231,13 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_CREDIT_NOTE
                             DoAddLog("----------------------------------------------------------------------------------------------------" & vbCrLf)
                             Application.DoEvents()
 
-                            ' IsAborted is declared outside the file loop and is not cleared
-                            ' between files. From here to the end of the run, every file routed to
-                            ' Processed is copied but left in the import folder, and the run ends
-                            ' as Failed. This document is not saved. The file itself still goes to
-                            ' Processed unless another document in it set isMoveToError.
+                            ' IsAborted is declared outside the file loop and makes the run end
+                            ' as Failed. IsFileAborted leaves this file in the import folder after
+                            ' its copy to Processed. This document is not saved. The file itself
+                            ' still goes to Processed unless another document in it set
+                            ' isMoveToError.
                             IsAborted = True
+                            IsFileAborted = True
 
                         Else
 
@@ -444,11 +446,11 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_CREDIT_NOTE
                         IO.Directory.CreateDirectory(vProcessedPath)
                     End If
 
-                    ' The file is copied to Processed, and the source is deleted only while
-                    ' IsAborted is still False.
+                    ' The file is copied to Processed, and the source is deleted only when no
+                    ' document of this file was skipped as a duplicate.
                     Try
                         IO.File.Copy(itm, IO.Path.Combine(vProcessedPath, IO.Path.GetFileName(itm)), True)
-                        If Not IsAborted Then IO.File.Delete(itm)
+                        If Not IsFileAborted Then IO.File.Delete(itm)
                     Catch ex As Exception
                         DoAddLog(ex.Message)
                         Application.DoEvents()
@@ -1021,11 +1023,9 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_CREDIT_NOTE
                     iNewAcCusCreditNoteD.ItemGrossTotalWithoutGST = iNewAcCusCreditNoteD.ItemGrossTotal
                     iNewAcCusCreditNoteD.ItemDiscountAmountWithGST = iNewAcCusCreditNoteD.ItemDiscountAmount + (iNewAcCusCreditNoteD.ItemDiscountAmount * vTaxPercent / 100)
                     iNewAcCusCreditNoteD.ItemDiscountAmountWithoutGST = iNewAcCusCreditNoteD.ItemDiscountAmount
-                    ' This comparison has no rounding and no tolerance: the unrounded gross minus
-                    ' discount, plus the sheet tax, must equal the sheet total exactly. Take 3.333
-                    ' × 3 with no discount or tax. A sheet total of 10.00 passes the 0.01 check
-                    ' above but fails here, because 9.999 is not 10.00.
-                    If (iNewAcCusCreditNoteD.ItemTotalPrice + vItemTaxAmount - vItem_TotalPrice) <> 0 Then
+                    ' Like the 0.01 check above, the gross minus discount, plus the sheet tax,
+                    ' rounded to two places, must be within 0.01 of the sheet total.
+                    If Math.Abs(Math.Round(iNewAcCusCreditNoteD.ItemTotalPrice + vItemTaxAmount, 2, MidpointRounding.AwayFromZero) - vItem_TotalPrice) > 0.01D Then
                         isHasError = True
                         ErrorMsg = "The value of Item Total Price is incorrect. Import failed."
                         Exit Function
@@ -1553,10 +1553,16 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_CREDIT_NOTE
 
                 Next
 
-                ' The header is inserted before its lines. The two Update calls are not in one
-                ' transaction, so if the lines fail the header row is already written.
-                M_Adapter.Update(M_dt)
-                D_Adapter.Update(D_dt)
+                ' The header is inserted before its lines, in one transaction, so if the lines
+                ' fail the header insert is rolled back.
+                DBCon.Open()
+                Using DBTrans As SqlTransaction = DBCon.BeginTransaction()
+                    M_Adapter.SelectCommand.Transaction = DBTrans
+                    D_Adapter.SelectCommand.Transaction = DBTrans
+                    M_Adapter.Update(M_dt)
+                    D_Adapter.Update(D_dt)
+                    DBTrans.Commit()
+                End Using
 
             End Using
 

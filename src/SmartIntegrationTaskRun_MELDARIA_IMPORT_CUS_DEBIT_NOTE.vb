@@ -92,6 +92,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_DEBIT_NOTE
                 ' This is reset per file but only the final block after the loop decides the
                 ' status the run reports.
                 SyncStatus = SyncStatusEnum.Success
+                Dim HasErrorInFile As Boolean = False
 
                 intFilesCounter += 1
                 intCount += 1
@@ -237,9 +238,11 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_DEBIT_NOTE
                             DoAddLog(String.Format("Record skipped due to Duplicate AcCusDebitNoteMID within the Excel: {0}", OneAcDebitNoteMID))
                             DoAddLog("----------------------------------------------------------------------------------------------------" + vbNewLine)
                             Application.DoEvents()
-                            ' HasErrorFile marks the run Failed at the end. It also keeps the
-                            ' source file in the import folder after it is copied to Processed.
+                            ' HasErrorFile marks the run Failed at the end. HasErrorInFile keeps
+                            ' this source file in the import folder after it is copied to
+                            ' Processed.
                             HasErrorFile = True
+                            HasErrorInFile = True
                             Continue For
                         End If
 
@@ -426,11 +429,11 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_DEBIT_NOTE
                     End If
                     Try
                         ' The copy overwrites a file of the same name in Processed. The original
-                        ' is deleted only while no duplicate document has been seen in this run;
+                        ' is deleted only when no duplicate document was seen in this file;
                         ' otherwise the file stays in the import folder as well.
                         IO.File.Copy(strFileName, IO.Path.Combine(strProcessedFolder, IO.Path.GetFileName(strFileName)), True)
 
-                        If HasErrorFile = False Then
+                        If HasErrorInFile = False Then
                             ' Delete the original file after copying
                             IO.File.Delete(strFileName)
                         End If
@@ -1057,13 +1060,11 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_DEBIT_NOTE
                     myCusDebitNoteD.ItemDiscountAmountWithoutGST = myCusDebitNoteD.ItemDiscountAmount
 
                     'Total Price Include Tax Between Excel And Calc Value
-                    Dim tempItemTotalPriceWithGST As Decimal = (myCusDebitNoteD.ItemTotalPrice + tempExcelDocDetailItemTaxAmount) - TempExcelItemTotalPrice
+                    Dim tempItemTotalPriceWithGST As Decimal = Math.Round(myCusDebitNoteD.ItemTotalPrice + tempExcelDocDetailItemTaxAmount, 2, MidpointRounding.AwayFromZero) - TempExcelItemTotalPrice
 
-                    ' This comparison has no rounding and no tolerance, unlike the checks above.
-                    ' ItemTotalPrice is the unrounded gross minus the discount, so a line of 3.333
-                    ' × 3 = 9.999 with no discount or tax fails here against an Excel total of
-                    ' 10.00, even though the rounded check at the Item Total Price step passed it.
-                    If tempItemTotalPriceWithGST <> 0 Then
+                    ' Like the checks above, the gross minus the discount plus tax is rounded to
+                    ' two places and compared with the Excel total using the same 0.01 tolerance.
+                    If Math.Abs(tempItemTotalPriceWithGST) > 0.01D Then
                         isHasError = True
                         ErrorMsg = "The value of Item Total Price is incorrect. Import failed."
                         Exit Function
@@ -1777,10 +1778,16 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_DEBIT_NOTE
                 Next
 
                 ' The master row is inserted before its detail rows. The two Update calls run one
-                ' after the other on the same connection, each inserting the rows left in Added
-                ' state by Rows.Add.
-                daAcCusDebitNoteM.Update(dtAcCusDebitNoteM)
-                daAcCusDebitNoteD.Update(dtAcCusDebitNoteD)
+                ' after the other on the same connection and in one transaction, each inserting
+                ' the rows left in Added state by Rows.Add.
+                dbConnection.Open()
+                Using dbTransaction As SqlTransaction = dbConnection.BeginTransaction()
+                    daAcCusDebitNoteM.SelectCommand.Transaction = dbTransaction
+                    daAcCusDebitNoteD.SelectCommand.Transaction = dbTransaction
+                    daAcCusDebitNoteM.Update(dtAcCusDebitNoteM)
+                    daAcCusDebitNoteD.Update(dtAcCusDebitNoteD)
+                    dbTransaction.Commit()
+                End Using
 
             End Using
             bReturn = True

@@ -97,6 +97,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_INVOICE
                 ' Process the file here
                 '----------------------------------------------------------------------
                 SyncStatus = SyncStatusEnum.Success
+                Dim isFileError As Boolean = False
                 itemCount += 1
                 _processCount += 1
 
@@ -211,10 +212,11 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_INVOICE
                             DoAddLog($"Record skipped due to Duplicate AcCusInvoiceMID within the Excel: {myID}")
                             DoAddLog("----------------------------------------------------------------------------------------------------" & vbCrLf)
                             Application.DoEvents()
-                            ' isError is never reset inside the file loop. From here on, every
-                            ' file in this run, this one included, is copied to Processed but left
-                            ' in the import folder. The run then ends with status Failed.
+                            ' isError is never reset inside the file loop, so the run ends with
+                            ' status Failed. isFileError leaves this file in the import folder
+                            ' after its copy to Processed.
                             isError = True
+                            isFileError = True
                         Else
 
                             For Each drMaster As DataRow In tblMasterFromExcel.Rows
@@ -387,10 +389,10 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_INVOICE
 
                     Try
                         System.IO.File.Copy(item, System.IO.Path.Combine(ProcessedPath, System.IO.Path.GetFileName(item)), True)
-                        ' The source file is removed only while isError is False. Otherwise a copy
-                        ' sits in Processed and the original stays in the import folder to be read
-                        ' again on the next run, where documents that now exist are skipped.
-                        If Not isError Then
+                        ' The source file is removed only while isFileError is False. Otherwise a
+                        ' copy sits in Processed and the original stays in the import folder to be
+                        ' read again on the next run, where documents that now exist are skipped.
+                        If Not isFileError Then
                             System.IO.File.Delete(item)
                         End If
 
@@ -966,12 +968,10 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_INVOICE
                         .ItemDiscountAmountWithGST = .ItemDiscountAmount + (.ItemDiscountAmount * ItemGSTPercent / 100)
                         .ItemDiscountAmountWithoutGST = .ItemDiscountAmount
 
-                        ' Unlike the rounded checks above, this comparison is exact. The unrounded
-                        ' price times quantity, minus the discount, plus the sheet's tax, must
-                        ' equal the sheet's Item Total Price to the last digit. Take quantity 3 at
-                        ' price 3.333 with no discount and no tax: 9.999 against a sheet total of
-                        ' 10.00 passes the rounded checks but is rejected here.
-                        If .ItemTotalPrice + ItemTaxAmount - ItemFinalAmount <> 0 Then
+                        ' Like the rounded checks above, the price times quantity, minus the
+                        ' discount, plus the sheet's tax, rounded to two places, must be within
+                        ' 0.01 of the sheet's Item Total Price.
+                        If Math.Abs(Math.Round(.ItemTotalPrice + ItemTaxAmount, 2, MidpointRounding.AwayFromZero) - ItemFinalAmount) > 0.01D Then
 
                             isHasError = True
                             ErrorMsg = "The value of Item Total Price is incorrect. Import failed."
@@ -1138,8 +1138,8 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_INVOICE
             Dim sqlTabMaster As String = "SELECT * FROM AcCusInvoiceM WHERE 1 = 2"
             Dim sqlTabDetail As String = "SELECT * FROM AcCusInvoiceD WHERE 1 = 2"
 
-            ' This connection is separate from myConnection. Fill and Update open and close it as
-            ' needed.
+            ' This connection is separate from myConnection. Fill opens and closes it as needed;
+            ' it is opened before the two updates so that both run in one transaction.
             Using myConn As New SqlClient.SqlConnection(myDBConnection.DBConnectionString)
                 Dim sqlDAMaster As New SqlClient.SqlDataAdapter(sqlTabMaster, myConn)
                 Dim sqlCBMaster As New SqlClient.SqlCommandBuilder(sqlDAMaster)
@@ -1683,11 +1683,16 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_INVOICE
                 Next
 
                 ' The header is inserted before the lines, which carry its AcCusInvoiceMID. The
-                ' two updates are not wrapped in a transaction. If the detail update throws, the
-                ' header row is already stored, and the method returns False with the exception
-                ' message.
-                sqlDAMaster.Update(tabMaster)
-                sqlDADetail.Update(tabDetail)
+                ' two updates run in one transaction. If the detail update throws, the header
+                ' insert is rolled back, and the method returns False with the exception message.
+                myConn.Open()
+                Using myTrans As SqlClient.SqlTransaction = myConn.BeginTransaction()
+                    sqlDAMaster.SelectCommand.Transaction = myTrans
+                    sqlDADetail.SelectCommand.Transaction = myTrans
+                    sqlDAMaster.Update(tabMaster)
+                    sqlDADetail.Update(tabDetail)
+                    myTrans.Commit()
+                End Using
 
             End Using
 

@@ -88,6 +88,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_CREDIT_NOTE
             For Each file As String In filePaths
                 ' Reset for each file. The final status after the loop depends only on hasError.
                 Me.SyncStatus = SyncStatusEnum.Success
+                Dim hasFileError As Boolean = False
 
                 myTotalFile += 1
                 intCountRows += 1
@@ -233,6 +234,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_CREDIT_NOTE
                             Application.DoEvents()
 
                             hasError = True
+                            hasFileError = True
                         Else
                             ' MyTable has exactly one row in this branch, so the body runs once
                             ' per document.
@@ -408,11 +410,10 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_CREDIT_NOTE
 
                     Try
                         IO.File.Copy(file, Path.Combine(myImportProcessedFolder, IO.Path.GetFileName(file)), True)
-                        ' hasError is declared once per run and never cleared. After the first
-                        ' skipped duplicate, this file and every later file that takes this branch
-                        ' is copied to Processed but stays in ImportPath, and the run ends as
-                        ' Failed. Those files are read again on the next run.
-                        If Not hasError Then
+                        ' A file with a skipped duplicate is copied to Processed but stays in
+                        ' ImportPath, and is read again on the next run. hasError makes the run
+                        ' end as Failed.
+                        If Not hasFileError Then
                             IO.File.Delete(file)
                         End If
                     Catch ex As Exception
@@ -592,7 +593,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_CREDIT_NOTE
                 paramMyAcSupCreditNoteM.DocumentLocalItemDiscountTotalWithGST = Decimal.Zero
                 paramMyAcSupCreditNoteM.DocumentLocalItemDiscountTotalWithoutGST = Decimal.Zero
 
-                paramMyAcSupCreditNoteM.AccountNoTrade = mySystemSetting.AccountNoTradeDebtorControl
+                paramMyAcSupCreditNoteM.AccountNoTrade = mySystemSetting.AccountNoTradeCreditorControl
                 paramMyAcSupCreditNoteM.AcAccountDepartmentID = mySystemSetting.AcAccountDepartmentID
                 paramMyAcSupCreditNoteM.AcAccountJobID = mySystemSetting.AcAccountJobID
                 paramMyAcSupCreditNoteM.AccountNoDiscount = mySystemSetting.AccountNoSalesDiscount
@@ -1073,22 +1074,18 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_CREDIT_NOTE
                     myAcSupCreditNoteD.ItemDiscountAmountWithGST = myAcSupCreditNoteD.ItemDiscountAmount + ((myAcSupCreditNoteD.ItemDiscountAmount * ItemTaxPercent) / 100)
                     myAcSupCreditNoteD.ItemDiscountAmountWithoutGST = myAcSupCreditNoteD.ItemDiscountAmount
 
-                    ' Unlike the rounded checks above, this comparison is exact and has no
-                    ' tolerance. It uses the unrounded gross stored on the line. Example: unit
-                    ' price 33.333, quantity 3, no discount or tax, and a sheet total of 100.00.
-                    ' The rounded check passes because 99.999 rounds to 100.00, but here 99.999 +
-                    ' 0 - 100.00 is not zero, so the document fails. A line passes only when unit
-                    ' price times quantity, minus discount, plus tax, equals the sheet total to
-                    ' the last digit.
-                    If (myAcSupCreditNoteD.ItemTotalPrice + ItemTaxAmount) - ItemTotalPrice <> 0 Then
+                    ' Like the rounded checks above, unit price times quantity, minus discount,
+                    ' plus tax, rounded to two places, must be within 0.01 of the sheet total.
+                    ' Example: unit price 33.333, quantity 3, no discount or tax, gives 99.999,
+                    ' which rounds to 100.00 and passes against a sheet total of 100.00.
+                    If Math.Abs(Math.Round(myAcSupCreditNoteD.ItemTotalPrice + ItemTaxAmount, 2, MidpointRounding.AwayFromZero) - ItemTotalPrice) > 0.01D Then
                         isHasError = True
                         ErrorMsg = "The value of Item Total Price is incorrect. Import failed."
                         Exit Function
                     End If
 
                     ' The WithGST total uses the tax amount from the spreadsheet, not the percent.
-                    ' It therefore equals the sheet's ItemTotalPrice that the exact check above
-                    ' has just confirmed.
+                    ' It is not rounded and may differ slightly from the sheet's ItemTotalPrice.
                     myAcSupCreditNoteD.ItemTotalPriceWithGST = myAcSupCreditNoteD.ItemTotalPrice + ItemTaxAmount
                     myAcSupCreditNoteD.ItemTotalPriceWithoutGST = myAcSupCreditNoteD.ItemTotalPrice
                     myAcSupCreditNoteD.ItemGSTAmount = ItemTaxAmount
@@ -1166,9 +1163,9 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_CREDIT_NOTE
                 paramMyAcSupCreditNoteM.DocumentLocalItemTaxTotal = paramMyAcSupCreditNoteD.Sum(Function(x) x.ItemLocalTaxAmount)
                 paramMyAcSupCreditNoteM.DocumentLocalItemTotalPrice = paramMyAcSupCreditNoteD.Sum(Function(x) x.ItemLocalTotalPrice)
                 paramMyAcSupCreditNoteM.DocumentLocalDiscountAmount = Decimal.Zero
-                paramMyAcSupCreditNoteM.DocumentLocalNetAmount = paramMyAcSupCreditNoteM.DocumentNetAmount
+                paramMyAcSupCreditNoteM.DocumentLocalNetAmount = paramMyAcSupCreditNoteD.Sum(Function(x) x.ItemLocalTotalPriceWithGST)
                 paramMyAcSupCreditNoteM.DocumentLocalCentBalance = Decimal.Zero
-                paramMyAcSupCreditNoteM.DocumentLocalFinalAmount = paramMyAcSupCreditNoteM.DocumentNetAmount
+                paramMyAcSupCreditNoteM.DocumentLocalFinalAmount = paramMyAcSupCreditNoteM.DocumentLocalNetAmount
                 paramMyAcSupCreditNoteM.DocumentItemAppliedAmount = paramMyAcSupCreditNoteM.DocumentItemAppliedAmount
                 paramMyAcSupCreditNoteM.DocumentUnappliedAmount = paramMyAcSupCreditNoteM.DocumentUnappliedAmount
                 paramMyAcSupCreditNoteM.DocumentItemGrossTotalWithGST = paramMyAcSupCreditNoteD.Sum(Function(x) x.ItemGrossTotalWithGST)
@@ -1207,7 +1204,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_CREDIT_NOTE
                 paramMyAcSupCreditNoteM.EInvoiceDocumentTotalTaxableAmountPerTaxType = Decimal.Zero
                 paramMyAcSupCreditNoteM.EInvoiceDocumentTaxExemptionDetails = String.Empty
                 paramMyAcSupCreditNoteM.EInvoiceDocumentAmountExemptedFromTax = Decimal.Zero
-                paramMyAcSupCreditNoteM.EInvoiceTotalDiscountValue = paramMyAcSupCreditNoteM.DocumentLocalItemDiscountTotalWithoutGST
+                paramMyAcSupCreditNoteM.EInvoiceTotalDiscountValue = paramMyAcSupCreditNoteM.DocumentItemDiscountAmountWithoutGST
                 paramMyAcSupCreditNoteM.EInvoiceTotalFeeChargeAmount = Decimal.Zero
                 paramMyAcSupCreditNoteM.EInvoiceRoundingAmount = Decimal.Zero
                 paramMyAcSupCreditNoteM.EInvoiceTotalTaxAmount = paramMyAcSupCreditNoteM.DocumentItemGSTAmount
@@ -1256,7 +1253,8 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_CREDIT_NOTE
             Dim strSQLD As String = "SELECT * FROM AcSupCreditNoteD WHERE 1 = 2"
 
             ' This method uses a connection of its own, which shadows the class field. The
-            ' adapters open and close it around Fill and Update.
+            ' adapters open and close it around Fill; it is opened before the two updates so
+            ' that both run in one transaction.
             Using myConnection As New SqlConnection(myDBConnection.DBConnectionString)
                 Dim dbSQLM As New SqlDataAdapter(strSQLM, myConnection)
                 Dim dbSQLBM As New SqlCommandBuilder(dbSQLM)
@@ -1822,9 +1820,15 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_CREDIT_NOTE
                 Next
 
                 ' Header rows go in before line rows, so the header already exists when its lines
-                ' are inserted.
-                dbSQLM.Update(dtSQLM)
-                dbSQLD.Update(dtSQLD)
+                ' are inserted. If the lines fail, the header insert is rolled back.
+                myConnection.Open()
+                Using myTransaction As SqlTransaction = myConnection.BeginTransaction()
+                    dbSQLM.SelectCommand.Transaction = myTransaction
+                    dbSQLD.SelectCommand.Transaction = myTransaction
+                    dbSQLM.Update(dtSQLM)
+                    dbSQLD.Update(dtSQLD)
+                    myTransaction.Commit()
+                End Using
             End Using
 
             myResult = True

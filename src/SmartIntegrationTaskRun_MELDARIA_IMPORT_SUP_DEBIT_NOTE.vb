@@ -103,6 +103,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_DEBIT_NOTE
                 ' SyncStatus is set for each file, but the outcome of the whole run is decided
                 ' after the loop by bIsStopProcess or by the outer Catch.
                 Me.SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Success
+                Dim bIsSkipFile As Boolean = False
 
                 iFile += 1
                 iDoc += 1
@@ -229,10 +230,11 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_DEBIT_NOTE
                             DoAddLog("----------------------------------------------------------------------------------------------------" & vbCrLf)
                             Application.DoEvents()
 
-                            ' Once set, bIsStopProcess stays set for the rest of the run. Every
-                            ' later file is still copied to Processed but is not deleted from the
-                            ' import folder, and the run ends as Failed.
+                            ' Once set, bIsStopProcess stays set for the rest of the run, and the
+                            ' run ends as Failed. bIsSkipFile keeps only this file in the import
+                            ' folder after its copy to Processed.
                             bIsStopProcess = True
+                            bIsSkipFile = True
                         Else
                             For Each MasterRow As DataRow In dtMaster.Rows
                                 Dim sDocumentDate As String = MasterRow("DocumentDate").ToString
@@ -413,12 +415,12 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_DEBIT_NOTE
                         Directory.CreateDirectory(sImportProcessedPath)
                     End If
                     Try
-                        ' The copy is made even when bIsStopProcess is set. A failure here goes to
+                        ' The copy is made even when bIsSkipFile is set. A failure here goes to
                         ' the progress log only, not to SyncErrorLog.
                         File.Copy(sFileName, Path.Combine(sImportProcessedPath, Path.GetFileName(sFileName)), True)
-                        ' With bIsStopProcess set, the original stays in the import folder and
+                        ' With bIsSkipFile set, the original stays in the import folder and
                         ' will be read again on the next run.
-                        If bIsStopProcess = False Then
+                        If bIsSkipFile = False Then
                             File.Delete(sFileName)
                         End If
                     Catch ex As Exception
@@ -617,7 +619,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_DEBIT_NOTE
                 myMaster.DocumentLocalItemDiscountTotalWithGST = 0
                 myMaster.DocumentLocalItemDiscountTotalWithoutGST = 0
 
-                myMaster.AccountNoTrade = mySetting.AccountNoTradeDebtorControl
+                myMaster.AccountNoTrade = mySetting.AccountNoTradeCreditorControl
                 myMaster.AcAccountDepartmentID = mySetting.AcAccountDepartmentID
                 myMaster.AcAccountJobID = mySetting.AcAccountJobID
                 myMaster.AccountNoDiscount = mySetting.AccountNoSalesDiscount
@@ -1138,11 +1140,10 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_DEBIT_NOTE
                     myDetail.ItemDiscountAmountWithGST = myDetail.ItemDiscountAmount + (myDetail.ItemDiscountAmount * GSTRate / 100)
                     myDetail.ItemDiscountAmountWithoutGST = myDetail.ItemDiscountAmount
 
-                    ' Unlike the 0.01 tolerance above, this check needs an exact match. It
-                    ' compares the unrounded gross minus discount, plus the sheet tax, against the
-                    ' sheet total. With 45.00 + 2.70, a sheet total of 47.70 passes. A total of
-                    ' 47.71 passes the check above but fails here.
-                    If myDetail.ItemTotalPrice + GSTAmount - ExcelItemTotalPrice <> 0 Then
+                    ' Like the 0.01 tolerance above, the gross minus discount, plus the sheet
+                    ' tax, rounded to two places, must be within 0.01 of the sheet total. With
+                    ' 45.00 + 2.70, a sheet total of 47.70 or 47.71 passes.
+                    If Math.Abs(Math.Round(myDetail.ItemTotalPrice + GSTAmount, 2, MidpointRounding.AwayFromZero) - ExcelItemTotalPrice) > 0.01D Then
                         isHasError = True
                         ErrorMsg = $"The value of Item Total Price is incorrect. Import failed."
                         Exit Function
@@ -1253,9 +1254,9 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_DEBIT_NOTE
                 myMaster.DocumentLocalItemTaxTotal = myDetails.Sum(Function(x) x.ItemLocalTaxAmount)
                 myMaster.DocumentLocalItemTotalPrice = myDetails.Sum(Function(x) x.ItemLocalTotalPrice)
                 myMaster.DocumentLocalDiscountAmount = 0
-                myMaster.DocumentLocalNetAmount = myMaster.DocumentNetAmount
+                myMaster.DocumentLocalNetAmount = myDetails.Sum(Function(x) x.ItemLocalTotalPriceWithGST)
                 myMaster.DocumentLocalCentBalance = 0
-                myMaster.DocumentLocalFinalAmount = myMaster.DocumentNetAmount
+                myMaster.DocumentLocalFinalAmount = myMaster.DocumentLocalNetAmount
 
                 myMaster.DocumentItemGrossTotalWithGST = myDetails.Sum(Function(x) x.ItemGrossTotalWithGST)
                 myMaster.DocumentItemGrossTotalWithoutGST = myDetails.Sum(Function(x) x.ItemGrossTotalWithoutGST)
@@ -1285,7 +1286,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_DEBIT_NOTE
                 myMaster.EInvoiceDocumentTaxExemptionDetails = String.Empty
                 myMaster.EInvoiceDocumentAmountExemptedFromTax = 0
 
-                myMaster.EInvoiceTotalDiscountValue = myMaster.DocumentLocalItemDiscountTotalWithoutGST
+                myMaster.EInvoiceTotalDiscountValue = myMaster.DocumentItemDiscountAmountWithoutGST
                 myMaster.EInvoiceTotalFeeChargeAmount = 0.0
                 myMaster.EInvoiceRoundingAmount = 0.0
 
@@ -1976,11 +1977,17 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_DEBIT_NOTE
 
                 Next
 
-                ' The header is written before the lines. Each Update opens and closes the
-                ' connection itself.
-                adapterMaster.Update(tempMaster)
+                ' The header is written before the lines, in one transaction, so a failed line
+                ' insert rolls the header back.
+                conn.Open()
+                Using trans As SqlTransaction = conn.BeginTransaction()
+                    adapterMaster.SelectCommand.Transaction = trans
+                    adapterDetail.SelectCommand.Transaction = trans
+                    adapterMaster.Update(tempMaster)
 
-                adapterDetail.Update(tempDetail)
+                    adapterDetail.Update(tempDetail)
+                    trans.Commit()
+                End Using
 
 
             End Using

@@ -90,6 +90,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_INVOICE : Inherits Smar
 
         ' Reset per file; the final status is set after the loop from isErrorExists.
         Me.SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Success
+        Dim isFileErrorExists As Boolean = False
 
         RecordCount += 1
         RunningNo += 1
@@ -213,6 +214,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_INVOICE : Inherits Smar
               ' The rest of the file carries on; only this document is dropped, and the run will
               ' end as Failed.
               isErrorExists = True
+              isFileErrorExists = True
               Continue For
 
             Else
@@ -395,10 +397,9 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_INVOICE : Inherits Smar
 
           Try
             File.Copy(excelFile, Path.Combine(CompletedPath, Path.GetFileName(excelFile)), True)
-            ' isErrorExists is declared for the whole run, not per file. Once any document has
-            ' been skipped as a duplicate, this file and every later file reaching this branch are
-            ' copied to Processed but left in the import folder.
-            If Not isErrorExists Then
+            ' A file with a document skipped as a duplicate is copied to Processed but left in the
+            ' import folder.
+            If Not isFileErrorExists Then
               File.Delete(excelFile)
             End If
           Catch ex As Exception
@@ -1033,11 +1034,10 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_INVOICE : Inherits Smar
           bAcSupInvoiceDRow.ItemDiscountAmountWithGST = bAcSupInvoiceDRow.ItemDiscountAmount + (bAcSupInvoiceDRow.ItemDiscountAmount * ItemGSTPercent / 100)
           bAcSupInvoiceDRow.ItemDiscountAmountWithoutGST = bAcSupInvoiceDRow.ItemDiscountAmount
 
-          ' This check has no rounding tolerance and uses the unrounded price times quantity, so
-          ' the sheet's ItemTotalPrice must equal gross minus discount plus tax exactly. Example:
-          ' 3 × 33.335 gives a gross of 100.005. With no discount and no tax, a sheet total of
-          ' 100.01 passes the 0.01 check above but fails here, while 100.005 passes both.
-          If (bAcSupInvoiceDRow.ItemTotalPrice + ItemTaxAmount) - BackendItemTotalPrice <> 0 Then
+          ' Like the 0.01 check above, gross minus discount plus tax, rounded to two places, must
+          ' be within 0.01 of the sheet's ItemTotalPrice. Example: 3 × 33.335 gives a gross of
+          ' 100.005, which rounds to 100.01 and passes against a sheet total of 100.01.
+          If Math.Abs(Math.Round(bAcSupInvoiceDRow.ItemTotalPrice + ItemTaxAmount, 2, MidpointRounding.AwayFromZero) - BackendItemTotalPrice) > 0.01D Then
             isHasError = True
             ErrorMsg = "The value of Item Total Price is incorrect. Import failed."
             GoTo EndProcess
@@ -1119,9 +1119,9 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_INVOICE : Inherits Smar
         bAcSupInvoiceMRow.DocumentLocalItemTaxTotal = bAcSupInvoiceDList.Sum(Function(x) x.ItemLocalTaxAmount)
         bAcSupInvoiceMRow.DocumentLocalItemTotalPrice = bAcSupInvoiceDList.Sum(Function(x) x.ItemLocalTotalPrice)
         bAcSupInvoiceMRow.DocumentLocalDiscountAmount = 0.0
-        bAcSupInvoiceMRow.DocumentLocalNetAmount = bAcSupInvoiceMRow.DocumentNetAmount
+        bAcSupInvoiceMRow.DocumentLocalNetAmount = bAcSupInvoiceDList.Sum(Function(x) x.ItemLocalTotalPriceWithGST)
         bAcSupInvoiceMRow.DocumentLocalCentBalance = 0.0
-        bAcSupInvoiceMRow.DocumentLocalFinalAmount = bAcSupInvoiceMRow.DocumentNetAmount
+        bAcSupInvoiceMRow.DocumentLocalFinalAmount = bAcSupInvoiceMRow.DocumentLocalNetAmount
         bAcSupInvoiceMRow.DocumentItemGrossTotalWithGST = bAcSupInvoiceDList.Sum(Function(x) x.ItemGrossTotalWithGST)
         bAcSupInvoiceMRow.DocumentItemGrossTotalWithoutGST = bAcSupInvoiceDList.Sum(Function(x) x.ItemGrossTotalWithoutGST)
         bAcSupInvoiceMRow.DocumentItemDiscountAmountWithGST = bAcSupInvoiceDList.Sum(Function(x) x.ItemDiscountAmountWithGST)
@@ -1154,7 +1154,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_INVOICE : Inherits Smar
         bAcSupInvoiceMRow.EInvoiceDocumentTotalTaxableAmountPerTaxType = 0.0
         bAcSupInvoiceMRow.EInvoiceDocumentTaxExemptionDetails = String.Empty
         bAcSupInvoiceMRow.EInvoiceDocumentAmountExemptedFromTax = 0.0
-        bAcSupInvoiceMRow.EInvoiceTotalDiscountValue = bAcSupInvoiceMRow.DocumentLocalItemDiscountTotalWithoutGST
+        bAcSupInvoiceMRow.EInvoiceTotalDiscountValue = bAcSupInvoiceMRow.DocumentItemDiscountAmountWithoutGST
         bAcSupInvoiceMRow.EInvoiceTotalFeeChargeAmount = 0.0
         bAcSupInvoiceMRow.EInvoiceRoundingAmount = 0.0
         bAcSupInvoiceMRow.EInvoiceTotalTaxAmount = bAcSupInvoiceMRow.DocumentItemGSTAmount
@@ -1211,7 +1211,8 @@ EndProcess:
       ' INSERT commands from them.
       mySqlM = "SELECT * FROM AcSupInvoiceM WHERE 1 = 2"
       mySqlD = "SELECT * FROM AcSupInvoiceD WHERE 1 = 2"
-      ' A separate connection per save; the adapters open and close it around Fill and Update.
+      ' A separate connection per save; the adapters open and close it around Fill, and it is
+      ' opened before the two updates so that both run in one transaction.
       Using objConnection As New SqlClient.SqlConnection(myDBConnection.DBConnectionString)
         Dim DaM As New SqlClient.SqlDataAdapter(mySqlM, objConnection)
         Dim DaCBM As New SqlClient.SqlCommandBuilder(DaM)
@@ -1745,10 +1746,16 @@ EndProcess:
         Next
 
         'Update and Save here
-        DaM.Update(dt)
-        ' Lines are written after the header in a separate call, with no shared transaction. If
-        ' this call fails, the header row stays stored and the caller aborts the run.
-        DaD.Update(dt1)
+        objConnection.Open()
+        Using objTransaction As SqlClient.SqlTransaction = objConnection.BeginTransaction()
+          DaM.SelectCommand.Transaction = objTransaction
+          DaD.SelectCommand.Transaction = objTransaction
+          DaM.Update(dt)
+          ' Lines are written after the header in the same transaction. If this call fails, the
+          ' header insert is rolled back and the caller aborts the run.
+          DaD.Update(dt1)
+          objTransaction.Commit()
+        End Using
 
       End Using
 

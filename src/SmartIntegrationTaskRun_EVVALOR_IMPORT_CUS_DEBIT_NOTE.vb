@@ -1138,16 +1138,17 @@ Public Class SmartIntegrationTaskRun_EVVALOR_IMPORT_CUS_DEBIT_NOTE
                 myMasterCDN.DocumentItemTotalPrice = myDetailCDN.Sum(Function(x) x.ItemTotalPrice)
                 myMasterCDN.DocumentDiscountType = String.Empty
                 myMasterCDN.DocumentDiscountAmount = 0
-                ' The net, final, local net and local final amounts all equal the sum of the
-                ' include-tax column. No cent rounding is applied.
+                ' The net and final amounts equal the sum of the include-tax column, and the local
+                ' net and local final amounts the sum of its local values. No cent rounding is
+                ' applied.
                 myMasterCDN.DocumentNetAmount = myDetailCDN.Sum(Function(x) x.ItemTotalPriceWithGST)
                 myMasterCDN.DocumentCentBalance = 0
                 myMasterCDN.DocumentFinalAmount = myMasterCDN.DocumentNetAmount
                 myMasterCDN.DocumentLocalItemTotalPrice = myDetailCDN.Sum(Function(x) x.ItemLocalTotalPrice)
                 myMasterCDN.DocumentLocalDiscountAmount = 0
-                myMasterCDN.DocumentLocalNetAmount = myMasterCDN.DocumentNetAmount
+                myMasterCDN.DocumentLocalNetAmount = myDetailCDN.Sum(Function(x) x.ItemLocalTotalPriceWithGST)
                 myMasterCDN.DocumentLocalCentBalance = 0
-                myMasterCDN.DocumentLocalFinalAmount = myMasterCDN.DocumentNetAmount
+                myMasterCDN.DocumentLocalFinalAmount = myMasterCDN.DocumentLocalNetAmount
 
                 'Calculate for GST
                 myMasterCDN.DocumentItemGrossTotalWithGST = myDetailCDN.Sum(Function(x) x.ItemGrossTotalWithGST)
@@ -1169,7 +1170,7 @@ Public Class SmartIntegrationTaskRun_EVVALOR_IMPORT_CUS_DEBIT_NOTE
                 myMasterCDN.EInvoiceDocumentTotalTaxableAmountPerTaxType = 0
                 myMasterCDN.EInvoiceDocumentTaxExemptionDetails = String.Empty
                 myMasterCDN.EInvoiceDocumentAmountExemptedFromTax = 0
-                myMasterCDN.EInvoiceTotalDiscountValue = myMasterCDN.DocumentLocalItemDiscountTotalWithoutGST
+                myMasterCDN.EInvoiceTotalDiscountValue = myMasterCDN.DocumentItemDiscountAmountWithoutGST
                 myMasterCDN.EInvoiceTotalFeeChargeAmount = 0
                 myMasterCDN.EInvoiceRoundingAmount = 0
                 myMasterCDN.EInvoiceTotalTaxAmount = myMasterCDN.DocumentItemGSTAmount
@@ -1213,8 +1214,8 @@ Public Class SmartIntegrationTaskRun_EVVALOR_IMPORT_CUS_DEBIT_NOTE
         Dim myResult As Boolean = False
 
         Try
-            ' Fill and Update open a closed connection themselves and close it again, so no Open
-            ' is needed here.
+            ' Fill opens a closed connection itself and closes it again. It is opened before the
+            ' two updates so that both run in one transaction.
             Using myConnection As New SqlConnection(myDBConnection.DBConnectionString)
                 Dim daM As New SqlDataAdapter(mySQLStringM, myConnection)
                 Dim cb1 = New SqlCommandBuilder(daM)
@@ -1764,9 +1765,16 @@ Public Class SmartIntegrationTaskRun_EVVALOR_IMPORT_CUS_DEBIT_NOTE
                     dtD.Rows.Add(myRowD)
                 Next
 
-                ' The header is written before the lines, and each Update is a separate call.
-                daM.Update(dtM)
-                daD.Update(dtD)
+                ' The header is written before the lines, in one transaction, so a failed line
+                ' insert rolls the header back.
+                myConnection.Open()
+                Using myTransaction As SqlTransaction = myConnection.BeginTransaction()
+                    daM.SelectCommand.Transaction = myTransaction
+                    daD.SelectCommand.Transaction = myTransaction
+                    daM.Update(dtM)
+                    daD.Update(dtD)
+                    myTransaction.Commit()
+                End Using
             End Using
 
             myResult = True

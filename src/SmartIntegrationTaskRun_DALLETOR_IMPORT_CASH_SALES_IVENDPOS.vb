@@ -68,6 +68,7 @@ Inherits SmartIntegrationTaskBase
             Dim myFileSearchPattern = FileFormatFileName
             Dim myFiles As String()
             Dim myFile As String
+            Dim myHasFailedFile As Boolean = False
 
             myErrorPath = IO.Path.Combine(mySourcePath, "Error")
             myProcessedPath = IO.Path.Combine(mySourcePath, "Processed")
@@ -83,6 +84,7 @@ Inherits SmartIntegrationTaskBase
             pbarMaster.Position = 0
 
             For Each myFile In myFiles
+                If SyncStatus = SyncStatusEnum.Failed Then myHasFailedFile = True
 
                 ' The status is reset for every file, so one file's validation failure does not
                 ' block the checks on the next file.
@@ -469,9 +471,9 @@ Inherits SmartIntegrationTaskBase
 
             lblProgress.Text = "Process completed."
             Application.DoEvents()
-            ' This replaces any Failed status set by a file's validation checks. Only an exception
-            ' escaping the loop leaves the run marked Failed.
-            SyncStatus = SyncStatusEnum.Success
+            ' A file held back by its location, customer, stock or payment check marks the run
+            ' Failed.
+            If myHasFailedFile Then SyncStatus = SyncStatusEnum.Failed
 
         Catch ex As Exception
             lblProgress.Text = "Process completed with errors."

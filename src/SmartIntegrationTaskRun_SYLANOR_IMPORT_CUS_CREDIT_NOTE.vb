@@ -69,9 +69,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_CREDIT_NOTE
         ' it is read again next time. Documents from it that were already saved and posted stay in
         ' the database and are skipped next time as already existing.
         Try
-            ' Once set, this stays True for the rest of the run, across later files too. Every
-            ' file from then on is copied to Processed but left in the import folder, and the run
-            ' ends as Failed.
+            ' Once set, this stays True for the rest of the run and ends it as Failed. Which files
+            ' stay in the import folder is decided per file.
             Dim IsHasMissingData As Boolean = False
             Dim myIntegrationManager As SmartIntegrationManager = New SmartIntegrationManager(myDBConnection.DBConnectionString)
 
@@ -102,6 +101,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_CREDIT_NOTE
             pbarMaster.Position = 0
 
             For Each ItemFile As String In myFiles
+                If SyncStatus = SyncStatusEnum.Failed Then IsHasMissingData = True
+                Dim IsFileHasMissingData As Boolean = False
 
                 ' This is reset for every file so that a Failed status from an earlier file does
                 ' not block this file's location and customer checks.
@@ -352,9 +353,10 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_CREDIT_NOTE
                                     DoAddLog(String.Format("Record skipped due to Duplicate Document Number within the Excel: {0}", DocNo))
                                     DoAddLog("----------------------------------------------------------------------------------------------------" & vbCrLf)
                                     Application.DoEvents()
-                                    ' This decides both that the file stays in the import folder
-                                    ' and that the run ends as Failed.
+                                    ' IsFileHasMissingData keeps this file in the import folder;
+                                    ' IsHasMissingData ends the run as Failed.
                                     IsHasMissingData = True
+                                    IsFileHasMissingData = True
 
                                     ' This continues the document-number loop, so only this
                                     ' document is skipped and the others in the file are still
@@ -557,11 +559,11 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_CREDIT_NOTE
 
                         Try
                             ' The copy overwrites any earlier file of the same name in Processed.
-                            ' The original is deleted only when no document in the run was skipped
-                            ' for conflicting dates.
+                            ' The original is deleted only when no document in this file was
+                            ' skipped for conflicting dates.
                             System.IO.File.Copy(ItemFile, IO.Path.Combine(myTmpProcessPath, IO.Path.GetFileName(ItemFile)), True)
 
-                            If Not IsHasMissingData Then
+                            If Not IsFileHasMissingData Then
                                 System.IO.File.Delete(ItemFile)
                             End If
 
@@ -576,10 +578,9 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_CREDIT_NOTE
 
             Next
 
-            ' The final status depends only on IsHasMissingData. Failed values set by the location
-            ' or customer checks for single files are replaced here, and so is an invalid-format
-            ' file.
-            If Not IsHasMissingData Then
+            ' The run fails when a file had conflicting dates or failed its location or customer
+            ' check. An invalid-format file does not change the final status.
+            If Not IsHasMissingData AndAlso SyncStatus <> SyncStatusEnum.Failed Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()
 
@@ -1382,8 +1383,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_CREDIT_NOTE
 
             Dim myAcCusCreditNoteDSQL As String = "SELECT * FROM AcCusCreditNoteD WHERE 1 = 2" 'Only Import New is allowed.
 
-            ' Fill and Update open and close this connection as needed, so it is never opened by
-            ' hand.
+            ' Fill opens and closes this connection as needed; it is opened by hand for the
+            ' inserts, which run in one transaction.
             Using myDBConnection1 As New SqlClient.SqlConnection(myDBConnection.DBConnectionString)
 
 
@@ -1957,10 +1958,18 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_CREDIT_NOTE
                     dt1.Rows.Add(dr1)
                 Next
                 ' The header is sent before the lines so no line reaches the table ahead of its
-                ' header. If the lines' Update throws, the header row stays, and a later run skips
-                ' this document number as already existing.
-                myAcCusCreditNoteMAdapter.Update(dt0)
-                myAcCusCreditNoteDAdapter.Update(dt1)
+                ' header. If the lines' Update throws, the transaction is not committed and the
+                ' header row is not kept either.
+                myAcCusCreditNoteMAdapter.InsertCommand = myAcCusCreditNoteMCmdBulider.GetInsertCommand()
+                myAcCusCreditNoteDAdapter.InsertCommand = myAcCusCreditNoteDCmdBulider.GetInsertCommand()
+                myDBConnection1.Open()
+                Using myTrans As SqlClient.SqlTransaction = myDBConnection1.BeginTransaction()
+                    myAcCusCreditNoteMAdapter.InsertCommand.Transaction = myTrans
+                    myAcCusCreditNoteDAdapter.InsertCommand.Transaction = myTrans
+                    myAcCusCreditNoteMAdapter.Update(dt0)
+                    myAcCusCreditNoteDAdapter.Update(dt1)
+                    myTrans.Commit()
+                End Using
             End Using
 
             myResult = True

@@ -1789,11 +1789,19 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_DEBIT_NOTE
                 Next
 
                 'Save To DB
-                mySQLAdapterM.Update(dtCusDebitNoteM)
-                ' The header is inserted before its items. The two Update calls share no
-                ' transaction, so if the items fail, the header row is already in the table and
-                ' only the error is returned.
-                mySQLAdapterD.Update(dtCusDebitNoteD)
+                mySQLAdapterM.InsertCommand = mySQLDoCmdA1.GetInsertCommand()
+                mySQLAdapterD.InsertCommand = mySQLDoCmdA2.GetInsertCommand()
+                myConnection.Open()
+                Using myTrans As SqlClient.SqlTransaction = myConnection.BeginTransaction()
+                    mySQLAdapterM.InsertCommand.Transaction = myTrans
+                    mySQLAdapterD.InsertCommand.Transaction = myTrans
+                    mySQLAdapterM.Update(dtCusDebitNoteM)
+                    ' The header is inserted before its items. The two Update calls share one
+                    ' transaction, so if the items fail, the header row is not kept either and
+                    ' only the error is returned.
+                    mySQLAdapterD.Update(dtCusDebitNoteD)
+                    myTrans.Commit()
+                End Using
             End Using
 
             isSuccess = True

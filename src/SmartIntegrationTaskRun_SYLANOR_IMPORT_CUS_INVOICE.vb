@@ -1122,8 +1122,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_INVOICE
             Dim SQL1 As String = "SELECT * FROM AcCusInvoiceM WHERE 1 = 2"
             Dim SQL2 As String = "SELECT * FROM AcCusInvoiceD WHERE 1 = 2"
 
-            ' Uses its own connection, separate from myConnection. Each Fill and Update opens and
-            ' closes it.
+            ' Uses its own connection, separate from myConnection. Each Fill opens and closes it;
+            ' it is opened for the updates, which run in one transaction.
             Using myLocalConnection As New SqlConnection(myDBConnection.DBConnectionString)
                 Dim Adapter1 As New SqlDataAdapter(SQL1, myLocalConnection)
                 Dim CB1 As New SqlCommandBuilder(Adapter1)
@@ -1642,11 +1642,18 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_INVOICE
                     objDetail("AcINCardPointExemptID") = If(myAcCusInvoiceD.AcINCardPointExemptID Is Nothing, DBNull.Value, myAcCusInvoiceD.AcINCardPointExemptID)
                     myTable2.Rows.Add(objDetail)
                 Next
-                ' The header is inserted before its lines. The two updates are not in one
-                ' transaction. If the lines fail, the header stays saved, and later runs skip the
-                ' document as existing.
-                Adapter1.Update(myTable1)
-                Adapter2.Update(myTable2)
+                ' The header is inserted before its lines. The two updates are in one
+                ' transaction. If the lines fail, the header is not saved either.
+                Adapter1.InsertCommand = CB1.GetInsertCommand()
+                Adapter2.InsertCommand = CB2.GetInsertCommand()
+                myLocalConnection.Open()
+                Using myTrans As SqlTransaction = myLocalConnection.BeginTransaction()
+                    Adapter1.InsertCommand.Transaction = myTrans
+                    Adapter2.InsertCommand.Transaction = myTrans
+                    Adapter1.Update(myTable1)
+                    Adapter2.Update(myTable2)
+                    myTrans.Commit()
+                End Using
 
             End Using
 

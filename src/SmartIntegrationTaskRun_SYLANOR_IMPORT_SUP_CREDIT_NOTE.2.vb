@@ -51,6 +51,8 @@ Partial Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_CREDIT_NOTE
             Me.pbarMaster.Position = 0
 
             For Each FilePath As String In FileList
+                If Me.SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Failed Then isError = True
+                Dim isFileError As Boolean = False
                 ' Status is reset for each file, so a location failure in one file does not block
                 ' the next file.
                 Me.SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Success
@@ -192,6 +194,7 @@ Partial Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_CREDIT_NOTE
                                 Application.DoEvents()
 
                                 isError = True
+                                isFileError = True
                             Else
                                 ' The Else branch is only reached with exactly one header row, so
                                 ' this loop runs once per document.
@@ -357,10 +360,10 @@ Partial Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_CREDIT_NOTE
                         Try
                             File.Copy(FilePath, System.IO.Path.Combine(ProcessedPath, System.IO.Path.GetFileName(FilePath)), True)
 
-                            ' isError is never reset between files, so after any duplicate in the
-                            ' run, this file and every later one are copied to Processed but also
-                            ' left in the import folder.
-                            If isError = False Then
+                            ' isFileError is reset for each file, so after a duplicate in this
+                            ' file, only this file is copied to Processed but also left in the
+                            ' import folder.
+                            If isFileError = False Then
                                 File.Delete(FilePath)
                             End If
                         Catch ex As Exception
@@ -373,9 +376,9 @@ Partial Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_CREDIT_NOTE
                 End If
             Next
 
-            ' Only isError decides the final status, so a file sent to Error by a calculation
-            ' problem still ends the run as Success.
-            If isError = False Then
+            ' A duplicate or a failed location check ends the run as Failed. A file sent to Error
+            ' by a calculation problem still ends the run as Success.
+            If isError = False AndAlso Me.SyncStatus <> SmartIntegrationTaskBase.SyncStatusEnum.Failed Then
                 Me.lblProgress.Text = "Process completed."
                 Application.DoEvents()
                 Me.SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Success

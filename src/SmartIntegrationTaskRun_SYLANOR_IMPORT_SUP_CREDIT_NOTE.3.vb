@@ -148,7 +148,7 @@ Partial Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_CREDIT_NOTE
                     .DocumentLocalItemGrossTotalWithoutGST = 0
                     .DocumentLocalItemDiscountTotalWithGST = 0
                     .DocumentLocalItemDiscountTotalWithoutGST = 0
-                    .AccountNoTrade = objCompanySetting.AccountNoTradeDebtorControl
+                    .AccountNoTrade = objCompanySetting.AccountNoTradeCreditorControl
                     .AcAccountDepartmentID = objCompanySetting.AcAccountDepartmentID
                     .AcAccountJobID = objCompanySetting.AcAccountJobID
                     .AccountNoDiscount = objCompanySetting.AccountNoSalesDiscount

@@ -65,15 +65,14 @@ Partial Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_CREDIT_NOTE
             ' a column of the DataTable through SELECT *.
             selectQueryDetail = "SELECT * FROM AcSupCreditNoteD WHERE 1 = 2"
 
-            ' Fill and Update open this connection when it is closed and close it again
-            ' afterwards. Both adapters share it. Using disposes it even when an exception jumps
-            ' to the Catch.
+            ' Fill opens this connection when it is closed and closes it again afterwards. It is
+            ' opened below for the Updates, which share one transaction. Both adapters share it.
+            ' Using disposes it even when an exception jumps to the Catch.
             Using mySqlConnection As New SqlConnection(myDBConnection.DBConnectionString)
 
                 AcSupCreditNoteMAdapter = New SqlDataAdapter(selectQueryMaster, mySqlConnection)
-                ' The variable is never read again. Creating the builder attaches it to the
-                ' adapter, which is what gives Update an INSERT command. Without it, Update throws
-                ' InvalidOperationException when it meets the added row.
+                ' Creating the builder attaches it to the adapter; its INSERT command is taken
+                ' below, before Update is called.
                 Dim aAcSupCreditNoteMCmdBuilder As SqlCommandBuilder = New SqlCommandBuilder(AcSupCreditNoteMAdapter)
 
                 AcSupCreditNoteDAdapter = New SqlDataAdapter(selectQueryDetail, mySqlConnection)
@@ -747,10 +746,18 @@ Partial Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_CREDIT_NOTE
                 ' memory before this point, so an error while filling the rows writes nothing.
                 ' Update sends one INSERT per added row, and the row counts it returns are not
                 ' checked.
-                AcSupCreditNoteMAdapter.Update(dtAcSupCreditNoteM)
-                ' Runs only if the header insert did not throw. An exception here still goes to
-                ' the Catch and makes the method return False.
-                AcSupCreditNoteDAdapter.Update(dtAcSupCreditNoteD)
+                AcSupCreditNoteMAdapter.InsertCommand = aAcSupCreditNoteMCmdBuilder.GetInsertCommand()
+                AcSupCreditNoteDAdapter.InsertCommand = aAcSupCreditNoteDCmdBuilder.GetInsertCommand()
+                mySqlConnection.Open()
+                Using myTrans As SqlTransaction = mySqlConnection.BeginTransaction()
+                    AcSupCreditNoteMAdapter.InsertCommand.Transaction = myTrans
+                    AcSupCreditNoteDAdapter.InsertCommand.Transaction = myTrans
+                    AcSupCreditNoteMAdapter.Update(dtAcSupCreditNoteM)
+                    ' Runs only if the header insert did not throw. An exception here still goes to
+                    ' the Catch and makes the method return False, with the header not committed.
+                    AcSupCreditNoteDAdapter.Update(dtAcSupCreditNoteD)
+                    myTrans.Commit()
+                End Using
 
             End Using
 

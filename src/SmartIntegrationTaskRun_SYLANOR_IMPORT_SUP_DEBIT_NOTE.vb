@@ -656,7 +656,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_DEBIT_NOTE
                 myAcSupDebitNoteM.DocumentLocalItemGrossTotalWithoutGST = 0
                 myAcSupDebitNoteM.DocumentLocalItemDiscountTotalWithGST = 0
                 myAcSupDebitNoteM.DocumentLocalItemDiscountTotalWithoutGST = 0
-                myAcSupDebitNoteM.AccountNoTrade = myCompanySetting.AccountNoTradeDebtorControl
+                myAcSupDebitNoteM.AccountNoTrade = myCompanySetting.AccountNoTradeCreditorControl
                 myAcSupDebitNoteM.AcAccountDepartmentID = myCompanySetting.AcAccountDepartmentID
                 myAcSupDebitNoteM.AcAccountJobID = myCompanySetting.AcAccountJobID
                 myAcSupDebitNoteM.AccountNoDiscount = myCompanySetting.AccountNoSalesDiscount
@@ -1280,8 +1280,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_DEBIT_NOTE
             mySQL1 = "SELECT * FROM AcSupDebitNoteM WHERE 1 = 2"
             mySQL2 = "SELECT * FROM AcSupDebitNoteD WHERE 1 = 2"
 
-            ' Fill and Update open and close this connection themselves when it is closed, so it
-            ' is not opened explicitly.
+            ' Fill opens and closes this connection itself when it is closed. It is opened
+            ' explicitly for the Updates, which run in one transaction.
             Using myConnection As New SqlClient.SqlConnection(myDBConnection.DBConnectionString)
 
                 myDataAdapter1 = New SqlClient.SqlDataAdapter(mySQL1, myConnection)
@@ -1804,12 +1804,18 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_DEBIT_NOTE
                     myDataTable2.Rows.Add(myDataRow2)
 
                 Next
-                ' The header is inserted before its lines. Each Update executes its own commands,
-                ' with no transaction around both. A failure while inserting lines therefore
-                ' leaves the header row saved, and a rerun skips this document as already
-                ' existing.
-                myDataAdapter1.Update(myDataTable1)
-                myDataAdapter2.Update(myDataTable2)
+                ' The header is inserted before its lines, in one transaction around both. A
+                ' failure while inserting lines therefore leaves no header row saved either.
+                myDataAdapter1.InsertCommand = myCommandBuilder1.GetInsertCommand()
+                myDataAdapter2.InsertCommand = myCommandBuilder2.GetInsertCommand()
+                myConnection.Open()
+                Using myTrans As SqlClient.SqlTransaction = myConnection.BeginTransaction()
+                    myDataAdapter1.InsertCommand.Transaction = myTrans
+                    myDataAdapter2.InsertCommand.Transaction = myTrans
+                    myDataAdapter1.Update(myDataTable1)
+                    myDataAdapter2.Update(myDataTable2)
+                    myTrans.Commit()
+                End Using
 
             End Using
 

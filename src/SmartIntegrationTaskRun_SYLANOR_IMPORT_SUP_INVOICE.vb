@@ -58,8 +58,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_INVOICE
 
         Try
             ' This flag is declared outside the file loop. Once any file has had a duplicate
-            ' document number, it stays True for the rest of the run. It decides the final status
-            ' and whether files copied to Processed are also removed from the source folder.
+            ' document number or failed its location check, it stays True for the rest of the
+            ' run and makes the final status Failed.
             Dim isProcessError As Boolean = False
 
             Dim mySmartIntegrationManager As New SmartIntegrationManager(myDBConnection.DBConnectionString)
@@ -87,6 +87,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_INVOICE
             pbarMaster.Position = 0
 
             For Each filePath In filesProcessed
+                If Me.SyncStatus = SyncStatusEnum.Failed Then isProcessError = True
+                Dim isFileProcessError As Boolean = False
                 ' The status is reset for each file, so a location failure in one file does not
                 ' stop the next file from being imported.
                 Me.SyncStatus = SyncStatusEnum.Success
@@ -255,13 +257,14 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_INVOICE
 
                             ' More than one row here means the number was used with different
                             ' document dates within this file. The document is not created, and
-                            ' isProcessError is raised.
+                            ' isProcessError and isFileProcessError are raised.
                             If distinctValues.Rows.Count > 1 Then
                                 DoAddLog("----------------------------------------------------------------------------------------------------")
                                 DoAddLog($"Record skipped due to Duplicate AcSupInvoiceMID within the Excel: {tmp_AcSupInvoiceMID}")
                                 DoAddLog("----------------------------------------------------------------------------------------------------" & vbCrLf)
                                 Application.DoEvents()
                                 isProcessError = True
+                                isFileProcessError = True
                                 Continue For
                             End If
 
@@ -424,12 +427,12 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_INVOICE
                             Directory.CreateDirectory(processedFolder)
                         End If
 
-                        ' When isProcessError is True, the file is copied to Processed but also
+                        ' When isFileProcessError is True, the file is copied to Processed but also
                         ' left in the source folder. On the next run, the documents from it that
                         ' were already saved are skipped by the existence check.
                         Try
                             File.Copy(filePath, Path.Combine(processedFolder, Path.GetFileName(filePath)), True)
-                            If isProcessError = False Then File.Delete(filePath)
+                            If isFileProcessError = False Then File.Delete(filePath)
                         Catch ex As Exception
                             DoAddLog(ex.Message)
                             Application.DoEvents()
@@ -440,9 +443,9 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_INVOICE
 
             Next
 
-            ' This replaces whatever SyncStatus the last file left behind. Only isProcessError
-            ' decides the outcome reported for the run.
-            If isProcessError = False Then
+            ' The run fails when a file had a duplicate document number or failed its location
+            ' check.
+            If isProcessError = False AndAlso Me.SyncStatus <> SyncStatusEnum.Failed Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()
                 Me.SyncStatus = SyncStatusEnum.Success
@@ -1161,8 +1164,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_INVOICE
 
             ' Create SQL connection
             Using mySqlConnection As New SqlClient.SqlConnection(myDBConnection.DBConnectionString)
-                ' The adapters open and close the connection themselves during Fill and Update, so
-                ' it is never opened here. The Using block disposes it.
+                ' The adapters open and close the connection themselves during Fill. It is opened
+                ' for the Updates, which run in one transaction. The Using block disposes it.
                 Dim AcSupInvoiceMSQLAdapter As New SqlClient.SqlDataAdapter(myAcSupInvoiceMSQL, mySqlConnection)
                 Dim AcSupInvoiceMSQLCommandBuilder As New SqlClient.SqlCommandBuilder(AcSupInvoiceMSQLAdapter)
 
@@ -1693,8 +1696,16 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_INVOICE
                 Next
 
                 ' The master row is written before the detail rows.
-                AcSupInvoiceMSQLAdapter.Update(AcSupInvoiceMTable)
-                AcSupInvoiceDSQLAdapter.Update(AcSupInvoiceDTable)
+                AcSupInvoiceMSQLAdapter.InsertCommand = AcSupInvoiceMSQLCommandBuilder.GetInsertCommand()
+                AcSupInvoiceDSQLAdapter.InsertCommand = AcSupInvoiceDSQLCommandBuilder.GetInsertCommand()
+                mySqlConnection.Open()
+                Using myTrans As SqlClient.SqlTransaction = mySqlConnection.BeginTransaction()
+                    AcSupInvoiceMSQLAdapter.InsertCommand.Transaction = myTrans
+                    AcSupInvoiceDSQLAdapter.InsertCommand.Transaction = myTrans
+                    AcSupInvoiceMSQLAdapter.Update(AcSupInvoiceMTable)
+                    AcSupInvoiceDSQLAdapter.Update(AcSupInvoiceDTable)
+                    myTrans.Commit()
+                End Using
             End Using
 
             myResult = True

@@ -92,6 +92,7 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_CREDIT_NOTE
             pbarMaster.Properties.Maximum = filesToProcessCount
             pbarMaster.Position = 0
             Dim blnCanContinue As Boolean = True
+            Dim blnHasFailedFile As Boolean = False
             ' The location is only checked when there is at least one file, so an empty folder
             ' ends as Success without touching the database.
             If filesToProcessCount > 0 Then
@@ -165,6 +166,7 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_CREDIT_NOTE
                         Catch ex As Exception
                             SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", DestErrorPath, ex.Message))
                         End Try
+                        blnHasFailedFile = True
                         Continue For
                     End If
 
@@ -361,6 +363,7 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_CREDIT_NOTE
                     ' are tried again.
                     If ErrCounter > 0 Then
                         strDestPath = DestErrorPath
+                        blnHasFailedFile = True
                     End If
                     ' A failed copy or delete is only logged. The file then stays in the watch
                     ' folder and is picked up again on the next run, where its saved documents are
@@ -377,9 +380,9 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_CREDIT_NOTE
             lblProgress.Text = "Process completed."
             Application.DoEvents()
 
-            ' Success means the loop finished. Per-document failures are recorded in the task log
-            ' and by the file's move to Error, not in SyncStatus.
-            SyncStatus = SyncStatusEnum.Success
+            ' Success means the loop finished with no file moved to Error. Per-document failures
+            ' are recorded in the task log and by the file's move to Error.
+            SyncStatus = If(blnHasFailedFile, SyncStatusEnum.Failed, SyncStatusEnum.Success)
         Catch ex As Exception
             lblProgress.Text = "Process completed with errors."
             SyncStatus = SyncStatusEnum.Failed
@@ -1622,11 +1625,19 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_CREDIT_NOTE
 
                     AcCusCreditNoteD.Rows.Add(drD)
                 Next
-                ' Master rows are written before detail rows, on a connection the adapters open
-                ' and close themselves. The two Update calls are not in a shared transaction, so a
-                ' detail failure after this leaves the master row in the table.
-                daC.Update(AcCusCreditNoteM)
-                daD.Update(AcCusCreditNoteD)
+                ' Master rows are written before detail rows, on a connection opened here. The two
+                ' Update calls share one transaction, so a detail failure after this leaves no
+                ' master row in the table.
+                daC.InsertCommand = cb.GetInsertCommand()
+                daD.InsertCommand = cbD.GetInsertCommand()
+                MyConn.Open()
+                Using myTrans As SqlClient.SqlTransaction = MyConn.BeginTransaction()
+                    daC.InsertCommand.Transaction = myTrans
+                    daD.InsertCommand.Transaction = myTrans
+                    daC.Update(AcCusCreditNoteM)
+                    daD.Update(AcCusCreditNoteD)
+                    myTrans.Commit()
+                End Using
             End Using
 
             blnOK = True

@@ -1667,10 +1667,18 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_DEBIT_NOTE
                     dtD.Rows.Add(drD1)
                 Next
 
-                ' The header is written before the items with no enclosing transaction. If the
-                ' item insert fails, the header row stays saved and the caller then throws.
-                adpM.Update(dtM)
-                adpD.Update(dtD)
+                ' The header is written before the items in one enclosing transaction. If the
+                ' item insert fails, the header row is not saved either and the caller then throws.
+                adpM.InsertCommand = cmdM.GetInsertCommand()
+                adpD.InsertCommand = cmdD.GetInsertCommand()
+                conSave.Open()
+                Using myTrans As SqlClient.SqlTransaction = conSave.BeginTransaction()
+                    adpM.InsertCommand.Transaction = myTrans
+                    adpD.InsertCommand.Transaction = myTrans
+                    adpM.Update(dtM)
+                    adpD.Update(dtD)
+                    myTrans.Commit()
+                End Using
 
             End Using
 

@@ -57,6 +57,7 @@ Partial Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE
 
             Dim pCount As Integer = 0
             Dim pMaxCount As Integer = 0
+            Dim hasFailedFile As Boolean = False
             Dim fileProcessed As String = Me.ImportPath
             Dim fileFilter As String = Me.FileFormatFileName
             Dim errDir As String = System.IO.Path.Combine(fileProcessed, "Error")
@@ -131,6 +132,7 @@ Partial Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE
                         SyncErrorLog.AppendLine($"Failed to move file to {errDir}. {ex.Message}")
                     End Try
 
+                    hasFailedFile = True
                     ' An invalid file is never processed further or moved to Processed.
                     Continue For
                 End If
@@ -381,6 +383,7 @@ Partial Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE
                 ' One failed document sends the whole file to the Error folder, even if other
                 ' documents in it were saved.
                 If failCount > 0 Then targetMoveDir = errDir
+                If failCount > 0 Then hasFailedFile = True
 
                 Try
                     ' Same copy-then-delete as for invalid files. If the move fails, only the
@@ -396,9 +399,9 @@ Partial Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE
 
             lblProgress.Text = $"Process completed."
             Application.DoEvents()
-            ' Success is set even when documents failed. Those failures appear only in the
-            ' task log and in which folder the file ends up in.
-            Me.SyncStatus = SyncStatusEnum.Success
+            ' A file moved to Error, by its columns or by a failed document, makes the run
+            ' Failed.
+            Me.SyncStatus = If(hasFailedFile, SyncStatusEnum.Failed, SyncStatusEnum.Success)
 
         Catch ex As Exception
             lblProgress.Text = $"Process completed with errors."

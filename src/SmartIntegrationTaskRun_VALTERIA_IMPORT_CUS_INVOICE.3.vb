@@ -40,8 +40,9 @@ Partial Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE
             ' shape.
             Dim sqlD As String = "SELECT * FROM AcCusInvoiceD WHERE 1 = 2"
 
-            ' The connection is never opened here. Fill and Update open a closed connection and
-            ' close it again when they finish, and Using disposes it afterwards.
+            ' Fill opens a closed connection and closes it again when it finishes. The connection
+            ' is opened here for the Updates, which share one transaction, and Using disposes it
+            ' afterwards.
             Using cn As New SqlConnection(myDBConnection.DBConnectionString)
                 ' Create DataAdapters
                 Dim daM As New SqlDataAdapter(sqlM, cn)
@@ -609,10 +610,19 @@ Partial Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE
                 Next
 
                 ' Save to Database
-                daM.Update(dtM)
-                ' This runs only after the header Update has returned, so line rows are inserted
-                ' after their header row exists. If the header insert throws, no line is written.
-                daD.Update(dtD)
+                daM.InsertCommand = cbM.GetInsertCommand()
+                daD.InsertCommand = cbD.GetInsertCommand()
+                cn.Open()
+                Using myTrans As SqlTransaction = cn.BeginTransaction()
+                    daM.InsertCommand.Transaction = myTrans
+                    daD.InsertCommand.Transaction = myTrans
+                    daM.Update(dtM)
+                    ' This runs only after the header Update has returned, so line rows are inserted
+                    ' after their header row exists. If the header insert throws, no line is written;
+                    ' if a line insert throws, the header is not committed either.
+                    daD.Update(dtD)
+                    myTrans.Commit()
+                End Using
             End Using
 
             ' This is reached only after both Updates have completed and the connection has been

@@ -181,6 +181,7 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_CREDIT_NOTE
                         Catch ex As Exception
                             SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", DestFolderErr, ex.Message))
                         End Try
+                        Continue For
                     End If
 
                     ' Field(Of String) needs a text or empty column. Duplicates are removed so
@@ -1078,8 +1079,8 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_CREDIT_NOTE
             ' 2024.10.15 Refine Using for memory cleanup
             Using pMySqlConnection As New SqlConnection(Me.myDBConnection.DBConnectionString)
 
-                ' The adapters open and close the connection themselves around Fill and Update, so
-                ' it is never opened explicitly here.
+                ' The adapters open and close the connection themselves around Fill. It is opened
+                ' explicitly for the Updates, which share one transaction.
                 Dim _daM As New SqlDataAdapter(MasterSelectCommand, pMySqlConnection)
                 Dim _cmbM As SqlCommandBuilder = New SqlCommandBuilder(_daM)
 
@@ -1653,11 +1654,18 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_CREDIT_NOTE
                     _dtD.Rows.Add(drD)
                 Next
 
-                ' The header is inserted before the lines. Each Update commits on its own, so if
-                ' the line insert throws, the header row already written stays in
-                ' AcCusCreditNoteM.
-                _daM.Update(_dtM)
-                _daD.Update(_dtD)
+                ' The header is inserted before the lines. Both Updates share one transaction, so
+                ' if the line insert throws, the header row is not kept in AcCusCreditNoteM.
+                _daM.InsertCommand = _cmbM.GetInsertCommand()
+                _daD.InsertCommand = _cmbD.GetInsertCommand()
+                pMySqlConnection.Open()
+                Using myTrans As SqlTransaction = pMySqlConnection.BeginTransaction()
+                    _daM.InsertCommand.Transaction = myTrans
+                    _daD.InsertCommand.Transaction = myTrans
+                    _daM.Update(_dtM)
+                    _daD.Update(_dtD)
+                    myTrans.Commit()
+                End Using
 
             End Using
             tmpResult = True

@@ -227,6 +227,7 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_DEBIT_NOTE
                         Catch ex As Exception
                             Me.SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", paramErrorFolderPath, ex.Message))
                         End Try
+                        Continue For
                     End If
 
 
@@ -1046,8 +1047,8 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_DEBIT_NOTE
             'AcCusDebitNoteD
             Dim tmpCommand2 As String = "SELECT * FROM AcCusDebitNoteD WHERE 1 = 2"
 
-            ' The connection is never opened here. Fill and Update open it themselves and close it
-            ' again when they are done.
+            ' Fill opens the connection itself and closes it again when it is done. It is opened
+            ' here for the Updates, which share one transaction.
             Using cn As New SqlClient.SqlConnection(Me.myDBConnection.DBConnectionString)
                 Dim myDataAdapter1 As New SqlClient.SqlDataAdapter(tmpCommand1, cn)
                 Dim myDataCBuilder1 As New SqlCommandBuilder(myDataAdapter1)
@@ -1556,8 +1557,16 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_DEBIT_NOTE
                 Next
 
                 'Update DB
-                myDataAdapter1.Update(myAcCusInvoiceMTable)
-                myDataAdapter2.Update(myAcCusInvoiceDTable)
+                myDataAdapter1.InsertCommand = myDataCBuilder1.GetInsertCommand()
+                myDataAdapter2.InsertCommand = myDataCBuilder2.GetInsertCommand()
+                cn.Open()
+                Using myTrans As SqlTransaction = cn.BeginTransaction()
+                    myDataAdapter1.InsertCommand.Transaction = myTrans
+                    myDataAdapter2.InsertCommand.Transaction = myTrans
+                    myDataAdapter1.Update(myAcCusInvoiceMTable)
+                    myDataAdapter2.Update(myAcCusInvoiceDTable)
+                    myTrans.Commit()
+                End Using
             End Using
 
             'Is Successfully

@@ -1181,8 +1181,9 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE
             _sql_AcCusInvoiceM = "SELECT * FROM AcCusInvoiceM WHERE 1 = 2"
             _sql_AcCusInvoiceD = "SELECT * FROM AcCusInvoiceD WHERE 1 = 2"
 
-            ' This method uses its own connection rather than myConnection. Fill and Update open a
-            ' closed connection and close it again, so no explicit Open is needed here.
+            ' This method uses its own connection rather than myConnection. Fill opens a closed
+            ' connection and closes it again; it is opened explicitly for the Updates, which share
+            ' one transaction.
             Using myDBConn As New SqlClient.SqlConnection(myDBConnection.DBConnectionString)
 
                 Dim _cmd_AcCusInvoiceM As New SqlClient.SqlDataAdapter(_sql_AcCusInvoiceM, myDBConn)
@@ -1812,11 +1813,18 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE
 
                 Next
 
-                ' The header row is written before the lines, through two separate Update calls
-                ' with no shared transaction. If the line insert fails, the header row stays in
-                ' the table and the document counts as existing on the next run.
-                _cmd_AcCusInvoiceM.Update(_AcCusInvoiceM)
-                _cmd_AcCusInvoiceD.Update(_AcCusInvoiceD)
+                ' The header row is written before the lines, through two Update calls in one
+                ' shared transaction. If the line insert fails, the header row is not kept either.
+                _cmd_AcCusInvoiceM.InsertCommand = _cb_AcCusInvoiceM.GetInsertCommand()
+                _cmd_AcCusInvoiceD.InsertCommand = _cb_AcCusInvoiceD.GetInsertCommand()
+                myDBConn.Open()
+                Using myTrans As SqlClient.SqlTransaction = myDBConn.BeginTransaction()
+                    _cmd_AcCusInvoiceM.InsertCommand.Transaction = myTrans
+                    _cmd_AcCusInvoiceD.InsertCommand.Transaction = myTrans
+                    _cmd_AcCusInvoiceM.Update(_AcCusInvoiceM)
+                    _cmd_AcCusInvoiceD.Update(_AcCusInvoiceD)
+                    myTrans.Commit()
+                End Using
             End Using
 
             mtoResult = True

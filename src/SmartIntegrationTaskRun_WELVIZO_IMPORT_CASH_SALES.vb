@@ -81,6 +81,7 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CASH_SALES
             Dim myIntegrationManager As New SmartIntegrationManager(Me.myDBConnection.DBConnectionString)
             Dim tImportFileCount As Integer = 0
             Dim tProcessedFileCount As Integer = 0
+            Dim tHasFailedFile As Boolean = False
             Dim tImportPath As String = Me.ImportPath
             Dim tImportFilePattern = Me.FileFormatFileName
             Dim myErrorPath As String = Path.Combine(tImportPath, "Error")
@@ -101,6 +102,7 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CASH_SALES
 
             '--- main logic ---
             For Each myExcelFile As String In tImportFileList
+                If Me.SyncStatus = SyncStatusEnum.Failed Then tHasFailedFile = True
 
                 ' Reset for each file, so an unknown branch in one file does not stop the
                 ' files after it.
@@ -439,10 +441,9 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CASH_SALES
             Me.lblProgress.Text = "Process completed."
             Application.DoEvents()
 
-            ' Reached only when no exception escaped. It replaces any Failed status set by the
-            ' branch checks, so a run whose files were all skipped for unknown branches still
-            ' ends as Success.
-            Me.SyncStatus = SyncStatusEnum.Success
+            ' Reached only when no exception escaped. A file skipped for an unknown branch marks
+            ' the run Failed.
+            If tHasFailedFile Then Me.SyncStatus = SyncStatusEnum.Failed
         Catch ex As Exception
             Me.lblProgress.Text = "Process completed with errors."
             Me.SyncStatus = SyncStatusEnum.Failed
@@ -1395,7 +1396,8 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CASH_SALES
             Dim cmdAcCSD As String = "SELECT * FROM AcCSD WHERE 1 = 2"
             Dim cmdAcCSMPayment As String = "SELECT * FROM AcCSMPayment WHERE 1 = 2"
 
-            ' The adapters share this connection. Fill and Update open and close it as needed.
+            ' The adapters share this connection. Fill opens and closes it as needed; it is opened
+            ' for the Updates, which share one transaction.
             Using sqlConnection1 As New SqlConnection(Me.myDBConnection.DBConnectionString)
                 Dim daAcCSM As SqlDataAdapter = New SqlDataAdapter(cmdAcCSM, sqlConnection1)
                 Dim cmdBuilderAcCSM As SqlCommandBuilder = New SqlCommandBuilder(daAcCSM)
@@ -1948,9 +1950,19 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CASH_SALES
                 Next
 
                 '--- save to database ---
-                daAcCSM.Update(dtAcCSM)
-                daAcCSMDetail.Update(dtAcCSMDetail)
-                daAcCSMPayment.Update(dtAcCSMPayment)
+                daAcCSM.InsertCommand = cmdBuilderAcCSM.GetInsertCommand()
+                daAcCSMDetail.InsertCommand = cmdBuilderAcCSMDetail.GetInsertCommand()
+                daAcCSMPayment.InsertCommand = cmdBuilderAcCSMPayment.GetInsertCommand()
+                sqlConnection1.Open()
+                Using myTrans As SqlTransaction = sqlConnection1.BeginTransaction()
+                    daAcCSM.InsertCommand.Transaction = myTrans
+                    daAcCSMDetail.InsertCommand.Transaction = myTrans
+                    daAcCSMPayment.InsertCommand.Transaction = myTrans
+                    daAcCSM.Update(dtAcCSM)
+                    daAcCSMDetail.Update(dtAcCSMDetail)
+                    daAcCSMPayment.Update(dtAcCSMPayment)
+                    myTrans.Commit()
+                End Using
 
             End Using
 

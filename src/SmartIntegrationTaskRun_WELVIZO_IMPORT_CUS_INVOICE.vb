@@ -103,8 +103,9 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_INVOICE
             pbarMaster.Properties.Maximum = importFileTotal
             pbarMaster.Position = 0
 
-
+            Dim hasFailedFile As Boolean = False
             For Each sourceCSVFile As String In fileList
+                If Me.SyncStatus = SyncStatusEnum.Failed Then hasFailedFile = True
 
                 ' Reset at the start of each file, because the branch and customer checks below
                 ' report failure only through this property. Without the reset, one failed file
@@ -419,7 +420,8 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_INVOICE
             lblProgress.Text = "Process completed."
             Application.DoEvents()
 
-            Me.SyncStatus = SyncStatusEnum.Success
+            ' A file skipped for an unknown branch or customer marks the run Failed.
+            If hasFailedFile Then Me.SyncStatus = SyncStatusEnum.Failed
 
         Catch ex As Exception
             lblProgress.Text = "Process completed with errors."
@@ -1115,8 +1117,8 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_INVOICE
             Dim sqlCmdM As String = "SELECT * FROM AcCusInvoiceM WHERE 1 = 2"
             Dim sqlCmdD As String = "SELECT * FROM AcCusInvoiceD WHERE 1 = 2"
 
-            ' Never opened explicitly. Fill and Update open a closed connection themselves and
-            ' close it again when they finish.
+            ' Fill opens a closed connection itself and closes it again when it finishes. It is
+            ' opened explicitly for the Updates, which share one transaction.
             Using cn As New SqlClient.SqlConnection(Me.myDBConnection.DBConnectionString)
                 Dim dmM As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter(sqlCmdM, cn)
                 Dim cmdM As SqlClient.SqlCommandBuilder = New SqlClient.SqlCommandBuilder(dmM)
@@ -1664,12 +1666,18 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_INVOICE
 
                 Next
 
-                ' The header row is written before its lines. The two Update calls run as separate
-                ' statements with no shared transaction, so a failure while inserting lines leaves
-                ' the header row in place. The next run then skips this invoice number at the
-                ' existence check.
-                dmM.Update(dt_AcCusInvoiceM)
-                dmD.Update(dt_AcCusInvoiceD)
+                ' The header row is written before its lines. The two Update calls share one
+                ' transaction, so a failure while inserting lines leaves no header row in place.
+                dmM.InsertCommand = cmdM.GetInsertCommand()
+                dmD.InsertCommand = cmdD.GetInsertCommand()
+                cn.Open()
+                Using myTrans As SqlClient.SqlTransaction = cn.BeginTransaction()
+                    dmM.InsertCommand.Transaction = myTrans
+                    dmD.InsertCommand.Transaction = myTrans
+                    dmM.Update(dt_AcCusInvoiceM)
+                    dmD.Update(dt_AcCusInvoiceD)
+                    myTrans.Commit()
+                End Using
 
             End Using
 

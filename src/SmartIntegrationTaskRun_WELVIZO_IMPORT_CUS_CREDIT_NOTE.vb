@@ -115,7 +115,9 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_CREDIT_NOTE
                 pbarMaster.Properties.Maximum = FileTotalCount
                 pbarMaster.Position = 0
 
+                Dim HasFailedFile As Boolean = False
                 For Each FilePath In fileEntries
+                    If SyncStatus = SyncStatusEnum.Failed Then HasFailedFile = True
 
                     ' Reset for each file, so a branch or customer failure in the previous file
                     ' does not stop this one.
@@ -503,10 +505,9 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_CREDIT_NOTE
 
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()
-                ' Set once the loop finishes, replacing any Failed status left by the last file's
-                ' branch or customer check. Those per-file check failures appear only in the
-                ' DoAddLog output.
-                SyncStatus = SyncStatusEnum.Success
+                ' Set once the loop finishes. A file that failed its branch or customer check
+                ' marks the run Failed; the last file's failure is still in SyncStatus.
+                If HasFailedFile Then SyncStatus = SyncStatusEnum.Failed
             End With
 
         Catch ex As Exception
@@ -1200,7 +1201,8 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_CREDIT_NOTE
             Dim SQL2 As String
             SQL2 = "SELECT * FROM AcCusCreditNoteD WHERE 1 = 2"
 
-            ' This connection is never opened here; Fill and Update open and close it themselves.
+            ' Fill opens and closes this connection itself; it is opened here for the Updates,
+            ' which share one transaction.
             Using MyConnection2 As New SqlClient.SqlConnection(MyBase.myDBConnection.DBConnectionString)
                 Dim MyCommand2 As SqlClient.SqlDataAdapter
                 MyCommand2 = New SqlClient.SqlDataAdapter(SQL1, MyConnection2)
@@ -1703,11 +1705,18 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_CREDIT_NOTE
                     myAcCusCreditNoteD.Rows.Add(newDetailRow)
                 Next
 
-                ' The header goes first, then the details. Each Update sends its own INSERTs with
-                ' no enclosing transaction, so if the detail insert fails, the header row is
-                ' already stored.
-                MyCommand2.Update(myAcCusCreditNoteM)
-                MyCommand3.Update(myAcCusCreditNoteD)
+                ' The header goes first, then the details, in one enclosing transaction, so if the
+                ' detail insert fails, the header row is not stored either.
+                MyCommand2.InsertCommand = MyDA2.GetInsertCommand()
+                MyCommand3.InsertCommand = MyDA3.GetInsertCommand()
+                MyConnection2.Open()
+                Using myTrans As SqlClient.SqlTransaction = MyConnection2.BeginTransaction()
+                    MyCommand2.InsertCommand.Transaction = myTrans
+                    MyCommand3.InsertCommand.Transaction = myTrans
+                    MyCommand2.Update(myAcCusCreditNoteM)
+                    MyCommand3.Update(myAcCusCreditNoteD)
+                    myTrans.Commit()
+                End Using
 
             End Using
 

@@ -124,8 +124,6 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
 
                 DoAddLog(lblProgress.Text)
 
-                pbarMaster.Position += 1
-
                 Application.DoEvents()
 
                 Dim myColumnsFound As New List(Of String)
@@ -1156,9 +1154,9 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
                 myAcCusRefundNoteM.DocumentDiscountType = String.Empty
                 myAcCusRefundNoteM.DocumentDiscountAmount = 0
                 ' Net amount sums ItemTotalPriceWithGST, which equals ItemTotalPrice on every
-                ' line, so the TaxAmt of the sheet is not added to it. Example: lines of 45.00 and
-                ' 30.00 give 75.00 whatever their TaxAmt values are.
-                myAcCusRefundNoteM.DocumentNetAmount = myAcCusRefundNoteDList.Sum(Function(x) x.ItemTotalPriceWithGST)
+                ' line, and the TaxAmt of tax-exclusive lines. Example: exclusive lines of 45.00
+                ' and 30.00 with TaxAmt 3.60 and 0 give 78.60.
+                myAcCusRefundNoteM.DocumentNetAmount = myAcCusRefundNoteDList.Sum(Function(x) x.ItemTotalPriceWithGST + If(x.ItemIsGSTInclusive = "Y", 0D, x.ItemGSTAmount))
                 myAcCusRefundNoteM.DocumentCentBalance = 0
                 myAcCusRefundNoteM.DocumentFinalAmount = myAcCusRefundNoteM.DocumentNetAmount
 
@@ -1203,13 +1201,12 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
                 ' Adds the summed TaxAmt to the pre-tax total. Example: lines of 45.00 and 30.00
                 ' with TaxAmt 3.60 and 0 give 75.00 excluding tax and 78.60 including tax.
                 myAcCusRefundNoteM.EInvoiceTotalIncludingTax = myAcCusRefundNoteM.EInvoiceTotalExcludingTax + myAcCusRefundNoteM.DocumentItemGSTAmount    'amount i.e. total - disc - exemption +/-fee +/-rounding + tax
-                ' Payable follows DocumentFinalAmount, which is the summed line totals without
-                ' TaxAmt. With the figures above it is 75.00.
+                ' Payable follows DocumentFinalAmount: 78.60 with the figures above.
                 myAcCusRefundNoteM.EInvoiceTotalPayableAmount = myAcCusRefundNoteM.DocumentFinalAmount
 
                 'payment
-                myAcCusRefundNoteM.DocumentPaymentAmount = myAcCusRefundNoteDList.Sum(Function(x) x.ItemTotalPriceWithGST)
-                myAcCusRefundNoteM.DocumentPaymentCurrencyAmount = myAcCusRefundNoteDList.Sum(Function(x) x.ItemTotalPriceWithGST)
+                myAcCusRefundNoteM.DocumentPaymentAmount = myAcCusRefundNoteM.DocumentFinalAmount
+                myAcCusRefundNoteM.DocumentPaymentCurrencyAmount = myAcCusRefundNoteM.DocumentFinalAmount
 
                 'get mapping
                 Dim myDVBillPayment As DataTable = SmartIntegrationLib.GetBillPaymentMethodInfo(myBillPaymentMethodID, myDBConnection)
@@ -1305,8 +1302,8 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
             Dim mySQL_AcCusRefundNoteD As String = "SELECT * FROM AcCusRefundNoteD WHERE 1 = 2"
             Dim mySQL_AcCusRefundNotePay As String = "SELECT * FROM AcCusRefundNotePay WHERE 1 = 2"
 
-            ' The connection is left closed, since Fill and Update open a closed connection
-            ' themselves and close it again afterwards.
+            ' Fill opens a closed connection itself and closes it again afterwards. The inserts
+            ' run on the connection opened below, inside one transaction.
             Using myCon As New SqlClient.SqlConnection(myDBConnection.DBConnectionString)
 
                 Dim da_AcCusRefundNoteM As New SqlClient.SqlDataAdapter(mySQL_AcCusRefundNoteM, myCon)
@@ -1917,13 +1914,26 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
                 dtP.Rows.Add(dr_AcCusRefundNotePay)
 
                 ' Header, lines and payment are written in that order, so the line and payment
-                ' rows, which carry the header ID, find their header already stored. Each Update
-                ' runs on its own with no shared transaction. If the lines or the payment fail,
-                ' the rows already written by the earlier Update stay in the database. On the next
-                ' run the document-exists check in the import loop then skips that document.
-                da_AcCusRefundNoteM.Update(dtM)
-                da_AcCusRefundNoteD.Update(dtD)
-                da_AcCusRefundNotePay.Update(dtP)
+                ' rows, which carry the header ID, find their header already stored. All three
+                ' Updates share one transaction. If the lines or the payment fail, nothing is
+                ' committed, and the next run imports the document again.
+                myCon.Open()
+                Using myTrans As SqlTransaction = myCon.BeginTransaction()
+                    da_AcCusRefundNoteM.SelectCommand.Transaction = myTrans
+                    da_AcCusRefundNoteD.SelectCommand.Transaction = myTrans
+                    da_AcCusRefundNotePay.SelectCommand.Transaction = myTrans
+                    da_AcCusRefundNoteM.InsertCommand = cb_AcCusRefundNoteM.GetInsertCommand()
+                    da_AcCusRefundNoteM.InsertCommand.Transaction = myTrans
+                    da_AcCusRefundNoteD.InsertCommand = cb_AcCusRefundNoteD.GetInsertCommand()
+                    da_AcCusRefundNoteD.InsertCommand.Transaction = myTrans
+                    da_AcCusRefundNotePay.InsertCommand = cb_AcCusRefundNotePay.GetInsertCommand()
+                    da_AcCusRefundNotePay.InsertCommand.Transaction = myTrans
+
+                    da_AcCusRefundNoteM.Update(dtM)
+                    da_AcCusRefundNoteD.Update(dtD)
+                    da_AcCusRefundNotePay.Update(dtP)
+                    myTrans.Commit()
+                End Using
 
             End Using
 

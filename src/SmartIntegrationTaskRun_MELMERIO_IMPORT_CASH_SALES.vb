@@ -60,6 +60,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CASH_SALES
             Dim myIntegrationManager As New SmartIntegrationManager(myDBConnection.DBConnectionString)
             Dim myFoundFilesNo As Integer = 0
             Dim myTotalFilesNo As Integer = 0
+            Dim myHasMoveFailed As Boolean = False
 
 
             Dim myImportFileFolder As String = ImportPath
@@ -348,15 +349,18 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CASH_SALES
                                 End If
 
                                 Try
-                                    ' Same copy-then-delete as for the Error folder, but a failure
-                                    ' here is only logged. A file left in place is read again on
-                                    ' the next run. Its saved documents are then skipped by the
-                                    ' existence check, while documents skipped for a payment
-                                    ' mismatch are tried again.
+                                    ' Same copy-then-delete as for the Error folder; a failure
+                                    ' here is logged and fails the run. A file left in place is
+                                    ' read again on the next run. Its saved documents are then
+                                    ' skipped by the existence check, while documents skipped for
+                                    ' a payment mismatch are tried again.
                                     IO.File.Copy(eachFile, IO.Path.Combine(myProcessedFileFolder, IO.Path.GetFileName(eachFile)), True)
                                     IO.File.Delete(eachFile)
                                 Catch ex As Exception
                                     DoAddLog(ex.Message)
+                                    SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", myProcessedFileFolder, ex.Message))
+                                    SyncStatus = SyncStatusEnum.Failed
+                                    myHasMoveFailed = True
                                     Application.DoEvents()
                                 End Try
                             End If
@@ -368,9 +372,10 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CASH_SALES
             lblProgress.Text = "Process completed."
             Application.DoEvents()
             ' Once the file loop finishes, the run reports Success. Per-file check failures appear
-            ' only in the log and in SyncErrorLog. Only an exception reaching the Catch below
-            ' marks the run Failed.
+            ' only in the log and in SyncErrorLog. A failed move to Processed or an exception
+            ' reaching the Catch below marks the run Failed.
             SyncStatus = SyncStatusEnum.Success
+            If myHasMoveFailed Then SyncStatus = SyncStatusEnum.Failed
 
         Catch ex As Exception
             lblProgress.Text = "Process completed with errors."

@@ -494,9 +494,11 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CUS_CREDIT_NOTE
                             End If
 
                         Catch ex As Exception
-                            ' A failure to archive or delete is logged only through DoAddLog, not
-                            ' SyncErrorLog, and does not change SyncStatus.
+                            ' A failure to archive or delete is logged to SyncErrorLog and fails
+                            ' the file.
                             DoAddLog(ex.Message)
+                            SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", myArchivePath, ex.Message))
+                            SyncStatus = SyncStatusEnum.Failed
                             Application.DoEvents()
                         End Try
 

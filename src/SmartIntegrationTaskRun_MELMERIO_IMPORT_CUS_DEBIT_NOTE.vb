@@ -495,6 +495,8 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CUS_DEBIT_NOTE
 
                         Catch ex As Exception
                             DoAddLog(ex.Message)
+                            SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", myProcessedPath, ex.Message))
+                            SyncStatus = SyncStatusEnum.Failed
                             Application.DoEvents()
                         End Try
 

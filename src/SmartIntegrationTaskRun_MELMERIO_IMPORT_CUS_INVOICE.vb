@@ -1157,6 +1157,8 @@ exitsub:
 
                 Catch ex As Exception
                     DoAddLog(ex.Message)
+                    SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", ArchivePath_Success, ex.Message))
+                    Me.SyncStatus = SyncStatusEnum.Failed
                     Application.DoEvents()
                 End Try
 

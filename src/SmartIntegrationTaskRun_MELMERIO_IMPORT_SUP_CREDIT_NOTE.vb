@@ -547,6 +547,9 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_CREDIT_NOTE
 
                         Catch ex As Exception
                             DoAddLog(ex.Message)
+                            SyncErrorLog.AppendLine($"Failed to move file to {SuccessFileDirectory}. {ex.Message}")
+                            Me.SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Failed
+                            isRunHasError = True
                             Application.DoEvents()
                         End Try
                     End If

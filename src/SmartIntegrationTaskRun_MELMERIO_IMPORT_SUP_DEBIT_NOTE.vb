@@ -511,6 +511,8 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_DEBIT_NOTE : Inherits S
 
                      Catch ax As Exception
                         DoAddLog(ax.Message)
+                        SyncErrorLog.AppendLine($"Failed to move file to {tProcessedPath}. {ax.Message}")
+                        SyncStatus = SyncStatusEnum.Failed
                         Application.DoEvents()
 
                      End Try

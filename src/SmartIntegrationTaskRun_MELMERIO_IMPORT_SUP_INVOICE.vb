@@ -455,9 +455,11 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_INVOICE
                                     If isMoveFileToProcessedInFile = False Then IO.File.Delete(singleFileToImport)
 
                                 Catch ex As Exception
-                                    ' A failed move to Processed is written only to the task log,
-                                    ' not to SyncErrorLog, and does not change SyncStatus.
+                                    ' A failed move to Processed is written to SyncErrorLog as
+                                    ' well, and fails the file.
                                     DoAddLog(ex.Message)
+                                    SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", FFilePathProcessed, ex.Message))
+                                    SyncStatus = SyncStatusEnum.Failed
                                     Application.DoEvents()
                                 End Try
                             End If

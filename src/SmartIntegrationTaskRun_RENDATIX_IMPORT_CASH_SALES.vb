@@ -58,6 +58,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CASH_SALES
             Dim mgr As New SmartIntegrationManager(myDBConnection.DBConnectionString)
             Dim ifileno As Integer = 0
             Dim itotfile As Integer = 0
+            Dim bMoveFailed As Boolean = False
 
             Dim slogfile As String = ImportPath
             Dim sSearch As String = FileFormatFileName
@@ -417,11 +418,14 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CASH_SALES
                 End If
                 Try
                     ' Same copy-then-delete move as for Error. A failure here is logged with
-                    ' DoAddLog only, not with SyncErrorLog.
+                    ' SyncErrorLog too, and fails the run.
                     Call File.Copy(sFile, Path.Combine(spathProcessed, Path.GetFileName(sFile)), True)
                     Call File.Delete(sFile)
                 Catch ex As Exception
                     DoAddLog(ex.Message)
+                    SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", spathProcessed, ex.Message))
+                    SyncStatus = SyncStatusEnum.Failed
+                    bMoveFailed = True
                     Application.DoEvents()
                 End Try
             Next
@@ -430,8 +434,9 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CASH_SALES
             Application.DoEvents()
 
             ' Reached only if no exception occurred. Files left in place by failed lookups do
-            ' not change this value.
+            ' not change this value; a failed move to Processed makes it Failed.
             SyncStatus = SyncStatusEnum.Success
+            If bMoveFailed Then SyncStatus = SyncStatusEnum.Failed
         Catch ex As Exception
             lblProgress.Text = "Process completed with errors."
             SyncStatus = SyncStatusEnum.Failed

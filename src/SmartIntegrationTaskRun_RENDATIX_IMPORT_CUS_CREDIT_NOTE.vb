@@ -499,10 +499,12 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_CREDIT_NOTE : Inherits 
 								IO.File.Delete(xls_fileName)
 							End If
 						Catch ex As Exception
-							' A failed copy or delete is only logged. The file stays where it is
-							' and the run goes on to the next file.
+							' A failed copy or delete is logged and fails the file. The file stays
+							' where it is and the run goes on to the next file.
 							Dim myEx = ex
 							DoAddLog(myEx.Message)
+							Me.SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", txtArchivePath, myEx.Message))
+							SyncStatus = SyncStatusEnum.Failed
 							Application.DoEvents()
 						End Try
 

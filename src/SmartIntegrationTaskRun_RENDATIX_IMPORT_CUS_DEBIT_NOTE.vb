@@ -579,12 +579,14 @@ Continue_INSERT_CUS_DEBIT_TABLE:
                             ' import folder, so the next run reads it again. Documents saved this
                             ' time are then skipped by the existence check. The copy overwrites a
                             ' file of the same name already in Processed. A failed copy or delete
-                            ' is only logged and does not stop the run.
+                            ' is logged and fails the file, but does not stop the run.
                             If Not isErrorFoundInFile Then
                                 System.IO.File.Delete(sFile)
                             End If
                         Catch ex_CopyFileToProcessed As Exception
                             DoAddLog(ex_CopyFileToProcessed.Message)
+                            SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", sProcessedFolderToMove, ex_CopyFileToProcessed.Message))
+                            SyncStatus = SyncStatusEnum.Failed
                             Application.DoEvents()
                         End Try
 

@@ -504,6 +504,8 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_INVOICE
                         '--------------------------------------
                     Catch ex As Exception
                         DoAddLog(ex.Message)
+                        Me.SyncErrorLog.AppendLine($"Failed to move file to {tmpProcessedPath}. {ex.Message}")
+                        SyncStatus = SyncStatusEnum.Failed
                         System.Windows.Forms.Application.DoEvents()
                     End Try
 

@@ -585,6 +585,8 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_CREDIT_NOTE
 
                                 Catch ex As Exception
                                     Me.DoAddLog(ex.Message)
+                                    SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", processedPath, ex.Message))
+                                    Me.SyncStatus = SyncStatusEnum.Failed
                                     System.Windows.Forms.Application.DoEvents()
                                 End Try
 

@@ -431,6 +431,9 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_DEBIT_NOTE
                             End If
                         Catch ex As Exception
                             DoAddLog(ex.Message)
+                            SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", sProcessDir, ex.Message))
+                            SyncStatus = SyncStatusEnum.Failed
+                            isHasErrOrder = True
                             Application.DoEvents()
                         End Try
                     End If

@@ -403,6 +403,8 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_INVOICE
                             End If
                         Catch ex As Exception
                             DoAddLog(ex.Message)
+                            SyncErrorLog.AppendLine($"Failed to move file to {processedFilePath}. {ex.Message}")
+                            SyncStatus = SyncStatusEnum.Failed
                             Application.DoEvents()
                         End Try
                     End If

@@ -60,7 +60,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CASH_SALES
             Dim myIntegrationManager As New SmartIntegrationManager(myDBConnection.DBConnectionString)
             Dim myFoundFilesNo As Integer = 0
             Dim myTotalFilesNo As Integer = 0
-            Dim myHasMoveFailed As Boolean = False
+            Dim myHasFailedFile As Boolean = False
 
 
             Dim myImportFileFolder As String = ImportPath
@@ -81,6 +81,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CASH_SALES
             pbarMaster.Position = 0
 
             For Each eachFile As String In myImportFiles
+                If SyncStatus = SyncStatusEnum.Failed Then myHasFailedFile = True
                 ' The status is reset for each file, so a failed check on one file does not block
                 ' the next. The staged checks below read this status to decide whether to go on.
                 SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Success
@@ -360,7 +361,6 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CASH_SALES
                                     DoAddLog(ex.Message)
                                     SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", myProcessedFileFolder, ex.Message))
                                     SyncStatus = SyncStatusEnum.Failed
-                                    myHasMoveFailed = True
                                     Application.DoEvents()
                                 End Try
                             End If
@@ -371,11 +371,9 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CASH_SALES
 
             lblProgress.Text = "Process completed."
             Application.DoEvents()
-            ' Once the file loop finishes, the run reports Success. Per-file check failures appear
-            ' only in the log and in SyncErrorLog. A failed move to Processed or an exception
-            ' reaching the Catch below marks the run Failed.
-            SyncStatus = SyncStatusEnum.Success
-            If myHasMoveFailed Then SyncStatus = SyncStatusEnum.Failed
+            ' A file held back by its location, customer or payment-code check, a failed move to
+            ' Processed or an exception reaching the Catch below marks the run Failed.
+            If myHasFailedFile Then SyncStatus = SyncStatusEnum.Failed
 
         Catch ex As Exception
             lblProgress.Text = "Process completed with errors."

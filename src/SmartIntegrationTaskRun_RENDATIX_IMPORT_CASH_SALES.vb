@@ -58,7 +58,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CASH_SALES
             Dim mgr As New SmartIntegrationManager(myDBConnection.DBConnectionString)
             Dim ifileno As Integer = 0
             Dim itotfile As Integer = 0
-            Dim bMoveFailed As Boolean = False
+            Dim bFailedFile As Boolean = False
 
             Dim slogfile As String = ImportPath
             Dim sSearch As String = FileFormatFileName
@@ -76,9 +76,9 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CASH_SALES
             pbarMaster.Position = 0
 
             For Each sFile In tabfile
+                If SyncStatus = SyncStatusEnum.Failed Then bFailedFile = True
                 ' Reset for each file, so a failed lookup in one file does not stop the next
-                ' file. After the loop the status is set to Success whatever the lookups
-                ' found. Only an exception leaves it Failed.
+                ' file.
                 SyncStatus = SyncStatusEnum.Success
                 ifileno += 1
                 paramSyncDocCount = paramSyncDocCount + 1
@@ -425,7 +425,6 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CASH_SALES
                     DoAddLog(ex.Message)
                     SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", spathProcessed, ex.Message))
                     SyncStatus = SyncStatusEnum.Failed
-                    bMoveFailed = True
                     Application.DoEvents()
                 End Try
             Next
@@ -433,10 +432,9 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CASH_SALES
             lblProgress.Text = "Process completed."
             Application.DoEvents()
 
-            ' Reached only if no exception occurred. Files left in place by failed lookups do
-            ' not change this value; a failed move to Processed makes it Failed.
-            SyncStatus = SyncStatusEnum.Success
-            If bMoveFailed Then SyncStatus = SyncStatusEnum.Failed
+            ' A file left in place by a failed lookup, or a failed move to Processed, makes the
+            ' run Failed.
+            If bFailedFile Then SyncStatus = SyncStatusEnum.Failed
         Catch ex As Exception
             lblProgress.Text = "Process completed with errors."
             SyncStatus = SyncStatusEnum.Failed

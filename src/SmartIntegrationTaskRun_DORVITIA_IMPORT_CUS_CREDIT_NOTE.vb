@@ -199,8 +199,9 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_CREDIT_NOTE
 
                 ' A failed location check skips the file before anything is saved. The file is
                 ' neither moved to Error nor to Processed, so it stays in the import folder and is
-                ' read again next run.
+                ' read again next run. print_error makes the run end as Failed.
                 If Me.SyncStatus = SyncStatusEnum.Failed Then
+                    print_error = True
                     Continue For
                 End If
 
@@ -226,6 +227,7 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_CREDIT_NOTE
                 ' Same rule as for locations: nothing from this file is saved, and the file stays
                 ' in the import folder for the next run.
                 If Me.SyncStatus = SyncStatusEnum.Failed Then
+                    print_error = True
                     Continue For
                 End If
 
@@ -474,12 +476,17 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_CREDIT_NOTE
 
                 Catch ex As Exception
                     Me.DoAddLog(ex.Message)
+                    Me.SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", myProcessedPath, ex.Message))
+                    Me.SyncStatus = SyncStatusEnum.Failed
+                    print_error = True
                     Application.DoEvents()
                 End Try
 
             Next
 
-            ' On reaching this point, the final status comes from print_error alone.
+            ' On reaching this point, the final status comes from print_error alone. It is set by
+            ' a duplicate document, by a file that fails its location or customer check and by a
+            ' failed move to Processed.
             If Not print_error Then
                 Me.lblProgress.Text = "Process completed."
                 Application.DoEvents()

@@ -442,17 +442,20 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_DEBIT_NOTE
                             End If
                         Catch ex As Exception
                             DoAddLog(ex.Message)
+                            Me.SyncErrorLog.AppendLine($"Failed to move file to {dirProcessed}. {ex.Message}")
+                            Me.SyncStatus = SyncStatusEnum.Failed
                             Application.DoEvents()
                             ' Handle the error during file copy or deletion
                         End Try
 
                     End If 'end Invalid Customer Code
                 End If 'end Invalid Location Code
+                If Me.SyncStatus = SyncStatusEnum.Failed Then FoundError = True
             Next
 
-            ' This sets the run status from FoundError alone and replaces the per-file status. A
-            ' run whose only problems were unknown locations, unknown customers or a bad column
-            ' layout ends as Success here.
+            ' This sets the run status from FoundError alone, which a file with an unknown
+            ' location or customer or a failed move to Processed has also set. A run whose only
+            ' problem was a bad column layout ends as Success here.
             If FoundError = False Then
                 Me.lblProgress.Text = "Process completed."
                 Application.DoEvents()

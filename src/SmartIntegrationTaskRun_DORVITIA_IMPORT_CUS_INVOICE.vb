@@ -171,6 +171,7 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_INVOICE
 
                 ' Check if there are any errors and skip this file
                 If SyncStatus = SyncStatusEnum.Failed Then
+                    vErrorExist = True
                     Continue For
                 End If
 
@@ -199,6 +200,7 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_INVOICE
 
                 ' Check if there are any errors and skip this file
                 If SyncStatus = SyncStatusEnum.Failed Then
+                    vErrorExist = True
                     Continue For
                 End If
 
@@ -417,6 +419,9 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_INVOICE
                     End If
                 Catch ex As Exception
                     DoAddLog(ex.Message)
+                    SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", vProcessedFolder, ex.Message))
+                    SyncStatus = SyncStatusEnum.Failed
+                    vErrorExist = True
                     Application.DoEvents()
                 End Try
 

@@ -432,6 +432,9 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_CREDIT_NOTE
                         End If
                     Catch ex As Exception
                         DoAddLog(ex.Message)
+                        MyBase.SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", strProcessedPath, ex.Message))
+                        SyncStatus = SyncStatusEnum.Failed
+                        hasDuplicates = True
                         Application.DoEvents()
                     End Try
                 End If
@@ -440,8 +443,8 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_CREDIT_NOTE
 
 
             ' Outside the exception handler, the run is marked Failed only when a duplicate was
-            ' found. Notes that failed a line check move their file to Error but leave the status
-            ' as Success.
+            ' found or a file could not be moved to Processed. Notes that failed a line check move
+            ' their file to Error but leave the status as Success.
             If Not hasDuplicates Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()
@@ -1021,12 +1024,12 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_CREDIT_NOTE
                     myResultDetail.AcTaxID = strTaxID
                     myResultDetail.ItemIsGSTInclusive = isGstInclusive
                     myResultDetail.ItemIsCapitalGoods = "N"
-                    myResultDetail.ItemGSTPercent = 0D
+                    myResultDetail.ItemGSTPercent = decTaxPercent
                     myResultDetail.ItemUnitPriceInput = myResultDetail.ItemUnitPrice
                     ' The WithGST figures add the looked-up percent on top of the plain amount. At
                     ' 6 percent, unit price 10.00 gives 10.60, gross 30.00 gives 31.80 and
                     ' discount 2.00 gives 2.12. ItemGSTPercent, and EInvoiceItemTaxRate with it,
-                    ' stays 0, so the percent reaches the saved line only through these figures.
+                    ' holds the same percent.
                     myResultDetail.ItemUnitPriceWithGST = myResultDetail.ItemUnitPrice + ((myResultDetail.ItemUnitPrice * decTaxPercent) / 100)
                     myResultDetail.ItemUnitPriceWithoutGST = myResultDetail.ItemUnitPrice
                     myResultDetail.ItemGrossTotalWithGST = myResultDetail.ItemGrossTotal + ((myResultDetail.ItemGrossTotal * decTaxPercent) / 100)

@@ -411,6 +411,9 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_DEBIT_NOTE
                             If isFileWithError = False Then File.Delete(SourceFilePath)
                         Catch ex As Exception
                             DoAddLog(ex.Message)
+                            Me.SyncErrorLog.AppendLine($"Failed to move file to {ProcessedDirectory}. {ex.Message}")
+                            SyncStatus = SyncStatusEnum.Failed
+                            isWithError = True
                             Application.DoEvents()
                         End Try
                     End If
@@ -418,9 +421,9 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_DEBIT_NOTE
 
                 Next
 
-                ' Only the duplicate case raises isWithError. Files sent to Error for missing
-                ' columns or failed checks do not raise it, so they leave the final status at
-                ' Success.
+                ' Only the duplicate case and a failed move to Processed raise isWithError. Files
+                ' sent to Error for missing columns or failed checks do not raise it, so they leave
+                ' the final status at Success.
                 If isWithError = False Then
                     lblProgress.Text = "Process completed."
                     Application.DoEvents()
@@ -984,9 +987,9 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_DEBIT_NOTE
                     newAcCusDebitNoteD.AcTaxID = xAcTaxID
                     newAcCusDebitNoteD.ItemIsGSTInclusive = xAcMatchIsActive
                     newAcCusDebitNoteD.ItemIsCapitalGoods = "N"
-                    ' ItemGSTPercent stays 0, so EInvoiceItemTaxRate below is 0 as well. The tax
-                    ' itself reaches the line through ItemGSTAmount.
-                    newAcCusDebitNoteD.ItemGSTPercent = 0
+                    ' ItemGSTPercent holds the AcTax percent, and EInvoiceItemTaxRate below copies
+                    ' it. The tax itself reaches the line through ItemGSTAmount.
+                    newAcCusDebitNoteD.ItemGSTPercent = xTaxPercent
                     newAcCusDebitNoteD.ItemUnitPriceInput = newAcCusDebitNoteD.ItemUnitPrice
                     ' Adds the AcTax percent on top: unit price 10 at 6 percent gives 10.60. The
                     ' gross and discount WithGST amounts below follow the same rule.

@@ -343,6 +343,9 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_INVOICE
 
                     Catch ex As Exception
                         Me.DoAddLog(ex.Message)
+                        Me.SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", destProcessedPath, ex.Message))
+                        Me.SyncStatus = SyncStatusEnum.Failed
+                        isHasCancel = True
                         Application.DoEvents()
                     End Try
                 End If
@@ -889,7 +892,7 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_INVOICE
                         .AcTaxID = myAcTaxID
                         .ItemIsGSTInclusive = myItemDiscountType
                         .ItemIsCapitalGoods = "N"
-                        .ItemGSTPercent = 0
+                        .ItemGSTPercent = myItemTaxPercent
 
                         .ItemUnitPriceInput = .ItemUnitPrice
                         .ItemUnitPriceWithGST = .ItemUnitPrice + (.ItemUnitPrice * myItemTaxPercent / 100)

@@ -453,14 +453,18 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_CREDIT_NOTE
                         If Not IsFileAborted Then IO.File.Delete(itm)
                     Catch ex As Exception
                         DoAddLog(ex.Message)
+                        SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", vProcessedPath, ex.Message))
+                        SyncStatus = SyncStatusEnum.Failed
+                        IsAborted = True
                         Application.DoEvents()
                     End Try
                 End If
 
             Next
 
-            ' Only a duplicate document number sets IsAborted. Files sent to Error for failed data
-            ' checks do not set it, so such a run can still report Success.
+            ' Only a duplicate document number or a failed move to Processed sets IsAborted. Files
+            ' sent to Error for failed data checks do not set it, so such a run can still report
+            ' Success.
             If Not IsAborted Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()
@@ -1012,7 +1016,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_CREDIT_NOTE
                     iNewAcCusCreditNoteD.AcTaxID = vTaxType
                     iNewAcCusCreditNoteD.ItemIsGSTInclusive = vItemDiscountType
                     iNewAcCusCreditNoteD.ItemIsCapitalGoods = "N"
-                    iNewAcCusCreditNoteD.ItemGSTPercent = 0
+                    iNewAcCusCreditNoteD.ItemGSTPercent = vTaxPercent
                     iNewAcCusCreditNoteD.ItemUnitPriceInput = iNewAcCusCreditNoteD.ItemUnitPrice
                     ' These with-tax figures apply the rate to price, gross and discount: 100.00
                     ' at 6 percent gives 106.00. The line total with tax below uses the sheet's

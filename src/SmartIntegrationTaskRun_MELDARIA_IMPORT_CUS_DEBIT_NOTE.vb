@@ -438,17 +438,21 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_DEBIT_NOTE
                             IO.File.Delete(strFileName)
                         End If
                     Catch ex As Exception
-                        ' A failure to copy or delete is logged to the UI only, not to
-                        ' SyncErrorLog, and does not change the run status.
+                        ' A failure to copy or delete is logged to the UI and to SyncErrorLog,
+                        ' and fails the run.
                         DoAddLog(ex.Message)
+                        SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", strProcessedFolder, ex.Message))
+                        SyncStatus = SyncStatusEnum.Failed
+                        HasErrorFile = True
                         Application.DoEvents()
                     End Try
                 End If
 
             Next
 
-            ' The status reports Failed only when a duplicate document was skipped. A file moved
-            ' to Error for a failed line check does not change this status.
+            ' The status reports Failed only when a duplicate document was skipped or a file
+            ' could not be moved to Processed. A file moved to Error for a failed line check does
+            ' not change this status.
             If HasErrorFile = False Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()
@@ -1044,9 +1048,9 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_DEBIT_NOTE
                     myCusDebitNoteD.AcTaxID = tempExcelDocDetailItemTaxTypeID
                     myCusDebitNoteD.ItemIsGSTInclusive = tempItemIsGSTInclusive
                     myCusDebitNoteD.ItemIsCapitalGoods = "N"
-                    ' ItemGSTPercent stays 0. The AcTax rate is used only in the WithGST amounts
-                    ' below and in the checks above, so EInvoiceItemTaxRate is also 0.
-                    myCusDebitNoteD.ItemGSTPercent = 0
+                    ' ItemGSTPercent holds the AcTax rate, which the WithGST amounts below and
+                    ' the checks above also use. EInvoiceItemTaxRate copies it.
+                    myCusDebitNoteD.ItemGSTPercent = tempExcelDocDetailItemTaxRate
 
                     myCusDebitNoteD.ItemUnitPriceInput = myCusDebitNoteD.ItemUnitPrice
                     ' The WithGST unit, gross and discount amounts add the AcTax rate to the base.

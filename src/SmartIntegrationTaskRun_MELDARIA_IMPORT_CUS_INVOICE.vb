@@ -398,6 +398,9 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_INVOICE
 
                     Catch ex As Exception
                         DoAddLog(ex.Message)
+                        SyncErrorLog.AppendLine($"Failed to move file to {ProcessedPath}. {ex.Message}")
+                        SyncStatus = SyncStatusEnum.Failed
+                        isError = True
                         Application.DoEvents()
 
                     End Try
@@ -407,9 +410,9 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_INVOICE
             Next
 
 
-            ' isError is set only by the duplicate-ID case. Files sent to the Error folder for
-            ' failed validation do not set it, so a run can report Success while some files landed
-            ' in Error.
+            ' isError is set only by the duplicate-ID case and by a failed move to Processed.
+            ' Files sent to the Error folder for failed validation do not set it, so a run can
+            ' report Success while some files landed in Error.
             If Not isError Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()
@@ -958,7 +961,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_INVOICE
                         .AcTaxID = AcTaxID
                         .ItemIsGSTInclusive = ItemIsGSTInclusive
                         .ItemIsCapitalGoods = "N"
-                        .ItemGSTPercent = 0
+                        .ItemGSTPercent = ItemGSTPercent
                         .ItemUnitPriceInput = .ItemUnitPrice
                         .ItemUnitPriceWithGST = .ItemUnitPrice + (.ItemUnitPrice * ItemGSTPercent / 100)
                         .ItemUnitPriceWithoutGST = .ItemUnitPrice

@@ -417,9 +417,12 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_CREDIT_NOTE
                             IO.File.Delete(file)
                         End If
                     Catch ex As Exception
-                        ' A failed copy is only written with DoAddLog. It does not reach
-                        ' SyncErrorLog or change the status, and the file stays in ImportPath.
+                        ' A failed copy is written with DoAddLog and to SyncErrorLog, and fails
+                        ' the run. The file stays in ImportPath.
                         DoAddLog(ex.Message)
+                        SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", myImportProcessedFolder, ex.Message))
+                        Me.SyncStatus = SyncStatusEnum.Failed
+                        hasError = True
                         Application.DoEvents()
                     End Try
                 End If
@@ -1063,7 +1066,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_CREDIT_NOTE
                     myAcSupCreditNoteD.AcTaxID = ItemTaxCode
                     myAcSupCreditNoteD.ItemIsGSTInclusive = ItemIsGSTInclusive
                     myAcSupCreditNoteD.ItemIsCapitalGoods = "N"
-                    myAcSupCreditNoteD.ItemGSTPercent = Decimal.Zero
+                    myAcSupCreditNoteD.ItemGSTPercent = ItemTaxPercent
                     myAcSupCreditNoteD.ItemUnitPriceInput = myAcSupCreditNoteD.ItemUnitPrice
                     ' The WithGST figures add the AcTax percent to the unit price, the gross and
                     ' the discount. Example: 12.50 at 6 percent gives 12.50 + 0.75 = 13.25.

@@ -416,7 +416,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_DEBIT_NOTE
                     End If
                     Try
                         ' The copy is made even when bIsSkipFile is set. A failure here goes to
-                        ' the progress log only, not to SyncErrorLog.
+                        ' the progress log and to SyncErrorLog, and fails the run.
                         File.Copy(sFileName, Path.Combine(sImportProcessedPath, Path.GetFileName(sFileName)), True)
                         ' With bIsSkipFile set, the original stays in the import folder and
                         ' will be read again on the next run.
@@ -425,14 +425,18 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_DEBIT_NOTE
                         End If
                     Catch ex As Exception
                         DoAddLog(ex.Message)
+                        SyncErrorLog.AppendLine($"Failed to move file to {sImportProcessedPath}. {ex.Message}")
+                        Me.SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Failed
+                        bIsStopProcess = True
                         Application.DoEvents()
                     End Try
                 End If
             Next
 
 
-            ' The run counts as Failed only because of a skipped duplicate document or an
-            ' exception. Files moved to Error alone still leave the run as Success.
+            ' The run counts as Failed only because of a skipped duplicate document, a failed
+            ' move to Processed or an exception. Files moved to Error alone still leave the run as
+            ' Success.
             If bIsStopProcess = False Then
 
                 lblProgress.Text = "Process completed."
@@ -1128,7 +1132,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_DEBIT_NOTE
                     myDetail.AcTaxID = TaxType
                     myDetail.ItemIsGSTInclusive = sGSTInclusiveStatus
                     myDetail.ItemIsCapitalGoods = "N"
-                    myDetail.ItemGSTPercent = 0.0
+                    myDetail.ItemGSTPercent = GSTRate
                     myDetail.ItemUnitPriceInput = myDetail.ItemUnitPrice
                     ' Each WithGST figure is the plain figure times (1 + GSTRate / 100). At 6%, a
                     ' unit price of 12.50 gives 13.25, a gross of 50.00 gives 53.00, and a
@@ -1192,8 +1196,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_DEBIT_NOTE
 
                     myDetail.EInvoiceItemUnitPrice = myDetail.ItemUnitPriceWithoutGST
                     myDetail.AcEInvoiceItemTaxTypeID = sItemTaxTypeID
-                    ' EInvoiceItemTaxRate copies ItemGSTPercent, which is 0.0 for every line built
-                    ' here. It does not copy the looked-up GSTRate.
+                    ' EInvoiceItemTaxRate copies ItemGSTPercent, which holds the looked-up GSTRate.
                     myDetail.EInvoiceItemTaxRate = myDetail.ItemGSTPercent
                     myDetail.EInvoiceItemTaxAmount = myDetail.ItemGSTAmount
                     myDetail.EInvoiceItemTaxExemptionDetails = String.Empty

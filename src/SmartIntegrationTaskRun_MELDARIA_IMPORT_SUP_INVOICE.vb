@@ -403,16 +403,19 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_INVOICE : Inherits Smar
               File.Delete(excelFile)
             End If
           Catch ex As Exception
-            ' A failed move to Processed is only logged and does not change the status; the file
-            ' stays where it was.
+            ' A failed move to Processed is logged, also to SyncErrorLog, and fails the run; the
+            ' file stays where it was.
             DoAddLog(ex.Message)
+            SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", CompletedPath, ex.Message))
+            Me.SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Failed
+            isErrorExists = True
             Application.DoEvents()
           End Try
         End If
       Next
 
-      ' The final status reflects only duplicate documents; files sent to Error for columns or
-      ' failed checks do not change it.
+      ' The final status reflects only duplicate documents and failed moves to Processed; files
+      ' sent to Error for columns or failed checks do not change it.
       If isErrorExists = False Then
         lblProgress.Text = $"Process completed."
         Application.DoEvents()
@@ -1022,7 +1025,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_INVOICE : Inherits Smar
           bAcSupInvoiceDRow.AcTaxID = TaxType
           bAcSupInvoiceDRow.ItemIsGSTInclusive = ItemIsGSTInclusive
           bAcSupInvoiceDRow.ItemIsCapitalGoods = "N"
-          bAcSupInvoiceDRow.ItemGSTPercent = 0.0
+          bAcSupInvoiceDRow.ItemGSTPercent = ItemGSTPercent
           bAcSupInvoiceDRow.ItemUnitPriceInput = bAcSupInvoiceDRow.ItemUnitPrice
           ' The with-GST unit, gross and discount figures add the looked-up tax percent to each
           ' amount: 12.50 at 6% gives 13.25. ItemTotalPriceWithGST below adds the sheet's tax

@@ -397,14 +397,17 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_CREDIT_NOTE
 
                     Catch ex As Exception
                         DoAddLog(ex.Message)
+                        SyncErrorLog.AppendLine($"Failed to move file to {ProcessedDirectory}. {ex.Message}")
+                        SyncStatus = SyncStatusEnum.Failed
+                        isHasProcessError = True
                         Application.DoEvents()
                     End Try
                 End If
             Next
 
-            ' Only a document skipped by the duplicate check makes a run that reached this point
-            ' Failed. A file sent to Error for a validation failure or missing columns still
-            ' leaves the run with Success.
+            ' Only a document skipped by the duplicate check or a failed move to Processed makes a
+            ' run that reached this point Failed. A file sent to Error for a validation failure or
+            ' missing columns still leaves the run with Success.
             If isHasProcessError = False Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()

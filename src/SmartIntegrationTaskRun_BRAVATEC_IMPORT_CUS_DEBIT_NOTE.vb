@@ -422,6 +422,9 @@ Key .MatchDocumentNo = CType(row("MatchDocumentNo"), Object)
                         End If
                     Catch ex As Exception
                         DoAddLog(ex.Message)
+                        SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", sProcessFolder, ex.Message))
+                        SyncStatus = SyncStatusEnum.Failed
+                        disableFileDelete = True
                         System.Windows.Forms.Application.DoEvents()
                     End Try
 

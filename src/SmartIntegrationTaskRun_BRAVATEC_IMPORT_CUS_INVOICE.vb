@@ -392,8 +392,12 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_INVOICE
                         ' Processed but left in the import folder, to be read again next run.
                         If Not isSkipFile Then IO.File.Delete(SupportFile)
                     Catch ex As Exception
-                        ' A failure here is written only to the screen log, not to SyncErrorLog.
+                        ' A failure here is written to the screen log and to SyncErrorLog, and
+                        ' fails the run.
                         DoAddLog(ex.Message)
+                        SyncErrorLog.AppendLine($"Failed to move file to {processedFolder}. {ex.Message}")
+                        SyncStatus = SyncStatusEnum.Failed
+                        blSyncStatus = True
                         Application.DoEvents()
                     End Try
 
@@ -401,8 +405,9 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_INVOICE
 
             Next
 
-            ' The run ends as Failed when a duplicate-key document was skipped or a document
-            ' failed validation (its file is in the Error folder).
+            ' The run ends as Failed when a duplicate-key document was skipped, a document failed
+            ' validation (its file is in the Error folder) or a file could not be moved to
+            ' Processed.
             If Not blSyncStatus Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()

@@ -450,15 +450,20 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_CREDIT_NOTE
                             File.Delete(sFile)
                         End If
                     Catch ex As Exception
-                        ' A failed copy or delete here goes only to DoAddLog, not to SyncErrorLog.
+                        ' A failed copy or delete here goes to DoAddLog and to SyncErrorLog, and
+                        ' fails the run.
                         DoAddLog(ex.Message)
+                        SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", sImportPathProcessed, ex.Message))
+                        Me.SyncStatus = SyncStatusEnum.Failed
+                        isSkip = True
                         Application.DoEvents()
                     End Try
                 End If
             Next
 
-            ' Only a duplicate document makes the run Failed here. A file moved to Error by a
-            ' failed check still ends with "Process completed." and Success.
+            ' Only a duplicate document or a failed move to Processed makes the run Failed here. A
+            ' file moved to Error by a failed check still ends with "Process completed." and
+            ' Success.
             If isSkip = False Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()

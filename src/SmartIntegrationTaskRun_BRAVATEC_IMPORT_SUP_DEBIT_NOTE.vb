@@ -406,9 +406,12 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_DEBIT_NOTE : Inherits S
                                 File.Delete(vFile)
                             End If
                         Catch ex As Exception
-                            ' A failure here goes only to the task log, not to SyncErrorLog, and
-                            ' does not change SyncStatus.
+                            ' A failure here goes to the task log and to SyncErrorLog, and fails
+                            ' the run.
                             DoAddLog(ex.Message)
+                            SyncErrorLog.AppendLine($"Failed to move file to {vProcessPath}. {ex.Message}")
+                            SyncStatus = SyncStatusEnum.Failed
+                            isHasDuplicate = True
                             Application.DoEvents()
                         End Try
                     End If
@@ -417,8 +420,9 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_DEBIT_NOTE : Inherits S
 
             End With
 
-            ' Status depends only on isHasDuplicate. Documents that failed a check and sent their
-            ' file to Error still leave the run reported as Success.
+            ' Status depends only on isHasDuplicate, which a failed move to Processed also sets.
+            ' Documents that failed a check and sent their file to Error still leave the run
+            ' reported as Success.
             If Not isHasDuplicate Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()

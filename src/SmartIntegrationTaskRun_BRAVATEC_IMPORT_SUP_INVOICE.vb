@@ -423,9 +423,12 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_INVOICE
                         End If
 
                     Catch ex As Exception
-                        ' A failure to copy or delete here goes only to the run log; it does not
-                        ' reach SyncErrorLog or change SyncStatus.
+                        ' A failure to copy or delete here goes to the run log and to
+                        ' SyncErrorLog, and fails the run.
                         DoAddLog(ex.Message)
+                        SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", myProcessedPath, ex.Message))
+                        SyncStatus = SyncStatusEnum.Failed
+                        isHasErrorDuringImport = True
                         Application.DoEvents()
                     End Try
                 End If
@@ -433,7 +436,8 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_INVOICE
             Next
 
             ' The run is Failed only when a document was skipped for having more than one header
-            ' row. Files sent to Error for failed checks do not change this status.
+            ' row or a file could not be moved to Processed. Files sent to Error for failed checks
+            ' do not change this status.
             If isHasErrorDuringImport = False Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()

@@ -462,6 +462,8 @@ Inherits SmartIntegrationTaskBase
                         IO.File.Delete(myFile)
                     Catch ex As Exception
                         DoAddLog(ex.Message)
+                        SyncErrorLog.AppendLine($"Failed to move file to {myProcessedPath}. {ex.Message}")
+                        SyncStatus = SyncStatusEnum.Failed
                         Application.DoEvents()
                     End Try
 
@@ -471,8 +473,8 @@ Inherits SmartIntegrationTaskBase
 
             lblProgress.Text = "Process completed."
             Application.DoEvents()
-            ' A file held back by its location, customer, stock or payment check marks the run
-            ' Failed.
+            ' A file held back by its location, customer, stock or payment check, or not moved to
+            ' Processed, marks the run Failed.
             If myHasFailedFile Then SyncStatus = SyncStatusEnum.Failed
 
         Catch ex As Exception

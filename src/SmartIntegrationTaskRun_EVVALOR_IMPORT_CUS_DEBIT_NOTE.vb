@@ -81,6 +81,7 @@ Public Class SmartIntegrationTaskRun_EVVALOR_IMPORT_CUS_DEBIT_NOTE
         Dim xCashAccountForSearching As String = "CASH"
 
         Try
+            Dim myHasMoveError As Boolean = False
             Dim myIntegrationMgr As New SmartIntegrationManager(myDBConnection.DBConnectionString)
 
             Dim myProcessCount As Integer = 0
@@ -498,11 +499,14 @@ Public Class SmartIntegrationTaskRun_EVVALOR_IMPORT_CUS_DEBIT_NOTE
                             IO.File.Copy(xImportFile, IO.Path.Combine(myProcessedPath, IO.Path.GetFileName(xImportFile)), True)
                             IO.File.Delete(xImportFile)
                         Catch ex As Exception
-                            ' A failed move here is only written to the log, not to SyncErrorLog,
-                            ' and the run status is unaffected. The file stays in the import
-                            ' folder. On the next run all of its notes are skipped as existing,
-                            ' and the file is moved again.
+                            ' A failed move here is written to the log and to SyncErrorLog, and
+                            ' fails the run. The file stays in the import folder. On the next run
+                            ' all of its notes are skipped as existing, and the file is moved
+                            ' again.
                             DoAddLog(ex.Message)
+                            SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", myProcessedPath, ex.Message))
+                            SyncStatus = SyncStatusEnum.Failed
+                            myHasMoveError = True
                             Application.DoEvents()
                         End Try
                     End If
@@ -510,12 +514,17 @@ Public Class SmartIntegrationTaskRun_EVVALOR_IMPORT_CUS_DEBIT_NOTE
                 Next
             End If
 
-            lblProgress.Text = "Process completed."
-            Application.DoEvents()
-
-            ' The run ends as Success even when some files went to Error. Only an exception
-            ' reaching the Catch below sets Failed.
-            SyncStatus = SyncStatusEnum.Success
+            ' The run ends as Success even when some files went to Error. A failed move to
+            ' Processed, or an exception reaching the Catch below, sets Failed.
+            If myHasMoveError = False Then
+                lblProgress.Text = "Process completed."
+                Application.DoEvents()
+                SyncStatus = SyncStatusEnum.Success
+            Else
+                lblProgress.Text = "Process completed with errors."
+                SyncStatus = SyncStatusEnum.Failed
+                Application.DoEvents()
+            End If
 
         Catch ex As Exception
             lblProgress.Text = "Process completed with errors."

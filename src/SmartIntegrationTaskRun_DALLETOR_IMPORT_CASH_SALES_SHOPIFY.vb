@@ -47,6 +47,7 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_CASH_SALES_SHOPIFY
         Dim oEInvoiceRestApiClient As SmartEInvoiceRestApiClientManager = New SmartEInvoiceRestApiClientManager(AcCompanyID, myDBConnection)
 
         Try
+            Dim isMoveFailed As Boolean = False
             Dim oIntegrationManager As SmartIntegrationManager = New SmartIntegrationManager(myDBConnection.DBConnectionString)
             Dim iCount As Integer = 0
             Dim iRecordCount As Integer = 0
@@ -447,17 +448,27 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_CASH_SALES_SHOPIFY
                     IO.File.Delete(filename)
                 Catch ex As Exception
                     DoAddLog(ex.Message)
+                    SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", strProcessedPath, ex.Message))
+                    SyncStatus = SyncStatusEnum.Failed
+                    isMoveFailed = True
                     Application.DoEvents()
                 End Try
 
 
             Next
 
-            lblProgress.Text = String.Format("Process completed.")
-            Application.DoEvents()
             ' This is reached whenever the loop finishes, so files that failed an ID check are
-            ' only logged. Only an exception escaping the loop leaves the run Failed.
-            SyncStatus = SyncStatusEnum.Success
+            ' only logged. A failed move to Processed, or an exception escaping the loop, leaves
+            ' the run Failed.
+            If isMoveFailed = False Then
+                lblProgress.Text = String.Format("Process completed.")
+                Application.DoEvents()
+                SyncStatus = SyncStatusEnum.Success
+            Else
+                lblProgress.Text = String.Format("Process completed with errors.")
+                SyncStatus = SyncStatusEnum.Failed
+                Application.DoEvents()
+            End If
         Catch ex As Exception
             lblProgress.Text = String.Format("Process completed with errors.")
             SyncStatus = SyncStatusEnum.Failed

@@ -51,6 +51,7 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_STOCK
         DoInit_ExpectedColumnList()
         myConnection = New SqlConnection(Me.myDBConnection.DBConnectionString)
         Try
+            Dim HasMoveError As Boolean = False
             Dim LogManager As New SmartIntegrationManager(Me.myDBConnection.DBConnectionString)
             Dim SuccessCount As Integer = 0
             Dim TotalFilesCount As Integer = 0
@@ -295,18 +296,27 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_STOCK
                     Directory.CreateDirectory(FolderPathProcessed)
                 End If
                 ' This move runs only after every batch of the file has been saved and applied. A
-                ' failure here is logged and does not change the sync status.
+                ' failure here is logged, also to SyncErrorLog, and fails the run.
                 Try
                     File.Copy(FilePathName, Path.Combine(FolderPathProcessed, Path.GetFileName(FilePathName)), True)
                     File.Delete(FilePathName)
                 Catch ex As Exception
                     DoAddLog(ex.Message)
+                    SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", FolderPathProcessed, ex.Message))
+                    Me.SyncStatus = SyncStatusEnum.Failed
+                    HasMoveError = True
                     Application.DoEvents()
                 End Try
             Next
-            lblProgress.Text = $"Process completed."
-            Application.DoEvents()
-            Me.SyncStatus = SyncStatusEnum.Success
+            If HasMoveError = False Then
+                lblProgress.Text = $"Process completed."
+                Application.DoEvents()
+                Me.SyncStatus = SyncStatusEnum.Success
+            Else
+                lblProgress.Text = $"Process completed with errors."
+                Me.SyncStatus = SyncStatusEnum.Failed
+                Application.DoEvents()
+            End If
         Catch ex As Exception
             lblProgress.Text = $"Process completed with errors."
             Me.SyncStatus = SyncStatusEnum.Failed

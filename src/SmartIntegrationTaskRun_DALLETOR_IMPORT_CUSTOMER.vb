@@ -41,6 +41,7 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_CUSTOMER
 
         Dim myEInvoiceRestApiClientManager As New SmartEInvoiceRestApiClientManager(AcCompanyID, myDBConnection)
         Try
+            Dim isMoveFailed As Boolean = False
             Dim myIntegrationManager As New SmartIntegrationManager(myDBConnection.DBConnectionString)
             'Variable Progress Bar
             Dim number As Integer = 0
@@ -185,23 +186,31 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_CUSTOMER
                 If Not Directory.Exists(processedDir) Then Directory.CreateDirectory(processedDir)
 
                 Try
-                    ' Same move, into Processed. A failure here is only logged. The file remains
-                    ' in the import folder and is read again next run, where its customers are
-                    ' skipped as already existing.
+                    ' Same move, into Processed. A failure here is logged, also to SyncErrorLog,
+                    ' and fails the run. The file remains in the import folder and is read again
+                    ' next run, where its customers are skipped as already existing.
                     File.Copy(FoundFile, Path.Combine(processedDir, Path.GetFileName(FoundFile)), True)
                     File.Delete(FoundFile)
                 Catch ex As Exception
                     DoAddLog(ex.Message)
+                    Me.SyncErrorLog.AppendLine($"Failed to move file to {processedDir}. {ex.Message}")
+                    Me.SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Failed
+                    isMoveFailed = True
                     Application.DoEvents()
                 End Try
             Next
 
-            lblProgress.Text = "Process completed."
-            Application.DoEvents()
-
             ' Reached only when every file finished without an exception. Files rejected for
-            ' missing columns still count as success here.
-            SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Success
+            ' missing columns still count as success here; a failed move to Processed does not.
+            If isMoveFailed = False Then
+                lblProgress.Text = "Process completed."
+                Application.DoEvents()
+                SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Success
+            Else
+                lblProgress.Text = "Process completed with errors."
+                Me.SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Failed
+                Application.DoEvents()
+            End If
 
         Catch ex As Exception
             lblProgress.Text = "Process completed with errors."

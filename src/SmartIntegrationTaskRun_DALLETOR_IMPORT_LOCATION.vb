@@ -45,6 +45,7 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_LOCATION
         myConnection = New SqlConnection(Me.myDBConnection.DBConnectionString)
 
         Try
+            Dim tHasMoveError As Boolean = False
             'prepare to import file
             Dim tSmartIntManager As New SmartIntegrationManager(Me.myDBConnection.DBConnectionString)
             Dim tImportPath As String = ImportPath
@@ -162,18 +163,27 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_LOCATION
                     IO.File.Copy(tFilePath, IO.Path.Combine(tPathProcessed, IO.Path.GetFileName(tFilePath)), True)
                     IO.File.Delete(tFilePath)
                 Catch ex As Exception
-                    ' A failed move is only logged. The file stays in the import folder and will
-                    ' be imported again on the next run.
+                    ' A failed move is logged, also to SyncErrorLog, and fails the run. The file
+                    ' stays in the import folder and will be imported again on the next run.
                     DoAddLog(ex.Message)
+                    Me.SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", tPathProcessed, ex.Message))
+                    SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Failed
+                    tHasMoveError = True
                     Application.DoEvents()
                 End Try
 
             Next tFilePath
 
             '===================================================================================================================================================================
-            lblProgress.Text = "Process completed."
-            Application.DoEvents()
-            SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Success
+            If tHasMoveError = False Then
+                lblProgress.Text = "Process completed."
+                Application.DoEvents()
+                SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Success
+            Else
+                lblProgress.Text = "Process completed with errors."
+                SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Failed
+                Application.DoEvents()
+            End If
         Catch ex As Exception
             lblProgress.Text = "Process completed with errors."
             SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Failed

@@ -52,6 +52,7 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_STOCK
         myConnection = New SqlConnection(myDBConnection.DBConnectionString)
 
         Try
+            Dim isMoveFailed As Boolean = False
             '-----------------------------------------------------------------------
             'Process
             '-----------------------------------------------------------------------
@@ -395,16 +396,25 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_STOCK
                     File.Delete(filename)
                 Catch ex As Exception
                     Me.DoAddLog(ex.Message)
+                    SyncErrorLog.AppendLine($"Failed to move file to {strCompletedFolder}. {ex.Message}")
+                    SyncStatus = SyncStatusEnum.Failed
+                    isMoveFailed = True
                     Application.DoEvents()
                 End Try
 
             Next
 
-            lblProgress.Text = "Process completed."
-            Application.DoEvents()
+            If isMoveFailed = False Then
+                lblProgress.Text = "Process completed."
+                Application.DoEvents()
 
-            'Exit common completed part
-            SyncStatus = SyncStatusEnum.Success
+                'Exit common completed part
+                SyncStatus = SyncStatusEnum.Success
+            Else
+                lblProgress.Text = "Process completed with errors."
+                SyncStatus = SyncStatusEnum.Failed
+                Application.DoEvents()
+            End If
 
 
         Catch ex As Exception

@@ -33,6 +33,7 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_STOCK_HIERARCHY
         Dim myApiClient As New SmartEInvoiceRestApiClientManager(AcCompanyID, myDBConnection)
 
         Try
+            Dim lHasMoveError As Boolean = False
             Dim lTotalFilesToBeReturn As Integer = 0
             Dim lTotalFilesToProcessed As Integer = 0
             Dim lFilesToProcess, lFilesToError, lFilesToProcessed As String
@@ -183,20 +184,29 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_STOCK_HIERARCHY
                     Directory.CreateDirectory(lFilesToProcessed)
                 End If
 
-                ' Same copy-then-delete order; a failure is only logged, so the run continues
-                ' and the file stays to be picked up again next run.
+                ' Same copy-then-delete order; a failure is logged, also to SyncErrorLog, and
+                ' fails the run, which continues; the file stays to be picked up again next run.
                 Try
                     File.Copy(lFile, Path.Combine(lFilesToProcessed, Path.GetFileName(lFile)), True)
                     File.Delete(lFile)
                 Catch ex As Exception
                     DoAddLog(ex.Message)
+                    SyncErrorLog.AppendLine($"Failed to move file to {lFilesToProcessed}. {ex.Message}")
+                    SyncStatus = SyncStatusEnum.Failed
+                    lHasMoveError = True
                     Application.DoEvents()
                 End Try
             Next
 
-            lblProgress.Text = "Process completed."
-            Application.DoEvents()
-            SyncStatus = SyncStatusEnum.Success
+            If lHasMoveError = False Then
+                lblProgress.Text = "Process completed."
+                Application.DoEvents()
+                SyncStatus = SyncStatusEnum.Success
+            Else
+                lblProgress.Text = "Process completed with errors."
+                SyncStatus = SyncStatusEnum.Failed
+                Application.DoEvents()
+            End If
         Catch ex As Exception
             lblProgress.Text = "Process completed with errors."
             SyncStatus = SyncStatusEnum.Failed

@@ -33,6 +33,7 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_SUPPLIER
         ' Supplies the fallback AcCurrencyID used in DoCalculate.
         Dim mySmartCompanySystemSetting = New SmartCompanySystemSetting(AcCompanyID, New SqlConnection(myDBConnection.DBConnectionString))
         Try
+            Dim isMoveFailed As Boolean = False
             'Variable Progress Bar
             Dim number As Integer = 0
             Dim counter As Integer = 0
@@ -127,13 +128,22 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_SUPPLIER
                     File.Delete(FoundFile)
                 Catch ex As Exception
                     DoAddLog(ex.Message)
+                    Me.SyncErrorLog.AppendLine($"Failed to move file to {processedDir}. {ex.Message}")
+                    Me.SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Failed
+                    isMoveFailed = True
                     Application.DoEvents()
                 End Try
             Next
 
-            lblProgress.Text = "Process completed."
-            Application.DoEvents()
-            SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Success
+            If isMoveFailed = False Then
+                lblProgress.Text = "Process completed."
+                Application.DoEvents()
+                SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Success
+            Else
+                lblProgress.Text = "Process completed with errors."
+                Me.SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Failed
+                Application.DoEvents()
+            End If
 
         Catch ex As Exception
             lblProgress.Text = "Process completed with errors."

@@ -167,6 +167,7 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_CREDIT_NOTE
                     Catch ex As Exception
                         MyBase.SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", strErrorPath, ex.Message))
                     End Try
+                    Continue For
                 End If
 
 

@@ -187,19 +187,18 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_CREDIT_NOTE
                                                                          "EInvoiceAddressPostalZone_Buyer", "EInvoiceAddressCityName_Buyer", "AcEInvoiceAddressStateID_Buyer", "AcEInvoiceAddressCountryID_Buyer",
                                                                          "EInvoiceRegContactNumber_Buyer")
 
-                        ' Groups this document's rows by number, date and tax code. Every sheet
+                        ' Groups this document's rows by number and date. Every sheet
                         ' row is one credit note line and repeats the header columns, so a
                         ' consistent document gives exactly one group. Rows that disagree on
-                        ' DocumentDate or TaxType give more than one group, and the check below
+                        ' DocumentDate give more than one group, and the check below
                         ' then skips the document as a duplicate. All lines of one credit note
-                        ' must therefore share one date and one tax code. The buyer columns are
+                        ' must therefore share one date. The buyer columns are
                         ' not part of the key, so they come from the first row of the group.
                         dtExcel = (From row In dtExcel.AsEnumerable
                                    Group row By grp = New With
                                                 {
                                                     Key .AcCusCreditNoteMID = row("AcCusCreditNoteMID"),
-                                                    Key .DocumentDate = row("DocumentDate"),
-                                                    Key .TaxType = row("TaxType")
+                                                    Key .DocumentDate = row("DocumentDate")
                                                 } Into Group
                                    Select Group.First).CopyToDataTable
 
@@ -319,6 +318,8 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_CREDIT_NOTE
                                 If isHasError Then
                                     DoAddLog("----------------------------------------------------------------------------------------------------")
                                     DoAddLog(ErrorMsg)
+                                    SyncErrorLog.AppendLine($"{strDocumentNo}: {ErrorMsg}")
+                                    isHasProcessError = True
                                     DoAddLog("----------------------------------------------------------------------------------------------------" & vbCrLf)
                                     isHasError = False
                                     ErrorMsg = ""
@@ -405,8 +406,8 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_CREDIT_NOTE
                 End If
             Next
 
-            ' Only a document skipped by the duplicate check or a failed move to Processed makes a
-            ' run that reached this point Failed. A file sent to Error for a validation failure or
+            ' A document skipped by the duplicate check or failed validation, or a failed move to
+            ' Processed, makes a run that reached this point Failed. A file sent to Error for
             ' missing columns still leaves the run with Success.
             If isHasProcessError = False Then
                 lblProgress.Text = "Process completed."

@@ -196,18 +196,15 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_DEBIT_NOTE
                         ' combinations.
                         Dim AcCusDebitNoteMDv As DataTable = dvMfromExcel.ToTable(False, AcCusDebitNoteMColumns)
 
-                        ' Lines of one document are grouped by document number, date, TaxType and
+                        ' Lines of one document are grouped by document number, date and
                         ' MatchDocumentNo. A document survives only if every one of its lines
-                        ' agrees on all four. TaxType is also a per-line column, so a document
-                        ' whose lines use two tax types gives two groups and is skipped as a
-                        ' duplicate. For example, DN1 with one line taxed and one line blank is
-                        ' skipped.
+                        ' agrees on all three. TaxType is a per-line column and not part of the
+                        ' key, so lines with different tax types stay in one document.
                         Dim grouped = AcCusDebitNoteMDv.AsEnumerable() _
             .GroupBy(Function(row)
                          Return New With {
 Key .AcCusDebitNoteMID = CType(row("AcCusDebitNoteMID"), Object),
 Key .DocumentDate = CType(row("DocumentDate"), Object),
-Key .TaxType = CType(row("TaxType"), Object),
 Key .MatchDocumentNo = CType(row("MatchDocumentNo"), Object)
 }
                      End Function) _
@@ -336,6 +333,8 @@ Key .MatchDocumentNo = CType(row("MatchDocumentNo"), Object)
                                 If isHasError Then
                                     DoAddLog("----------------------------------------------------------------------------------------------------")
                                     DoAddLog(ErrorMsg)
+                                    SyncErrorLog.AppendLine(String.Format("{0}: {1}", CpoNo, ErrorMsg))
+                                    disableFileDelete = True
                                     DoAddLog("----------------------------------------------------------------------------------------------------" + vbCrLf)
                                     ' The flags are cleared so the next document starts clean.
                                     ' isMoveToError stays set until the file has been moved.

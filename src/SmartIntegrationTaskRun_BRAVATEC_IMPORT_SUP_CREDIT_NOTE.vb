@@ -226,24 +226,23 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_CREDIT_NOTE
 
                         Dim myTable As DataTable = myFilter.ToTable(False, ColList)
 
-                        ' Lines are grouped by document number, date and tax code, and the first
+                        ' Lines are grouped by document number and date, and the first
                         ' row of each group is kept. All lines of a consistent document collapse
                         ' into one group. The count goes above one only when lines of the same
-                        ' document differ in DocumentDate or TaxType.
+                        ' document differ in DocumentDate.
                         Dim distinctTable As DataTable = myTable.AsEnumerable() _
                             .GroupBy(Function(row) New With {
                                 Key .AcSupCreditNoteMID = row("AcSupCreditNoteMID"),
-                                Key .DocumentDate = row("DocumentDate"),
-                                Key .TaxType = row("TaxType")
+                                Key .DocumentDate = row("DocumentDate")
                             }) _
                             .Select(Function(grp) grp.First()) _
                             .CopyToDataTable()
 
-                        ' Example: a document whose first line has a blank TaxType and whose
-                        ' second line has a tax code gives two groups, so the whole document is
-                        ' skipped. CurrencyCode, CurrencyRate, MatchDocumentNo and the supplier
-                        ' columns are not part of the key. If lines disagree on them, the first
-                        ' line's values are used without a warning.
+                        ' Example: a document whose two lines carry different dates gives two
+                        ' groups, so the whole document is skipped. TaxType is a line field.
+                        ' CurrencyCode, CurrencyRate, MatchDocumentNo and the supplier columns are
+                        ' not part of the key. If lines disagree on them, the first line's values
+                        ' are used without a warning.
                         If distinctTable.Rows.Count > 1 Then
                             DoAddLog("----------------------------------------------------------------------------------------------------")
                             DoAddLog(String.Format("Record skipped due to Duplicate AcSupCreditNoteMID within the Excel: {0}", insKeys))
@@ -362,6 +361,8 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_CREDIT_NOTE
                             If Me.isHasError = True Then
                                 DoAddLog("----------------------------------------------------------------------------------------------------")
                                 DoAddLog(ErrorMsg)
+                                SyncErrorLog.AppendLine(String.Format("{0}: {1}", insKeys, ErrorMsg))
+                                isSkip = True
                                 DoAddLog("----------------------------------------------------------------------------------------------------" & vbCrLf)
 
                                 ' Cleared so the next document starts clean, while isMoveToError
@@ -461,9 +462,8 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_CREDIT_NOTE
                 End If
             Next
 
-            ' Only a duplicate document or a failed move to Processed makes the run Failed here. A
-            ' file moved to Error by a failed check still ends with "Process completed." and
-            ' Success.
+            ' A duplicate document, a document that failed a sheet check or a failed move to
+            ' Processed makes the run Failed here.
             If isSkip = False Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()

@@ -201,16 +201,15 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_DEBIT_NOTE : Inherits S
                             "EInvoiceRegEmail_Supplier", "EInvoiceAddressLine0_Supplier", "EInvoiceAddressLine1_Supplier", "EInvoiceAddressLine2_Supplier", "EInvoiceAddressPostalZone_Supplier", "EInvoiceAddressCityName_Supplier", "AcEInvoiceAddressStateID_Supplier", "AcEInvoiceAddressCountryID_Supplier", "EInvoiceRegContactNumber_Supplier", "CurrencyCode", "CurrencyRate"}
                             Dim dtHeader As DataTable = dvExcel.ToTable(False, myColumns1)
 
-                            ' Groups the document's lines on these four fields only. All lines of
-                            ' one document must agree on AcSupDebitNoteMID, DocumentDate, TaxType
-                            ' and MatchDocumentNo. If one line carries a TaxType code and another
-                            ' leaves it blank, two groups result and the document is skipped
-                            ' below. Supplier, address and currency fields are not keys, so First
-                            ' takes them from the first line of each group.
+                            ' Groups the document's lines on these three fields only. All lines
+                            ' of one document must agree on AcSupDebitNoteMID, DocumentDate and
+                            ' MatchDocumentNo. If two lines carry different dates, two groups
+                            ' result and the document is skipped below. TaxType, supplier, address
+                            ' and currency fields are not keys, so First takes them from the first
+                            ' line of each group.
                             Dim groupedHeaders = dtHeader.AsEnumerable().GroupBy(Function(row) New With {
                                 Key .AcSupDebitNoteMID = row("AcSupDebitNoteMID"),
                                 Key .DocumentDate = row("DocumentDate"),
-                                Key .TaxType = row("TaxType"),
                                 Key .MatchDocumentNo = row("MatchDocumentNo")
                             }).Select(Function(grp) grp.First())
 
@@ -327,6 +326,8 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_DEBIT_NOTE : Inherits S
                                     If isHasError Then
                                         DoAddLog("----------------------------------------------------------------------------------------------------")
                                         DoAddLog(ErrorMsg)
+                                        SyncErrorLog.AppendLine($"{currentSupDebitNoteMID}: {ErrorMsg}")
+                                        isHasDuplicate = True
                                         DoAddLog("----------------------------------------------------------------------------------------------------" & vbCrLf)
 
                                         isHasError = False
@@ -420,9 +421,8 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_DEBIT_NOTE : Inherits S
 
             End With
 
-            ' Status depends only on isHasDuplicate, which a failed move to Processed also sets.
-            ' Documents that failed a check and sent their file to Error still leave the run
-            ' reported as Success.
+            ' Status depends only on isHasDuplicate, which a failed check of a document (its file
+            ' is in Error) and a failed move to Processed also set.
             If Not isHasDuplicate Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()

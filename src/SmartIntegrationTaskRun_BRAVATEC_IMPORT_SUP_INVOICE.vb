@@ -204,22 +204,21 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_INVOICE
                             "EInvoiceRegEmail_Supplier", "EInvoiceAddressLine0_Supplier", "EInvoiceAddressLine1_Supplier", "EInvoiceAddressLine2_Supplier", "EInvoiceAddressPostalZone_Supplier", "EInvoiceAddressCityName_Supplier", "AcEInvoiceAddressStateID_Supplier", "AcEInvoiceAddressCountryID_Supplier", "EInvoiceRegContactNumber_Supplier",
                             "SupplierInvoiceNumber", "CurrencyCode", "CurrencyRate"}
                         Dim myGroupTable As DataTable = myView.ToTable(False, myMViewColumnArr)
-                        ' Groups the document's rows by AcSupInvoiceMID, DocumentDate and TaxType
-                        ' and keeps the first row of each group as the header. If every line
-                        ' shares one date and one TaxType, this yields one row. Lines with two
-                        ' TaxType values (say A on one line and B on another), or with two dates,
-                        ' yield two rows, and the document is skipped below. Other header columns,
-                        ' such as CurrencyCode, CurrencyRate or the supplier fields, are not
+                        ' Groups the document's rows by AcSupInvoiceMID and DocumentDate and
+                        ' keeps the first row of each group as the header. If every line shares
+                        ' one date, this yields one row. Lines with two dates yield two rows, and
+                        ' the document is skipped below. Other columns, such as the per-line
+                        ' TaxType, CurrencyCode, CurrencyRate or the supplier fields, are not
                         ' compared; the first row of the group supplies them.
                         Dim dtGrouped = (From row In myGroupTable
-                                         Group By AcSupInvoiceMID = row.Item("AcSupInvoiceMID"), DocumentDate = row.Item("DocumentDate"), TaxType = row.Item("TaxType") Into Group
+                                         Group By AcSupInvoiceMID = row.Item("AcSupInvoiceMID"), DocumentDate = row.Item("DocumentDate") Into Group
                                          Select Group.First).CopyToDataTable()
                         myGroupTable = dtGrouped
                         'Finally Validate Record Existing--If found more than 1 records, Skip the Import
                         If myGroupTable.Rows.Count > 1 Then
                             ' The message says duplicate, but this branch is reached whenever the
                             ' grouping gives more than one header row for the number, for example
-                            ' mixed TaxType values. No part of the document is saved. Setting
+                            ' mixed dates. No part of the document is saved. Setting
                             ' isHasErrorDuringImport makes the run end as Failed. It also leaves
                             ' this file in the import folder after its copy to Processed.
                             DoAddLog("----------------------------------------------------------------------------------------------------")
@@ -325,6 +324,8 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_INVOICE
                                     'SMART-1145 Write Log
                                     DoAddLog("----------------------------------------------------------------------------------------------------")
                                     DoAddLog(ErrorMsg)
+                                    SyncErrorLog.AppendLine(String.Format("{0}: {1}", DocumentNo, ErrorMsg))
+                                    isHasErrorDuringImport = True
                                     DoAddLog("----------------------------------------------------------------------------------------------------" + vbCrLf)
                                     ' The flags are cleared so the next document starts clean;
                                     ' isMoveToError stays set until the file has been moved.
@@ -435,9 +436,8 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_INVOICE
 
             Next
 
-            ' The run is Failed only when a document was skipped for having more than one header
-            ' row or a file could not be moved to Processed. Files sent to Error for failed checks
-            ' do not change this status.
+            ' The run is Failed when a document was skipped for having more than one header row
+            ' or failed a check (its file is in Error), or a file could not be moved to Processed.
             If isHasErrorDuringImport = False Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()

@@ -168,7 +168,6 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_INVOICE
                                     Group By
                                         AcCusInvoiceMID = row("AcCusInvoiceMID"),
                                         DocumentDate = row("DocumentDate"),
-                                        TaxType = row("TaxType"),
                                         AcCurrencyID = row("Currency"),
                                         AcTermID = row("Terms") Into g = Group
                                     Select g.First()).CopyToDataTable()
@@ -279,6 +278,8 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_INVOICE
                                 If Me.isHasError Then
                                     Me.DoAddLog("----------------------------------------------------------------------------------------------------")
                                     Me.DoAddLog(Me.ErrorMsg)
+                                    Me.SyncErrorLog.AppendLine(String.Format("{0}: {1}", myInvoiceNo, Me.ErrorMsg))
+                                    isHasCancel = True
                                     Me.DoAddLog("----------------------------------------------------------------------------------------------------" & vbCrLf)
 
                                     Me.isHasError = False

@@ -213,14 +213,14 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_CREDIT_NOTE
                             "EInvoiceRegContactNumber_Buyer", "Currency", "ExchangeRate", "Terms", "DO.NO", "CustomerRef", "SalesOrder", "ItemTotalPrice(MYR)"
                             }
                         Dim dtHead As DataTable = dvExcelData.ToTable(False, headerColumns)
-                        ' Header rows are grouped by ID, date, tax type, currency and terms. A
-                        ' note must produce exactly one group. If its rows differ in any of these
-                        ' five values, for example two lines with different TaxType codes, the
-                        ' note is treated as a duplicate ID and skipped. Only the first row of the
+                        ' Header rows are grouped by ID, date, currency and terms. A note must
+                        ' produce exactly one group. If its rows differ in any of these four
+                        ' values, for example two lines with different dates, the note is
+                        ' treated as a duplicate ID and skipped. Only the first row of the
                         ' group is kept, so every other header column, such as CustomerRef and the
                         ' buyer details, is taken from the note's first row.
                         dtHead = dtHead.AsEnumerable _
-                            .GroupBy(Function(row) New With {Key .AcCusCreditNoteMID = row("AcCusCreditNoteMID"), Key .DocumentDate = row("DocumentDate"), Key .TaxType = row("TaxType"), Key .AcCurrencyID = row("Currency"), Key .AcTermID = row("Terms")}) _
+                            .GroupBy(Function(row) New With {Key .AcCusCreditNoteMID = row("AcCusCreditNoteMID"), Key .DocumentDate = row("DocumentDate"), Key .AcCurrencyID = row("Currency"), Key .AcTermID = row("Terms")}) _
                             .Select(Function(grp) grp.First()) _
                             .CopyToDataTable()
                         Dim Is_DuplicateUniqueKey As Boolean = If(dtHead.Rows.Count > 1, True, False)
@@ -349,6 +349,8 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_CREDIT_NOTE
                                 If isHasError Then
                                     DoAddLog("----------------------------------------------------------------------------------------------------")
                                     DoAddLog(ErrorMsg)
+                                    SyncErrorLog.AppendLine(String.Format("{0}: {1}", strDocNo, ErrorMsg))
+                                    hasDuplicates = True
                                     DoAddLog("----------------------------------------------------------------------------------------------------" & vbNewLine)
                                     isHasError = False
                                     ErrorMsg = ""
@@ -443,9 +445,9 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_CREDIT_NOTE
             Next
 
 
-            ' Outside the exception handler, the run is marked Failed only when a duplicate was
-            ' found or a file could not be moved to Processed. Notes that failed a line check move
-            ' their file to Error but leave the status as Success.
+            ' Outside the exception handler, the run is marked Failed when a duplicate was found,
+            ' a note failed a line check (its file is in Error) or a file could not be moved to
+            ' Processed.
             If Not hasDuplicates Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()

@@ -186,14 +186,13 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_DEBIT_NOTE
                             DocumentsTable = view1.ToTable(False, "AcCusDebitNoteMID", "DocumentDate", "TaxType", "MatchDocumentNo", "AcEInvoiceItemClassificationID", "AcEInvoiceItemTaxTypeID", "EInvoiceRegName_Buyer", "EInvoiceRegTIN_Buyer", "EInvoiceRegNumber_Buyer", "EInvoiceBuyerRegType", "EInvoiceRegSSTNumber_Buyer", "EInvoiceRegEmail_Buyer", "EInvoiceAddressLine0_Buyer", "EInvoiceAddressLine1_Buyer", "EInvoiceAddressLine2_Buyer", "EInvoiceAddressPostalZone_Buyer", "EInvoiceAddressCityName_Buyer", "AcEInvoiceAddressStateID_Buyer", "AcEInvoiceAddressCountryID_Buyer", "EInvoiceRegContactNumber_Buyer", "Currency", "ExchangeRate", "Terms", "DO.NO", "CustomerRef", "SalesOrder", "ItemTotalPrice(MYR)")
 
                             ' Collapses this document's rows to one row per distinct combination
-                            ' of the six keys: number, date, tax type, currency, terms and match
-                            ' document. TaxType is one of the keys, so lines with different tax
-                            ' types in one document leave more than one row, and the document is
-                            ' then skipped below as a duplicate. Rows that differ only in buyer or
-                            ' other columns fold into the first row, and that first row's values
-                            ' are the ones saved later.
+                            ' of the five keys: number, date, currency, terms and match document.
+                            ' Lines that differ in any of these leave more than one row, and the
+                            ' document is then skipped below as a duplicate. Rows that differ only
+                            ' in tax type, buyer or other columns fold into the first row, and
+                            ' that first row's values are the ones saved later.
                             DocumentsTable = DocumentsTable.AsEnumerable().
-                                GroupBy(Function(row) New With {Key .AcCusDebitNoteMID = row("AcCusDebitNoteMID"), Key .DocumentDate = row("DocumentDate"), Key .TaxType = row("TaxType"), Key .AcCurrencyID = row("Currency"), Key .AcTermID = row("Terms"), Key .MatchDocumentNo = row("MatchDocumentNo")}).
+                                GroupBy(Function(row) New With {Key .AcCusDebitNoteMID = row("AcCusDebitNoteMID"), Key .DocumentDate = row("DocumentDate"), Key .AcCurrencyID = row("Currency"), Key .AcTermID = row("Terms"), Key .MatchDocumentNo = row("MatchDocumentNo")}).
                                 Select(Function(grp) grp.First()).CopyToDataTable()
 
 
@@ -328,6 +327,8 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_DEBIT_NOTE
                                     If isHasError = True Then
                                         DoAddLog($"----------------------------------------------------------------------------------------------------")
                                         DoAddLog($"{ErrorMsg}")
+                                        Me.SyncErrorLog.AppendLine($"{g_DocNo}: {ErrorMsg}")
+                                        isWithError = True
                                         DoAddLog($"----------------------------------------------------------------------------------------------------" & vbCrLf)
                                         isHasError = False
                                         ErrorMsg = ""
@@ -421,9 +422,9 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_DEBIT_NOTE
 
                 Next
 
-                ' Only the duplicate case and a failed move to Processed raise isWithError. Files
-                ' sent to Error for missing columns or failed checks do not raise it, so they leave
-                ' the final status at Success.
+                ' The duplicate case, a failed check (its file goes to Error) and a failed move to
+                ' Processed raise isWithError. Files sent to Error for missing columns do not raise
+                ' it, so they leave the final status at Success.
                 If isWithError = False Then
                     lblProgress.Text = "Process completed."
                     Application.DoEvents()

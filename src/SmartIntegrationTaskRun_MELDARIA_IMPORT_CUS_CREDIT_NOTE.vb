@@ -208,17 +208,15 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_CREDIT_NOTE
                         ' header rows.
                         Dim expHeaderTbl As DataTable = dvImport.ToTable(False, expHeaderCols)
 
-                        ' Rows are grouped by number, date and tax type, and the first row of each
-                        ' group is kept. Lines of one document that differ in DocumentDate or
-                        ' TaxType produce more than one header row, which is treated as a
-                        ' duplicate below. So every line of a document needs the same date and the
-                        ' same TaxType. Buyer and remark columns are not in the key, so for them
-                        ' the first line's values win.
+                        ' Rows are grouped by number and date, and the first row of each group
+                        ' is kept. Lines of one document that differ in DocumentDate produce more
+                        ' than one header row, which is treated as a duplicate below. So every
+                        ' line of a document needs the same date. TaxType, buyer and remark
+                        ' columns are not in the key, so for them the first line's values win.
                         expHeaderTbl = expHeaderTbl.AsEnumerable().
                                                 GroupBy(Function(row) New With {
                                                    Key .AcCusCreditNoteMID = row("AcCusCreditNoteMID"),
-                                                   Key .DocumentDate = row("DocumentDate"),
-                                                   Key .TaxType = row("TaxType")
+                                                   Key .DocumentDate = row("DocumentDate")
                                                 }).
                                                 Select(Function(grp) grp.First).
                                                 CopyToDataTable
@@ -359,6 +357,8 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_CREDIT_NOTE
                                 If isHasError Then
                                     DoAddLog("----------------------------------------------------------------------------------------------------")
                                     DoAddLog(ErrorMsg)
+                                    SyncErrorLog.AppendLine($"{itmDocNo}: {ErrorMsg}")
+                                    IsAborted = True
                                     DoAddLog("----------------------------------------------------------------------------------------------------" & vbCrLf)
 
                                     ' These are class fields, so they are reset here before the
@@ -462,9 +462,8 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_CREDIT_NOTE
 
             Next
 
-            ' Only a duplicate document number or a failed move to Processed sets IsAborted. Files
-            ' sent to Error for failed data checks do not set it, so such a run can still report
-            ' Success.
+            ' A duplicate document number, a failed data check (its file is sent to Error) or a
+            ' failed move to Processed sets IsAborted.
             If Not IsAborted Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()

@@ -221,18 +221,17 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_DEBIT_NOTE
                                             .GroupBy(Function(row) New With {
                                                 Key .AcCusDebitNoteMID = row("AcCusDebitNoteMID"),
                                                 Key .DocumentDate = row("DocumentDate"),
-                                                Key .TaxType = row("TaxType"),
                                                 Key .MatchDocumentNo = row("MatchDocumentNo")
                                             })
                         ' This keeps the first Excel row of each group. Rows are grouped by
-                        ' AcCusDebitNoteMID, DocumentDate, TaxType and MatchDocumentNo. All buyer
+                        ' AcCusDebitNoteMID, DocumentDate and MatchDocumentNo. All buyer
                         ' e-invoice columns saved for the document come from that first row, so
                         ' differing buyer values on later lines of the same document are dropped.
                         DTDistinctFromSource = (From grp In Headergroups Select grp.First()).CopyToDataTable()
 
-                        ' TaxType is part of the grouping key. One AcCusDebitNoteMID whose lines
-                        ' carry different tax codes, dates or MatchDocumentNo values therefore
-                        ' counts as a duplicate, and the whole document is skipped, not saved.
+                        ' One AcCusDebitNoteMID whose lines carry different dates or
+                        ' MatchDocumentNo values counts as a duplicate, and the whole document is
+                        ' skipped, not saved. TaxType is a line field and not part of the key.
                         If DTDistinctFromSource.Rows.Count > 1 Then
                             DoAddLog("----------------------------------------------------------------------------------------------------")
                             DoAddLog(String.Format("Record skipped due to Duplicate AcCusDebitNoteMID within the Excel: {0}", OneAcDebitNoteMID))
@@ -354,6 +353,8 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_DEBIT_NOTE
                             If isHasError Then
                                 DoAddLog("----------------------------------------------------------------------------------------------------")
                                 DoAddLog(ErrorMsg)
+                                SyncErrorLog.AppendLine(String.Format("{0}: {1}", OneAcDebitNoteMID, ErrorMsg))
+                                HasErrorFile = True
                                 DoAddLog("----------------------------------------------------------------------------------------------------" + vbNewLine)
                                 ' The flags are cleared here so the next document starts without
                                 ' the previous failure. isMoveToError stays set for the file.
@@ -450,9 +451,8 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_DEBIT_NOTE
 
             Next
 
-            ' The status reports Failed only when a duplicate document was skipped or a file
-            ' could not be moved to Processed. A file moved to Error for a failed line check does
-            ' not change this status.
+            ' The status reports Failed when a duplicate document was skipped, a document failed
+            ' a line check (its file is moved to Error) or a file could not be moved to Processed.
             If HasErrorFile = False Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()

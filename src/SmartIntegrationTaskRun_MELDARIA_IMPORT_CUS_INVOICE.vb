@@ -194,15 +194,12 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_INVOICE
                         ' Create a new DataTable with the filtered data
                         Dim tblMasterFromExcel As DataTable = dv.ToTable(False, "AcCusInvoiceMID", "DocumentDate", "TaxType", "AcEInvoiceItemClassificationID", "AcEInvoiceItemTaxTypeID", "EInvoiceRegName_Buyer", "EInvoiceRegTIN_Buyer", "EInvoiceRegNumber_Buyer", "EInvoiceBuyerRegType", "EInvoiceRegSSTNumber_Buyer", "EInvoiceRegEmail_Buyer", "EInvoiceAddressLine0_Buyer", "EInvoiceAddressLine1_Buyer", "EInvoiceAddressLine2_Buyer", "EInvoiceAddressPostalZone_Buyer", "EInvoiceAddressCityName_Buyer", "AcEInvoiceAddressStateID_Buyer", "AcEInvoiceAddressCountryID_Buyer", "EInvoiceRegContactNumber_Buyer", "DocumentRemark", "RefDocumentNo")
 
-                        ' Rows are grouped on ID, DocumentDate and TaxType, and one row is kept
-                        ' per group. More than one group means the same ID appears with a
-                        ' different date or tax code, and the document is then treated as a
-                        ' duplicate below. Rows that differ only in buyer, remark or reference
-                        ' fields collapse into the first row, so the first row's buyer data is
-                        ' what gets saved. Because TaxType is part of the key, an invoice whose
-                        ' lines use two different tax codes also produces two groups and is
-                        ' skipped.
-                        Dim groupedD = tblMasterFromExcel.AsEnumerable().GroupBy(Function(row) New With {Key .AcCusInvoiceMID = row("AcCusInvoiceMID"), Key .DocumentDate = row("DocumentDate"), Key .TaxType = row("TaxType")}) _
+                        ' Rows are grouped on ID and DocumentDate, and one row is kept per
+                        ' group. More than one group means the same ID appears with a different
+                        ' date, and the document is then treated as a duplicate below. Rows that
+                        ' differ only in tax code, buyer, remark or reference fields collapse into
+                        ' the first row, so the first row's buyer data is what gets saved.
+                        Dim groupedD = tblMasterFromExcel.AsEnumerable().GroupBy(Function(row) New With {Key .AcCusInvoiceMID = row("AcCusInvoiceMID"), Key .DocumentDate = row("DocumentDate")}) _
                         .Select(Function(grp) grp.First())
 
                         tblMasterFromExcel = groupedD.CopyToDataTable()
@@ -310,6 +307,8 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_INVOICE
                                 If Me.isHasError Then
                                     DoAddLog("----------------------------------------------------------------------------------------------------")
                                     DoAddLog(ErrorMsg)
+                                    SyncErrorLog.AppendLine($"{myID}: {ErrorMsg}")
+                                    isError = True
                                     DoAddLog("----------------------------------------------------------------------------------------------------" & vbCrLf)
                                     isHasError = False
                                     ErrorMsg = ""
@@ -410,9 +409,8 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_INVOICE
             Next
 
 
-            ' isError is set only by the duplicate-ID case and by a failed move to Processed.
-            ' Files sent to the Error folder for failed validation do not set it, so a run can
-            ' report Success while some files landed in Error.
+            ' isError is set by the duplicate-ID case, by failed validation (the file is sent to
+            ' the Error folder) and by a failed move to Processed.
             If Not isError Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()

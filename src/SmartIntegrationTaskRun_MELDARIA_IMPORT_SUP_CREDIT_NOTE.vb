@@ -212,17 +212,14 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_CREDIT_NOTE
                         ' list is in FExpectedColumnList, so the column check guarantees that
                         ' ToTable finds them all.
                         Dim MyTable As DataTable = dvSourceM.ToTable(False, arrFields)
-                        ' Rows are grouped by ID, DocumentDate and TaxType, and one row is kept
-                        ' per group. All rows here share the same ID, so more than one group means
-                        ' the lines disagree on DocumentDate or TaxType. Example: a document has
-                        ' three lines with the same date, two carrying one tax code and one
-                        ' carrying another. Two rows are left and the whole document is skipped.
-                        ' The other header columns are taken from the first row of each group and
-                        ' are not compared.
+                        ' Rows are grouped by ID and DocumentDate, and one row is kept per group.
+                        ' All rows here share the same ID, so more than one group means the lines
+                        ' disagree on DocumentDate. Two rows are then left and the whole document
+                        ' is skipped. The other columns, TaxType among them, are taken from the
+                        ' first row of each group and are not compared.
                         MyTable = MyTable.AsEnumerable().GroupBy(Function(row) New With {
                                                             Key .AcSupCreditNoteMID = row("AcSupCreditNoteMID"),
-                                                            Key .DocumentDate = row("DocumentDate"),
-                                                            Key .TaxType = row("TaxType")
+                                                            Key .DocumentDate = row("DocumentDate")
                                                             }).Select(Function(grp) grp.First()).CopyToDataTable()
                         ' A skipped duplicate sets hasError, not isMoveToError. The file therefore
                         ' goes through the Processed branch rather than to Error. No part of this
@@ -335,6 +332,8 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_CREDIT_NOTE
                                 If isHasError Then
                                     DoAddLog("----------------------------------------------------------------------------------------------------")
                                     DoAddLog(ErrorMsg)
+                                    SyncErrorLog.AppendLine(String.Format("{0}: {1}", myDocumentID, ErrorMsg))
+                                    hasError = True
                                     DoAddLog("----------------------------------------------------------------------------------------------------" & vbCrLf)
 
                                     isHasError = False
@@ -428,9 +427,8 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_CREDIT_NOTE
                 End If
             Next
 
-            ' Files sent to Error for failed checks never touch hasError. A run whose only
-            ' problems were such checks still ends as Success. Their reasons reach only DoAddLog,
-            ' not SyncErrorLog.
+            ' hasError is set by a skipped duplicate, a document that failed a check (its file is
+            ' sent to Error, its reason to SyncErrorLog) or a failed move to Processed.
             If Not hasError Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()

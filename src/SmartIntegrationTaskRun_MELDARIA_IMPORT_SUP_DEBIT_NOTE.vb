@@ -206,24 +206,20 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_DEBIT_NOTE
                         Dim dtMaster As DataTable = dvMaster.ToTable(False, iViewMaster)
 
 
-                        ' The four key columns must agree across all sheet rows of one document.
-                        ' Any other column, such as currency, rate or the supplier e-invoice
-                        ' fields, is taken from the first row of each group. Differences in those
-                        ' columns between lines are silently ignored.
+                        ' The three key columns must agree across all sheet rows of one document.
+                        ' Any other column, such as tax type, currency, rate or the supplier
+                        ' e-invoice fields, is taken from the first row of each group. Differences
+                        ' in those columns between lines are silently ignored.
                         Dim query = dtMaster.AsEnumerable.GroupBy(Function(row) New With {
                                                                       Key .AcSupDebitNoteMID = row("AcSupDebitNoteMID"),
                                                                       Key .DocumentDate = row("DocumentDate"),
-                                                                      Key .TaxType = row("TaxType"),
                                                                       Key .MatchDocumentNo = row("MatchDocumentNo")
                                                                   }).Select(Function(grp) grp.First)
 
                         dtMaster = query.CopyToDataTable()
 
-                        ' More than one group means the document's lines disagree on date, tax
-                        ' type or match document number. Because TaxType is part of the key, two
-                        ' lines with different TaxType values give two groups and the whole
-                        ' document is skipped. A document whose lines use more than one tax type
-                        ' cannot be imported by this task.
+                        ' More than one group means the document's lines disagree on date or
+                        ' match document number, and the whole document is skipped.
                         If dtMaster.Rows.Count > 1 Then
                             DoAddLog("----------------------------------------------------------------------------------------------------")
                             DoAddLog($"Record skipped due to Duplicate AcSupDebitNoteMID within the Excel: {sAcSupDebitNoteMID}")
@@ -332,6 +328,8 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_DEBIT_NOTE
                                 If isHasError Then
                                     DoAddLog("----------------------------------------------------------------------------------------------------")
                                     DoAddLog(ErrorMsg)
+                                    SyncErrorLog.AppendLine($"{sAcSupDebitNoteMID}: {ErrorMsg}")
+                                    bIsStopProcess = True
                                     DoAddLog("----------------------------------------------------------------------------------------------------" & vbCrLf)
                                     isHasError = False
                                     ErrorMsg = ""
@@ -434,9 +432,9 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_DEBIT_NOTE
             Next
 
 
-            ' The run counts as Failed only because of a skipped duplicate document, a failed
-            ' move to Processed or an exception. Files moved to Error alone still leave the run as
-            ' Success.
+            ' The run counts as Failed only because of a skipped duplicate document, a document
+            ' that failed validation, a failed move to Processed or an exception. Files moved to
+            ' Error for missing columns alone still leave the run as Success.
             If bIsStopProcess = False Then
 
                 lblProgress.Text = "Process completed."

@@ -190,16 +190,15 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_INVOICE : Inherits Smar
             ' columns.
             Dim datatable = view.ToTable(False, cols)
 
-            ' Rows that share AcSupInvoiceMID, DocumentDate and TaxType collapse into one header
-            ' row, which takes the first row's values for every other header column. A document
-            ' whose lines differ in DocumentDate or TaxType yields more than one group and is
+            ' Rows that share AcSupInvoiceMID and DocumentDate collapse into one header row,
+            ' which takes the first row's values for every other column, TaxType among them. A
+            ' document whose lines differ in DocumentDate yields more than one group and is
             ' rejected below as a duplicate. So every line of one document must carry the same
-            ' date and the same tax code.
+            ' date.
             Dim result = datatable.AsEnumerable().
                 GroupBy(Function(row) New With {
                   Key .AcSupInvoiceMID = row("AcSupInvoiceMID"),
-                  Key .DocumentDate = row("DocumentDate"),
-                  Key .TaxType = row("TaxType")}).
+                  Key .DocumentDate = row("DocumentDate")}).
                 Select(Function(grp) grp.First())
 
             datatable = result.CopyToDataTable()
@@ -328,6 +327,8 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_INVOICE : Inherits Smar
                 If isHasError = True Then
                   DoAddLog("----------------------------------------------------------------------------------------------------")
                   DoAddLog(ErrorMsg)
+                  SyncErrorLog.AppendLine($"{DocumentNum}: {ErrorMsg}")
+                  isErrorExists = True
                   DoAddLog("----------------------------------------------------------------------------------------------------" & vbNewLine)
                   isHasError = False
                   ErrorMsg = ""
@@ -414,8 +415,8 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_INVOICE : Inherits Smar
         End If
       Next
 
-      ' The final status reflects only duplicate documents and failed moves to Processed; files
-      ' sent to Error for columns or failed checks do not change it.
+      ' The final status reflects only duplicate documents, failed checks and failed moves to
+      ' Processed; files sent to Error for missing columns do not change it.
       If isErrorExists = False Then
         lblProgress.Text = $"Process completed."
         Application.DoEvents()

@@ -329,6 +329,17 @@ Public Class IntegrationImportTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub BRAVATEC_CusInvoice_DoesNotSkipADocumentWhoseLinesDifferOnlyInTaxType()
+        ' TaxType is a line field, so the two lines make one document. Their date ("1") does not
+        ' parse, so the run stops at the calculation, before any lookup.
+        Dim myResult As ImportResult = DoRunWithColumns(Function(m) m.DoTask_BRAVATEC_IMPORT_CUS_INVOICE(),
+                                                        Function(c) MakeRows(c, New Dictionary(Of String, String) From {{"AcCusInvoiceMID", "DOC1"}, {"TaxType", ""}},
+                                                                                New Dictionary(Of String, String) From {{"AcCusInvoiceMID", "DOC1"}, {"TaxType", "SR"}}))
+        Assert.Contains("Document Date: 1", myResult.ProcessLog)
+        Assert.DoesNotContain("Record skipped due to Duplicate", myResult.ProcessLog)
+    End Sub
+
 End Class
 
 <CollectionDefinition("Company settings cache", DisableParallelization:=True)>

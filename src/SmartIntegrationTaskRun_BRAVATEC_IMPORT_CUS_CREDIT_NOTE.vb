@@ -121,7 +121,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_CREDIT_NOTE
                     msg.AppendLine()
                     msg.AppendLine($"Invalid File Format: {filePath}{vbCrLf}Columns must exists for:")
                     ' Missing columns are written to SyncErrorLog and the file goes to Error.
-                    ' isHasProcessError is not set, so this alone does not make the run Failed.
+                    ' isHasProcessError is set, so the run ends as Failed.
                     SyncErrorLog.AppendLine()
                     SyncErrorLog.AppendLine($"Invalid File Format: {filePath}{vbCrLf}Columns must exists for:")
                     For Each sLine In colNotFound
@@ -143,6 +143,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_CREDIT_NOTE
                         SyncErrorLog.AppendLine($"Failed to move file to {ErrorDirectory}. {ex.Message}")
                     End Try
 
+                    isHasProcessError = True
                     Continue For
                 End If
 
@@ -406,9 +407,9 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_CREDIT_NOTE
                 End If
             Next
 
-            ' A document skipped by the duplicate check or failed validation, or a failed move to
-            ' Processed, makes a run that reached this point Failed. A file sent to Error for
-            ' missing columns still leaves the run with Success.
+            ' A file sent to Error for missing columns, a document skipped by the duplicate check
+            ' or failed validation, or a failed move to Processed, makes a run that reached this
+            ' point Failed.
             If isHasProcessError = False Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()

@@ -133,7 +133,8 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_DEBIT_NOTE
                     End Try
 
                     ' A file with missing columns is moved to Error and none of its documents are
-                    ' read. The run status at the end is not changed by this.
+                    ' read. The run then ends as Failed.
+                    disableFileDelete = True
                     Continue For
                 End If
 

@@ -151,6 +151,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_INVOICE
 
                     ' Nothing from a file with missing columns is saved, and processing moves to
                     ' the next file.
+                    blSyncStatus = True
                     Continue For
 
                 End If
@@ -405,9 +406,9 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_INVOICE
 
             Next
 
-            ' The run ends as Failed when a duplicate-key document was skipped, a document failed
-            ' validation (its file is in the Error folder) or a file could not be moved to
-            ' Processed.
+            ' The run ends as Failed when a file lacked required columns, a duplicate-key document
+            ' was skipped, a document failed validation (its file is in the Error folder) or a file
+            ' could not be moved to Processed.
             If Not blSyncStatus Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()

@@ -162,6 +162,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_CREDIT_NOTE
 
                     ' A file with missing columns is not processed for any document; processing
                     ' moves on to the next file.
+                    isSkip = True
                     Continue For
                 End If
 
@@ -462,8 +463,8 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_CREDIT_NOTE
                 End If
             Next
 
-            ' A duplicate document, a document that failed a sheet check or a failed move to
-            ' Processed makes the run Failed here.
+            ' A file with missing columns, a duplicate document, a document that failed a sheet
+            ' check or a failed move to Processed makes the run Failed here.
             If isSkip = False Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()

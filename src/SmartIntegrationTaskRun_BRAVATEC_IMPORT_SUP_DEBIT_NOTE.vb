@@ -162,6 +162,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_DEBIT_NOTE : Inherits S
                         Catch ex As Exception
                             SyncErrorLog.AppendLine($"Failed to move file to {vErrorPath}. {ex.Message}")
                         End Try
+                        isHasDuplicate = True
                         Continue For
                     End If
 
@@ -421,8 +422,8 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_DEBIT_NOTE : Inherits S
 
             End With
 
-            ' Status depends only on isHasDuplicate, which a failed check of a document (its file
-            ' is in Error) and a failed move to Processed also set.
+            ' Status depends only on isHasDuplicate, which a file with missing columns, a failed
+            ' check of a document (its file is in Error) and a failed move to Processed also set.
             If Not isHasDuplicate Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()

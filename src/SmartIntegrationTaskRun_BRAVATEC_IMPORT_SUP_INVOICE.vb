@@ -167,6 +167,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_INVOICE
                     Catch ex As Exception
                         SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", myErrorPath, ex.Message))
                     End Try
+                    isHasErrorDuringImport = True
                     Continue For
                 End If
                 'Group by No very important
@@ -436,8 +437,9 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_INVOICE
 
             Next
 
-            ' The run is Failed when a document was skipped for having more than one header row
-            ' or failed a check (its file is in Error), or a file could not be moved to Processed.
+            ' The run is Failed when a file lacked required columns, a document was skipped for
+            ' having more than one header row or failed a check (its file is in Error), or a file
+            ' could not be moved to Processed.
             If isHasErrorDuringImport = False Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()

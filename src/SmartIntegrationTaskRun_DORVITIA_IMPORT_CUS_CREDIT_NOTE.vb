@@ -169,6 +169,7 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_CREDIT_NOTE
 
                     ' Continue skips all checks and saving for this file. It has already been
                     ' moved to Error.
+                    print_error = True
                     Continue For
 
                 End If
@@ -485,8 +486,8 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_CREDIT_NOTE
             Next
 
             ' On reaching this point, the final status comes from print_error alone. It is set by
-            ' a duplicate document, by a file that fails its location or customer check and by a
-            ' failed move to Processed.
+            ' a duplicate document, by a file that fails its column, location or customer check
+            ' and by a failed move to Processed.
             If Not print_error Then
                 Me.lblProgress.Text = "Process completed."
                 Application.DoEvents()

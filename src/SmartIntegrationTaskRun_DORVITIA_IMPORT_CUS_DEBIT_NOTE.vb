@@ -145,8 +145,7 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_DEBIT_NOTE
 
                 Dim ColumnsNotFouund As New List(Of String)
                 ' Only missing columns fail this check. A failing file is moved to Error and
-                ' skipped without setting FoundError, so it does not by itself change the status
-                ' reported at the end of the run.
+                ' skipped, and it sets FoundError, so the run ends as Failed.
                 If Me.IsValidExcelColumns(ds, ColumnsNotFouund) = False Then
 
                     excelData.AppendLine()
@@ -177,6 +176,7 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_DEBIT_NOTE
                         Me.SyncErrorLog.AppendLine($"Failed to move file to {dirError}. {ex.Message}")
                     End Try
 
+                    FoundError = True
                     Continue For
                 End If
 
@@ -453,9 +453,8 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_DEBIT_NOTE
                 If Me.SyncStatus = SyncStatusEnum.Failed Then FoundError = True
             Next
 
-            ' This sets the run status from FoundError alone, which a file with an unknown
-            ' location or customer or a failed move to Processed has also set. A run whose only
-            ' problem was a bad column layout ends as Success here.
+            ' This sets the run status from FoundError alone, which a file with a bad column
+            ' layout, an unknown location or customer or a failed move to Processed has also set.
             If FoundError = False Then
                 Me.lblProgress.Text = "Process completed."
                 Application.DoEvents()

@@ -141,6 +141,7 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_INVOICE
                         SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", vErrorFolder, ex.Message))
                     End Try
 
+                    vErrorExist = True
                     Continue For
                 End If
 

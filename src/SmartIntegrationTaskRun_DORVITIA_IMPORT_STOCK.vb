@@ -51,7 +51,7 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_STOCK
         DoInit_ExpectedColumnList()
         myConnection = New SqlConnection(Me.myDBConnection.DBConnectionString)
         Try
-            Dim HasMoveError As Boolean = False
+            Dim HasFailedFile As Boolean = False
             Dim LogManager As New SmartIntegrationManager(Me.myDBConnection.DBConnectionString)
             Dim SuccessCount As Integer = 0
             Dim TotalFilesCount As Integer = 0
@@ -107,8 +107,8 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_STOCK
 
                 'check excel columns
                 Dim ColumnsNotFound As New List(Of String)
-                ' An invalid file does not fail the run. Its missing columns go to SyncErrorLog,
-                ' the file is moved to Error, and processing continues with the next file.
+                ' An invalid file fails the run. Its missing columns go to SyncErrorLog, the file
+                ' is moved to Error, and processing continues with the next file.
                 If Not Me.IsValidExcelColumns(ds, ColumnsNotFound) Then
                     fileLog.AppendLine()
                     fileLog.AppendLine(String.Format("Invalid File Format: {0}{1}Columns must exists for:", FilePathName, vbCrLf))
@@ -133,6 +133,7 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_STOCK
                     Catch ex As Exception
                         SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", FolderPathError, ex.Message))
                     End Try
+                    HasFailedFile = True
                     Continue For
                 End If
 
@@ -304,11 +305,11 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_STOCK
                     DoAddLog(ex.Message)
                     SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", FolderPathProcessed, ex.Message))
                     Me.SyncStatus = SyncStatusEnum.Failed
-                    HasMoveError = True
+                    HasFailedFile = True
                     Application.DoEvents()
                 End Try
             Next
-            If HasMoveError = False Then
+            If HasFailedFile = False Then
                 lblProgress.Text = $"Process completed."
                 Application.DoEvents()
                 Me.SyncStatus = SyncStatusEnum.Success

@@ -81,7 +81,7 @@ Public Class SmartIntegrationTaskRun_EVVALOR_IMPORT_CUS_DEBIT_NOTE
         Dim xCashAccountForSearching As String = "CASH"
 
         Try
-            Dim myHasMoveError As Boolean = False
+            Dim myHasFailedFile As Boolean = False
             Dim myIntegrationMgr As New SmartIntegrationManager(myDBConnection.DBConnectionString)
 
             Dim myProcessCount As Integer = 0
@@ -228,9 +228,8 @@ Public Class SmartIntegrationTaskRun_EVVALOR_IMPORT_CUS_DEBIT_NOTE
                             SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", myErrorPath, ex.Message))
                         End Try
                         ' Continue For moves straight on to the next file. This error is recorded
-                        ' only in SyncErrorLog and the log. SyncStatus is reset at the start of
-                        ' the next file and set to Success at the end, so a file sent to Error
-                        ' does not mark the run Failed.
+                        ' in SyncErrorLog and the log, and marks the run Failed.
+                        myHasFailedFile = True
                         Continue For
                     Else
                         ' The Customer ID column is optional. When it is present, every distinct
@@ -506,7 +505,7 @@ Public Class SmartIntegrationTaskRun_EVVALOR_IMPORT_CUS_DEBIT_NOTE
                             DoAddLog(ex.Message)
                             SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", myProcessedPath, ex.Message))
                             SyncStatus = SyncStatusEnum.Failed
-                            myHasMoveError = True
+                            myHasFailedFile = True
                             Application.DoEvents()
                         End Try
                     End If
@@ -514,9 +513,10 @@ Public Class SmartIntegrationTaskRun_EVVALOR_IMPORT_CUS_DEBIT_NOTE
                 Next
             End If
 
-            ' The run ends as Success even when some files went to Error. A failed move to
-            ' Processed, or an exception reaching the Catch below, sets Failed.
-            If myHasMoveError = False Then
+            ' A file sent to Error for missing columns, a failed move to Processed, or an
+            ' exception reaching the Catch below, sets Failed. A file sent to Error for an unknown
+            ' customer still leaves the run as Success.
+            If myHasFailedFile = False Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()
                 SyncStatus = SyncStatusEnum.Success

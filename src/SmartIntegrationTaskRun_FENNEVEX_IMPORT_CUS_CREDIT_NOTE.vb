@@ -167,6 +167,7 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_CREDIT_NOTE
                     Catch ex As Exception
                         MyBase.SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", strErrorPath, ex.Message))
                     End Try
+                    hasDuplicates = True
                     Continue For
                 End If
 
@@ -445,9 +446,9 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_CREDIT_NOTE
             Next
 
 
-            ' Outside the exception handler, the run is marked Failed when a duplicate was found,
-            ' a note failed a line check (its file is in Error) or a file could not be moved to
-            ' Processed.
+            ' Outside the exception handler, the run is marked Failed when a file lacked required
+            ' columns, a duplicate was found, a note failed a line check (its file is in Error) or
+            ' a file could not be moved to Processed.
             If Not hasDuplicates Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()

@@ -143,6 +143,7 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_DEBIT_NOTE
                         Catch ex As Exception
                             Me.SyncErrorLog.AppendLine($"Failed to move file to {ErrorDirectory}. {ex.Message}")
                         End Try
+                        isWithError = True
                         Continue For
                     End If
 
@@ -422,9 +423,8 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_DEBIT_NOTE
 
                 Next
 
-                ' The duplicate case, a failed check (its file goes to Error) and a failed move to
-                ' Processed raise isWithError. Files sent to Error for missing columns do not raise
-                ' it, so they leave the final status at Success.
+                ' A file sent to Error for missing columns, the duplicate case, a failed check (its
+                ' file goes to Error) and a failed move to Processed raise isWithError.
                 If isWithError = False Then
                     lblProgress.Text = "Process completed."
                     Application.DoEvents()

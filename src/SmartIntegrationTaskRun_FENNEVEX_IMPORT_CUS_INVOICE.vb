@@ -105,6 +105,7 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_INVOICE
                     Catch ex As Exception
                         Me.SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", destErrorPath, ex.Message))
                     End Try
+                    isHasCancel = True
                     Continue For
                 End If
 

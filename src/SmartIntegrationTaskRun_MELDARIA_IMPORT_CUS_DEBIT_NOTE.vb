@@ -154,6 +154,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_DEBIT_NOTE
 
                     ' The next file is taken. Nothing from this file has been written to the
                     ' database.
+                    HasErrorFile = True
                     Continue For
                 End If
 
@@ -451,8 +452,9 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_DEBIT_NOTE
 
             Next
 
-            ' The status reports Failed when a duplicate document was skipped, a document failed
-            ' a line check (its file is moved to Error) or a file could not be moved to Processed.
+            ' The status reports Failed when a file lacked required columns, a duplicate document
+            ' was skipped, a document failed a line check (its file is moved to Error) or a file
+            ' could not be moved to Processed.
             If HasErrorFile = False Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()

@@ -155,6 +155,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_INVOICE
                     End Try
 
                     'Skip to next file
+                    isError = True
                     Continue For
 
                 End If
@@ -409,8 +410,8 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_INVOICE
             Next
 
 
-            ' isError is set by the duplicate-ID case, by failed validation (the file is sent to
-            ' the Error folder) and by a failed move to Processed.
+            ' isError is set by a file with missing columns, by the duplicate-ID case, by failed
+            ' validation (the file is sent to the Error folder) and by a failed move to Processed.
             If Not isError Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()

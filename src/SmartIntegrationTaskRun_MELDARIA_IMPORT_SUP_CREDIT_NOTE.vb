@@ -141,6 +141,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_CREDIT_NOTE
                     End Try
 
                     ' No document from a file with missing columns is imported.
+                    hasError = True
                     Continue For
                 End If
 
@@ -427,8 +428,9 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_CREDIT_NOTE
                 End If
             Next
 
-            ' hasError is set by a skipped duplicate, a document that failed a check (its file is
-            ' sent to Error, its reason to SyncErrorLog) or a failed move to Processed.
+            ' hasError is set by a file with missing columns, a skipped duplicate, a document that
+            ' failed a check (its file is sent to Error, its reason to SyncErrorLog) or a failed
+            ' move to Processed.
             If Not hasError Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()

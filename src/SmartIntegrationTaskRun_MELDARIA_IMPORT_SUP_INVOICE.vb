@@ -110,8 +110,8 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_INVOICE : Inherits Smar
         objXLSReadDS = ExcelLib.DatasetForProcessing
         Dim lstColumnNotFound As New List(Of String)
 
-        ' A file missing any expected column goes to Error without importing anything. This does
-        ' not set isErrorExists, so on its own it does not turn the final status to Failed.
+        ' A file missing any expected column goes to Error without importing anything. This also
+        ' sets isErrorExists, so the final status is Failed.
         If IsValidExcelColumns(objXLSReadDS, lstColumnNotFound) = False Then
           excelString.AppendLine()
           excelString.AppendLine(String.Format("Invalid File Format: {0}{1}Columns must exists for:", excelFile, ControlChars.NewLine))
@@ -139,6 +139,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_INVOICE : Inherits Smar
             SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", ErrorPath, ex.Message))
           End Try
 
+          isErrorExists = True
           Continue For
         End If
 
@@ -415,8 +416,8 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_INVOICE : Inherits Smar
         End If
       Next
 
-      ' The final status reflects only duplicate documents, failed checks and failed moves to
-      ' Processed; files sent to Error for missing columns do not change it.
+      ' The final status reflects files sent to Error for missing columns, duplicate documents,
+      ' failed checks and failed moves to Processed.
       If isErrorExists = False Then
         lblProgress.Text = $"Process completed."
         Application.DoEvents()

@@ -139,6 +139,8 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_CREDIT_NOTE
                         SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", vErrorPath, ex.Message))
                     End Try
 
+                    IsAborted = True
+                    Continue For
                 End If
 
                 ' Rows are copied into a list so LINQ can read them as DataRow.
@@ -462,8 +464,8 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_CREDIT_NOTE
 
             Next
 
-            ' A duplicate document number, a failed data check (its file is sent to Error) or a
-            ' failed move to Processed sets IsAborted.
+            ' A file without its columns, a duplicate document number, a failed data check (its
+            ' file is sent to Error) or a failed move to Processed sets IsAborted.
             If Not IsAborted Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()

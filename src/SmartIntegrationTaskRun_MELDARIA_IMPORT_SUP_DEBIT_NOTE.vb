@@ -151,6 +151,8 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_DEBIT_NOTE
                     Catch ex As Exception
                         SyncErrorLog.AppendLine($"Failed to move file to {sImportErrorPath}. {ex.Message}")
                     End Try
+                    bIsStopProcess = True
+                    Continue For
                 End If
 
                 ' --------------------------------------------
@@ -432,9 +434,9 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_DEBIT_NOTE
             Next
 
 
-            ' The run counts as Failed only because of a skipped duplicate document, a document
-            ' that failed validation, a failed move to Processed or an exception. Files moved to
-            ' Error for missing columns alone still leave the run as Success.
+            ' The run counts as Failed because of a file without its columns, a skipped duplicate
+            ' document, a document that failed validation, a failed move to Processed or an
+            ' exception.
             If bIsStopProcess = False Then
 
                 lblProgress.Text = "Process completed."

@@ -118,8 +118,9 @@ Public Class SmartIntegrationTaskRun_Bridador_IMPORT_CASH_SALES
                         SyncErrorLog.AppendLine($"Failed to move file to {myFolderError}. {ex.Message}")
                     End Try
 
-                    ' A file with missing columns is logged to SyncErrorLog and moved to Error
-                    ' without setting SyncStatus to Failed.
+                    ' A file with missing columns is logged to SyncErrorLog, moved to Error and
+                    ' marks the run Failed.
+                    myHasFailedFile = True
                     Continue For
                 End If
 
@@ -378,7 +379,7 @@ Public Class SmartIntegrationTaskRun_Bridador_IMPORT_CASH_SALES
 
             lblProgress.Text = $"Process completed."
             Application.DoEvents()
-            ' A file held back by its location, customer or payment-code check marks the run
+            ' A file held back by its column, location, customer or payment-code check marks the run
             ' Failed.
             If myHasFailedFile Then SyncStatus = SyncStatusEnum.Failed
 

@@ -144,8 +144,7 @@ Inherits SmartIntegrationTaskBase
                         SyncErrorLog.AppendLine($"Failed to move file to {myErrorPath}. {ex.Message}")
                     End Try
 
-                    ' The status is left as Success for this file. Only the log and SyncErrorLog
-                    ' record the format error.
+                    myHasFailedFile = True
                     Continue For
                 End If
                 '----End of Validate Columns----
@@ -473,7 +472,7 @@ Inherits SmartIntegrationTaskBase
 
             lblProgress.Text = "Process completed."
             Application.DoEvents()
-            ' A file held back by its location, customer, stock or payment check, or not moved to
+            ' A file held back by its column, location, customer, stock or payment check, or not moved to
             ' Processed, marks the run Failed.
             If myHasFailedFile Then SyncStatus = SyncStatusEnum.Failed
 

@@ -164,6 +164,7 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CASH_SALES
                             SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", myErrorPath, ex.Message))
                         End Try
                         ' Skips the move to Processed below.
+                        tHasFailedFile = True
                         Continue For
                     End If
 
@@ -441,8 +442,8 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CASH_SALES
             Me.lblProgress.Text = "Process completed."
             Application.DoEvents()
 
-            ' Reached only when no exception escaped. A file skipped for an unknown branch marks
-            ' the run Failed.
+            ' Reached only when no exception escaped. A file skipped for missing columns or an
+            ' unknown branch marks the run Failed.
             If tHasFailedFile Then Me.SyncStatus = SyncStatusEnum.Failed
         Catch ex As Exception
             Me.lblProgress.Text = "Process completed with errors."

@@ -188,6 +188,7 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_CREDIT_NOTE
                             End Try
 
                             ' A file with missing columns skips the branch and customer checks.
+                            HasFailedFile = True
                             Continue For
                         End If
 
@@ -505,7 +506,7 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_CREDIT_NOTE
 
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()
-                ' Set once the loop finishes. A file that failed its branch or customer check
+                ' Set once the loop finishes. A file that failed its column, branch or customer check
                 ' marks the run Failed; the last file's failure is still in SyncStatus.
                 If HasFailedFile Then SyncStatus = SyncStatusEnum.Failed
             End With

@@ -171,6 +171,7 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_INVOICE
 
                         ' Skips the remaining checks and the Processed move below; the file has
                         ' already gone to Error.
+                        hasFailedFile = True
                         Continue For
                     End If
 
@@ -420,7 +421,7 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_INVOICE
             lblProgress.Text = "Process completed."
             Application.DoEvents()
 
-            ' A file skipped for an unknown branch or customer marks the run Failed.
+            ' A file skipped for missing columns, an unknown branch or customer marks the run Failed.
             If hasFailedFile Then Me.SyncStatus = SyncStatusEnum.Failed
 
         Catch ex As Exception

@@ -204,8 +204,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_CREDIT_NOTE
                         SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", myTmpErrorPath, ex.Message))
                     End Try
 
-                    ' The format failure is written to SyncErrorLog, but SyncStatus stays as set
-                    ' for this file, and the end-of-run status ignores it.
+                    ' The format failure is written to SyncErrorLog and ends the run as Failed.
+                    IsHasMissingData = True
                     Continue For
                 End If
 
@@ -578,8 +578,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_CREDIT_NOTE
 
             Next
 
-            ' The run fails when a file had conflicting dates or failed its location or customer
-            ' check. An invalid-format file does not change the final status.
+            ' The run fails when a file had an invalid format or conflicting dates, or failed its
+            ' location or customer check.
             If Not IsHasMissingData AndAlso SyncStatus <> SyncStatusEnum.Failed Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()

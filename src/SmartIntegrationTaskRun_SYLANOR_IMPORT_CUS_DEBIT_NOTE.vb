@@ -173,6 +173,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_DEBIT_NOTE
                     Catch ex As Exception
                         Me.SyncErrorLog.AppendLine($"Failed to move file to {errorFolder}. {ex.Message}")
                     End Try
+                    isError = True
                     Continue For
                 End If
 
@@ -519,8 +520,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_DEBIT_NOTE
 
             Next
 
-            ' The run fails when a file had a duplicate number or failed its location or customer
-            ' check.
+            ' The run fails when a file had missing columns or a duplicate number, or failed its
+            ' location or customer check.
             If isError = False AndAlso SyncStatus <> SmartIntegrationTaskBase.SyncStatusEnum.Failed Then
                 Me.lblProgress.Text = "Process completed."
                 Application.DoEvents()

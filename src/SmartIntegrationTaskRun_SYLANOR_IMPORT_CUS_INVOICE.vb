@@ -171,6 +171,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_INVOICE
                     Catch ex As Exception
                         SyncErrorLog.AppendLine($"Failed to move file to {myImportPathError}. {ex.Message}")
                     End Try
+                    myHasError = True
                     Continue For
                 End If
 
@@ -480,8 +481,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_INVOICE
 
             Next
 
-            ' The run fails when a file had a duplicate number or failed its location or customer
-            ' check.
+            ' The run fails when a file had missing columns or a duplicate number, or failed its
+            ' location or customer check.
             If myHasError = False AndAlso SyncStatus <> SyncStatusEnum.Failed Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()

@@ -120,6 +120,7 @@ Partial Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_CREDIT_NOTE
                     End Try
 
                     ' An invalid file is moved to Error and skipped without touching the database.
+                    isError = True
                     Continue For
                 End If
 
@@ -293,6 +294,8 @@ Partial Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_CREDIT_NOTE
                                     If Me.isHasError = True Then
                                         Call DoAddLog("----------------------------------------------------------------------------------------------------")
                                         Call DoAddLog(Me.ErrorMsg)
+                                        SyncErrorLog.AppendLine(String.Format("{0}: {1}", DocID, Me.ErrorMsg))
+                                        isError = True
                                         Call DoAddLog("----------------------------------------------------------------------------------------------------" & vbCrLf)
 
                                         Me.isHasError = False
@@ -376,8 +379,8 @@ Partial Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_CREDIT_NOTE
                 End If
             Next
 
-            ' A duplicate or a failed location check ends the run as Failed. A file sent to Error
-            ' by a calculation problem still ends the run as Success.
+            ' Missing columns, a duplicate, a failed location check or a file sent to Error by a
+            ' calculation problem ends the run as Failed.
             If isError = False AndAlso Me.SyncStatus <> SmartIntegrationTaskBase.SyncStatusEnum.Failed Then
                 Me.lblProgress.Text = "Process completed."
                 Application.DoEvents()

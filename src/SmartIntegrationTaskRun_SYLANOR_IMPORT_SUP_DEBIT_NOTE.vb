@@ -189,6 +189,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_DEBIT_NOTE
                         SyncErrorLog.AppendLine($"Failed to move file to {errorFilePath}. {ex.Message}")
                     End Try
                     ' Nothing from a file that fails the column check reaches the database.
+                    isHasErrorSync = True
                     Continue For
                 End If
 
@@ -374,6 +375,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_DEBIT_NOTE
                                     If isHasError = True Then
                                         DoAddLog("----------------------------------------------------------------------------------------------------")
                                         DoAddLog(ErrorMsg)
+                                        SyncErrorLog.AppendLine($"{docNumber}: {ErrorMsg}")
+                                        isHasErrorSync = True
                                         DoAddLog("----------------------------------------------------------------------------------------------------" & vbCrLf)
                                         isHasError = False
                                         ErrorMsg = ""
@@ -476,7 +479,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_DEBIT_NOTE
 
 #End Region
 
-            ' The run fails when a file had a duplicate document or failed its location check.
+            ' The run fails when a file had missing columns, a duplicate document or a document
+            ' that failed its calculation, or failed its location check.
             If isHasErrorSync = False AndAlso SyncStatus <> SyncStatusEnum.Failed Then
                 lblProgress.Text = $"Process completed."
                 Application.DoEvents()

@@ -169,6 +169,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_INVOICE
                         SyncErrorLog.AppendLine($"Failed to move file to {errorFolder}. {ex.Message}")
                     End Try
 
+                    isProcessError = True
                     Continue For
                 End If
 
@@ -356,6 +357,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_INVOICE
                                 If isHasError = True Then
                                     DoAddLog("----------------------------------------------------------------------------------------------------")
                                     DoAddLog(ErrorMsg)
+                                    SyncErrorLog.AppendLine($"{documentNumber}: {ErrorMsg}")
+                                    isProcessError = True
                                     DoAddLog("----------------------------------------------------------------------------------------------------" & vbCrLf)
 
                                     ' The two shared error fields are cleared here so the next
@@ -443,8 +446,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_INVOICE
 
             Next
 
-            ' The run fails when a file had a duplicate document number or failed its location
-            ' check.
+            ' The run fails when a file had missing columns, a duplicate document number or a zero
+            ' currency rate, or failed its location check.
             If isProcessError = False AndAlso Me.SyncStatus <> SyncStatusEnum.Failed Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()

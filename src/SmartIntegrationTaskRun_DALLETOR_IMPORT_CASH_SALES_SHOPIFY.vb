@@ -126,6 +126,7 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_CASH_SALES_SHOPIFY
                         SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", strErrorPath, ex.Message))
                     End Try
 
+                    isMoveFailed = True
                     Continue For
                 End If
 
@@ -458,8 +459,8 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_CASH_SALES_SHOPIFY
             Next
 
             ' This is reached whenever the loop finishes, so files that failed an ID check are
-            ' only logged. A failed move to Processed, or an exception escaping the loop, leaves
-            ' the run Failed.
+            ' only logged. A file missing its columns, a failed move to Processed, or an exception
+            ' escaping the loop, leaves the run Failed.
             If isMoveFailed = False Then
                 lblProgress.Text = String.Format("Process completed.")
                 Application.DoEvents()

@@ -114,8 +114,8 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_CUSTOMER
                         Me.SyncErrorLog.AppendLine($"Failed to move file to {errorDir}. {ex.Message}")
                     End Try
 
-                    ' The file is rejected before any of its customers is saved. SyncStatus stays
-                    ' Success for this file, and the problem is recorded only in the logs.
+                    ' The file is rejected before any of its customers is saved, and fails the run.
+                    isMoveFailed = True
                     Continue For
                 End If
 
@@ -200,8 +200,8 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_CUSTOMER
                 End Try
             Next
 
-            ' Reached only when every file finished without an exception. Files rejected for
-            ' missing columns still count as success here; a failed move to Processed does not.
+            ' Reached only when every file finished without an exception. A file rejected for
+            ' missing columns or a failed move to Processed fails the run.
             If isMoveFailed = False Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()

@@ -118,8 +118,8 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_LOCATION
                     Catch ex As Exception
                         Me.SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", tPathError, ex.Message))
                     End Try
-                    ' An invalid file only skips itself. SyncStatus stays Success, and the problem
-                    ' is recorded in SyncErrorLog.
+                    ' An invalid file skips itself, is recorded in SyncErrorLog and fails the run.
+                    tHasMoveError = True
                     Continue For
                 End If
 

@@ -146,6 +146,7 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_STOCK
                     Catch ex As Exception
                         SyncErrorLog.AppendLine($"Failed to move file to {strErrorFolder}. {ex.Message}")
                     End Try
+                    isMoveFailed = True
                     Continue For
                 End If
 

@@ -110,8 +110,8 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_STOCK_HIERARCHY
                         SyncErrorLog.AppendLine($"Failed to move file to {lFilesToError}. {ex.Message}")
                     End Try
 
-                    ' An invalid file is logged and moved, but SyncStatus stays Success, so it
-                    ' does not fail the run.
+                    ' An invalid file is logged and moved, and fails the run.
+                    lHasMoveError = True
                     Continue For
                 End If
 

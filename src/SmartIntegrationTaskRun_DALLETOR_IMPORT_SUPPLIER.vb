@@ -85,6 +85,7 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_SUPPLIER
                     Catch ex As Exception
                         Me.SyncErrorLog.AppendLine($"Failed to move file to {errorDir}. {ex.Message}")
                     End Try
+                    isMoveFailed = True
                     Continue For
                 End If
 

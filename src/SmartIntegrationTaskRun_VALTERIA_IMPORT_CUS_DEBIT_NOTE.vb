@@ -79,6 +79,7 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_DEBIT_NOTE
             pbarMaster.Position = 0
 
             Dim blnProcessFile As Boolean = True
+            Dim blnHasFailedFile As Boolean = False
 
             If intTotalFileToImportCount > 0 Then
 
@@ -167,6 +168,7 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_DEBIT_NOTE
                             SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", myErrorPath, ex.Message))
                         End Try
                         ' An invalid file is moved to Error and none of its rows is read.
+                        blnHasFailedFile = True
                         Continue For
                     End If
 
@@ -356,6 +358,7 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_DEBIT_NOTE
                                     ' posted.
                                     If DoCalculate(dtCopy, dtItemCopy, myMyAcCusDebitNoteM, myMyAcCusDebitNoteD, myCompanySetting, myEInvoiceApiClient, errMsg) = False Then
                                         DoAddLog(errMsg)
+                                        SyncErrorLog.AppendLine(String.Format("{0}: {1}", docNo, errMsg))
                                         AddToTaskLog(myLogDateTime, myLogCounter, strFile, 0, 0, 0, errMsg, "")
                                         intFailedToImportCount += 1
                                         Continue For
@@ -408,6 +411,7 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_DEBIT_NOTE
                     ' documents from it that were imported.
                     If intFailedToImportCount > 0 Then
                         myDestinationFolder = myErrorPath
+                        blnHasFailedFile = True
                     End If
 
                     ' Copy-then-delete with overwrite replaces any same-named file in the
@@ -426,9 +430,9 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_DEBIT_NOTE
             End If
             lblProgress.Text = "Process completed."
             Application.DoEvents()
-            ' Success is set even when documents failed inside files. Only an exception reaching
-            ' the Catch below marks the run as Failed.
-            SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Success
+            ' Success means the loop finished with no file moved to Error. An exception reaching
+            ' the Catch below also marks the run as Failed.
+            SyncStatus = If(blnHasFailedFile, SmartIntegrationTaskBase.SyncStatusEnum.Failed, SmartIntegrationTaskBase.SyncStatusEnum.Success)
 
         Catch ex As Exception
             lblProgress.Text = "Process completed with errors."

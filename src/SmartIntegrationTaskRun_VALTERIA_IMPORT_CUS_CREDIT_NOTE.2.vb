@@ -59,6 +59,7 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_CREDIT_NOTE
             Dim mySmartIntegrationManager As New SmartIntegrationManager(Me.myDBConnection.DBConnectionString)
 
             Dim intFileCounter As Integer = 0
+            Dim blnHasFailedFile As Boolean = False
             Dim intFileTotal As Integer = 0
 
             Dim SourceFolder As String = Me.ImportPath
@@ -181,6 +182,7 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_CREDIT_NOTE
                         Catch ex As Exception
                             SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", DestFolderErr, ex.Message))
                         End Try
+                        blnHasFailedFile = True
                         Continue For
                     End If
 
@@ -343,8 +345,8 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_CREDIT_NOTE
             lblProgress.Text = "Process completed."
             Application.DoEvents()
             ' Reached only when no exception escaped, so any error in the loop skips this and
-            ' leaves the status Failed.
-            SyncStatus = SyncStatusEnum.Success
+            ' leaves the status Failed. A file rejected for missing columns also fails the run.
+            SyncStatus = If(blnHasFailedFile, SyncStatusEnum.Failed, SyncStatusEnum.Success)
 
         Catch ex As Exception
             ' Every message thrown above ends up here as a single line in SyncErrorLog.

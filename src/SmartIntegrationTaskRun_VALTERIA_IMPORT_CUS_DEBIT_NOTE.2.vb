@@ -95,6 +95,7 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_DEBIT_NOTE
         Try
             Dim mySmartIntegrationManager As New SmartIntegrationManager(Me.myDBConnection.DBConnectionString)
             Dim j As Integer = 0
+            Dim hasFailedFile As Boolean = False
             Dim f As Integer = 0
 
             'Parameter setting
@@ -227,6 +228,7 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_DEBIT_NOTE
                         Catch ex As Exception
                             Me.SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", paramErrorFolderPath, ex.Message))
                         End Try
+                        hasFailedFile = True
                         Continue For
                     End If
 
@@ -432,9 +434,9 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_DEBIT_NOTE
 
             Me.lblProgress.Text = "Process completed."
             Windows.Forms.Application.DoEvents()
-            ' Success is set only after every file has been handled. The per-file status set at
-            ' the top of the loop is always overwritten, either here or in the Catch.
-            Me.SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Success
+            ' Set only after every file has been handled: Failed if a file was rejected for missing
+            ' columns. The per-file status set at the top of the loop is always overwritten.
+            Me.SyncStatus = If(hasFailedFile, SmartIntegrationTaskBase.SyncStatusEnum.Failed, SmartIntegrationTaskBase.SyncStatusEnum.Success)
         Catch ex As Exception
             ' Any exception anywhere in the pass ends here. Only ex.Message is kept, the stack is
             ' lost, and the file being handled is not moved.

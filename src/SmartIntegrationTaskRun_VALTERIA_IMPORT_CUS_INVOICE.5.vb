@@ -76,6 +76,7 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE
             Dim bll As New SmartIntegrationManager(myDBConnection.DBConnectionString)
 
             Dim RecordCount As Integer = 0
+            Dim HasFailedFile As Boolean = False
             Dim TotalCount As Integer = 0
 
             Dim FolderPath As String
@@ -206,6 +207,7 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE
                             SyncErrorLog.AppendLine($"Failed to move file to {ErrorFolderPath}. {ex.Message}")
                         End Try
 
+                        HasFailedFile = True
                         Continue For
 
                     End If
@@ -376,9 +378,9 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE
 
             lblProgress.Text = "Process completed."
             Application.DoEvents()
-            ' Success is set after every file, including when some files went to the Error folder.
-            ' Those files appear only in SyncErrorLog.
-            MyBase.SyncStatus = SyncStatusEnum.Success
+            ' Set after every file: Failed when a file went to the Error folder for missing
+            ' columns. Those files are listed in SyncErrorLog.
+            MyBase.SyncStatus = If(HasFailedFile, SyncStatusEnum.Failed, SyncStatusEnum.Success)
 
         Catch ex As Exception
             ' Any exception from the checks, calculation, save or post ends up here. Files not yet

@@ -70,6 +70,7 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
 
             'your sync method code here.
             Dim myTotalRecord As Integer = 0
+            Dim myHasFailedFile As Boolean = False
             Dim myTotalProcessed As Integer = 0
             Dim myTotalFile As Integer = 0
 
@@ -166,6 +167,7 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
 
                     ' Skips all lookups for a file whose columns are incomplete, since they read
                     ' those columns by name.
+                    myHasFailedFile = True
                     Continue For
 
                 End If
@@ -532,7 +534,7 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
 
             Application.DoEvents()
 
-            SyncStatus = SyncStatusEnum.Success
+            SyncStatus = If(myHasFailedFile, SyncStatusEnum.Failed, SyncStatusEnum.Success)
 
         Catch ex As Exception
 

@@ -280,6 +280,7 @@ Public Class SmartIntegrationTaskRun_EVVALOR_IMPORT_CUS_DEBIT_NOTE
                                 Catch ex As Exception
                                     SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", myErrorPath, ex.Message))
                                 End Try
+                                myHasFailedFile = True
                                 Continue For
                             End If
                         End If
@@ -513,9 +514,8 @@ Public Class SmartIntegrationTaskRun_EVVALOR_IMPORT_CUS_DEBIT_NOTE
                 Next
             End If
 
-            ' A file sent to Error for missing columns, a failed move to Processed, or an
-            ' exception reaching the Catch below, sets Failed. A file sent to Error for an unknown
-            ' customer still leaves the run as Success.
+            ' A file sent to Error for missing columns or an unknown customer, a failed move to
+            ' Processed, or an exception reaching the Catch below, sets Failed.
             If myHasFailedFile = False Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()

@@ -47,7 +47,7 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_CASH_SALES_SHOPIFY
         Dim oEInvoiceRestApiClient As SmartEInvoiceRestApiClientManager = New SmartEInvoiceRestApiClientManager(AcCompanyID, myDBConnection)
 
         Try
-            Dim isMoveFailed As Boolean = False
+            Dim isFailedFile As Boolean = False
             Dim oIntegrationManager As SmartIntegrationManager = New SmartIntegrationManager(myDBConnection.DBConnectionString)
             Dim iCount As Integer = 0
             Dim iRecordCount As Integer = 0
@@ -126,7 +126,7 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_CASH_SALES_SHOPIFY
                         SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", strErrorPath, ex.Message))
                     End Try
 
-                    isMoveFailed = True
+                    isFailedFile = True
                     Continue For
                 End If
 
@@ -152,6 +152,7 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_CASH_SALES_SHOPIFY
                 ' A failed check skips the rest of this file without moving it. Nothing from the
                 ' file has been saved at this point, and it stays in the import folder.
                 If SyncStatus = SyncStatusEnum.Failed Then
+                    isFailedFile = True
                     Continue For
                 End If
 
@@ -171,6 +172,7 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_CASH_SALES_SHOPIFY
                 Next
 
                 If SyncStatus = SyncStatusEnum.Failed Then
+                    isFailedFile = True
                     Continue For
                 End If
 
@@ -196,6 +198,7 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_CASH_SALES_SHOPIFY
                 Next
 
                 If SyncStatus = SyncStatusEnum.Failed Then
+                    isFailedFile = True
                     Continue For
                 End If
 
@@ -216,6 +219,7 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_CASH_SALES_SHOPIFY
                 Next
 
                 If SyncStatus = SyncStatusEnum.Failed Then
+                    isFailedFile = True
                     Continue For
                 End If
 
@@ -451,17 +455,16 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_CASH_SALES_SHOPIFY
                     DoAddLog(ex.Message)
                     SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", strProcessedPath, ex.Message))
                     SyncStatus = SyncStatusEnum.Failed
-                    isMoveFailed = True
+                    isFailedFile = True
                     Application.DoEvents()
                 End Try
 
 
             Next
 
-            ' This is reached whenever the loop finishes, so files that failed an ID check are
-            ' only logged. A file missing its columns, a failed move to Processed, or an exception
-            ' escaping the loop, leaves the run Failed.
-            If isMoveFailed = False Then
+            ' A file that failed an ID check or is missing its columns, a failed move to Processed,
+            ' or an exception escaping the loop, leaves the run Failed.
+            If isFailedFile = False Then
                 lblProgress.Text = String.Format("Process completed.")
                 Application.DoEvents()
                 SyncStatus = SyncStatusEnum.Success

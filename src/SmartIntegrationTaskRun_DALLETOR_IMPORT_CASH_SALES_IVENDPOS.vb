@@ -1102,9 +1102,8 @@ Inherits SmartIntegrationTaskBase
 
                     Dim myPayment As New AcCSMPayment
                     Dim mySelectPayment As New AcPayment
-                    ' If the query fails, GetAcPayment returns Nothing and the With block below
-                    ' throws. The catch at the end of this function turns that into a False result
-                    ' with the message.
+                    ' If the query fails, GetAcPayment throws the query error. The catch at the
+                    ' end of this function turns that into a False result with the message.
                     mySelectPayment = GetAcPayment(myPaymentCode, myDBConnection)
 
                     With myPayment
@@ -1815,12 +1814,25 @@ Inherits SmartIntegrationTaskBase
                     dt_CSMPayment.Rows.Add(dr_Payment)
                 Next
 
-                ' The three updates are separate calls with no shared transaction. If the line or
-                ' payment insert fails, the header row inserted at 1656 stays in the database, and
-                ' a later run skips that document at the existence check.
-                adapter_CSM.Update(dt_CSM)
-                adapter_CSD.Update(dt_CSD)
-                adapter_CSMPayment.Update(dt_CSMPayment)
+                ' The three updates share one transaction. If the line or payment insert fails,
+                ' the header row is rolled back with them, so a later run imports the document
+                ' again.
+                adapter_CSM.InsertCommand = builder_CSM.GetInsertCommand()
+                adapter_CSD.InsertCommand = builder_CSD.GetInsertCommand()
+                adapter_CSMPayment.InsertCommand = builder_CSMPayment.GetInsertCommand()
+                connection.Open()
+                Using myTransaction As SqlClient.SqlTransaction = connection.BeginTransaction()
+                    adapter_CSM.SelectCommand.Transaction = myTransaction
+                    adapter_CSD.SelectCommand.Transaction = myTransaction
+                    adapter_CSMPayment.SelectCommand.Transaction = myTransaction
+                    adapter_CSM.InsertCommand.Transaction = myTransaction
+                    adapter_CSD.InsertCommand.Transaction = myTransaction
+                    adapter_CSMPayment.InsertCommand.Transaction = myTransaction
+                    adapter_CSM.Update(dt_CSM)
+                    adapter_CSD.Update(dt_CSD)
+                    adapter_CSMPayment.Update(dt_CSMPayment)
+                    myTransaction.Commit()
+                End Using
 
             End Using
 
@@ -1989,8 +2001,8 @@ Inherits SmartIntegrationTaskBase
 
     ''' <summary>
     ''' Returns the AcPayment for the code, filled from its single row. With no row it returns a
-    ''' new, unfilled AcPayment, with several rows the last wins, and on a query error it returns
-    ''' Nothing. DBNull values come back as empty strings through ToString.
+    ''' new, unfilled AcPayment, with several rows the last wins, and on a query error it throws
+    ''' that error. DBNull values come back as empty strings through ToString.
     ''' </summary>
     Private Function GetAcPayment(ByVal paramAcPaymentCode As String,
                                     ByVal paramAcDbConnection As AcDBConnection) As AcPayment
@@ -2016,7 +2028,7 @@ Inherits SmartIntegrationTaskBase
                 sqlConnection.Close()
 
             Catch ex As Exception
-                myResult = Nothing
+                Throw
             End Try
 
         End Using

@@ -1099,7 +1099,7 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_CASH_SALES_SHOPIFY
                         itemAcCSD.EInvoiceItemTotalExcludingTax = itemAcCSD.ItemTotalWithoutGST * -1
                         itemAcCSD.EInvoiceItemDiscountAmount = itemAcCSD.ItemDiscountAmount
                         itemAcCSD.EInvoiceItemAmountExemptedFromTax = 0
-                        itemAcCSD.EInvoiceItemQuantity = itemAcCSD.ItemTotal * -1
+                        itemAcCSD.EInvoiceItemQuantity = itemAcCSD.ItemQuantity * -1
                     End If
 
                     myAcCSD.Add(itemAcCSD)
@@ -1234,7 +1234,7 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_CASH_SALES_SHOPIFY
                         item.EInvoiceItemTotalExcludingTax = item.ItemTotalWithoutGST * -1
                         item.EInvoiceItemDiscountAmount = item.ItemDiscountAmount
                         item.EInvoiceItemAmountExemptedFromTax = 0
-                        item.EInvoiceItemQuantity = item.ItemTotal * -1
+                        item.EInvoiceItemQuantity = item.ItemQuantity * -1
                     Next
                 End If
 
@@ -1265,8 +1265,8 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_CASH_SALES_SHOPIFY
         Try
 
             ' "WHERE 1 = 2" returns no rows but still brings back the table schema. This gives
-            ' NewRow every column and lets SqlCommandBuilder build the INSERT statements. Fill and
-            ' Update open and close oDBConnection themselves.
+            ' NewRow every column and lets SqlCommandBuilder build the INSERT statements. Fill
+            ' opens and closes oDBConnection itself; the inserts run on the opened connection.
             Dim strAcCSMSQL As String = "SELECT * FROM AcCSM WHERE 1 = 2"
             Dim strAcCSDSQL As String = "SELECT * FROM AcCSD WHERE 1 = 2"
             Dim strAcCSMPaymentSQL As String = "SELECT * FROM AcCSMPayment WHERE 1 = 2"
@@ -1883,10 +1883,28 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_CASH_SALES_SHOPIFY
                 Next
 
                 ' The header is written first, then the lines, then the payments, each through its
-                ' own adapter.
-                daCSM.Update(stDocument)
-                daCSD.Update(stDocDetail)
-                daCSMPayment.Update(stDocPayment)
+                ' own adapter, all inside one transaction so that a failure stores none of them.
+                oDBConnection.Open()
+                Dim oTransaction As SqlClient.SqlTransaction = oDBConnection.BeginTransaction()
+                Try
+                    daCSM.SelectCommand.Transaction = oTransaction
+                    daCSD.SelectCommand.Transaction = oTransaction
+                    daCSMPayment.SelectCommand.Transaction = oTransaction
+                    daCSM.InsertCommand = cmdCSM.GetInsertCommand()
+                    daCSM.InsertCommand.Transaction = oTransaction
+                    daCSD.InsertCommand = cmdCSD.GetInsertCommand()
+                    daCSD.InsertCommand.Transaction = oTransaction
+                    daCSMPayment.InsertCommand = cmdCSMPayment.GetInsertCommand()
+                    daCSMPayment.InsertCommand.Transaction = oTransaction
+
+                    daCSM.Update(stDocument)
+                    daCSD.Update(stDocDetail)
+                    daCSMPayment.Update(stDocPayment)
+                    oTransaction.Commit()
+                Catch
+                    oTransaction.Rollback()
+                    Throw
+                End Try
             End Using
 
             bIsSaveSuccess = True

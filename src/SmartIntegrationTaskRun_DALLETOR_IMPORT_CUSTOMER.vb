@@ -279,7 +279,7 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_CUSTOMER
 
 
                     If paramCustomer.Columns.IndexOf("IsActive") >= 0 Then
-                        Dim myIsActive As String = row("IsActive").ToString.ToUpper
+                        Dim myIsActive As String = row("IsActive").ToString.Trim.ToUpper
                         ' Only Y or N, in any case, is kept. Anything else, including a blank
                         ' cell, leaves the ImportCustomer default. The other Y/N flags below
                         ' follow the same rule.
@@ -533,7 +533,7 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_CUSTOMER
                     .SetParameter("BillingEmail", paramMyAcCustomer.BillingEmail, True)
                     .SetParameter("BillingHomePage", paramMyAcCustomer.BillingHomePage, True)
                     .SetParameter("IsActive", paramMyAcCustomer.IsActive, True)
-                    If paramMyAcCustomer.Notes = String.Empty Then .SetParameter("Notes", paramMyAcCustomer.Notes, True)
+                    .SetParameter("Notes", paramMyAcCustomer.Notes, True)
                     .SetParameter("AcCustomerNickName", paramMyAcCustomer.AcCustomerNickName, True)
                     .SetParameter("DateOfBirth", paramMyAcCustomer.DateOfBirth)
                     .SetParameter("IsMember", paramMyAcCustomer.IsMember, True)

@@ -284,6 +284,7 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_LOCATION
 
     Private Sub DoInit_ExpectedColumnList()
         With Me.FExpectedColumnList
+            .Clear()
             .Add("AcLocationID")
             .Add("AcLocationDesc")
             .Add("IsActive")

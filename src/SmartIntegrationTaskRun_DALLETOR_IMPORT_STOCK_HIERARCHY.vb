@@ -144,11 +144,11 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_STOCK_HIERARCHY
 
                         lView.RowFilter = lCommand.GenerateScript(False)
 
-                        ' ToTable needs every name listed here to exist in the sheet,
-                        ' including AcEInvoiceItemTaxTypeID, which IsValidExcelColumns does
-                        ' not check.
+                        ' Only names listed here that exist in the sheet are passed to
+                        ' ToTable; AcEInvoiceItemTaxTypeID is not checked by
+                        ' IsValidExcelColumns.
                         Dim lColumnNames() As String = {"AcStockGroupID", "AcStockCategoryID", "AcStockUDGroup1ID", "AcStockUDGroup2ID", "AcStockUDGroup3ID", "AcEInvoiceItemTaxTypeID"}
-                        Dim myStockHierarchyTable As DataTable = lView.ToTable(False, lColumnNames)
+                        Dim myStockHierarchyTable As DataTable = lView.ToTable(False, lColumnNames.Where(Function(c) excelDs.Tables(0).Columns.Contains(c)).ToArray())
 
                         ' handle each row:
                         For Each myRow As DataRow In myStockHierarchyTable.Rows
@@ -156,10 +156,11 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_STOCK_HIERARCHY
 
                             Dim lError = String.Empty
 
-                            ' DoCalculate walks the whole filtered table and leaves the object
-                            ' holding the last row's values, so each pass of this loop saves
-                            ' that same last row.
-                            If DoCalculate(myStockHierarchyTable, myImportStockHierarchy, myAcCompanySetting, myApiClient, lError) = False Then
+                            ' DoCalculate is given a one-row copy holding only the current row,
+                            ' so each pass of this loop saves its own row.
+                            Dim lRowTable As DataTable = myStockHierarchyTable.Clone()
+                            lRowTable.ImportRow(myRow)
+                            If DoCalculate(lRowTable, myImportStockHierarchy, myAcCompanySetting, myApiClient, lError) = False Then
                                 ' Any exception here leaves the outer Try, ending the whole
                                 ' run: the current file stays in the import folder and later
                                 ' files are not touched.
@@ -306,6 +307,7 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_STOCK_HIERARCHY
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
         With FExpectedColumnList
+            .Clear()
             .Add("AcStockGroupID")
             .Add("AcStockCategoryID")
             .Add("AcStockUDGroup1ID")

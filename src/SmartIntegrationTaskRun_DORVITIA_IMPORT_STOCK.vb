@@ -101,7 +101,7 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_STOCK
                     Next
                 End If
 
-                lblProgress.Text = $"Rows detected: {ds.Tables.Item(0).Rows.Count.ToString("n0")}"
+                lblProgress.Text = $"Rows detected: {If(ds IsNot Nothing AndAlso ds.Tables.Count > 0, ds.Tables.Item(0).Rows.Count, 0).ToString("n0")}"
                 DoAddLog(lblProgress.Text)
                 Application.DoEvents()
 
@@ -142,7 +142,7 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_STOCK
 
                 Dim RecordPerFileCount As Integer = 0
                 Dim RecordsCountToImport = ds.Tables.Item(0).Rows.Count
-                Dim TotalImportBatches As Integer = CInt(Math.Floor(RecordsCountToImport * 1.0 / BATCH_COMMIT_COUNT) + 1)
+                Dim TotalImportBatches As Integer = CInt(Math.Ceiling(RecordsCountToImport * 1.0 / BATCH_COMMIT_COUNT))
                 Dim BatchCounter As Integer = 0
 
                 ' Reading the columns by name is only done after IsValidExcelColumns has confirmed
@@ -262,7 +262,7 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_STOCK
 
                     ' A batch is flushed every BATCH_COMMIT_COUNT rows and once more on the last
                     ' row. For example, 12,000 rows are flushed at rows 5,000, 10,000 and 12,000,
-                    ' and TotalImportBatches is Floor(12000 / 5000) + 1 = 3.
+                    ' and TotalImportBatches is Ceiling(12000 / 5000) = 3.
                     If (RecordPerFileCount Mod BATCH_COMMIT_COUNT = 0) Or RecordPerFileCount = RecordsCountToImport Then
 
                         BatchCounter += 1

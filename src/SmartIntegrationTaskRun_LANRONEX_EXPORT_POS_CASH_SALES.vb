@@ -64,11 +64,12 @@ Public Class SmartIntegrationTaskRun_LANRONEX_EXPORT_POS_CASH_SALES
                 Application.DoEvents()
 
 
+                Try
                 'GET DETAILS OF POS CASH SALES
                 Dim vDetailTable As DataTable = Nothing
                 Dim vDetailErrorMessage As String = String.Empty
-                ' This fetch sits outside the per-document Try, so a failure here ends the
-                ' whole loop and skips the remaining documents.
+                ' A failure here is caught at the end of this document, so only this
+                ' document is skipped.
                 If DoGetPendingUploadPOSCashSales_Detail(vDocNo, vDetailTable, vDetailErrorMessage) = False Then Throw New Exception(vDetailErrorMessage)
 
                 'GET PAYMENT
@@ -82,8 +83,8 @@ Public Class SmartIntegrationTaskRun_LANRONEX_EXPORT_POS_CASH_SALES
                     .RefNo = vDocNo
                     .CompCode = vAcLocationCode
 
-                    ' A DocumentDate that cannot be converted also throws outside the
-                    ' per-document Try and stops the run.
+                    ' A DocumentDate that cannot be converted also throws, and only this
+                    ' document is skipped.
                     Dim vDeliveryDate As String = Convert.ToDateTime(vRow("DocumentDate")).ToString("yyyy-MM-dd")
 
                     .[Date] = vDeliveryDate
@@ -184,13 +185,11 @@ Public Class SmartIntegrationTaskRun_LANRONEX_EXPORT_POS_CASH_SALES
 
                         Try
 
-                            ' On .NET Framework, Encoding.Default is the machine's ANSI code
-                            ' page. The request and the response are both converted with it,
-                            ' so non-ASCII text depends on the machine's locale.
-                            Dim vByteRequestBody As Byte() = System.Text.Encoding.Default.GetBytes(vRequestBody.ToString)
+                            ' The request and the response are both converted as UTF-8.
+                            Dim vByteRequestBody As Byte() = System.Text.Encoding.UTF8.GetBytes(vRequestBody.ToString)
 
                             Dim vByteReponse As Byte() = Client1.UploadData(myRequestURL, "POST", vByteRequestBody)
-                            Dim vStringReponse As String = System.Text.Encoding.Default.GetString(vByteReponse)
+                            Dim vStringReponse As String = System.Text.Encoding.UTF8.GetString(vByteReponse)
                             vLogRequest.AppendLine(vStringReponse)
                             vLogRequest.AppendLine(String.Empty)
 
@@ -225,7 +224,7 @@ Public Class SmartIntegrationTaskRun_LANRONEX_EXPORT_POS_CASH_SALES
                                 bll.DoSaveToDatabase_Update_POS_Cash_Sales_In_Sync_Status(vDocNo, AcIntegrationProjectMID, Now, SyncStartDate, Now, "FAILED", "Web Service error", SyncTriggerMethod.ToString, SyncBy, vResponse.Status, vResponse.Message, vRequestBody)
 
                                 DoAddLog(lblProgress.Text)
-                                AddToTaskLog(vStartDateTime, SuccessCount, vAcLocationCode, 0, 0, 0, vTest.ToString, vRequestBody)
+                                AddToTaskLog(vStartDateTime, SuccessCount, vDocNo, 0, 0, 0, vTest.ToString, vRequestBody)
                                 SyncStatus = SyncStatusEnum.Failed
 
 
@@ -260,6 +259,14 @@ Public Class SmartIntegrationTaskRun_LANRONEX_EXPORT_POS_CASH_SALES
 
                 End Try
 
+                Catch ex As Exception
+                    lblProgress.Text = $"Failed to upload POS Cash Sales: {vDocNo}. {ex.Message}"
+                    DoAddLog(lblProgress.Text)
+                    SyncErrorLog.AppendLine(ex.Message)
+                    SyncErrorLog.AppendLine($"Document Number: {vDocNo}")
+                    SyncStatus = SyncStatusEnum.Failed
+                End Try
+
             Next
 
             pbarMaster.Properties.Maximum = 0
@@ -267,7 +274,7 @@ Public Class SmartIntegrationTaskRun_LANRONEX_EXPORT_POS_CASH_SALES
 
             lblProgress.Text = "Process completed."
             Application.DoEvents()
-            SyncStatus = SyncStatusEnum.Success
+            If SyncStatus <> SyncStatusEnum.Failed Then SyncStatus = SyncStatusEnum.Success
 
         Catch ex As Exception
             ' This is reached for anything thrown outside the per-document Try. vDocNo then

@@ -156,7 +156,7 @@ Public Class SmartIntegrationTaskRun_LANRONEX_EXPORT_POS_CASH_SALES_CONFIRM
 
             Application.DoEvents()
 
-            SyncStatus = SyncStatusEnum.Success
+            If SyncStatus <> SyncStatusEnum.Failed Then SyncStatus = SyncStatusEnum.Success
 
         Catch ex As Exception
             lblProgress.Text = "Process completed with errors."

@@ -68,7 +68,7 @@ Public Class SmartIntegrationTaskRun_LANRONEX_IMPORT_INVENTORY_AS_STOCK_TAKE
                 Dim DebugLogInfo As New StringBuilder
 
                 Try
-                    ServicePointManager.SecurityProtocol = SecurityProtocolType.Ssl3 Or SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12
+                    ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
                     Dim serviceBaseURL As String = ServiceUrl
                     Dim myCache As New CredentialCache()
@@ -85,7 +85,7 @@ Public Class SmartIntegrationTaskRun_LANRONEX_IMPORT_INVENTORY_AS_STOCK_TAKE
                         qString.Add("outlet", TELRELORInventoryAPI_Request.Outlet)
 
                         Dim responseArray As Byte() = wc.UploadValues(_serviceURL, "POST", qString)
-                        Dim responseJSON As String = System.Text.Encoding.Default.GetString(responseArray)
+                        Dim responseJSON As String = System.Text.Encoding.UTF8.GetString(responseArray)
 
                         DebugLogInfo.AppendLine(responseJSON)
                         DebugLogInfo.AppendLine(String.Empty)
@@ -166,7 +166,7 @@ Public Class SmartIntegrationTaskRun_LANRONEX_IMPORT_INVENTORY_AS_STOCK_TAKE
                                 AddToTaskLog(LogDate, LogCount, xLocationID, 0, 0, 0, String.Empty, String.Empty)
 
                                 SyncStatus = SyncStatusEnum.Failed
-                                Throw New Exception(apiResponseObject.message)
+                                Throw New Exception(lblProgress.Text)
                             End If
 
                         Catch ex As Exception

@@ -181,7 +181,7 @@ Public Class SmartIntegrationTaskRun_LANRONEX_IMPORT_INVENTORY_AS_STOCK_TAKE
                                 DoAddLog(lblProgress.Text)
                                 AddToTaskLog(vLogDate, vCounter, vLocationID, 0, 0, 0, String.Empty, String.Empty)
                                 Me.SyncStatus = SyncStatusEnum.Failed
-                                Throw New Exception(vAPIResponse.message)
+                                Throw New Exception(lblProgress.Text)
                             End If
 
                         Catch ex As Exception

@@ -233,7 +233,7 @@ Public Class SmartIntegrationTaskRun_LANRONEX_IMPORT_STOCK_FULL
                                             ' Rows.Find needs a three-column primary key in this
                                             ' order: stock ID, UOM, barcode. A barcode repeated
                                             ' for the same stock and UOM is added only once.
-                                            Dim vFindDr As DataRow = vSmartIntegrationManager.dtAcLANRONEXStockBarcode.Rows.Find({vStockItem.stkno.Trim, vStockItem.uom, vStockBarcodeItem})
+                                            Dim vFindDr As DataRow = vSmartIntegrationManager.dtAcLANRONEXStockBarcode.Rows.Find({vStockItem.stkno, vStockItem.uom, vStockBarcodeItem})
                                             If vFindDr Is Nothing Then
                                                 vFindDr = vSmartIntegrationManager.dtAcLANRONEXStockBarcode.NewRow
                                                 vFindDr.Item("AcStockID") = vStockItem.stkno
@@ -252,7 +252,7 @@ Public Class SmartIntegrationTaskRun_LANRONEX_IMPORT_STOCK_FULL
                                                 ' entries leave no gaps. For example, URLs "", "a"
                                                 ' and "b" give ItemNo 1 and 2. A failed download
                                                 ' still uses up its number.
-                                                Dim vFindDr As DataRow = vSmartIntegrationManager.dtAcLANRONEXStockImage.Rows.Find({vStockItem.stkno.Trim, vStockItem.uom, CStr(vImageItemNo)})
+                                                Dim vFindDr As DataRow = vSmartIntegrationManager.dtAcLANRONEXStockImage.Rows.Find({vStockItem.stkno, vStockItem.uom, CStr(vImageItemNo)})
                                                 If vFindDr Is Nothing Then
                                                     'download image & convert the image to byte
 
@@ -318,9 +318,9 @@ Public Class SmartIntegrationTaskRun_LANRONEX_IMPORT_STOCK_FULL
                                     If Not vSmartIntegrationManager.DoSaveToDatabase_AcLANRONEXStockImage(vLogLocation, vErrMsgStockImage) Then Throw New Exception(vErrMsgStockImage)
 
                                     ' vStatusRecCounter starts at 1 and is incremented after each
-                                    ' item, so it is one past the item count here. For example, 50
-                                    ' items passes 51.
-                                    AddToTaskLog(vAddTaskLogStartDateTime, vLogCounter, vLogLocation, vStatusRecCounter, vStatusTotalRecCount, 0, String.Empty, String.Empty)
+                                    ' item, so it is one past the item count here and one is
+                                    ' taken off when logging. For example, 50 items passes 50.
+                                    AddToTaskLog(vAddTaskLogStartDateTime, vLogCounter, vLogLocation, vStatusRecCounter - 1, vStatusTotalRecCount, 0, String.Empty, String.Empty)
                                 Else
                                     lblProgress.Text = $"No records found. Status: { vSmartIntegration_LANRONEX_Response_Stocks.message} (Location: {vLogLocation})"
                                     DoAddLog(lblProgress.Text)
@@ -331,7 +331,7 @@ Public Class SmartIntegrationTaskRun_LANRONEX_IMPORT_STOCK_FULL
                                 DoAddLog(lblProgress.Text)
                                 AddToTaskLog(vAddTaskLogStartDateTime, vLogCounter, vLogLocation, 0, 0, 0, String.Empty, String.Empty)
                                 SyncStatus = SyncStatusEnum.Failed
-                                Throw New Exception(vSmartIntegration_LANRONEX_Response_Stocks.message)
+                                Throw New Exception(lblProgress.Text)
                             End If
                         Catch ex As Exception
                             lblProgress.Text = $"Failed to get stock listing. {ex.Message}"

@@ -952,7 +952,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CASH_SALES
                     myNewAcCSD.ItemTotalWithGST = myNewAcCSD.ItemTotal + pItemTaxAmountDec
                     myNewAcCSD.ItemTotalWithoutGST = myNewAcCSD.ItemTotal
                     myNewAcCSD.ItemGSTAmount = pItemTaxAmountDec
-                    myNewAcCSD.ItemLocalGSTAmount = pItemTaxAmountDec * myNewAcCSD.ItemLocalGSTAmount
+                    myNewAcCSD.ItemLocalGSTAmount = pItemTaxAmountDec
                     ' A stock record with an empty sales account falls back to the company's sales
                     ' account.
                     If pAccountNoItem = String.Empty Then
@@ -1044,8 +1044,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CASH_SALES
                     Dim myNewAcCSMPayment As New Models.AcCSMPayment()
                     Dim MyAcPayment As New Models.AcPayment()
                     ' Payment codes were checked against the database before DoCalculate runs. If
-                    ' GetAcPayment's query throws, it returns Nothing, and reading PaymentType on
-                    ' the next lines throws, which fails the document.
+                    ' GetAcPayment's query throws, that error passes through and fails the document.
                     MyAcPayment = GetAcPayment(pAcPaymentCode, myDBConnection)
 
                     myNewAcCSMPayment.DocumentNo = MyAcCSM.DocumentNo
@@ -1183,23 +1182,28 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CASH_SALES
             Dim myCsdSQLString As String = "SELECT * FROM AcCSD WHERE 1 = 2"
             Dim myPaymentSQLString As String = "SELECT * FROM AcCSMPayment WHERE 1 = 2"
 
-            ' The DataAdapters open and close this connection themselves for Fill and Update, so
-            ' it is never opened explicitly here.
+            ' The connection is opened here so that Fill and every Update run inside one
+            ' transaction.
             Using myConnection As New SqlConnection(myDBConnection.DBConnectionString)
+                myConnection.Open()
+                Dim myTransaction As SqlTransaction = myConnection.BeginTransaction()
                 Dim myCsmSDA As SqlDataAdapter
                 Dim myCsdSDA As SqlDataAdapter
                 Dim myPaymentSDA As SqlDataAdapter
                 Dim myCommandBuilder As SqlCommandBuilder
 
                 myCsmSDA = New SqlDataAdapter(myCsmSQLString, myConnection)
+                myCsmSDA.SelectCommand.Transaction = myTransaction
                 ' Each SqlCommandBuilder stays tied to the adapter it was built for after the
                 ' variable is reused, and supplies that adapter's INSERT when Update runs.
                 myCommandBuilder = New SqlCommandBuilder(myCsmSDA)
 
                 myCsdSDA = New SqlDataAdapter(myCsdSQLString, myConnection)
+                myCsdSDA.SelectCommand.Transaction = myTransaction
                 myCommandBuilder = New SqlCommandBuilder(myCsdSDA)
 
                 myPaymentSDA = New SqlDataAdapter(myPaymentSQLString, myConnection)
+                myPaymentSDA.SelectCommand.Transaction = myTransaction
                 myCommandBuilder = New SqlCommandBuilder(myPaymentSDA)
 
                 Dim myCSMDT As DataTable
@@ -1734,12 +1738,13 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CASH_SALES
                     myCSMPaymentDT.Rows.Add(mySQLDR)
                 Next
 
-                ' The header goes first, then lines, then payments. Each Update runs separately,
-                ' with no shared transaction. If a later Update fails, the rows already written
-                ' remain, and the next run skips this DocumentNo at the existence check.
+                ' The header goes first, then lines, then payments, all in one transaction. If a
+                ' later Update fails, the transaction is not committed and no rows of this
+                ' document remain.
                 myCsmSDA.Update(myCSMDT)
                 myCsdSDA.Update(myCSDDT)
                 myPaymentSDA.Update(myCSMPaymentDT)
+                myTransaction.Commit()
 
             End Using
 
@@ -1793,6 +1798,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CASH_SALES
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
         With FExpectedColumnList
+            .Clear()
             .Add("DocumentNo")
             .Add("AcLocationID")
             .Add("AcTerminalID")
@@ -1820,6 +1826,10 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CASH_SALES
         End With
 
         With FExpectedColumnList_AcCSD
+            .Clear()
+            .Add("DocumentNo")
+            .Add("AcStockID")
+            .Add("AcStockUOMID")
             .Add("ItemNotes")
             .Add("ItemQuantity")
             .Add("ItemPrice")
@@ -1832,6 +1842,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CASH_SALES
         End With
 
         With FExpectedColumnList_Payment
+            .Clear()
             .Add("DocumentNo")
             .Add("ItemNo")
             .Add("AcPaymentCode")
@@ -1914,7 +1925,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CASH_SALES
     End Function
 
     ''' <summary>
-    ''' Returns an empty AcPayment when the code is not found, and Nothing when the query throws.
+    ''' Returns an empty AcPayment when the code is not found. A failed query passes its error on.
     ''' </summary>
     Private Function GetAcPayment(paramAcPaymentCode As String, paramAcDbConnection As AcDBConnection) As Models.AcPayment
         Dim result As New Models.AcPayment()
@@ -1939,6 +1950,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CASH_SALES
 
             Catch ex As Exception
                 result = Nothing
+                Throw
             End Try
         End Using
 

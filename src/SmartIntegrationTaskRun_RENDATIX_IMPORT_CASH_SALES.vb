@@ -98,8 +98,8 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CASH_SALES
 
                 Dim ColumnsNotFound As New List(Of String)
                 ' On a bad layout the missing names go to both the journal message and
-                ' SyncErrorLog. The file is then moved to Error and never reaches the lookup
-                ' or save steps.
+                ' SyncErrorLog. The file is then moved to Error, never reaches the lookup or
+                ' save steps, and makes the run Failed.
                 If IsValidExcelColumns(dsExcelImported, ColumnsNotFound) = False Then
                     messageForUpdateJournalBase.AppendLine()
                     messageForUpdateJournalBase.AppendLine(String.Format("Invalid File Format: {0}{1}Columns must exists for:", sFile, vbCrLf))
@@ -126,6 +126,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CASH_SALES
                     Catch ex As Exception
                         SyncErrorLog.AppendLine(String.Format("Failed to move file to {0}. {1}", spathError, ex.Message))
                     End Try
+                    bFailedFile = True
                     Continue For
                 End If
 
@@ -306,9 +307,9 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CASH_SALES
                                 "AcEInvoiceItemTaxTypeID"
                             }
 
-                            ' AcStockID and AcStockUOMID are required here but are not in
-                            ' FExpectedColumnList_AcCSD. If either is missing, ToTable throws
-                            ' and the run ends through the outer Catch.
+                            ' AcStockID and AcStockUOMID are required here and are in
+                            ' FExpectedColumnList_AcCSD, so the layout check above has
+                            ' already ensured they exist.
                             Dim dt_CSD As DataTable = dv_CSD.ToTable(False, columnsList_acCSD)
                             Dim dv_CSMPayment As New DataView(dsExcelImported.Tables(2))
                             dv_CSMPayment.RowFilter = cmm_CSM.GenerateScript(False)
@@ -1174,7 +1175,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CASH_SALES
 
                     myLoopAcCSD.ItemGSTAmount = decLoop_ItemTaxAmount
 
-                    myLoopAcCSD.ItemLocalGSTAmount = decLoop_ItemTaxAmount * myLoopAcCSD.ItemLocalGSTAmount
+                    myLoopAcCSD.ItemLocalGSTAmount = decLoop_ItemTaxAmount
 
                     ' Falls back to the company sales account when the stock master has no
                     ' account or the sheet's stock was not found.
@@ -1246,7 +1247,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CASH_SALES
                         myLoopAcCSD.EInvoiceItemTotalExcludingTax = myLoopAcCSD.ItemTotalWithoutGST * -1
                         myLoopAcCSD.EInvoiceItemDiscountAmount = myLoopAcCSD.ItemDiscountAmount
                         myLoopAcCSD.EInvoiceItemAmountExemptedFromTax = 0
-                        myLoopAcCSD.EInvoiceItemQuantity = myLoopAcCSD.ItemTotal * -1
+                        myLoopAcCSD.EInvoiceItemQuantity = myLoopAcCSD.ItemQuantity * -1
 
                     End If
 
@@ -2243,6 +2244,9 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CASH_SALES
         End With
 
         With FExpectedColumnList_AcCSD
+            .Add("DocumentNo")
+            .Add("AcStockID")
+            .Add("AcStockUOMID")
             .Add("ItemNotes")
             .Add("ItemQuantity")
             .Add("ItemPrice")

@@ -481,6 +481,9 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
                                                 Throw New Exception(myResultDataPosting)
                                             End If
 
+                                            ' One pass per document; the other rows repeat the same header.
+                                            Exit For
+
                                         Next
 
                                     Else
@@ -2001,6 +2004,7 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
         Dim myExpectedColumnList As List(Of String) = FExpectedColumnList
 
         With myExpectedColumnList
+            .Clear()
             .Add("Document Date")
             .Add("Document Number")
             .Add("Document Number Original")

@@ -2057,7 +2057,7 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_CASH_SALES_SHOPIFY
 
     ''' <summary>
     ''' Returns an AcPayment filled from the matching row. An unmatched code gives an AcPayment with
-    ''' nothing filled in, and an exception gives Nothing.
+    ''' nothing filled in, and an exception is thrown on to the caller.
     ''' </summary>
     Private Function GetAcPayment(ByVal paramAcPaymentCode As String, ByVal paramAcDbConnection As AcDBConnection) As AcPayment
         Dim m_AcPayment As AcPayment = New AcPayment
@@ -2078,8 +2078,7 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_CASH_SALES_SHOPIFY
                 oConnection.Close()
                 Return m_AcPayment
             Catch ex As Exception
-                m_AcPayment = Nothing
-                Return m_AcPayment
+                Throw
             End Try
         End Using
 

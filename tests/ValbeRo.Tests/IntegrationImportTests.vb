@@ -209,6 +209,13 @@ Public Class IntegrationImportTests
     End Sub
 
     <Fact>
+    Public Sub DALLETOR_StockHierarchy_ReadsASheetWithoutTheTaxTypeColumn()
+        ' The check does not ask for AcEInvoiceItemTaxTypeID, so a sheet without it gets to the save.
+        Dim myResult As ImportResult = DoRunWithColumns(Function(m) m.DoTask_DALLETOR_IMPORT_STOCK_HIERARCHY(), Function(c) MakeRows(c, New Dictionary(Of String, String) From {{"AcStockUDGroup3ID", "G3"}}))
+        Assert.Contains("Saving stock hierarchy: G3", myResult.ProcessLog)
+    End Sub
+
+    <Fact>
     Public Sub VALTERIA_CusInvoice_RejectsABadFileAndReadsTheNext()
         Dim myResult As ImportResult = DoRunWithColumns(Function(m) m.DoTask_VALTERIA_IMPORT_CUS_INVOICE(), Function(c) MakeRows(c, New Dictionary(Of String, String) From {{"Doc No.", "DOC1"}}))
         Assert.Contains("b.xlsx [2/2 files]", myResult.ProcessLog)

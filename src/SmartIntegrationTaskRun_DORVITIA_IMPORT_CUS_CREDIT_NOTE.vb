@@ -203,6 +203,7 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_CREDIT_NOTE
                 ' read again next run. print_error makes the run end as Failed.
                 If Me.SyncStatus = SyncStatusEnum.Failed Then
                     print_error = True
+                    Me.SyncErrorLog.Append(myErrorLogLocationNotFound.ToString)
                     Continue For
                 End If
 
@@ -229,6 +230,7 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_CREDIT_NOTE
                 ' in the import folder for the next run.
                 If Me.SyncStatus = SyncStatusEnum.Failed Then
                     print_error = True
+                    Me.SyncErrorLog.Append(myErrorLogCustomerNotFound.ToString)
                     Continue For
                 End If
 

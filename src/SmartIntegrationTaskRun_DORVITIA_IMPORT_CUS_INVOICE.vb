@@ -173,6 +173,7 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_INVOICE
                 ' Check if there are any errors and skip this file
                 If SyncStatus = SyncStatusEnum.Failed Then
                     vErrorExist = True
+                    SyncErrorLog.Append(vLocationSB.ToString)
                     Continue For
                 End If
 
@@ -202,6 +203,7 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_INVOICE
                 ' Check if there are any errors and skip this file
                 If SyncStatus = SyncStatusEnum.Failed Then
                     vErrorExist = True
+                    SyncErrorLog.Append(vCustomerSB.ToString)
                     Continue For
                 End If
 

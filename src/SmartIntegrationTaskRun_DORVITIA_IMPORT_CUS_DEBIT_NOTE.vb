@@ -448,7 +448,11 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_DEBIT_NOTE
                             ' Handle the error during file copy or deletion
                         End Try
 
+                    Else
+                        Me.SyncErrorLog.Append(invalidCustomer.ToString)
                     End If 'end Invalid Customer Code
+                Else
+                    Me.SyncErrorLog.Append(invalidLocation.ToString)
                 End If 'end Invalid Location Code
                 If Me.SyncStatus = SyncStatusEnum.Failed Then FoundError = True
             Next

@@ -342,9 +342,9 @@ Public Class SmartIntegrationTaskRun_EVVALOR_IMPORT_CUS_DEBIT_NOTE
 
                                 ' ToTable(True, ...) returns one row for each distinct combination
                                 ' of these header columns. When every row of a document carries
-                                ' the same header values, the result is a single row. For each
-                                ' header row, the detail table below still holds all rows of the
-                                ' document.
+                                ' the same header values, the result is a single row. The loop
+                                ' below stops after its first pass, and the detail table below
+                                ' holds all rows of the document.
                                 Dim myDTMaster As DataTable = myDocNoView.ToTable(True, myColumnArray)
                                 For Each xDataRow As DataRow In myDTMaster.Rows
                                     Dim myDocumentDateStr As String = xDataRow.Item(colNameDocDate).ToString
@@ -482,6 +482,9 @@ Public Class SmartIntegrationTaskRun_EVVALOR_IMPORT_CUS_DEBIT_NOTE
                                         Throw New Exception(myPostResult)
                                     End If
 
+                                    ' DoCalculate already reads every header row of the document,
+                                    ' so the note is saved and posted once.
+                                    Exit For
                                 Next
                             Else
                                 DoAddLog(String.Format("Record skipped due to Document already exists: {0}", xDocNo))

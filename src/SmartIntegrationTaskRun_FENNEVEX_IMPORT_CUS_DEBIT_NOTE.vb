@@ -483,7 +483,7 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_DEBIT_NOTE
                 Dim xMatchDocumentNo As String = row.Item("MatchDocumentNo").ToString
                 Dim xAcCurrencyID = row.Item("Currency").ToString
                 ' An empty or non-numeric ExchangeRate cell throws here. The rate is kept on the
-                ' header, but the lines below always use a rate of 1.
+                ' header and applied to the local amounts on each line below.
                 Dim xCurrencyRate As Decimal = Convert.ToDecimal(row.Item("ExchangeRate"))
                 Dim xYourReference As String = row.Item("SalesOrder").ToString
                 ' The header total is converted to Decimal and then back to text for ExtraRemark1,
@@ -968,9 +968,9 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_DEBIT_NOTE
                     ' This is the line total before tax. The entered tax amount is added
                     ' separately in ItemTotalPriceWithGST.
                     newAcCusDebitNoteD.ItemTotalPrice = newAcCusDebitNoteD.ItemGrossTotal - newAcCusDebitNoteD.ItemDiscountAmount
-                    ' Lines always use a rate of 1, so every Local amount on a line equals its
-                    ' document-currency amount, whatever ExchangeRate the sheet gives.
-                    newAcCusDebitNoteD.ItemCurrencyRate = 1
+                    ' Lines use the sheet's ExchangeRate, so every Local amount on a line is its
+                    ' document-currency amount times that rate.
+                    newAcCusDebitNoteD.ItemCurrencyRate = xCurrencyRate
                     newAcCusDebitNoteD.ItemLocalGrossTotal = newAcCusDebitNoteD.ItemGrossTotal * newAcCusDebitNoteD.ItemCurrencyRate
                     newAcCusDebitNoteD.ItemLocalDiscountAmount = newAcCusDebitNoteD.ItemDiscountAmount * newAcCusDebitNoteD.ItemCurrencyRate
                     newAcCusDebitNoteD.ItemLocalTotalPrice = newAcCusDebitNoteD.ItemTotalPrice * newAcCusDebitNoteD.ItemCurrencyRate
@@ -1073,11 +1073,11 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_DEBIT_NOTE
                 myOutput.DocumentFinalAmount = myOutput.DocumentNetAmount
                 myOutput.DocumentLocalItemTotalPrice = (From x In myDetails Select x.ItemLocalTotalPrice).Sum
                 myOutput.DocumentLocalDiscountAmount = 0
-                ' Local net and final amounts copy the document net amount without applying
-                ' CurrencyRate.
-                myOutput.DocumentLocalNetAmount = myOutput.DocumentNetAmount
+                ' Local net and final amounts are the sum of the lines' local totals including
+                ' tax.
+                myOutput.DocumentLocalNetAmount = (From x In myDetails Select x.ItemLocalTotalPriceWithGST).Sum
                 myOutput.DocumentLocalCentBalance = 0
-                myOutput.DocumentLocalFinalAmount = myOutput.DocumentNetAmount
+                myOutput.DocumentLocalFinalAmount = myOutput.DocumentLocalNetAmount
                 myOutput.DocumentItemGrossTotalWithGST = (From x In myDetails Select x.ItemGrossTotalWithGST).Sum
                 myOutput.DocumentItemGrossTotalWithoutGST = (From x In myDetails Select x.ItemGrossTotalWithoutGST).Sum
                 myOutput.DocumentItemDiscountAmountWithGST = (From x In myDetails Select x.ItemDiscountAmountWithGST).Sum
@@ -1096,8 +1096,8 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_DEBIT_NOTE
                 myOutput.EInvoiceDocumentTotalTaxableAmountPerTaxType = 0                              ' 15. Total Taxable Amount Per Receivable Document Tax Type (EInvoiceDocumentTotalTaxableAmountPerTaxType)
                 myOutput.EInvoiceDocumentTaxExemptionDetails = String.Empty                            ' 16. Tax Exemp Details (EInvoiceDocumentTaxExemptionDetails)
                 myOutput.EInvoiceDocumentAmountExemptedFromTax = 0                                     ' 17. Total Tax Exempt Amount (EInvoiceDocumentAmountExemptedFromTax)
-                ' With every line rate at 1, this equals the plain sum of line discounts.
-                myOutput.EInvoiceTotalDiscountValue = myOutput.DocumentLocalItemDiscountTotalWithoutGST              ' 23. Total Receivable Document Discount Value (EInvoiceTotalDiscountValue)
+                ' This is the plain sum of line discounts in the document currency.
+                myOutput.EInvoiceTotalDiscountValue = myOutput.DocumentItemDiscountAmountWithoutGST              ' 23. Total Receivable Document Discount Value (EInvoiceTotalDiscountValue)
                 myOutput.EInvoiceTotalFeeChargeAmount = 0                                              ' 24. Total Receivable Document Fee Charge Amount (EInvoiceTotalFeeChargeAmount)
                 myOutput.EInvoiceRoundingAmount = 0                                                    ' 25. Total Receivable Document Rounding Amount (EInvoiceRoundingAmount)
                 myOutput.EInvoiceTotalTaxAmount = myOutput.DocumentItemGSTAmount                                          ' 26. Total Tax Amount (EInvoiceTotalTaxAmount)
@@ -1712,6 +1712,7 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_DEBIT_NOTE
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
         With FExpectedColumnList
+            .Clear()
             .Add("AcCusDebitNoteMID")
             .Add("DocumentDate")
             .Add("ItemRemark1")

@@ -875,7 +875,7 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_INVOICE
 
                         .ItemTotalPrice = .ItemGrossTotal - .ItemDiscountAmount
 
-                        .ItemCurrencyRate = 1
+                        .ItemCurrencyRate = myCurrencyRate
                         .ItemLocalGrossTotal = .ItemGrossTotal * .ItemCurrencyRate
                         .ItemLocalDiscountAmount = .ItemDiscountAmount * .ItemCurrencyRate
                         .ItemLocalTotalPrice = .ItemTotalPrice * .ItemCurrencyRate
@@ -999,9 +999,9 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_INVOICE
                     .DocumentFinalAmount = .DocumentNetAmount
                     .DocumentLocalItemTotalPrice = myAcCusInvoiceD.Sum(Function(x) x.ItemLocalTotalPrice)
                     .DocumentLocalDiscountAmount = 0
-                    .DocumentLocalNetAmount = .DocumentNetAmount
+                    .DocumentLocalNetAmount = myAcCusInvoiceD.Sum(Function(x) x.ItemLocalTotalPriceWithGST)
                     .DocumentLocalCentBalance = 0
-                    .DocumentLocalFinalAmount = .DocumentNetAmount
+                    .DocumentLocalFinalAmount = .DocumentLocalNetAmount
 
                     .DocumentItemGrossTotalWithGST = myAcCusInvoiceD.Sum(Function(x) x.ItemGrossTotalWithGST)
                     .DocumentItemGrossTotalWithoutGST = myAcCusInvoiceD.Sum(Function(x) x.ItemGrossTotalWithoutGST)
@@ -1023,7 +1023,7 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_INVOICE
                     .EInvoiceDocumentTaxExemptionDetails = String.Empty
                     .EInvoiceDocumentAmountExemptedFromTax = 0
 
-                    .EInvoiceTotalDiscountValue = .DocumentLocalItemDiscountTotalWithoutGST
+                    .EInvoiceTotalDiscountValue = .DocumentItemDiscountAmountWithoutGST
                     .EInvoiceTotalFeeChargeAmount = 0
                     .EInvoiceRoundingAmount = 0
                     .EInvoiceTotalTaxAmount = .DocumentItemGSTAmount

@@ -1008,9 +1008,9 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_CREDIT_NOTE
                     ' ItemTotalPrice here excludes tax. Tax is added only in the WithGST fields
                     ' further down.
                     myResultDetail.ItemTotalPrice = myResultDetail.ItemGrossTotal - myResultDetail.ItemDiscountAmount
-                    ' The line currency rate is fixed at 1, so every local amount on the line
-                    ' equals its document-currency amount, whatever CurrencyRate the header holds.
-                    myResultDetail.ItemCurrencyRate = 1D
+                    ' The line currency rate is the header's ExchangeRate, so every local amount
+                    ' on the line is its document-currency amount times that rate.
+                    myResultDetail.ItemCurrencyRate = decCurrencyRate
                     myResultDetail.ItemLocalGrossTotal = myResultDetail.ItemGrossTotal * myResultDetail.ItemCurrencyRate
                     myResultDetail.ItemLocalDiscountAmount = myResultDetail.ItemDiscountAmount * myResultDetail.ItemCurrencyRate
                     myResultDetail.ItemLocalTotalPrice = myResultDetail.ItemTotalPrice * myResultDetail.ItemCurrencyRate
@@ -1113,16 +1113,16 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_CREDIT_NOTE
                     .DocumentDiscountAmount = 0D
                     ' Net amount includes tax, because it sums ItemTotalPriceWithGST. For example,
                     ' lines of 28.00 + 1.68 and 10.00 + 0.60 give 40.28. Header discount and cent
-                    ' balance are 0, so final amount, local amounts and payable amount all equal
-                    ' this figure.
+                    ' balance are 0, so final amount and payable amount equal this figure, and
+                    ' the local net and final amounts the sum of the lines' local values.
                     .DocumentNetAmount = myResultDetailList.Sum(Function(x) x.ItemTotalPriceWithGST)
                     .DocumentCentBalance = 0D
                     .DocumentFinalAmount = .DocumentNetAmount
                     .DocumentLocalItemTotalPrice = myResultDetailList.Sum(Function(x) x.ItemLocalTotalPrice)
                     .DocumentLocalDiscountAmount = 0D
-                    .DocumentLocalNetAmount = .DocumentNetAmount
+                    .DocumentLocalNetAmount = myResultDetailList.Sum(Function(x) x.ItemLocalTotalPriceWithGST)
                     .DocumentLocalCentBalance = 0D
-                    .DocumentLocalFinalAmount = .DocumentNetAmount
+                    .DocumentLocalFinalAmount = .DocumentLocalNetAmount
 
                     .DocumentItemGrossTotalWithGST = myResultDetailList.Sum(Function(x) x.ItemGrossTotalWithGST)
                     .DocumentItemGrossTotalWithoutGST = myResultDetailList.Sum(Function(x) x.ItemGrossTotalWithoutGST)
@@ -1142,9 +1142,8 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_CREDIT_NOTE
                     .EInvoiceDocumentTotalTaxableAmountPerTaxType = 0
                     .EInvoiceDocumentTaxExemptionDetails = String.Empty
                     .EInvoiceDocumentAmountExemptedFromTax = 0
-                    ' This is taken from the local discount total. Because the line rate is fixed
-                    ' at 1, it equals the sum of the line discounts.
-                    .EInvoiceTotalDiscountValue = .DocumentLocalItemDiscountTotalWithoutGST
+                    ' This is the sum of the line discounts in the document currency.
+                    .EInvoiceTotalDiscountValue = .DocumentItemDiscountAmountWithoutGST
                     .EInvoiceTotalFeeChargeAmount = 0
                     .EInvoiceRoundingAmount = 0
                     .EInvoiceTotalTaxAmount = .DocumentItemGSTAmount

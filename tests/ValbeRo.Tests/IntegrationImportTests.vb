@@ -227,6 +227,15 @@ Public Class IntegrationImportTests
     End Sub
 
     <Fact>
+    Public Sub DORVITIA_CusNotesAndInvoice_WriteAnUnknownLocationToTheErrorLog()
+        For Each myTask As Func(Of SmartIntegrationTaskManager, Boolean) In {Function(m) m.DoTask_DORVITIA_IMPORT_CUS_CN(), Function(m) m.DoTask_DORVITIA_IMPORT_CUS_DN(), Function(m) m.DoTask_DORVITIA_IMPORT_CUS_INVOICE()}
+            Dim myResult As ImportResult = DoRunWithColumns(myTask, AddressOf OneLineAtL1)
+            AssertLocationChecked(myResult)
+            Assert.Contains("Location ID: L1 not found.", myResult.ErrorLog)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub MELDARIA_CusInvoice_SkipsADocumentWhoseLinesDisagree()
         AssertDuplicateSkipped(DoRunWithColumns(Function(m) m.DoTask_MELDARIA_IMPORT_CUS_INVOICE(), AddressOf TwoDatesOneDocument))
     End Sub

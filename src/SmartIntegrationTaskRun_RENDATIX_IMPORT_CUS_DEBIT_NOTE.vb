@@ -514,6 +514,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_DEBIT_NOTE
 
                                         isMoveToError = True
                                         isErrorFound = True
+                                        isErrorFoundInFile = True
 
                                         Exit For
 
@@ -575,11 +576,12 @@ Continue_INSERT_CUS_DEBIT_TABLE:
                         End If
                         Try
                             System.IO.File.Copy(sFile, System.IO.Path.Combine(sProcessedFolderToMove, System.IO.Path.GetFileName(sFile)), True)
-                            ' After a duplicate, the file is copied to Processed but kept in the
-                            ' import folder, so the next run reads it again. Documents saved this
-                            ' time are then skipped by the existence check. The copy overwrites a
-                            ' file of the same name already in Processed. A failed copy or delete
-                            ' is logged and fails the file, but does not stop the run.
+                            ' After a duplicate or a zero currency rate, the file is copied to
+                            ' Processed but kept in the import folder, so the next run reads it
+                            ' again. Documents saved this time are then skipped by the existence
+                            ' check. The copy overwrites a file of the same name already in
+                            ' Processed. A failed copy or delete is logged and fails the file, but
+                            ' does not stop the run.
                             If Not isErrorFoundInFile Then
                                 System.IO.File.Delete(sFile)
                             End If
@@ -1874,6 +1876,7 @@ Continue_INSERT_CUS_DEBIT_TABLE:
 
         With FExpectedColumnList 'list of header columns as per template
 
+            .Clear()
             .Add("Document Date") '0
             .Add("Document Number") '1
             .Add("Customer ID") '2

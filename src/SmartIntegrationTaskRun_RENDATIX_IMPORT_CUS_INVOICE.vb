@@ -435,6 +435,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_INVOICE
                                     ErrorMsg = ""
                                     isMoveToError = True
                                     hasMovedToError = True
+                                    hasMovedToErrorInFile = True
                                     ' Leaves the single-row header loop, so nothing is saved or
                                     ' posted for this document; the outer loop goes on with the
                                     ' next Document Number.

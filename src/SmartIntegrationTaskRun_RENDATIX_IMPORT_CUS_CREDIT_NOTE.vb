@@ -441,6 +441,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_CREDIT_NOTE : Inherits 
 												ErrorMsg = ""
 												isMoveToError = True
 												isProcessFilesSuccess = True
+												isProcessFilesSuccessInFile = True
 												Exit For
 											ElseIf blnResult = False Then
 												Throw New Exception(strErrorCalculate)
@@ -491,9 +492,9 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_CREDIT_NOTE : Inherits 
 						End If
 						Try
 							' Copied rather than moved, so an older file of the same name in
-							' Processed is overwritten. After a duplicate in this file, the
-							' original stays in the import folder; the next run reads it again and
-							' skips its saved documents as existing.
+							' Processed is overwritten. After a duplicate or a zero currency rate in
+							' this file, the original stays in the import folder; the next run reads
+							' it again and skips its saved documents as existing.
 							IO.File.Copy(xls_fileName, IO.Path.Combine(txtArchivePath, IO.Path.GetFileName(xls_fileName)), True)
 							If isProcessFilesSuccessInFile = False Then
 								IO.File.Delete(xls_fileName)

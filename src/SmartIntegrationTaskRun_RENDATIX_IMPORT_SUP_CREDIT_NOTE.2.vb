@@ -226,6 +226,7 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_CREDIT_NOTE
                         If Not SmartIntegrationLib.IsLocationExists(locationID, Me.myDBConnection) Then
                             DoAddLog($"Location ID: {locationID} not found.")
                             sbErrorLocation.AppendLine($"Location ID: {locationID} not found.")
+                            SyncErrorLog.AppendLine($"Location ID: {locationID} not found.")
                             Me.SyncStatus = SyncStatusEnum.Failed
                         End If
                     Next
@@ -259,6 +260,7 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_CREDIT_NOTE
                             If Not SmartIntegrationLib.IsSupplierExists(SupplierID, Me.myDBConnection) Then
                                 DoAddLog($"Supplier ID: {SupplierID} not found.")
                                 sbErrorSupplier.AppendLine($"Supplier ID: {SupplierID} not found.")
+                                SyncErrorLog.AppendLine($"Supplier ID: {SupplierID} not found.")
                                 Me.SyncStatus = SyncStatusEnum.Failed
                             End If
                         Next
@@ -330,7 +332,7 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_CREDIT_NOTE
 
                                     ' get only top 1 record
                                     dtData_Per = dtData_Per.AsEnumerable() _
-                                                    .GroupBy(Function(row) New With {.AcSupInvoiceMID = row.Item("Document Number"), .DocumentDate = row.Item("Document Date")}) _
+                                                    .GroupBy(Function(row) New With {Key .AcSupInvoiceMID = row.Item("Document Number"), Key .DocumentDate = row.Item("Document Date")}) _
                                                     .Select(Function(grp) grp.First()) _
                                                     .CopyToDataTable()
 

@@ -1580,7 +1580,8 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CASH_SALES
             cScriptCSMPayment = "SELECT * FROM AcCSMPayment WHERE 1 = 2"
 
             ' A separate connection is used for each save. Each adapter opens and closes it on
-            ' its own.
+            ' its own for Fill; it is opened before the three Update calls so that they run in
+            ' one transaction.
             Using myConn As New SqlConnection(myDBConnection.DBConnectionString)
                 Dim mAdapterCSM As New SqlDataAdapter(cScriptCSM, myConn)
                 Dim mBuilderCSM As New SqlCommandBuilder(mAdapterCSM)
@@ -2167,12 +2168,18 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CASH_SALES
 
                 Next
 
-                ' The header is written first, then items, then payments. The calls are not
-                ' enclosed in one transaction, so a failure in a later call leaves the earlier
-                ' rows written.
-                mAdapterCSM.Update(dtbCSM)
-                mAdapterCSD.Update(dtbCSD)
-                mAdapterCSMPayment.Update(dtbCSMPayment)
+                ' The header is written first, then items, then payments, all in one
+                ' transaction, so a failure in a later call also undoes the earlier rows.
+                myConn.Open()
+                Using myTrans As SqlTransaction = myConn.BeginTransaction()
+                    mAdapterCSM.SelectCommand.Transaction = myTrans
+                    mAdapterCSD.SelectCommand.Transaction = myTrans
+                    mAdapterCSMPayment.SelectCommand.Transaction = myTrans
+                    mAdapterCSM.Update(dtbCSM)
+                    mAdapterCSD.Update(dtbCSD)
+                    mAdapterCSMPayment.Update(dtbCSMPayment)
+                    myTrans.Commit()
+                End Using
             End Using
             mlngResult = True
         Catch ex As Exception

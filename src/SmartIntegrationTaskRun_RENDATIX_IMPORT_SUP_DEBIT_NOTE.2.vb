@@ -155,6 +155,7 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_DEBIT_NOTE
                     If SmartIntegrationLib.IsLocationExists(docLocID, Me.myDBConnection) = False Then
                         DoAddLog(String.Format("Location ID: {0} not found.", docLocID))
                         strbUserLoc.AppendLine(String.Format("Location ID: {0} not found.", docLocID))
+                        SyncErrorLog.AppendLine(String.Format("Location ID: {0} not found.", docLocID))
                         SyncStatus = SyncStatusEnum.Failed
                     End If
                 Next
@@ -187,6 +188,7 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_DEBIT_NOTE
                         If SmartIntegrationLib.IsSupplierExists(docSupplierID, Me.myDBConnection) = False Then
                             DoAddLog(String.Format("Supplier ID: {0} not found.", docSupplierID))
                             strbSup.AppendLine(String.Format("Supplier ID: {0} not found.", docSupplierID))
+                            SyncErrorLog.AppendLine(String.Format("Supplier ID: {0} not found.", docSupplierID))
                             SyncStatus = SyncStatusEnum.Failed
                         End If
                     Next

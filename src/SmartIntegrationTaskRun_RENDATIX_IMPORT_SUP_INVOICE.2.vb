@@ -271,8 +271,8 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_INVOICE
                                     Dim intCount As Integer = 0
                                     For Each row As DataRow In dtDet.Rows
                                         intCount += 1
-                                        Dim strStockID As String = String.Empty
-                                        Dim strUOMID As String = String.Empty
+                                        Dim strStockID As String = row("Stock ID").ToString
+                                        Dim strUOMID As String = row("UOM ID").ToString
                                         Dim strItemRemark1 As String = row("Item Remark 1").ToString
                                         Dim decQty As Decimal = 1
                                         Dim decUnitPrice As Decimal = 0.0

@@ -154,6 +154,7 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_INVOICE
                     If SmartIntegrationLib.IsLocationExists(strLocationID, myDBConnection) = False Then
                         DoAddLog($"Location ID: {strLocationID} not found.")
                         strInLocation.AppendLine($"Location ID: {strLocationID} not found.")
+                        SyncErrorLog.AppendLine($"Location ID: {strLocationID} not found.")
                         ' One unknown location fails the whole file. No document in it is created,
                         ' and the move block below is skipped, so the file stays in ImportPath.
                         SyncStatus = SyncStatusEnum.Failed
@@ -176,6 +177,7 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_INVOICE
                         If SmartIntegrationLib.IsSupplierExists(strSupplierID, myDBConnection) = False Then
                             DoAddLog($"Supplier ID: {strSupplierID} not found.")
                             strInSupplier.AppendLine($"Supplier ID: {strSupplierID} not found.")
+                            SyncErrorLog.AppendLine($"Supplier ID: {strSupplierID} not found.")
                             SyncStatus = SyncStatusEnum.Failed
                         End If
                     Next

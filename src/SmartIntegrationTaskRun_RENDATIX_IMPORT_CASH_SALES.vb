@@ -144,6 +144,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CASH_SALES
                     If SmartIntegrationLib.IsLocationExists(cLoop_AcLocationID, myDBConnection) = False Then
                         DoAddLog(String.Format("Location ID: {0} not found.", cLoop_AcLocationID))
                         errLog_AcLocationID.AppendLine(String.Format("Location ID: {0} not found.", cLoop_AcLocationID))
+                        SyncErrorLog.AppendLine(String.Format("Location ID: {0} not found.", cLoop_AcLocationID))
                         SyncStatus = SyncStatusEnum.Failed
                     End If
                 Next
@@ -166,6 +167,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CASH_SALES
                     If SmartIntegrationLib.IsExists_AcCustomerID(cLoop_AcCustomerID, myDBConnection) = False Then
                         DoAddLog(String.Format("Customer ID: {0} not found.", cLoop_AcCustomerID))
                         errLog_AcCustomerID.AppendLine(String.Format("Customer ID: {0} not found.", cLoop_AcCustomerID))
+                        SyncErrorLog.AppendLine(String.Format("Customer ID: {0} not found.", cLoop_AcCustomerID))
                         SyncStatus = SyncStatusEnum.Failed
                     End If
                 Next
@@ -185,6 +187,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CASH_SALES
                     If SmartIntegrationLib.IsExists_AcPaymentCode(cLoop_AcPaymentCode, myDBConnection) = False Then
                         DoAddLog(String.Format("Payment Code: {0} not found.", cLoop_AcPaymentCode))
                         errLog_AcPaymentCode.AppendLine(String.Format("Payment Code: {0} not found.", cLoop_AcPaymentCode))
+                        SyncErrorLog.AppendLine(String.Format("Payment Code: {0} not found.", cLoop_AcPaymentCode))
                         SyncStatus = SyncStatusEnum.Failed
                     End If
                 Next

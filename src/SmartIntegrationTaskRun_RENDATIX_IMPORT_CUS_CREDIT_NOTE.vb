@@ -213,6 +213,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_CREDIT_NOTE : Inherits 
 					If SmartIntegrationLib.IsLocationExists(txtLocationID, myDBConnection) = False Then
 						DoAddLog(String.Format("Location ID: {0} not found.", txtLocationID))
 						mySB_Location.AppendLine(String.Format("Location ID: {0} not found.", txtLocationID))
+						Me.SyncErrorLog.AppendLine(String.Format("Location ID: {0} not found.", txtLocationID))
 						SyncStatus = SyncStatusEnum.Failed
 					End If
 				Next
@@ -239,6 +240,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_CREDIT_NOTE : Inherits 
 						If SmartIntegrationLib.IsExists_AcCustomerID(txtAcCustomerID, myDBConnection) = False Then
 							DoAddLog(String.Format("Customer ID: {0} not found.", txtAcCustomerID))
 							mySB_Customer.AppendLine(String.Format("Customer ID: {0} not found.", txtAcCustomerID))
+							Me.SyncErrorLog.AppendLine(String.Format("Customer ID: {0} not found.", txtAcCustomerID))
 							SyncStatus = SyncStatusEnum.Failed
 						End If
 					Next

@@ -235,6 +235,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_DEBIT_NOTE
                     If SmartIntegrationLib.IsLocationExists(strLocationID, myDBConnection) = False Then
                         Call DoAddLog(String.Format("Location ID: {0} not found.", strLocationID))
                         stbLocationError.AppendLine(String.Format("Location ID: {0} not found.", strLocationID))
+                        SyncErrorLog.AppendLine(String.Format("Location ID: {0} not found.", strLocationID))
                         SyncStatus = SyncStatusEnum.Failed
                     End If
                 Next
@@ -264,6 +265,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_DEBIT_NOTE
                         If SmartIntegrationLib.IsExists_AcCustomerID(strCustomerID, myDBConnection) = False Then
                             Call DoAddLog(String.Format("Customer ID: {0} not found.", strCustomerID))
                             stbCustomerError.AppendLine(String.Format("Customer ID: {0} not found.", strCustomerID))
+                            SyncErrorLog.AppendLine(String.Format("Customer ID: {0} not found.", strCustomerID))
                             SyncStatus = SyncStatusEnum.Failed
                         End If
                     Next

@@ -196,6 +196,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_INVOICE
                     If SmartIntegrationLib.IsLocationExists(tmpLocationID, myDBConnection) = False Then
                         DoAddLog(String.Format("Location ID: {0} not found.", tmpLocationID))
                         strBuilder_CheckLocationIsExists.AppendLine(String.Format("Location ID: {0} not found.", tmpLocationID))
+                        Me.SyncErrorLog.AppendLine(String.Format("Location ID: {0} not found.", tmpLocationID))
 
                         ' Failed stops the customer check and the import for this file only. The
                         ' file is neither copied to Processed nor moved to Error and stays in the
@@ -230,6 +231,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_INVOICE
                         If SmartIntegrationLib.IsExists_AcCustomerID(tmpCustID, myDBConnection) = False Then
                             DoAddLog(String.Format("Customer ID: {0} not found.", tmpCustID))
                             strBuilder_CheckCustIsExists.AppendLine(String.Format("Customer ID: {0} not found.", tmpCustID))
+                            Me.SyncErrorLog.AppendLine(String.Format("Customer ID: {0} not found.", tmpCustID))
 
                             SyncStatus = SyncStatusEnum.Failed
                         End If

@@ -274,6 +274,16 @@ Public Class IntegrationImportTests
     End Sub
 
     <Fact>
+    Public Sub RENDATIX_SupCreditNote_DoesNotSkipADocumentWhoseLinesAgree()
+        ' Two lines of one credit note with the same number and date make one document. Blank
+        ' locations and suppliers are not looked up, so the run gets to the document.
+        Dim myLine As New Dictionary(Of String, String) From {{"Document Number", "DOC1"}, {"Document Date", "01/02/2024"}, {"Location ID", ""}, {"Supplier ID", ""}}
+        Dim myResult As ImportResult = DoRunWithColumns(Function(m) m.DoTask_RENDATIX_IMPORT_SUP_CN(), Function(c) MakeRows(c.Union({"Supplier Name", "Document Reference", "Document Remark", "EInvoiceRefNumberCustom", "TaxAmt", "Document Number Original"}).ToList(), myLine, myLine))
+        Assert.Contains("Creating New Document: DOC1", myResult.ProcessLog)
+        Assert.DoesNotContain("Record skipped due to Duplicate", myResult.ProcessLog)
+    End Sub
+
+    <Fact>
     Public Sub WELVIZO_CusInvoice_RejectsABadCsvFileAndReadsTheNext()
         ' The bad file keeps "Branch ID": a file without it switches the run to "Branch Code".
         Dim myResult As ImportResult = DoRunWithColumns(Function(m) m.DoTask_WELVIZO_IMPORT_CUS_INVOICE(), Function(c) MakeRows(c.Concat({"Branch ID"}).ToList()), ".csv", "Branch ID")

@@ -122,7 +122,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CUS_CREDIT_NOTE
                 If Not myGetData Is Nothing AndAlso myGetData.Tables.Count > 0 Then
 
                     Dim dtLine As DataTable = myGetData.Tables(0)
-                    Dim headerColumns() As String = {"Document Number", "AcCustomerID", "CompanyName", "Salesman ID", "TERMS",
+                    Dim headerColumns() As String = {"Document Number", "Customer ID", "CompanyName", "Salesman ID", "TERMS",
                         "Document Reference", "Document Remark", "Location ID",
                         "Document Number Orig", "Stock ID", "Item Remark 1", "UOM ID", "Classification"}
 
@@ -1848,6 +1848,7 @@ ExitProcess:
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
         With FExpectedColumnList
+            .Clear()
             .Add("Document Date")
             .Add("Document Number")
             .Add("Customer ID")

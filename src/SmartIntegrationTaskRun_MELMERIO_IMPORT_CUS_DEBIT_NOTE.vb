@@ -288,8 +288,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CUS_DEBIT_NOTE
                                 DvAcCusDebitNoteM.RowFilter = myCmd1.GenerateScript(False)
 
                                 ' ToTable throws if any listed column is absent from the sheet.
-                                ' Only Document Date, Document Number, Customer ID, CompanyName
-                                ' and Location ID among these are checked by IsValidExcelColumns.
+                                ' Every one of these is checked by IsValidExcelColumns.
                                 Dim fldArr() As String = {"Document Date", "Document Number", "Customer ID", "CompanyName", "Salesman ID", "TERMS", "Document Reference", "Document Remark", "Location ID", "Document Number Orig"}
 
                                 Dim dtAcCusDebitNoteM As DataTable = DvAcCusDebitNoteM.ToTable(False, fldArr)
@@ -342,9 +341,8 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CUS_DEBIT_NOTE
                                         ' document number.
                                         DvAcCusDebitNoteD.RowFilter = myCmd1.GenerateScript(False)
 
-                                        ' Tax, TaxInclusive and TaxAmt are not in
-                                        ' FExpectedColumnList, so a sheet without them passes the
-                                        ' column check and then throws here.
+                                        ' Every column listed here is in FExpectedColumnList, so
+                                        ' a sheet without one is moved to Error before this point.
                                         Dim fldArr2() As String = {"Stock ID", "Item Remark 1", "Quantity", "UOM ID", "Unit Price", "Discount", "Tax", "TaxInclusive", "TaxAmt", "Amount", "Classification"}
                                         Dim dtAcCusDebitNoteD As DataTable = DvAcCusDebitNoteD.ToTable(False, fldArr2)
 
@@ -1933,6 +1931,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CUS_DEBIT_NOTE
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
         With FExpectedColumnList
+            .Clear()
             .Add("Document Date")
             .Add("Document Number")
             .Add("Customer ID")
@@ -1950,6 +1949,15 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CUS_DEBIT_NOTE
             .Add("Location ID")
 
             .Add("Classification")
+
+            .Add("Salesman ID")
+            .Add("TERMS")
+            .Add("Document Reference")
+            .Add("Document Remark")
+            .Add("Document Number Orig")
+            .Add("Tax")
+            .Add("TaxInclusive")
+            .Add("TaxAmt")
 
         End With
     End Sub

@@ -236,8 +236,8 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CUS_CREDIT_NOTE
                         '-- START Manage Data
                         SmartIntegrationLib.DoAddSalesmans(myGetData.Tables(0).Rows.Cast(Of DataRow)().[Select](Function(row) row.Field(Of String)("Salesman ID")).Distinct().ToList(), myDBConnection)
                         ' Called once per file with each distinct value, before any document is
-                        ' built. "Salesman ID" and "TERMS" are not in the required column list, so
-                        ' if either is absent Field throws and the run ends.
+                        ' built. "Salesman ID" and "TERMS" are in the required column list, so a
+                        ' file without either has gone to Error before this point.
                         SmartIntegrationLib.DoAddTerms(myGetData.Tables(0).Rows.Cast(Of DataRow)().[Select](Function(row) row.Field(Of String)("TERMS")).Distinct().ToList(), myDBConnection)
                         '-- END Manage Data
 
@@ -1841,10 +1841,8 @@ ExitProcess:
     End Function
 
     ''' <summary>
-    ''' These are the columns checked up front. Other columns the import reads, such as "Salesman
-    ''' ID", "Terms", "Tax", "TaxInclusive", "TaxAmt", "Document Reference", "Document Remark" and
-    ''' "Document Number Orig", must still be present. Otherwise reading them throws and ends the
-    ''' run.
+    ''' These are the columns checked up front: every column the import reads, so a file lacking
+    ''' one goes to Error instead of throwing and ending the run.
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
         With FExpectedColumnList
@@ -1863,6 +1861,14 @@ ExitProcess:
             .Add("Amount")
             .Add("Location ID")
             .Add("Classification")
+            .Add("Salesman ID")
+            .Add("TERMS")
+            .Add("Document Reference")
+            .Add("Document Remark")
+            .Add("Document Number Orig")
+            .Add("Tax")
+            .Add("TaxInclusive")
+            .Add("TaxAmt")
         End With
     End Sub
 

@@ -679,10 +679,8 @@ exitsub:
     Private FExpectedColumnList As New List(Of String)
 
     ''' <summary>
-    ''' Columns checked before any processing. Columns read later but not listed here, such as
-    ''' Salesman ID, TERMS, Tax, TaxAmt, Discount, TaxInclusive, Document Reference and Document
-    ''' Remark, are not verified at this step. A file lacking one of them raises an exception when
-    ''' that column is first read, and that ends the run.
+    ''' Columns checked before any processing: every column read later, so a file lacking one of
+    ''' them goes to Error instead of raising an exception that ends the run.
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
         With FExpectedColumnList
@@ -700,6 +698,14 @@ exitsub:
             .Add("Amount")
             .Add("Location ID")
             .Add("Classification")
+            .Add("Salesman ID")
+            .Add("TERMS")
+            .Add("Document Reference")
+            .Add("Document Remark")
+            .Add("Discount")
+            .Add("Tax")
+            .Add("TaxInclusive")
+            .Add("TaxAmt")
         End With
     End Sub
 

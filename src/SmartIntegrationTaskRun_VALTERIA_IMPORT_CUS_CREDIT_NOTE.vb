@@ -205,11 +205,18 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_CREDIT_NOTE
                             ' Distinct on date, document number, reference number and matric
                             ' number. Every line of one document has to repeat the same four
                             ' values. If any of them differ, this produces more than one row, and
-                            ' each row runs the create, save and post steps below.
+                            ' the document is counted as an error and not created.
                             Dim dt As DataTable = filteredView.ToTable(True, columnsToFilter)
                             ' Filled only for rows whose matric number is a known customer, and
                             ' DoCalculate reads it back.
                             dt.Columns.Add("AcCustomerID", GetType(String))
+                            If dt.Rows.Count > 1 Then
+                                Dim errHeader As String = String.Format("Date, reference or matric number differ between lines of Document: {0}", strDocNo)
+                                DoAddLog(errHeader)
+                                AddToTaskLog(LogTime, LogCount, file, 0, 0, 0, errHeader, "")
+                                ErrCounter += 1
+                                Continue For
+                            End If
                             For Each row As DataRow In dt.Rows
                                 strDocumentCustomerFullName = row(colNameDocMatricNumber).ToString()
 
@@ -1676,7 +1683,9 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_CREDIT_NOTE
     ''' The order of this list is the order in which missing headers are reported.
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
+        colNameDocNumber = "Doc No."
         With FExpectedColumnList
+            .Clear()
             .Add(colNameDocDate)
             .Add(colNameDocNumber)
             .Add(colNameFeeType)

@@ -220,9 +220,9 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_CREDIT_NOTE
                             Dim strMasterColumns() As String = {colNameDocDate, colNameDocNumber, colNameDocRefNum}
                             ' ToTable with distinct = True keeps one row per distinct combination
                             ' of date, number and invoice number. If the rows of one document
-                            ' disagree on date or invoice number, this loop runs more than once
-                            ' for the same number. Each pass hands the whole dtMaster and the
-                            ' whole dtDetail to DoCalculate.
+                            ' disagree on date or invoice number, the loop still stops after its
+                            ' first pass, so the note is saved once. That pass hands the whole
+                            ' dtMaster and the whole dtDetail to DoCalculate.
                             Dim dtMaster As DataTable = dvMaster.ToTable(True, strMasterColumns)
 
                             For Each pRowM As DataRow In dtMaster.Rows
@@ -316,6 +316,7 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_CREDIT_NOTE
                                 If Not DoPostingTransaction(myAcCusCreditNoteM, strPostError) Then
                                     Throw New Exception(strPostError)
                                 End If
+                                Exit For
                             Next
                         Else
                             DoAddLog(String.Format("Record skipped due to Document already exists: {0}", strDocNumber))
@@ -1721,6 +1722,7 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_CREDIT_NOTE
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
         With FExpectedColumnList
+            .Clear()
             .Add(colNameDocDate)
             .Add(colNameDocNumber)
             .Add(colNameFeeType)

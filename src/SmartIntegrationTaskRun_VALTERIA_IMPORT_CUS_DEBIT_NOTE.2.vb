@@ -275,7 +275,7 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_DEBIT_NOTE
                                                              }
                             ' Date and Invoice Number must be the same on every row of one Doc No.
                             ' If they differ, this distinct table holds more than one row, and the
-                            ' loop below builds, saves and posts the note once per row.
+                            ' loop below still builds, saves and posts the note only once.
                             ' DoCalculate also receives the whole table each time, and the last
                             ' row it reads sets the header.
                             Dim dtDocument As DataTable = dv.ToTable(True, columnListDT1)
@@ -336,11 +336,11 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_DEBIT_NOTE
                                     Dim ItemQuantity As Decimal = 1
                                     Dim ItemUnitPrice As Decimal
                                     ' This loop only writes log lines and its values are not
-                                    ' saved. Convert.ToDecimal on an empty string throws
-                                    ' FormatException, which reaches the outer Catch and ends the
-                                    ' whole run before DoCalculate can apply its zero default for
-                                    ' a blank amount.
-                                    ItemUnitPrice = System.Convert.ToDecimal(rowItem(colNameDocItemDebitAmount).ToString)
+                                    ' saved. A blank amount is logged as zero, matching the
+                                    ' default that DoCalculate applies.
+                                    If Not String.IsNullOrEmpty(rowItem(colNameDocItemDebitAmount).ToString) Then
+                                        ItemUnitPrice = System.Convert.ToDecimal(rowItem(colNameDocItemDebitAmount).ToString)
+                                    End If
                                     Dim ItemDiscountAmount As Decimal = 0
                                     Dim ItemTaxCode As String = String.Empty
                                     Dim ItemTaxAmount As Decimal = 0
@@ -411,6 +411,7 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_DEBIT_NOTE
                                     Throw New Exception(sbPostingStatusMessage)
                                 End If
 
+                                Exit For
                             Next
                         Else
                             'Skip, record it in log

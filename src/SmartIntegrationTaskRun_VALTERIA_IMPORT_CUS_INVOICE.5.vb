@@ -283,12 +283,13 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE
                                     Dim ItemRemark As String = rowDetl("Description").ToString
                                     Dim ItemQuantity As Decimal = 1
                                     ' This figure is only for the log; DoCalculate reads the price
-                                    ' again from DetlDt. Convert.ToDecimal of an empty string
-                                    ' throws FormatException, so a blank or DBNull Debit Amount
-                                    ' stops the run here through the outer Catch and never reaches
-                                    ' the zero default in DoCalculate. Parsing follows the current
-                                    ' culture, because the cell is turned into text first.
-                                    Dim ItemUnitPrice As Decimal = Convert.ToDecimal(rowDetl("Debit Amount").ToString)
+                                    ' again from DetlDt. A blank or DBNull Debit Amount is logged as
+                                    ' zero, matching the default in DoCalculate. Parsing follows the
+                                    ' current culture, because the cell is turned into text first.
+                                    Dim ItemUnitPrice As Decimal = 0
+                                    If Not String.IsNullOrEmpty(rowDetl("Debit Amount").ToString) Then
+                                        ItemUnitPrice = Convert.ToDecimal(rowDetl("Debit Amount").ToString)
+                                    End If
                                     Dim ItemDiscountAmount As Decimal = 0
                                     Dim ItemTaxCode As String = String.Empty
                                     Dim ItemTaxAmount As Decimal = 0

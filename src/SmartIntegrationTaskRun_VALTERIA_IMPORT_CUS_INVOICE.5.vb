@@ -254,8 +254,8 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE
                             ' ToTable(True, ...) keeps one row per distinct pair of System Log
                             ' Date and Doc No. Every line of a document must therefore carry the
                             ' same date. Two dates under one Doc No. would give two header rows,
-                            ' and each pass of the loop below would build an invoice with the same
-                            ' ID and all of that document's lines.
+                            ' and the loop below still stops after its first pass, so the invoice
+                            ' is saved once.
                             Dim HderDt = mySourceDataView.ToTable(True, ColumnList)
 
                             For Each rowHder As DataRow In HderDt.Rows
@@ -350,6 +350,7 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE
                                     Throw New Exception(mtoPostError)
                                 End If
 
+                                Exit For
                             Next
 
                         Else

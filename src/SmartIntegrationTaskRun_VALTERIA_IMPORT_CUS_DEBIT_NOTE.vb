@@ -216,10 +216,18 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_DEBIT_NOTE
 
                             ' ToTable(True, ...) keeps one row per distinct combination of date,
                             ' number, reference and matric number. A document whose rows disagree
-                            ' on any of these yields several header rows, and each is processed in
-                            ' the loop below.
+                            ' on any of these yields several header rows; it counts as a failure
+                            ' and is not created.
                             Dim dtCopy As DataTable = dv.ToTable(True, caseCol)
                             dtCopy.Columns.Add("AcCustomerID", GetType(String))
+                            If dtCopy.Rows.Count > 1 Then
+                                Dim errHeader As String = String.Format("Date, reference or matric number differ between lines of Document: {0}", docNo)
+                                DoAddLog(errHeader)
+                                SyncErrorLog.AppendLine(errHeader)
+                                AddToTaskLog(myLogDateTime, myLogCounter, strFile, 0, 0, 0, errHeader, "")
+                                intFailedToImportCount += 1
+                                Continue For
+                            End If
 
                             For Each dr As DataRow In dtCopy.Rows
 

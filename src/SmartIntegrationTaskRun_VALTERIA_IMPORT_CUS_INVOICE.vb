@@ -206,11 +206,18 @@ Partial Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE
                         Dim Cols As String() = {colNameDocDate, colNameDocNumber, colNameDocMatricNumber}
                         ' Header rows are distinct on date, number and matric number together.
                         ' Rows sharing a document number but differing in date or matric
-                        ' number give separate header rows, and each gets every line of that
-                        ' document.
+                        ' number give separate header rows; such a document counts as a failure
+                        ' and is not created.
                         Dim dtHeader As DataTable = dv.ToTable(True, Cols)
 
                         dtHeader.Columns.Add("AcCustomerID", GetType(String))
+                        If dtHeader.Rows.Count > 1 Then
+                            Dim errHeader As String = $"Date or matric number differ between lines of Document: {docNo}"
+                            Me.DoAddLog(errHeader)
+                            Me.AddToTaskLog(TimeStart, AddNo, file, 0, 0, 0, errHeader, "")
+                            failCount += 1
+                            Continue For
+                        End If
 
                         For Each drHeader As DataRow In dtHeader.Rows
 

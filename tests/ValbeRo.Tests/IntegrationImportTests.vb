@@ -261,6 +261,17 @@ Public Class IntegrationImportTests
     End Sub
 
     <Fact>
+    Public Sub MELMERIO_CusDebitNote_SendsAFileWithoutItsTaxColumnToError()
+        ' Tax is read for every line; a file without it goes to Error instead of ending the run.
+        Dim myBad As ImportResult = DoRunImport(Function(m) m.DoTask_MELMERIO_IMPORT_CUS_DN(), New Dictionary(Of String, List(Of String())) From {{"a.xlsx", New List(Of String()) From {New String() {"Unknown"}, New String() {"1"}}}})
+        Dim myColumns As List(Of String) = myBad.MissingColumns()
+        myColumns.Remove("Tax")
+        Dim myResult As ImportResult = DoRunImport(Function(m) m.DoTask_MELMERIO_IMPORT_CUS_DN(), New Dictionary(Of String, List(Of String())) From {{"b.xlsx", OneLineAtL1(myColumns)}})
+        Assert.Equal(New List(Of String) From {"Tax"}, myResult.MissingColumns())
+        Assert.True(myResult.IsIn("Error", "b.xlsx"))
+    End Sub
+
+    <Fact>
     Public Sub BRAVETOR_Customer_RejectsABadFileAndReadsTheNext()
         ' The run also copies four columns that its check does not ask for.
         Dim myResult As ImportResult = DoRunWithColumns(Function(m) m.DoTask_BRAVETOR_IMPORT_CUSTOMER(),

@@ -1311,9 +1311,9 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_CREDIT_NOTE
                 myAcCusCreditNoteM.DocumentFinalAmount = myAcCusCreditNoteM.DocumentNetAmount
                 myAcCusCreditNoteM.DocumentLocalItemTotalPrice = myAcCusCreditNoteD.Sum(Function(x) x.ItemLocalTotalPrice)
                 myAcCusCreditNoteM.DocumentLocalDiscountAmount = 0
-                myAcCusCreditNoteM.DocumentLocalNetAmount = myAcCusCreditNoteM.DocumentNetAmount
+                myAcCusCreditNoteM.DocumentLocalNetAmount = myAcCusCreditNoteM.DocumentNetAmount * myCurrencyRate
                 myAcCusCreditNoteM.DocumentLocalCentBalance = 0
-                myAcCusCreditNoteM.DocumentLocalFinalAmount = myAcCusCreditNoteM.DocumentNetAmount
+                myAcCusCreditNoteM.DocumentLocalFinalAmount = myAcCusCreditNoteM.DocumentLocalNetAmount
                 myAcCusCreditNoteM.DocumentItemGrossTotalWithGST = myAcCusCreditNoteD.Sum(Function(x) x.ItemGrossTotalWithGST)
                 myAcCusCreditNoteM.DocumentItemGrossTotalWithoutGST = myAcCusCreditNoteD.Sum(Function(x) x.ItemGrossTotalWithoutGST)
                 myAcCusCreditNoteM.DocumentItemDiscountAmountWithGST = myAcCusCreditNoteD.Sum(Function(x) x.ItemDiscountAmountWithGST)
@@ -2021,6 +2021,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_CREDIT_NOTE
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
         With FExpectedColumnList
+            .Clear()
             .Add("Document Date")
             .Add("Document Number")
             .Add("Customer ID")

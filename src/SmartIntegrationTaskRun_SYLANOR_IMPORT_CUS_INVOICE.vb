@@ -70,8 +70,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_INVOICE
         Dim myEInvoiceApiClient As New SmartEInvoiceRestApiClientManager(AcCompanyID, myDBConnection)
 
         Try
-            ' Set only when a document number repeats with different dates. It decides both
-            ' whether processed files are deleted and the final status.
+            ' Set when a file fails its column check, a document number repeats with different
+            ' dates or DoCalculate rejects a document. It ends the run as Failed.
             Dim myHasError As Boolean = False
             Dim mySmartIntegrationManager As New SmartIntegrationManager(myDBConnection.DBConnectionString)
 
@@ -101,6 +101,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_INVOICE
                 ' SyncStatus is reset for each file, so a failed location or customer check blocks
                 ' only the file it came from.
                 SyncStatus = SyncStatusEnum.Success
+                isMoveToError = False
                 NoOfFileProcessed += 1
                 ' This counts files, not sheet rows.
                 TotalProcessedRecord = TotalProcessedRecord + 1
@@ -188,6 +189,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_INVOICE
                     If Not SmartIntegrationLib.IsLocationExists(AcLocationID, myDBConnection) Then
                         DoAddLog($"Location ID: {AcLocationID} not found.")
                         myLocationEmptyError.AppendLine($"Location ID: {AcLocationID} not found.")
+                        SyncErrorLog.AppendLine($"{ImportFile}: Location ID: {AcLocationID} not found.")
                         SyncStatus = SyncStatusEnum.Failed
                     End If
                 Next
@@ -208,6 +210,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_INVOICE
                         If Not SmartIntegrationLib.IsExists_AcCustomerID(AcCustomerID, myDBConnection) Then
                             DoAddLog($"Customer ID: {AcCustomerID} not found.")
                             myCustomerIDEmptyError.AppendLine($"Customer ID: {AcCustomerID} not found.")
+                            SyncErrorLog.AppendLine($"{ImportFile}: Customer ID: {AcCustomerID} not found.")
                             SyncStatus = SyncStatusEnum.Failed
                         End If
                     Next
@@ -407,15 +410,16 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_INVOICE
                                         If isHasError = True Then
                                             DoAddLog($"----------------------------------------------------------------------------------------------------")
                                             DoAddLog($"{ErrorMsg}")
+                                            SyncErrorLog.AppendLine($"{DocumentNumber}: {ErrorMsg}")
+                                            myHasError = True
                                             DoAddLog($"----------------------------------------------------------------------------------------------------{vbCrLf}")
                                             isHasError = False
                                             ErrorMsg = ""
                                             isMoveToError = True
                                             ' Exit For leaves the single-pass header loop, so
                                             ' processing goes on with the next document number.
-                                            ' Neither error flag is set here, so a document
-                                            ' skipped this way does not by itself keep the source
-                                            ' file in the import folder or mark the run as failed.
+                                            ' The run ends as Failed, and the file goes to the
+                                            ' Error folder instead of Processed.
                                             Exit For
                                         End If
 
@@ -457,12 +461,14 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_INVOICE
                         Next
 
                         ' Reached even when some documents were skipped as existing or rejected by
-                        ' DoCalculate.
-                        If Not IO.Directory.Exists(myImportPathProcessed) Then
-                            IO.Directory.CreateDirectory(myImportPathProcessed)
+                        ' DoCalculate. A file with a document rejected by DoCalculate goes to the
+                        ' Error folder instead of Processed.
+                        Dim myTargetPath As String = If(isMoveToError, myImportPathError, myImportPathProcessed)
+                        If Not IO.Directory.Exists(myTargetPath) Then
+                            IO.Directory.CreateDirectory(myTargetPath)
                         End If
                         Try
-                            IO.File.Copy(ImportFile, IO.Path.Combine(myImportPathProcessed, IO.Path.GetFileName(ImportFile)), True)
+                            IO.File.Copy(ImportFile, IO.Path.Combine(myTargetPath, IO.Path.GetFileName(ImportFile)), True)
                             ' The copy always happens. The delete happens only when no duplicate
                             ' number has been found in this file. A file left behind is
                             ' imported again on the next run, where documents already saved are
@@ -481,8 +487,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_INVOICE
 
             Next
 
-            ' The run fails when a file had missing columns or a duplicate number, or failed its
-            ' location or customer check.
+            ' The run fails when a file had missing columns, a duplicate number or a document
+            ' rejected by DoCalculate, or failed its location or customer check.
             If myHasError = False AndAlso SyncStatus <> SyncStatusEnum.Failed Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()
@@ -1063,9 +1069,9 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_INVOICE
                     myAcCusInvoiceM.DocumentFinalAmount = myAcCusInvoiceM.DocumentNetAmount
                     myAcCusInvoiceM.DocumentLocalItemTotalPrice = myAcCusInvoiceD.Sum(Function(x) x.ItemLocalTotalPrice)
                     myAcCusInvoiceM.DocumentLocalDiscountAmount = 0
-                    myAcCusInvoiceM.DocumentLocalNetAmount = myAcCusInvoiceM.DocumentNetAmount
+                    myAcCusInvoiceM.DocumentLocalNetAmount = myAcCusInvoiceM.DocumentNetAmount * myCurrencyRate
                     myAcCusInvoiceM.DocumentLocalCentBalance = 0
-                    myAcCusInvoiceM.DocumentLocalFinalAmount = myAcCusInvoiceM.DocumentNetAmount
+                    myAcCusInvoiceM.DocumentLocalFinalAmount = myAcCusInvoiceM.DocumentLocalNetAmount
                     myAcCusInvoiceM.DocumentItemGrossTotalWithGST = myAcCusInvoiceD.Sum(Function(x) x.ItemGrossTotalWithGST)
                     myAcCusInvoiceM.DocumentItemGrossTotalWithoutGST = myAcCusInvoiceD.Sum(Function(x) x.ItemGrossTotalWithoutGST)
                     myAcCusInvoiceM.DocumentItemDiscountAmountWithGST = myAcCusInvoiceD.Sum(Function(x) x.ItemDiscountAmountWithGST)
@@ -1084,7 +1090,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_INVOICE
                     myAcCusInvoiceM.EInvoiceDocumentTotalTaxableAmountPerTaxType = 0
                     myAcCusInvoiceM.EInvoiceDocumentTaxExemptionDetails = String.Empty
                     myAcCusInvoiceM.EInvoiceDocumentAmountExemptedFromTax = 0
-                    myAcCusInvoiceM.EInvoiceTotalDiscountValue = myAcCusInvoiceM.DocumentLocalItemDiscountTotalWithoutGST
+                    myAcCusInvoiceM.EInvoiceTotalDiscountValue = myAcCusInvoiceM.DocumentItemDiscountAmountWithoutGST
                     myAcCusInvoiceM.EInvoiceTotalFeeChargeAmount = 0
                     myAcCusInvoiceM.EInvoiceRoundingAmount = 0
                     myAcCusInvoiceM.EInvoiceTotalTaxAmount = myAcCusInvoiceM.DocumentItemGSTAmount
@@ -1707,6 +1713,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_INVOICE
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
         With FExpectedColumnList
+            .Clear()
             .Add("Document Date")
             .Add("Document Number")
             .Add("Customer ID")

@@ -75,7 +75,7 @@ Partial Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_CREDIT_NOTE
                 If ds IsNot Nothing AndAlso ds.Tables.Count > 0 Then
                     Dim dtData As DataTable = ds.Tables(0)
 
-                    Dim ColumnTitles() As String = {"Document Number", "Supplier ID", "Supplier Name", "Document Reference", "Document Remark", "Stock ID", "Item Remark 1", "UOM ID", "LocationID", "Classification", "Document Number Orig"}
+                    Dim ColumnTitles() As String = {"Document Number", "Supplier ID", "Supplier Name", "Document Reference", "Document Remark", "Stock ID", "Item Remark 1", "UOM ID", "Location ID", "Classification", "Document Number Orig"}
 
                     ' Trimming covers only the listed text columns that exist in the sheet. DBNull
                     ' cells are left as they are.
@@ -143,7 +143,8 @@ Partial Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_CREDIT_NOTE
                 Next
 
                 If Me.SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Failed Then
-
+                    SyncErrorLog.AppendLine(FilePath)
+                    SyncErrorLog.Append(ErrorMessage.ToString)
                 Else
 
                     ' Document numbers are compared after the trim above, so values that differ

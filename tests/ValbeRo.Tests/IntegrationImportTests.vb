@@ -256,6 +256,14 @@ Public Class IntegrationImportTests
     End Sub
 
     <Fact>
+    Public Sub SYLANOR_SupCreditNote_TrimsAPaddedLocationIDAndLogsTheFailedCheck()
+        Dim myResult As ImportResult = DoRunWithColumns(Function(m) m.DoTask_SYLANOR_IMPORT_SUP_CN(),
+                                                        Function(c) MakeRows(c, New Dictionary(Of String, String) From {{"Document Number", "DOC1"}, {"Document Date", "01/02/2024"}, {"Location ID", " L1 "}}))
+        AssertLocationChecked(myResult)
+        Assert.Contains("Location ID: L1 not found.", myResult.ErrorLog)
+    End Sub
+
+    <Fact>
     Public Sub MELMERIO_CusDebitNote_RejectsABadFileAndChecksTheNext()
         AssertLocationChecked(DoRunWithColumns(Function(m) m.DoTask_MELMERIO_IMPORT_CUS_DN(), AddressOf OneLineAtL1))
     End Sub

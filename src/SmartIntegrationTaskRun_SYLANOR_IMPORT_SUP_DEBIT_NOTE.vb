@@ -797,6 +797,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_DEBIT_NOTE
                 End If
                 ' The buyer side always carries the company's own registration, whichever source
                 ' was used for the supplier.
+                myAcSupDebitNoteM.EInvoiceRegName_Buyer = myCompanySetting.EInvoiceRegName
                 myAcSupDebitNoteM.EInvoiceRegTIN_Buyer = myCompanySetting.EInvoiceRegTIN
                 myAcSupDebitNoteM.EInvoiceRegNumber_Buyer = myCompanySetting.EInvoiceRegNumber
 
@@ -1189,9 +1190,9 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_DEBIT_NOTE
                 myAcSupDebitNoteM.DocumentLocalItemTotalPrice = myAcSupDebitNoteD.Sum(Function(x) x.ItemLocalTotalPrice)
 
                 myAcSupDebitNoteM.DocumentLocalDiscountAmount = 0
-                myAcSupDebitNoteM.DocumentLocalNetAmount = myAcSupDebitNoteM.DocumentNetAmount
+                myAcSupDebitNoteM.DocumentLocalNetAmount = myAcSupDebitNoteM.DocumentNetAmount * myCurrencyRate
                 myAcSupDebitNoteM.DocumentLocalCentBalance = 0
-                myAcSupDebitNoteM.DocumentLocalFinalAmount = myAcSupDebitNoteM.DocumentNetAmount
+                myAcSupDebitNoteM.DocumentLocalFinalAmount = myAcSupDebitNoteM.DocumentLocalNetAmount
 
 
                 myAcSupDebitNoteM.DocumentItemGrossTotalWithGST = myAcSupDebitNoteD.Sum(Function(x) x.ItemGrossTotalWithGST)
@@ -1216,7 +1217,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_DEBIT_NOTE
                 myAcSupDebitNoteM.EInvoiceDocumentTotalTaxableAmountPerTaxType = 0
                 myAcSupDebitNoteM.EInvoiceDocumentTaxExemptionDetails = String.Empty
                 myAcSupDebitNoteM.EInvoiceDocumentAmountExemptedFromTax = 0
-                myAcSupDebitNoteM.EInvoiceTotalDiscountValue = myAcSupDebitNoteM.DocumentLocalItemDiscountTotalWithoutGST
+                myAcSupDebitNoteM.EInvoiceTotalDiscountValue = myAcSupDebitNoteM.DocumentItemDiscountAmountWithoutGST
                 myAcSupDebitNoteM.EInvoiceTotalFeeChargeAmount = 0
                 myAcSupDebitNoteM.EInvoiceRoundingAmount = 0
                 ' Excluding tax is the sum of line totals less the document discount, which is
@@ -1886,6 +1887,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_DEBIT_NOTE
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
         With FExpectedColumnList
+            .Clear()
             .Add("Document Date")
             .Add("Document Number")
             .Add("Supplier ID")

@@ -136,6 +136,11 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_INVOICE
                             Next
                         Next
 
+                        ' Columns read later but not required are added empty when the sheet lacks them.
+                        For Each colName As String In New String() {"Supplier Name", "Document Reference", "Document Remark", "TaxAmt"}
+                            If Not dt.Columns.Contains(colName) Then dt.Columns.Add(colName, GetType(String))
+                        Next
+
                     End If
                 End If
 
@@ -189,6 +194,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_INVOICE
                     If Not SmartIntegrationLib.IsLocationExists(acLocationId, myDBConnection) Then
                         DoAddLog($"Location ID: {acLocationId} not found.")
                         errorLocationMsg.AppendLine($"Location ID: {acLocationId} not found.")
+                        SyncErrorLog.AppendLine($"{filePath}: Location ID: {acLocationId} not found.")
                         SyncStatus = SyncStatusEnum.Failed
                     End If
                 Next
@@ -237,7 +243,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_INVOICE
                             ' DataView.ToTable throws for an unknown column and the outer Catch
                             ' then stops the run. Supplier Name, Document Reference and Document
                             ' Remark are not among the headers that IsValidExcelColumns requires,
-                            ' so passing that check does not guarantee them. ToTable with False
+                            ' so they were added empty above when missing. ToTable with False
                             ' keeps one row per matching sheet row; the grouping below collapses
                             ' them.
                             Dim columnsInvoiceGrid As String() = New String() {"Document Number", "Document Date", "Supplier ID", "Supplier Name", "Document Reference", "Document Remark", "Location ID", "Currency Rate"}
@@ -293,7 +299,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_INVOICE
 
                                 ' Each name here must also exist in the sheet for ToTable to
                                 ' succeed. TaxAmt is read here but is not part of the required
-                                ' header list.
+                                ' header list, so it was added empty above when missing.
                                 Dim columnsItemGrid As String() = New String() {"Stock ID", "Item Remark 1", "Quantity", "UOM ID", "Unit Price", "Discount", "TaxAmt", "Amount", "Classification"}
                                 Dim distinctValuesY As DataTable = itemView.ToTable(False, columnsItemGrid)
 
@@ -1077,9 +1083,9 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_INVOICE
                 myAcSupInvoiceM.DocumentLocalItemTaxTotal = myAcSupInvoiceDList.Sum(Function(x) x.ItemLocalTaxAmount)
                 myAcSupInvoiceM.DocumentLocalItemTotalPrice = myAcSupInvoiceDList.Sum(Function(x) x.ItemLocalTotalPrice)
                 myAcSupInvoiceM.DocumentLocalDiscountAmount = 0
-                myAcSupInvoiceM.DocumentLocalNetAmount = myAcSupInvoiceM.DocumentNetAmount
+                myAcSupInvoiceM.DocumentLocalNetAmount = myAcSupInvoiceM.DocumentNetAmount * myCurrencyRate
                 myAcSupInvoiceM.DocumentLocalCentBalance = 0
-                myAcSupInvoiceM.DocumentLocalFinalAmount = myAcSupInvoiceM.DocumentNetAmount
+                myAcSupInvoiceM.DocumentLocalFinalAmount = myAcSupInvoiceM.DocumentLocalNetAmount
                 myAcSupInvoiceM.DocumentItemGrossTotalWithGST = myAcSupInvoiceDList.Sum(Function(x) x.ItemGrossTotalWithGST)
                 myAcSupInvoiceM.DocumentItemGrossTotalWithoutGST = myAcSupInvoiceDList.Sum(Function(x) x.ItemGrossTotalWithoutGST)
                 myAcSupInvoiceM.DocumentItemDiscountAmountWithGST = myAcSupInvoiceDList.Sum(Function(x) x.ItemDiscountAmountWithGST)
@@ -1115,7 +1121,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_INVOICE
                 myAcSupInvoiceM.EInvoiceDocumentTaxExemptionDetails = String.Empty '  String
                 myAcSupInvoiceM.EInvoiceDocumentAmountExemptedFromTax = 0 '  Number 
 
-                myAcSupInvoiceM.EInvoiceTotalDiscountValue = myAcSupInvoiceM.DocumentLocalItemDiscountTotalWithoutGST
+                myAcSupInvoiceM.EInvoiceTotalDiscountValue = myAcSupInvoiceM.DocumentItemDiscountAmountWithoutGST
                 myAcSupInvoiceM.EInvoiceTotalFeeChargeAmount = 0 '  Number
                 myAcSupInvoiceM.EInvoiceRoundingAmount = 0 '  Number
                 myAcSupInvoiceM.EInvoiceTotalTaxAmount = myAcSupInvoiceM.DocumentItemGSTAmount

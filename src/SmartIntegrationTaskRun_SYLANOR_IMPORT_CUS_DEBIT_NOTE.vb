@@ -1215,9 +1215,9 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_DEBIT_NOTE
                 myAcCusDebitNoteM.DocumentFinalAmount = myAcCusDebitNoteM.DocumentNetAmount
                 myAcCusDebitNoteM.DocumentLocalItemTotalPrice = listAcCusDebitNoteD.Sum(Function(x) x.ItemLocalTotalPrice)
                 myAcCusDebitNoteM.DocumentLocalDiscountAmount = 0
-                myAcCusDebitNoteM.DocumentLocalNetAmount = myAcCusDebitNoteM.DocumentNetAmount
+                myAcCusDebitNoteM.DocumentLocalNetAmount = myAcCusDebitNoteM.DocumentNetAmount * paramCurrRate
                 myAcCusDebitNoteM.DocumentLocalCentBalance = 0
-                myAcCusDebitNoteM.DocumentLocalFinalAmount = myAcCusDebitNoteM.DocumentNetAmount
+                myAcCusDebitNoteM.DocumentLocalFinalAmount = myAcCusDebitNoteM.DocumentLocalNetAmount
                 myAcCusDebitNoteM.DocumentItemGrossTotalWithGST = listAcCusDebitNoteD.Sum(Function(x) x.ItemGrossTotalWithGST)
                 myAcCusDebitNoteM.DocumentItemGrossTotalWithoutGST = listAcCusDebitNoteD.Sum(Function(x) x.ItemGrossTotalWithoutGST)
                 myAcCusDebitNoteM.DocumentItemDiscountAmountWithGST = listAcCusDebitNoteD.Sum(Function(x) x.ItemDiscountAmountWithGST)

@@ -684,9 +684,9 @@ Partial Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_CREDIT_NOTE
                     .DocumentLocalItemTaxTotal = objAcSupCreditNoteDS.Sum(Function(x) x.ItemLocalTaxAmount)
                     .DocumentLocalItemTotalPrice = objAcSupCreditNoteDS.Sum(Function(x) x.ItemLocalTotalPrice)
                     .DocumentLocalDiscountAmount = 0
-                    .DocumentLocalNetAmount = .DocumentNetAmount
+                    .DocumentLocalNetAmount = .DocumentNetAmount * objCurrencyRate
                     .DocumentLocalCentBalance = 0
-                    .DocumentLocalFinalAmount = .DocumentNetAmount
+                    .DocumentLocalFinalAmount = .DocumentLocalNetAmount
 
                     .DocumentItemAppliedAmount = .DocumentItemAppliedAmount
                     .DocumentUnappliedAmount = .DocumentUnappliedAmount

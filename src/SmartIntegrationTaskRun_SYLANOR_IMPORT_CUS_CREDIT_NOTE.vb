@@ -1335,7 +1335,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_CREDIT_NOTE
                 myAcCusCreditNoteM.EInvoiceDocumentTotalTaxableAmountPerTaxType = 0
                 myAcCusCreditNoteM.EInvoiceDocumentTaxExemptionDetails = String.Empty
                 myAcCusCreditNoteM.EInvoiceDocumentAmountExemptedFromTax = 0
-                myAcCusCreditNoteM.EInvoiceTotalDiscountValue = myAcCusCreditNoteM.DocumentLocalItemDiscountTotalWithoutGST
+                myAcCusCreditNoteM.EInvoiceTotalDiscountValue = myAcCusCreditNoteM.DocumentItemDiscountAmountWithoutGST
                 myAcCusCreditNoteM.EInvoiceTotalFeeChargeAmount = 0
                 myAcCusCreditNoteM.EInvoiceRoundingAmount = 0
                 myAcCusCreditNoteM.EInvoiceTotalTaxAmount = myAcCusCreditNoteM.DocumentItemGSTAmount

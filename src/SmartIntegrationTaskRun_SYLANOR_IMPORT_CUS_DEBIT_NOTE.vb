@@ -1236,7 +1236,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_DEBIT_NOTE
                 myAcCusDebitNoteM.EInvoiceDocumentTotalTaxableAmountPerTaxType = 0
                 myAcCusDebitNoteM.EInvoiceDocumentTaxExemptionDetails = String.Empty
                 myAcCusDebitNoteM.EInvoiceDocumentAmountExemptedFromTax = 0
-                myAcCusDebitNoteM.EInvoiceTotalDiscountValue = myAcCusDebitNoteM.DocumentLocalItemDiscountTotalWithoutGST
+                myAcCusDebitNoteM.EInvoiceTotalDiscountValue = myAcCusDebitNoteM.DocumentItemDiscountAmountWithoutGST
                 myAcCusDebitNoteM.EInvoiceTotalFeeChargeAmount = 0
                 myAcCusDebitNoteM.EInvoiceRoundingAmount = 0
                 ' The e-invoice totals follow the same sums. In the example above: excluding tax

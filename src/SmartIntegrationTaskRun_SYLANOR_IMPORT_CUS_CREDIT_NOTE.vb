@@ -230,6 +230,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_CREDIT_NOTE
                         DoAddLog(String.Format("Location ID: {0} not found.", ItemLocationID))
 
                         myLocationMissingStr.AppendLine(String.Format("Location ID: {0} not found.", ItemLocationID))
+                        SyncErrorLog.AppendLine(String.Format("{0}: Location ID: {1} not found.", ItemFile, ItemLocationID))
 
                         ' After a missing location, this file skips the customer check, the
                         ' salesman and term inserts and all documents. The file is left in the
@@ -263,6 +264,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_CREDIT_NOTE
                             DoAddLog(String.Format("Customer ID: {0} not found.", ID))
 
                             myMSG5.AppendLine(String.Format("Customer ID: {0} not found.", ID))
+                            SyncErrorLog.AppendLine(String.Format("{0}: Customer ID: {1} not found.", ItemFile, ID))
 
                             SyncStatus = SyncStatusEnum.Failed
                         End If

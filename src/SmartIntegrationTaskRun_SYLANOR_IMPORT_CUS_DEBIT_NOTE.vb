@@ -187,6 +187,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_DEBIT_NOTE
                     If Not SmartIntegrationLib.IsLocationExists(paramLocationID, Me.myDBConnection) Then
                         DoAddLog($"Location ID: {paramLocationID} not found.")
                         strbLoc.AppendLine($"Location ID: {paramLocationID} not found.")
+                        Me.SyncErrorLog.AppendLine($"{fFile}: Location ID: {paramLocationID} not found.")
                         SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Failed
                     End If
                 Next
@@ -209,6 +210,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_DEBIT_NOTE
                     If Not SmartIntegrationLib.IsExists_AcCustomerID(paramCustomerID, myDBConnection) Then
                         DoAddLog($"Customer ID: {paramCustomerID} not found.")
                         StrbCustomer.AppendLine($"Customer ID: {paramCustomerID} not found.")
+                        Me.SyncErrorLog.AppendLine($"{fFile}: Customer ID: {paramCustomerID} not found.")
                         SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Failed
                     End If
                 Next

@@ -205,6 +205,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_DEBIT_NOTE
                     If Not SmartIntegrationLib.IsLocationExists(row0LocationID, myDBConnection) Then
                         DoAddLog($"Location ID: {row0LocationID} not found.")
                         myLogTrim.AppendLine($"Location ID: {row0LocationID} not found.")
+                        SyncErrorLog.AppendLine($"{myFile}: Location ID: {row0LocationID} not found.")
                         SyncStatus = SyncStatusEnum.Failed
                     End If
                 Next

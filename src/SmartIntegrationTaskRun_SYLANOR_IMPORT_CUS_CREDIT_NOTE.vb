@@ -107,6 +107,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_CREDIT_NOTE
                 ' This is reset for every file so that a Failed status from an earlier file does
                 ' not block this file's location and customer checks.
                 SyncStatus = SyncStatusEnum.Success
+                isMoveToError = False
 
                 ' This counts files started, not files that succeeded, and gives the position in
                 ' the progress label. The third of five files shows [3/5].
@@ -485,6 +486,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_CREDIT_NOTE
                                     If isHasError Then
                                         DoAddLog("----------------------------------------------------------------------------------------------------")
                                         DoAddLog(ErrorMsg)
+                                        SyncErrorLog.AppendLine(String.Format("{0}: {1}", DocNo, ErrorMsg))
+                                        IsHasMissingData = True
                                         DoAddLog("----------------------------------------------------------------------------------------------------" & vbCrLf)
                                         isHasError = False
                                         ErrorMsg = ""
@@ -492,8 +495,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_CREDIT_NOTE
 
                                         ' This leaves the single-row loop, so the document is
                                         ' neither saved nor posted. Processing goes on with the
-                                        ' next document number, and the file still goes through
-                                        ' the Processed step below.
+                                        ' next document number, and the file then goes to the
+                                        ' Error folder instead of Processed.
                                         Exit For
                                     End If
 
@@ -554,16 +557,18 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_CREDIT_NOTE
                         Next
 
                         ' The Processed step also runs when every document was skipped as already
-                        ' existing or left out by a calculation error.
-                        If Not Directory.Exists(myTmpProcessPath) Then
-                            IO.Directory.CreateDirectory(myTmpProcessPath)
+                        ' existing. A file with a document left out by a calculation error goes to
+                        ' the Error folder instead.
+                        Dim myTmpTargetPath As String = If(isMoveToError, myTmpErrorPath, myTmpProcessPath)
+                        If Not Directory.Exists(myTmpTargetPath) Then
+                            IO.Directory.CreateDirectory(myTmpTargetPath)
                         End If
 
                         Try
                             ' The copy overwrites any earlier file of the same name in Processed.
                             ' The original is deleted only when no document in this file was
                             ' skipped for conflicting dates.
-                            System.IO.File.Copy(ItemFile, IO.Path.Combine(myTmpProcessPath, IO.Path.GetFileName(ItemFile)), True)
+                            System.IO.File.Copy(ItemFile, IO.Path.Combine(myTmpTargetPath, IO.Path.GetFileName(ItemFile)), True)
 
                             If Not IsFileHasMissingData Then
                                 System.IO.File.Delete(ItemFile)
@@ -580,8 +585,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_CREDIT_NOTE
 
             Next
 
-            ' The run fails when a file had an invalid format or conflicting dates, or failed its
-            ' location or customer check.
+            ' The run fails when a file had an invalid format, conflicting dates or a document
+            ' left out by a calculation error, or failed its location or customer check.
             If Not IsHasMissingData AndAlso SyncStatus <> SyncStatusEnum.Failed Then
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()

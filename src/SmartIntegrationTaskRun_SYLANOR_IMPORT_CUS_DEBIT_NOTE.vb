@@ -92,6 +92,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_DEBIT_NOTE
                 ' This is reset for each file, so an unknown location or customer in an earlier
                 ' file does not make later files skip at the checks below.
                 SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Success
+                Me.isMoveToError = False
 
                 indexFile += 1
                 xTotal += 1
@@ -438,6 +439,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_DEBIT_NOTE
                                 If Me.isHasError Then
                                     DoAddLog($"----------------------------------------------------------------------------------------------------")
                                     DoAddLog(Me.ErrorMsg)
+                                    Me.SyncErrorLog.AppendLine($"{docNo}: {Me.ErrorMsg}")
+                                    isError = True
                                     DoAddLog($"----------------------------------------------------------------------------------------------------{vbCrLf}")
 
                                     Me.isHasError = False
@@ -446,7 +449,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_DEBIT_NOTE
 
                                     ' This leaves only the single-row header loop. The next
                                     ' document number in the same file is still processed, and the
-                                    ' file is still copied to the Processed folder afterwards.
+                                    ' file then goes to the Error folder instead of Processed.
                                     Exit For
                                 End If
 
@@ -498,13 +501,15 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_DEBIT_NOTE
 
                 ' This is reached for every file that passed the location and customer checks,
                 ' including files where some documents were skipped. A Processed copy therefore
-                ' does not mean every document in it was imported.
-                If Not Directory.Exists(processedFolder) Then
-                    Directory.CreateDirectory(processedFolder)
+                ' does not mean every document in it was imported. A file with a document
+                ' rejected by DoCalculate goes to the Error folder instead.
+                Dim targetFolder As String = If(Me.isMoveToError, errorFolder, processedFolder)
+                If Not Directory.Exists(targetFolder) Then
+                    Directory.CreateDirectory(targetFolder)
                 End If
 
                 Try
-                    Dim processedFile As String = Path.Combine(processedFolder, Path.GetFileName(fFile))
+                    Dim processedFile As String = Path.Combine(targetFolder, Path.GetFileName(fFile))
                     ' The copy always overwrites a file of the same name in Processed. The
                     ' original is deleted only while isFileError is still False. After a duplicate
                     ' number in this file, the original also stays in the import folder and is
@@ -522,8 +527,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_DEBIT_NOTE
 
             Next
 
-            ' The run fails when a file had missing columns or a duplicate number, or failed its
-            ' location or customer check.
+            ' The run fails when a file had missing columns, a duplicate number or a document
+            ' rejected by DoCalculate, or failed its location or customer check.
             If isError = False AndAlso SyncStatus <> SmartIntegrationTaskBase.SyncStatusEnum.Failed Then
                 Me.lblProgress.Text = "Process completed."
                 Application.DoEvents()

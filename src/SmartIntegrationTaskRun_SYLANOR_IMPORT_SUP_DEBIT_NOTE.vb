@@ -157,6 +157,11 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_DEBIT_NOTE
                             End If
                         Next
                     Next
+
+                    ' Columns read later but not required are added empty when the sheet lacks them.
+                    For Each colName As String In New String() {"Supplier Name", "Document Reference", "Document Remark", "TaxAmt"}
+                        If Not dt.Columns.Contains(colName) Then dt.Columns.Add(colName, GetType(String))
+                    Next
                 End If
                 Dim MissingColumnList As New List(Of String)
                 ' A null dataset, or one without tables, also fails here, because
@@ -248,7 +253,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_DEBIT_NOTE
                                                    "Document Remark", "Location ID", "Currency Rate", "Document Number Orig"}
                             ' ToTable needs every listed column to exist. "Supplier Name",
                             ' "Document Reference", "Document Remark" and "Document Number Orig"
-                            ' are not in FExpectedColumnList. A sheet without them passes the
+                            ' are not in FExpectedColumnList. The first three were added empty
+                            ' above when missing; a sheet without "Document Number Orig" passes the
                             ' format check and fails here with an exception, which the outer
                             ' handler catches.
                             Dim dt As DataTable = dv.ToTable(False, myColumnList)
@@ -305,8 +311,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_DEBIT_NOTE
                                     Dim myColumnList2 As String() = {"Stock ID", "Item Remark 1", "Quantity", "UOM ID", "Unit Price", "Discount",
                                                                       "TaxAmt", "Amount", "Classification"}
                                     ' ToTable needs every listed column. "TaxAmt" is not in
-                                    ' FExpectedColumnList, so its absence surfaces here as an
-                                    ' exception rather than in the format check.
+                                    ' FExpectedColumnList, so it was added empty above when
+                                    ' missing.
                                     Dim dt2 As DataTable = dv2.ToTable(False, myColumnList2)
 
                                     ' This loop only logs the item values. DoCalculate parses them

@@ -87,6 +87,11 @@ Partial Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_CREDIT_NOTE
                         Next
                     Next
 
+                    ' Columns read later but not required are added empty when the sheet lacks them.
+                    For Each item As String In New String() {"Supplier Name", "Document Reference", "Document Remark", "TaxAmt"}
+                        If Not dtData.Columns.Contains(item) Then dtData.Columns.Add(item, GetType(String))
+                    Next
+
                 End If
 
                 Dim v As New List(Of String)

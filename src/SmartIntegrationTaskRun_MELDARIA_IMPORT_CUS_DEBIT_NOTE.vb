@@ -288,9 +288,10 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_DEBIT_NOTE
                             ' log the item
                             Dim intItemNo As Integer = 0
                             ' This loop only logs the lines. A non-numeric quantity, price,
-                            ' discount or tax amount makes Convert.ToDecimal throw here, which
-                            ' ends the whole run through the outer Catch before any validation
-                            ' message is written.
+                            ' discount or tax amount makes Convert.ToDecimal throw here; the
+                            ' message is logged and DoCalculate fails the document on the same
+                            ' value below.
+                            Try
                             For Each dr2 As DataRow In ExcelDV_dtDetail_Distinct.Rows
                                 intItemNo += 1
 
@@ -335,6 +336,10 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_DEBIT_NOTE
                                 DoAddLog(String.Format("   Classification : {0}", tempAcEInvoiceItemClassificationID))
                                 Application.DoEvents()
                             Next
+                            Catch exLog As Exception
+                                DoAddLog(exLog.Message)
+                                Application.DoEvents()
+                            End Try
 
                             Dim myAcCusDebitNoteM As AcCusDebitNoteM = New AcCusDebitNoteM
                             Dim myAcCusDebitNoteD As List(Of AcCusDebitNoteD) = New List(Of AcCusDebitNoteD)
@@ -371,11 +376,11 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_DEBIT_NOTE
                             End If
 
                             If Not Calculate_Result Then
-                                ' Any exception caught inside DoCalculate ends up here, for
-                                ' example a DocumentDate not in dd/MM/yyyy, a non-numeric amount,
-                                ' or a failed AcTax query. The throw reaches the outer Catch,
-                                ' which stops the whole run: this file is not moved and later
-                                ' files are not read.
+                                ' Any other exception caught inside DoCalculate ends up here,
+                                ' for example a failed AcTax query. The throw reaches the outer
+                                ' Catch, which stops the whole run: this file is not moved and
+                                ' later files are not read. A DocumentDate not in dd/MM/yyyy or a
+                                ' non-numeric amount took the isHasError path above.
                                 Throw New Exception(Calculate_Error)
                             End If
 
@@ -495,7 +500,8 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_DEBIT_NOTE
                 Dim tempAcCusDebitNoteMID As String = drM("AcCusDebitNoteMID").ToString()
 
                 ' The date must be day first with two-digit day and month and a four-digit year,
-                ' for any PC culture. Anything else throws and stops the run through the caller.
+                ' for any PC culture. Anything else fails the document, and the caller sends the
+                ' file to Error.
                 Dim tempDocumentDate As DateTime = DateTime.ParseExact(drM("DocumentDate").ToString(), "dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
                 Dim tempAcLocationID As String = tempCompanySetting.AcLocationID
                 Dim tempAcCustomerID As String = "CASH"
@@ -1077,8 +1083,8 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_DEBIT_NOTE
                     End If
 
 
-                    ' The total with tax is ItemTotalPrice plus the Excel tax amount. The exact
-                    ' check above has already made it equal to the Excel ItemTotalPrice.
+                    ' The total with tax is ItemTotalPrice plus the Excel tax amount. The check
+                    ' above has already made it agree with the Excel ItemTotalPrice within 0.01.
                     myCusDebitNoteD.ItemTotalPriceWithGST = myCusDebitNoteD.ItemTotalPrice + tempExcelDocDetailItemTaxAmount
                     myCusDebitNoteD.ItemTotalPriceWithoutGST = myCusDebitNoteD.ItemTotalPrice
                     myCusDebitNoteD.ItemGSTAmount = tempExcelDocDetailItemTaxAmount
@@ -1198,8 +1204,13 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_DEBIT_NOTE
             Next
             bReturn = True
         Catch ex As Exception
-            ' isHasError is not set on this path, so the caller throws this message instead of
-            ' moving the file to Error.
+            ' A date or amount that does not convert fails the document like a failed line check,
+            ' so the caller moves the file to Error. For any other exception isHasError is not
+            ' set, so the caller throws this message instead of moving the file to Error.
+            If TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException Then
+                isHasError = True
+                ErrorMsg = ex.Message
+            End If
             paramError = ex.Message
             bReturn = False
         End Try
@@ -1839,6 +1850,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_DEBIT_NOTE
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
         With FExpectedColumnList
+            .Clear()
             .Add("AcCusDebitNoteMID")
             .Add("DocumentDate")
             .Add("ItemRemark1")

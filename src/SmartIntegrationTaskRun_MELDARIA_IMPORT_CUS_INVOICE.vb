@@ -461,11 +461,10 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_INVOICE
 
                 Dim AcSalesmanID As String = "NA"
                 Dim AcTermID As String = "CASH"
-                ' Assigning the cell straight to String throws InvalidCastException if the cell
-                ' arrives as DBNull, and the catch below then stops the run. The log lines in
-                ' DoSyncData use ToString for the same fields and do not throw.
-                Dim RefDocumentNo As String = drMaster("RefDocumentNo")
-                Dim DocumentRemark As String = drMaster("DocumentRemark")
+                ' ToString turns a DBNull cell into an empty string, as the log lines in
+                ' DoSyncData do for the same fields.
+                Dim RefDocumentNo As String = drMaster("RefDocumentNo").ToString()
+                Dim DocumentRemark As String = drMaster("DocumentRemark").ToString()
 
 
                 Dim tblAcCusInvoiceM As New ValbeRo.EldeNix.DynaMod.Models.AcCusInvoiceM
@@ -1755,6 +1754,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_INVOICE
 
         With FExpectedColumnList
 
+            .Clear()
             .Add("AcCusInvoiceMID")
             .Add("DocumentDate")
             .Add("ItemRemark1")

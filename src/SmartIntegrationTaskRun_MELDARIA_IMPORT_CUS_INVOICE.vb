@@ -267,12 +267,15 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_INVOICE
 
                                     ' The values parsed here are only logged; DoCalculate reads
                                     ' and validates the same cells again. A non-numeric amount
-                                    ' already makes Convert.ToDecimal throw here, which stops the
-                                    ' run.
+                                    ' logs its message here, and DoCalculate fails the document on it.
+                                    Try
                                     If Not String.IsNullOrEmpty(drDetails("ItemTaxAmount").ToString()) Then taxAmount = Convert.ToDecimal(drDetails("ItemTaxAmount"))
                                     If Not String.IsNullOrEmpty(drDetails("ItemQuantity").ToString()) Then ItemQty = Convert.ToDecimal(drDetails("ItemQuantity"))
                                     If Not String.IsNullOrEmpty(drDetails("ItemUnitPrice").ToString()) Then UnitPrice = Convert.ToDecimal(drDetails("ItemUnitPrice"))
                                     If Not String.IsNullOrEmpty(drDetails("ItemDiscountAmount").ToString()) Then ItemDiscount = Convert.ToDecimal(drDetails("ItemDiscountAmount"))
+                                    Catch exLog As Exception
+                                        DoAddLog(exLog.Message)
+                                    End Try
 
                                     Call DoAddLog($"   Item No: {itemNo.ToString}")
                                     Call DoAddLog($"   Stock ID: {StockID}")
@@ -325,7 +328,8 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_INVOICE
                                     ' A thrown exception is caught by the outer handler of this
                                     ' method. The run stops, the remaining files are not
                                     ' processed, and the current file is not moved, so it stays in
-                                    ' the import folder.
+                                    ' the import folder. A date or amount that does not convert
+                                    ' took the isHasError path above.
                                     Throw New Exception(myError)
                                 End If
 
@@ -454,7 +458,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_INVOICE
                 Dim AcCusInvoiceMID As String = drMaster("AcCusInvoiceMID").ToString()
                 ' DocumentDate must render through ToString as day/month/year: two-digit day and
                 ' month, four-digit year, and no time part. Anything else throws FormatException,
-                ' which the catch below turns into a run-stopping error.
+                ' which the catch below turns into a failed document.
                 Dim DocumentDate As Date = DateTime.ParseExact(drMaster("DocumentDate").ToString(), "dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
                 Dim AcLocationID As String = mySetting.AcLocationID
                 Dim AcCustomerID As String = "CASH"
@@ -1110,9 +1114,14 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_INVOICE
             isOK = True
 
         Catch ex As Exception
-            ' An exception lands here with paramError set but isHasError left False. The caller
-            ' then throws it and the run stops, unlike a validation rejection, which only sends
-            ' the file to Error.
+            ' A date or amount that does not convert fails the document like a validation
+            ' rejection, so the caller sends the file to Error. Any other exception lands here
+            ' with paramError set but isHasError left False. The caller then throws it and the
+            ' run stops.
+            If TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException Then
+                isHasError = True
+                ErrorMsg = ex.Message
+            End If
             paramError = ex.Message
             isOK = False
         End Try

@@ -1621,6 +1621,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_CREDIT_NOTE
     Private Sub DoInit_ExpectedColumnList()
 
         With FExpectedColumnList
+            .Clear()
             .Add("AcCusCreditNoteMID")
             .Add("DocumentDate")
             .Add("ItemRemark1")

@@ -533,8 +533,8 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_CREDIT_NOTE
                 Dim vAcCustomerID As String = "CASH"
                 Dim vAcSalesmanID As String = "NA"
                 Dim vAcTermID As String = "CASH"
-                Dim vRefDocumentNo As String = rstRow("RefDocumentNo")
-                Dim vDocumentRemark As String = rstRow("DocumentRemark")
+                Dim vRefDocumentNo As String = rstRow("RefDocumentNo").ToString
+                Dim vDocumentRemark As String = rstRow("DocumentRemark").ToString
 
                 Dim vErrorMsg As String = String.Empty
 

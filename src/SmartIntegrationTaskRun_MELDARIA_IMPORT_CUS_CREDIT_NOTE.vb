@@ -314,13 +314,17 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_CREDIT_NOTE
 
                                     ' A blank cell converts to an empty string and leaves the
                                     ' value at 0. A non-numeric cell makes Convert.ToDecimal
-                                    ' throw, and the outer Catch then ends the whole run. Strings
-                                    ' are parsed with the machine's current culture, so decimal
-                                    ' separators follow its settings.
+                                    ' throw; its message is logged, and DoCalculate fails the
+                                    ' document on it. Strings are parsed with the machine's
+                                    ' current culture, so decimal separators follow its settings.
+                                    Try
                                     If Not String.IsNullOrEmpty(dtlRow("ItemTaxAmount").ToString) Then pTaxAmount = Convert.ToDecimal(dtlRow("ItemTaxAmount"))
                                     If Not String.IsNullOrEmpty(dtlRow("ItemQuantity").ToString) Then pQuantity = Convert.ToDecimal(dtlRow("ItemQuantity"))
                                     If Not String.IsNullOrEmpty(dtlRow("ItemUnitPrice").ToString) Then pUnitPrice = Convert.ToDecimal(dtlRow("ItemUnitPrice"))
                                     If Not String.IsNullOrEmpty(dtlRow("ItemDiscountAmount").ToString) Then pDiscount = Convert.ToDecimal(dtlRow("ItemDiscountAmount"))
+                                    Catch exLog As Exception
+                                        DoAddLog(exLog.Message)
+                                    End Try
 
                                     DoAddLog($"   Item No: {itmNo.ToString()}")
                                     DoAddLog($"   Stock ID: {sStockCode}")
@@ -375,10 +379,11 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_CREDIT_NOTE
                                     Exit For
                                 Else
 
-                                    ' False here means DoCalculate caught an exception, for
-                                    ' example an unparsable DocumentDate or a non-numeric amount.
-                                    ' The throw ends the whole run through the outer Catch, and
-                                    ' the current file stays in the import folder.
+                                    ' False here means DoCalculate caught an exception other than
+                                    ' an unparsable DocumentDate or a non-numeric amount (those
+                                    ' took the isHasError path), for example a failed query. The
+                                    ' throw ends the whole run through the outer Catch, and the
+                                    ' current file stays in the import folder.
                                     If Not isSuccess Then
                                         Throw New Exception(sErrMsg)
                                     End If
@@ -525,7 +530,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_CREDIT_NOTE
                 Dim vAcCusCreditNoteMID As String = rstRow("AcCusCreditNoteMID").ToString
                 ' DocumentDate must read exactly as two-digit day, two-digit month and four-digit
                 ' year, separated by slashes. A single-digit day or month, another separator, or
-                ' text that includes a time throws FormatException, which ends up in paramError.
+                ' text that includes a time throws FormatException, which fails the document.
                 Dim vDocumentDate As Date = Date.ParseExact(rstRow("DocumentDate").ToString, "dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
                 Dim vAcLocationID As String = iCompanySetting.AcLocationID
                 ' Every imported credit note uses the CASH customer, the NA salesman and the CASH
@@ -1145,6 +1150,12 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_CREDIT_NOTE
             isCompleteSuccess = True
 
         Catch ex As Exception
+            ' A date or amount that does not convert fails the document like a failed data check,
+            ' so the caller sends the file to Error. Any other exception stops the run.
+            If TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException Then
+                isHasError = True
+                ErrorMsg = ex.Message
+            End If
             paramError = ex.Message
             isCompleteSuccess = False
         End Try

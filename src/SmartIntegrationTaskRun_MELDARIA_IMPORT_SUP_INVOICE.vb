@@ -276,7 +276,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_INVOICE : Inherits Smar
                   Dim ClassificationID As String = datarow1("AcEInvoiceItemClassificationID").ToString()
 
                   If String.IsNullOrEmpty(datarow1("ItemTaxAmount").ToString) = False Then
-                    ItemTotalPrice = Convert.ToDecimal(datarow1("ItemTaxAmount"))
+                    ItemTaxAmount = Convert.ToDecimal(datarow1("ItemTaxAmount"))
                   End If
 
                   If String.IsNullOrEmpty(datarow1("ItemQuantity").ToString) = False Then
@@ -1814,6 +1814,7 @@ EndProcess:
   ''' </summary>
   Private Sub DoInit_ExpectedColumnList()
     With FExpectedColumnList
+      .Clear()
       .Add("AcSupInvoiceMID")
       .Add("SupplierInvoiceNumber")
       .Add("DocumentDate")

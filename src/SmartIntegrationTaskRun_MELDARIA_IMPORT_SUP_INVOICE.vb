@@ -249,8 +249,8 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_INVOICE : Inherits Smar
 
                 Dim ItemNo = 0
                 ' This pass only logs each line; the amounts are read again and checked in
-                ' DoCalculate. A cell that Convert.ToDecimal cannot parse already throws here and
-                ' aborts the run.
+                ' DoCalculate. A cell that Convert.ToDecimal cannot parse logs its message here,
+                ' and DoCalculate fails the document on it.
                 For Each datarow1 As DataRow In datatable1.Rows
 
                   ItemNo += 1
@@ -275,6 +275,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_INVOICE : Inherits Smar
 
                   Dim ClassificationID As String = datarow1("AcEInvoiceItemClassificationID").ToString()
 
+                  Try
                   If String.IsNullOrEmpty(datarow1("ItemTaxAmount").ToString) = False Then
                     ItemTaxAmount = Convert.ToDecimal(datarow1("ItemTaxAmount"))
                   End If
@@ -290,6 +291,9 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_INVOICE : Inherits Smar
                   If String.IsNullOrEmpty(datarow1("ItemDiscountAmount").ToString) = False Then
                     ItemDiscount = Convert.ToDecimal(datarow1("ItemDiscountAmount"))
                   End If
+                  Catch exLog As Exception
+                    DoAddLog(exLog.Message)
+                  End Try
 
                   DoAddLog(String.Format("   Item No: {0}", ItemNo.ToString))
                   DoAddLog(String.Format("   Stock ID: {0}", StockID))
@@ -340,7 +344,8 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_INVOICE : Inherits Smar
                 If isCalculateOK = False Then
                   ' A thrown exception here, or after a failed save or post, leaves DoSyncData
                   ' through its outer Catch. The current file is neither moved nor deleted, later
-                  ' files wait for the next run, and the status becomes Failed.
+                  ' files wait for the next run, and the status becomes Failed. A date or amount
+                  ' that does not convert took the isHasError path above.
                   Throw New Exception(ErrorPelohor)
                 Else
                   ' Save and post run per document, so each document is committed before the next
@@ -470,8 +475,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_INVOICE : Inherits Smar
 
         AcSupInvoiceMID = cRow("AcSupInvoiceMID").ToString
         ' The cell text must be exactly dd/MM/yyyy with the day first. A value with a time part,
-        ' or in another order, throws into the Catch below, and the caller then aborts the whole
-        ' run.
+        ' or in another order, throws into the Catch below, which fails the document.
         Dim DocumentDate As Date = Date.ParseExact(cRow("DocumentDate").ToString, "dd/MM/yyyy", CultureInfo.InvariantCulture)
 
         Dim AcLocationID = mySmartCompanySetting.AcLocationID 'INTEGRATION
@@ -1184,6 +1188,12 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_INVOICE : Inherits Smar
 
       ReturnResult = True
     Catch ex As Exception
+      ' A date or amount that does not convert fails the document like a failed check, so the
+      ' caller sends the file to Error. Any other exception aborts the run.
+      If TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException Then
+        isHasError = True
+        ErrorMsg = ex.Message
+      End If
       paramError = ex.Message
       ReturnResult = False
     End Try

@@ -280,8 +280,9 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_DEBIT_NOTE
                                     Dim oTaxAmount As Decimal = 0D
                                     Dim sAcEInvoiceItemClassificationID As String = DetailRow("AcEInvoiceItemClassificationID").ToString
                                     ' A blank cell counts as 0. Non-numeric text throws here,
-                                    ' before DoCalculate runs, and ends the run through the outer
-                                    ' Catch.
+                                    ' before DoCalculate runs; its message is logged, and
+                                    ' DoCalculate fails the document on it.
+                                    Try
                                     If Not String.IsNullOrEmpty(DetailRow("ItemTaxAmount").ToString) Then
                                         oTaxAmount = CDec(DetailRow("ItemTaxAmount"))
                                     End If
@@ -294,6 +295,9 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_DEBIT_NOTE
                                     If Not String.IsNullOrEmpty(DetailRow("ItemDiscountAmount").ToString) Then
                                         oDiscount = CDec(DetailRow("ItemDiscountAmount"))
                                     End If
+                                    Catch exLog As Exception
+                                        DoAddLog(exLog.Message)
+                                    End Try
 
                                     DoAddLog($"   Item No: {iItem.ToString}")
                                     DoAddLog($"   Stock ID: {sStockID}")
@@ -345,10 +349,11 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_DEBIT_NOTE
                                     Exit For
                                 End If
 
-                                ' A failure that is not a validation error, such as an unparsable
-                                ' date or rate, becomes an exception. The outer Catch then ends
-                                ' the whole run. Later documents and files are not processed, and
-                                ' the current file stays in the import folder.
+                                ' A failure that is not a validation error, such as a failed
+                                ' query, becomes an exception. The outer Catch then ends the whole
+                                ' run. Later documents and files are not processed, and the
+                                ' current file stays in the import folder. An unparsable date,
+                                ' rate or amount took the isHasError path above.
                                 If blnSuccess = False Then
                                     Throw New Exception(sError)
                                 End If
@@ -488,8 +493,8 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_DEBIT_NOTE
                 Dim sDocNo As String = row_ExcelData("AcSupDebitNoteMID").ToString
                 ' DocumentDate text must be exactly a two-digit day, a two-digit month and a
                 ' four-digit year, separated by slashes. Any other text, including one with a time
-                ' part, throws here. The exception becomes paramError, and the caller then ends
-                ' the run.
+                ' part, throws here. The exception fails the document, and the caller sends the
+                ' file to Error.
                 Dim dDocDate As DateTime = DateTime.ParseExact(row_ExcelData("DocumentDate").ToString, "dd/MM/yyyy", CultureInfo.InvariantCulture)
                 Dim sLocationID As String = mySetting.AcLocationID
 
@@ -1319,6 +1324,12 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_DEBIT_NOTE
             blnValid = True
 
         Catch ex As Exception
+            ' A date, rate or amount that does not convert fails the document like a failed
+            ' check, so the caller sends the file to Error. Any other exception ends the run.
+            If TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException Then
+                isHasError = True
+                ErrorMsg = ex.Message
+            End If
             paramError = ex.Message
             blnValid = False
 

@@ -289,8 +289,9 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_CREDIT_NOTE
                                     Dim AcEInvoiceItemClassificationID As String = ItemDtRow("AcEInvoiceItemClassificationID").ToString()
 
                                     ' These conversions run before DoCalculate's checks. A
-                                    ' non-numeric amount already throws here, and that exception
-                                    ' aborts the whole run rather than sending the file to Error.
+                                    ' non-numeric amount already throws here; its message is
+                                    ' logged, and DoCalculate fails the document on it.
+                                    Try
                                     If Not String.IsNullOrEmpty(ItemDtRow("ItemTaxAmount").ToString()) Then
                                         ItemTaxAmount = Convert.ToDecimal(ItemDtRow("ItemTaxAmount"))
                                     End If
@@ -303,6 +304,9 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_CREDIT_NOTE
                                     If Not String.IsNullOrEmpty(ItemDtRow("ItemDiscountAmount").ToString()) Then
                                         ItemDisc = Convert.ToDecimal(ItemDtRow("ItemDiscountAmount"))
                                     End If
+                                    Catch exLog As Exception
+                                        DoAddLog(exLog.Message)
+                                    End Try
 
                                     DoAddLog(String.Format("   Item No: {0}", ItemNo.ToString))
                                     DoAddLog(String.Format("   Stock ID: {0}", ItemStockID))
@@ -353,7 +357,8 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_CREDIT_NOTE
                                 End If
                                 If Not IsCalculateOK Then
                                     ' A False result without isHasError means DoCalculate caught
-                                    ' an exception, and mymessage holds its text. Throwing here,
+                                    ' an exception other than a date or amount that does not
+                                    ' convert, and mymessage holds its text. Throwing here,
                                     ' like the save and post failures below, goes straight to the
                                     ' outer Catch of DoSyncData, which sits outside the file loop.
                                     ' No later file is read in this run. Neither move branch runs
@@ -480,9 +485,9 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_CREDIT_NOTE
                 Dim acSupCreditNoteMID As String = paramDR("AcSupCreditNoteMID").ToString()
 
                 ' DocumentDate must be text in exactly dd/MM/yyyy form. Any other form throws a
-                ' FormatException, which is caught below and then rethrown by the caller, ending
-                ' the run. A cell that reaches here as a DateTime value fails the same way,
-                ' because its ToString includes a time part.
+                ' FormatException, which is caught below and fails the document, so the caller
+                ' sends the file to Error. A cell that reaches here as a DateTime value fails the
+                ' same way, because its ToString includes a time part.
                 Dim AcCreditNoteDate As Date = Date.ParseExact(paramDR("DocumentDate").ToString(), "dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
 
                 Dim acLocationID As String = mySystemSetting.AcLocationID
@@ -1231,6 +1236,12 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_CREDIT_NOTE
             myResult = True
 
         Catch ex As Exception
+            ' A date or amount that does not convert fails the document like a failed check, so
+            ' the caller sends the file to Error. Any other exception ends the run.
+            If TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException Then
+                isHasError = True
+                ErrorMsg = ex.Message
+            End If
             paramError = ex.Message
             myResult = False
         End Try

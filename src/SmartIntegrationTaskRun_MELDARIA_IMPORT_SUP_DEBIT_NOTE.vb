@@ -203,8 +203,8 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_DEBIT_NOTE
                 "AcEInvoiceAddressStateID_Supplier", "AcEInvoiceAddressCountryID_Supplier",
                 "EInvoiceRegContactNumber_Supplier", "CurrencyCode", "CurrencyRate"
                 }
-                        ' ToTable throws if any listed column is missing from the sheet, including
-                        ' CurrencyCode and CurrencyRate. The outer Catch then ends the run.
+                        ' Every listed column, CurrencyCode and CurrencyRate included, is in the
+                        ' expected column list, so the column check has already found them.
                         Dim dtMaster As DataTable = dvMaster.ToTable(False, iViewMaster)
 
 
@@ -2090,6 +2090,8 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_SUP_DEBIT_NOTE
             .Add("AcEInvoiceAddressStateID_Supplier")
             .Add("AcEInvoiceAddressCountryID_Supplier")
             .Add("EInvoiceRegContactNumber_Supplier")
+            .Add("CurrencyCode")
+            .Add("CurrencyRate")
         End With
     End Sub
     ''' <summary>

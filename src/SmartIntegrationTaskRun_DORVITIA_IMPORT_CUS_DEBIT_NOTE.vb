@@ -1737,6 +1737,7 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_DEBIT_NOTE
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
         With FExpectedColumnList
+            .Clear()
             .Add("Document Date")
             .Add("Document Number")
             .Add("Customer ID")

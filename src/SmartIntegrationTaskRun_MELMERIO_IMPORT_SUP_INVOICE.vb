@@ -931,10 +931,9 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_INVOICE
                     Dim FQuantity As Decimal = 0
                     Dim FUnitPrice As Decimal = 0
                     Dim FGrossTotal As Decimal
-                    ' CDec runs on the raw cell before the emptiness check below. A blank Discount
-                    ' cell, read as DBNull, throws here and DoCalculate returns False. A filled
-                    ' cell is read again below with the same result.
-                    Dim FDiscountAmount As Decimal = CDec(drDetail("Discount"))
+                    ' The discount starts at 0 and is read from the cell below only when the cell
+                    ' is not blank.
+                    Dim FDiscountAmount As Decimal = 0
                     Dim FIsTaxable As String = "N"
                     Dim FTaxCode As String = drDetail("Classification").ToString()
                     Dim FTaxAmount As Decimal = 0
@@ -1796,12 +1795,12 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_INVOICE
     End Function
 
     ''' <summary>
-    ''' Names the columns a file must have to pass IsValidExcelColumns. Supplier Name, Document
-    ''' Reference, Document Remark and TaxAmt are read later but are not listed. A file without them
-    ''' passes this check and fails when ToTable or the row reads ask for them.
+    ''' Names the columns a file must have to pass IsValidExcelColumns, including every column the
+    ''' run reads later. The list is cleared first, so each run starts from the same names.
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
         With FExpectedColumnList
+            .Clear()
             .Add("Document Date") 'Col A
             .Add("Document Number") 'Col B
             .Add("Supplier ID") 'Col C
@@ -1816,6 +1815,10 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_INVOICE
             .Add("Amount") 'Col M
             .Add("Location ID")
             .Add("Classification")
+            .Add("Supplier Name")
+            .Add("Document Reference")
+            .Add("Document Remark")
+            .Add("TaxAmt")
         End With
     End Sub
 

@@ -292,9 +292,9 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_CREDIT_NOTE
                             Dim mDv_query As New SymeTra("[Document Number] = @DocumentNumber#s")
                             mDv_query.SetParameter("DocumentNumber", varDocNo, True)
                             mDv.RowFilter = mDv_query.GenerateScript(False)
-                            ' Supplier Name, Document Reference and Document Remark are also not
-                            ' checked by IsValidExcelColumns. If one is missing, ToTable throws
-                            ' and the run ends through the outer Catch.
+                            ' Supplier Name, Document Reference and Document Remark are checked by
+                            ' IsValidExcelColumns, so a file lacking one is sent to Error before
+                            ' this point.
                             Dim columns_m As String() = {"Document Number", "Document Date", "Supplier ID",
                                                "Supplier Name", "Document Reference", "Document Remark",
                                                "Location ID", "Currency Rate"}
@@ -356,9 +356,8 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_CREDIT_NOTE
                                 ' exactly the rows that share this document number.
                                 dDv.RowFilter = mDv_query.GenerateScript(False)
 
-                                ' TaxAmt and Document Number Orig are not in the expected-column
-                                ' list but must exist in the sheet. If one is missing, ToTable
-                                ' throws and the run ends through the outer Catch.
+                                ' TaxAmt and Document Number Orig are in the expected-column list
+                                ' too, so a file lacking one is sent to Error before this point.
                                 Dim columns As String() = {"Stock ID", "Item Remark 1", "Quantity", "UOM ID",
                                                "Unit Price", "Discount", "TaxAmt", "Amount", "Classification", "Document Number Orig"}
 
@@ -1090,9 +1089,9 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_CREDIT_NOTE
 
                     Dim QTY As Decimal = 0.0
                     Dim UnitPrice As Decimal = 0.0
-                    ' Discount must be filled on every line. This direct conversion runs before
-                    ' the blank check below, and a DBNull cell makes it throw.
-                    Dim Discount As Decimal = CType(r("Discount"), Decimal)
+                    ' Discount stays 0 when the cell is blank; the check below reads it
+                    ' otherwise.
+                    Dim Discount As Decimal = 0.0
                     Dim IsGSTInclusive As String = "N"
                     Dim Classification As String = r("Classification").ToString
                     Dim TaxCode As String = "06" '06 is Not Applicable in EInvoice
@@ -1881,6 +1880,8 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_CREDIT_NOTE
     Private Sub DoInit_ExpectedColumnList()
         Dim l As List(Of String) = FExpectedColumnList
 
+        l.Clear()
+
         l.Add("Document Date")                      '-0- , A
         l.Add("Document Number")                    '-1- , B
         l.Add("Supplier ID")                        '-2- , C
@@ -1895,6 +1896,11 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_CREDIT_NOTE
         l.Add("Amount")                             '-11- , L
         l.Add("Location ID")                         '-12- , M
         l.Add("Classification")                               '-13- , N
+        l.Add("Supplier Name")
+        l.Add("Document Reference")
+        l.Add("Document Remark")
+        l.Add("TaxAmt")
+        l.Add("Document Number Orig")
 
     End Sub
     ''' <summary>

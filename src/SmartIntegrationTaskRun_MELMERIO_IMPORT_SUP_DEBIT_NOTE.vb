@@ -297,10 +297,8 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_DEBIT_NOTE : Inherits S
                         Dim myheaderTable As DataTable
 
                         ' ToTable throws if any of these columns is absent from the sheet.
-                        ' IsValidExcelColumns does not list Supplier Name, Document Reference,
-                        ' Document Remark or Document Number Orig, so such a sheet passes the
-                        ' column check and then fails here. The exception lands in the outer
-                        ' Catch and ends the run.
+                        ' IsValidExcelColumns lists all of them, so such a sheet is sent to the
+                        ' Error folder before this point.
                         myheaderTable = myView.ToTable(False, mytabledataBDMM)
 
                         '--------------------
@@ -353,8 +351,8 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_DEBIT_NOTE : Inherits S
 
                            myViewDetailTable.RowFilter = myFilter.GenerateScript(False)
 
-                           ' The same rule applies to TaxAmt: it is not in the expected column
-                           ' list, yet a sheet without it makes ToTable throw here.
+                           ' The same rule applies to TaxAmt, which is also in the expected
+                           ' column list.
                            Dim myTableData() As String = {"Stock ID", "Item Remark 1", "Quantity", "UOM ID", "Unit Price", "Discount", "TaxAmt", "Amount", "Classification"}
                            Dim mydetailTable = myViewDetailTable.ToTable(False, myTableData)
 
@@ -778,6 +776,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_DEBIT_NOTE : Inherits S
 
             ' The buyer block is always filled from company settings, whichever branch filled
             ' the supplier block.
+            myAcSupDebitNoteM.EInvoiceRegName_Buyer = myCompanySetting.EInvoiceRegName
             myAcSupDebitNoteM.EInvoiceRegTIN_Buyer = myCompanySetting.EInvoiceRegTIN
             myAcSupDebitNoteM.EInvoiceRegNumber_Buyer = myCompanySetting.EInvoiceRegNumber
             myAcSupDebitNoteM.EInvoiceBuyerIsMalaysian = myCompanySetting.EInvoiceIsMalaysian
@@ -1877,6 +1876,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_DEBIT_NOTE : Inherits S
    Private Sub DoInit_ExpectedColumnList()
 
       With FExpectedColumnList
+         .Clear()
          .Add("Document Date")
          .Add("Document Number")
          .Add("Supplier ID")
@@ -1891,6 +1891,11 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_DEBIT_NOTE : Inherits S
          .Add("Amount")
          .Add("Location ID")
          .Add("Classification")
+         .Add("Supplier Name")
+         .Add("Document Reference")
+         .Add("Document Remark")
+         .Add("Document Number Orig")
+         .Add("TaxAmt")
       End With
 
    End Sub

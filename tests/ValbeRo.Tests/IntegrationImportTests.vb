@@ -296,6 +296,18 @@ Public Class IntegrationImportTests
     End Sub
 
     <Fact>
+    Public Sub MELMERIO_SupInvoiceAndNotes_SendAFileWithoutTaxAmtToError()
+        ' TaxAmt is read for every line, so a file without it goes to Error like a file without
+        ' any other column the run reads, and the run goes on.
+        For Each myTask As Func(Of SmartIntegrationTaskManager, Boolean) In {Function(m) m.DoTask_MELMERIO_IMPORT_SUP_INVOICE(), Function(m) m.DoTask_MELMERIO_IMPORT_SUP_CN(), Function(m) m.DoTask_MELMERIO_IMPORT_SUP_DN()}
+            Dim myColumns As List(Of String) = DoRunImport(myTask, New Dictionary(Of String, List(Of String())) From {{"a.xlsx", New List(Of String()) From {New String() {"Unknown"}, New String() {"1"}}}}).MissingColumns()
+            Dim myResult As ImportResult = DoRunImport(myTask, New Dictionary(Of String, List(Of String())) From {{"b.xlsx", OneLineAtL1(myColumns.Where(Function(c) c <> "TaxAmt").ToList())}})
+            Assert.True(myResult.IsIn("Error", "b.xlsx"))
+            Assert.Equal({"TaxAmt"}, myResult.MissingColumns())
+        Next
+    End Sub
+
+    <Fact>
     Public Sub BRAVETOR_Customer_RejectsABadFileAndReadsTheNext()
         ' The run also copies four columns that its check does not ask for.
         Dim myResult As ImportResult = DoRunWithColumns(Function(m) m.DoTask_BRAVETOR_IMPORT_CUSTOMER(),

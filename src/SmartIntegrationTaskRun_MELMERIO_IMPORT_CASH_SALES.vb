@@ -141,6 +141,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CASH_SALES
                         If SmartIntegrationLib.IsLocationExists(checkAcLocationID, myDBConnection) = False Then
                             DoAddLog(String.Format("Location ID: {0} not found.", checkAcLocationID))
                             myInvalidLocationIDs.AppendLine(String.Format("Location ID: {0} not found.", checkAcLocationID))
+                            SyncErrorLog.AppendLine(String.Format("Location ID: {0} not found.", checkAcLocationID))
                             SyncStatus = SyncStatusEnum.Failed
                         End If
                     Next
@@ -160,6 +161,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CASH_SALES
                             If SmartIntegrationLib.IsExists_AcCustomerID(checkAcCustomerID, myDBConnection) = False Then
                                 DoAddLog(String.Format("Customer ID: {0} not found.", checkAcCustomerID))
                                 myInvalidCustomerIDs.AppendLine(String.Format("Customer ID: {0} not found.", checkAcCustomerID))
+                                SyncErrorLog.AppendLine(String.Format("Customer ID: {0} not found.", checkAcCustomerID))
                                 SyncStatus = SyncStatusEnum.Failed
                             End If
                         Next
@@ -174,6 +176,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CASH_SALES
                                 If SmartIntegrationLib.IsExists_AcPaymentCode(checkAcPaymentCode, myDBConnection) = False Then
                                     DoAddLog(String.Format("Payment Code: {0} not found.", checkAcPaymentCode))
                                     myInvalidPaymentCodes.AppendLine(String.Format("Payment Code: {0} not found.", checkAcPaymentCode))
+                                    SyncErrorLog.AppendLine(String.Format("Payment Code: {0} not found.", checkAcPaymentCode))
                                     SyncStatus = SyncStatusEnum.Failed
                                 End If
                             Next

@@ -202,6 +202,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CUS_CREDIT_NOTE
                     If Not SmartIntegrationLib.IsLocationExists(myID, myDBConnection) Then
                         DoAddLog(String.Format("Location ID: {0} not found.", myID))
                         mySB2.AppendLine(String.Format("Location ID: {0} not found.", myID))
+                        SyncErrorLog.AppendLine(String.Format("Location ID: {0} not found.", myID))
                         ' Failed is kept for the rest of this file, and the customer check and
                         ' document processing are skipped.
                         SyncStatus = SyncStatusEnum.Failed
@@ -227,6 +228,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CUS_CREDIT_NOTE
                         If Not SmartIntegrationLib.IsExists_AcCustomerID(myID2, myDBConnection) Then
                             DoAddLog(String.Format("Customer ID: {0} not found.", myID2))
                             mySB3.AppendLine(String.Format("Customer ID: {0} not found.", myID2))
+                            SyncErrorLog.AppendLine(String.Format("Customer ID: {0} not found.", myID2))
                             SyncStatus = SyncStatusEnum.Failed
                         End If
                     Next

@@ -209,6 +209,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CUS_DEBIT_NOTE
 
                         DoAddLog(String.Format("Location ID: {0} not found.", paramAcLocationID))
                         msg2.AppendLine(String.Format("Location ID: {0} not found.", paramAcLocationID))
+                        SyncErrorLog.AppendLine(String.Format("Location ID: {0} not found.", paramAcLocationID))
                         SyncStatus = SyncStatusEnum.Failed
 
                     End If
@@ -238,6 +239,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_CUS_DEBIT_NOTE
 
                             DoAddLog(String.Format("Customer ID: {0} not found.", paramAcCustomerID))
                             msg4.AppendLine(String.Format("Customer ID: {0} not found.", paramAcCustomerID))
+                            SyncErrorLog.AppendLine(String.Format("Customer ID: {0} not found.", paramAcCustomerID))
                             SyncStatus = SyncStatusEnum.Failed
 
                         End If

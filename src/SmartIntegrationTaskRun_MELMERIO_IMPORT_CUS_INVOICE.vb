@@ -914,6 +914,7 @@ exitsub:
                     If SmartIntegrationLib.IsLocationExists(myLocid, myDBConnection) = False Then
                         DoAddLog(String.Format("Location ID: {0} not found.", myLocid))
                         LocidNotFound.AppendLine(String.Format("Location ID: {0} not found.", myLocid))
+                        SyncErrorLog.AppendLine(String.Format("Location ID: {0} not found.", myLocid))
                         Me.SyncStatus = SyncStatusEnum.Failed
                     End If
                 Next
@@ -935,6 +936,7 @@ exitsub:
                     If SmartIntegrationLib.IsExists_AcCustomerID(myCustomer, myDBConnection) = False Then
                         DoAddLog(String.Format("Customer ID: {0} not found.", myCustomer))
                         cusNotFound.AppendLine(String.Format("Customer ID: {0} not found.", myCustomer))
+                        SyncErrorLog.AppendLine(String.Format("Customer ID: {0} not found.", myCustomer))
                         Me.SyncStatus = SyncStatusEnum.Failed
                     End If
                 Next

@@ -220,6 +220,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_CREDIT_NOTE
                             DoAddLog(String.Format("Location ID: {0} not found.", locID))
 
                             sbLocErrorMsg.AppendLine(String.Format("Location ID: {0} not found.", locID))
+                            SyncErrorLog.AppendLine(String.Format("Location ID: {0} not found.", locID))
                             Me.SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Failed
                         End If
                     Next
@@ -246,6 +247,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_CREDIT_NOTE
                                 DoAddLog(String.Format("Supplier ID: {0} not found.", suppID))
 
                                 sbSuppErrorMsg.AppendLine(String.Format("Supplier ID: {0} not found.", suppID))
+                                SyncErrorLog.AppendLine(String.Format("Supplier ID: {0} not found.", suppID))
                                 Me.SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Failed
                             End If
                         Next

@@ -223,6 +223,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_DEBIT_NOTE : Inherits S
                If SmartIntegrationLib.IsLocationExists(tmpLocationID, myDBConnection) = False Then
                   DoAddLog($"Location ID: {tmpLocationID} not found.")
                   myErrLoc.AppendLine($"Location ID: {tmpLocationID} not found.")
+                  SyncErrorLog.AppendLine($"Location ID: {tmpLocationID} not found.")
                   SyncStatus = SyncStatusEnum.Failed
 
                End If
@@ -250,6 +251,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_DEBIT_NOTE : Inherits S
                   If SmartIntegrationLib.IsSupplierExists(tmpSupplierID, myDBConnection) = False Then
                      DoAddLog($"Supplier ID: {tmpSupplierID} not found.")
                      myErrSupp.AppendLine($"Supplier ID: {tmpSupplierID} not found.")
+                     SyncErrorLog.AppendLine($"Supplier ID: {tmpSupplierID} not found.")
                      SyncStatus = SyncStatusEnum.Failed
                   End If
                Next

@@ -181,6 +181,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_INVOICE
                         If SmartIntegrationLib.IsLocationExists(LocationID, myDBConnection) = False Then
                             DoAddLog(String.Format("Location ID: {0} not found.", LocationID))
                             sb.AppendLine(String.Format("Location ID: {0} not found.", LocationID))
+                            SyncErrorLog.AppendLine(String.Format("Location ID: {0} not found.", LocationID))
                             ' A file with an unknown location is neither processed nor moved. It
                             ' stays in the import folder and is read again on the next run.
                             ' SyncStatus is reset at the start of each file.
@@ -205,6 +206,7 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_INVOICE
                             If SmartIntegrationLib.IsSupplierExists(SupplierID, myDBConnection) = False Then
                                 DoAddLog(String.Format("Supplier ID: {0} not found.", SupplierID))
                                 sbs.AppendLine(String.Format("Supplier ID: {0} not found.", SupplierID))
+                                SyncErrorLog.AppendLine(String.Format("Supplier ID: {0} not found.", SupplierID))
                                 SyncStatus = SyncStatusEnum.Failed
                             End If
                         Next

@@ -349,10 +349,10 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUSTOMER
                     If paramCustomer.Columns.IndexOf("BillingHomePage") >= 0 Then _
                         .BillingHomePage = dr.Item("BillingHomePage").ToString.Trim
 
-                    ' This value is not trimmed before the check. Only exactly "Y" or "N", in
-                    ' either case, is accepted; anything else leaves the ImportCustomer default.
+                    ' Only "Y" or "N", in either case, is accepted; anything else leaves the
+                    ' ImportCustomer default.
                     If paramCustomer.Columns.IndexOf("IsActive") >= 0 Then
-                        Dim xValue = dr.Item("IsActive").ToString.ToUpper
+                        Dim xValue = dr.Item("IsActive").ToString.Trim.ToUpper
                         If xValue = "Y" Or xValue = "N" Then
                             .IsActive = xValue
                         End If

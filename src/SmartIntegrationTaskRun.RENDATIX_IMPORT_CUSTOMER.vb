@@ -737,9 +737,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUSTOMER
 
                 xScript.SetParameter("IsActive", .IsActive, True)
 
-                If .Notes = String.Empty Then
-                    xScript.SetParameter("Notes", .Notes, True)
-                End If
+                xScript.SetParameter("Notes", .Notes, True)
 
                 xScript.SetParameter("AcCustomerNickName", .AcCustomerNickName, True)
                 xScript.SetParameter("DateOfBirth", .DateOfBirth)

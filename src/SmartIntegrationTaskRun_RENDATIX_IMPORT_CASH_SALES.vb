@@ -1292,9 +1292,9 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CASH_SALES
 
                     Dim myLoopAcCSMPayment As New AcCSMPayment
                     Dim loopAcPayment As New AcPayment
-                    ' GetAcPayment returns Nothing when its query fails, and the PaymentType
-                    ' read below then throws and fails the sale. A code that is simply not
-                    ' found gives an empty AcPayment with a blank PaymentType.
+                    ' GetAcPayment passes a query failure on, and that error fails the sale. A
+                    ' code that is simply not found gives an empty AcPayment with a blank
+                    ' PaymentType.
                     loopAcPayment = GetAcPayment(cLoop_AcPaymentCode, myDBConnection)
                     myLoopAcCSMPayment.DocumentNo = myAcCSM.DocumentNo
                     myLoopAcCSMPayment.ItemNo = inoDtl
@@ -2351,8 +2351,8 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CASH_SALES
 
     ''' <summary>
     ''' Returns the payment code's type and e-invoice exclusion flag. A code that is not found
-    ''' gives an AcPayment with empty fields. A query failure gives Nothing. If several rows
-    ''' come back, the last one wins.
+    ''' gives an AcPayment with empty fields. A query failure is thrown on to the caller. If
+    ''' several rows come back, the last one wins.
     ''' </summary>
     Private Function GetAcPayment(ByVal paramAcPaymentCode As String, paramAcDbConnection As AcDBConnection) As AcPayment
         Dim mObjectResult As New AcPayment
@@ -2373,7 +2373,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CASH_SALES
 
                 myConnection.Close()
             Catch ex As Exception
-                mObjectResult = Nothing
+                Throw
             End Try
         End Using
 

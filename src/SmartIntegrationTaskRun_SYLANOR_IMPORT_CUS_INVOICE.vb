@@ -128,7 +128,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_INVOICE
                     ' number into two in Distinct or make it miss in RowFilter. Names not present
                     ' in the sheet are skipped by the Contains check. Column lookup ignores case,
                     ' so TERMS also matches a Terms column.
-                    Dim remCols() As String = {"Document Number", "AcCustomerID", "CompanyName", "Salesman ID",
+                    Dim remCols() As String = {"Document Number", "Customer ID", "CompanyName", "Salesman ID",
                                                "TERMS", "Document Reference", "Document Remark",
                                                "Location ID", "Stock ID", "Item Remark 1", "UOM ID", "Classification"}
                     For Each myRow As DataRow In mydt.Rows
@@ -200,8 +200,6 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_INVOICE
                 If SyncStatus <> SyncStatusEnum.Failed Then
                     Dim viewCustomerID As New DataView(dsExcel.Tables(0))
                     Dim mySelectColumnName() As String = {"Customer ID"}
-                    ' Customer ID is matched as it stands in the sheet, because it is not one of
-                    ' the trimmed column names above.
                     Dim mydtCustomerID As DataTable = viewCustomerID.ToTable(True, mySelectColumnName)
 
                     Dim myCustomerIDEmptyError As New Text.StringBuilder

@@ -141,7 +141,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_CREDIT_NOTE
                         ' skipped without error.
                         Dim myTrimCols() As String = {
                                 "Document Number",
-                                "AcCustomerID",
+                                "Customer ID",
                                 "CompanyName",
                                 "Salesman ID",
                                 "TERMS",

@@ -118,7 +118,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_DEBIT_NOTE
 
                         Dim columnsToTrim As String() = {
                             "Document Number",
-                            "AcCustomerID",
+                            "Customer ID",
                             "CompanyName",
                             "Salesman ID",
                             "TERMS",

@@ -308,6 +308,16 @@ Public Class IntegrationImportTests
     End Sub
 
     <Fact>
+    Public Sub MELMERIO_InvoicesAndNotes_WriteAnUnknownLocationToTheErrorLog()
+        For Each myTask As Func(Of SmartIntegrationTaskManager, Boolean) In {Function(m) m.DoTask_MELMERIO_IMPORT_CUS_INVOICE(), Function(m) m.DoTask_MELMERIO_IMPORT_CUS_CN(), Function(m) m.DoTask_MELMERIO_IMPORT_CUS_DN(),
+                                                                              Function(m) m.DoTask_MELMERIO_IMPORT_SUP_INVOICE(), Function(m) m.DoTask_MELMERIO_IMPORT_SUP_CN(), Function(m) m.DoTask_MELMERIO_IMPORT_SUP_DN()}
+            Dim myResult As ImportResult = DoRunWithColumns(myTask, AddressOf OneLineAtL1)
+            AssertLocationChecked(myResult)
+            Assert.Contains("Location ID: L1 not found.", myResult.ErrorLog)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub BRAVETOR_Customer_RejectsABadFileAndReadsTheNext()
         ' The run also copies four columns that its check does not ask for.
         Dim myResult As ImportResult = DoRunWithColumns(Function(m) m.DoTask_BRAVETOR_IMPORT_CUSTOMER(),

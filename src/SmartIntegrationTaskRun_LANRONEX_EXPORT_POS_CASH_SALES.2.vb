@@ -175,9 +175,9 @@ Public Class SmartIntegrationTaskRun_LANRONEX_EXPORT_POS_CASH_SALES
                         ' Failures in this block are recorded against the current document only,
                         ' and the loop moves on to the next one.
                         Try
-                            Dim dataout As Byte() = Encoding.Default.GetBytes(strPostData.ToString())
+                            Dim dataout As Byte() = Encoding.UTF8.GetBytes(strPostData.ToString())
                             Dim result As Byte() = wc.UploadData(strURL, "POST", dataout)
-                            Dim returnString As String = Encoding.Default.GetString(result)
+                            Dim returnString As String = Encoding.UTF8.GetString(result)
                             sbResponseData.AppendLine(returnString)
                             sbResponseData.AppendLine(String.Empty)
 
@@ -208,7 +208,7 @@ Public Class SmartIntegrationTaskRun_LANRONEX_EXPORT_POS_CASH_SALES
                                 objSIM.DoSaveToDatabase_Update_POS_Cash_Sales_In_Sync_Status(strDocumentNo, AcIntegrationProjectMID, Now, SyncStartDate, Now, "FAILED", "Web Service error", SyncTriggerMethod.ToString(), SyncBy, responseData.Status, responseData.Message, strPostData)
 
                                 DoAddLog(lblProgress.Text)
-                                AddToTaskLog(TaskStartTime, ProcessCount, strAcLocationID, 0, 0, 0, jsonResponseString, strPostData)
+                                AddToTaskLog(TaskStartTime, ProcessCount, strDocumentNo, 0, 0, 0, jsonResponseString, strPostData)
                                 SyncStatus = SyncStatusEnum.Failed
 
                             End If

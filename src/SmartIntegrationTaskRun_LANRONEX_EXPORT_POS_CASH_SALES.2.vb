@@ -59,10 +59,11 @@ Public Class SmartIntegrationTaskRun_LANRONEX_EXPORT_POS_CASH_SALES
                 pbarMaster.Position += 1
                 Application.DoEvents()
 
+                Try
                 Dim dtDetail As DataTable = Nothing
                 Dim strMessageDtl As String = String.Empty
-                ' A failure reading detail or payment rows throws to the outer catch, which ends
-                ' the loop, so later documents are not attempted in this run.
+                ' A failure reading detail or payment rows is caught at the end of this document,
+                ' so only this document is skipped.
                 If DoGetPendingUploadPOSCashSales_Detail(strDocumentNo, dtDetail, strMessageDtl) = False Then Throw New Exception(strMessageDtl)
 
                 Dim dtPayment As DataTable = Nothing
@@ -234,6 +235,14 @@ Public Class SmartIntegrationTaskRun_LANRONEX_EXPORT_POS_CASH_SALES
 
                     DoAddLog(lblProgress.Text)
                     AddToTaskLog(TaskStartTime, ProcessCount, strDocumentNo, 0, 0, 0, ex.Message, sbResponseData.ToString())
+                    SyncStatus = SyncStatusEnum.Failed
+                End Try
+
+                Catch ex As Exception
+                    lblProgress.Text = String.Format("Failed to upload POS Cash Sales: {0}. {1}", strDocumentNo, ex.Message)
+                    DoAddLog(lblProgress.Text)
+                    SyncErrorLog.AppendLine(ex.Message)
+                    SyncErrorLog.AppendLine(String.Format("Document Number: {0}", strDocumentNo))
                     SyncStatus = SyncStatusEnum.Failed
                 End Try
 

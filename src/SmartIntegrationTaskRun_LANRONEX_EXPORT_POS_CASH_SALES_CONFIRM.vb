@@ -131,13 +131,11 @@ Public Class SmartIntegrationTaskRun_LANRONEX_EXPORT_POS_CASH_SALES_CONFIRM
                                 Dim vByteSource() As Byte
                                 Dim vByteResult() As Byte
                                 Dim vStrResult As String
-                                ' On .NET Framework, Encoding.Default is the machine's ANSI code
-                                ' page. Non-ASCII characters in the body, and in the decoded
-                                ' response below, depend on that code page.
-                                vByteSource = System.Text.Encoding.Default.GetBytes(vSerializedContent.ToString)
+                                ' The body and the decoded response below are both UTF-8.
+                                vByteSource = System.Text.Encoding.UTF8.GetBytes(vSerializedContent.ToString)
                                 vByteResult = myClient.UploadData(vEncodedUri, "POST", vByteSource)
 
-                                vStrResult = System.Text.Encoding.Default.GetString(vByteResult)
+                                vStrResult = System.Text.Encoding.UTF8.GetString(vByteResult)
 
                                 vResponseText.AppendLine(vStrResult)
                                 vResponseText.AppendLine(String.Empty)

@@ -189,11 +189,11 @@ Public Class SmartIntegrationTaskRun_LANRONEX_EXPORT_POS_CASH_SALES_CONFIRM
                                                                                                                                          vAPIConfirm_Response.Message,
                                                                                                                                          vSerializedContent)
                                     DoAddLog(lblProgress.Text)
-                                    ' This entry carries the location ID and the full response
-                                    ' text rather than the document number.
+                                    ' This entry carries the document number and the full
+                                    ' response text.
                                     AddToTaskLog(vLogDate,
                                                  vCounter,
-                                                 vLocationID,
+                                                 vDocumentNo,
                                                  0,
                                                  0,
                                                  0,

@@ -95,9 +95,9 @@ Public Class SmartIntegrationTaskRun_LANRONEX_EXPORT_POS_CASH_SALES_CONFIRM
                         Dim apiResponseObject As SmartIntegration_LANRONEX_OrderAPI_Confirm_Response = Nothing
 
                         Try
-                            Dim postBytes As Byte() = Encoding.Default.GetBytes(itemToUpdate_JSON.ToString)
+                            Dim postBytes As Byte() = Encoding.UTF8.GetBytes(itemToUpdate_JSON.ToString)
                             Dim responseArray As Byte() = wc.UploadData(tempServiceURL, "POST", postBytes)
-                            Dim responseJSON As String = System.Text.Encoding.Default.GetString(responseArray)
+                            Dim responseJSON As String = System.Text.Encoding.UTF8.GetString(responseArray)
 
                             DebugLogInfo.AppendLine(responseJSON)
                             DebugLogInfo.AppendLine(String.Empty)

@@ -81,7 +81,7 @@ Public Class SmartIntegrationTaskRun_LANRONEX_EXPORT_POS_CASH_SALES_CONFIRM
 
                 Try
 
-                    ServicePointManager.SecurityProtocol = SecurityProtocolType.Ssl3 Or SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12
+                    ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
                     Dim serviceBaseURL As String = ServiceUrl
                     Dim myCache As New CredentialCache()

@@ -85,7 +85,7 @@ Public Class SmartIntegrationTaskRun_LANRONEX_IMPORT_STOCK_FULL
                 Dim strJsonDebug As New StringBuilder
 
                 Try
-                    System.Net.ServicePointManager.SecurityProtocol = (SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12)
+                    System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
                     Dim strBaseUrl As String = ServiceUrl
                     Dim netCache As New System.Net.CredentialCache

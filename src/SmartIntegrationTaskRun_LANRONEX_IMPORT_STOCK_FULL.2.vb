@@ -108,9 +108,9 @@ Public Class SmartIntegrationTaskRun_LANRONEX_IMPORT_STOCK_FULL
                         inputs.Add("outlet", vServiceRequest.Outlet)
 
                         Dim responseFromServer As Byte() = client.UploadValues(ans, "POST", inputs)
-                        ' On .NET Framework, Encoding.Default is the system ANSI code page, so
-                        ' non-ASCII text in the response is decoded with that code page.
-                        Dim responseData As String = System.Text.Encoding.Default.GetString(responseFromServer)
+                        ' The service returns UTF-8 JSON, so non-ASCII text in the response is
+                        ' decoded as UTF-8.
+                        Dim responseData As String = System.Text.Encoding.UTF8.GetString(responseFromServer)
 
                         vReturnLogger.AppendLine(responseData)
                         vReturnLogger.AppendLine(String.Empty)

@@ -339,7 +339,7 @@ Public Class SmartIntegrationTaskRun_LANRONEX_IMPORT_STOCK
                                 DoAddLog(lblProgress.Text)
                                 AddToTaskLog(LogStartTime, LogTotalRecords, xLocationID, 0, 0, 0, String.Empty, String.Empty)
                                 SyncStatus = SmartIntegrationTaskBase.SyncStatusEnum.Failed
-                                Throw New Exception(apiResponse.message)
+                                Throw New Exception(lblProgress.Text)
                             End If
                         Catch ex As Exception
                             lblProgress.Text = $"Failed to get stock listing. {ex.Message}"

@@ -236,7 +236,7 @@ Public Class SmartIntegrationTaskRun_LANRONEX_IMPORT_STOCK
                                             ' in the order stock, UOM, barcode. A barcode repeated
                                             ' for the same stock and UOM in this location is added
                                             ' only once.
-                                            Dim drFoundBarcode As DataRow = oImprtManager.dtAcLANRONEXStockBarcode.Rows.Find(New String() {recItems.stkno.Trim, recItems.uom, pBarcode})
+                                            Dim drFoundBarcode As DataRow = oImprtManager.dtAcLANRONEXStockBarcode.Rows.Find(New String() {recItems.stkno, recItems.uom, pBarcode})
                                             If drFoundBarcode Is Nothing Then
                                                 drFoundBarcode = oImprtManager.dtAcLANRONEXStockBarcode.NewRow
                                                 drFoundBarcode("AcStockID") = recItems.stkno
@@ -261,7 +261,7 @@ Public Class SmartIntegrationTaskRun_LANRONEX_IMPORT_STOCK
                                                 ' If the same stock and UOM appear again in the
                                                 ' response with an image already at this number, the
                                                 ' download is skipped.
-                                                Dim drFoundStockImage As DataRow = oImprtManager.dtAcLANRONEXStockImage.Rows.Find(New String() {recItems.stkno.Trim, recItems.uom, CStr(imgItemNo)})
+                                                Dim drFoundStockImage As DataRow = oImprtManager.dtAcLANRONEXStockImage.Rows.Find(New String() {recItems.stkno, recItems.uom, CStr(imgItemNo)})
                                                 If drFoundStockImage Is Nothing Then
                                                     Dim url As String = pImageUrl
                                                     ' A failed image download is only logged. That image

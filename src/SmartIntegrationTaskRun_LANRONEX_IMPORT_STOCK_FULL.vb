@@ -206,7 +206,7 @@ Public Class SmartIntegrationTaskRun_LANRONEX_IMPORT_STOCK_FULL
 
                                         For Each barcodeString As String In objJSON.barcode
                                             Dim primBarcode(2) As String
-                                            primBarcode(0) = objJSON.stkno.Trim
+                                            primBarcode(0) = objJSON.stkno
                                             primBarcode(1) = objJSON.uom
                                             primBarcode(2) = barcodeString
                                             Dim rowBarcode As DataRow = myIntegrationManager.dtAcLANRONEXStockBarcode.Rows.Find(primBarcode)
@@ -226,7 +226,7 @@ Public Class SmartIntegrationTaskRun_LANRONEX_IMPORT_STOCK_FULL
                                         For Each imgUrl As String In objJSON.imgUrl
                                             If (Not String.IsNullOrEmpty(imgUrl)) Then
                                                 Dim primImage(2) As String
-                                                primImage(0) = objJSON.stkno.Trim
+                                                primImage(0) = objJSON.stkno
                                                 primImage(1) = objJSON.uom
                                                 primImage(2) = intImageCounter
                                                 Dim rowBarcode As DataRow = myIntegrationManager.dtAcLANRONEXStockImage.Rows.Find(primImage)

@@ -242,7 +242,7 @@ Public Class SmartIntegrationTaskRun_LANRONEX_IMPORT_STOCK
                                             ' table, in the order stock no, UOM, barcode. A
                                             ' barcode repeated for the same item and UOM in one
                                             ' response is added only once.
-                                            Dim dRowStockBarcode As DataRow = IntMgr.dtAcLANRONEXStockBarcode.Rows.Find(New String() {item.stkno.Trim, item.uom, barcode})
+                                            Dim dRowStockBarcode As DataRow = IntMgr.dtAcLANRONEXStockBarcode.Rows.Find(New String() {item.stkno, item.uom, barcode})
                                             If dRowStockBarcode Is Nothing Then
                                                 dRowStockBarcode = IntMgr.dtAcLANRONEXStockBarcode.NewRow
                                                 dRowStockBarcode("AcStockID") = item.stkno
@@ -262,7 +262,7 @@ Public Class SmartIntegrationTaskRun_LANRONEX_IMPORT_STOCK
                                                 ' Lookup by stock no, UOM and ordinal, so an image
                                                 ' already added for this item and ordinal in this
                                                 ' response is not downloaded again.
-                                                Dim dRowStockImage As DataRow = IntMgr.dtAcLANRONEXStockImage.Rows.Find(New String() {item.stkno.Trim, item.uom, l})
+                                                Dim dRowStockImage As DataRow = IntMgr.dtAcLANRONEXStockImage.Rows.Find(New String() {item.stkno, item.uom, l})
                                                 If dRowStockImage Is Nothing Then
                                                     'Download image to database as BLOB
                                                     Dim strImgUrl As String = imgUrl

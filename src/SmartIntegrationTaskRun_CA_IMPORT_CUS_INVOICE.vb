@@ -141,6 +141,7 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
                     If SmartIntegrationLib.IsLocationExists(checkingValue, myDBConnection) = False Then
                         DoAddLog($"Location ID: {checkingValue} not found.")
                         strBuilderLocationIDChecking.AppendLine($"Location ID: {checkingValue} not found.")
+                        Me.SyncErrorLog.AppendLine($"Location ID: {checkingValue} not found.")
                         Me.SyncStatus = SyncStatusEnum.Failed
                     End If
                 Next
@@ -159,6 +160,7 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
                         If SmartIntegrationLib.IsExists_AcCustomerID(checkingValue, myDBConnection) = False Then
                             DoAddLog($"Customer ID: {checkingValue} not found.")
                             strBuilderAcCustomerChecking.AppendLine($"Customer ID: {checkingValue} not found.")
+                            Me.SyncErrorLog.AppendLine($"Customer ID: {checkingValue} not found.")
                             Me.SyncStatus = SyncStatusEnum.Failed
                         End If
                     Next
@@ -177,6 +179,7 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
                             If SmartIntegrationLib.IsExists_StockID_UomID(Me.AcCompanyID, _AcStockID, _UomId, myDBConnection) = False Then
                                 DoAddLog($"Stock ID: {_AcStockID}; UOM ID: {_UomId} not found.")
                                 strBuilderAcStockChecking.AppendLine($"Stock ID: {_AcStockID}; UOM ID: {_UomId} not found.")
+                                Me.SyncErrorLog.AppendLine($"Stock ID: {_AcStockID}; UOM ID: {_UomId} not found.")
                                 Me.SyncStatus = SyncStatusEnum.Failed
                             End If
                         Next

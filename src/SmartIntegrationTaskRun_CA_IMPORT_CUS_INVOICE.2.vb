@@ -185,6 +185,7 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
                     If SmartIntegrationLib.IsLocationExists(paramAcLocationID:=objLocation, myDBConnection) = False Then
                         DoAddLog($"Location ID: {objLocation} not found.")
                         myResLocationMsg.AppendLine($"Location ID: {objLocation} not found.")
+                        SyncErrorLog.AppendLine($"Location ID: {objLocation} not found.")
 
                         ' A Failed status blocks the customer check, the stock check and the
                         ' import for this file. The file is not moved, so it stays in the import
@@ -211,6 +212,7 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
                         If SmartIntegrationLib.IsExists_AcCustomerID(paramAcCustomerID:=objCustomer, myDBConnection) = False Then
                             DoAddLog($"Customer ID: {objCustomer} not found.")
                             myResCustomerMsg.AppendLine($"Customer ID: {objCustomer} not found.")
+                            SyncErrorLog.AppendLine($"Customer ID: {objCustomer} not found.")
 
                             SyncStatus = SyncStatusEnum.Failed
                         End If
@@ -237,6 +239,7 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
                             If SmartIntegrationLib.IsExists_StockID_UomID(paramAcCompanyID:=AcCompanyID, paramAcStockID:=objStockID, paramUomID:=objUOMID, myDBConnection) = False Then
                                 DoAddLog($"Stock ID: {objStockID}; UOM ID: {objUOMID} not found.")
                                 myResStockIDMsg.AppendLine($"Stock ID: {objStockID}; UOM ID: {objUOMID} not found.")
+                                SyncErrorLog.AppendLine($"Stock ID: {objStockID}; UOM ID: {objUOMID} not found.")
 
                                 SyncStatus = SyncStatusEnum.Failed
                             End If

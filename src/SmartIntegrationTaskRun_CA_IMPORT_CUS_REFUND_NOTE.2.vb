@@ -122,6 +122,7 @@ Partial Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
                         DoAddLog($"Location ID: {sLocationID} not found.")
 
                         sbLocation.AppendLine($"Location ID: {sLocationID} not found.")
+                        SyncErrorLog.AppendLine($"Location ID: {sLocationID} not found.")
                         SyncStatus = SyncStatusEnum.Failed
                         ' This Continue For only moves to the next ID. Every missing ID is logged
                         ' before the file is given up.
@@ -150,6 +151,7 @@ Partial Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
                         DoAddLog($"Customer ID: {sAcCustomerSupp} not found.")
 
                         sbAcCustomer.AppendLine($"Customer ID: {sAcCustomerSupp} not found.")
+                        SyncErrorLog.AppendLine($"Customer ID: {sAcCustomerSupp} not found.")
                         SyncStatus = SyncStatusEnum.Failed
                         Continue For
                     End If
@@ -175,6 +177,7 @@ Partial Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
                         DoAddLog($"Bill Payment Method ID: {AcBillPaymentMethodID} not found.")
 
                         sbAcBillPaymentMethod.AppendLine($"Bill Payment Method ID: {AcBillPaymentMethodID} not found.")
+                        SyncErrorLog.AppendLine($"Bill Payment Method ID: {AcBillPaymentMethodID} not found.")
                         SyncStatus = SyncStatusEnum.Failed
                         Continue For
                     End If
@@ -204,6 +207,7 @@ Partial Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
                         DoAddLog($"Stock ID: {sStockID}; UOM ID: {sUomID} not found.")
 
                         oSB.AppendLine($"Stock ID: {sStockID}; UOM ID: {sUomID} not found.")
+                        SyncErrorLog.AppendLine($"Stock ID: {sStockID}; UOM ID: {sUomID} not found.")
                         SyncStatus = SyncStatusEnum.Failed
                         Continue For
                     End If

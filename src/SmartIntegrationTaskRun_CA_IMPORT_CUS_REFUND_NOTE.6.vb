@@ -194,6 +194,7 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
 
                         DoAddLog(String.Format("Location ID: {0} not found.", myLocationID))
                         myResultForLocation.AppendLine(String.Format("Location ID: {0} not found.", myLocationID))
+                        SyncErrorLog.AppendLine(String.Format("Location ID: {0} not found.", myLocationID))
 
                         ' Setting Failed here blocks every later check and the whole import for
                         ' this file. Such a file is moved neither to Error nor to Processed, so it
@@ -227,6 +228,7 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
 
                             DoAddLog(String.Format("Customer ID: {0} not found.", myCustomerID))
                             myResultForCustomer.AppendLine(String.Format("Customer ID: {0} not found.", myCustomerID))
+                            SyncErrorLog.AppendLine(String.Format("Customer ID: {0} not found.", myCustomerID))
 
                             Me.SyncStatus = SyncStatusEnum.Failed
 
@@ -254,6 +256,7 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
 
                                 DoAddLog(String.Format("Bill Payment Method ID: {0} not found.", myBillPaymentMethodID))
                                 myResultForBillPayment.AppendLine(String.Format("Bill Payment Method ID: {0} not found.", myBillPaymentMethodID))
+                                SyncErrorLog.AppendLine(String.Format("Bill Payment Method ID: {0} not found.", myBillPaymentMethodID))
 
                                 Me.SyncStatus = SyncStatusEnum.Failed
 
@@ -283,6 +286,7 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
 
                                     DoAddLog(String.Format("Stock ID: {0}; UOM ID: {1} not found.", myStockID, myUOMID))
                                     myResult.AppendLine(String.Format("Stock ID: {0}; UOM ID: {1} not found.", myStockID, myUOMID))
+                                    SyncErrorLog.AppendLine(String.Format("Stock ID: {0}; UOM ID: {1} not found.", myStockID, myUOMID))
 
                                     Me.SyncStatus = SyncStatusEnum.Failed
 

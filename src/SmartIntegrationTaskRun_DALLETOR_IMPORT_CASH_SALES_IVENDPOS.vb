@@ -158,6 +158,7 @@ Inherits SmartIntegrationTaskBase
                     If SmartIntegrationLib.IsLocationExists(locationID, myDBConnection) = False Then
                         DoAddLog($"Location ID: {locationID} not found.")
                         sbCheckingLocation.AppendLine($"Location ID: {locationID} not found.")
+                        SyncErrorLog.AppendLine($"Location ID: {locationID} not found.")
                         ' Failed skips the remaining checks and the import for this file. The file
                         ' is not moved, so it stays in the import folder and is read again on the
                         ' next run.
@@ -176,6 +177,7 @@ Inherits SmartIntegrationTaskBase
                         If SmartIntegrationLib.IsExists_AcCustomerID(customerID, myDBConnection) = False Then
                             DoAddLog($"Customer ID: {customerID} not found.")
                             sbCheckingCustomer.AppendLine($"Customer ID: {customerID} not found.")
+                            SyncErrorLog.AppendLine($"Customer ID: {customerID} not found.")
                             Me.SyncStatus = SyncStatusEnum.Failed
                         End If
                     Next
@@ -196,6 +198,7 @@ Inherits SmartIntegrationTaskBase
                             If SmartIntegrationLib.IsExists_StockID_UomID(AcCompanyID, stockID, uomID, myDBConnection) = False Then
                                 DoAddLog($"Stock ID: {stockID}; UOM ID: {uomID} not found.")
                                 sbCheckingStock.AppendLine($"Stock ID: {stockID}; UOM ID: {uomID} not found.")
+                                SyncErrorLog.AppendLine($"Stock ID: {stockID}; UOM ID: {uomID} not found.")
                                 Me.SyncStatus = SyncStatusEnum.Failed
                             End If
                         End If
@@ -213,6 +216,7 @@ Inherits SmartIntegrationTaskBase
                         If SmartIntegrationLib.IsExists_AcPaymentCode(paymentCode, myDBConnection) = False Then
                             DoAddLog($"Payment Code: {paymentCode} not found.")
                             sbCheckingPayment.AppendLine($"Payment Code: {paymentCode} not found.")
+                            SyncErrorLog.AppendLine($"Payment Code: {paymentCode} not found.")
                             Me.SyncStatus = SyncStatusEnum.Failed
                         End If
                     Next

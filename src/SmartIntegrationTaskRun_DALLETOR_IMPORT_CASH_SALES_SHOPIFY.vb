@@ -143,6 +143,7 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_CASH_SALES_SHOPIFY
                     If Not SmartIntegrationLib.IsLocationExists(strAcLocationID, myDBConnection) Then
                         DoAddLog(String.Format("Location ID: {0} not found.", strAcLocationID))
                         sbLocationError.AppendLine(String.Format("Location ID: {0} not found.", strAcLocationID))
+                        SyncErrorLog.AppendLine(String.Format("Location ID: {0} not found.", strAcLocationID))
                         ' The loop goes on after a miss so that every unknown ID in the file is
                         ' logged before the file is given up.
                         SyncStatus = SyncStatusEnum.Failed
@@ -167,6 +168,7 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_CASH_SALES_SHOPIFY
                     If Not SmartIntegrationLib.IsExists_AcCustomerID(strAcCustomerID, myDBConnection) Then
                         DoAddLog(String.Format("Customer ID: {0} not found.", strAcCustomerID))
                         sbCustomerError.AppendLine(String.Format("Customer ID: {0} not found.", strAcCustomerID))
+                        SyncErrorLog.AppendLine(String.Format("Customer ID: {0} not found.", strAcCustomerID))
                         SyncStatus = SyncStatusEnum.Failed
                     End If
                 Next
@@ -192,6 +194,7 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_CASH_SALES_SHOPIFY
                         If Not SmartIntegrationLib.IsExists_StockID_UomID(AcCompanyID, strAcStockID, strAcStockUOMID, myDBConnection) Then
                             DoAddLog(String.Format("Stock ID: {0}; UOM ID: {1} not found.", strAcStockID, strAcStockUOMID))
                             sbStockError.AppendLine(String.Format("Stock ID: {0}; UOM ID: {1} not found.", strAcStockID, strAcStockUOMID))
+                            SyncErrorLog.AppendLine(String.Format("Stock ID: {0}; UOM ID: {1} not found.", strAcStockID, strAcStockUOMID))
                             SyncStatus = SyncStatusEnum.Failed
                         End If
                     End If
@@ -214,6 +217,7 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_CASH_SALES_SHOPIFY
                     If Not SmartIntegrationLib.IsExists_AcPaymentCode(strAcPaymentCode, myDBConnection) Then
                         DoAddLog(String.Format("Payment Code: {0} not found.", strAcPaymentCode))
                         sbPaymentError.AppendLine(String.Format("Payment Code: {0} not found.", strAcPaymentCode))
+                        SyncErrorLog.AppendLine(String.Format("Payment Code: {0} not found.", strAcPaymentCode))
                         SyncStatus = SyncStatusEnum.Failed
                     End If
                 Next

@@ -227,6 +227,7 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_CREDIT_NOTE
                                 ' documents in the file continue.
                                 If Not SmartIntegrationLib.IsExists_AcCustomerID(strDocumentCustomerFullName, myDBConnection) Then
                                     err.AppendLine(String.Format("Customer record not found Matric No : {0}", strDocumentCustomerFullName))
+                                    SyncErrorLog.Append(err.ToString)
                                     DoAddLog(err.ToString)
                                     AddToTaskLog(LogTime, LogCount, file, 0, 0, 0, err.ToString, "")
                                     ErrCounter += 1

@@ -237,6 +237,7 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_DEBIT_NOTE
 
                                 If SmartIntegrationLib.IsExists_AcCustomerID(myMatricNumber, myDBConnection) = False Then
                                     xlogger.AppendLine(String.Format("Customer record not found Matric No : {0}", myMatricNumber))
+                                    SyncErrorLog.Append(xlogger.ToString)
                                     DoAddLog(xlogger.ToString)
                                     AddToTaskLog(myLogDateTime, myLogCounter, strFile, 0, 0, 0, xlogger.ToString(), "")
                                     intFailedToImportCount += 1

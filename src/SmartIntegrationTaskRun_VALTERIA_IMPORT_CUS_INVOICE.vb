@@ -231,6 +231,7 @@ Partial Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE
                             If Not SmartIntegrationLib.IsExists_AcCustomerID(myAcCustomerID, myDBConnection) Then
 
                                 err2.AppendLine($"Customer record not found Matric No : {myAcCustomerID}")
+                                Me.SyncErrorLog.Append(err2.ToString)
 
                                 Me.DoAddLog(err2.ToString)
                                 Me.AddToTaskLog(TimeStart, AddNo, file, 0, 0, 0, err2.ToString, "")

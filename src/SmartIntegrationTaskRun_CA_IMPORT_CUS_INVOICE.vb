@@ -15,6 +15,11 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
 
     Private FExpectedColumnList As New List(Of String)
 
+    ''' <summary>
+    ''' Set by DoCalculate when its failure is a date or amount that does not convert.
+    ''' </summary>
+    Private FIsInputError As Boolean = False
+
     Public Overrides Sub RunProcess(paramSyncTriggerMethod As SmartIntegrationTaskBase.SyncTriggerMethodEnum)
         MyBase.RunProcess(paramSyncTriggerMethod)
     End Sub
@@ -350,7 +355,9 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
                                             ' pi_Merge_Sub. Non-numeric text in TaxInclusive,
                                             ' TaxAmt, Quantity, Unit Price, Discount or Amount
                                             ' makes Convert throw here, before anything is
-                                            ' saved. The outer handler then ends the run.
+                                            ' saved; the message is logged and DoCalculate
+                                            ' fails the document on the same value below.
+                                            Try
                                             For Each rowSub As DataRow In pi_Merge_Sub.Rows
                                                 subCount = subCount + 1
 
@@ -422,6 +429,10 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
 
                                                 Application.DoEvents()
                                             Next
+                                            Catch exLog As Exception
+                                                DoAddLog(exLog.Message)
+                                                Application.DoEvents()
+                                            End Try
                                             '//***************************************************************************************************
 
                                             Dim myAcCusInvoiceM As New SmartAcc.DynaMod.Models.AcCusInvoiceM
@@ -431,8 +442,17 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
                                             ' DoPostingTransaction is rethrown here. The outer
                                             ' Catch then ends the whole run: the current file
                                             ' and every later file stay unprocessed and are not
-                                            ' deleted.
+                                            ' deleted. A date or amount that does not convert
+                                            ' only fails this document, as a duplicate does: the
+                                            ' file is kept and the run ends as Failed.
                                             If DoCalculate(pi_Header, pi_Merge_Sub, myAcCusInvoiceM, myAcCusInvoiceD, myCompanySetting, myEInvoiceApiClient, strError) = False Then
+                                                If FIsInputError Then
+                                                    Me.DoAddLog($"{_DocumentNumbers}: {strError}")
+                                                    Me.SyncErrorLog.AppendLine($"{_DocumentNumbers}: {strError}")
+                                                    bSkip = True
+                                                    bFileSkip = True
+                                                    Continue For
+                                                End If
                                                 Throw New Exception(strError)
                                             End If
 
@@ -1171,6 +1191,9 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
             '==================================================================================
             blnResult = True
         Catch ex As Exception
+            ' A date or amount that does not convert fails only the document; the caller
+            ' stops the run for any other exception.
+            FIsInputError = TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException
             paramError = ex.Message
             blnResult = False
         End Try

@@ -39,6 +39,11 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
     Private FExpectedColumnList As New List(Of String)
 
     ''' <summary>
+    ''' Set by DoCalculate when its failure is a date or amount that does not convert.
+    ''' </summary>
+    Private FIsInputError As Boolean = False
+
+    ''' <summary>
     ''' Processes every matching file in ImportPath one at a time, in sorted name order. A file is
     ''' fully validated before any database write for it. Its documents are then saved and posted
     ''' one by one, so a later failure does not undo earlier documents from the same file.
@@ -352,7 +357,9 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
                                         ' This loop only logs, but its conversions still run
                                         ' first. A non-numeric Quantity, Unit Price, Discount,
                                         ' TaxAmt, Amount or TaxInclusive cell throws here before
-                                        ' anything for the document is saved.
+                                        ' anything for the document is saved; the message is
+                                        ' logged and DoCalculate fails the document on it.
+                                        Try
                                         For Each newRowDets As DataRow In dtAcCusInvoiceD.Rows
                                             nCountItemNo += 1
 
@@ -422,6 +429,10 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
 
 
                                         Next
+                                        Catch exLog As Exception
+                                            DoAddLog(exLog.Message)
+                                            Application.DoEvents()
+                                        End Try
                                         '---------------------------------------------------------------------
 
                                         Dim MyCusInvoiceM As New AcCusInvoiceM
@@ -441,7 +452,15 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
                                             ' which stops the whole run. Documents already saved
                                             ' stay in the database, the current file stays in the
                                             ' import folder, and the remaining files wait for the
-                                            ' next run.
+                                            ' next run. A date or amount that does not convert
+                                            ' only fails this document: the file goes to Error
+                                            ' and the run ends as Failed.
+                                            If FIsInputError Then
+                                                DoAddLog($"{InvoiceMID}: {myCalculateError}")
+                                                SyncErrorLog.AppendLine($"{InvoiceMID}: {myCalculateError}")
+                                                SyncStatus = SyncStatusEnum.Failed
+                                                Exit For
+                                            End If
                                             Throw New Exception(myCalculateError)
                                         End If
 
@@ -494,16 +513,19 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
                             '-------
 
 
-                            If Directory.Exists(processedFolder) = False Then
+                            ' A file with a document that failed on a date or amount goes to
+                            ' Error.
+                            Dim vTargetFolder As String = If(SyncStatus = SyncStatusEnum.Failed, errorFolder, processedFolder)
+                            If Directory.Exists(vTargetFolder) = False Then
                                 ' Reached only when every document in the file was created or
                                 ' skipped without an exception.
-                                Directory.CreateDirectory(processedFolder)
+                                Directory.CreateDirectory(vTargetFolder)
                             End If
 
                             Try
                                 ' The same copy-then-delete move as for Error, which replaces a
                                 ' same-named file in Processed.
-                                File.Copy(sFile, Path.Combine(processedFolder, Path.GetFileName(sFile)), True)
+                                File.Copy(sFile, Path.Combine(vTargetFolder, Path.GetFileName(sFile)), True)
                                 File.Delete(sFile)
                             Catch ex As Exception
                                 DoAddLog(ex.Message)
@@ -1185,6 +1207,9 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
             Result = True
 
         Catch ex As Exception
+            ' A date or amount that does not convert fails only the document; the caller
+            ' stops the run for any other exception.
+            FIsInputError = TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException
             paramError = ex.Message
             Result = False
         End Try

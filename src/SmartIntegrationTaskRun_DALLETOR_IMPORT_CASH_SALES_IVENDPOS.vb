@@ -1018,7 +1018,7 @@ Inherits SmartIntegrationTaskBase
                         .ItemTotalWithGST = .ItemTotal
                         .ItemTotalWithoutGST = .ItemTotal
                         .ItemGSTAmount = myGSTAmount
-                        .ItemLocalGSTAmount = myGSTAmount * .ItemLocalGSTAmount
+                        .ItemLocalGSTAmount = myGSTAmount
 
                         If myAccountNoItem = String.Empty Then
                             .AccountNoItem = pCompanySetting.AccountNoSales

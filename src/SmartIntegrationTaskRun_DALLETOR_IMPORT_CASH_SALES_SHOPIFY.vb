@@ -1039,7 +1039,7 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_CASH_SALES_SHOPIFY
                     itemAcCSD.ItemTotalWithGST = itemAcCSD.ItemTotal
                     itemAcCSD.ItemTotalWithoutGST = itemAcCSD.ItemTotal
                     itemAcCSD.ItemGSTAmount = decItemGSTAmount
-                    itemAcCSD.ItemLocalGSTAmount = decItemGSTAmount * itemAcCSD.ItemLocalGSTAmount
+                    itemAcCSD.ItemLocalGSTAmount = decItemGSTAmount
 
                     If strAccountNoSales = String.Empty Then
                         itemAcCSD.AccountNoItem = myCompanySetting.AccountNoSales

@@ -277,15 +277,15 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_INVOICE
                                     '//----------------------------------------------------------
                                     pi_Header = pi_Header.AsEnumerable().
                                                GroupBy(Function(row) New With {
-                                                    .DocumentDate = row("Document Date"),
-                                                    .DocumentNumber = row("Document Number"),
-                                                    .CustomerID = row("Customer ID"),
-                                                    .CompanyName = row("CompanyName"),
-                                                    .SalesmanID = row("Salesman ID"),
-                                                    .Terms = row("TERMS"),
-                                                    .DocumentReference = row("Document Reference"),
-                                                    .DocumentRemark = row("Document Remark"),
-                                                    .LocationID = row("Location ID")
+                                                    Key .DocumentDate = row("Document Date"),
+                                                    Key .DocumentNumber = row("Document Number"),
+                                                    Key .CustomerID = row("Customer ID"),
+                                                    Key .CompanyName = row("CompanyName"),
+                                                    Key .SalesmanID = row("Salesman ID"),
+                                                    Key .Terms = row("TERMS"),
+                                                    Key .DocumentReference = row("Document Reference"),
+                                                    Key .DocumentRemark = row("Document Remark"),
+                                                    Key .LocationID = row("Location ID")
                                                }).
                                                Select(Function(grp) grp.First()).
                                                CopyToDataTable()

@@ -179,6 +179,7 @@ Inherits SmartIntegrationTaskBase
                     If isExists = False Then
                         DoAddLog(String.Format("Location ID: {0} not found.", LocationID))
                         ErrorLocationIDMsg.AppendLine(String.Format("Location ID: {0} not found.", LocationID))
+                        Me.SyncErrorLog.AppendLine(String.Format("Location ID: {0} not found.", LocationID))
                         Me.SyncStatus = SyncStatusEnum.Failed
                     End If
                 Next
@@ -202,6 +203,7 @@ Inherits SmartIntegrationTaskBase
                         If isExists = False Then
                             DoAddLog(String.Format("Customer ID: {0} not found.", CustomerID))
                             ErrorCustomerIDMsg.AppendLine(String.Format("Customer ID: {0} not found.", CustomerID))
+                            Me.SyncErrorLog.AppendLine(String.Format("Customer ID: {0} not found.", CustomerID))
                             Me.SyncStatus = SyncStatusEnum.Failed
                         End If
                     Next

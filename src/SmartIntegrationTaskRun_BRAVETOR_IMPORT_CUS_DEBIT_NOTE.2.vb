@@ -185,6 +185,7 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_DEBIT_NOTE
                         If Not isExists Then
                             DoAddLog(String.Format("Location ID: {0} not found.", locationId))
                             LocationIDValidationErrorMessages.AppendLine(String.Format("Location ID: {0} not found.", locationId))
+                            SyncErrorLog.AppendLine(String.Format("Location ID: {0} not found.", locationId))
                             SyncStatus = SyncStatusEnum.Failed
                         End If
 
@@ -210,6 +211,7 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_DEBIT_NOTE
                             If Not isExists Then
                                 DoAddLog(String.Format("Customer ID: {0} not found.", customerId))
                                 AcCustomerIdValidationErrorMessages.AppendLine(String.Format("Customer ID: {0} not found.", customerId))
+                                SyncErrorLog.AppendLine(String.Format("Customer ID: {0} not found.", customerId))
                                 SyncStatus = SyncStatusEnum.Failed
                             End If
 

@@ -161,6 +161,7 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_INVOICE
                         If Not SmartIntegrationLib.IsLocationExists(locationID, myDBConnection) Then
                             DoAddLog($"Location ID: {locationID} not found.")
                             missingLocations.AppendLine($"Location ID: {locationID} not found.")
+                            SyncErrorLog.AppendLine($"Location ID: {locationID} not found.")
                             SyncStatus = SyncStatusEnum.Failed
                         End If
                     Next
@@ -186,6 +187,7 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_INVOICE
                             If Not SmartIntegrationLib.IsExists_AcCustomerID(customerID, myDBConnection) Then
                                 DoAddLog($"Customer ID: {customerID} not found.")
                                 missingCustomers.AppendLine($"Customer ID: {customerID} not found.")
+                                SyncErrorLog.AppendLine($"Customer ID: {customerID} not found.")
                                 SyncStatus = SyncStatusEnum.Failed
                             End If
                         Next

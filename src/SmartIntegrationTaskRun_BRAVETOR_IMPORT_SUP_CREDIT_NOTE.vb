@@ -236,6 +236,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_CREDIT_NOTE
                             If Not IsLocationExists(locID, myDBConnection) Then
                                 DoAddLog($"Location ID: {locID} not found.")
                                 strbLocError.AppendLine($"Location ID: {locID} not found.")
+                                SyncErrorLog.AppendLine($"Location ID: {locID} not found.")
                                 SyncStatus = SyncStatusEnum.Failed
                             End If
                         Next
@@ -268,6 +269,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_CREDIT_NOTE
                             If Not IsSupplierExists(cusID, myDBConnection) Then
                                 DoAddLog($"Supplier ID: {cusID} not found.")
                                 strbSupplierError.AppendLine($"Supplier ID: {cusID} not found.")
+                                SyncErrorLog.AppendLine($"Supplier ID: {cusID} not found.")
                                 SyncStatus = SyncStatusEnum.Failed
                             End If
                         Next

@@ -214,6 +214,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_DEBIT_NOTE
                     If isLocationExists = False Then
                         DoAddLog($"Location ID: {LocationID} not found.")
                         slog2.AppendLine($"Location ID: {LocationID} not found.")
+                        SyncErrorLog.AppendLine($"Location ID: {LocationID} not found.")
                         SyncStatus = SyncStatusEnum.Failed
                     End If
 
@@ -244,6 +245,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_DEBIT_NOTE
                         If isSupplierExists = False Then
                             DoAddLog($"Supplier ID: {supplierID} not found.")
                             slogSupp.AppendLine($"Supplier ID: {supplierID} not found.")
+                            SyncErrorLog.AppendLine($"Supplier ID: {supplierID} not found.")
                             SyncStatus = SyncStatusEnum.Failed
                         End If
 

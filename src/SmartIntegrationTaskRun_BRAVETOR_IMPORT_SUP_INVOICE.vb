@@ -204,11 +204,12 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_INVOICE : Inherits Smar
                     If Not SmartIntegrationLib.IsLocationExists(myLocationID, myDBConnection) Then
                         DoAddLog($"Location ID: {myLocationID} not found.")
                         logLocation.AppendLine($"Location ID: {myLocationID} not found.")
+                        Me.SyncErrorLog.AppendLine($"Location ID: {myLocationID} not found.")
                         Me.SyncStatus = SyncStatusEnum.Failed
                     End If
                 Next
 
-                ' An unknown location stops this file without moving it and without an entry in
+                ' An unknown location stops this file without moving it; the unknown IDs go to
                 ' SyncErrorLog. The file stays in the import folder and is read again on the next
                 ' pass. Every distinct location is checked first, so the log names all unknown IDs
                 ' at once.
@@ -233,6 +234,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_INVOICE : Inherits Smar
                     If Not SmartIntegrationLib.IsSupplierExists(mySupplierID, myDBConnection) Then
                         DoAddLog($"Supplier ID: {mySupplierID} not found.")
                         logSupplier.AppendLine($"Supplier ID: {mySupplierID} not found.")
+                        Me.SyncErrorLog.AppendLine($"Supplier ID: {mySupplierID} not found.")
                         Me.SyncStatus = SyncStatusEnum.Failed
                     End If
                 Next

@@ -137,6 +137,7 @@ Public Class SmartIntegrationTaskRun_Bridador_IMPORT_CASH_SALES
                     If Not SmartIntegrationLib.IsLocationExists(myAcLocationID, myDBConnection) Then
                         DoAddLog($"Location ID: {myAcLocationID} not found.")
                         myErrLoc.AppendLine($"Location ID: {myAcLocationID} not found.")
+                        SyncErrorLog.AppendLine($"Location ID: {myAcLocationID} not found.")
                         SyncStatus = SyncStatusEnum.Failed
                     End If
                 Next
@@ -159,6 +160,7 @@ Public Class SmartIntegrationTaskRun_Bridador_IMPORT_CASH_SALES
                     If Not SmartIntegrationLib.IsExists_AcCustomerID(myAcCusID, myDBConnection) Then
                         DoAddLog($"Customer ID: {myAcCusID} not found.")
                         myErrCus.AppendLine($"Customer ID: {myAcCusID} not found.")
+                        SyncErrorLog.AppendLine($"Customer ID: {myAcCusID} not found.")
                         SyncStatus = SyncStatusEnum.Failed
                     End If
                 Next
@@ -179,6 +181,7 @@ Public Class SmartIntegrationTaskRun_Bridador_IMPORT_CASH_SALES
                     If Not SmartIntegrationLib.IsExists_AcPaymentCode(myAcPaymentCode, myDBConnection) Then
                         DoAddLog($"Payment Code: {myAcPaymentCode} not found.")
                         myErrPaymentCode.AppendLine($"Payment Code: {myAcPaymentCode} not found.")
+                        SyncErrorLog.AppendLine($"Payment Code: {myAcPaymentCode} not found.")
                         SyncStatus = SyncStatusEnum.Failed
                     End If
                 Next

@@ -184,6 +184,7 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CASH_SALES
                         If SmartIntegrationLib.IsLocationExists(tDocumentNo, Me.myDBConnection) = False Then
                             Me.DoAddLog(String.Format("(Branch ID) Location ID: {0} not found.", tDocumentNo))
                             tBranchIDList.AppendLine(String.Format("(Branch ID) Location ID: {0} not found.", tDocumentNo))
+                            Me.SyncErrorLog.AppendLine(String.Format("(Branch ID) Location ID: {0} not found.", tDocumentNo))
                             Me.SyncStatus = SyncStatusEnum.Failed
                         End If
                     Next

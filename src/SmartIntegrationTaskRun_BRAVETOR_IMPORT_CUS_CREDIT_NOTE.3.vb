@@ -46,7 +46,7 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_CREDIT_NOTE
                 Dim vDocumentNumber As String = drM("Document Number").ToString
                 ' Invariant culture makes the separator a literal slash whatever the machine's
                 ' regional settings. A value matching none of the formats throws FormatException,
-                ' which the Catch turns into paramError, so every remaining document is abandoned.
+                ' which the Catch turns into a failed document, so the file goes to Error.
                 Dim vDocumentDate As Date = Date.ParseExact(drM("Document Date").ToString.Trim, dateFormats, System.Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.AllowWhiteSpaces)
                 Dim vAcLocationID As String = drM("Location ID").ToString
                 Dim vAcCustomerID As String = drM("Customer ID").ToString
@@ -450,7 +450,7 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_CREDIT_NOTE
 
                     ' Blank numeric cells count as zero; DBNull also gives an empty string here.
                     ' Convert.ToDecimal reads with the current culture, and text that is not a
-                    ' number throws and aborts the whole call.
+                    ' number throws and fails the document.
                     If Not String.IsNullOrEmpty(drMD("Quantity").ToString) Then
                         nItemQuantity = Convert.ToDecimal(drMD("Quantity"))
                     End If
@@ -674,6 +674,12 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_CREDIT_NOTE
             ' Any failure ends the whole call, including a date or number parse error or an
             ' exception from loading the customer. The outputs may already hold a document built
             ' from an earlier header row.
+            ' A date or amount that does not convert fails the document like a zero currency
+            ' rate, so the caller sends the file to Error. Any other exception stops the run.
+            If TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException Then
+                isHasError = True
+                ErrorMsg = ex.Message
+            End If
             paramError = ex.Message
             bRet = False
         End Try

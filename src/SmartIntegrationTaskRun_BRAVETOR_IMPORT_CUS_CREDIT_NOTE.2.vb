@@ -420,13 +420,14 @@ Inherits SmartIntegrationTaskBase
                                         Dim Classification As String = drRecord1.Item("Classification").ToString()
                                         Dim EInvoiceItemTaxTypeID As String = SmartIntegrationLib.GetEInvoiceItemTaxTypeIDFromRow(drRecord1, "Tax Type ID")
 
+                                        Try
                                         If Not String.IsNullOrEmpty(drRecord1.Item("TaxInclusive").ToString()) Then
                                             Dim dum_TaxInclusive As Integer = Convert.ToInt32(drRecord1.Item("TaxInclusive"))
 
                                         End If
                                         ' An empty cell leaves the value at 0. Non-numeric text
-                                        ' makes Convert throw, which ends the whole run through
-                                        ' the outer Catch.
+                                        ' makes Convert throw; its message is logged, and
+                                        ' DoCalculate fails the document on the same value.
                                         If Not String.IsNullOrEmpty(drRecord1.Item("TaxAmt").ToString()) Then
                                             TaxAmt = Convert.ToDecimal(drRecord1.Item("TaxAmt"))
                                         End If
@@ -442,6 +443,9 @@ Inherits SmartIntegrationTaskBase
                                         If Not String.IsNullOrEmpty(drRecord1.Item("Amount").ToString()) Then
                                             Amount = Convert.ToDecimal(drRecord1.Item("Amount"))
                                         End If
+                                        Catch exLog As Exception
+                                            DoAddLog(exLog.Message)
+                                        End Try
 
                                         DoAddLog(String.Format("   Item No: {0}", itemNumber.ToString()))
                                         DoAddLog(String.Format("   Stock ID: {0}", StockID))
@@ -477,6 +481,7 @@ Inherits SmartIntegrationTaskBase
                                     If Me.isHasError = True Then
                                         DoAddLog("----------------------------------------------------------------------------------------------------")
                                         DoAddLog(Me.ErrorMsg)
+                                        Me.SyncErrorLog.AppendLine(String.Format("{0}: {1}", DocumentNumber, Me.ErrorMsg))
                                         DoAddLog("----------------------------------------------------------------------------------------------------" + vbCrLf)
 
                                         ' The flags are cleared so the next document is not

@@ -38,8 +38,8 @@ Partial Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_DEBIT_NOTE
 
                 Dim StrDocumentNumber As String = dtRow1("Document Number").ToString()
                 ' The formats take the day first, with one- or two-digit day and month and a
-                ' four-digit year. Any other layout throws FormatException and fails the whole
-                ' call.
+                ' four-digit year. Any other layout throws FormatException and fails the
+                ' document.
                 Dim StrDocumentDate As Date = Date.ParseExact(dtRow1("Document Date").ToString().Trim(), arrayFormats, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.AllowWhiteSpaces)
                 Dim StrAcLocationID As String = dtRow1("Location ID").ToString()
                 Dim StrAcCustomerID As String = dtRow1("Customer ID").ToString()
@@ -63,7 +63,7 @@ Partial Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_DEBIT_NOTE
 
                 ' VB converts the text to a number for this comparison, so "0" and "0.00" both
                 ' match. Empty or non-numeric text throws InvalidCastException, which the Catch
-                ' turns into paramError.
+                ' turns into a failed document.
                 If StrCurrencyRate = 0 Then
                     isHasError = True
                     ErrorMsg = "Currency Rate cannot be 0. Import failed."
@@ -481,7 +481,7 @@ Partial Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_DEBIT_NOTE
 
                     ' DBNull and empty cells give an empty string here, so a missing Quantity,
                     ' Unit Price, Discount, TaxAmt or Amount stays 0. Text that is not numeric
-                    ' throws and fails the whole call.
+                    ' throws and fails the document.
                     If Not String.IsNullOrEmpty(dtRow2("Quantity").ToString()) Then
                         ItemQuantity = Convert.ToDecimal(dtRow2("Quantity"))
                     End If
@@ -729,6 +729,12 @@ Partial Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_DEBIT_NOTE
         Catch ex As Exception
             ' Parse, conversion and customer-lookup failures all end here. No partial result is
             ' rolled back from the ByRef outputs.
+            ' A date or amount that does not convert fails the document like a zero currency
+            ' rate, so the caller sends the file to Error. Any other exception stops the run.
+            If TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException Then
+                isHasError = True
+                ErrorMsg = ex.Message
+            End If
             paramError = ex.Message
             DoCalculate = False
 

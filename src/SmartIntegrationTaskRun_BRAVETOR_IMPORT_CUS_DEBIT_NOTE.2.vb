@@ -411,9 +411,10 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_DEBIT_NOTE
 
                                             ' The parsed values here are only logged, because
                                             ' DoCalculate works from the tables passed to it.
-                                            ' Blank cells read as 0. Non-numeric text throws and
-                                            ' ends the whole pass.
+                                            ' Blank cells read as 0. Non-numeric text throws; its
+                                            ' message is logged, and DoCalculate fails the document.
                                             Dim ldtSub_TaxInclusive As Integer
+                                            Try
                                             If Not String.IsNullOrEmpty(drItem("TaxInclusive").ToString()) Then ldtSub_TaxInclusive = Convert.ToInt32(drItem("TaxInclusive"))
 
                                             If Not String.IsNullOrEmpty(drItem("TaxAmt").ToString) Then ldtSub_TaxAmt = Convert.ToDecimal(drItem("TaxAmt"))
@@ -421,6 +422,9 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_DEBIT_NOTE
                                             If Not String.IsNullOrEmpty(drItem("Unit Price").ToString()) Then ldtSub_UnitPrice = Convert.ToDecimal(drItem("Unit Price"))
                                             If Not String.IsNullOrEmpty(drItem("Discount").ToString()) Then ldtSub_Discount = Convert.ToDecimal(drItem("Discount"))
                                             If Not String.IsNullOrEmpty(drItem("Amount").ToString()) Then ldtSub_Amount = Convert.ToDecimal(drItem("Amount"))
+                                            Catch exLog As Exception
+                                                DoAddLog(exLog.Message)
+                                            End Try
 
 
                                             DoAddLog(String.Format("   Item No: {0}", intItemNo.ToString))
@@ -455,6 +459,7 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_DEBIT_NOTE
                                         If isHasError Then
                                             DoAddLog("----------------------------------------------------------------------------------------------------")
                                             DoAddLog(ErrorMsg)
+                                            SyncErrorLog.AppendLine($"{strDocumentNumber}: {ErrorMsg}")
                                             DoAddLog("----------------------------------------------------------------------------------------------------" & vbCrLf)
                                             isHasError = False
                                             ErrorMsg = ""

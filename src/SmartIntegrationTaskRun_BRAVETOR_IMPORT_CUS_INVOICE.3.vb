@@ -45,7 +45,7 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_INVOICE
                 Dim stDocumentNumber As String = drM.Item("Document Number").ToString
                 ' The date must be day first, slash separated, with a four-digit year. For
                 ' example, "5/3/2025" is 5 March 2025. Any other shape throws FormatException, and
-                ' the whole call returns False with that message.
+                ' the Catch fails the document with that message.
                 Dim daDocumentDate As Date = Date.ParseExact(drM.Item("Document Date").ToString.Trim, arrDateFormatSupportedWithoutSeparatorLeadingZeroes, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.AllowWhiteSpaces)
                 Dim stAcLocationID As String = drM.Item("Location ID").ToString
                 Dim stAcCustomerID As String = drM.Item("Customer ID").ToString
@@ -68,7 +68,7 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_INVOICE
 
                 ' The rate is compared as a number, so "0" and "0.00" both stop the import. An
                 ' empty or non-numeric rate cannot convert and throws, which the Catch reports
-                ' through paramError.
+                ' as a failed document.
                 If stCurrencyRate = 0 Then
                     Me.isHasError = True
                     Me.ErrorMsg = "Currency Rate cannot be 0. Import failed."
@@ -528,7 +528,7 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_INVOICE
                     Dim dcItemTotalPriceGross As Decimal = 0
 
                     ' DBNull and empty cells both read as "", so they leave the value at 0 instead
-                    ' of reaching Convert. Non-numeric text throws and ends the import through the
+                    ' of reaching Convert. Non-numeric text throws and fails the document through the
                     ' Catch.
                     If Not String.IsNullOrEmpty(drD.Item("Quantity").ToString) Then dcItemQuantity = Convert.ToDecimal(drD.Item("Quantity"))
                     If Not String.IsNullOrEmpty(drD.Item("Unit Price").ToString) Then dcItemUnitPrice = Convert.ToDecimal(drD.Item("Unit Price"))
@@ -796,6 +796,12 @@ NextRecord:
         Catch ex As Exception
             ' Any parse, conversion or lookup failure ends up here. The message is returned in
             ' paramError and the result is False.
+            ' A date or amount that does not convert fails the document like a zero currency
+            ' rate, so the caller sends the file to Error. Any other exception stops the run.
+            If TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException Then
+                Me.isHasError = True
+                Me.ErrorMsg = ex.Message
+            End If
             paramError = ex.Message
             Return False
         End Try

@@ -386,8 +386,9 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_INVOICE
 
                                             ' Empty cells keep their zero default because
                                             ' DBNull.ToString gives an empty string. Non-numeric
-                                            ' text makes Convert throw, and the outer Catch then
-                                            ' ends the whole run, including all remaining files.
+                                            ' text makes Convert throw; its message is logged, and
+                                            ' DoCalculate fails the document on the same value.
+                                            Try
                                             If String.IsNullOrEmpty(itemRow("TaxInclusive").ToString()) = False Then
                                                 qty_TaxInclusive = Convert.ToInt32(itemRow("TaxInclusive"))
                                             End If
@@ -407,6 +408,9 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_INVOICE
                                             If String.IsNullOrEmpty(itemRow("Amount").ToString()) = False Then
                                                 qty_Amount = Convert.ToDecimal(itemRow("Amount"))
                                             End If
+                                            Catch exLog As Exception
+                                                DoAddLog(exLog.Message)
+                                            End Try
 
                                             DoAddLog($"   Item No: {itemCount.ToString()}")
                                             DoAddLog($"   Stock ID: {itemGroupCode}")
@@ -442,6 +446,7 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_INVOICE
                                         If isHasError = True Then
                                             DoAddLog(New String("-"c, 100))
                                             DoAddLog(ErrorMsg)
+                                            SyncErrorLog.AppendLine($"{cusInvoiceNo}: {ErrorMsg}")
                                             DoAddLog(New String("-"c, 100) & vbCrLf)
                                             isHasError = False
                                             ErrorMsg = ""

@@ -506,6 +506,9 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_CREDIT_NOTE
                                         Dim acEInvoiceItemTaxtTypeID As String = GetEInvoiceItemTaxTypeIDFromRow(rowD, "Tax Type ID")
 
 
+                                        ' Non-numeric text makes Convert throw; its message is
+                                        ' logged, and DoCalculate fails the document on it.
+                                        Try
                                         If Not String.IsNullOrEmpty(rowD("TaxAmt").ToString()) Then
                                             TaxAmt = Convert.ToDecimal(rowD("TaxAmt"))
                                         End If
@@ -528,6 +531,9 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_CREDIT_NOTE
                                         If Not String.IsNullOrEmpty(rowD("Amount").ToString()) Then
                                             Amount = Convert.ToDecimal(rowD("Amount"))
                                         End If
+                                        Catch exLog As Exception
+                                            DoAddLog(exLog.Message)
+                                        End Try
 
                                         DoAddLog($"   Item No: {ItemNo.ToString()}")
                                         DoAddLog($"   Stock ID: {AcStockID}")
@@ -557,8 +563,9 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_CREDIT_NOTE
                                     ' instead.
                                     result = DoCalculate(dtFiltered1, dtFilteredD1, crNote, acSupCreditNoteDtlList, SmartCompanySetting1, EInvoiceApiClient1, result_ErrMsg)
 
-                                    ' DoCalculate sets isHasError only for a zero Currency Rate,
-                                    ' and then returns False without building the note. Checking
+                                    ' DoCalculate sets isHasError only for a zero Currency Rate or
+                                    ' a date or amount that does not convert, and then returns
+                                    ' False without building the note. Checking
                                     ' the flag before result turns that case into a logged skip of
                                     ' this document plus a move to Error. Every other failure
                                     ' throws instead.
@@ -566,6 +573,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_CREDIT_NOTE
 
                                         DoAddLog("----------------------------------------------------------------------------------------------------")
                                         DoAddLog(ErrorMsg)
+                                        SyncErrorLog.AppendLine($"{rowGroup_CNDNo}: {ErrorMsg}")
                                         DoAddLog("----------------------------------------------------------------------------------------------------" & vbNewLine)
 
                                         isHasError = False
@@ -733,7 +741,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_CREDIT_NOTE
             ' Document Date must be day-first text with slashes and a four-digit year, with or
             ' without leading zeros. "5/3/2024" and "05/03/2024" both parse as 5 March 2024. Any
             ' other shape, such as "2024-03-05" or text with a time part, makes ParseExact throw,
-            ' which fails the document and ends the run.
+            ' which fails the document.
             Dim DateFormat() As String = New String() {"d/M/yyyy", "d/MM/yyyy", "dd/M/yyyy", "dd/MM/yyyy"}
 
             ' Process each row in the data table
@@ -751,7 +759,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_CREDIT_NOTE
                 Dim RefDocumentNo As String = DocumentReference
                 Dim DocumentRemark As String = rowDocument("Document Remark").ToString()
 
-                ' CDec works on the cell text. An empty Currency Rate throws and ends the run,
+                ' CDec works on the cell text. An empty Currency Rate throws and fails the document,
                 ' while 0 parses and is caught by the check below as a skipped document.
                 Dim CurrencyRate As Decimal = CDec(rowDocument("Currency Rate").ToString())
 
@@ -1472,6 +1480,12 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_CREDIT_NOTE
             result = True
 
         Catch ex As Exception
+            ' A date or amount that does not convert fails the document like a zero currency
+            ' rate, so the caller sends the file to Error. Any other exception stops the run.
+            If TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException Then
+                isHasError = True
+                ErrorMsg = ex.Message
+            End If
             paramError = ex.Message
             result = False
         End Try

@@ -466,8 +466,8 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_DEBIT_NOTE
 
                                     Dim iSeq As Integer = 0
                                     ' This loop only logs the lines. Convert.ToDecimal throws on
-                                    ' text that is not a number, which ends the run through the
-                                    ' outer Catch before this document is saved.
+                                    ' text that is not a number; its message is logged, and
+                                    ' DoCalculate fails the document on it.
                                     For Each x As DataRow In dtSrcDetail.Rows
 
                                         '==========================================================================================
@@ -487,6 +487,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_DEBIT_NOTE
 
                                         ' DBNull.ToString is empty, so blank and DBNull cells both
                                         ' leave the value at zero.
+                                        Try
                                         If Not String.IsNullOrEmpty(x("TaxAmt").ToString()) Then
                                             itemTaxAmount = Convert.ToDecimal(x("TaxAmt"))
                                         End If
@@ -502,6 +503,9 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_DEBIT_NOTE
                                         If Not String.IsNullOrEmpty(x("Discount").ToString()) Then
                                             Discount = Convert.ToDecimal(x("Discount"))
                                         End If
+                                        Catch exLog As Exception
+                                            DoAddLog(exLog.Message)
+                                        End Try
 
                                         DoAddLog($"   Item No: {iSeq.ToString}")
                                         DoAddLog($"   Stock ID: {StockID}")
@@ -538,6 +542,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_DEBIT_NOTE
                                     If isHasError Then
                                         DoAddLog("----------------------------------------------------------------------------------------------------")
                                         DoAddLog(ErrorMsg)
+                                        SyncErrorLog.AppendLine($"{myDocNo}: {ErrorMsg}")
                                         DoAddLog("----------------------------------------------------------------------------------------------------" & vbCrLf)
                                         ' Cleared so the next document starts without this error.
                                         ' isMoveToError keeps the file routed to Error.
@@ -552,8 +557,9 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_DEBIT_NOTE
                                     End If
 
                                     ' Any other DoCalculate failure ends the whole run through the
-                                    ' outer Catch. Examples are a Document Date outside the
-                                    ' accepted formats or a Currency Rate that is not a number.
+                                    ' outer Catch, for example a failed query. A Document Date
+                                    ' outside the accepted formats or a Currency Rate that is not
+                                    ' a number took the isHasError path above.
                                     ' Later documents and files are not processed, and this file
                                     ' stays in the import folder.
                                     If isCalculated = False Then
@@ -706,7 +712,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_DEBIT_NOTE
             Dim dtNow = Now
             ' Day first, with one or two digits for day and month and a four-digit year, read with
             ' the invariant culture. So 7/3 followed by a year reads as 7 March, not 3 July. Any
-            ' other layout, including one with a time part, throws and becomes paramError.
+            ' other layout, including one with a time part, throws and fails the document.
             Dim dateformats() As String = {"d/M/yyyy", "d/MM/yyyy", "dd/M/yyyy", "dd/MM/yyyy"}
 
             For Each mRow As DataRow In paramSupDebitNoteM.Rows
@@ -723,7 +729,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_DEBIT_NOTE
                 Dim DocRef As String = mRow("Document Reference").ToString
                 Dim DocRemark As String = mRow("Document Remark").ToString
                 ' CDec parses the text with the current culture. An empty or non-numeric cell
-                ' throws and becomes paramError, which ends the run.
+                ' throws and fails the document.
                 Dim CurrencyRate As Decimal = CDec(mRow("Currency Rate").ToString)
                 Dim eInvoiceRefNumberCustom As String = String.Empty
 
@@ -1382,6 +1388,12 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_DEBIT_NOTE
             isSuccess = True
 
         Catch ex As Exception
+            ' A date or amount that does not convert fails the document like a zero currency
+            ' rate, so the caller sends the file to Error. Any other exception stops the run.
+            If TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException Then
+                isHasError = True
+                ErrorMsg = ex.Message
+            End If
             paramError = ex.Message
             isSuccess = False
         End Try

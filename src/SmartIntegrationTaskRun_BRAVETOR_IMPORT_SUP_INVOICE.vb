@@ -438,8 +438,8 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_INVOICE : Inherits Smar
                                         ' same rows again. The log therefore shows the raw
                                         ' Quantity before a value of 0 or less is raised to 1.
                                         ' Convert.ToDecimal here throws on text that is not a
-                                        ' number, and that exception ends the whole pass before
-                                        ' DoCalculate runs.
+                                        ' number; its message is logged, and DoCalculate fails
+                                        ' the document on it.
                                         For Each detailRow As DataRow In dtDetail.Rows
                                             ItemNoCount = ItemNoCount + 1
 
@@ -461,6 +461,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_INVOICE : Inherits Smar
                                             ' so the defaults stay: Quantity 1, and price,
                                             ' discount, tax and amount 0. A missing TaxAmt column
                                             ' throws here.
+                                            Try
                                             If Not String.IsNullOrEmpty(detailRow.Item("TaxAmt").ToString) Then
                                                 TaxAmt = Convert.ToDecimal(detailRow.Item("TaxAmt"))
                                             End If
@@ -480,6 +481,9 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_INVOICE : Inherits Smar
                                             If Not String.IsNullOrEmpty(detailRow.Item("Amount").ToString) Then
                                                 Amount = Convert.ToDecimal(detailRow.Item("Amount"))
                                             End If
+                                            Catch exLog As Exception
+                                                DoAddLog(exLog.Message)
+                                            End Try
 
                                             DoAddLog($"   Item No: {ItemNoCount.ToString()}")
                                             DoAddLog($"   Stock ID: {StockID}")
@@ -505,7 +509,8 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_INVOICE : Inherits Smar
 
                                         Dim calcErrorMsg As String = String.Empty
                                         ' DoCalculate reports problems in two ways. isHasError
-                                        ' marks a known bad value, which skips this document. A
+                                        ' marks a bad value (a zero currency rate, or a date or
+                                        ' amount that does not convert), which skips this document. A
                                         ' False result with calcErrorMsg marks an exception, which
                                         ' is thrown on below.
                                         val = DoCalculate(dtHeader, dtDetail, myAcSupInvoiceM, myAcSupInvoiceD_List, myPurchaseSetting, myEInvoiceApiClient, calcErrorMsg)
@@ -517,6 +522,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_INVOICE : Inherits Smar
                                         If isHasError = True Then
                                             DoAddLog("----------------------------------------------------------------------------------------------------")
                                             DoAddLog($"{ErrorMsg}")
+                                            Me.SyncErrorLog.AppendLine($"{strDocumentNumber}: {ErrorMsg}")
 
                                             DoAddLog("----------------------------------------------------------------------------------------------------" & vbCrLf)
                                             isHasError = False
@@ -670,15 +676,15 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_INVOICE : Inherits Smar
                 SupInvoiceMDate = DateTime.Parse(row("Document Date").ToString())
                 ' Formatting as dd/MM/yyyy and parsing back with the fixed formats keeps only day,
                 ' month and year. A value carrying 14:30 becomes midnight of the same day. Text
-                ' that Parse rejects throws and is reported through paramError.
+                ' that Parse rejects throws and fails the document.
                 SupInvoiceMDate = DateTime.ParseExact(SupInvoiceMDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture).Trim(), DateFormats, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.AllowWhiteSpaces)
                 Dim LocationID As String = row("Location ID").ToString()
                 Dim SupplierID As String = row("Supplier ID").ToString()
                 Dim AcTermID As String = "CASH" 'debugging
                 Dim DocumentReference As String = row("Document Reference").ToString()
                 Dim DocumentRemark As String = row("Document Remark").ToString()
-                ' The text is converted by VB rules. An empty or non-numeric cell throws and is
-                ' reported through paramError, so only a value that reads as 0 reaches the zero
+                ' The text is converted by VB rules. An empty or non-numeric cell throws and fails
+                ' the document, so only a value that reads as 0 reaches the zero
                 ' check below. Negative rates pass.
                 Dim CurrencyRate As Decimal = row("Currency Rate").ToString()
                 Dim EInvoiceRefNumberCustom As String = row("EInvoiceRefNumberCustom").ToString()
@@ -1390,6 +1396,12 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_INVOICE : Inherits Smar
             result = True
 
         Catch ex As Exception
+            ' A date or amount that does not convert fails the document like a zero currency
+            ' rate, so the caller sends the file to Error. Any other exception stops the run.
+            If TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException Then
+                isHasError = True
+                ErrorMsg = ex.Message
+            End If
             paramError = ex.Message
             result = False
         End Try

@@ -328,9 +328,9 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUSTOMER : Inherits SmartIn
                     If paramCustomer.Columns.IndexOf("IsActive") >= 0 Then
                         ' The Y/N flags accept only those two letters in any case and store them
                         ' upper-cased. Other values leave the property unset.
-                        Select Case MyDataRow("IsActive").ToString.ToUpper
+                        Select Case MyDataRow("IsActive").ToString.Trim.ToUpper
                             Case "Y", "N"
-                                .IsActive = MyDataRow("IsActive").ToString.ToUpper
+                                .IsActive = MyDataRow("IsActive").ToString.Trim.ToUpper
                         End Select
                     End If
                     If paramCustomer.Columns.IndexOf("Notes") >= 0 Then
@@ -614,9 +614,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUSTOMER : Inherits SmartIn
                 .SetParameter("BillingEmail", MyAcCustomer.BillingEmail, True)
                 .SetParameter("BillingHomePage", MyAcCustomer.BillingHomePage, True)
                 .SetParameter("IsActive", MyAcCustomer.IsActive, True)
-                If MyAcCustomer.Notes = String.Empty Then
-                    .SetParameter("Notes", MyAcCustomer.Notes, True)
-                End If
+                .SetParameter("Notes", MyAcCustomer.Notes, True)
                 .SetParameter("AcCustomerNickName", MyAcCustomer.AcCustomerNickName, True)
                 .SetParameter("DateOfBirth", MyAcCustomer.DateOfBirth)
                 .SetParameter("IsMember", MyAcCustomer.IsMember, True)

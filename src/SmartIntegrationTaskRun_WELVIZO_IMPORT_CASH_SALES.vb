@@ -1152,7 +1152,7 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CASH_SALES
                                 .EInvoiceItemTotalExcludingTax = .ItemTotalWithoutGST * -1
                                 .EInvoiceItemDiscountAmount = .ItemDiscountAmount ' keep it positive
                                 .EInvoiceItemAmountExemptedFromTax = 0.0
-                                .EInvoiceItemQuantity = .ItemTotal * -1
+                                .EInvoiceItemQuantity = .ItemQuantity * -1
                             End If
 
                         End With

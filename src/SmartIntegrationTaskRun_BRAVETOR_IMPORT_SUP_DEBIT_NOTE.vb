@@ -949,6 +949,7 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_DEBIT_NOTE
 
                     ' The buyer party is always the company, whichever branch filled the supplier
                     ' party.
+                    .EInvoiceRegName_Buyer = myCompanySetting.EInvoiceRegName
                     .EInvoiceRegTIN_Buyer = myCompanySetting.EInvoiceRegTIN
                     .EInvoiceRegNumber_Buyer = myCompanySetting.EInvoiceRegNumber
                     .EInvoiceBuyerIsMalaysian = myCompanySetting.EInvoiceIsMalaysian

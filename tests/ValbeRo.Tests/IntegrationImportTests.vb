@@ -401,6 +401,16 @@ Public Class IntegrationImportTests
     End Sub
 
     <Fact>
+    Public Sub BRAVETOR_DocumentImports_WriteAnUnknownLocationToTheErrorLog()
+        For Each myTask As Func(Of SmartIntegrationTaskManager, Boolean) In {Function(m) m.DoTask_BRAVETOR_IMPORT_CUS_INVOICE(), Function(m) m.DoTask_BRAVETOR_IMPORT_CUS_CN(), Function(m) m.DoTask_BRAVETOR_IMPORT_CUS_DN(),
+                                                                              Function(m) m.DoTask_BRAVETOR_IMPORT_SUP_INVOICE(), Function(m) m.DoTask_BRAVETOR_IMPORT_SUP_CN(), Function(m) m.DoTask_BRAVETOR_IMPORT_SUP_DN()}
+            Dim myResult As ImportResult = DoRunWithColumns(myTask, AddressOf OneLineAtL1)
+            AssertLocationChecked(myResult)
+            Assert.Contains("Location ID: L1 not found.", myResult.ErrorLog)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub CA_CusInvoiceAndRefundNote_LeaveAFileWithoutItsColumnsAndCheckTheNext()
         For Each myTask As Func(Of SmartIntegrationTaskManager, Boolean) In {Function(m) m.DoTask_CA_IMPORT_CUS_INVOICE(), Function(m) m.DoTask_CA_IMPORT_CUS_REFUND_NOTE()}
             Dim myBadRows As New List(Of String()) From {New String() {"Unknown"}, New String() {"1"}}

@@ -227,8 +227,12 @@ Public Class IntegrationImportTests
     End Sub
 
     <Fact>
-    Public Sub DORVITIA_CusNotesAndInvoice_WriteAnUnknownLocationToTheErrorLog()
-        For Each myTask As Func(Of SmartIntegrationTaskManager, Boolean) In {Function(m) m.DoTask_DORVITIA_IMPORT_CUS_CN(), Function(m) m.DoTask_DORVITIA_IMPORT_CUS_DN(), Function(m) m.DoTask_DORVITIA_IMPORT_CUS_INVOICE()}
+    Public Sub DocumentImports_WriteAnUnknownLocationToTheErrorLog()
+        For Each myTask As Func(Of SmartIntegrationTaskManager, Boolean) In {Function(m) m.DoTask_DORVITIA_IMPORT_CUS_CN(), Function(m) m.DoTask_DORVITIA_IMPORT_CUS_DN(), Function(m) m.DoTask_DORVITIA_IMPORT_CUS_INVOICE(),
+                                                                              Function(m) m.DoTask_MELMERIO_IMPORT_CUS_INVOICE(), Function(m) m.DoTask_MELMERIO_IMPORT_CUS_CN(), Function(m) m.DoTask_MELMERIO_IMPORT_CUS_DN(),
+                                                                              Function(m) m.DoTask_MELMERIO_IMPORT_SUP_INVOICE(), Function(m) m.DoTask_MELMERIO_IMPORT_SUP_CN(), Function(m) m.DoTask_MELMERIO_IMPORT_SUP_DN(),
+                                                                              Function(m) m.DoTask_BRAVETOR_IMPORT_CUS_INVOICE(), Function(m) m.DoTask_BRAVETOR_IMPORT_CUS_CN(), Function(m) m.DoTask_BRAVETOR_IMPORT_CUS_DN(),
+                                                                              Function(m) m.DoTask_BRAVETOR_IMPORT_SUP_INVOICE(), Function(m) m.DoTask_BRAVETOR_IMPORT_SUP_CN(), Function(m) m.DoTask_BRAVETOR_IMPORT_SUP_DN()}
             Dim myResult As ImportResult = DoRunWithColumns(myTask, AddressOf OneLineAtL1)
             AssertLocationChecked(myResult)
             Assert.Contains("Location ID: L1 not found.", myResult.ErrorLog)
@@ -304,16 +308,6 @@ Public Class IntegrationImportTests
             Dim myResult As ImportResult = DoRunImport(myTask, New Dictionary(Of String, List(Of String())) From {{"b.xlsx", OneLineAtL1(myColumns.Where(Function(c) c <> "TaxAmt").ToList())}})
             Assert.True(myResult.IsIn("Error", "b.xlsx"))
             Assert.Equal({"TaxAmt"}, myResult.MissingColumns())
-        Next
-    End Sub
-
-    <Fact>
-    Public Sub MELMERIO_InvoicesAndNotes_WriteAnUnknownLocationToTheErrorLog()
-        For Each myTask As Func(Of SmartIntegrationTaskManager, Boolean) In {Function(m) m.DoTask_MELMERIO_IMPORT_CUS_INVOICE(), Function(m) m.DoTask_MELMERIO_IMPORT_CUS_CN(), Function(m) m.DoTask_MELMERIO_IMPORT_CUS_DN(),
-                                                                              Function(m) m.DoTask_MELMERIO_IMPORT_SUP_INVOICE(), Function(m) m.DoTask_MELMERIO_IMPORT_SUP_CN(), Function(m) m.DoTask_MELMERIO_IMPORT_SUP_DN()}
-            Dim myResult As ImportResult = DoRunWithColumns(myTask, AddressOf OneLineAtL1)
-            AssertLocationChecked(myResult)
-            Assert.Contains("Location ID: L1 not found.", myResult.ErrorLog)
         Next
     End Sub
 
@@ -398,16 +392,6 @@ Public Class IntegrationImportTests
     Public Sub BRAVETOR_SupDebitNote_TrimsAPaddedLocationID()
         AssertLocationChecked(DoRunWithColumns(Function(m) m.DoTask_BRAVETOR_IMPORT_SUP_DN(),
                                                Function(c) MakeRows(c, New Dictionary(Of String, String) From {{"Document Number", "DOC1"}, {"Document Date", "01/02/2024"}, {"Location ID", " L1 "}})))
-    End Sub
-
-    <Fact>
-    Public Sub BRAVETOR_DocumentImports_WriteAnUnknownLocationToTheErrorLog()
-        For Each myTask As Func(Of SmartIntegrationTaskManager, Boolean) In {Function(m) m.DoTask_BRAVETOR_IMPORT_CUS_INVOICE(), Function(m) m.DoTask_BRAVETOR_IMPORT_CUS_CN(), Function(m) m.DoTask_BRAVETOR_IMPORT_CUS_DN(),
-                                                                              Function(m) m.DoTask_BRAVETOR_IMPORT_SUP_INVOICE(), Function(m) m.DoTask_BRAVETOR_IMPORT_SUP_CN(), Function(m) m.DoTask_BRAVETOR_IMPORT_SUP_DN()}
-            Dim myResult As ImportResult = DoRunWithColumns(myTask, AddressOf OneLineAtL1)
-            AssertLocationChecked(myResult)
-            Assert.Contains("Location ID: L1 not found.", myResult.ErrorLog)
-        Next
     End Sub
 
     <Fact>

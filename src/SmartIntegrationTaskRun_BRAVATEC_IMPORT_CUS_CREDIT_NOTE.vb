@@ -266,13 +266,13 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_CREDIT_NOTE
                                     Dim sAcEInvoiceItemClassificationID As String = drItem("AcEInvoiceItemClassificationID").ToString()
 
                                     'Below for log message
+                                    Try
                                     If (String.IsNullOrEmpty(drItem("ItemTaxAmount").ToString()) = False) Then
                                         ' Blank cells count as 0, because both DBNull and empty
                                         ' text give an empty string here. A non-numeric value
-                                        ' makes Convert.ToDecimal throw outside DoCalculate's own
-                                        ' Try, so the outer Catch ends the whole run. The values
-                                        ' in this loop are only logged; DoCalculate reads them
-                                        ' again from the same rows.
+                                        ' makes Convert.ToDecimal throw; its message is logged,
+                                        ' and DoCalculate, which reads the same rows again, fails
+                                        ' the document on it.
                                         decItemTaxAmount = Convert.ToDecimal(drItem("ItemTaxAmount"))
                                     End If
                                     If (String.IsNullOrEmpty(drItem("ItemQuantity").ToString()) = False) Then
@@ -284,6 +284,9 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_CREDIT_NOTE
                                     If (String.IsNullOrEmpty(drItem("ItemDiscountAmount").ToString()) = False) Then
                                         decItemDiscountAmount = Convert.ToDecimal(drItem("ItemDiscountAmount"))
                                     End If
+                                    Catch exLog As Exception
+                                        DoAddLog(exLog.Message)
+                                    End Try
                                     DoAddLog($"   Item No: {iDetailCounter.ToString()}")
                                     DoAddLog($"   Stock ID: {sAcStockID}")
                                     DoAddLog($"   UOM ID: {sAcStockUOMID}")
@@ -329,8 +332,8 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_CREDIT_NOTE
                                 End If
 
                                 ' This is reached only for an error DoCalculate caught itself,
-                                ' such as a DocumentDate in another format or a failed tax lookup.
-                                ' The throw goes to the outer Catch, which ends the run and leaves
+                                ' such as a failed tax lookup (a DocumentDate in another format or
+                                ' a non-numeric amount took the isHasError path above). The throw goes to the outer Catch, which ends the run and leaves
                                 ' this file and all later ones in the import folder.
                                 If isPass = False Then
                                     Throw New Exception(sError)
@@ -455,8 +458,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_CREDIT_NOTE
                 ' DocumentDate is parsed from its text with day first, then month, then a
                 ' four-digit year, separated by slashes, under the invariant culture. Any other
                 ' form throws, and so does a DateTime value, whose ToString includes the time. The
-                ' Catch below turns the exception into a False result, and the caller then stops
-                ' the run.
+                ' Catch below fails the document, and the caller sends the file to Error.
                 Dim dtDocumentDate As DateTime = Date.ParseExact(drExcel("DocumentDate").ToString(), "dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
                 Dim strAcLocationID As String = myCompanySetting.AcLocationID
                 ' Every imported credit note is booked to the CASH customer with salesman NA and
@@ -859,8 +861,8 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_CREDIT_NOTE
 
                             'assign Stock Tax ID will search from AcTax to get back TaxType and TaxPercent
                             sTaxType = drCusCreditNoteD("TaxType").ToString().Trim()
-                            ' A NULL TaxPercent makes CDec throw. The Catch returns False and the
-                            ' caller stops the run.
+                            ' A NULL TaxPercent makes CDec throw. The Catch fails the document and
+                            ' the caller sends the file to Error.
                             decItemGSTPercent = CDec(dtAcTax.Rows(0)("TaxPercent"))
 
                             ' Only SLT and SVT taxes are cross-checked. A tax of any other kind
@@ -1123,6 +1125,12 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_CREDIT_NOTE
             isPass = True
 
         Catch ex As Exception
+            ' A date or amount that does not convert fails the document like a broken rule, so the
+            ' caller sends the file to Error. Any other exception stops the run.
+            If TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException Then
+                isHasError = True
+                ErrorMsg = ex.Message
+            End If
             paramError = ex.Message
             isPass = False
         End Try

@@ -292,6 +292,9 @@ Key .MatchDocumentNo = CType(row("MatchDocumentNo"), Object)
                                     Dim TaxAmount As Decimal = 0
                                     Dim ClassificationCode As String = AcCusDebitNoteDR("AcEInvoiceItemClassificationID").ToString
 
+                                    ' A non-numeric amount logs its message here, and DoCalculate
+                                    ' fails the document on the same value.
+                                    Try
                                     If Not String.IsNullOrEmpty(AcCusDebitNoteDR("ItemTaxAmount").ToString) Then
                                         TaxAmount = Convert.ToDecimal(AcCusDebitNoteDR("ItemTaxAmount"))
                                     End If
@@ -305,6 +308,9 @@ Key .MatchDocumentNo = CType(row("MatchDocumentNo"), Object)
                                     If Not String.IsNullOrEmpty(AcCusDebitNoteDR("ItemDiscountAmount").ToString) Then
                                         ItemDiscountAmount = Convert.ToDecimal(AcCusDebitNoteDR("ItemDiscountAmount"))
                                     End If
+                                    Catch exLog As Exception
+                                        DoAddLog(exLog.Message)
+                                    End Try
 
                                     DoAddLog(String.Format("   Item No: {0}", AcCusDebitNoteDRIdx.ToString))
                                     DoAddLog(String.Format("   Stock ID: {0}", StockCode))
@@ -354,7 +360,8 @@ Key .MatchDocumentNo = CType(row("MatchDocumentNo"), Object)
                                     ' Any exception thrown here or after the save or posting is
                                     ' caught by the handler at the end of DoSyncData, outside the
                                     ' file loop. The run stops. The current file stays in the
-                                    ' import folder, and the remaining files are not read.
+                                    ' import folder, and the remaining files are not read. A date
+                                    ' or amount that does not convert took the isHasError path.
                                     Throw New Exception(errMsg)
                                 End If
 
@@ -479,8 +486,8 @@ Key .MatchDocumentNo = CType(row("MatchDocumentNo"), Object)
                 Dim AcCompanyID As String = Me.AcCompanyID
                 Dim AcCusDebitNoteMID As String = rowExMain("AcCusDebitNoteMID").ToString
                 ' DocumentDate must be text in exactly dd/MM/yyyy form. A day or month without a
-                ' leading zero fails. The FormatException is caught below and returned as
-                ' paramError. The caller then throws it and the whole run ends.
+                ' leading zero fails. The FormatException is caught below and fails the
+                ' document, and the caller sends the file to Error.
                 Dim DocumentDate As Date = Date.ParseExact(rowExMain("DocumentDate").ToString, "dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
 
                 Dim AcLocationID As String = myCompanySetting.AcLocationID
@@ -1174,6 +1181,12 @@ Key .MatchDocumentNo = CType(row("MatchDocumentNo"), Object)
             Result = True
 
         Catch ex As Exception
+            ' A date or amount that does not convert fails the document like a check failure, so
+            ' the caller sends the file to Error. Any other exception stops the run.
+            If TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException Then
+                isHasError = True
+                ErrorMsg = ex.Message
+            End If
             paramError = ex.Message
             Result = False
         End Try

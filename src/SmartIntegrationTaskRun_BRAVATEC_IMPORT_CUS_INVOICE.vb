@@ -278,14 +278,17 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_INVOICE
                                     Dim ItemTaxAmount As Decimal = 0
                                     Dim AcEInvoiceItemClassificationID As String = rowDetail("AcEInvoiceItemClassificationID").ToString
 
+                                    Try
                                     If Not String.IsNullOrEmpty(rowDetail("ItemTaxAmount").ToString) Then ItemTaxAmount = Convert.ToDecimal(rowDetail("ItemTaxAmount"))
                                     ' Convert.ToDecimal uses the current culture for text cells
-                                    ' and throws on text that is not a number. That exception is
-                                    ' not caught here, so it ends the run in the outer Catch
-                                    ' before DoCalculate is reached.
+                                    ' and throws on text that is not a number. Its message is
+                                    ' logged here, and DoCalculate fails the document on it.
                                     If Not String.IsNullOrEmpty(rowDetail("ItemQuantity").ToString) Then ItemQuantity = Convert.ToDecimal(rowDetail("ItemQuantity"))
                                     If Not String.IsNullOrEmpty(rowDetail("ItemUnitPrice").ToString) Then ItemUnitPrice = Convert.ToDecimal(rowDetail("ItemUnitPrice"))
                                     If Not String.IsNullOrEmpty(rowDetail("ItemDiscountAmount").ToString) Then ItemDiscountAmount = Convert.ToDecimal(rowDetail("ItemDiscountAmount"))
+                                    Catch exLog As Exception
+                                        DoAddLog(exLog.Message)
+                                    End Try
 
                                     DoAddLog($"   Item No: {i.ToString}")
                                     DoAddLog($"   Stock ID: {AcStockID}")
@@ -333,8 +336,9 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_INVOICE
 
                                 Else
                                     ' Any other failure inside DoCalculate comes back as False
-                                    ' with a message, for example a date that does not parse or a
-                                    ' number that does not convert. Throwing here jumps to the
+                                    ' with a message, for example a failed tax lookup (a date that
+                                    ' does not parse or a number that does not convert took the
+                                    ' isHasError path above). Throwing here jumps to the
                                     ' outer Catch, which ends the whole run. Later documents and
                                     ' later files are not processed, and this file is neither
                                     ' moved nor deleted.
@@ -468,7 +472,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_INVOICE
                     ' The cell text must be exactly two-digit day, two-digit month and four-digit
                     ' year, separated by slashes. A cell loaded as a date value turns into text
                     ' with the current culture and a time part, and then does not parse. The
-                    ' exception is caught below and ends the run through the caller.
+                    ' exception is caught below and fails the document.
                     Dim DocumentDate As DateTime = DateTime.ParseExact(rowMaster("DocumentDate").ToString, "dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
                     Dim LocationID As String = .AcLocationID
                     Dim DocumentRef1 As String = "CASH"
@@ -1099,7 +1103,13 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_CUS_INVOICE
                 blResult = True
             Catch ex As Exception
                 ' Exceptions from date or number conversion and from the customer or tax lookups
-                ' land here.
+                ' land here. A date or number that does not convert fails the document like a
+                ' validation failure, so the caller sends the file to Error; any other exception
+                ' stops the run.
+                If TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException Then
+                    isHasError = True
+                    ErrorMsg = ex.Message
+                End If
                 paramError = ex.Message
                 blResult = False
             End Try

@@ -298,8 +298,8 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_CREDIT_NOTE
 
                             ' This loop only writes the lines to the log; DoCalculate reads the
                             ' same cells again. A non-numeric amount makes Convert.ToDecimal below
-                            ' throw outside any local Try. That ends the run through the outer
-                            ' Catch before any validation message is written.
+                            ' throw; its message is logged, and DoCalculate fails the document on
+                            ' the same value.
                             For Each currentRowSupCreditNoteD As DataRow In myTableSupCreditNoteD.Rows
                                 ItemNo += 1
 
@@ -315,6 +315,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_CREDIT_NOTE
                                 Dim AcEInvoiceItemClassificationID As String = currentRowSupCreditNoteD("AcEInvoiceItemClassificationID").ToString()
 
                                 ' An empty cell counts as 0 and is not an error.
+                                Try
                                 If Not String.IsNullOrEmpty(currentRowSupCreditNoteD("ItemTaxAmount").ToString()) Then
                                     ItemTaxAmount = Convert.ToDecimal(currentRowSupCreditNoteD("ItemTaxAmount"))
                                 End If
@@ -330,6 +331,9 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_CREDIT_NOTE
                                 If Not String.IsNullOrEmpty(currentRowSupCreditNoteD("ItemDiscountAmount").ToString()) Then
                                     ItemDiscountAmount = Convert.ToDecimal(currentRowSupCreditNoteD("ItemDiscountAmount"))
                                 End If
+                                Catch exLog As Exception
+                                    DoAddLog(exLog.Message)
+                                End Try
 
                                 DoAddLog(String.Format("   Item No: {0}", ItemNo.ToString))
                                 DoAddLog(String.Format("   Stock ID: {0}", AcStockID))
@@ -380,9 +384,9 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_CREDIT_NOTE
                             End If
 
                             If isSuccess = False Then
-                                ' Exceptions caught inside DoCalculate end up here: a DocumentDate
-                                ' not in dd/MM/yyyy form, a non-numeric amount or a failed lookup
-                                ' query. This exception reaches the outer Catch of DoSyncData,
+                                ' Exceptions caught inside DoCalculate end up here, such as a
+                                ' failed lookup query (a DocumentDate not in dd/MM/yyyy form or a
+                                ' non-numeric amount took the isHasError path). This exception reaches the outer Catch of DoSyncData,
                                 ' which stops the run. The remaining documents and files are not
                                 ' processed, and this file stays in the import folder.
                                 Throw New Exception(ErrorMessage)
@@ -515,7 +519,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_CREDIT_NOTE
                 ' DocumentDate must be a two-digit day, two-digit month and four-digit year
                 ' separated by slashes, parsed with the invariant culture. Any other text,
                 ' including a value with a time part, throws FormatException. The Catch below
-                ' turns this into a False result, and the caller then ends the run.
+                ' fails the document, and the caller sends the file to Error.
                 Dim DocumentDate As Date = Date.ParseExact(currentRowSupCreditNoteM("DocumentDate").ToString, "dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
 
                 Dim AcLocationID As String = mySetting.AcLocationID
@@ -1330,9 +1334,14 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_CREDIT_NOTE
 
             Success = True
         Catch ex As Exception
-            ' Any exception, such as a date parse, a non-numeric amount or a database error,
-            ' becomes a False result with its message. isHasError stays False in that case, so the
-            ' caller treats it as fatal to the run.
+            ' Any exception becomes a False result with its message. A date or amount that does
+            ' not convert fails the document like a failed sheet check, so the caller sends the
+            ' file to Error. For any other exception, such as a database error, isHasError stays
+            ' False, so the caller treats it as fatal to the run.
+            If TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException Then
+                isHasError = True
+                ErrorMsg = ex.Message
+            End If
             paramError = ex.Message
             Success = False
         End Try

@@ -263,8 +263,9 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_DEBIT_NOTE : Inherits S
 
                                     Dim ItemNo As Integer = 0
                                     ' Logging only; the numbers are parsed again in DoCalculate. A
-                                    ' cell that is not numeric makes Convert.ToDecimal throw here
-                                    ' first, which ends the run through the outer Catch.
+                                    ' cell that is not numeric makes Convert.ToDecimal throw here;
+                                    ' its message is logged, and DoCalculate fails the document on
+                                    ' the same value.
                                     For Each dtRowD As DataRow In dt.Rows
                                         ItemNo += 1
                                         Dim Stock As String = String.Empty
@@ -279,6 +280,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_DEBIT_NOTE : Inherits S
 
                                         ' An empty cell counts as 0; this includes DBNull, whose
                                         ' text is empty.
+                                        Try
                                         If Not String.IsNullOrEmpty(dtRowD("ItemTaxAmount").ToString) Then
                                             TaxAmt = Convert.ToDecimal(dtRowD("ItemTaxAmount"))
                                         End If
@@ -294,6 +296,9 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_DEBIT_NOTE : Inherits S
                                         If Not String.IsNullOrEmpty(dtRowD("ItemDiscountAmount").ToString) Then
                                             Discount = Convert.ToDecimal(dtRowD("ItemDiscountAmount"))
                                         End If
+                                        Catch exLog As Exception
+                                            DoAddLog(exLog.Message)
+                                        End Try
 
                                         DoAddLog($"   Item No: {ItemNo.ToString}")
                                         DoAddLog($"   Stock ID: {Stock}")
@@ -344,7 +349,8 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_DEBIT_NOTE : Inherits S
                                     End If
 
                                     ' Any exception text from DoCalculate aborts the whole run
-                                    ' through the outer Catch.
+                                    ' through the outer Catch. A date or amount that does not
+                                    ' convert took the isHasError path above.
                                     If isSuccess = False Then Throw New Exception(myError)
 
                                     lblProgress.Text = $"Saving document: {currentSupDebitNoteMID}..."
@@ -475,8 +481,8 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_DEBIT_NOTE : Inherits S
                 Dim AcSupDebitNoteMID As String = dtRow("AcSupDebitNoteMID").ToString
                 ' DocumentDate must arrive as text in exactly day/month/four-digit-year form, with
                 ' two-digit day and month. A missing leading zero, another separator or a trailing
-                ' time part makes ParseExact throw, which returns False with paramError set and
-                ' ends the run through the caller.
+                ' time part makes ParseExact throw, which fails the document, and the caller
+                ' sends the file to Error.
                 Dim DocumentDate As Date = Date.ParseExact(dtRow.Item("DocumentDate").ToString(), "dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
                 Dim AcLocationID As String = myCompany.AcLocationID
                 Dim AcSupplierID As String = "SUPPLIER"
@@ -1167,6 +1173,12 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_DEBIT_NOTE : Inherits S
             myResult = True
 
         Catch ex As Exception
+            ' A date or amount that does not convert fails the document like a failed check, so
+            ' the caller sends the file to Error. Any other exception aborts the run.
+            If TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException Then
+                isHasError = True
+                ErrorMsg = ex.Message
+            End If
             paramError = ex.Message
             myResult = False
         End Try

@@ -275,7 +275,9 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_INVOICE
                                     Dim myEInvoiceClassification As String = dRowFromDetail("AcEInvoiceItemClassificationID").ToString
 
                                     ' Empty cells count as 0. Non-numeric text makes
-                                    ' Convert.ToDecimal throw, which ends the run.
+                                    ' Convert.ToDecimal throw; its message is logged, and
+                                    ' DoCalculate fails the document on the same value.
+                                    Try
                                     If Not String.IsNullOrEmpty(dRowFromDetail("ItemTaxAmount").ToString) Then
                                         myTaxValue = Convert.ToDecimal(dRowFromDetail("ItemTaxAmount"))
                                     End If
@@ -289,6 +291,9 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_INVOICE
                                     If Not String.IsNullOrEmpty(dRowFromDetail("ItemDiscountAmount").ToString) Then
                                         myDiscountValue = Convert.ToDecimal(dRowFromDetail("ItemDiscountAmount"))
                                     End If
+                                    Catch exLog As Exception
+                                        DoAddLog(exLog.Message)
+                                    End Try
 
                                     DoAddLog(String.Format("   Item No: {0}", myNoItem.ToString))
                                     DoAddLog(String.Format("   Stock ID: {0}", myAcStockID))
@@ -350,7 +355,8 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_INVOICE
                                     ' not processed, this file is not moved, and the run ends as
                                     ' Failed with the message in SyncErrorLog. Documents of this
                                     ' file that were saved and posted before this point stay in
-                                    ' the database.
+                                    ' the database. A date or amount that does not convert took
+                                    ' the isHasError path above.
                                     Throw New Exception(myErrorMsg)
                                 End If
 
@@ -490,8 +496,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_INVOICE
                 ' DocumentDate must be text in exactly dd/MM/yyyy with a two-digit day and month.
                 ' "05/03/yyyy" reads as 5 March, never 3 May, and "5/3/..." fails. A cell that
                 ' arrives as a date value becomes text with a time part and does not match. The
-                ' FormatException makes DoCalculate return False with the message, and DoSyncData
-                ' then ends the run.
+                ' FormatException fails the document, and DoSyncData sends the file to Error.
                 Dim myDocumentDate As Date = Date.ParseExact(rowCusInvoiceM.Item("DocumentDate").ToString, "dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
                 Dim myAcLocationID As String = myCompanySetting.AcLocationID
                 Dim myAcSupplierID As String = "SUPPLIER"
@@ -1372,6 +1377,12 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_INVOICE
             VReturn = True
 
         Catch ex As Exception
+            ' A date or amount that does not convert fails the document like a failed check, so
+            ' the caller sends the file to Error. Any other exception ends the run.
+            If TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException Then
+                isHasError = True
+                ErrorMsg = ex.Message
+            End If
             paramError = ex.Message
             VReturn = False
         End Try

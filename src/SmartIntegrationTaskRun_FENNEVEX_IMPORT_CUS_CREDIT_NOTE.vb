@@ -296,9 +296,9 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_CREDIT_NOTE
 
 
                                     ' These conversions serve only the log and run before any
-                                    ' validation. A non-numeric cell throws here, which ends the
-                                    ' run in the outer handler instead of moving the file to
-                                    ' Error.
+                                    ' validation. A non-numeric cell throws here; its message is
+                                    ' logged, and DoCalculate fails the note on the same value.
+                                    Try
                                     If Not String.IsNullOrEmpty(myDRForDetail("ItemTaxAmount").ToString) Then
                                         dTaxAmount = Convert.ToDecimal(myDRForDetail("ItemTaxAmount"))
                                     End If
@@ -312,6 +312,9 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_CREDIT_NOTE
                                     If Not String.IsNullOrEmpty(myDRForDetail("ItemDiscountAmount").ToString) Then
                                         dDiscountAmount = Convert.ToDecimal(myDRForDetail("ItemDiscountAmount"))
                                     End If
+                                    Catch exLog As Exception
+                                        DoAddLog(exLog.Message)
+                                    End Try
 
                                     DoAddLog(String.Format("   Item No: {0}", itemNo.ToString))
                                     DoAddLog(String.Format("   Stock ID: {0}", strStockId))
@@ -368,6 +371,8 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_CREDIT_NOTE
                                     ' caught by the outer handler. The run stops there, the
                                     ' current file is not moved, and no later file is read. Notes
                                     ' saved and posted earlier in the run stay in the database.
+                                    ' A date or amount that does not convert took the isHasError
+                                    ' path above.
                                     Throw New Exception(strMessage)
                                 End If
 
@@ -506,7 +511,7 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_CREDIT_NOTE
                 ' DocumentDate must be text in exactly dd/MM/yyyy form, with a two-digit day and
                 ' month. A single-digit day, another separator or a trailing time throws
                 ' FormatException. That fails the note with the exception message, and the
-                ' caller's Throw then ends the run.
+                ' caller sends the file to Error.
                 Dim dDocDate As Date = Date.ParseExact(myDRForHead("DocumentDate").ToString, "dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
                 Dim strAcLocationID As String = myCompanySetting.AcLocationID
                 Dim strAcCustomerID As String = "CASH"
@@ -1164,6 +1169,12 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_CREDIT_NOTE
 
             isSuccess = True
         Catch ex As Exception
+            ' A date or amount that does not convert fails the note like a failed check, so the
+            ' caller sends the file to Error. Any other exception stops the run.
+            If TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException Then
+                isHasError = True
+                ErrorMsg = ex.Message
+            End If
             paramError = ex.Message
             isSuccess = False
         End Try

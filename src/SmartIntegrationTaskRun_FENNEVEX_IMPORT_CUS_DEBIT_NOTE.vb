@@ -273,8 +273,9 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_DEBIT_NOTE
 
                                         ' These reads only feed the log and are repeated in
                                         ' DoCalculate. An empty cell counts as 0, but text that is
-                                        ' not a number throws here, outside DoCalculate's handler,
-                                        ' and ends the run through the outer handler.
+                                        ' not a number throws here; its message is logged, and
+                                        ' DoCalculate fails the document on the same value.
+                                        Try
                                         If Not String.IsNullOrEmpty(Lrow("ItemTaxAmount").ToString) Then
                                             xItemTaxAmount = Convert.ToDecimal(Lrow("ItemTaxAmount"))
                                         End If
@@ -290,6 +291,9 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_DEBIT_NOTE
                                         If Not String.IsNullOrEmpty(Lrow("ItemDiscountAmount").ToString) Then
                                             xItemItemDiscountAmount = Convert.ToDecimal(Lrow("ItemDiscountAmount"))
                                         End If
+                                        Catch exLog As Exception
+                                            DoAddLog(exLog.Message)
+                                        End Try
 
                                         DoAddLog($"   Item No: {iLineItemNo.ToString}")
                                         DoAddLog($"   Stock ID: {xItemCode}")
@@ -344,9 +348,10 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_DEBIT_NOTE
                                     End If
                                     If SuccessCalculation = False Then
                                         ' This is reached only when DoCalculate caught an
-                                        ' exception, for example a DocumentDate not in dd/MM/yyyy
-                                        ' form or a non-numeric ExchangeRate. Throwing passes the
-                                        ' message to the outer handler and stops the run.
+                                        ' exception other than a DocumentDate not in dd/MM/yyyy
+                                        ' form or a non-numeric amount (those took the isHasError
+                                        ' path above), for example a failed query. Throwing passes
+                                        ' the message to the outer handler and stops the run.
                                         Throw New Exception(ErrorMessage)
                                     End If
 
@@ -470,7 +475,7 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_DEBIT_NOTE
                 Dim xCusDebitNoteMID As String = row.Item("AcCusDebitNoteMID").ToString
                 ' DocumentDate text must match dd/MM/yyyy under the invariant culture, day first,
                 ' so 05/01 is the fifth of January. Another separator or a time part makes
-                ' ParseExact throw, and the whole document then fails through paramError.
+                ' ParseExact throw, and the whole document then fails and its file goes to Error.
                 Dim xDocumentDate As Date = Date.ParseExact(row.Item("DocumentDate").ToString, "dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
                 Dim xAcLocationID As String = mySetting.AcLocationID
                 ' Every document is booked to customer CASH and salesman NA. Buyer details for the
@@ -1117,6 +1122,12 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_DEBIT_NOTE
 
             Success = True
         Catch ex As Exception
+            ' A date or amount that does not convert fails the document like a failed check, so
+            ' the caller sends the file to Error. Any other exception stops the run.
+            If TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException Then
+                isHasError = True
+                ErrorMsg = ex.Message
+            End If
             paramError = ex.Message
             Success = False
         End Try

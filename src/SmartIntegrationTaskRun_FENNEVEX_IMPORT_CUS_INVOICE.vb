@@ -240,6 +240,9 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_INVOICE
                                     Dim ItemTaxAmount As Decimal = 0
                                     Dim AcEInvoiceItemClassificationID As String = bodyRow("AcEInvoiceItemClassificationID").ToString
 
+                                    ' A non-numeric amount logs its message here, and DoCalculate
+                                    ' fails the document on the same value.
+                                    Try
                                     If Not String.IsNullOrEmpty(bodyRow("ItemTaxAmount").ToString()) Then
                                         ItemTaxAmount = Convert.ToDecimal(bodyRow("ItemTaxAmount"))
                                     End If
@@ -253,6 +256,9 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_INVOICE
                                     If Not String.IsNullOrEmpty(bodyRow("ItemDiscountAmount").ToString()) Then
                                         ItemDiscountAmount = Convert.ToDecimal(bodyRow("ItemDiscountAmount"))
                                     End If
+                                    Catch exLog As Exception
+                                        DoAddLog(exLog.Message)
+                                    End Try
 
                                     DoAddLog(String.Format("   Item No: {0}", itemCount.ToString))
                                     DoAddLog(String.Format("   Stock ID: {0}", StockId))
@@ -1041,6 +1047,12 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_INVOICE
             FResult = True
 
         Catch ex As Exception
+            ' A date or amount that does not convert fails the document like a failed check, so
+            ' the caller sends the file to Error. Any other exception stops the run.
+            If TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException Then
+                Me.isHasError = True
+                Me.ErrorMsg = ex.Message
+            End If
             paramError = ex.Message
             FResult = False
         End Try

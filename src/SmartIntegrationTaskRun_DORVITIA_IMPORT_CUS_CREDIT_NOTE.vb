@@ -20,6 +20,10 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_CREDIT_NOTE
     Private myConnection As New SqlConnection
 
     Private FExpectedColumnList As New List(Of String)
+    ''' <summary>
+    ''' Set by DoCalculate when a date or amount of the document does not convert.
+    ''' </summary>
+    Private isHasError As Boolean = False
 
     Protected Overrides Sub DoSyncData()
         MyBase.DoSyncData()
@@ -361,7 +365,9 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_CREDIT_NOTE
 
                                     Dim myTaxExclusive As Integer = 0
                                     ' An empty cell (DBNull.ToString gives an empty string) leaves
-                                    ' the default of 0.
+                                    ' the default of 0. A cell that does not convert logs its
+                                    ' message here, and DoCalculate fails the document on it.
+                                    Try
                                     If Not String.IsNullOrEmpty(myDR2("TaxInclusive").ToString) Then
                                         myTaxExclusive = Convert.ToInt32(myDR2("TaxInclusive"))
                                     End If
@@ -385,6 +391,9 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_CREDIT_NOTE
                                     If Not String.IsNullOrEmpty(myDR2("Amount").ToString) Then
                                         myTotalPrice = Convert.ToDecimal(myDR2("Amount"))
                                     End If
+                                    Catch exLog As Exception
+                                        Me.DoAddLog(exLog.Message)
+                                    End Try
                                     Me.DoAddLog(String.Format("   Item No: {0}", myItemNo.ToString))
                                     Me.DoAddLog(String.Format("   Stock ID: {0}", myAcStockID))
                                     Me.DoAddLog(String.Format("   UOM ID: {0}", myUOMID))
@@ -409,7 +418,7 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_CREDIT_NOTE
                                 Dim myAcCreditNoteDList As New List(Of AcCusCreditNoteD)
                                 Dim myCalculateError As String = String.Empty
 
-                                ' Any failure in calculate, save or post is turned into an
+                                ' Any other failure in calculate, save or post is turned into an
                                 ' exception that reaches the outer Catch. That Catch stops the
                                 ' remaining documents and all later files in this run. The current
                                 ' file is not moved, so it is read again next run. Documents of
@@ -417,7 +426,16 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_CREDIT_NOTE
                                 ' check skips them next time.
                                 If Me.DoCalculate(myImportedTable, myImportedTable1, myAcCreditNoteM, myAcCreditNoteDList,
                                                   myCompanySetting, myEInvoiceApiClient, myCalculateError) = False Then
-                                    Throw New Exception(myCalculateError)
+                                    ' A date or amount that does not convert skips only this
+                                    ' document, as a duplicate document number does, and goes to
+                                    ' the error log; the run goes on with the next document.
+                                    If Not Me.isHasError Then Throw New Exception(myCalculateError)
+                                    Me.isHasError = False
+                                    Me.DoAddLog(myCalculateError)
+                                    Me.SyncErrorLog.AppendLine(String.Format("{0}: {1}", myDocID, myCalculateError))
+                                    print_error = True
+                                    isSkipFile = True
+                                    Continue For
                                 End If
 
                                 ' **************************
@@ -543,8 +561,8 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_CREDIT_NOTE
                 ' ParseExact accepts only text in the exact pattern yyyy-MM-dd HH:mm:ss.fff with
                 ' invariant culture. The importer must therefore deliver the Document Date cell as
                 ' that string. Any other form, including a culture-formatted DateTime, throws
-                ' FormatException. DoCalculate then returns False, and the caller rethrows and
-                ' ends the whole run.
+                ' FormatException. DoCalculate then returns False, and the caller skips the
+                ' document.
                 Dim myDocumentDate As Date = Date.ParseExact(MasterRow.Item("Document Date").ToString, "yyyy-MM-dd HH:mm:ss.fff", System.Globalization.CultureInfo.InvariantCulture)
                 Dim myLocationID As String = MasterRow.Item("Location ID").ToString
                 Dim myCustomerID As String = MasterRow.Item("Customer ID").ToString
@@ -1148,6 +1166,11 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_CREDIT_NOTE
             bol_result = True
 
         Catch ex As Exception
+            ' A date or amount that does not convert fails only this document; any other
+            ' exception stops the run.
+            If TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException Then
+                Me.isHasError = True
+            End If
             paramError = ex.Message
 
             bol_result = False

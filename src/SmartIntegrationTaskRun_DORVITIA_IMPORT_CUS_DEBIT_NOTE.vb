@@ -22,6 +22,10 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_DEBIT_NOTE
     ''' and read by IsValidExcelColumns; extra columns in the sheet are allowed.
     ''' </summary>
     Private FExpectedColumnList As New List(Of String)
+    ''' <summary>
+    ''' Set by DoCalculate when a date or amount of the note does not convert.
+    ''' </summary>
+    Private isHasError As Boolean = False
 
     Public Overrides Sub RunProcess(paramSyncTriggerMethod As SyncTriggerMethodEnum)
         MyBase.RunProcess(paramSyncTriggerMethod)
@@ -340,9 +344,10 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_DEBIT_NOTE
 
                                             ' A blank cell gives an empty string through ToString
                                             ' and keeps the default of 0. Text that is not a
-                                            ' number makes Convert throw FormatException, which
-                                            ' ends the whole run. The same cells are parsed again
-                                            ' in DoCalculate.
+                                            ' number makes Convert throw FormatException; its
+                                            ' message is logged, and DoCalculate, which parses the
+                                            ' same cells again, fails the note on it.
+                                            Try
                                             If Not String.IsNullOrEmpty(drDetail("TaxInclusive").ToString) Then
                                                 TaxInclusive = Convert.ToInt32(drDetail("TaxInclusive"))
                                             End If
@@ -361,6 +366,9 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_DEBIT_NOTE
                                             If Not String.IsNullOrEmpty(drDetail("Amount").ToString) Then
                                                 Amount = Convert.ToDecimal(drDetail("Amount"))
                                             End If
+                                            Catch exLog As Exception
+                                                DoAddLog(exLog.Message)
+                                            End Try
 
                                             DoAddLog(String.Format("   Item No: {0}", itemNo.ToString))
                                             DoAddLog(String.Format("   Stock ID: {0}", StockID))
@@ -387,10 +395,18 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_DEBIT_NOTE
                                         Dim ErrMsg As String = String.Empty
                                         ' A False result is turned into an exception so that the
                                         ' outer handler stops the run. Notes saved earlier from
-                                        ' this file stay.
+                                        ' this file stay. A date or amount that does not convert
+                                        ' skips only this note, as a duplicate document number
+                                        ' does, and goes to the error log.
                                         If Not DoCalculate(distinctData, distinctDataDetail, mySmartAcc_AcCusDebitNoteM,
                                                            mySmartAcc_AcCusDebitNoteD, companySetting, eInvoiceApiClient, ErrMsg) Then
-                                            Throw New Exception(ErrMsg)
+                                            If Not isHasError Then Throw New Exception(ErrMsg)
+                                            isHasError = False
+                                            DoAddLog(ErrMsg)
+                                            Me.SyncErrorLog.AppendLine(String.Format("{0}: {1}", currentDocNo, ErrMsg))
+                                            FoundError = True
+                                            isSkipFile = True
+                                            Continue For
                                         End If
 
                                         Me.lblProgress.Text = $"Saving document: {currentDocNo}..."
@@ -1123,6 +1139,11 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_DEBIT_NOTE
             myResult = True
 
         Catch ex As Exception
+            ' A date or amount that does not convert fails only this note; any other exception
+            ' stops the run.
+            If TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException Then
+                isHasError = True
+            End If
             paramError = ex.Message
             myResult = False
         End Try

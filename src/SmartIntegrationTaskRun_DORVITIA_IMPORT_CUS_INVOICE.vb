@@ -19,6 +19,10 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_INVOICE
     ''' </summary>
     Private myConnection As New SqlClient.SqlConnection
     Private FExpectedColumnList As New List(Of String)
+    ''' <summary>
+    ''' Set by DoCalculate when a date or amount of the invoice does not convert.
+    ''' </summary>
+    Private isHasError As Boolean = False
 
     Sub New()
         MyBase.New()
@@ -331,9 +335,9 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_INVOICE
 
 
                                 ' These conversions exist only for the log lines below, but they
-                                ' run before DoCalculate. A cell that cannot convert throws here,
-                                ' outside DoCalculate's Catch, and ends the run through the outer
-                                ' Catch.
+                                ' run before DoCalculate. A cell that cannot convert logs its
+                                ' message here, and DoCalculate fails the invoice on it.
+                                Try
                                 If Not String.IsNullOrEmpty(vDebitNoteDetailRow("TaxInclusive").ToString) Then vTaxInclusive = Convert.ToInt32(vDebitNoteDetailRow("TaxInclusive"))
                                 If Not String.IsNullOrEmpty(vDebitNoteDetailRow("TaxAmt").ToString) Then vTaxAmount = Convert.ToDecimal(vDebitNoteDetailRow("TaxAmt"))
 
@@ -341,6 +345,9 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_INVOICE
                                 If Not String.IsNullOrEmpty(vDebitNoteDetailRow("Unit Price").ToString) Then vUnitPrice = Convert.ToDecimal(vDebitNoteDetailRow("Unit Price"))
                                 If Not String.IsNullOrEmpty(vDebitNoteDetailRow("Discount").ToString) Then vDiscount = Convert.ToDecimal(vDebitNoteDetailRow("Discount"))
                                 If Not String.IsNullOrEmpty(vDebitNoteDetailRow("Amount").ToString) Then vNetAmount = Convert.ToDecimal(vDebitNoteDetailRow("Amount"))
+                                Catch exLog As Exception
+                                    DoAddLog(exLog.Message)
+                                End Try
 
                                 DoAddLog(String.Format("   Item No: {0}", vItemCounter.ToString))
                                 DoAddLog(String.Format("   Stock ID: {0}", vActCode))
@@ -371,9 +378,17 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_INVOICE
                             ' If DoCalculate, DoSaveToDatabase or DoPostingTransaction fails, the
                             ' Throw jumps to the outer Catch and ends the whole run. Documents
                             ' saved before it stay saved. The current file is neither copied nor
-                            ' deleted, and later files are not read in this run.
+                            ' deleted, and later files are not read in this run. A date or
+                            ' amount that does not convert skips only this invoice, as a
+                            ' duplicate document number does, and goes to the error log.
                             If Not DoCalculate(vProductDetailTable, vCusInvoiceDTable, vAcCusInvoiceM, vAcCusInvoiceD, myCompanySystemSetting, myEInvoiceApiClient, vCalculationErrorMessage) Then
-                                Throw New Exception(vCalculationErrorMessage)
+                                If Not isHasError Then Throw New Exception(vCalculationErrorMessage)
+                                isHasError = False
+                                DoAddLog(vCalculationErrorMessage)
+                                SyncErrorLog.AppendLine(String.Format("{0}: {1}", vDocumentNumber, vCalculationErrorMessage))
+                                vErrorExist = True
+                                vSkipFile = True
+                                Continue For
                             End If
 
                             lblProgress.Text = String.Format("Saving document: {0}...", vDocumentNumber)
@@ -469,8 +484,8 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_INVOICE
                 Dim vAcCompanyID As String = Me.AcCompanyID
                 Dim vCusInvoiceMDocNo As String = vDebitNoteHeaderRow("Document Number").ToString
                 ' Document Date must be text in exactly the form yyyy-MM-dd HH:mm:ss.fff. Any
-                ' other text throws FormatException, which is returned as paramError and ends the
-                ' run through the caller's Throw.
+                ' other text throws FormatException, which is returned as paramError, and the
+                ' caller skips the invoice.
                 Dim vCusInvoiceMDate As Date = Date.ParseExact(vDebitNoteHeaderRow("Document Date").ToString, "yyyy-MM-dd HH:mm:ss.fff", System.Globalization.CultureInfo.InvariantCulture)
                 Dim vAcLocationID As String = vDebitNoteHeaderRow("Location ID").ToString
                 Dim vCusInvoiceMCusCode As String = vDebitNoteHeaderRow("Customer ID").ToString
@@ -1097,6 +1112,11 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_INVOICE
             vResult = True
 
         Catch ex As Exception
+            ' A date or amount that does not convert fails only this invoice; any other exception
+            ' stops the run.
+            If TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException Then
+                isHasError = True
+            End If
             paramError = ex.Message
             vResult = False
         End Try

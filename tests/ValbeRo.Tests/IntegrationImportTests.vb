@@ -382,12 +382,15 @@ Public Class IntegrationImportTests
     <Fact>
     Public Sub BRAVATEC_CusCreditAndDebitNote_DoNotSkipADocumentWhoseLinesAgree()
         ' Two lines of one document with the same header values make one group. Their date ("1")
-        ' does not parse, so the run stops at the calculation, before any lookup.
+        ' does not parse, so the document fails at the calculation, before any lookup, and its
+        ' file goes to Error.
         For Each myTask As Func(Of SmartIntegrationTaskManager, Boolean) In {Function(m) m.DoTask_BRAVATEC_IMPORT_CUS_CN(), Function(m) m.DoTask_BRAVATEC_IMPORT_CUS_DN()}
+            Dim myColumns As List(Of String) = DoRunWithColumns(myTask, AddressOf TwoDatesOneDocument).MissingColumns()
             Dim myLine As New Dictionary(Of String, String) From {{"AcCusCreditNoteMID", "DOC1"}, {"AcCusDebitNoteMID", "DOC1"}}
-            Dim myResult As ImportResult = DoRunWithColumns(myTask, Function(c) MakeRows(c, myLine, myLine))
+            Dim myResult As ImportResult = DoRunImport(myTask, New Dictionary(Of String, List(Of String())) From {{"b.xlsx", MakeRows(myColumns, myLine, myLine)}})
             Assert.Contains("Creating New Document: DOC1", myResult.ProcessLog)
             Assert.DoesNotContain("Record skipped due to Duplicate", myResult.ProcessLog)
+            Assert.True(myResult.IsIn("Error", "b.xlsx"))
         Next
     End Sub
 
@@ -439,12 +442,15 @@ Public Class IntegrationImportTests
     <Fact>
     Public Sub BRAVATEC_CusInvoice_DoesNotSkipADocumentWhoseLinesDifferOnlyInTaxType()
         ' TaxType is a line field, so the two lines make one document. Their date ("1") does not
-        ' parse, so the run stops at the calculation, before any lookup.
-        Dim myResult As ImportResult = DoRunWithColumns(Function(m) m.DoTask_BRAVATEC_IMPORT_CUS_INVOICE(),
-                                                        Function(c) MakeRows(c, New Dictionary(Of String, String) From {{"AcCusInvoiceMID", "DOC1"}, {"TaxType", ""}},
-                                                                                New Dictionary(Of String, String) From {{"AcCusInvoiceMID", "DOC1"}, {"TaxType", "SR"}}))
+        ' parse, so the document fails at the calculation, before any lookup, and its file goes to
+        ' Error.
+        Dim myColumns As List(Of String) = DoRunWithColumns(Function(m) m.DoTask_BRAVATEC_IMPORT_CUS_INVOICE(), AddressOf TwoDatesOneDocument).MissingColumns()
+        Dim myResult As ImportResult = DoRunImport(Function(m) m.DoTask_BRAVATEC_IMPORT_CUS_INVOICE(),
+                                                   New Dictionary(Of String, List(Of String())) From {{"b.xlsx", MakeRows(myColumns, New Dictionary(Of String, String) From {{"AcCusInvoiceMID", "DOC1"}, {"TaxType", ""}},
+                                                                                                                                    New Dictionary(Of String, String) From {{"AcCusInvoiceMID", "DOC1"}, {"TaxType", "SR"}})}})
         Assert.Contains("Document Date: 1", myResult.ProcessLog)
         Assert.DoesNotContain("Record skipped due to Duplicate", myResult.ProcessLog)
+        Assert.True(myResult.IsIn("Error", "b.xlsx"))
     End Sub
 
 End Class

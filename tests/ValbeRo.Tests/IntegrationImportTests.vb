@@ -245,12 +245,18 @@ Public Class IntegrationImportTests
     End Sub
 
     <Fact>
-    Public Sub MELDARIA_Imports_SendAFileWithAnUnreadableDateToErrorAndReadTheNext()
-        ' The date of "b" is not dd/MM/yyyy, so its document fails before any lookup; "c" has no
-        ' lines and goes to Processed.
+    Public Sub DocumentImports_SendAFileWithAnUnreadableDateToErrorAndReadTheNext()
+        ' The date of "b" is not dd/MM/yyyy, so its document fails before any lookup: "b" goes to
+        ' Error with its message in the error log, and "c", which has no lines, still goes to
+        ' Processed. The sheets also carry the currency and reference columns that some of these
+        ' jobs read without listing them as required.
         For Each myTask As Func(Of SmartIntegrationTaskManager, Boolean) In {Function(m) m.DoTask_MELDARIA_IMPORT_CUS_INVOICE(), Function(m) m.DoTask_MELDARIA_IMPORT_CUS_CN(), Function(m) m.DoTask_MELDARIA_IMPORT_CUS_DN(),
-                                                                              Function(m) m.DoTask_MELDARIA_IMPORT_SUP_INVOICE(), Function(m) m.DoTask_MELDARIA_IMPORT_SUP_CN(), Function(m) m.DoTask_MELDARIA_IMPORT_SUP_DN()}
+                                                                              Function(m) m.DoTask_MELDARIA_IMPORT_SUP_INVOICE(), Function(m) m.DoTask_MELDARIA_IMPORT_SUP_CN(), Function(m) m.DoTask_MELDARIA_IMPORT_SUP_DN(),
+                                                                              Function(m) m.DoTask_BRAVATEC_IMPORT_CUS_INVOICE(), Function(m) m.DoTask_BRAVATEC_IMPORT_CUS_CN(), Function(m) m.DoTask_BRAVATEC_IMPORT_CUS_DN(),
+                                                                              Function(m) m.DoTask_BRAVATEC_IMPORT_SUP_INVOICE(), Function(m) m.DoTask_BRAVATEC_IMPORT_SUP_CN(), Function(m) m.DoTask_BRAVATEC_IMPORT_SUP_DN(),
+                                                                              Function(m) m.DoTask_FENNEVEX_IMPORT_CUS_INVOICE(), Function(m) m.DoTask_FENNEVEX_IMPORT_CUS_CN(), Function(m) m.DoTask_FENNEVEX_IMPORT_CUS_DN()}
             Dim myColumns As List(Of String) = DoRunImport(myTask, New Dictionary(Of String, List(Of String())) From {{"a.xlsx", New List(Of String()) From {New String() {"Unknown"}, New String() {"1"}}}}).MissingColumns()
+            myColumns = myColumns.Union({"Currency", "ExchangeRate", "Terms", "DO.NO", "CustomerRef", "SalesOrder", "ItemTotalPrice(MYR)", "CurrencyCode", "CurrencyRate"}).ToList()
             Dim myLine As New Dictionary(Of String, String) From {{"AcCusInvoiceMID", "DOC1"}, {"AcCusCreditNoteMID", "DOC1"}, {"AcCusDebitNoteMID", "DOC1"},
                                                                   {"AcSupInvoiceMID", "DOC1"}, {"AcSupCreditNoteMID", "DOC1"}, {"AcSupDebitNoteMID", "DOC1"}, {"DocumentDate", "2024-02-01"}}
             Dim myResult As ImportResult = DoRunImport(myTask, New Dictionary(Of String, List(Of String())) From {{"b.xlsx", MakeRows(myColumns, myLine)}, {"c.xlsx", MakeRows(myColumns)}})
@@ -268,36 +274,6 @@ Public Class IntegrationImportTests
     <Fact>
     Public Sub FENNEVEX_CusInvoice_SkipsADocumentWhoseLinesDisagree()
         AssertDuplicateSkipped(DoRunWithColumns(Function(m) m.DoTask_FENNEVEX_IMPORT_CUS_INVOICE(), AddressOf TwoDatesOneDocument))
-    End Sub
-
-    <Fact>
-    Public Sub BRAVATEC_Imports_SendAFileWithAnUnreadableDateToErrorAndReadTheNext()
-        AssertUnreadableDateSentToError({Function(m) m.DoTask_BRAVATEC_IMPORT_CUS_INVOICE(), Function(m) m.DoTask_BRAVATEC_IMPORT_CUS_CN(), Function(m) m.DoTask_BRAVATEC_IMPORT_CUS_DN(),
-                                         Function(m) m.DoTask_BRAVATEC_IMPORT_SUP_INVOICE(), Function(m) m.DoTask_BRAVATEC_IMPORT_SUP_CN(), Function(m) m.DoTask_BRAVATEC_IMPORT_SUP_DN()})
-    End Sub
-
-    <Fact>
-    Public Sub FENNEVEX_Imports_SendAFileWithAnUnreadableDateToErrorAndReadTheNext()
-        AssertUnreadableDateSentToError({Function(m) m.DoTask_FENNEVEX_IMPORT_CUS_INVOICE(), Function(m) m.DoTask_FENNEVEX_IMPORT_CUS_CN(), Function(m) m.DoTask_FENNEVEX_IMPORT_CUS_DN()})
-    End Sub
-
-    ''' <summary>
-    ''' The date of "b" is not dd/MM/yyyy, so its document fails before any lookup: "b" goes to
-    ''' Error with its message in the error log, and "c", which has no lines, still goes to
-    ''' Processed. The sheets also carry the currency and reference columns that some of these
-    ''' jobs read without listing them as required.
-    ''' </summary>
-    Private Sub AssertUnreadableDateSentToError(paramTasks As Func(Of SmartIntegrationTaskManager, Boolean)())
-        For Each myTask As Func(Of SmartIntegrationTaskManager, Boolean) In paramTasks
-            Dim myColumns As List(Of String) = DoRunImport(myTask, New Dictionary(Of String, List(Of String())) From {{"a.xlsx", New List(Of String()) From {New String() {"Unknown"}, New String() {"1"}}}}).MissingColumns()
-            myColumns = myColumns.Union({"Currency", "ExchangeRate", "Terms", "DO.NO", "CustomerRef", "SalesOrder", "ItemTotalPrice(MYR)", "CurrencyCode", "CurrencyRate"}).ToList()
-            Dim myLine As New Dictionary(Of String, String) From {{"AcCusInvoiceMID", "DOC1"}, {"AcCusCreditNoteMID", "DOC1"}, {"AcCusDebitNoteMID", "DOC1"},
-                                                                  {"AcSupInvoiceMID", "DOC1"}, {"AcSupCreditNoteMID", "DOC1"}, {"AcSupDebitNoteMID", "DOC1"}, {"DocumentDate", "2024-02-01"}}
-            Dim myResult As ImportResult = DoRunImport(myTask, New Dictionary(Of String, List(Of String())) From {{"b.xlsx", MakeRows(myColumns, myLine)}, {"c.xlsx", MakeRows(myColumns)}})
-            Assert.True(myResult.IsIn("Error", "b.xlsx"))
-            Assert.Contains("DOC1: ", myResult.ErrorLog)
-            Assert.True(myResult.IsIn("Processed", "c.xlsx"))
-        Next
     End Sub
 
     <Fact>

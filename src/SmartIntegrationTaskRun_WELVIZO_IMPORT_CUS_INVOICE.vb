@@ -22,6 +22,10 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_INVOICE
     'CSV Excel Columns
     Private FExpectedColumnList As New List(Of String)
     ''' <summary>
+    ''' Set by DoCalculate when its failure is a date or amount that does not convert.
+    ''' </summary>
+    Private FIsInputError As Boolean = False
+    ''' <summary>
     ''' This header name is not fixed. IsValidExcelColumns sets it to "Branch Code" when a file has
     ''' no "Branch ID" column but does have "Branch Code". Every later read of this field uses
     ''' whatever value it holds at that moment, including the distinct branch check and the header
@@ -291,8 +295,8 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_INVOICE
                                 ' This pass only writes each line to the log; DoCalculate parses
                                 ' the same cells again. Convert.ToDecimal uses the current
                                 ' culture. A non-numeric quantity, price, discount or total throws
-                                ' here, before anything is saved for this invoice, and the outer
-                                ' Catch ends the run.
+                                ' here, before anything is saved for this invoice; the message is
+                                ' logged and DoCalculate fails the invoice on the same value.
                                 For Each rowD As DataRow In dtD.Rows
                                     itemNo = itemNo + 1
                                     Dim AcStockID As String = rowD(colNameItem_ARMS_Code).ToString
@@ -312,6 +316,7 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_INVOICE
 
                                     ' A blank cell counts as zero; only a non-blank value is
                                     ' converted.
+                                    Try
                                     If Not String.IsNullOrEmpty(rowD(colNameItem_Quantity).ToString) Then
                                         Quantity = Convert.ToDecimal(rowD(colNameItem_Quantity))
                                     End If
@@ -327,6 +332,9 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_INVOICE
                                     If Not String.IsNullOrEmpty(rowD(colNameSales_Item_Total).ToString) Then
                                         ItemTotalAmount = Convert.ToDecimal(rowD(colNameSales_Item_Total))
                                     End If
+                                    Catch exLog As Exception
+                                        DoAddLog(exLog.Message)
+                                    End Try
 
                                     DoAddLog(String.Format("   Item No: {0}", itemNo.ToString))
                                     DoAddLog(String.Format("   Stock ID: {0}", AcStockID))
@@ -352,8 +360,16 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_INVOICE
                                 ' run. Later invoices and later files are not touched, and the
                                 ' current file stays in the import folder. Invoices this file has
                                 ' already saved remain, and the existence check above skips them
-                                ' when the file is read again.
+                                ' when the file is read again. A date or amount that does not
+                                ' convert only fails this invoice: the file goes to Error and the
+                                ' run ends as Failed.
                                 If DoCalculate(dtHReader, dtD, myMasterInfo, myDetailInfoList, SmartCompanySystemSetting, EInvoiceApiClient, calcError) = False Then
+                                    If FIsInputError Then
+                                        Me.DoAddLog(String.Format("{0}: {1}", excelDocumentNo, calcError))
+                                        Me.SyncErrorLog.AppendLine(String.Format("{0}: {1}", excelDocumentNo, calcError))
+                                        Me.SyncStatus = SyncStatusEnum.Failed
+                                        Exit For
+                                    End If
                                     Throw New Exception(calcError)
                                 End If
 
@@ -399,8 +415,10 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_INVOICE
 
                 End If
 
-                If Not System.IO.Directory.Exists(processedFolder) Then
-                    System.IO.Directory.CreateDirectory(processedFolder)
+                ' A file with an invoice that failed on a date or amount goes to Error.
+                Dim targetFolder As String = If(Me.SyncStatus = SyncStatusEnum.Failed, errorFolder, processedFolder)
+                If Not System.IO.Directory.Exists(targetFolder) Then
+                    System.IO.Directory.CreateDirectory(targetFolder)
                 End If
 
                 'Move to Processed Folder
@@ -409,7 +427,7 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_INVOICE
                     ' failure here is only logged. The file's invoices are already saved, and a
                     ' file left behind is read again next run, where its invoices are skipped as
                     ' existing.
-                    System.IO.File.Copy(sourceCSVFile, System.IO.Path.Combine(processedFolder, System.IO.Path.GetFileName(sourceCSVFile)), True)
+                    System.IO.File.Copy(sourceCSVFile, System.IO.Path.Combine(targetFolder, System.IO.Path.GetFileName(sourceCSVFile)), True)
                     System.IO.File.Delete(sourceCSVFile)
                 Catch ex As Exception
                     Me.DoAddLog(ex.Message)
@@ -421,7 +439,8 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_INVOICE
             lblProgress.Text = "Process completed."
             Application.DoEvents()
 
-            ' A file skipped for missing columns, an unknown branch or customer marks the run Failed.
+            ' A file skipped for missing columns, an unknown branch or customer, or sent to Error
+            ' for a date or amount that does not convert, marks the run Failed.
             If hasFailedFile Then Me.SyncStatus = SyncStatusEnum.Failed
 
         Catch ex As Exception
@@ -461,7 +480,7 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_INVOICE
 
                 ' The date must be exactly a four-digit year, two-digit month and two-digit day
                 ' joined by hyphens. A trailing time or any other separator throws
-                ' FormatException, and this function then returns False.
+                ' FormatException, and this function then returns False with FIsInputError set.
                 strDocumentDate = DateTime.ParseExact(rowH(colNameInvoice_Date).ToString, "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)
 
                 Dim strLocationCode As String = rowH(colNameBranch_ID).ToString
@@ -1096,6 +1115,9 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_INVOICE
             ret = True
 
         Catch ex As Exception
+            ' A date or amount that does not convert fails only the invoice; the caller
+            ' stops the run for any other exception.
+            FIsInputError = TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException
             paramError = ex.Message
             ret = False
         End Try

@@ -24,6 +24,10 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_CREDIT_NOTE
 
     Dim FExpectedColumnList As List(Of String) = New List(Of String)
     ''' <summary>
+    ''' Set by DoCalculate when its failure is a date or amount that does not convert.
+    ''' </summary>
+    Dim FIsInputError As Boolean = False
+    ''' <summary>
     ''' Not constant: IsValidExcelColumns may change this to "Branch Code". The branch check, the
     ''' header columns and DoCalculate all read the current value.
     ''' </summary>
@@ -391,10 +395,11 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_CREDIT_NOTE
 
                                         Dim MyStockDataTable As DataTable = SmartIntegrationLib.GetStockInfo(AcCompanyID, AcStockID, myDBConnection, Nothing)
 
+                                        Try
                                         If Not String.IsNullOrEmpty(MyWELVIZOImportCusCreditNoteDRow(colNameItem_Quantity).ToString) Then
                                             ' Empty cells stay 0. Convert.ToDecimal parses with
-                                            ' the current culture and throws on non-numeric text,
-                                            ' which ends the whole run in the outer Catch.
+                                            ' the current culture and throws on non-numeric text;
+                                            ' the message is logged and DoCalculate fails the note.
                                             ItemQty = Convert.ToDecimal(MyWELVIZOImportCusCreditNoteDRow(colNameItem_Quantity))
                                         End If
 
@@ -409,6 +414,9 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_CREDIT_NOTE
                                         If Not String.IsNullOrEmpty(MyWELVIZOImportCusCreditNoteDRow(colNameSales_Item_Total).ToString) Then
                                             AmtBefTax = Convert.ToDecimal(MyWELVIZOImportCusCreditNoteDRow(colNameSales_Item_Total))
                                         End If
+                                        Catch exLog As Exception
+                                            DoAddLog(exLog.Message)
+                                        End Try
 
                                         DoAddLog(String.Format("   Item No: {0}", DetailNo.ToString))
                                         DoAddLog(String.Format("   Stock ID: {0}", FullItemCode))
@@ -433,9 +441,17 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_CREDIT_NOTE
                                     ' DoCalculate builds a note for each of its rows and hands
                                     ' back only the note built from its last row.
                                     If DoCalculate(dtCusCreditNoteM, dtCusCreditNoteD, myNewCusCreditNote, myNewCusCreditNoteDetails, mySetting, EInvoiceApiClient, myErrorMsg) = False Then
-                                        ' A False result is carried out as an exception, ending
-                                        ' the run in the outer Catch. Nothing for this note has
-                                        ' been saved yet.
+                                        ' A date or amount that does not convert only fails this
+                                        ' note: the file goes to Error and the run ends as Failed.
+                                        If FIsInputError Then
+                                            DoAddLog(String.Format("{0}: {1}", DocumentNo, myErrorMsg))
+                                            SyncErrorLog.AppendLine(String.Format("{0}: {1}", DocumentNo, myErrorMsg))
+                                            SyncStatus = SyncStatusEnum.Failed
+                                            Exit For
+                                        End If
+                                        ' Any other False result is carried out as an exception,
+                                        ' ending the run in the outer Catch. Nothing for this note
+                                        ' has been saved yet.
                                         Throw New Exception(myErrorMsg)
                                     End If
                                     'END CONVERTING DATA TO SMARTACCOUNT
@@ -486,8 +502,10 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_CREDIT_NOTE
                     End If
 
                     'Move this file to Processed Folder when record successfully inserted
-                    If Directory.Exists(myProcessedPath) = False Then
-                        Directory.CreateDirectory(myProcessedPath)
+                    ' A file with a note that failed on a date or amount goes to Error.
+                    Dim myTargetPath As String = If(SyncStatus = SyncStatusEnum.Failed, myErrorPath, myProcessedPath)
+                    If Directory.Exists(myTargetPath) = False Then
+                        Directory.CreateDirectory(myTargetPath)
                     End If
 
                     ' Reached by every file that passed the checks, including one whose CSV loaded
@@ -495,7 +513,7 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_CREDIT_NOTE
                     ' is only logged, and the file stays to be read again next run, where its
                     ' saved notes are skipped as existing.
                     Try
-                        File.Copy(FilePath, Path.Combine(myProcessedPath, Path.GetFileName(FilePath)), True)
+                        File.Copy(FilePath, Path.Combine(myTargetPath, Path.GetFileName(FilePath)), True)
                         File.Delete(FilePath)
                     Catch ex As Exception
                         DoAddLog(ex.Message)
@@ -506,8 +524,9 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_CREDIT_NOTE
 
                 lblProgress.Text = "Process completed."
                 Application.DoEvents()
-                ' Set once the loop finishes. A file that failed its column, branch or customer check
-                ' marks the run Failed; the last file's failure is still in SyncStatus.
+                ' Set once the loop finishes. A file that failed its column, branch or customer check,
+                ' or a date or amount, marks the run Failed; the last file's failure is still in
+                ' SyncStatus.
                 If HasFailedFile Then SyncStatus = SyncStatusEnum.Failed
             End With
 
@@ -1178,6 +1197,9 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_CREDIT_NOTE
             MyReturn = True
 
         Catch ex As Exception
+            ' A date or amount that does not convert fails only the note; the caller stops the
+            ' run for any other exception.
+            FIsInputError = TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException
             paramError = ex.Message
             MyReturn = False
         End Try

@@ -18,6 +18,10 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CASH_SALES
     Private myConnection As New SqlConnection
     Private FExpectedColumnList As New List(Of String)
     ''' <summary>
+    ''' Set by DoCalculate when its failure is a date or amount that does not convert.
+    ''' </summary>
+    Private FIsInputError As Boolean = False
+    ''' <summary>
     ''' These names must match the CSV headers. colNameBranch_ID can be changed to "Branch Code"
     ''' by IsValidExcelColumns.
     ''' </summary>
@@ -266,10 +270,18 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CASH_SALES
                                 tPostDate = r1(Me.colNameInvoice_Date).ToString
                                 tCustomerID = r1(Me.colNameInvoice_Customer_ID).ToString
                                 ' Convert.ToDecimal throws on a blank or non-numeric amount or
-                                ' voucher. Unlike the TryParse reads in DoCalculate, that
-                                ' exception is not caught per document, so it ends the run.
-                                myTotalAmount = Convert.ToDecimal(r1(colNameInvoice_Amount_After_Round_Cent).ToString)
-                                myVoucherAmount = Convert.ToDecimal(r1(Me.colNameVoucher_Amount).ToString)
+                                ' voucher. That fails only this document, as a date or amount
+                                ' that DoCalculate cannot convert does: the file goes to Error
+                                ' and the run ends as Failed.
+                                Try
+                                    myTotalAmount = Convert.ToDecimal(r1(colNameInvoice_Amount_After_Round_Cent).ToString)
+                                    myVoucherAmount = Convert.ToDecimal(r1(Me.colNameVoucher_Amount).ToString)
+                                Catch exAmount As Exception When TypeOf exAmount Is FormatException OrElse TypeOf exAmount Is InvalidCastException OrElse TypeOf exAmount Is OverflowException
+                                    Me.DoAddLog(String.Format("{0}: {1}", tDocKey, exAmount.Message))
+                                    Me.SyncErrorLog.AppendLine(String.Format("{0}: {1}", tDocKey, exAmount.Message))
+                                    Me.SyncStatus = SyncStatusEnum.Failed
+                                    Exit For
+                                End Try
 
                                 Me.DoAddLog(String.Format("Creating New Document: {0}; Document Date: {1}; Customer ID: {2} ", tDocKey, tPostDate, tCustomerID))
                                 Application.DoEvents()
@@ -328,6 +340,14 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CASH_SALES
                                                                       paramEInvoiceApiClient:=myEInvoiceApiClient,
                                                                       paramError:=tError)
 
+                                ' A date or amount that does not convert only fails this
+                                ' document: the file goes to Error and the run ends as Failed.
+                                If Not isDocumentCalculateSuccess AndAlso FIsInputError Then
+                                    Me.DoAddLog(String.Format("{0}: {1}", tDocKey, tError))
+                                    Me.SyncErrorLog.AppendLine(String.Format("{0}: {1}", tDocKey, tError))
+                                    Me.SyncStatus = SyncStatusEnum.Failed
+                                    Exit For
+                                End If
 
                                 '--- check ---
                                 Dim myAmountNetRound As Decimal = 0.0
@@ -422,15 +442,17 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CASH_SALES
 
                 End If
 
-                If Not Directory.Exists(myProcessedPath) Then
-                    Directory.CreateDirectory(myProcessedPath)
+                ' A file with a document that failed on a date or amount goes to Error.
+                Dim myTargetPath As String = If(Me.SyncStatus = SyncStatusEnum.Failed, myErrorPath, myProcessedPath)
+                If Not Directory.Exists(myTargetPath) Then
+                    Directory.CreateDirectory(myTargetPath)
                 End If
 
                 Try
                     ' Same copy-with-overwrite then delete as for Error. A failure is only
                     ' logged. A file left behind is read again next run, and its saved
                     ' documents are then skipped as existing.
-                    File.Copy(myExcelFile, Path.Combine(myProcessedPath, Path.GetFileName(myExcelFile)), True)
+                    File.Copy(myExcelFile, Path.Combine(myTargetPath, Path.GetFileName(myExcelFile)), True)
                     File.Delete(myExcelFile)
                 Catch ex As Exception
                     Me.DoAddLog(ex.Message)
@@ -444,7 +466,7 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CASH_SALES
             Application.DoEvents()
 
             ' Reached only when no exception escaped. A file skipped for missing columns or an
-            ' unknown branch marks the run Failed.
+            ' unknown branch, or sent to Error for a date or amount, marks the run Failed.
             If tHasFailedFile Then Me.SyncStatus = SyncStatusEnum.Failed
         Catch ex As Exception
             Me.lblProgress.Text = "Process completed with errors."
@@ -1369,6 +1391,9 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CASH_SALES
             isSuccess = True
 
         Catch ex As Exception
+            ' A date or amount that does not convert fails only the document; the caller
+            ' stops the run for any other exception.
+            FIsInputError = TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException
             paramError = ex.Message
             isSuccess = False
         End Try

@@ -16,6 +16,10 @@ Public Class SmartIntegrationTaskRun_Bridador_IMPORT_CASH_SALES
     ''' posting each open their own connection.
     ''' </summary>
     Private myConnection As New SqlConnection
+    ''' <summary>
+    ''' Set by DoCalculate when its failure is a date or amount that does not convert.
+    ''' </summary>
+    Private FIsInputError As Boolean = False
 
     Public Overrides Sub RunProcess(paramSyncTriggerMethod As SmartIntegrationTaskBase.SyncTriggerMethodEnum)
         MyBase.RunProcess(paramSyncTriggerMethod)
@@ -300,6 +304,15 @@ Public Class SmartIntegrationTaskRun_Bridador_IMPORT_CASH_SALES
                                     myCompanySetting, myEInvoiceApiClient,
                                     myError)
 
+                            ' A date or amount that does not convert only fails this document:
+                            ' the file goes to Error and the run ends as Failed.
+                            If Not myIsBalance AndAlso FIsInputError Then
+                                DoAddLog($"{eachDocument}: {myError}")
+                                SyncErrorLog.AppendLine($"{eachDocument}: {myError}")
+                                SyncStatus = SyncStatusEnum.Failed
+                                Exit For
+                            End If
+
                             Dim myBillTotal As Decimal = 0.0
                             Dim myTotalPayment As Decimal = 0.0
 
@@ -362,14 +375,16 @@ Public Class SmartIntegrationTaskRun_Bridador_IMPORT_CASH_SALES
                     DoAddLog(mySkipLog.ToString)
                 End If
 
-                If Not Directory.Exists(myFolderProcessed) Then
-                    Directory.CreateDirectory(myFolderProcessed)
+                ' A file with a document that failed on a date or amount goes to Error.
+                Dim myFolderTarget As String = If(SyncStatus = SyncStatusEnum.Failed, myFolderError, myFolderProcessed)
+                If Not Directory.Exists(myFolderTarget) Then
+                    Directory.CreateDirectory(myFolderTarget)
                 End If
                 ' The file moves to Processed even when some of its documents were skipped for a
                 ' payment mismatch or because they already existed. Those documents are not
                 ' retried unless the file is put back.
                 Try
-                    File.Copy(myFile, Path.Combine(myFolderProcessed, Path.GetFileName(myFile)), True)
+                    File.Copy(myFile, Path.Combine(myFolderTarget, Path.GetFileName(myFile)), True)
                     File.Delete(myFile)
                 Catch ex As Exception
                     DoAddLog(ex.Message)
@@ -382,8 +397,8 @@ Public Class SmartIntegrationTaskRun_Bridador_IMPORT_CASH_SALES
 
             lblProgress.Text = $"Process completed."
             Application.DoEvents()
-            ' A file held back by its column, location, customer or payment-code check marks the run
-            ' Failed.
+            ' A file held back by its column, location, customer or payment-code check, or sent to
+            ' Error for a date or amount, marks the run Failed.
             If myHasFailedFile Then SyncStatus = SyncStatusEnum.Failed
 
         Catch ex As Exception
@@ -1191,7 +1206,10 @@ Public Class SmartIntegrationTaskRun_Bridador_IMPORT_CASH_SALES
             Next
             result = True
         Catch ex As Exception
-            ' The caller throws this message when the totals still match, which stops the run.
+            ' A date or amount that does not convert fails only the document. For any other
+            ' exception the caller throws this message when the totals still match, which stops
+            ' the run.
+            FIsInputError = TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException
             paramError = ex.Message
             result = False
         End Try

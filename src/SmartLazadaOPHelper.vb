@@ -193,6 +193,8 @@ Public Class SmartLazadaOPHelper
                 Next
 
             Next
+        Else
+            DownloadLazadaOrders = False
         End If
 
     End Function

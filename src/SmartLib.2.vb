@@ -739,6 +739,8 @@ Public Class SmartLib
                 strResult = "EINVOICE_DOCUMENTS_SUBMIT"
             Case SystemTaskType.EINVOICE_DOCUMENTS_GET_SUBMISSION
                 strResult = "EINVOICE_DOCUMENTS_GET_SUBMISSION"
+            Case SystemTaskType.EINVOICE_DOCUMENTS_CANCEL
+                strResult = "EINVOICE_DOCUMENTS_CANCEL"
             Case SystemTaskType.EINVOICE_TIN_VALIDATION_COMPANY
                 strResult = "EINVOICE_TIN_VALIDATION_COMPANY"
             Case SystemTaskType.EINVOICE_TIN_VALIDATION_LOCATION
@@ -1010,9 +1012,10 @@ Public Class SmartLib
         For tableIndex As Integer = 0 To dataSet.Tables.Count - 1
             For rowIndex As Integer = 0 To dataSet.Tables(tableIndex).Rows.Count - 1
                 For columnIndex As Integer = 0 To dataSet.Tables(tableIndex).Columns.Count - 1
-                    ' An Added row has no Original version, so this test must come before the
-                    ' comparison below, which would otherwise throw.
-                    If dataSet.Tables(tableIndex).Rows(rowIndex).RowState = DataRowState.Added Then
+                    ' An Added row has no Original version and a Deleted row has no Current
+                    ' version, so this test must come before the comparison below, which would
+                    ' otherwise throw.
+                    If dataSet.Tables(tableIndex).Rows(rowIndex).RowState = DataRowState.Added OrElse dataSet.Tables(tableIndex).Rows(rowIndex).RowState = DataRowState.Deleted Then
                         Return True
                     End If
                     ' DBNull.Value equals itself, so a column that stays null counts as unchanged.
@@ -1085,7 +1088,7 @@ Public Class SmartLib
     ''' </summary>
     Public Shared Function GetCalteVanNewTransactionID(ByVal paramAcCompanyID As String, ByVal paramAcCalteVanStoreID As String, ByVal paramSG_Order_ID As String, ByVal paramConnection As SqlClient.SqlConnection) As String
 
-        ' This GUID is the result whenever no row is found or the lookup fails.
+        ' This GUID is the result whenever no row is found.
         GetCalteVanNewTransactionID = System.Guid.NewGuid.ToString
 
         Using daCalteVanOrderUID As New SqlClient.SqlDataAdapter("SELECT AcCalteVanOrderMID FROM AcCalteVanOrderM WHERE AcCompanyID = @AcCompanyID AND AcCalteVanStoreID =  @AcCalteVanStoreID AND SG_Order_ID = @SG_Order_ID", paramConnection)
@@ -1101,9 +1104,9 @@ Public Class SmartLib
                     .AddWithValue("SG_Order_ID", paramSG_Order_ID)
                 End With
 
-                ' Any error is swallowed and the new GUID is returned. This includes a timeout, a
-                ' connection failure, or a parameter passed as Nothing, which SqlClient reports as
-                ' not supplied. Callers cannot tell a failed lookup from an unseen order.
+                ' Any error is passed on to the caller. This includes a timeout, a connection
+                ' failure, or a parameter passed as Nothing, which SqlClient reports as not
+                ' supplied. A failed lookup therefore never looks like an unseen order.
                 Try
                     Dim dtCalteVanOrder As New DataTable
                     ' Fill opens paramConnection if it is closed and closes it again afterwards; a
@@ -1118,7 +1121,7 @@ Public Class SmartLib
                     End If
 
                 Catch ex As Exception
-
+                    Throw
                 End Try
             End With
         End Using
@@ -1126,7 +1129,7 @@ Public Class SmartLib
 
     ''' <summary>
     ''' Same lookup-or-new-GUID rule as GetCalteVanNewTransactionID, here on AcO2OEcomOrderM keyed
-    ''' by company, store and O2OEcom order id. Errors fall back silently to the GUID in the same
+    ''' by company, store and O2OEcom order id. Errors are passed on to the caller in the same
     ''' way.
     ''' </summary>
     Public Shared Function GetO2OEcomNewTransactionID(ByVal paramAcCompanyID As String, ByVal paramAcO2OEcomStoreID As String, ByVal paramO2OEcom_Order_ID As String, ByVal paramConnection As SqlClient.SqlConnection) As String
@@ -1154,7 +1157,7 @@ Public Class SmartLib
                     End If
 
                 Catch ex As Exception
-
+                    Throw
                 End Try
             End With
         End Using
@@ -1162,7 +1165,7 @@ Public Class SmartLib
 
     ''' <summary>
     ''' Same lookup-or-new-GUID rule as GetCalteVanNewTransactionID, here on AcCalteVanCustomerM
-    ''' keyed by company, store and SG_CustomerID. Errors fall back silently to the GUID in the same
+    ''' keyed by company, store and SG_CustomerID. Errors are passed on to the caller in the same
     ''' way.
     ''' </summary>
     Public Shared Function GetCalteVanNewCustomerTransactionID(ByVal paramAcCompanyID As String, ByVal paramAcCalteVanStoreID As String, ByVal paramSG_CustomerID As String, ByVal paramConnection As SqlClient.SqlConnection) As String
@@ -1190,7 +1193,7 @@ Public Class SmartLib
                     End If
 
                 Catch ex As Exception
-
+                    Throw
                 End Try
             End With
         End Using

@@ -147,7 +147,7 @@ Public Class SmartMagentoHelper
                         .SetParameter("MG_Base_Shipping_Discount_Amount", myMagento_Order.base_shipping_discount_amount)
                         .SetParameter("MG_Base_Shipping_Discount_Tax_Compensation_Amnt", myMagento_Order.base_shipping_discount_tax_compensation_amnt)
                         .SetParameter("MG_Base_Shipping_Incl_Tax", myMagento_Order.base_shipping_incl_tax)
-                        .SetParameter("MG_Base_Shipping_Tax_Amount", myMagento_Order.tax_amount)
+                        .SetParameter("MG_Base_Shipping_Tax_Amount", myMagento_Order.base_shipping_tax_amount)
                         .SetParameter("MG_Base_Subtotal", myMagento_Order.subtotal)
                         .SetParameter("MG_Base_Subtotal_Incl_Tax", myMagento_Order.subtotal_incl_tax)
                         .SetParameter("MG_Base_Tax_Amount", myMagento_Order.tax_amount)
@@ -186,14 +186,14 @@ Public Class SmartMagentoHelper
                         Else
                             .SetParameter("MG_Is_Virtual", "N", True)
                         End If
-                        .SetParameter("MG_Order_Currency_Code", myMagento_Order.global_currency_code, True)
+                        .SetParameter("MG_Order_Currency_Code", myMagento_Order.order_currency_code, True)
                         .SetParameter("MG_Protect_Code", myMagento_Order.protect_code, True)
                         .SetParameter("MG_Quote_ID", myMagento_Order.quote_id)
                         .SetParameter("MG_Remote_IP", myMagento_Order.remote_ip, True)
                         .SetParameter("MG_Shipping_Amount", myMagento_Order.base_shipping_amount)
                         .SetParameter("MG_Shipping_Description", myMagento_Order.shipping_description, True)
                         .SetParameter("MG_Shipping_Discount_Amount", myMagento_Order.shipping_discount_amount)
-                        .SetParameter("MG_Shipping_Discount_Tax_Compensation_Amount", myMagento_Order.discount_tax_compensation_amount)
+                        .SetParameter("MG_Shipping_Discount_Tax_Compensation_Amount", myMagento_Order.shipping_discount_tax_compensation_amount)
                         .SetParameter("MG_Shipping_Incl_Tax", myMagento_Order.shipping_incl_tax)
                         .SetParameter("MG_Shipping_Tax_Amount", myMagento_Order.shipping_tax_amount)
                         .SetParameter("MG_State", myMagento_Order.state, True)
@@ -458,7 +458,7 @@ Public Class SmartMagentoHelper
                             .SetParameter("ItemNo", myItemNo)
                             .SetParameter("MG_Amount_Refunded", myMagento_Order_Detail.amount_refunded)
                             .SetParameter("MG_Applied_Rule_IDs", myMagento_Order_Detail.applied_rule_ids, True)
-                            .SetParameter("MG_Base_Amount_Refunded", myMagento_Order_Detail.amount_refunded)
+                            .SetParameter("MG_Base_Amount_Refunded", myMagento_Order_Detail.base_amount_refunded)
                             .SetParameter("MG_Base_Discount_Amount", myMagento_Order_Detail.base_discount_amount)
                             .SetParameter("MG_Base_Discount_Tax_Compensation_Amount", myMagento_Order_Detail.base_discount_tax_compensation_amount)
                             .SetParameter("MG_Base_Original_Price", myMagento_Order_Detail.base_original_price)
@@ -554,8 +554,8 @@ Public Class SmartMagentoHelper
                     '-------------------------------------
                     Try
                         ' Always true, since the header statement is appended for every order in
-                        ' range. Any error from the batch is discarded, so a failed order is not
-                        ' reported and the loop carries on.
+                        ' range. An error from the batch sets the result to False, skips posting
+                        ' for that order, and the loop carries on.
                         If myScript.Length > 0 Then
                             ' Header, lines and vouchers run as one text batch in that order, so
                             ' rows that refer to the header ID come after it. No transaction is
@@ -569,11 +569,12 @@ Public Class SmartMagentoHelper
                             End With
                         End If
                     Catch ex As Exception
-
+                        result = False
+                        Continue For
                     End Try
 
-                    ' Posting runs even when the save batch above failed, because that failure is
-                    ' swallowed. An error here is not caught: it leaves the method and stops the
+                    ' Posting runs only when the save batch above succeeded. An error here is not
+                    ' caught: it leaves the method and stops the
                     ' remaining orders, while orders handled earlier stay saved and posted.
                     Dim myPostMagentoSalesCommand As New SymeTra("EXEC pfPostCARMagentoSales @MG_Order_ID#n")
                     With myPostMagentoSalesCommand
@@ -590,10 +591,12 @@ Public Class SmartMagentoHelper
                 End If
 
             Next
+        Else
+            result = False
         End If
 
-        ' result is never set to False. A failed GetOrders call, skipped orders and swallowed save
-        ' errors all return True.
+        ' A failed GetOrders call or a failed save batch returns False. Skipped orders still
+        ' return True.
         Return result
 
     End Function

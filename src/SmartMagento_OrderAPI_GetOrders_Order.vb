@@ -22,6 +22,7 @@ Public Class SmartMagento_OrderAPI_GetOrders_Order
     Public Property is_virtual As Integer
     Public Property base_currency_code As String
     Public Property global_currency_code As String
+    Public Property order_currency_code As String
     Public Property store_currency_code As String
     Public Property base_to_global_rate As Decimal
     Public Property base_to_order_rate As Decimal
@@ -34,12 +35,14 @@ Public Class SmartMagento_OrderAPI_GetOrders_Order
     Public Property base_shipping_discount_amount As Decimal
     Public Property base_shipping_discount_tax_compensation_amnt As Decimal
     Public Property base_shipping_incl_tax As Decimal
+    Public Property base_shipping_tax_amount As Decimal
     Public Property discount_amount As Decimal
     Public Property discount_description As String
     Public Property discount_tax_compensation_amount As Decimal
     Public Property grand_total As Decimal
     Public Property shipping_description As String
     Public Property shipping_discount_amount As Decimal
+    Public Property shipping_discount_tax_compensation_amount As Decimal
     Public Property shipping_incl_tax As Decimal
     Public Property shipping_tax_amount As Decimal
     Public Property subtotal As Decimal
@@ -136,6 +139,7 @@ Public Class SmartMagento_OrderAPI_GetOrders_Order_Items
     Public Property row_invoiced As Decimal
     Public Property base_row_invoiced As Decimal
     Public Property amount_refunded As Decimal
+    Public Property base_amount_refunded As Decimal
     Public Property discount_amount As Decimal
     Public Property base_discount_amount As Decimal
     Public Property discount_percent As Decimal

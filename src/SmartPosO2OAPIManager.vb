@@ -86,11 +86,11 @@ Public Class SmartPosO2OAPIManager
                 ' Left as the caller passed it if serialization throws.
                 paramRequestMessageJson = JsonString
                 Try
-                    Dim RequestByteArray = System.Text.Encoding.Default.GetBytes(JsonString.ToString())
+                    Dim RequestByteArray = System.Text.Encoding.UTF8.GetBytes(JsonString.ToString())
                     ' A non-success status throws WebException, so only its message is kept, not
                     ' the reply body.
                     Dim ResponseByteArray = webClient.UploadData(MyRequestUrl, POST_METHOD, RequestByteArray)
-                    Dim ResponseJsonString = System.Text.Encoding.Default.GetString(ResponseByteArray)
+                    Dim ResponseJsonString = System.Text.Encoding.UTF8.GetString(ResponseByteArray)
                     ErrorString.AppendLine(ResponseJsonString)
                     ErrorString.AppendLine(String.Empty)
                     ' Parsing first checks that the reply is JSON. A reply that parses to Nothing
@@ -143,9 +143,9 @@ Public Class SmartPosO2OAPIManager
                 Dim JsonString = JsonConvert.SerializeObject(paramMagentoOrder)
                 paramRequestMessageJson = JsonString
                 Try
-                    Dim RequestByteArray = System.Text.Encoding.Default.GetBytes(JsonString.ToString())
+                    Dim RequestByteArray = System.Text.Encoding.UTF8.GetBytes(JsonString.ToString())
                     Dim ResponseByteArray = webClient.UploadData(MyRequestUrl, POST_METHOD, RequestByteArray)
-                    Dim ResponseJsonString = System.Text.Encoding.Default.GetString(ResponseByteArray)
+                    Dim ResponseJsonString = System.Text.Encoding.UTF8.GetString(ResponseByteArray)
                     ErrorString.AppendLine(ResponseJsonString)
                     ErrorString.AppendLine(String.Empty)
                     Dim myDeserializedResponseObject = JsonConvert.DeserializeObject(ResponseJsonString)

@@ -11,7 +11,7 @@ Public Class Product_AddModel_Response
     End Class
     Public Class Model
         Public Property tier_index As Integer()
-        Public Property model_id As Integer
+        Public Property model_id As Long
         Public Property stock_info As Stock_Info()
         Public Property price_info As Price_Info()
         Public Property model_sku As String

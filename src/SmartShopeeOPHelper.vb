@@ -402,6 +402,8 @@ Public Class SmartShopeeOPHelper
                                         BundleNo += 1
                                     Next
                                 End If
+                            Else
+                                Throw New Exception(lOrder.OrderSN & ": " & lError01 & " " & lError02)
                             End If
                         End With
                         'Posting to CAR

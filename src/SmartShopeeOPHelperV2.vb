@@ -344,7 +344,7 @@ Public Class SmartShopeeOPHelperV2
             Dim dfShopeeDate As New DateTime(1970, 1, 1)
             ' Marketplace times are seconds since 1970-01-01, so 86400 becomes 1970-01-02 00:00.
             ' Zero or less is stored as 1899-01-01, which stands for no time.
-            If myShopeeOrderDetail.update_time > 0 Then .AddWithValue("SHP_Update_Time", dfShopeeDate.AddSeconds(myShopeeOrderDetail.update_time)) Else .AddWithValue("SHP_Update_Time", New Date(1899, 1, 1))
+            If myShopeeOrderDetail.update_time > 0 Then .AddWithValue("SHP_Update_Time", dfShopeeDate.AddSeconds(myShopeeOrderDetail.update_time).ToLocalTime) Else .AddWithValue("SHP_Update_Time", New Date(1899, 1, 1))
 
             .AddWithValue("SHP_Country", myShopeeOrderDetail.region)
             .AddWithValue("SHP_Currency", myShopeeOrderDetail.currency)
@@ -434,7 +434,7 @@ Public Class SmartShopeeOPHelperV2
 
                 If ItemList.model_original_price > 0 Then .AddWithValue("SHP_Variation_Original_Price", ItemList.model_original_price) Else .AddWithValue("SHP_Variation_Original_Price", 0)
 
-                If ItemList.model_original_price > 0 Then .AddWithValue("SHP_Variation_Discounted_Price", ItemList.model_discounted_price) Else .AddWithValue("SHP_Variation_Discounted_Price", 0)
+                If ItemList.model_discounted_price > 0 Then .AddWithValue("SHP_Variation_Discounted_Price", ItemList.model_discounted_price) Else .AddWithValue("SHP_Variation_Discounted_Price", 0)
 
                 .AddWithValue("SHP_Is_Wholesales", If(ItemList.wholesale, "Y", "N"))
                 .AddWithValue("UserID", "SMART")

@@ -121,12 +121,12 @@ Public Class SmartStockPriceUpdaterScheduleManager
                 vIndex = 0
                 ' There is one bar step per fetched row, including rows skipped below as not yet
                 ' due.
-                pbarMaster.Properties.Maximum = vTotalCount
+                If Not pbarMaster Is Nothing Then pbarMaster.Properties.Maximum = vTotalCount
             End If
 
             For Each vDataRow As DataRow In vValbeRoData.Rows
                 vIndex += 1
-                pbarMaster.Position = vIndex
+                If Not pbarMaster Is Nothing Then pbarMaster.Position = vIndex
 
                 Try
                     If vDataRow("IsExecuteSuccessful").ToString = "Y" Then Continue For
@@ -194,9 +194,11 @@ Public Class SmartStockPriceUpdaterScheduleManager
             ' This runs on success, on empty and on failure, so the connection is closed and the
             ' bar shows full.
             If Not myConnection Is Nothing AndAlso Not myConnection.State = ConnectionState.Closed Then myConnection.Close()
-            pbarMaster.Properties.Maximum = 100
-            pbarMaster.Position = 100
-            lblProgress.Text = "Process Completed"
+            If Not pbarMaster Is Nothing Then
+                pbarMaster.Properties.Maximum = 100
+                pbarMaster.Position = 100
+            End If
+            If Not lblProgress Is Nothing Then lblProgress.Text = "Process Completed"
 
             ' Lets the form repaint the final state before control returns.
             Application.DoEvents()

@@ -629,7 +629,7 @@ Namespace SmartStoragePlatform
                             result.ChangedFiles.Add(DescribeFileRow(row, "Live -> Deleted (not found in SSP)"))
                             result.MarkedDeletedCount += 1
                         End If
-                    ElseIf tnTrashedAt.Length > 0 Then
+                    ElseIf Not String.IsNullOrEmpty(tnTrashedAt) Then
                         ' A row already Deleted whose entry is in the trash stays as it is and is
                         ' only counted.
                         If rowIsDeleted Then

@@ -99,8 +99,8 @@ Partial Public Class SmartSyncManager
 
                 ' IsLockGenerateCusInvoice works as a per-store mutex. A store already flagged 'Y'
                 ' is skipped, so runs cannot overlap on it. Otherwise the flag is set here and
-                ' cleared only after the order loop. Nothing in this method catches exceptions in
-                ' between, so an error leaves the flag set and later runs skip the store.
+                ' cleared only after the order loop, in a Finally block, so an error in between
+                ' still clears the flag.
                 If lvDT_CheckLock.Rows.Count > 0 Then
                     lvIndex += 1
                     Continue While
@@ -111,11 +111,13 @@ Partial Public Class SmartSyncManager
 
                 End If
 
+                Try
                 'Customer Invoice Setting
+                lvPrefix = String.Empty
                 If IsDBNull(lvDataRow_Site.Item("SG_CusInvoicePrefixSetting").ToString()) = False AndAlso lvDataRow_Site.Item("SG_CusInvoicePrefixSetting").ToString() <> String.Empty Then
-                    ' lvPrefix is declared once for the whole run and is only assigned inside
-                    ' these branches. When this store's settings are empty, the prefix from the
-                    ' previously processed store stays in effect. ORDER_ID forces an empty prefix.
+                    ' lvPrefix is reset for each store and is only assigned inside
+                    ' these branches. When this store's settings are empty, no prefix
+                    ' is used. ORDER_ID forces an empty prefix.
                     If lvDataRow_Site.Item("SG_CusInvoicePrefixSetting").ToString() = "ORDER_ID" Then
                         lvPrefix = String.Empty
                     Else
@@ -172,8 +174,10 @@ Partial Public Class SmartSyncManager
                     End If
                 Next
 
+                Finally
                 ' Do UNLock Generate Invoice
                 DoLockGenerateInvoice("CALTEVAN", "N", lvSGStore.AcCalteVanStoreID, lvDataRow_Site.Item("AcCompanyID").ToString(), lvSqlConnection)
+                End Try
 
                 ' Every path through the loop advances lvIndex, including the locked-store skip
                 ' above, so each store row is visited exactly once.
@@ -250,7 +254,7 @@ Partial Public Class SmartSyncManager
                 End Using
 
                 ' Same per-store lock as in the CalteVan run. A store already flagged is skipped,
-                ' and the flag is cleared only after all its orders have been handled.
+                ' and the flag is cleared in a Finally block after its orders have been handled.
                 If lvDT_CheckLock.Rows.Count > 0 Then
                     lvIndex += 1
                     Continue While
@@ -262,7 +266,9 @@ Partial Public Class SmartSyncManager
 
                 End If
 
+                Try
                 'Customer Invoice Setting
+                lvPrefix = String.Empty
                 If IsDBNull(lvDataRow_Lazada.Item("LZD_CusInvoicePrefixSetting").ToString()) = False AndAlso lvDataRow_Lazada.Item("LZD_CusInvoicePrefixSetting").ToString() <> String.Empty Then
                     If lvDataRow_Lazada.Item("LZD_CusInvoicePrefixSetting").ToString() = "ORDER_ID" Then
                         lvPrefix = String.Empty
@@ -473,8 +479,10 @@ Partial Public Class SmartSyncManager
                 Next
 
 
+                Finally
                 '' Do UNLock Generate Invoice
                 DoLockGenerateInvoice("LAZADA", "N", lvLZD.AcLazadaStoreID, lvDataRow_Lazada.Item("AcCompanyID").ToString(), lvSqlConnection)
+                End Try
 
 
                 ' Reached on every non-skipped path, and the locked-store skip advances the index

@@ -92,7 +92,9 @@ Partial Public Class SmartSyncManager
                 ' This store is locked before invoices are generated and cleared to "N" after its
                 ' pass. A second run started in the meantime skips the store at the check above.
                 DoLockGenerateInvoice("SHOPEE", "Y", objShopeeStore.AcShopeeStoreID, dr("AcCompanyID").ToString, conn)
+                Try
 
+                strPrefix = String.Empty
                 'Check For Prefix
                 If Not IsDBNull(dr("SHP_CusInvoicePrefixSetting").ToString) AndAlso dr("SHP_CusInvoicePrefixSetting").ToString <> String.Empty Then
                     If dr("SHP_CusInvoicePrefixSetting").ToString = "ORDER_ID" Then
@@ -311,6 +313,10 @@ Partial Public Class SmartSyncManager
 
                     End If
                 Next
+                Catch
+                    DoLockGenerateInvoice("SHOPEE", "N", objShopeeStore.AcShopeeStoreID, dr("AcCompanyID").ToString, conn)
+                    Throw
+                End Try
             End If
 
             ' The bar and label are reset at the end of every store's pass, including stores that
@@ -470,8 +476,8 @@ Partial Public Class SmartSyncManager
 
                     Dim stockQty As Integer = 0
                     ' A negative stock quantity is sent as 0.
-                    If drProduct("StockQuantity") > 0 Then
-                        stockQty = drProduct("StockQuantity")
+                    If intDifferentQuantity > 0 Then
+                        stockQty = intDifferentQuantity
                     End If
 
                     componentList = New List(Of SmartShopee.V2.POCO.Product_UpdateStock_RequestBody.StockList)

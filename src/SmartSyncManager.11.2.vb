@@ -78,6 +78,7 @@ Partial Public Class SmartSyncManager
                     ' the end of this store's pass.
                     DoLockGenerateInvoice("SHOPEE", "Y", newShopeeStore.AcShopeeStoreID, drMasterStore.Item("AcCompanyID").ToString, conn)
                 End If
+                Try
 
                 strSelectedPrefix = String.Empty
                 ' A DBNull column becomes an empty string after ToString, so an unset setting
@@ -254,7 +255,7 @@ Partial Public Class SmartSyncManager
 
                             ' Master and detail are saved separately without a transaction. A
                             ' failure between these calls or during posting is not caught here, so
-                            ' it ends the whole run and leaves the store locked.
+                            ' it ends the whole run once the store has been unlocked.
                             daAcCusInvoiceM.Update(dtCusInvoiceM)
                             daAcCusInvoiceD.Update(dtCusInvoiceD)
 
@@ -275,6 +276,10 @@ Partial Public Class SmartSyncManager
                     'One Off Code - End
 
                 Next
+                Catch
+                    DoLockGenerateInvoice("SHOPEE", "N", newShopeeStore.AcShopeeStoreID, drMasterStore.Item("AcCompanyID").ToString, conn)
+                    Throw
+                End Try
             End If
 
             ' Forces the bar to show complete for each store, whatever the record count was.

@@ -52,8 +52,8 @@ Partial Public Class SmartSyncManager
         Dim myRawResult As String = String.Empty
 
         If myShopeeAPI.ItemAPI_GetItemDetail(myResult, myRawJson, myRawResult, paramProductID) Then
-            ' Any exception inside this block is caught and dropped. The item is skipped with no
-            ' message, and variant rows already written stay in the database.
+            ' Any exception inside this block is caught and logged. The item is skipped, and
+            ' variant rows already written stay in the database.
             Try
                 Dim myResultItem As SmartShopeeOP_ItemAPI_Item = myResult.Item
 
@@ -168,6 +168,7 @@ Partial Public Class SmartSyncManager
                     cmd.ExecuteNonQuery()
                 End If
             Catch ex As Exception
+                Call DoAddLog($"Failed to save Shopee product {paramProductID}: {ex.Message}")
 
             End Try
         End If
@@ -248,14 +249,19 @@ Partial Public Class SmartSyncManager
                     Dim myStore As SmartShopeeOPStoreV2 = New SmartShopeeOPStoreV2(dr)
 
                     Dim objUpdateStockRequestBody As ValbeRo.SmartShopee.V2.POCO.Product_UpdateStock_RequestBody = New ValbeRo.SmartShopee.V2.POCO.Product_UpdateStock_RequestBody
+                    ' Rows with a blank or non-numeric stock or ID cell are recorded and skipped.
+                    If Not IsNumeric(strStock) OrElse Not IsNumeric(strProductID) OrElse Not IsNumeric(strProductVariationID) Then
+                        sbError.AppendLine(String.Format("Store: {0}, ID: {1}, Error: {2}", myStore.AcShopeeStoreID, strProductID, "Invalid stock or ID value"))
+                        Continue For
+                    End If
+
                     ' strStock is a string compared with a number through implicit conversion. A
                     ' negative quantity such as "-5" is sent as 0.
                     If strStock < 0 Then strStock = 0
 
                     Dim lstStockList As List(Of ValbeRo.SmartShopee.V2.POCO.Product_UpdateStock_RequestBody.StockList) = New List(Of ValbeRo.SmartShopee.V2.POCO.Product_UpdateStock_RequestBody.StockList)
-                    ' CULng and CInt throw on blank or non-numeric cells. That exception is not
-                    ' the type caught below, so it ends the whole run and the current file stays
-                    ' in the import folder.
+                    ' Blank or non-numeric cells are skipped above, so CULng and CInt receive
+                    ' numeric text here.
                     objUpdateStockRequestBody.item_id = CULng(strProductID)
 
                     Dim myStockInfo As ValbeRo.SmartShopee.V2.POCO.Product_UpdateStock_RequestBody.StockList = New ValbeRo.SmartShopee.V2.POCO.Product_UpdateStock_RequestBody.StockList

@@ -78,6 +78,7 @@ Partial Public Class SmartSyncManager
                 Else
                     'Lock Generate
                     DoLockGenerateInvoice("CALTEVAN_ERP", "Y", SmartMPStore.AcCalteVanERPStoreID, drStore("AcCompanyID").ToString, connection)
+                    documentPrefix = String.Empty
 
                     ' The ORDER_ID setting sends an empty prefix. Any other non-empty setting uses
                     ' SGE_SalesOrderDocumentPrefix when that field is not empty.

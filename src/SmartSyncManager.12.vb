@@ -45,6 +45,8 @@ Partial Public Class SmartSyncManager
         ' The watermark only moves forward, and only orders saved without error move it. If no
         ' order is saved, the stored value is written back unchanged.
         Dim dLastWatermark As Nullable(Of Date) = myStore.LastOrderSyncUpdatedAtUTC
+        ' The earliest update time among orders that could not be saved in this run.
+        Dim dFirstFailed As Nullable(Of Date) = Nothing
 
         Dim strCursor As String = String.Empty
         Dim iOrderCount As Integer = 0
@@ -81,6 +83,9 @@ Partial Public Class SmartSyncManager
                     End If
                 Catch ex As Exception
                     sbResult.AppendLine(String.Format("Shopify Store {0}, Order {1}: {2}", myStore.AcShopifyStoreID, myOrder.Name, ex.Message))
+                    If dFirstFailed Is Nothing OrElse myOrder.UpdatedAtUtc < dFirstFailed.Value Then
+                        dFirstFailed = myOrder.UpdatedAtUtc
+                    End If
                 End Try
 
                 ' DoEvents keeps the form responsive during a long download.
@@ -90,6 +95,13 @@ Partial Public Class SmartSyncManager
             strCursor = myPage.EndCursor
 
         Loop While myPage.HasNextPage
+
+        ' The watermark is kept at or before the earliest unsaved order, so the next run fetches
+        ' that order again.
+        If dFirstFailed.HasValue AndAlso dLastWatermark.HasValue AndAlso dLastWatermark.Value > dFirstFailed.Value Then
+            dLastWatermark = If(myStore.LastOrderSyncUpdatedAtUTC.HasValue AndAlso myStore.LastOrderSyncUpdatedAtUTC.Value > dFirstFailed.Value,
+                                myStore.LastOrderSyncUpdatedAtUTC, dFirstFailed)
+        End If
 
         ' Persist the order-download watermark.
         ShopifyUpdateSyncState(myStore, paramConnection, dLastWatermark, Nothing, Nothing, Nothing)

@@ -77,6 +77,7 @@ Partial Public Class SmartSyncManager
                 ' locked by another run is skipped entirely by the check above.
                 Call DoLockGenerateInvoice("CALTEVAN_ERP", "Y", CalteVanStoreData.AcCalteVanERPStoreID, drM.Item("AcCompanyID").ToString, SQLConn)
                 ''--------check valid setting end--------
+                strPrefix = String.Empty
 
                 If (Not IsDBNull(drM.Item("SGE_CusInvoicePrefixSetting").ToString)) AndAlso (drM.Item("SGE_CusInvoicePrefixSetting").ToString <> String.Empty) Then
                     If drM.Item("SGE_CusInvoicePrefixSetting").ToString = "ORDER_ID" Then

@@ -77,6 +77,7 @@ Partial Public Class SmartSyncManager
                     ' order of this store.
                     DoLockGenerateInvoice("CALTEVAN_ERP", "Y", objCalteVanERPStore.AcCalteVanERPStoreID, dr("AcCompanyID").ToString, paramConnection)
                 End If
+                strCusInvoicePrefix = String.Empty
                 ' With ORDER_ID, an empty prefix is passed to the generating procedure. Any other
                 ' setting uses the store's sales order document prefix when it is not empty.
                 If IsDBNull(dr("SGE_CusInvoicePrefixSetting").ToString) = False AndAlso dr("SGE_CusInvoicePrefixSetting").ToString <> String.Empty Then

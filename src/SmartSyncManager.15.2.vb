@@ -132,6 +132,7 @@ Partial Public Class SmartSyncManager
             Dim vBatchCount As Integer = 1
 
             Dim vAllMultiWarehouseProducts As New List(Of SmartLazadaOP_ProductAPI_UpdateMultiWarehousePriceQuantity)
+            Dim vSentMultiWarehouseSkus As New HashSet(Of String)
             Dim vAllProducts As New List(Of SmartLazadaOP_ProductAPI_UpdatePriceQuantity)
             Dim vCurrentProducts As New List(Of SmartLazadaOP_ProductAPI_UpdatePriceQuantity)
 
@@ -215,7 +216,7 @@ Partial Public Class SmartSyncManager
                             .SalePrice = String.Empty
                         End With
 
-                        vAllMultiWarehouseProducts.Add(vMultiWarehouseProduct)
+                        If vSentMultiWarehouseSkus.Add(vMultiWarehouseProduct.SellerSku) Then vAllMultiWarehouseProducts.Add(vMultiWarehouseProduct)
 
                         If vBatchCount = vBatchLimit Then
 
@@ -226,7 +227,7 @@ Partial Public Class SmartSyncManager
                             lblProgress.Text = $"Updating quantity | Product SKU: {vData.Item("LazadaItemSKU").ToString()} [{vProductCounter.ToString()} / {vProductCount.ToString()}]..."
                             Application.DoEvents()
 
-                            If vLazadaAPI.UpdateMultiWarehousePriceQuantity(vAllMultiWarehouseProducts, vErrResponseObject, vErrMessage, vErrResponse) = True Then
+                            If vAllMultiWarehouseProducts.Count = 0 OrElse vLazadaAPI.UpdateMultiWarehousePriceQuantity(vAllMultiWarehouseProducts, vErrResponseObject, vErrMessage, vErrResponse) = True Then
 
                                 For Each vProduct In vAllMultiWarehouseProducts
                                     lblProgress.Text = $"Saving product | Product SKU: {vProduct.SellerSku.ToString()} [{vProductCounter.ToString()} / {vProductCount.ToString()}]..."

@@ -117,8 +117,9 @@ Partial Public Class SmartSyncManager
                 DoLockGenerateInvoice("CALTEVAN_ERP", "Y", objCH.AcCalteVanERPStoreID, dt_Generate_Order("AcCompanyID").ToString, paramConnection)
 
                 ' When the setting is ORDER_ID, an empty prefix is sent. Otherwise the document
-                ' prefix is used. The variable is declared outside the store loop, so an empty
-                ' setting or an empty document prefix keeps the prefix from the previous store.
+                ' prefix is used. The prefix is reset for each store, so an empty setting or an
+                ' empty document prefix sends an empty prefix.
+                strWHNoPrefix = String.Empty
                 If Not (IsDBNull(dt_Generate_Order("SGE_CusInvoicePrefixSetting").ToString)) Then
                     If Not (dt_Generate_Order("SGE_CusInvoicePrefixSetting").ToString = String.Empty) Then
                         If dt_Generate_Order("SGE_CusInvoicePrefixSetting").ToString <> "ORDER_ID" Then
@@ -176,8 +177,8 @@ Partial Public Class SmartSyncManager
 
                         Dim sqlTrans As SqlTransaction = Nothing
 
-                        ' Each order commits or rolls back on its own. An error is swallowed after
-                        ' rollback and processing moves on to the next order.
+                        ' Each order commits or rolls back on its own. An error is recorded in the
+                        ' result after rollback and processing moves on to the next order.
                         Try
                             sqlTrans = myConnection.BeginTransaction
                             Using cmd As New SqlCommand("pfMarketplaceCalteVanERPOrderGenerateCustomerInvoice", myConnection)
@@ -199,6 +200,7 @@ Partial Public Class SmartSyncManager
                             If sqlTrans IsNot Nothing Then
                                 sqlTrans.Rollback()
                             End If
+                            strResult.AppendLine($"Order ID: [{strOrderID}] {ex.Message}")
                         End Try
 
                         ' Retrieve customer invoice information

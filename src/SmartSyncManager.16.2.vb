@@ -298,6 +298,8 @@ Partial Public Class SmartSyncManager
           Call DoLockGenerateInvoice("TIKTOK", "Y", tiktokStore.AcTikTokStoreID, row.Item("AcCompanyID").ToString, Connection)
         End If
 
+        Try
+        DocumentPrefix = String.Empty
         'Generate Invoice By setting
         If IsDBNull(row.Item("TT_CusInvoicePrefixSetting").ToString) = False AndAlso row.Item("TT_CusInvoicePrefixSetting").ToString <> String.Empty Then
           If row.Item("TT_CusInvoicePrefixSetting").ToString <> "ORDER_ID" Then
@@ -350,9 +352,10 @@ Partial Public Class SmartSyncManager
           End If
         Next
 
-        ' The lock is released only on the normal path. If any step above throws, the flag stays
-        ' 'Y' and later runs skip this store.
+        Finally
+        ' The lock is released whether or not a step above throws.
         Call DoLockGenerateInvoice("TIKTOK", "N", tiktokStore.AcTikTokStoreID, row.Item("AcCompanyID").ToString, Connection)
+        End Try
 
         rowIndex += 1
 

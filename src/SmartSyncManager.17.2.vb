@@ -232,9 +232,14 @@ Partial Public Class SmartSyncManager
 
                         Dim _msgError_UpdateCalteVanQuantity As String = String.Empty
                         Dim _msgFailed_UpdateCalteVanQuantity As String = String.Empty
-                        ' The outcome of the channel update is not checked and never changes
-                        ' _isSuccess. So a failure here does not stop LastSyncDate from advancing.
-                        _smartCalteVanManager.UpdateMarketplaceInventory(_newUpdateCalteVanQty, _msgError_UpdateCalteVanQuantity, _msgFailed_UpdateCalteVanQuantity)
+                        ' A failed channel update is reported and clears _isSuccess, so this
+                        ' store's LastSyncDate does not advance.
+                        If Not _smartCalteVanManager.UpdateMarketplaceInventory(_newUpdateCalteVanQty, _msgError_UpdateCalteVanQuantity, _msgFailed_UpdateCalteVanQuantity) Then
+                            _isSuccess = False
+
+                            _faultMessage.AppendLine(String.Format("Store ID: {0}, Product ID: {1}", _smartCalteVanStore.AcCalteVanStoreID, calteVan_ProductID))
+                            _faultMessage.AppendLine(String.Format("Error: {0}", _msgFailed_UpdateCalteVanQuantity))
+                        End If
                     End If
 
                 End If

@@ -172,7 +172,7 @@ Partial Public Class SmartSyncManager
                                 ' rows already written in place and skips the remaining stores.
                                 ' CommandTimeout is in seconds, so each call may wait up to ten
                                 ' minutes.
-                                Dim cmdNew As New SqlCommand("pfims51000AcCalteVanOrderMAddNewUpdateExists", strConnection)
+                                Using cmdNew As New SqlCommand("pfims51000AcCalteVanOrderMAddNewUpdateExists", strConnection)
                                 cmdNew.CommandType = CommandType.StoredProcedure
                                 cmdNew.CommandTimeout = 600
                                 With cmdNew.Parameters
@@ -236,6 +236,7 @@ Partial Public Class SmartSyncManager
 
                                 End With
                                 cmdNew.ExecuteNonQuery()
+                                End Using
 
                                 'ADD ORDER D
                                 Dim nItemNo As Integer = 1
@@ -274,7 +275,7 @@ Partial Public Class SmartSyncManager
 
                                     nItemNo = nItemNo + 1
 
-                                    Dim cmdNew2 As New SqlCommand("pfims51000AcCalteVanOrderDAddNewUpdateExists", strConnection)
+                                    Using cmdNew2 As New SqlCommand("pfims51000AcCalteVanOrderDAddNewUpdateExists", strConnection)
                                     cmdNew2.CommandType = CommandType.StoredProcedure
                                     cmdNew2.CommandTimeout = 600
                                     With cmdNew2.Parameters
@@ -300,6 +301,7 @@ Partial Public Class SmartSyncManager
                                         .AddWithValue("SG_Option_Value_ID", calteVanOrder.SG_Option_Value_ID)
                                     End With
                                     cmdNew2.ExecuteNonQuery()
+                                    End Using
 
                                 Next
                                 ' Totals are tied to the order by store, company and SG_Order_ID;
@@ -307,7 +309,7 @@ Partial Public Class SmartSyncManager
                                 ' received, without conversion. Each total also gets a fresh GUID
                                 ' per run.
                                 For Each itm2T In itm2.Totals
-                                    Dim cmdNew4 As New SqlCommand("pfims51000AcCalteVanOrderTotalsAddNewUpdateExists", strConnection)
+                                    Using cmdNew4 As New SqlCommand("pfims51000AcCalteVanOrderTotalsAddNewUpdateExists", strConnection)
                                     cmdNew4.CommandType = CommandType.StoredProcedure
                                     cmdNew4.CommandTimeout = 600
                                     With cmdNew4.Parameters
@@ -322,6 +324,7 @@ Partial Public Class SmartSyncManager
                                         .AddWithValue("UserID", "SMART")
                                     End With
                                     cmdNew4.ExecuteNonQuery()
+                                    End Using
                                 Next
                             End If
                         Next

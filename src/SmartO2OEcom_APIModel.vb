@@ -42,6 +42,7 @@ Public Class SmartO2OEcom_ProductsAPI_GetProducts_Products
     Public Property height As String
     Public Property subtract As String
     Public Property minimum As String
+    Public Property sort_order As String
     Public Property status As String
     Public Property stock_status As String
     Public Property viewed As String

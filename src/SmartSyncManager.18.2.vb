@@ -268,7 +268,7 @@ Partial Public Class SmartSyncManager
                             .O2OEcom_Height = thisProductProduct.height
                             .O2OEcom_Length_Class_ID = thisProductProduct.length_class_id
                             .O2OEcom_Subtract = thisProductProduct.subtract
-                            .O2OEcom_Sort_Order = Convert.ToInt32(thisProductProduct.width)
+                            .O2OEcom_Sort_Order = Convert.ToInt32(thisProductProduct.sort_order)
                             .O2OEcom_Status = thisProductProduct.status
                             If IsDate(thisProductProduct.date_added) = True Then .O2OEcom_Date_Added = Convert.ToDateTime(thisProductProduct.date_added)
                             If IsDate(thisProductProduct.date_modified) = True Then .O2OEcom_Date_Modified = Convert.ToDateTime(thisProductProduct.date_modified)

@@ -60,7 +60,7 @@ Partial Public Class SmartSyncManager
 
                             ' The comparison ignores case. Any status other than DISABLED,
                             ' including an empty one, marks the customer active.
-                            If vCustomer.status.ToUpper = "DISABLED" Then
+                            If vCustomer.status IsNot Nothing AndAlso vCustomer.status.ToUpper = "DISABLED" Then
                                 .IsActive = "N"
                             Else
                                 .IsActive = "Y"
@@ -98,7 +98,7 @@ Partial Public Class SmartSyncManager
                                 .SG_BirthdayDate = #1899-01-01#
                             End If
 
-                            .SG_Telephone = vCustomer.telephone.Trim
+                            .SG_Telephone = If(vCustomer.telephone, String.Empty).Trim
                             .SG_RewardPoints = vCustomer.reward_points
                             .SG_TransactionTotals = vCustomer.transaction_total
 
@@ -153,12 +153,12 @@ Partial Public Class SmartSyncManager
                                     .SG_LastName = cD.lastname
                                     .SG_Company = cD.company
                                     .SG_CompanyID = cD.company_id
-                                    .SG_Telephone_2 = cD.telephone_2.Trim
+                                    .SG_Telephone_2 = If(cD.telephone_2, String.Empty).Trim
 
                                     ' Only the "&amp;" entity is decoded. For example, "A &amp; B"
                                     ' becomes "A & B", while other entities stay as they are.
-                                    Dim ad1 As String = Replace(cD.address_1.Trim, "&amp;", "&")
-                                    Dim ad2 As String = Replace(cD.address_2.Trim, "&amp;", "&")
+                                    Dim ad1 As String = Replace(If(cD.address_1, String.Empty).Trim, "&amp;", "&")
+                                    Dim ad2 As String = Replace(If(cD.address_2, String.Empty).Trim, "&amp;", "&")
 
                                     If ad1 IsNot Nothing Then
                                         .SG_Address_1 = ad1
@@ -345,13 +345,15 @@ Partial Public Class SmartSyncManager
                 If dtCheck.Rows.Count > 0 Then
                     DRIndex += 1
                 Else
-                    ' The lock is taken before unmatched orders are read and released only after
-                    ' every order has been sent, so the whole read-and-generate pass runs under
-                    ' it.
+                    ' The lock is taken before unmatched orders are read and released after every
+                    ' order has been sent, or when an error ends the pass, so the whole
+                    ' read-and-generate pass runs under it.
                     DoLockGenerateInvoice("CALTEVAN", "Y", sgStoreM.AcCalteVanStoreID, DRCrr("AcCompanyID").ToString, Connection)
+                    Try
 
                     ' With a setting of ORDER_ID the prefix is empty. Any other non-empty setting
                     ' uses SG_CusInvoiceDocumentPrefix, but only when that column is non-empty.
+                    strPrefix = String.Empty
                     If Not IsDBNull(DRCrr("SG_CusInvoicePrefixSetting").ToString) Then
                         If Not DRCrr("SG_CusInvoicePrefixSetting").ToString = String.Empty Then
                             If DRCrr("SG_CusInvoicePrefixSetting").ToString <> "ORDER_ID" Then
@@ -405,8 +407,10 @@ Partial Public Class SmartSyncManager
                         End If
                     Next
 
+                    Finally
                     ' Releasing the lock here lets the next run process this store again.
                     DoLockGenerateInvoice("CALTEVAN", "N", sgStoreM.AcCalteVanStoreID, DRCrr("AcCompanyID").ToString, Connection)
+                    End Try
                     DRIndex += 1
                 End If
 

@@ -118,9 +118,13 @@ Partial Public Class SmartSyncManager
                             Next
                             If iOptionItem.image IsNot Nothing Then
                                 .O2OEcom_OptionValue_Image = iOptionItem.image
+                            Else
+                                .O2OEcom_OptionValue_Image = String.Empty
                             End If
                             If iOptionItem.thumb IsNot Nothing Then
                                 .O2OEcom_OptionValue_Thumb = iOptionItem.thumb
+                            Else
+                                .O2OEcom_OptionValue_Thumb = String.Empty
                             End If
                             .O2OEcom_OptionValue_Sort_Order = iOptionItem.sort_order
 

@@ -234,9 +234,13 @@ Partial Public Class SmartSyncManager
                         objMarket.products = objList
                         Dim AcCalteVanMarketplaceID As String = String.Empty
                         Dim ErrorLogsMarket As String = String.Empty
-                        ' Errors from the marketplace update are not added to ErrorMessage and do
-                        ' not affect boolContinue or LastSyncDate.
-                        objManager.UpdateMarketplaceInventory(objMarket, AcCalteVanMarketplaceID, ErrorLogsMarket)
+                        ' Errors from the marketplace update are added to ErrorMessage and block
+                        ' the LastSyncDate update for the store.
+                        If objManager.UpdateMarketplaceInventory(objMarket, AcCalteVanMarketplaceID, ErrorLogsMarket) = False Then
+                            boolContinue = False
+                            ErrorMessage.AppendLine(String.Format("Store ID: {0}, Product ID: {1}", objStore.AcCalteVanStoreID, ProductID))
+                            ErrorMessage.AppendLine(String.Format("Error: {0}", ErrorLogsMarket))
+                        End If
                     End If
 
                     objManager = Nothing
@@ -319,7 +323,7 @@ Partial Public Class SmartSyncManager
     ''' procedure's parameter names.
     ''' </summary>
     Public Sub DoProductSaveToDatabase(ByVal paramProduct As AcCalteVanProductM, ByVal paramConnection As SqlClient.SqlConnection)
-        Dim SqlCmd As New SqlClient.SqlCommand("pfMarketplaceCalteVanProductAddNewUpdateExists", paramConnection) With {.CommandType = CommandType.StoredProcedure, .CommandTimeout = 600}
+        Using SqlCmd As New SqlClient.SqlCommand("pfMarketplaceCalteVanProductAddNewUpdateExists", paramConnection) With {.CommandType = CommandType.StoredProcedure, .CommandTimeout = 600}
         With SqlCmd.Parameters
             .AddWithValue("AcCalteVanStoreID", paramProduct.AcCalteVanStoreID)
             .AddWithValue("AcCompanyID", paramProduct.AcCompanyID)
@@ -397,6 +401,7 @@ Partial Public Class SmartSyncManager
             .AddWithValue("SG_Option_Required", paramProduct.SG_Option_Required)
         End With
         SqlCmd.ExecuteNonQuery()
+        End Using
     End Sub
 
     ''' <summary>

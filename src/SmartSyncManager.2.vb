@@ -153,7 +153,7 @@ Partial Public Class SmartSyncManager
                         End With
 
                     Catch ex As Exception
-
+                        DoAddLog(String.Format("Failed to update Lazada SKU {0} of store {1}: {2}", SKU.SellerSku, paramStore.AcLazadaStoreID, ex.Message))
                     End Try
                 Next
             Next

@@ -84,7 +84,7 @@ Partial Public Class SmartSyncManager
                         ' DownloadDateAt.
                         For Each ord As SmartO2OEcom_OrdersAPI_GetOrders_Orders In .data
                             ' Kena check dulu tarikh transaksi Date_Added dia bila...
-                            If (IsDate(ord.date_added) AndAlso Not ord.date_added < _dtFromDate) And ord.date_added <= DownloadDateAt Then
+                            If (IsDate(ord.date_added) AndAlso Not ord.date_added < _dtFromDate) AndAlso ord.date_added <= DownloadDateAt Then
                                 ' This one ID is passed to the master row and to every product row
                                 ' of the order, and it is what ties them together.
                                 Dim newMasterID As String = SmartLib.GetO2OEcomNewTransactionID(dr("AcCompanyID").ToString, objStore.AcO2OEcomStoreID, ord.order_id, cn)

@@ -156,6 +156,7 @@ Partial Public Class SmartSyncManager
                     .SG_Option_Type = item.Type
                     .SG_Option_Required = item.Required
                     For Each item2 As SmartCalteVan_ProductAPI_GetProducts_Product_Options_Value In item.Option_Value
+                        .AcCalteVanProductMID = Guid.NewGuid.ToString
                         .SG_Variant_Radio = item2.Name
                         .SG_Variant_SKU = item2.Option_SKU
                         .SG_Variant_Price_Prefix = item2.Price_Prefix

@@ -44,7 +44,7 @@ Partial Public Class SmartSyncManager
     ''' <summary>
     ''' Creates customer invoices for each active store with IsGenerateCusInvoice = 'Y'.
     ''' paramConnection must already be open, because ExecuteNonQuery on a closed connection throws.
-    ''' There is no Try block, so any database error ends the store loop and reaches the caller.
+    ''' There is no Catch block, so any database error ends the store loop and reaches the caller.
     ''' </summary>
     Function DoProcess_Generate_O2OEcom_CusInvoice(paramConnection As SqlConnection) As String
         Dim bll_CustomerID As String = String.Empty
@@ -109,9 +109,12 @@ Partial Public Class SmartSyncManager
                     i_AcO2OEcomStore += 1
                 Else
                     ' The lock is set before the prefix lookup, the order fetch and the invoice
-                    ' calls. It is cleared only after the last order in this branch. A second run
-                    ' that reaches this store in the meantime sees the lock and moves on.
+                    ' calls. It is cleared after the last order in this branch, or when an error
+                    ' ends the branch. A second run that reaches this store in the meantime sees
+                    ' the lock and moves on.
                     DoLockGenerateInvoice("O2OECOM", "Y", bbl_AcO2OEcomStore.AcO2OEcomStoreID, dt_AcO2OEcomStore.Rows(i_AcO2OEcomStore)("AcCompanyID").ToString, paramConnection)
+                    Try
+                    bll_O2OEcom_InvoicePrefix = String.Empty
 
                     ' The prefix setting ORDER_ID sends an empty prefix. Any other non-empty
                     ' setting takes O2OEcom_InvoicePrefix when that column is non-empty.
@@ -164,8 +167,10 @@ Partial Public Class SmartSyncManager
 
                     Next
 
+                    Finally
                     ' Clearing the lock here lets a later pass pick this store up again.
                     DoLockGenerateInvoice("O2OECOM", "N", bbl_AcO2OEcomStore.AcO2OEcomStoreID, dt_AcO2OEcomStore.Rows(i_AcO2OEcomStore)("AcCompanyID").ToString, paramConnection)
+                    End Try
 
                     i_AcO2OEcomStore += 1
                 End If
@@ -252,9 +257,8 @@ Partial Public Class SmartSyncManager
                         proc = Nothing
                     Else
                         Dim sErr As String = "Failed to connect to SQL Accounting."
-                        SyncErrorLog.AppendLine(sErr)
                         ' Throwing here skips the remaining task rows. The outer Catch turns it
-                        ' into a False result.
+                        ' into a False result and logs the message.
                         Throw New Exception(sErr)
                     End If
                 Finally
@@ -267,8 +271,8 @@ Partial Public Class SmartSyncManager
             bReturn = True
 
         Catch ex As Exception
-            ' The exception object is dropped. Only text already appended to SyncErrorLog
-            ' survives, and the caller sees False.
+            ' The exception message is added to SyncErrorLog, and the caller sees False.
+            SyncErrorLog.AppendLine(ex.Message)
             bReturn = False
 
         Finally

@@ -199,8 +199,8 @@ Partial Class SmartSyncManager
 #Region "AcTerm"
     ''' <summary>
     ''' Every DoSync_ method follows the same pattern. True only means RunProcess returned without
-    ''' throwing. Any exception is swallowed and yields False, and its message is not written to
-    ''' SyncErrorLog here.
+    ''' throwing. Any exception yields False, and its message is appended to SyncErrorLog here when
+    ''' that log is set.
     ''' </summary>
     Public Function DoSync_AcTerm() As Boolean
         Dim returnValue As Boolean = False
@@ -219,6 +219,7 @@ Partial Class SmartSyncManager
             returnValue = True
         Catch ex As Exception
             returnValue = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcTerm: " & ex.Message)
         End Try
         Return returnValue
     End Function
@@ -227,7 +228,7 @@ Partial Class SmartSyncManager
 
 #Region "AcSupGroup"
     ''' <summary>
-    ''' Same pattern as DoSync_AcTerm: False means the sync threw and the exception was discarded.
+    ''' Same pattern as DoSync_AcTerm: False means the sync threw and its message was logged.
     ''' </summary>
     Public Function DoSync_AcSupGroup() As Boolean
         Dim returnValue As Boolean = False
@@ -242,6 +243,7 @@ Partial Class SmartSyncManager
             returnValue = True
         Catch ex As Exception
             returnValue = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcSupGroup: " & ex.Message)
         End Try
         Return returnValue
     End Function
@@ -262,6 +264,7 @@ Partial Class SmartSyncManager
             returnValue = True
         Catch ex As Exception
             returnValue = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcSupUDGroup: " & ex.Message)
         End Try
         Return returnValue
     End Function
@@ -282,6 +285,7 @@ Partial Class SmartSyncManager
             returnValue = True
         Catch ex As Exception
             returnValue = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcCurrency: " & ex.Message)
         End Try
         Return returnValue
     End Function
@@ -306,6 +310,7 @@ Partial Class SmartSyncManager
             returnValue = True
         Catch ex As Exception
             returnValue = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcSupplier: " & ex.Message)
         End Try
         Return returnValue
     End Function
@@ -326,6 +331,7 @@ Partial Class SmartSyncManager
             returnValue = True
         Catch ex As Exception
             returnValue = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcSupCompanySetting: " & ex.Message)
         End Try
         Return returnValue
     End Function
@@ -346,6 +352,7 @@ Partial Class SmartSyncManager
             returnValue = True
         Catch ex As Exception
             returnValue = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcArea: " & ex.Message)
         End Try
         Return returnValue
     End Function
@@ -366,6 +373,7 @@ Partial Class SmartSyncManager
             returnValue = True
         Catch ex As Exception
             returnValue = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcCusGroup: " & ex.Message)
         End Try
         Return returnValue
     End Function
@@ -386,6 +394,7 @@ Partial Class SmartSyncManager
             returnValue = True
         Catch ex As Exception
             returnValue = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcCusUDGroup: " & ex.Message)
         End Try
         Return returnValue
     End Function
@@ -406,6 +415,7 @@ Partial Class SmartSyncManager
             returnValue = True
         Catch ex As Exception
             returnValue = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcSalesmanGroup: " & ex.Message)
         End Try
         Return returnValue
     End Function
@@ -426,6 +436,7 @@ Partial Class SmartSyncManager
             returnValue = True
         Catch ex As Exception
             returnValue = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcSalesman: " & ex.Message)
         End Try
         Return returnValue
     End Function
@@ -446,6 +457,7 @@ Partial Class SmartSyncManager
             returnValue = True
         Catch ex As Exception
             returnValue = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcMemberEthnic: " & ex.Message)
         End Try
         Return returnValue
     End Function
@@ -466,6 +478,7 @@ Partial Class SmartSyncManager
             returnValue = True
         Catch ex As Exception
             returnValue = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcMemberIncome: " & ex.Message)
         End Try
         Return returnValue
     End Function
@@ -486,6 +499,7 @@ Partial Class SmartSyncManager
             returnValue = True
         Catch ex As Exception
             returnValue = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcMemberOccupation: " & ex.Message)
         End Try
         Return returnValue
     End Function
@@ -506,6 +520,7 @@ Partial Class SmartSyncManager
             returnValue = True
         Catch ex As Exception
             returnValue = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcINCardPackage: " & ex.Message)
         End Try
         Return returnValue
     End Function
@@ -529,6 +544,7 @@ Partial Class SmartSyncManager
             returnValue = True
         Catch ex As Exception
             returnValue = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcCustomer: " & ex.Message)
         End Try
         Return returnValue
     End Function
@@ -549,6 +565,7 @@ Partial Class SmartSyncManager
             returnValue = True
         Catch ex As Exception
             returnValue = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcCusShipToAddress: " & ex.Message)
         End Try
         Return returnValue
     End Function
@@ -569,6 +586,7 @@ Partial Class SmartSyncManager
             returnValue = True
         Catch ex As Exception
             returnValue = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcCusCompanySetting: " & ex.Message)
         End Try
         Return returnValue
     End Function
@@ -577,7 +595,7 @@ Partial Class SmartSyncManager
 
 #Region "AcStockBrand"
     ''' <summary>
-    ''' Same pattern as DoSync_AcTerm: False means the sync threw and the exception was discarded.
+    ''' Same pattern as DoSync_AcTerm: False means the sync threw and its message was logged.
     ''' </summary>
     Public Function DoSync_AcStockBrand() As Boolean
         Dim returnValue As Boolean = False
@@ -592,6 +610,7 @@ Partial Class SmartSyncManager
             returnValue = True
         Catch ex As Exception
             returnValue = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcStockBrand: " & ex.Message)
         End Try
         Return returnValue
     End Function
@@ -612,6 +631,7 @@ Partial Class SmartSyncManager
             returnValue = True
         Catch ex As Exception
             returnValue = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcStockGroup: " & ex.Message)
         End Try
         Return returnValue
     End Function
@@ -632,6 +652,7 @@ Partial Class SmartSyncManager
             returnValue = True
         Catch ex As Exception
             returnValue = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcStockCategory: " & ex.Message)
         End Try
         Return returnValue
     End Function
@@ -652,6 +673,7 @@ Partial Class SmartSyncManager
             returnValue = True
         Catch ex As Exception
             returnValue = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcStockColor: " & ex.Message)
         End Try
         Return returnValue
     End Function
@@ -672,6 +694,7 @@ Partial Class SmartSyncManager
             returnValue = True
         Catch ex As Exception
             returnValue = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcStockSize: " & ex.Message)
         End Try
         Return returnValue
     End Function
@@ -692,6 +715,7 @@ Partial Class SmartSyncManager
             returnValue = True
         Catch ex As Exception
             returnValue = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcStockUDGroup1: " & ex.Message)
         End Try
         Return returnValue
     End Function
@@ -712,6 +736,7 @@ Partial Class SmartSyncManager
             returnValue = True
         Catch ex As Exception
             returnValue = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcStockUDGroup2: " & ex.Message)
         End Try
         Return returnValue
     End Function
@@ -732,6 +757,7 @@ Partial Class SmartSyncManager
             returnValue = True
         Catch ex As Exception
             returnValue = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcStockUDGroup3: " & ex.Message)
         End Try
         Return returnValue
     End Function
@@ -752,6 +778,7 @@ Partial Class SmartSyncManager
             returnValue = True
         Catch ex As Exception
             returnValue = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcStockUOM: " & ex.Message)
         End Try
         Return returnValue
     End Function
@@ -760,7 +787,7 @@ Partial Class SmartSyncManager
 
 #Region "AcStockGLPosting"
     ''' <summary>
-    ''' Same pattern as DoSync_AcTerm: False means the sync threw and the exception was discarded.
+    ''' Same pattern as DoSync_AcTerm: False means the sync threw and its message was logged.
     ''' </summary>
     Public Function DoSync_AcStockGLPosting() As Boolean
         Dim returnValue As Boolean = False
@@ -775,6 +802,7 @@ Partial Class SmartSyncManager
             returnValue = True
         Catch ex As Exception
             returnValue = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcStockGLPosting: " & ex.Message)
         End Try
         Return returnValue
     End Function
@@ -795,6 +823,7 @@ Partial Class SmartSyncManager
             returnValue = True
         Catch ex As Exception
             returnValue = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcStockCompany: " & ex.Message)
         End Try
         Return returnValue
     End Function
@@ -815,6 +844,7 @@ Partial Class SmartSyncManager
             returnValue = True
         Catch ex As Exception
             returnValue = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcStockDepartment: " & ex.Message)
         End Try
         Return returnValue
     End Function

@@ -79,10 +79,8 @@ Partial Public Class SmartSyncManager
                         oSQLAccountingTimeManager = Nothing
                     Else
                         ' The throw below leaves the loop, so companies after a failed connection
-                        ' are not processed in this run. The message is logged first because the
-                        ' outer Catch discards the exception.
+                        ' are not processed in this run. The outer Catch logs the message.
                         Dim sProcessError As String = "Failed to connect to SQL Accounting."
-                        SyncErrorLog.AppendLine(sProcessError)
                         Throw New Exception(sProcessError)
                     End If
                 Finally
@@ -94,8 +92,9 @@ Partial Public Class SmartSyncManager
             ' Reached only when every row completed. An empty result lands here too.
             bReturn = True
         Catch ex As Exception
-            ' The exception is not recorded here. Only what was written to SyncErrorLog shows why
-            ' the run failed.
+            ' The exception message is recorded in SyncErrorLog so the cause of the failed run is
+            ' kept.
+            SyncErrorLog.AppendLine(ex.Message)
             bReturn = False
         Finally
             ' Closes the database connection on every path that got past the constructor.

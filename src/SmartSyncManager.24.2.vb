@@ -304,8 +304,12 @@ Partial Public Class SmartSyncManager
                     Dim AcStockID As String = dr.Item("AcStockID").ToString
                     Dim AcStockUOMID As String = dr.Item("AcStockUOMID").ToString
 
-                    ' A NULL price makes Convert.ToDecimal throw here, outside the per-item Try,
-                    ' and that ends the whole run.
+                    ' A NULL price would make Convert.ToDecimal throw here, outside the per-item
+                    ' Try, so such an item is logged and skipped.
+                    If IsDBNull(dr.Item("CurrentStockPrice1")) OrElse IsDBNull(dr.Item("CurrentStockPrice2")) OrElse IsDBNull(dr.Item("CurrentStockPrice3")) OrElse IsDBNull(dr.Item("CurrentStockPrice4")) OrElse IsDBNull(dr.Item("CurrentStockPrice5")) Then
+                        SyncErrorLog.AppendLine(String.Format("Stock ID: {0} UOM {1} skipped: current price is empty.", AcStockID, AcStockUOMID))
+                        Continue For
+                    End If
                     Dim CurrentStockPrice1 As Decimal = Convert.ToDecimal(dr.Item("CurrentStockPrice1"))
                     Dim CurrentStockPrice2 As Decimal = Convert.ToDecimal(dr.Item("CurrentStockPrice2"))
                     Dim CurrentStockPrice3 As Decimal = Convert.ToDecimal(dr.Item("CurrentStockPrice3"))

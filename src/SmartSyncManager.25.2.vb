@@ -220,11 +220,11 @@ Partial Public Class SmartSyncManager
 
                         IsProcessError = "Y"
 
-                        StockPrice1 = Convert.ToDecimal(drStkInfo("StockPrice1"))
-                        StockPrice2 = Convert.ToDecimal(drStkInfo("StockPrice2"))
-                        StockPrice3 = Convert.ToDecimal(drStkInfo("StockPrice3"))
-                        StockPrice4 = Convert.ToDecimal(drStkInfo("StockPrice4"))
-                        StockPrice5 = Convert.ToDecimal(drStkInfo("StockPrice5"))
+                        If Not IsDBNull(drStkInfo("StockPrice1")) Then StockPrice1 = Convert.ToDecimal(drStkInfo("StockPrice1"))
+                        If Not IsDBNull(drStkInfo("StockPrice2")) Then StockPrice2 = Convert.ToDecimal(drStkInfo("StockPrice2"))
+                        If Not IsDBNull(drStkInfo("StockPrice3")) Then StockPrice3 = Convert.ToDecimal(drStkInfo("StockPrice3"))
+                        If Not IsDBNull(drStkInfo("StockPrice4")) Then StockPrice4 = Convert.ToDecimal(drStkInfo("StockPrice4"))
+                        If Not IsDBNull(drStkInfo("StockPrice5")) Then StockPrice5 = Convert.ToDecimal(drStkInfo("StockPrice5"))
 
                     End If
 
@@ -283,11 +283,11 @@ Partial Public Class SmartSyncManager
                                     .AddWithValue("AcCompanyID", AcCompanyID)
                                     .AddWithValue("AcStockID", AcStockID)
                                     .AddWithValue("AcStockUOMID", AcStockUOMID)
-                                    .AddWithValue("StockPrice1", StockPrice1)
-                                    .AddWithValue("StockPrice2", StockPrice2)
-                                    .AddWithValue("StockPrice3", StockPrice3)
-                                    .AddWithValue("StockPrice4", StockPrice4)
-                                    .AddWithValue("StockPrice5", StockPrice5)
+                                    .AddWithValue("StockPrice1", If(Not IsSuccess AndAlso IsDBNull(drStkInfo("StockPrice1")), CObj(DBNull.Value), StockPrice1))
+                                    .AddWithValue("StockPrice2", If(Not IsSuccess AndAlso IsDBNull(drStkInfo("StockPrice2")), CObj(DBNull.Value), StockPrice2))
+                                    .AddWithValue("StockPrice3", If(Not IsSuccess AndAlso IsDBNull(drStkInfo("StockPrice3")), CObj(DBNull.Value), StockPrice3))
+                                    .AddWithValue("StockPrice4", If(Not IsSuccess AndAlso IsDBNull(drStkInfo("StockPrice4")), CObj(DBNull.Value), StockPrice4))
+                                    .AddWithValue("StockPrice5", If(Not IsSuccess AndAlso IsDBNull(drStkInfo("StockPrice5")), CObj(DBNull.Value), StockPrice5))
                                     .AddWithValue("IsUploaded", IsUploaded)
                                     .AddWithValue("IsProcessError", IsProcessError)
                                     .AddWithValue("ProcessLog", ProcessLog)
@@ -545,8 +545,8 @@ Partial Public Class SmartSyncManager
                             End Try
 
                             ' Only a failed batch writes its log to SyncErrorLog; successful
-                            ' batches leave no entry. The list is cleared and the batch number
-                            ' advances after every sent or skipped batch.
+                            ' batches leave no entry. The list is cleared after every batch, and the
+                            ' batch number advances after every successful or skipped batch.
                             If Not IsBatchSuccess Then
                                 IsSuccess = False
 
@@ -554,7 +554,7 @@ Partial Public Class SmartSyncManager
                             End If
                             newrlist.Clear()
 
-                            CurrBatchNo += 1
+                            If IsBatchSuccess Then CurrBatchNo += 1
 
                         End If
                         iCurrItemNo += 1

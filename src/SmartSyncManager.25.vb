@@ -78,10 +78,9 @@ Partial Public Class SmartSyncManager
                         MySQLAccountingTaskManager = Nothing
                     Else
                         Dim msg As String = "Failed to connect to SQL Accounting."
-                        SyncErrorLog.AppendLine(msg)
                         ' Throwing ends the For Each through the outer Catch, so the remaining
-                        ' companies are not attempted on this run. The message goes into
-                        ' SyncErrorLog first because the outer Catch records nothing.
+                        ' companies are not attempted on this run. The outer Catch writes the
+                        ' message to SyncErrorLog.
                         Throw New Exception(msg)
                     End If
                 Finally
@@ -94,9 +93,10 @@ Partial Public Class SmartSyncManager
 
             ret = True
         Catch ex As Exception
-            ' The exception detail is dropped here. Only what the task manager or the
-            ' connection-failure branch wrote into SyncErrorLog is kept.
+            ' The exception message is added to SyncErrorLog, after what the task manager wrote
+            ' there.
             ret = False
+            SyncErrorLog.AppendLine(ex.Message)
         Finally
             sqlConnection.Close()
         End Try
@@ -404,13 +404,13 @@ Partial Public Class SmartSyncManager
                     paramApiUploadNewPriceProduct.AcStockID = AcStockID
                     paramApiUploadNewPriceProduct.AcStockUOMID = AcStockUOMID
 
-                    ' CStr formats with the current culture, so the decimal separator follows the
-                    ' machine's regional settings. For example, 12.5 may be sent as "12,5".
-                    paramApiUploadNewPriceProduct.StockPrice1 = CStr(CurrentStockPrice1)
-                    paramApiUploadNewPriceProduct.StockPrice2 = CStr(CurrentStockPrice2)
-                    paramApiUploadNewPriceProduct.StockPrice3 = CStr(CurrentStockPrice3)
-                    paramApiUploadNewPriceProduct.StockPrice4 = CStr(CurrentStockPrice4)
-                    paramApiUploadNewPriceProduct.StockPrice5 = CStr(CurrentStockPrice5)
+                    ' Prices are formatted with the invariant culture, so the decimal separator is
+                    ' always a dot whatever the machine's regional settings.
+                    paramApiUploadNewPriceProduct.StockPrice1 = CurrentStockPrice1.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                    paramApiUploadNewPriceProduct.StockPrice2 = CurrentStockPrice2.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                    paramApiUploadNewPriceProduct.StockPrice3 = CurrentStockPrice3.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                    paramApiUploadNewPriceProduct.StockPrice4 = CurrentStockPrice4.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                    paramApiUploadNewPriceProduct.StockPrice5 = CurrentStockPrice5.ToString(System.Globalization.CultureInfo.InvariantCulture)
 
                     paramApiUploadNewPriceProduct.IsOpenPrice = StockIsOpenPrice
 
@@ -555,6 +555,7 @@ Partial Public Class SmartSyncManager
                         ' An update failure is logged but not rethrown, so the next product still
                         ' runs. The row keeps its previous prices and flags. If the upload itself
                         ' succeeded, that product is selected and uploaded again on the next run.
+                        SyncErrorLog.AppendLine(ex.Message)
                         SyncErrorLog.AppendLine(ProcessLog.ToString)
                     End Try
                 Next
@@ -564,7 +565,7 @@ Partial Public Class SmartSyncManager
             ret = True
         Catch ex As Exception
             ret = False
-            ' Unlike the SQL Accounting runs, this path records the exception message before
+            ' Like the stock-transfer-as-receive run, this path records the exception message before
             ' returning False.
             SyncErrorLog.AppendLine(ex.Message)
         Finally

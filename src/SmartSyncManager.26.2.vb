@@ -325,14 +325,19 @@ Partial Public Class SmartSyncManager
 
                         Dim rqstBody As Product_UpdateStock_RequestBody = New Product_UpdateStock_RequestBody
 
-                        ' CDbl and CInt throw on an empty or non-numeric cell. Nothing in this
-                        ' method catches that, so the whole run stops. Negative stock is sent as
-                        ' 0, so -3 becomes 0. CInt rounds to even, so 2.5 becomes 2.
+                        If Not IsNumeric(SHP_Stock) OrElse Not IsNumeric(SHP_Item_ID) OrElse Not IsNumeric(SHP_Variation_ID) Then
+                            outputResult.AppendLine(String.Format("Store: {0}, ID: {1}, Error: {2}", currentShopeeStore.AcShopeeStoreID, SHP_Item_ID, "Invalid stock or ID value"))
+                            Continue For
+                        End If
+
+                        ' A row with an empty or non-numeric stock or ID cell is reported and
+                        ' skipped above. Negative stock is sent as 0, so -3 becomes 0. CInt
+                        ' rounds to even, so 2.5 becomes 2.
                         If CDbl(SHP_Stock) < 0 Then SHP_Stock = CStr(0)
 
                         Dim stockList As List(Of Product_UpdateStock_RequestBody.StockList) = New List(Of Product_UpdateStock_RequestBody.StockList)
 
-                        ' CULng throws on negative or non-numeric IDs.
+                        ' CULng throws on a negative ID.
                         rqstBody.item_id = CULng(SHP_Item_ID)
 
                         With rqstBody

@@ -249,7 +249,7 @@ Partial Public Class SmartSyncManager
                             lCmd.ExecuteNonQuery()
                         End Using
                     Catch ex As Exception
-                        SyncErrorLog.AppendLine(lErrorMessage.ToString())
+                        SyncErrorLog.AppendLine($"Failed to update Stock ID: {lAcStockID} UOM {lAcStockUOMID}. {ex.Message}")
                     End Try
 
                 Next

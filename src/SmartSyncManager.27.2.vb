@@ -37,6 +37,8 @@ Partial Public Class SmartSyncManager
                 sqlComd.Fill(tablePendingScheduledEmail)
             End Using
 
+            DoProcess_Send_Scheduled_Emails = True
+
             Dim intProcessCount = 0
             Dim intTotalCount As Integer = tablePendingScheduledEmail.Rows.Count
             Me.pbarMaster.Position = 0
@@ -64,7 +66,7 @@ Partial Public Class SmartSyncManager
                 Dim ProcessDateTime As DateTime = Now()
 
                 intProcessCount = intProcessCount + 1
-                Me.lblProgress.Text = $"Sending scheduled email: {strAcEmailScheduleMID} scheduled on {datScheduleDateTime.ToString("yyyy-MM-dd hh:mm:ss")} for report [{strReportTitle}]...[{intProcessCount.ToString}/{intTotalCount.ToString}]"
+                Me.lblProgress.Text = $"Sending scheduled email: {strAcEmailScheduleMID} scheduled on {datScheduleDateTime.ToString("yyyy-MM-dd HH:mm:ss")} for report [{strReportTitle}]...[{intProcessCount.ToString}/{intTotalCount.ToString}]"
                 Me.DoAddLog(Me.lblProgress.Text)
 
                 ' Position is raised before the work on the row, so the bar reaches its Maximum
@@ -321,6 +323,8 @@ Partial Public Class SmartSyncManager
                 sqlComd.Fill(tablePendingScheduledWhatsapp)
             End Using
 
+            DoProcess_Send_Scheduled_Whatsapp = True
+
             Dim intProcessCount = 0
             Dim intTotalCount As Integer = tablePendingScheduledWhatsapp.Rows.Count
             Me.pbarMaster.Position = 0
@@ -335,7 +339,7 @@ Partial Public Class SmartSyncManager
                 Dim ProcessDateTime As DateTime = Now()
 
                 intProcessCount = intProcessCount + 1
-                Me.lblProgress.Text = $"Sending scheduled Whatsapp: {strAcWhatsappScheduleMID} scheduled on {datScheduleDateTime.ToString("yyyy-MM-dd hh:mm:ss")} for report [{strReportTitle}]...[{intProcessCount.ToString}/{intTotalCount.ToString}]"
+                Me.lblProgress.Text = $"Sending scheduled Whatsapp: {strAcWhatsappScheduleMID} scheduled on {datScheduleDateTime.ToString("yyyy-MM-dd HH:mm:ss")} for report [{strReportTitle}]...[{intProcessCount.ToString}/{intTotalCount.ToString}]"
                 Me.DoAddLog(Me.lblProgress.Text)
 
                 Me.pbarMaster.Position += 1

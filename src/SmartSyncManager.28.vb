@@ -59,8 +59,8 @@ Partial Public Class SmartSyncManager
             ' stops every row after it.
             For Each drProjectTask As DataRow In dtActiveIntegrationProjectTask.Rows
                 ' A DBNull column reads as an empty string here. A column missing from the result
-                ' set throws, and because these reads sit outside the inner Try, the method
-                ' returns False without adding a line to SyncErrorLog.
+                ' set throws, and because these reads sit outside the inner Try, the outer Catch
+                ' logs it and the method returns False.
                 strAcIntegrationProjectMID = drProjectTask.Item("AcIntegrationProjectMID").ToString
                 strAcIntegrationTaskMID = drProjectTask.Item("AcIntegrationTaskMID").ToString
                 strAcCompanyID = drProjectTask.Item("AcCompanyID").ToString
@@ -98,14 +98,13 @@ Partial Public Class SmartSyncManager
                         SyncErrorLog = .SyncErrorLog
                     End With
                 Catch ex As Exception
-                    ' Only this fixed line is written to SyncErrorLog. The caught exception's
-                    ' message is not added here.
+                    ' A fixed line, followed by the caught exception's message, is written to
+                    ' SyncErrorLog by the outer Catch.
                     Dim strErrorMessage As String
                     strErrorMessage = "Failed to import from Gross Synergy"
-                    SyncErrorLog.AppendLine(strErrorMessage)
                     ' The rethrow leaves the loop. The outer Catch then turns it into a False
                     ' result, so callers never see this exception.
-                    Throw New Exception(strErrorMessage)
+                    Throw New Exception(strErrorMessage & ": " & ex.Message, ex)
                 End Try
             Next
 
@@ -114,6 +113,7 @@ Partial Public Class SmartSyncManager
         Catch ex As Exception
             ' Settings-query failures and task failures both end here and cannot be told apart by
             ' the return value.
+            SyncErrorLog.AppendLine(ex.Message)
             bResult = False
         Finally
             ' Close does nothing on a connection that never opened, so this also runs cleanly when

@@ -119,7 +119,7 @@ Partial Public Class SmartSyncManager
                     oTask.ServiceUsername = sServiceUsername
                     oTask.ServicePassword = sServicePassword
                     oTask.TaskMethod = sTaskMethod
-                    oTask.TaskType = sTaskMethod
+                    oTask.TaskType = sTaskType
 
                     oTask.FileFormatFileName = sFileFormatFileName
                     oTask.FileFormatType = sFileFormatType
@@ -136,11 +136,11 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim sError As String = "Failed to import from DALLETOR Bookstore Location Excel files"
-                    ' Only this fixed text is logged for the row. The rethrow below is caught by
-                    ' the outer Catch, so one failing row stops the remaining rows and the method
-                    ' returns False.
-                    SyncErrorLog.AppendLine(sError)
-                    Throw New Exception(sError)
+                    ' This text and the task's exception message are logged for the row. The
+                    ' rethrow below is caught by the outer Catch, so one failing row stops the
+                    ' remaining rows and the method returns False.
+                    SyncErrorLog.AppendLine(sError & ": " & ex.Message)
+                    Throw New Exception(sError, ex)
                 End Try
             Next
 
@@ -206,7 +206,7 @@ Partial Public Class SmartSyncManager
                     oTask.ServiceUsername = sServiceUsername
                     oTask.ServicePassword = sServicePassword
                     oTask.TaskMethod = sTaskMethod
-                    oTask.TaskType = sTaskMethod
+                    oTask.TaskType = sTaskType
 
                     oTask.FileFormatFileName = sFileFormatFileName
                     oTask.FileFormatType = sFileFormatType
@@ -285,7 +285,7 @@ Partial Public Class SmartSyncManager
                     oTask.ServiceUsername = sServiceUsername
                     oTask.ServicePassword = sServicePassword
                     oTask.TaskMethod = sTaskMethod
-                    oTask.TaskType = sTaskMethod
+                    oTask.TaskType = sTaskType
 
                     oTask.FileFormatFileName = sFileFormatFileName
                     oTask.FileFormatType = sFileFormatType
@@ -364,7 +364,7 @@ Partial Public Class SmartSyncManager
                     oTask.ServiceUsername = sServiceUsername
                     oTask.ServicePassword = sServicePassword
                     oTask.TaskMethod = sTaskMethod
-                    oTask.TaskType = sTaskMethod
+                    oTask.TaskType = sTaskType
 
                     oTask.FileFormatFileName = sFileFormatFileName
                     oTask.FileFormatType = sFileFormatType
@@ -444,7 +444,7 @@ Partial Public Class SmartSyncManager
                     oTask.ServiceUsername = sServiceUsername
                     oTask.ServicePassword = sServicePassword
                     oTask.TaskMethod = sTaskMethod
-                    oTask.TaskType = sTaskMethod
+                    oTask.TaskType = sTaskType
 
                     oTask.FileFormatFileName = sFileFormatFileName
                     oTask.FileFormatType = sFileFormatType
@@ -524,7 +524,7 @@ Partial Public Class SmartSyncManager
                     oTask.ServiceUsername = sServiceUsername
                     oTask.ServicePassword = sServicePassword
                     oTask.TaskMethod = sTaskMethod
-                    oTask.TaskType = sTaskMethod
+                    oTask.TaskType = sTaskType
 
                     oTask.FileFormatFileName = sFileFormatFileName
                     oTask.FileFormatType = sFileFormatType
@@ -608,7 +608,7 @@ Partial Public Class SmartSyncManager
                     oTask.ServiceUsername = sServiceUsername
                     oTask.ServicePassword = sServicePassword
                     oTask.TaskMethod = sTaskMethod
-                    oTask.TaskType = sTaskMethod
+                    oTask.TaskType = sTaskType
 
                     oTask.FileFormatFileName = sFileFormatFileName
                     oTask.FileFormatType = sFileFormatType

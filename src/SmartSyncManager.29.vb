@@ -90,7 +90,7 @@ Partial Public Class SmartSyncManager
                     myProcessTask.ServiceUsername = ServiceUsername
                     myProcessTask.ServicePassword = ServicePassword
                     myProcessTask.TaskMethod = TaskMethod
-                    myProcessTask.TaskType = TaskMethod
+                    myProcessTask.TaskType = TaskType
                     myProcessTask.FileFormatFileName = FileFormatFileName
                     myProcessTask.FileFormatType = FileFormatType
                     myProcessTask.CSVDelimiter = CSVDelimiter
@@ -198,7 +198,7 @@ Partial Public Class SmartSyncManager
                     myProcessTask.ServiceUsername = ServiceUsername
                     myProcessTask.ServicePassword = ServicePassword
                     myProcessTask.TaskMethod = TaskMethod
-                    myProcessTask.TaskType = TaskMethod
+                    myProcessTask.TaskType = TaskType
                     myProcessTask.FileFormatFileName = FileFormatFileName
                     myProcessTask.FileFormatType = FileFormatType
                     myProcessTask.CSVDelimiter = CSVDelimiter
@@ -288,7 +288,7 @@ Partial Public Class SmartSyncManager
                     myProcessTask.ServiceUsername = ServiceUsername
                     myProcessTask.ServicePassword = ServicePassword
                     myProcessTask.TaskMethod = TaskMethod
-                    myProcessTask.TaskType = TaskMethod
+                    myProcessTask.TaskType = TaskType
                     myProcessTask.FileFormatFileName = FileFormatFileName
                     myProcessTask.FileFormatType = FileFormatType
                     myProcessTask.CSVDelimiter = CSVDelimiter
@@ -379,7 +379,7 @@ Partial Public Class SmartSyncManager
                     myProcessTask.ServiceUsername = ServiceUsername
                     myProcessTask.ServicePassword = ServicePassword
                     myProcessTask.TaskMethod = TaskMethod
-                    myProcessTask.TaskType = TaskMethod
+                    myProcessTask.TaskType = TaskType
                     myProcessTask.FileFormatFileName = FileFormatFileName
                     myProcessTask.FileFormatType = FileFormatType
                     myProcessTask.CSVDelimiter = CSVDelimiter
@@ -469,7 +469,7 @@ Partial Public Class SmartSyncManager
                     myProcessTask.ServiceUsername = ServiceUsername
                     myProcessTask.ServicePassword = ServicePassword
                     myProcessTask.TaskMethod = TaskMethod
-                    myProcessTask.TaskType = TaskMethod
+                    myProcessTask.TaskType = TaskType
                     myProcessTask.FileFormatFileName = FileFormatFileName
                     myProcessTask.FileFormatType = FileFormatType
                     myProcessTask.CSVDelimiter = CSVDelimiter
@@ -559,7 +559,7 @@ Partial Public Class SmartSyncManager
                     myProcessTask.ServiceUsername = ServiceUsername
                     myProcessTask.ServicePassword = ServicePassword
                     myProcessTask.TaskMethod = TaskMethod
-                    myProcessTask.TaskType = TaskMethod
+                    myProcessTask.TaskType = TaskType
                     myProcessTask.FileFormatFileName = FileFormatFileName
                     myProcessTask.FileFormatType = FileFormatType
                     myProcessTask.CSVDelimiter = CSVDelimiter
@@ -649,7 +649,7 @@ Partial Public Class SmartSyncManager
                     myProcessTask.ServiceUsername = ServiceUsername
                     myProcessTask.ServicePassword = ServicePassword
                     myProcessTask.TaskMethod = TaskMethod
-                    myProcessTask.TaskType = TaskMethod
+                    myProcessTask.TaskType = TaskType
                     myProcessTask.FileFormatFileName = FileFormatFileName
                     myProcessTask.FileFormatType = FileFormatType
                     myProcessTask.CSVDelimiter = CSVDelimiter
@@ -739,7 +739,7 @@ Partial Public Class SmartSyncManager
                     myProcessTask.ServiceUsername = ServiceUsername
                     myProcessTask.ServicePassword = ServicePassword
                     myProcessTask.TaskMethod = TaskMethod
-                    myProcessTask.TaskType = TaskMethod
+                    myProcessTask.TaskType = TaskType
                     myProcessTask.FileFormatFileName = FileFormatFileName
                     myProcessTask.FileFormatType = FileFormatType
                     myProcessTask.CSVDelimiter = CSVDelimiter

@@ -15,8 +15,8 @@ Partial Public Class SmartSyncManager
 
     ''' <summary>
     ''' Downloads every product of each active store set to auto-download products, upserts one row
-    ''' per SKU, then optionally runs the stock and barcode matching. Nothing is ever appended to
-    ''' sbNoStore here, so this always returns an empty string.
+    ''' per SKU, then optionally runs the stock and barcode matching. Returns, one per line, the
+    ''' store ID, SKU ID and error message of each SKU that could not be saved, or an empty string.
     ''' </summary>
     Public Function DoProcess_Download_Lazada_Products(ByVal paramConnection As SqlConnection) As String
         ' The connection must already be open: Fill would open and close a closed connection by
@@ -63,8 +63,8 @@ Partial Public Class SmartSyncManager
             For Each itemProduct In lOP_ProductAPI_GetProducts
                 For Each itemProducts In itemProduct.Data.Products
                     For Each itemSKU In itemProducts.SKUs
-                        ' Any failure for one SKU is swallowed, so the remaining SKUs and stores
-                        ' still get processed.
+                        ' Any failure for one SKU is recorded and skipped, so the remaining SKUs and
+                        ' stores still get processed.
                         Try
                             ' Links an existing product row by URL, but only while both IDs are
                             ' still empty, so IDs already stored are never overwritten.
@@ -170,7 +170,7 @@ Partial Public Class SmartSyncManager
                             cmd.ExecuteNonQuery()
 
                         Catch ex As Exception
-
+                            sbNoStore.AppendLine(String.Format("{0} {1}: {2}", oStore.AcLazadaStoreID, itemSKU.SkuId, ex.Message))
                         End Try
                     Next
 

@@ -85,7 +85,7 @@ Partial Public Class SmartSyncManager
                     oManager.ServiceUsername = ServiceUsername
                     oManager.ServicePassword = ServicePassword
                     oManager.TaskMethod = TaskMethod
-                    oManager.TaskType = TaskMethod
+                    oManager.TaskType = TaskType
                     oManager.FileFormatFileName = FileFormatFileName
                     oManager.FileFormatType = FileFormatType
                     oManager.CSVDelimiter = CSVDelimiter
@@ -170,7 +170,7 @@ Partial Public Class SmartSyncManager
                     oManager.ServiceUsername = ServiceUsername
                     oManager.ServicePassword = ServicePassword
                     oManager.TaskMethod = TaskMethod
-                    oManager.TaskType = TaskMethod
+                    oManager.TaskType = TaskType
                     oManager.FileFormatFileName = FileFormatFileName
                     oManager.FileFormatType = FileFormatType
                     oManager.CSVDelimiter = CSVDelimiter
@@ -246,7 +246,7 @@ Partial Public Class SmartSyncManager
                     oManager.ServiceUsername = ServiceUsername
                     oManager.ServicePassword = ServicePassword
                     oManager.TaskMethod = TaskMethod
-                    oManager.TaskType = TaskMethod
+                    oManager.TaskType = TaskType
                     oManager.FileFormatFileName = FileFormatFileName
                     oManager.FileFormatType = FileFormatType
                     oManager.CSVDelimiter = CSVDelimiter
@@ -318,7 +318,7 @@ Partial Public Class SmartSyncManager
                     oManager.ServiceUsername = ServiceUsername
                     oManager.ServicePassword = ServicePassword
                     oManager.TaskMethod = TaskMethod
-                    oManager.TaskType = TaskMethod
+                    oManager.TaskType = TaskType
                     oManager.FileFormatFileName = FileFormatFileName
                     oManager.FileFormatType = FileFormatType
                     oManager.CSVDelimiter = CSVDelimiter
@@ -392,7 +392,7 @@ Partial Public Class SmartSyncManager
                     oManager.ServiceUsername = ServiceUsername
                     oManager.ServicePassword = ServicePassword
                     oManager.TaskMethod = TaskMethod
-                    oManager.TaskType = TaskMethod
+                    oManager.TaskType = TaskType
                     oManager.FileFormatFileName = FileFormatFileName
                     oManager.FileFormatType = FileFormatType
                     oManager.CSVDelimiter = CSVDelimiter
@@ -467,7 +467,7 @@ Partial Public Class SmartSyncManager
                     oManager.ServiceUsername = ServiceUsername
                     oManager.ServicePassword = ServicePassword
                     oManager.TaskMethod = TaskMethod
-                    oManager.TaskType = TaskMethod
+                    oManager.TaskType = TaskType
                     oManager.FileFormatFileName = FileFormatFileName
                     oManager.FileFormatType = FileFormatType
                     oManager.CSVDelimiter = CSVDelimiter
@@ -542,7 +542,7 @@ Partial Public Class SmartSyncManager
                     oManager.ServiceUsername = ServiceUsername
                     oManager.ServicePassword = ServicePassword
                     oManager.TaskMethod = TaskMethod
-                    oManager.TaskType = TaskMethod
+                    oManager.TaskType = TaskType
                     oManager.FileFormatFileName = FileFormatFileName
                     oManager.FileFormatType = FileFormatType
                     oManager.CSVDelimiter = CSVDelimiter
@@ -615,7 +615,7 @@ Partial Public Class SmartSyncManager
                     oManager.ServiceUsername = ServiceUsername
                     oManager.ServicePassword = ServicePassword
                     oManager.TaskMethod = TaskMethod
-                    oManager.TaskType = TaskMethod
+                    oManager.TaskType = TaskType
                     oManager.FileFormatFileName = FileFormatFileName
                     oManager.FileFormatType = FileFormatType
                     oManager.CSVDelimiter = CSVDelimiter

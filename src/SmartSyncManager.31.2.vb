@@ -268,8 +268,7 @@ Partial Public Class SmartSyncManager
                                                  myAPIError,
                                                  myAPIDesc,
                                                  paramProductID) = True Then
-            ' Exceptions from the second fetch or the database are caught here. The caller
-            ' therefore gets no indication of whether the product was saved.
+            ' Exceptions from the second fetch or the database are caught and logged.
             Try
                 Dim myItemFeed As SmartShopeeOP_ItemAPI_Item = myAPIData.Item
                 Dim myCmd1 As New SqlClient.SqlCommand("pfMarketplaceShopeeProductAddNewUpdateExists", paramConnection)
@@ -396,7 +395,7 @@ Partial Public Class SmartSyncManager
 
                 End With
             Catch myEx As Exception
-
+                DoAddLog(String.Format("Failed to save Shopee product {0}: {1}", paramProductID, myEx.Message))
             End Try
         End If
 
@@ -561,7 +560,7 @@ Partial Public Class SmartSyncManager
                         End With
 
                     Catch ex As Exception
-
+                        DoAddLog(String.Format("Failed to update Lazada SKU {0} of store {1}: {2}", mySKu.SellerSku, paramStore.AcLazadaStoreID, ex.Message))
                     End Try
                 Next
             Next

@@ -73,12 +73,12 @@ Partial Public Class SmartSyncManager
                     SyncErrorLog = FWMSBCSTaskManager.SyncErrorLog
                     FWMSBCSTaskManager = Nothing
                 Catch ex As Exception
-                    Dim ErrMessage As String = "Failed to export to WMS."
+                    Dim ErrMessage As String = "Failed to export to WMS. " & ex.Message
                     SyncErrorLog.AppendLine(ErrMessage)
-                    ' The new exception carries only this fixed text and leaves the For Each, so
-                    ' rows after the failing one are not run. The outer Catch turns it into a
-                    ' False return.
-                    Throw New Exception(ErrMessage)
+                    ' The new exception carries this text, with the original as its inner
+                    ' exception, and leaves the For Each, so rows after the failing one are not
+                    ' run. The outer Catch turns it into a False return.
+                    Throw New Exception(ErrMessage, ex)
                 End Try
 
             Next

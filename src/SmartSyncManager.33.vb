@@ -78,7 +78,7 @@ Partial Public Class SmartSyncManager
                     mgr.ServiceUsername = atServiceUsername
                     mgr.ServicePassword = atServicePassword
                     mgr.TaskMethod = atTaskMethod
-                    mgr.TaskType = atTaskMethod
+                    mgr.TaskType = atTaskType
                     mgr.FileFormatFileName = atFileFormatFileName
                     mgr.FileFormatType = atFileFormatType
                     mgr.CSVDelimiter = atCSVDelimiter
@@ -183,7 +183,7 @@ Partial Public Class SmartSyncManager
                     mgr.ServiceUsername = atServiceUsername
                     mgr.ServicePassword = atServicePassword
                     mgr.TaskMethod = atTaskMethod
-                    mgr.TaskType = atTaskMethod
+                    mgr.TaskType = atTaskType
                     mgr.FileFormatFileName = atFileFormatFileName
                     mgr.FileFormatType = atFileFormatType
                     mgr.CSVDelimiter = atCSVDelimiter
@@ -268,7 +268,7 @@ Partial Public Class SmartSyncManager
                     mgr.ServiceUsername = atServiceUsername
                     mgr.ServicePassword = atServicePassword
                     mgr.TaskMethod = atTaskMethod
-                    mgr.TaskType = atTaskMethod
+                    mgr.TaskType = atTaskType
                     mgr.FileFormatFileName = atFileFormatFileName
                     mgr.FileFormatType = atFileFormatType
                     mgr.CSVDelimiter = atCSVDelimiter
@@ -353,7 +353,7 @@ Partial Public Class SmartSyncManager
                     mgr.ServiceUsername = atServiceUsername
                     mgr.ServicePassword = atServicePassword
                     mgr.TaskMethod = atTaskMethod
-                    mgr.TaskType = atTaskMethod
+                    mgr.TaskType = atTaskType
                     mgr.FileFormatFileName = atFileFormatFileName
                     mgr.FileFormatType = atFileFormatType
                     mgr.CSVDelimiter = atCSVDelimiter
@@ -441,7 +441,7 @@ Partial Public Class SmartSyncManager
                     mgr.ServiceUsername = atServiceUsername
                     mgr.ServicePassword = atServicePassword
                     mgr.TaskMethod = atTaskMethod
-                    mgr.TaskType = atTaskMethod
+                    mgr.TaskType = atTaskType
                     mgr.FileFormatFileName = atFileFormatFileName
                     mgr.FileFormatType = atFileFormatType
                     mgr.CSVDelimiter = atCSVDelimiter
@@ -527,7 +527,7 @@ Partial Public Class SmartSyncManager
                     mgr.ServiceUsername = atServiceUsername
                     mgr.ServicePassword = atServicePassword
                     mgr.TaskMethod = atTaskMethod
-                    mgr.TaskType = atTaskMethod
+                    mgr.TaskType = atTaskType
                     mgr.FileFormatFileName = atFileFormatFileName
                     mgr.FileFormatType = atFileFormatType
                     mgr.CSVDelimiter = atCSVDelimiter
@@ -612,7 +612,7 @@ Partial Public Class SmartSyncManager
                     mgr.ServiceUsername = atServiceUsername
                     mgr.ServicePassword = atServicePassword
                     mgr.TaskMethod = atTaskMethod
-                    mgr.TaskType = atTaskMethod
+                    mgr.TaskType = atTaskType
                     mgr.FileFormatFileName = atFileFormatFileName
                     mgr.FileFormatType = atFileFormatType
                     mgr.CSVDelimiter = atCSVDelimiter
@@ -699,7 +699,7 @@ Partial Public Class SmartSyncManager
                     mgr.ServiceUsername = atServiceUsername
                     mgr.ServicePassword = atServicePassword
                     mgr.TaskMethod = atTaskMethod
-                    mgr.TaskType = atTaskMethod
+                    mgr.TaskType = atTaskType
                     mgr.FileFormatFileName = atFileFormatFileName
                     mgr.FileFormatType = atFileFormatType
                     mgr.CSVDelimiter = atCSVDelimiter

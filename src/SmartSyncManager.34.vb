@@ -70,7 +70,7 @@ Partial Public Class SmartSyncManager
                     vSmartIntegrationTaskManager.ServiceUsername = pServiceUsername
                     vSmartIntegrationTaskManager.ServicePassword = pServicePassword
                     vSmartIntegrationTaskManager.TaskMethod = pTaskMethod
-                    vSmartIntegrationTaskManager.TaskType = pTaskMethod
+                    vSmartIntegrationTaskManager.TaskType = pTaskType
                     vSmartIntegrationTaskManager.FileFormatFileName = pFileFormatFileName
                     vSmartIntegrationTaskManager.FileFormatType = pFileFormatType
                     vSmartIntegrationTaskManager.CSVDelimiter = pCSVDelimiter
@@ -158,7 +158,7 @@ Partial Public Class SmartSyncManager
                     vSmartIntegrationTaskManager.ServiceUsername = pServiceUsername
                     vSmartIntegrationTaskManager.ServicePassword = pServicePassword
                     vSmartIntegrationTaskManager.TaskMethod = pTaskMethod
-                    vSmartIntegrationTaskManager.TaskType = pTaskMethod
+                    vSmartIntegrationTaskManager.TaskType = pTaskType
                     vSmartIntegrationTaskManager.FileFormatFileName = pFileFormatFileName
                     vSmartIntegrationTaskManager.FileFormatType = pFileFormatType
                     vSmartIntegrationTaskManager.CSVDelimiter = pCSVDelimiter
@@ -233,7 +233,7 @@ Partial Public Class SmartSyncManager
                     vSmartIntegrationTaskManager.ServiceUsername = pServiceUsername
                     vSmartIntegrationTaskManager.ServicePassword = pServicePassword
                     vSmartIntegrationTaskManager.TaskMethod = pTaskMethod
-                    vSmartIntegrationTaskManager.TaskType = pTaskMethod
+                    vSmartIntegrationTaskManager.TaskType = pTaskType
                     vSmartIntegrationTaskManager.FileFormatFileName = pFileFormatFileName
                     vSmartIntegrationTaskManager.FileFormatType = pFileFormatType
                     vSmartIntegrationTaskManager.CSVDelimiter = pCSVDelimiter
@@ -308,7 +308,7 @@ Partial Public Class SmartSyncManager
                     vSmartIntegrationTaskManager.ServiceUsername = pServiceUsername
                     vSmartIntegrationTaskManager.ServicePassword = pServicePassword
                     vSmartIntegrationTaskManager.TaskMethod = pTaskMethod
-                    vSmartIntegrationTaskManager.TaskType = pTaskMethod
+                    vSmartIntegrationTaskManager.TaskType = pTaskType
                     vSmartIntegrationTaskManager.FileFormatFileName = pFileFormatFileName
                     vSmartIntegrationTaskManager.FileFormatType = pFileFormatType
                     vSmartIntegrationTaskManager.CSVDelimiter = pCSVDelimiter
@@ -383,7 +383,7 @@ Partial Public Class SmartSyncManager
                     vSmartIntegrationTaskManager.ServiceUsername = pServiceUsername
                     vSmartIntegrationTaskManager.ServicePassword = pServicePassword
                     vSmartIntegrationTaskManager.TaskMethod = pTaskMethod
-                    vSmartIntegrationTaskManager.TaskType = pTaskMethod
+                    vSmartIntegrationTaskManager.TaskType = pTaskType
                     vSmartIntegrationTaskManager.FileFormatFileName = pFileFormatFileName
                     vSmartIntegrationTaskManager.FileFormatType = pFileFormatType
                     vSmartIntegrationTaskManager.CSVDelimiter = pCSVDelimiter
@@ -458,7 +458,7 @@ Partial Public Class SmartSyncManager
                     vSmartIntegrationTaskManager.ServiceUsername = pServiceUsername
                     vSmartIntegrationTaskManager.ServicePassword = pServicePassword
                     vSmartIntegrationTaskManager.TaskMethod = pTaskMethod
-                    vSmartIntegrationTaskManager.TaskType = pTaskMethod
+                    vSmartIntegrationTaskManager.TaskType = pTaskType
                     vSmartIntegrationTaskManager.FileFormatFileName = pFileFormatFileName
                     vSmartIntegrationTaskManager.FileFormatType = pFileFormatType
                     vSmartIntegrationTaskManager.CSVDelimiter = pCSVDelimiter
@@ -533,7 +533,7 @@ Partial Public Class SmartSyncManager
                     vSmartIntegrationTaskManager.ServiceUsername = pServiceUsername
                     vSmartIntegrationTaskManager.ServicePassword = pServicePassword
                     vSmartIntegrationTaskManager.TaskMethod = pTaskMethod
-                    vSmartIntegrationTaskManager.TaskType = pTaskMethod
+                    vSmartIntegrationTaskManager.TaskType = pTaskType
                     vSmartIntegrationTaskManager.FileFormatFileName = pFileFormatFileName
                     vSmartIntegrationTaskManager.FileFormatType = pFileFormatType
                     vSmartIntegrationTaskManager.CSVDelimiter = pCSVDelimiter
@@ -608,7 +608,7 @@ Partial Public Class SmartSyncManager
                     vSmartIntegrationTaskManager.ServiceUsername = pServiceUsername
                     vSmartIntegrationTaskManager.ServicePassword = pServicePassword
                     vSmartIntegrationTaskManager.TaskMethod = pTaskMethod
-                    vSmartIntegrationTaskManager.TaskType = pTaskMethod
+                    vSmartIntegrationTaskManager.TaskType = pTaskType
                     vSmartIntegrationTaskManager.FileFormatFileName = pFileFormatFileName
                     vSmartIntegrationTaskManager.FileFormatType = pFileFormatType
                     vSmartIntegrationTaskManager.CSVDelimiter = pCSVDelimiter

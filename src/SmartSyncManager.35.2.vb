@@ -13,6 +13,7 @@ Partial Public Class SmartSyncManager
     Public Function DoProcess_WMSBCS_IMP_STOCK_TRANSFER_WLT() As Boolean
         Dim blnRet As Boolean = False
         Dim dtWMSBCSTask As New DataTable
+        Dim blnProjectLogged As Boolean = False
 
         ' This connection serves only the task lookup, since each task manager is built from
         ' FAcDBConnection. It stays open through the whole project loop and is closed in Finally
@@ -68,12 +69,13 @@ Partial Public Class SmartSyncManager
                     SyncErrorLog = myWMS.SyncErrorLog
                     myWMS = Nothing
                 Catch ex As Exception
-                    ' The same fixed text is logged whichever project failed.
-                    Dim eMsg As String = "Failed to import from WMS"
+                    ' The logged text names the project that failed and the error it raised.
+                    Dim eMsg As String = "Failed to import from WMS for project " & strAcWMSBCSProjectMID & ": " & ex.ToString
                     SyncErrorLog.AppendLine(eMsg)
+                    blnProjectLogged = True
                     ' Rethrowing leaves the For Each, so projects after the failed one are not run
                     ' in this pass. The outer Catch turns this into a False return.
-                    Throw New Exception(eMsg)
+                    Throw New Exception(eMsg, ex)
                 End Try
             Next
 
@@ -82,7 +84,8 @@ Partial Public Class SmartSyncManager
 
         Catch ex As Exception
             ' Both lookup errors and rethrown project failures end here and are not passed on. A
-            ' failed lookup adds nothing to SyncErrorLog, so False is its only trace.
+            ' failed lookup is written to SyncErrorLog before False is returned.
+            If Not blnProjectLogged Then SyncErrorLog.AppendLine("Failed to read WMS tasks: " & ex.ToString)
             blnRet = False
         Finally
             ' Close does not throw on a connection that never opened, so this line also runs

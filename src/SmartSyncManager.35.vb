@@ -91,7 +91,7 @@ Partial Public Class SmartSyncManager
                     lSmartIntegrationTaskManager.ServiceUsername = ServiceUsername
                     lSmartIntegrationTaskManager.ServicePassword = ServicePassword
                     lSmartIntegrationTaskManager.TaskMethod = TaskMethod
-                    lSmartIntegrationTaskManager.TaskType = TaskMethod
+                    lSmartIntegrationTaskManager.TaskType = TaskType
                     lSmartIntegrationTaskManager.FileFormatFileName = FileFormatFileName
                     lSmartIntegrationTaskManager.FileFormatType = FileFormatType
                     lSmartIntegrationTaskManager.CSVDelimiter = CSVDelimiter
@@ -191,7 +191,7 @@ Partial Public Class SmartSyncManager
                     lSmartIntegrationTaskManager.ServiceUsername = ServiceUsername
                     lSmartIntegrationTaskManager.ServicePassword = ServicePassword
                     lSmartIntegrationTaskManager.TaskMethod = TaskMethod
-                    lSmartIntegrationTaskManager.TaskType = TaskMethod
+                    lSmartIntegrationTaskManager.TaskType = TaskType
                     lSmartIntegrationTaskManager.FileFormatFileName = FileFormatFileName
                     lSmartIntegrationTaskManager.FileFormatType = FileFormatType
                     lSmartIntegrationTaskManager.CSVDelimiter = CSVDelimiter
@@ -283,7 +283,7 @@ Partial Public Class SmartSyncManager
                     lSmartIntegrationTaskManager.ServiceUsername = ServiceUsername
                     lSmartIntegrationTaskManager.ServicePassword = ServicePassword
                     lSmartIntegrationTaskManager.TaskMethod = TaskMethod
-                    lSmartIntegrationTaskManager.TaskType = TaskMethod
+                    lSmartIntegrationTaskManager.TaskType = TaskType
                     lSmartIntegrationTaskManager.FileFormatFileName = FileFormatFileName
                     lSmartIntegrationTaskManager.FileFormatType = FileFormatType
                     lSmartIntegrationTaskManager.CSVDelimiter = CSVDelimiter
@@ -550,7 +550,7 @@ Partial Public Class SmartSyncManager
                     lSmartIntegrationTaskManager.ServiceUsername = ServiceUsername
                     lSmartIntegrationTaskManager.ServicePassword = ServicePassword
                     lSmartIntegrationTaskManager.TaskMethod = TaskMethod
-                    lSmartIntegrationTaskManager.TaskType = TaskMethod
+                    lSmartIntegrationTaskManager.TaskType = TaskType
                     lSmartIntegrationTaskManager.FileFormatFileName = FileFormatFileName
                     lSmartIntegrationTaskManager.FileFormatType = FileFormatType
                     lSmartIntegrationTaskManager.CSVDelimiter = CSVDelimiter

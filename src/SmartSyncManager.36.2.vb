@@ -77,13 +77,13 @@ Partial Public Class SmartSyncManager
                         SyncErrorLog.AppendLine(.SyncErrorLog.ToString)
                     End With
                 Catch ex As Exception
-                    ' The original exception is replaced by this fixed message, so its details
-                    ' never reach the log. Rethrowing leaves the loop at once. Companies after
+                    ' The original exception's message is logged after this fixed text and kept
+                    ' as the inner exception. Rethrowing leaves the loop at once. Companies after
                     ' this one are skipped, those before keep what they already posted, and the
                     ' outer Catch turns it into False.
                     Dim ErrorDesc As String = "Failed to post mark sold API"
-                    SyncErrorLog.AppendLine(ErrorDesc)
-                    Throw New Exception(ErrorDesc)
+                    SyncErrorLog.AppendLine(ErrorDesc & ": " & ex.Message)
+                    Throw New Exception(ErrorDesc, ex)
                 End Try
 
             Next

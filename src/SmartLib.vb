@@ -814,6 +814,8 @@ Public Class SmartLib
                 strRet = "EINVOICE_DOCUMENTS_SUBMIT"
             Case SystemTaskType.EINVOICE_DOCUMENTS_GET_SUBMISSION
                 strRet = "EINVOICE_DOCUMENTS_GET_SUBMISSION"
+            Case SystemTaskType.EINVOICE_DOCUMENTS_CANCEL
+                strRet = "EINVOICE_DOCUMENTS_CANCEL"
 
             Case SystemTaskType.EINVOICE_TIN_VALIDATION_COMPANY
                 strRet = "EINVOICE_TIN_VALIDATION_COMPANY"
@@ -1361,13 +1363,14 @@ Public Class SmartLib
         Dim tableCnt_loopindex, recCnt_loopindex, colCnt_loopindex As Integer
         For tableCnt_loopindex = 0 To dataSet.Tables.Count - 1
             For recCnt_loopindex = 0 To dataSet.Tables.Item(tableCnt_loopindex).Rows.Count - 1
-                ' The Added check must come before reading DataRowVersion.Original. An added row
-                ' has no original version, so reading it throws, and returning early avoids that
-                ' read. For an added row the check fires on the first column.
+                ' The Added and Deleted check must come before reading the row versions. An added
+                ' row has no original version and a deleted row has no current version, so reading
+                ' them throws, and returning early avoids that read. For such a row the check fires
+                ' on the first column.
                 For colCnt_loopindex = 0 To dataSet.Tables.Item(tableCnt_loopindex).Columns.Count - 1
 
                     'Check for Added records
-                    If dataSet.Tables.Item(tableCnt_loopindex).Rows.Item(recCnt_loopindex).RowState = DataRowState.Added Then
+                    If dataSet.Tables.Item(tableCnt_loopindex).Rows.Item(recCnt_loopindex).RowState = DataRowState.Added OrElse dataSet.Tables.Item(tableCnt_loopindex).Rows.Item(recCnt_loopindex).RowState = DataRowState.Deleted Then
                         Return True
                     End If
                     'Else, check for edits on records, to be precise, check for edits in fields value within record
@@ -1384,8 +1387,8 @@ Public Class SmartLib
             Next
         Next
 
-        ' Reached only when no row is Added and every field's original value equals its current
-        ' value.
+        ' Reached only when no row is Added or Deleted and every field's original value equals its
+        ' current value.
         Return False
 
     End Function
@@ -1452,8 +1455,8 @@ Public Class SmartLib
     ''' <summary>
     ''' Returns the stored AcCalteVanOrderMID for this company, store and CalteVan order. If no
     ''' stored row matches, it returns a new GUID. Importing the same order again therefore reuses
-    ''' its existing id. Any query error also yields the new GUID, so callers cannot tell a failure
-    ''' from a first-time order.
+    ''' its existing id. Any query error is passed on to the caller, so a failed lookup never looks
+    ''' like a first-time order.
     ''' </summary>
     Public Shared Function GetCalteVanNewTransactionID(paramAcCompanyID As String, paramAcCalteVanStoreID As String, paramSG_Order_ID As String, paramConnection As SqlConnection) As String
         ' The default is created before the lookup, so every path through this function returns a
@@ -1484,7 +1487,7 @@ Public Class SmartLib
                 End If
 
             Catch ex As Exception
-
+                Throw
             End Try
 
         End Using
@@ -1495,8 +1498,8 @@ Public Class SmartLib
 
     ''' <summary>
     ''' Same lookup-or-new-GUID rule as GetCalteVanNewTransactionID, applied to O2O e-commerce
-    ''' orders keyed by company, store and O2OEcom_Order_ID. A query error also returns the new
-    ''' GUID.
+    ''' orders keyed by company, store and O2OEcom_Order_ID. A query error is passed on to the
+    ''' caller.
     ''' </summary>
     Public Shared Function GetO2OEcomNewTransactionID(paramAcCompanyID As String, paramAcO2OEcomStoreID As String, paramO2OEcom_Order_ID As String, paramConnection As SqlConnection) As String
         Dim strRet As String = System.Guid.NewGuid.ToString
@@ -1519,7 +1522,7 @@ Public Class SmartLib
                 End If
 
             Catch ex As Exception
-
+                Throw
             End Try
 
         End Using
@@ -1530,7 +1533,7 @@ Public Class SmartLib
 
     ''' <summary>
     ''' Same lookup-or-new-GUID rule as GetCalteVanNewTransactionID, applied to CalteVan customers
-    ''' keyed by company, store and SG_CustomerID. A query error also returns the new GUID.
+    ''' keyed by company, store and SG_CustomerID. A query error is passed on to the caller.
     ''' </summary>
     Public Shared Function GetCalteVanNewCustomerTransactionID(paramAcCompanyID As String, paramAcCalteVanStoreID As String, paramSG_CustomerID As String, paramConnection As SqlConnection) As String
         Dim strRet As String = System.Guid.NewGuid.ToString
@@ -1553,7 +1556,7 @@ Public Class SmartLib
                 End If
 
             Catch ex As Exception
-
+                Throw
             End Try
 
 

@@ -416,10 +416,12 @@ Public Class SmartShopeeOPHelper
                         cmdPostCAR.ExecuteNonQuery()
                     Next
                 Next
+            Else
+                lReturn = False
             End If
         End With
-        ' lReturn is never changed, so this is True whenever no exception escapes, whether or not
-        ' any orders were fetched.
+        ' False when the list call fails; otherwise True whenever no exception escapes, whether or
+        ' not any orders were fetched.
         Return lReturn
     End Function
     ''' <summary>

@@ -201,7 +201,7 @@ Public Class SmartLazadaOPHelper
 
     ''' <summary>
     ''' Saves every line item of one order under the given header ID. When the item fetch returns
-    ''' False, nothing is written for that order.
+    ''' False, nothing is written for that order and the error is thrown, so it is not posted.
     ''' </summary>
     Private Sub DoGetLazadaOrderItems_ByOrderID(ByVal myStore As SmartLazadaOPStore, ByVal sOrderID As String, ByVal sAcLazadaOrderMID As String, ByVal sAcCompanyID As String, ByRef bIsContinue As Boolean, ByVal sConnection As SqlClient.SqlConnection)
         Dim myConnection As SqlClient.SqlConnection = sConnection
@@ -314,6 +314,8 @@ Public Class SmartLazadaOPHelper
                 sCmd.ExecuteNonQuery()
             Next
 
+        Else
+            Throw New Exception(sOrderID & ": " & sLogMessage)
         End If
 
     End Sub

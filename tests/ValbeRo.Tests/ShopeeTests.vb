@@ -10,14 +10,19 @@ Imports ValbeRo.SmartShopee.V2.POCO
 ''' </summary>
 Public Class ShopeeTests
 
-    ''' <summary>The manager as SmartShopeeOPManagerV2Factory builds it once it has the shop's token.</summary>
-    Private Shared Function NewManager(paramServer As LocalHttpServer) As SmartShopeeOPManagerV2
+    ''' <summary>The AcShopeeStore row of the shop, its API URL the local server.</summary>
+    Private Shared Function NewStore(paramServer As LocalHttpServer) As SmartShopeeOPStoreV2
         Dim drStore As DataRow = NewStoreRow("AcShopeeStoreID", "SP1", "ACShopeeStoreDesc", "Shopee MY", "IsActive", "Y", "ShopeePartnerID", "2001",
                                              "ShopeePartnerKey", "PKEY", "ShopeeShopID", "3003", "ShopeeShopName", "", "ShopeeShopDescription", "",
                                              "ShopeeShopCountry", "MY", "ShopeeAccessToken", "", "RefreshToken", "", "RefreshTokenDateGenerated", Now,
                                              "RefreshTokenDateExpire", Now, "AccessTokenExpireIn", 0, "AccessTokenDateExpiry", Now,
                                              "AccessTokenDateGenerated", Now, "ShopeeAuthorizeCode", "", "ShopeeAPIURL", paramServer.BaseUrl)
-        Dim myStore As New SmartShopeeOPStoreV2(drStore)
+        Return New SmartShopeeOPStoreV2(drStore)
+    End Function
+
+    ''' <summary>The manager as SmartShopeeOPManagerV2Factory builds it once it has the shop's token.</summary>
+    Private Shared Function NewManager(paramServer As LocalHttpServer) As SmartShopeeOPManagerV2
+        Dim myStore As SmartShopeeOPStoreV2 = NewStore(paramServer)
         Return New SmartShopeeOPManagerV2(myStore.ShopeeAPIURL, myStore.ShopeePartnerID, myStore.ShopeePartnerKey, myStore.ShopeeShopID, "TOKEN")
     End Function
 
@@ -133,6 +138,30 @@ Public Class ShopeeTests
 
             Assert.Equal(7, myResponse.response.success_list.Single().stock)
             Assert.Equal("model is locked", myResponse.response.failure_list.Single().failed_reason)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SaveOrder_StoresTheDiscountedPriceOfALineWithoutAnOriginalPrice()
+        Using myServer As New LocalHttpServer(Function(r) LocalHttpServer.Ok("{""error"":"""",""response"":{""order_sn"":""SN0"",""tracking_number"":""TRK1""}}")),
+              myDb As New ScriptedDatabase()
+            Dim myManager As SmartShopeeOPManagerV2 = NewManager(myServer)
+            Dim myStore As SmartShopeeOPStoreV2 = NewStore(myServer)
+            ' The order as get_order_detail sends it: the line carries a discounted price and no
+            ' original price.
+            Dim myOrder As Order_GetOrderDetail_Response.Order_List = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Order_GetOrderDetail_Response.Order_List)(
+                "{""order_sn"":""SN0"",""order_status"":""READY_TO_SHIP"",""total_amount"":45.9,""recipient_address"":{""name"":""Bob"",""city"":""Ipoh""}," &
+                """item_list"":[{""item_id"":111,""item_sku"":""SKU-1"",""model_id"":222,""model_quantity_purchased"":3,""model_discounted_price"":15.3}]}")
+
+            Using myConnection As New SqlClient.SqlConnection(myDb.ConnectionString)
+                myConnection.Open()
+                Dim myHelper As New SmartShopeeOPHelperV2
+                myHelper.DoSaveShopeeOrderByOrderID("SN0", myStore, myManager, myOrder, 0D, "HQ", myConnection)
+            End Using
+
+            Dim strLine As String = myDb.Requests.Single(Function(r) r.StartsWith("pfims50960AcShopeeOrderDAddNewUpdateExists"))
+            Assert.Equal("0", JobTestData.ValueOf(strLine, "SHP_Variation_Original_Price"))
+            Assert.Equal("15.3", JobTestData.ValueOf(strLine, "SHP_Variation_Discounted_Price"))
         End Using
     End Sub
 

@@ -3,6 +3,7 @@ Imports System.Linq
 ''' <summary>
 ''' Download_O2OEcom_Products: SmartO2OEcomManager pages the store's product route with its REST
 ''' admin key and maps the pages the job saves; a failed page ends the download as a failure.
+''' Download_O2OEcom_Orders: each order is saved under the ID stored for it.
 ''' </summary>
 Public Class O2OEcomTests
 
@@ -47,6 +48,39 @@ Public Class O2OEcomTests
             Assert.False(myManager.GetProductsByPage(lstFailed, String.Empty, strJson))
             Assert.Empty(lstFailed)
             Assert.Contains("HTTP 502", strJson)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Orders_AFailedLookupOfTheStoredOrder_SavesNoOrderUnderANewID()
+        Dim strAdded As String = Now.AddMinutes(-30).ToString("yyyy-MM-dd HH:mm:ss")
+        Dim strOrders As String = "{""success"":1,""data"":[{""order_id"":""501"",""store_id"":""0"",""customer_id"":""77"",""firstname"":""Ann"",""payment_zone_id"":""1""," &
+            """payment_country_id"":""129"",""order_status_id"":""2"",""currency_id"":""4"",""currency_code"":""MYR"",""currency_value"":""1"",""total"":""10.00""," &
+            """subtotal"":""10.00"",""shipping_total"":""0"",""shipping_tax"":""0"",""shipping_exclude_tax"":""0"",""date_added"":""" & strAdded & """," &
+            """date_modified"":""" & strAdded & """,""products"":[],""totals"":[]}]}"
+        Using myServer As New LocalHttpServer(Function(r) LocalHttpServer.Ok(If(r.Query("page") = "1", strOrders, "{""success"":1,""data"":[]}"))),
+              myDb As New ScriptedDatabase(), myProcessor As New SmartTaskProcessor()
+            myProcessor.tmrTaskExecutor.Enabled = False
+            myDb.Answer("FROM AcO2OEcomStore WHERE IsActive", JobTestData.NewTable("AcO2OEcomStoreID,AcCompanyID,O2OEcomAPIURL,O2OEcomAPIKey,O2OEcom_OrderDownloadFromDays",
+                                                                                  {"O1", "HQ", myServer.BaseUrl & "/", "OCKEY", 7D}))
+            myDb.Answer("SELECT IsAutoDownloadOrders", JobTestData.NewTable("IsAutoDownloadOrders,O2OEcom_OrderDownloadFromDays", {"Y", 7D}))
+            ' The order was saved before, but looking up its stored ID times out.
+            myDb.Fail("SELECT AcO2OEcomOrderMID", "Execution Timeout Expired.")
+            Dim drQueue As DataRow = myProcessor.dsTaskQueue.Tables("TaskQueue").NewRow()
+            drQueue("DBConnectionString") = myDb.ConnectionString
+            Dim mySync As New SmartSyncManager(drQueue)
+
+            Dim myError As Exception
+            Using myConnection As New SqlClient.SqlConnection(myDb.ConnectionString)
+                myConnection.Open()
+                myError = Record.Exception(Sub() mySync.DoProcess_Download_O2OEcom_Orders(myConnection))
+            End Using
+
+            Assert.Contains(myDb.Requests, Function(r) r.Contains("SELECT AcO2OEcomOrderMID"))
+            Assert.DoesNotContain(myDb.Requests, Function(r) r.Contains("pfims51310AcO2OEcomOrderMAddNewUpdateExists"))
+            ' The job ends with the lookup's error, which the processor logs for the task.
+            Assert.NotNull(myError)
+            Assert.Contains("Execution Timeout Expired.", myError.Message)
         End Using
     End Sub
 

@@ -1743,9 +1743,11 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_DEBIT_NOTE
     ''' missing, DataView.ToTable raises an error later, and the outer Catch ends the whole run.
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
-        ' The list is never cleared, so each DoSyncData call on the same instance appends the six
-        ' names again. A missing column is then listed once per call.
+        ' The list is rebuilt on each DoSyncData call from the dotted document-number name, so
+        ' names from an earlier call on the same instance do not remain.
+        colNameDocNumber = "Doc No."
         With FExpectedColumnList
+            .Clear()
             .Add(colNameDocDate)
             .Add(colNameDocNumber)
             .Add(colNameFeeType)

@@ -1884,13 +1884,15 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_INVOICE
     End Function
 
     ''' <summary>
-    ''' These are the five column names every imported sheet's first table must contain. The
+    ''' These are the six column names every imported sheet's first table must contain. The
     ''' spelling and punctuation must match the sheet headers.
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
         With FExpectedColumnList
+            .Clear()
             .Add("System Log Date")
             .Add("Doc No.")
+            .Add("Transaction Type")
             .Add("Description")
             .Add("Credit Amount")
             .Add("Debit Amount")

@@ -251,6 +251,9 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CASH_SALES
                             ' Only these header columns are kept, so item columns do not split
                             ' the distinct header rows.
                             Dim tDtHeader As DataTable = row1.ToTable(True, col)
+                            While tDtHeader.Rows.Count > 1
+                                tDtHeader.Rows.RemoveAt(tDtHeader.Rows.Count - 1)
+                            End While
 
 
                             '--- start wet code  ----
@@ -263,8 +266,8 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CASH_SALES
                             ' ToTable(True, ...) returns one row per distinct combination of
                             ' header values. Rows of one invoice that agree on all these
                             ' columns collapse into a single header row. If they differ in any
-                            ' column, this loop runs once per distinct row and builds, checks
-                            ' and saves a document each time.
+                            ' column, only the first distinct row is kept above, so this loop
+                            ' builds, checks and saves the document once.
                             For Each r1 As DataRow In tDtHeader.Rows
                                 '--- collect header data ---
                                 tPostDate = r1(Me.colNameInvoice_Date).ToString
@@ -296,6 +299,11 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CASH_SALES
 
 
                                 Dim colItems() As String = New String() {Me.colNameItem_ARMS_Code, Me.colNameItem_MCode, Me.colNameItem_Description, Me.colNameItem_Quantity, Me.colNameSales_Item_Price, Me.colNameSales_Item_Discount, Me.colNameSales_Item_Total}
+                                ' The optional tax columns go with the items, so DoCalculate can
+                                ' apply the line tax.
+                                If ds.Tables(0).Columns.Contains("TaxType") AndAlso ds.Tables(0).Columns.Contains("ItemTaxAmount") Then
+                                    colItems = colItems.Concat(New String() {"TaxType", "ItemTaxAmount"}).ToArray()
+                                End If
                                 ' ToTable(False) keeps duplicate rows. Every CSV row of the
                                 ' invoice becomes its own item line, even when two rows are
                                 ' identical.
@@ -956,7 +964,7 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CASH_SALES
                         '--- detect the GST ARMS special code to remove trailing "0000" AT BACK ---
                         If (tAcStockID.Length > 8) Then
                             If (tAcStockID.EndsWith("0000")) Then
-                                tAcStockID = tAcStockID.Substring(0, tAcStockID.Length - 5)
+                                tAcStockID = tAcStockID.Substring(0, tAcStockID.Length - 4)
                             End If
                         End If
 
@@ -2047,6 +2055,7 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CASH_SALES
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
 
+        Me.colNameBranch_ID = "Branch ID"
         With Me.FExpectedColumnList
             .Add(Me.colNameBranch_ID)
             .Add(Me.colNameInvoice_Date)
@@ -2080,6 +2089,8 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CASH_SALES
         Try
 
             Dim intColumnsNotFoundCount As Integer = 0
+            ' Each file starts from the default branch column name.
+            Me.colNameBranch_ID = "Branch ID"
 
             For Each columnName As String In Me.FExpectedColumnList
                 If dsExcelImported.Tables(0).Columns.IndexOf(columnName) < 0 Then
@@ -2088,10 +2099,11 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CASH_SALES
                     '========================================================================
                     If columnName = "Branch ID" Then
                         ' Fallback for files whose header says "Branch Code" instead of
-                        ' "Branch ID". The field keeps the new name after this, so every later
-                        ' read of the branch column in this instance uses "Branch Code". That
-                        ' includes the branch check, the header columns and DoCalculate. The
-                        ' name is changed even when "Branch Code" is also missing.
+                        ' "Branch ID". The field keeps the new name until the next file is
+                        ' checked, so every read of the branch column for this file uses
+                        ' "Branch Code". That includes the branch check, the header columns and
+                        ' DoCalculate. The name is changed even when "Branch Code" is also
+                        ' missing.
                         Me.colNameBranch_ID = "Branch Code"
                         If dsExcelImported.Tables(0).Columns.IndexOf(Me.colNameBranch_ID) <> -1 Then
                             Continue For

@@ -218,6 +218,7 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_CREDIT_NOTE
                             If SmartIntegrationLib.IsLocationExists(CheckAcLocationID, Me.myDBConnection) = False Then
                                 DoAddLog(String.Format("(Branch ID) Location ID: {0} not found.", CheckAcLocationID))
                                 ErrorLogBranchID.AppendLine(String.Format("(Branch ID) Location ID: {0} not found.", CheckAcLocationID))
+                                SyncErrorLog.AppendLine(String.Format("(Branch ID) Location ID: {0} not found.", CheckAcLocationID))
                                 Me.SyncStatus = SyncStatusEnum.Failed
                             End If
                         Next
@@ -267,6 +268,7 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_CREDIT_NOTE
                                 If String.IsNullOrEmpty(ArmsCustomerID) Then
                                     DoAddLog(String.Format("Invoice Customer ID: {0} not found.", CheckCustomerID))
                                     ErrorLogCustomerID.AppendLine(String.Format("Invoice Customer ID: {0} not found.", CheckCustomerID))
+                                    SyncErrorLog.AppendLine(String.Format("Invoice Customer ID: {0} not found.", CheckCustomerID))
                                     Me.SyncStatus = SyncStatusEnum.Failed
                                 Else
 
@@ -335,10 +337,14 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_CREDIT_NOTE
                                 Dim colMasterNames() As String = {colNameBranch_ID, colNameCN_Number, colNameInvoice_Date, colNameInvoice_Customer_ID, colNameInvoice_Amount, colNameInvoice_Discount, colNameInvoice_Amount_after_Discount, colNameInvoice_Round_Cent, colNameInvoice_Amount_After_Round_Cent, colNameInvoice_Number}
                                 ' Distinct over the header columns. If every row of this CN Number
                                 ' repeats the same header values, one row comes back. Rows that
-                                ' differ in any of these columns give extra rows, and the loop
-                                ' below runs once for each. The CSV amount columns here only take
-                                ' part in this grouping; saved totals are summed from the lines.
+                                ' differ in any of these columns give extra rows; only the first
+                                ' is kept, so the loop below builds, saves and posts the note once.
+                                ' The CSV amount columns here only take part in this grouping;
+                                ' saved totals are summed from the lines.
                                 Dim dtCusCreditNoteM As DataTable = dv.ToTable(True, colMasterNames)
+                                While dtCusCreditNoteM.Rows.Count > 1
+                                    dtCusCreditNoteM.Rows.RemoveAt(dtCusCreditNoteM.Rows.Count - 1)
+                                End While
 
                                 For Each MyWELVIZOImportCusCreditNoteMRow As DataRow In dtCusCreditNoteM.Rows
                                     Dim DocumentDate As String = MyWELVIZOImportCusCreditNoteMRow(colNameInvoice_Date).ToString
@@ -437,9 +443,7 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_CREDIT_NOTE
                                     Dim myNewCusCreditNoteDetails As New List(Of AcCusCreditNoteD)
                                     Dim myErrorMsg As String = String.Empty
 
-                                    ' dtCusCreditNoteM is passed whole, not just the current row.
-                                    ' DoCalculate builds a note for each of its rows and hands
-                                    ' back only the note built from its last row.
+                                    ' dtCusCreditNoteM holds this one header row.
                                     If DoCalculate(dtCusCreditNoteM, dtCusCreditNoteD, myNewCusCreditNote, myNewCusCreditNoteDetails, mySetting, EInvoiceApiClient, myErrorMsg) = False Then
                                         ' A date or amount that does not convert only fails this
                                         ' note: the file goes to Error and the run ends as Failed.
@@ -1796,11 +1800,11 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_CREDIT_NOTE
 
     ''' <summary>
     ''' Names are appended to whatever the list already holds, and nothing here clears it, so each
-    ''' DoSyncData call adds all sixteen again. colNameBranch_ID is read at call time, so after a
-    ''' switch the name added is "Branch Code".
+    ''' DoSyncData call adds all sixteen again. colNameBranch_ID is set back to "Branch ID" first.
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
 
+        colNameBranch_ID = "Branch ID"
         With FExpectedColumnList
             .Add(colNameBranch_ID)
             .Add(colNameInvoice_Date)
@@ -1833,6 +1837,8 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_CREDIT_NOTE
         Try
 
             Dim iError As Integer = 0
+            ' Each file starts from the default branch column name.
+            colNameBranch_ID = "Branch ID"
 
             For Each s As String In FExpectedColumnList
 
@@ -1841,10 +1847,9 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_CREDIT_NOTE
 
                 If i < 0 Then
                     ' When "Branch ID" is missing, colNameBranch_ID is switched to "Branch Code"
-                    ' before that column is even looked for, and nothing switches it back. Every
-                    ' later read of colNameBranch_ID then uses "Branch Code". That covers the
-                    ' branch check, the header table and DoCalculate, for this file and for later
-                    ' files handled by this object.
+                    ' before that column is even looked for, until the next file is checked. Every
+                    ' read of colNameBranch_ID for this file then uses "Branch Code". That covers
+                    ' the branch check, the header table and DoCalculate.
                     If s = "Branch ID" Then
                         colNameBranch_ID = "Branch Code"
                         If dsExcelImported.Tables(0).Columns.IndexOf(colNameBranch_ID) <> -1 Then

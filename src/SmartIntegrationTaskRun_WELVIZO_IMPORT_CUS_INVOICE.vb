@@ -29,7 +29,7 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_INVOICE
     ''' This header name is not fixed. IsValidExcelColumns sets it to "Branch Code" when a file has
     ''' no "Branch ID" column but does have "Branch Code". Every later read of this field uses
     ''' whatever value it holds at that moment, including the distinct branch check and the header
-    ''' key in DoSyncData. Nothing in this class sets it back for the rest of the instance's life.
+    ''' key in DoSyncData. DoInit_ExpectedColumnList and IsValidExcelColumns set it back to "Branch ID".
     ''' </summary>
     Private colNameBranch_ID As String = "Branch ID"
     Private colNameInvoice_Date As String = "Invoice Date"
@@ -193,6 +193,7 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_INVOICE
                         If SmartIntegrationLib.IsLocationExists(Branch_ID, Me.myDBConnection) = False Then
                             Me.DoAddLog(String.Format("(Branch ID) Location ID: {0} not found.", Branch_ID))
                             LogSB2.AppendLine(String.Format("(Branch ID) Location ID: {0} not found.", Branch_ID))
+                            Me.SyncErrorLog.AppendLine(String.Format("(Branch ID) Location ID: {0} not found.", Branch_ID))
                             Me.SyncStatus = SyncStatusEnum.Failed
                         End If
                     Next
@@ -214,6 +215,7 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_INVOICE
                         If SmartIntegrationLib.IsExists_AcCustomerID(Customer_ID, Me.myDBConnection) = False Then
                             Me.DoAddLog(String.Format("Invoice Customer ID: {0} not found.", Customer_ID))
                             LogSB3.AppendLine(String.Format("Invoice Customer ID: {0} not found.", Customer_ID))
+                            Me.SyncErrorLog.AppendLine(String.Format("Invoice Customer ID: {0} not found.", Customer_ID))
                             Me.SyncStatus = SyncStatusEnum.Failed
                         End If
                     Next
@@ -264,10 +266,13 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_INVOICE
                             ' Taking distinct rows over all header columns gives one row per
                             ' invoice only when every line of the invoice repeats identical header
                             ' values. If two lines of one invoice differ in any header column,
-                            ' such as the date or an amount, two rows come back. The loop below
-                            ' then runs the build, save and post steps once per row for the same
+                            ' such as the date or an amount, two rows come back; only the first
+                            ' is kept, so the build, save and post steps run once per
                             ' AcCusInvoiceMID.
                             dtHReader = dvDocument.ToTable(True, colListH)
+                            While dtHReader.Rows.Count > 1
+                                dtHReader.Rows.RemoveAt(dtHReader.Rows.Count - 1)
+                            End While
 
                             For Each rowH As DataRow In dtHReader.Rows
 
@@ -1755,12 +1760,13 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_INVOICE
     End Function
 
     ''' <summary>
-    ''' Adds the sixteen required headers to FExpectedColumnList without clearing it first, using
-    ''' colNameBranch_ID as it stands at the time of the call. Each call on the same instance
-    ''' appends the full set again.
+    ''' Clears FExpectedColumnList and adds the sixteen required headers, after setting
+    ''' colNameBranch_ID back to "Branch ID".
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
         'CSV Excel Columns
+        colNameBranch_ID = "Branch ID"
+        FExpectedColumnList.Clear()
         With FExpectedColumnList
             .Add(colNameBranch_ID)
             .Add(colNameInvoice_Date)
@@ -1791,11 +1797,13 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_INVOICE
         Dim ret As Boolean = False
         Try
             Dim ColNotFound As Integer = 0
+            ' Each file starts from the default branch column name.
+            colNameBranch_ID = "Branch ID"
             For Each strColname As String In FExpectedColumnList
                 If dsExcelImported.Tables(0).Columns.IndexOf(strColname) < 0 Then
                     ' A file without "Branch ID" is still accepted when it has "Branch Code". The
                     ' field is switched before the second lookup, so that lookup and all later
-                    ' reads use the new header. "Branch ID" is reported as not found only when
+                    ' reads for this file use the new header. "Branch ID" is reported as not found only when
                     ' neither header is present.
                     If strColname = "Branch ID" Then
                         colNameBranch_ID = "Branch Code"

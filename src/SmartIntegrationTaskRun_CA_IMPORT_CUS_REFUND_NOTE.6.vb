@@ -535,6 +535,9 @@ Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
                 End If
                 '#################################################################################################################
 
+                ' A file held back by a failed lookup marks the run Failed.
+                If SyncStatus = SyncStatusEnum.Failed Then myHasFailedFile = True
+
             Next
 
             lblProgress.Text = "Process completed."

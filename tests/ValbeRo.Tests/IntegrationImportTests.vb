@@ -342,9 +342,27 @@ Public Class IntegrationImportTests
 
     <Fact>
     Public Sub WELVIZO_CusInvoice_RejectsABadCsvFileAndReadsTheNext()
-        ' The bad file keeps "Branch ID": a file without it switches the run to "Branch Code".
+        ' The bad file keeps "Branch ID", so the columns it lacks leave out the one "b" adds.
         Dim myResult As ImportResult = DoRunWithColumns(Function(m) m.DoTask_WELVIZO_IMPORT_CUS_INVOICE(), Function(c) MakeRows(c.Concat({"Branch ID"}).ToList()), ".csv", "Branch ID")
         Assert.Contains("b.csv [2/2 files]", myResult.ProcessLog)
+    End Sub
+
+    <Fact>
+    Public Sub WELVIZO_Imports_CheckTheBranchColumnOfEachFileAndLogItsUnknownBranches()
+        ' "a" names its branch column "Branch Code", "b" names it "Branch ID": each file's branch
+        ' check reads its own column, and both files stay for the next run with their unknown
+        ' branch in the error log.
+        For Each myTask As Func(Of SmartIntegrationTaskManager, Boolean) In {Function(m) m.DoTask_WELVIZO_IMPORT_CUS_INVOICE(), Function(m) m.DoTask_WELVIZO_IMPORT_CUS_CREDIT_NOTE(), Function(m) m.DoTask_WELVIZO_IMPORT_CUS_CASHSALES()}
+            Dim myColumns As List(Of String) = DoRunImport(myTask, New Dictionary(Of String, List(Of String())) From {{"a.csv", New List(Of String()) From {New String() {"Branch ID"}, New String() {"1"}}}}).MissingColumns()
+            Dim myResult As ImportResult = DoRunImport(myTask, New Dictionary(Of String, List(Of String())) From {
+                {"a.csv", MakeRows(myColumns.Concat({"Branch Code"}).ToList(), New Dictionary(Of String, String) From {{"Branch Code", "L1"}})},
+                {"b.csv", MakeRows(myColumns.Concat({"Branch ID"}).ToList(), New Dictionary(Of String, String) From {{"Branch ID", "L2"}})}})
+            Assert.DoesNotContain("does not belong", myResult.ErrorLog)
+            Assert.Contains("Location ID: L1 not found.", myResult.ErrorLog)
+            Assert.Contains("Location ID: L2 not found.", myResult.ErrorLog)
+            Assert.True(File.Exists(Path.Combine(myResult.ImportPath, "a.csv")))
+            Assert.True(File.Exists(Path.Combine(myResult.ImportPath, "b.csv")))
+        Next
     End Sub
 
     <Fact>

@@ -154,8 +154,7 @@ Partial Public Class SmartSyncManager
                         oSQLAccountingTimeManager = Nothing
                     Else
                         Dim sProcessError As String = "Failed to connect to SQL Accounting."
-                        ' Logged before the throw, since the outer Catch keeps no message.
-                        SyncErrorLog.AppendLine(sProcessError)
+                        ' The outer Catch logs the message.
                         Throw New Exception(sProcessError)
                     End If
                 Finally
@@ -164,6 +163,7 @@ Partial Public Class SmartSyncManager
             Next
             bReturn = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             bReturn = False
         Finally
             oSQLConnection.Close()
@@ -222,7 +222,6 @@ Partial Public Class SmartSyncManager
                         oSQLAccountingTimeManager = Nothing
                     Else
                         Dim sProcessError As String = "Failed to connect to SQL Accounting."
-                        SyncErrorLog.AppendLine(sProcessError)
                         Throw New Exception(sProcessError)
                     End If
                 Finally
@@ -231,6 +230,7 @@ Partial Public Class SmartSyncManager
             Next
             bReturn = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             bReturn = False
         Finally
             oSQLConnection.Close()
@@ -287,7 +287,6 @@ Partial Public Class SmartSyncManager
                         oSQLAccountingTimeManager = Nothing
                     Else
                         Dim sProcessError As String = "Failed to connect to SQL Accounting."
-                        SyncErrorLog.AppendLine(sProcessError)
                         Throw New Exception(sProcessError)
                     End If
                 Finally
@@ -296,6 +295,7 @@ Partial Public Class SmartSyncManager
             Next
             bReturn = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             bReturn = False
         Finally
             oSQLConnection.Close()
@@ -352,7 +352,6 @@ Partial Public Class SmartSyncManager
                         oSQLAccountingTimeManager = Nothing
                     Else
                         Dim sProcessError As String = "Failed to connect to SQL Accounting."
-                        SyncErrorLog.AppendLine(sProcessError)
                         Throw New Exception(sProcessError)
                     End If
                 Finally
@@ -362,6 +361,7 @@ Partial Public Class SmartSyncManager
             Next
             bReturn = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             bReturn = False
         Finally
             oSQLConnection.Close()
@@ -418,7 +418,6 @@ Partial Public Class SmartSyncManager
                         oSQLAccountingTimeManager = Nothing
                     Else
                         Dim sProcessError As String = "Failed to connect to SQL Accounting."
-                        SyncErrorLog.AppendLine(sProcessError)
                         Throw New Exception(sProcessError)
                     End If
                 Finally
@@ -427,6 +426,7 @@ Partial Public Class SmartSyncManager
             Next
             bReturn = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             bReturn = False
         Finally
             oSQLConnection.Close()
@@ -483,7 +483,6 @@ Partial Public Class SmartSyncManager
                         oSQLAccountingTimeManager = Nothing
                     Else
                         Dim sProcessError As String = "Failed to connect to SQL Accounting."
-                        SyncErrorLog.AppendLine(sProcessError)
                         Throw New Exception(sProcessError)
                     End If
                 Finally
@@ -492,6 +491,7 @@ Partial Public Class SmartSyncManager
             Next
             bReturn = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             bReturn = False
         Finally
             oSQLConnection.Close()
@@ -548,7 +548,6 @@ Partial Public Class SmartSyncManager
                         oSQLAccountingTimeManager = Nothing
                     Else
                         Dim sProcessError As String = "Failed to connect to SQL Accounting."
-                        SyncErrorLog.AppendLine(sProcessError)
                         Throw New Exception(sProcessError)
                     End If
                 Finally
@@ -557,6 +556,7 @@ Partial Public Class SmartSyncManager
             Next
             bReturn = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             bReturn = False
         Finally
             oSQLConnection.Close()
@@ -614,7 +614,6 @@ Partial Public Class SmartSyncManager
                         oSQLAccountingTimeManager = Nothing
                     Else
                         Dim sProcessError As String = "Failed to connect to SQL Accounting."
-                        SyncErrorLog.AppendLine(sProcessError)
                         Throw New Exception(sProcessError)
                     End If
                 Finally
@@ -623,6 +622,7 @@ Partial Public Class SmartSyncManager
             Next
             bReturn = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             bReturn = False
         Finally
             ' Closed here on every path, including a failed fill or a failed task.

@@ -86,7 +86,6 @@ Partial Public Class SmartSyncManager
                         MySCFirmSyncManager = Nothing
                     Else
                         Dim strError As String = "Failed to connect to SQL Accounting."
-                        SyncErrorLog.AppendLine(strError)
 
                         ' Throwing here leaves the company loop, so one company whose connection
                         ' fails stops every company after it in this run. The Finally below still
@@ -106,10 +105,10 @@ Partial Public Class SmartSyncManager
             ' because no company has this automatic task active, also counts as success.
             Success = True
         Catch ex As Exception
-            ' Any exception ends the run and is reported only as False. That covers opening the
-            ' database, the stored procedure, a connection failure and the task itself. The
-            ' exception is not recorded here; only the connection failure text above goes into
-            ' SyncErrorLog.
+            ' Any exception ends the run, is written to SyncErrorLog and is reported as False.
+            ' That covers opening the database, the stored procedure, a connection failure and the
+            ' task itself.
+            SyncErrorLog.AppendLine(ex.Message)
             Success = False
         Finally
             ' Closes the database connection on every path. It stays open for the whole company
@@ -178,7 +177,6 @@ Partial Public Class SmartSyncManager
                         MySCFirmSyncManager = Nothing
                     Else
                         Dim strError As String = "Failed to connect to SQL Accounting."
-                        SyncErrorLog.AppendLine(strError)
 
                         ' As in the first method, this stops the remaining companies for this task
                         ' and makes the method return False.
@@ -191,6 +189,7 @@ Partial Public Class SmartSyncManager
 
             Success = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             Success = False
         Finally
             MyConn.Close()
@@ -258,7 +257,6 @@ Partial Public Class SmartSyncManager
                         MySCFirmSyncManager = Nothing
                     Else
                         Dim strError As String = "Failed to connect to SQL Accounting."
-                        SyncErrorLog.AppendLine(strError)
 
                         ' As in the first method, this stops the remaining companies for this task
                         ' and makes the method return False.
@@ -271,6 +269,7 @@ Partial Public Class SmartSyncManager
 
             Success = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             Success = False
         Finally
             MyConn.Close()
@@ -337,7 +336,6 @@ Partial Public Class SmartSyncManager
                         MySCFirmSyncManager = Nothing
                     Else
                         Dim strError As String = "Failed to connect to SQL Accounting."
-                        SyncErrorLog.AppendLine(strError)
 
                         ' As in the first method, this stops the remaining companies for this task
                         ' and makes the method return False.
@@ -350,6 +348,7 @@ Partial Public Class SmartSyncManager
 
             Success = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             Success = False
         Finally
             MyConn.Close()
@@ -416,7 +415,6 @@ Partial Public Class SmartSyncManager
                         MySCFirmSyncManager = Nothing
                     Else
                         Dim strError As String = "Failed to connect to SQL Accounting."
-                        SyncErrorLog.AppendLine(strError)
 
                         ' As in the first method, this stops the remaining companies for this task
                         ' and makes the method return False.
@@ -429,6 +427,7 @@ Partial Public Class SmartSyncManager
 
             Success = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             Success = False
         Finally
             MyConn.Close()
@@ -494,7 +493,6 @@ Partial Public Class SmartSyncManager
                         MySCFirmSyncManager = Nothing
                     Else
                         Dim strError As String = "Failed to connect to SQL Accounting."
-                        SyncErrorLog.AppendLine(strError)
 
                         ' As in the first method, this stops the remaining companies for this task
                         ' and makes the method return False.
@@ -507,6 +505,7 @@ Partial Public Class SmartSyncManager
 
             Success = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             Success = False
         Finally
             MyConn.Close()
@@ -572,7 +571,6 @@ Partial Public Class SmartSyncManager
                         MySCFirmSyncManager = Nothing
                     Else
                         Dim strError As String = "Failed to connect to SQL Accounting."
-                        SyncErrorLog.AppendLine(strError)
 
                         ' As in the first method, this stops the remaining companies for this task
                         ' and makes the method return False.
@@ -585,6 +583,7 @@ Partial Public Class SmartSyncManager
 
             Success = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             Success = False
         Finally
             MyConn.Close()
@@ -651,7 +650,6 @@ Partial Public Class SmartSyncManager
                         MySCFirmSyncManager = Nothing
                     Else
                         Dim strError As String = "Failed to connect to SQL Accounting."
-                        SyncErrorLog.AppendLine(strError)
 
                         ' As in the first method, this stops the remaining companies for this task
                         ' and makes the method return False.
@@ -664,6 +662,7 @@ Partial Public Class SmartSyncManager
 
             Success = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             Success = False
         Finally
             MyConn.Close()
@@ -731,7 +730,6 @@ Partial Public Class SmartSyncManager
                         MySCFirmSyncManager = Nothing
                     Else
                         Dim strError As String = "Failed to connect to SQL Accounting."
-                        SyncErrorLog.AppendLine(strError)
 
                         ' As in the first method, this stops the remaining companies for this task
                         ' and makes the method return False.
@@ -744,6 +742,7 @@ Partial Public Class SmartSyncManager
 
             Success = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             Success = False
         Finally
             MyConn.Close()

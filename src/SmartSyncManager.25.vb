@@ -153,7 +153,6 @@ Partial Public Class SmartSyncManager
                         MySQLAccountingTaskManager = Nothing
                     Else
                         Dim msg As String = "Failed to connect to SQL Accounting."
-                        SyncErrorLog.AppendLine(msg)
                         Throw New Exception(msg)
                     End If
                 Finally
@@ -164,6 +163,7 @@ Partial Public Class SmartSyncManager
 
             ret = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             ret = False
         Finally
             sqlConnection.Close()
@@ -221,7 +221,6 @@ Partial Public Class SmartSyncManager
                         MySQLAccountingTaskManager = Nothing
                     Else
                         Dim msg As String = "Failed to connect to SQL Accounting."
-                        SyncErrorLog.AppendLine(msg)
                         Throw New Exception(msg)
                     End If
                 Finally
@@ -232,6 +231,7 @@ Partial Public Class SmartSyncManager
 
             ret = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             ret = False
         Finally
             sqlConnection.Close()
@@ -289,7 +289,6 @@ Partial Public Class SmartSyncManager
                         MySQLAccountingTaskManager = Nothing
                     Else
                         Dim msg As String = "Failed to connect to SQL Accounting."
-                        SyncErrorLog.AppendLine(msg)
                         Throw New Exception(msg)
                     End If
                 Finally
@@ -300,6 +299,7 @@ Partial Public Class SmartSyncManager
 
             ret = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             ret = False
         Finally
             sqlConnection.Close()

@@ -197,13 +197,13 @@ Partial Public Class SmartSyncManager
                 Catch ex As Exception
                     Dim strErrorMessage As String
                     strErrorMessage = "Failed to import from Gross Synergy"
-                    SyncErrorLog.AppendLine(strErrorMessage)
-                    Throw New Exception(strErrorMessage)
+                    Throw New Exception(strErrorMessage & ": " & ex.Message, ex)
                 End Try
             Next
 
             bResult = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             bResult = False
         Finally
             cSQLConn.Close()
@@ -282,13 +282,13 @@ Partial Public Class SmartSyncManager
                 Catch ex As Exception
                     Dim strErrorMessage As String
                     strErrorMessage = "Failed to import from Gross Synergy"
-                    SyncErrorLog.AppendLine(strErrorMessage)
-                    Throw New Exception(strErrorMessage)
+                    Throw New Exception(strErrorMessage & ": " & ex.Message, ex)
                 End Try
             Next
 
             bResult = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             bResult = False
         Finally
             cSQLConn.Close()
@@ -369,13 +369,13 @@ Partial Public Class SmartSyncManager
                 Catch ex As Exception
                     Dim strErrorMessage As String
                     strErrorMessage = "Failed to export to Gross Synergy"
-                    SyncErrorLog.AppendLine(strErrorMessage)
-                    Throw New Exception(strErrorMessage)
+                    Throw New Exception(strErrorMessage & ": " & ex.Message, ex)
                 End Try
             Next
 
             bResult = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             bResult = False
         Finally
             cSQLConn.Close()
@@ -456,13 +456,13 @@ Partial Public Class SmartSyncManager
                 Catch ex As Exception
                     Dim strErrorMessage As String
                     strErrorMessage = "Failed to export to Gross Synergy"
-                    SyncErrorLog.AppendLine(strErrorMessage)
-                    Throw New Exception(strErrorMessage)
+                    Throw New Exception(strErrorMessage & ": " & ex.Message, ex)
                 End Try
             Next
 
             bResult = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             bResult = False
         Finally
             cSQLConn.Close()
@@ -573,13 +573,13 @@ Partial Public Class SmartSyncManager
                     ' The failure text names the invoice import, which lets it be told apart from
                     ' the refund-note import in SyncErrorLog.
                     strErrorMessage = "Failed to import from Northwind Aviation Customer Invoice Excel files"
-                    SyncErrorLog.AppendLine(strErrorMessage)
-                    Throw New Exception(strErrorMessage)
+                    Throw New Exception(strErrorMessage & ": " & ex.Message, ex)
                 End Try
             Next
 
             bResult = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             bResult = False
         Finally
             cSQLConn.Close()
@@ -681,13 +681,13 @@ Partial Public Class SmartSyncManager
                     ' The failure text names the refund-note import, which lets it be told apart
                     ' from the invoice import.
                     strErrorMessage = "Failed to import from Northwind Aviation Customer Refund Note Excel files"
-                    SyncErrorLog.AppendLine(strErrorMessage)
-                    Throw New Exception(strErrorMessage)
+                    Throw New Exception(strErrorMessage & ": " & ex.Message, ex)
                 End Try
             Next
 
             bResult = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             bResult = False
         Finally
             cSQLConn.Close()
@@ -793,13 +793,13 @@ Partial Public Class SmartSyncManager
                     ' The failure text is fixed. Which project or company failed is not recorded
                     ' here.
                     strErrorMessage = "Failed to import RENDATIX Cash Sales from Excel files"
-                    SyncErrorLog.AppendLine(strErrorMessage)
-                    Throw New Exception(strErrorMessage)
+                    Throw New Exception(strErrorMessage & ": " & ex.Message, ex)
                 End Try
             Next
 
             bResult = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             bResult = False
         Finally
             cSQLConn.Close()

@@ -107,14 +107,12 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim Msg As String = "Failed to import Bridador Cash Sales from Excel files"
-                    ' The message is written to SyncErrorLog before the rethrow because the outer
-                    ' handler only sets False. This line is the only record of which import
-                    ' failed.
-                    SyncErrorLog.AppendLine(Msg)
+                    ' The outer handler writes this message, with the caught exception's message,
+                    ' to SyncErrorLog. It is the only record of which import failed.
                     ' Rethrowing ends the For Each, so rows after a failing one are not run in
                     ' this call. The outer handler catches the rethrown exception, so it never
                     ' leaves the method.
-                    Throw New Exception(Msg)
+                    Throw New Exception(Msg & ": " & ex.Message, ex)
                 End Try
             Next
 
@@ -122,9 +120,10 @@ Partial Public Class SmartSyncManager
             myReturn = True
 
         Catch ex As Exception
-            ' Every failure ends here and becomes False, including a failed Open, a failed Fill, a
-            ' column missing from the result or a task that threw. The caller only ever sees
-            ' False, never an exception.
+            ' Every failure ends here, is written to SyncErrorLog and becomes False, including a
+            ' failed Open, a failed Fill, a column missing from the result or a task that threw.
+            ' The caller never sees an exception.
+            SyncErrorLog.AppendLine(ex.Message)
             myReturn = False
         Finally
             ' Close on a connection that never opened does not throw, so this is also reached when
@@ -209,15 +208,15 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim Msg As String = "Failed to import WELVIZO Cash Sales from CSV files"
-                    ' Logged before the rethrow because the outer handler only returns False.
-                    SyncErrorLog.AppendLine(Msg)
-                    Throw New Exception(Msg)
+                    ' The outer handler logs this text with the caught exception's message.
+                    Throw New Exception(Msg & ": " & ex.Message, ex)
                 End Try
             Next
 
             myReturn = True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
 
             myReturn = False
         Finally
@@ -299,16 +298,15 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim Msg As String = "Failed to import WELVIZO Customer Invoice from csv files"
-                    ' This entry is the only trace of the failure once the outer handler returns
-                    ' False.
-                    SyncErrorLog.AppendLine(Msg)
-                    Throw New Exception(Msg)
+                    ' The outer handler logs this text with the caught exception's message.
+                    Throw New Exception(Msg & ": " & ex.Message, ex)
                 End Try
             Next
 
             myReturn = True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
 
             myReturn = False
         Finally
@@ -390,15 +388,15 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim Msg As String = "Failed to import WELVIZO Customer Credit Note from csv files"
-                    ' Written before the rethrow so the failing import is recorded.
-                    SyncErrorLog.AppendLine(Msg)
-                    Throw New Exception(Msg)
+                    ' The outer handler logs this text with the caught exception's message.
+                    Throw New Exception(Msg & ": " & ex.Message, ex)
                 End Try
             Next
 
             myReturn = True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
 
             myReturn = False
         Finally
@@ -480,15 +478,15 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim Msg As String = "Failed to import from DALLETOR Bookstore Location Excel files"
-                    ' Logged first because the outer handler keeps only a False result.
-                    SyncErrorLog.AppendLine(Msg)
-                    Throw New Exception(Msg)
+                    ' The outer handler logs this text with the caught exception's message.
+                    Throw New Exception(Msg & ": " & ex.Message, ex)
                 End Try
             Next
 
             myReturn = True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
 
             myReturn = False
         Finally
@@ -570,15 +568,16 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim Msg As String = "Failed to import from DALLETOR Bookstore Location Excel files"
-                    ' This text is what SyncErrorLog keeps for a failure of this import.
-                    SyncErrorLog.AppendLine(Msg)
-                    Throw New Exception(Msg)
+                    ' This text, with the caught exception's message, is what SyncErrorLog keeps for
+                    ' a failure of this import.
+                    Throw New Exception(Msg & ": " & ex.Message, ex)
                 End Try
             Next
 
             myReturn = True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
 
             myReturn = False
         Finally
@@ -660,15 +659,16 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim Msg As String = "Failed to import from DALLETOR Bookstore Location Excel files"
-                    ' This text is what SyncErrorLog keeps for a failure of this import.
-                    SyncErrorLog.AppendLine(Msg)
-                    Throw New Exception(Msg)
+                    ' This text, with the caught exception's message, is what SyncErrorLog keeps for
+                    ' a failure of this import.
+                    Throw New Exception(Msg & ": " & ex.Message, ex)
                 End Try
             Next
 
             myReturn = True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
 
             myReturn = False
         Finally
@@ -750,15 +750,16 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim Msg As String = "Failed to import from DALLETOR Bookstore Location Excel files"
-                    ' This text is what SyncErrorLog keeps for a failure of this import.
-                    SyncErrorLog.AppendLine(Msg)
-                    Throw New Exception(Msg)
+                    ' This text, with the caught exception's message, is what SyncErrorLog keeps for
+                    ' a failure of this import.
+                    Throw New Exception(Msg & ": " & ex.Message, ex)
                 End Try
             Next
 
             myReturn = True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
 
             myReturn = False
         Finally

@@ -53,7 +53,7 @@ Partial Public Class SmartSyncManager
             For Each drTask As DataRow In dt.Rows
                 ' DBNull.ToString returns an empty string, so NULL columns reach the manager as ""
                 ' and not Nothing. A column missing from the result set throws here, outside the
-                ' inner Try, so the method returns False without writing to SyncErrorLog.
+                ' inner Try, so the outer Catch logs it and the method returns False.
                 Dim AcIntegrationProjectMID As String = drTask("AcIntegrationProjectMID").ToString
                 Dim AcIntegrationTaskMID As String = drTask("AcIntegrationTaskMID").ToString
                 Dim AcCompanyID As String = drTask("AcCompanyID").ToString
@@ -98,20 +98,17 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim strError = "Failed to import from DALLETOR Bookstore Location Excel files"
-                    ' If SyncErrorLog is Nothing, this line throws, and the outer Catch returns
-                    ' False with nothing logged.
-                    SyncErrorLog.AppendLine(strError)
-
                     ' Rethrowing here leaves the For Each, so any rows after a failed one are not
-                    ' run in this call. The outer Catch turns this into a False return, after the
-                    ' fixed message has been appended to SyncErrorLog.
-                    Throw New Exception(strError)
+                    ' run in this call. The outer Catch appends the fixed message, with the caught
+                    ' exception's message, to SyncErrorLog and turns this into a False return.
+                    Throw New Exception(strError & ": " & ex.Message, ex)
                 End Try
             Next
 
             Return True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             Return False
         Finally
             ' Runs on success, on an empty result and on failure. acConnection is used only for
@@ -182,15 +179,15 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim strError = "Failed to import from DALLETOR Bookstore Location Excel files"
-                    SyncErrorLog.AppendLine(strError)
 
-                    Throw New Exception(strError)
+                    Throw New Exception(strError & ": " & ex.Message, ex)
                 End Try
             Next
 
             Return True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             Return False
         Finally
             acConnection.Close()
@@ -256,15 +253,15 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim strError = "Failed to import from DALLETOR Bookstore Location Excel files"
-                    SyncErrorLog.AppendLine(strError)
 
-                    Throw New Exception(strError)
+                    Throw New Exception(strError & ": " & ex.Message, ex)
                 End Try
             Next
 
             Return True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             Return False
         Finally
             acConnection.Close()
@@ -328,17 +325,17 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim strError = "Failed to import from Synero University Customer Invoice Excel files"
-                    SyncErrorLog.AppendLine(strError)
 
-                    ' Only the fixed message is rethrown, and the outer Catch turns it into a
-                    ' False return.
-                    Throw New Exception(strError)
+                    ' The fixed message is rethrown with the caught exception's message, and the
+                    ' outer Catch logs it and turns it into a False return.
+                    Throw New Exception(strError & ": " & ex.Message, ex)
                 End Try
             Next
 
             Return True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             Return False
         Finally
             acConnection.Close()
@@ -405,15 +402,15 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim strError = "Failed to import from Synero University Customer Credit Note Excel files"
-                    SyncErrorLog.AppendLine(strError)
 
-                    Throw New Exception(strError)
+                    Throw New Exception(strError & ": " & ex.Message, ex)
                 End Try
             Next
 
             Return True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             Return False
         Finally
             acConnection.Close()
@@ -480,15 +477,15 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim strError = "Failed to import from Synero University Customer Debit Note Excel files"
-                    SyncErrorLog.AppendLine(strError)
 
-                    Throw New Exception(strError)
+                    Throw New Exception(strError & ": " & ex.Message, ex)
                 End Try
             Next
 
             Return True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             Return False
         Finally
             acConnection.Close()
@@ -555,15 +552,15 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim strError = "Failed to import from DORVITIA Stock Excel files"
-                    SyncErrorLog.AppendLine(strError)
 
-                    Throw New Exception(strError)
+                    Throw New Exception(strError & ": " & ex.Message, ex)
                 End Try
             Next
 
             Return True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             Return False
         Finally
             acConnection.Close()
@@ -624,17 +621,18 @@ Partial Public Class SmartSyncManager
                     oManager = Nothing
                 Catch ex As Exception
                     Dim strError = "Failed to import from Dorvitia Customer Invoice Excel files"
-                    SyncErrorLog.AppendLine(strError)
 
-                    ' Only the fixed message is rethrown, and the outer Catch turns it into a
-                    ' False return. Rows after this one are not run in this call.
-                    Throw New Exception(strError)
+                    ' The fixed message is rethrown with the caught exception's message, and the
+                    ' outer Catch logs it and turns it into a False return. Rows after this one
+                    ' are not run in this call.
+                    Throw New Exception(strError & ": " & ex.Message, ex)
                 End Try
             Next
 
             Return True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             Return False
         Finally
             acConnection.Close()

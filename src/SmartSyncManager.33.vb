@@ -92,14 +92,13 @@ Partial Public Class SmartSyncManager
                     mgr = Nothing
                 Catch ex As Exception
 
-                    ' Only this fixed message is appended to SyncErrorLog; the message and stack
-                    ' of ex are not recorded at this point.
+                    ' The outer Catch appends this fixed message, with the message of ex, to
+                    ' SyncErrorLog.
                     Dim strMsg As String = "Failed to import from FENNEVEX Customer Debit Note Excel files"
-                    SyncErrorLog.AppendLine(strMsg)
                     ' Rethrowing here leaves the For Each, so rows after a failing one are not
                     ' processed in this run. The outer Catch then turns the failure into a False
                     ' result instead of letting it reach the caller.
-                    Throw New Exception(strMsg)
+                    Throw New Exception(strMsg & ": " & ex.Message, ex)
 
                 End Try
 
@@ -111,6 +110,7 @@ Partial Public Class SmartSyncManager
 
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             MySuccess = False
         Finally
             ' Also reached when Open failed; closing a connection that never opened does not
@@ -194,15 +194,15 @@ Partial Public Class SmartSyncManager
                     mgr = Nothing
                 Catch ex As Exception
                     Dim strMsg As String = "Failed to import from SYLANOR Customer Excel files"
-                    SyncErrorLog.AppendLine(strMsg)
                     ' Stops the remaining customer rows; the outer Catch returns False.
-                    Throw New Exception(strMsg)
+                    Throw New Exception(strMsg & ": " & ex.Message, ex)
 
                 End Try
 
             Next
             MySuccess = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             MySuccess = False
         Finally
             cn.Close()
@@ -278,15 +278,15 @@ Partial Public Class SmartSyncManager
                     mgr = Nothing
                 Catch ex As Exception
                     Dim strMsg As String = "Failed to import from SYLANOR Customer Invoice Excel files"
-                    SyncErrorLog.AppendLine(strMsg)
                     ' Stops the remaining sales invoice rows; the outer Catch returns False.
-                    Throw New Exception(strMsg)
+                    Throw New Exception(strMsg & ": " & ex.Message, ex)
 
                 End Try
 
             Next
             MySuccess = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             MySuccess = False
         Finally
             cn.Close()
@@ -364,16 +364,16 @@ Partial Public Class SmartSyncManager
                 Catch ex As Exception
 
                     Dim strMsg As String = "Failed to import from SYLANOR Customer Credit Note Excel files"
-                    SyncErrorLog.AppendLine(strMsg)
                     ' Stops the remaining customer credit note rows; the outer Catch returns
                     ' False.
-                    Throw New Exception(strMsg)
+                    Throw New Exception(strMsg & ": " & ex.Message, ex)
 
                 End Try
 
             Next
             MySuccess = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             MySuccess = False
         Finally
             cn.Close()
@@ -452,15 +452,15 @@ Partial Public Class SmartSyncManager
                 Catch ex As Exception
 
                     Dim strMsg As String = "Failed to import from SYLANOR Customer Debit Note Excel files"
-                    SyncErrorLog.AppendLine(strMsg)
                     ' Stops the remaining customer debit note rows; the outer Catch returns False.
-                    Throw New Exception(strMsg)
+                    Throw New Exception(strMsg & ": " & ex.Message, ex)
 
                 End Try
 
             Next
             MySuccess = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             MySuccess = False
         Finally
             cn.Close()
@@ -538,15 +538,15 @@ Partial Public Class SmartSyncManager
                 Catch ex As Exception
 
                     Dim strMsg As String = "Failed to import from SYLANOR Supplier Excel files"
-                    SyncErrorLog.AppendLine(strMsg)
                     ' Stops the remaining supplier rows; the outer Catch returns False.
-                    Throw New Exception(strMsg)
+                    Throw New Exception(strMsg & ": " & ex.Message, ex)
 
                 End Try
 
             Next
             MySuccess = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             MySuccess = False
         Finally
             cn.Close()
@@ -623,15 +623,15 @@ Partial Public Class SmartSyncManager
                 Catch ex As Exception
 
                     Dim strMsg As String = "Failed to import from SYLANOR Supplier Invoice Excel files"
-                    SyncErrorLog.AppendLine(strMsg)
                     ' Stops the remaining supplier invoice rows; the outer Catch returns False.
-                    Throw New Exception(strMsg)
+                    Throw New Exception(strMsg & ": " & ex.Message, ex)
 
                 End Try
 
             Next
             MySuccess = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             MySuccess = False
         Finally
             cn.Close()
@@ -710,16 +710,16 @@ Partial Public Class SmartSyncManager
                 Catch ex As Exception
 
                     Dim strMsg As String = "Failed to import from SYLANOR Supplier Credit Note Excel files"
-                    SyncErrorLog.AppendLine(strMsg)
                     ' Stops the remaining supplier credit note rows; the outer Catch returns
                     ' False.
-                    Throw New Exception(strMsg)
+                    Throw New Exception(strMsg & ": " & ex.Message, ex)
 
                 End Try
 
             Next
             MySuccess = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             MySuccess = False
         Finally
             cn.Close()

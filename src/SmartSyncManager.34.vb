@@ -81,11 +81,9 @@ Partial Public Class SmartSyncManager
                     vSmartIntegrationTaskManager = Nothing
                 Catch ex As Exception
                     Dim vMessage As String = "Failed to import from SYLANOR Supplier Debit Note Excel files"
-                    SyncErrorLog.AppendLine(vMessage)
-                    ' The new exception carries only the fixed message, not ex. Once the outer
-                    ' handler turns it into False, the line appended above is the only trace this
-                    ' method leaves of which import failed.
-                    Throw New Exception(vMessage)
+                    ' The new exception carries the fixed message and the message of ex. The
+                    ' outer handler appends it to SyncErrorLog and turns it into False.
+                    Throw New Exception(vMessage & ": " & ex.Message, ex)
                 End Try
             Next
 
@@ -93,6 +91,7 @@ Partial Public Class SmartSyncManager
             ' empty result, meaning no active project for this task, also counts as success.
             vSuccessAll = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             vSuccessAll = False
         Finally
             ' This also runs when Open failed. Closing a connection that never opened does
@@ -167,15 +166,15 @@ Partial Public Class SmartSyncManager
                     vSmartIntegrationTaskManager = Nothing
                 Catch ex As Exception
                     Dim vMessage As String = "Failed to import from BRAVETOR Customer Excel files"
-                    SyncErrorLog.AppendLine(vMessage)
                     ' Caught by the outer handler: the remaining projects are skipped and the
                     ' method returns False.
-                    Throw New Exception(vMessage)
+                    Throw New Exception(vMessage & ": " & ex.Message, ex)
                 End Try
             Next
 
             vSuccessAll = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             vSuccessAll = False
         Finally
             NewSQLConn.Close()
@@ -242,15 +241,15 @@ Partial Public Class SmartSyncManager
                     vSmartIntegrationTaskManager = Nothing
                 Catch ex As Exception
                     Dim vMessage As String = "Failed to import from BRAVETOR Customer Invoice Excel files"
-                    SyncErrorLog.AppendLine(vMessage)
                     ' Caught by the outer handler: the remaining projects are skipped and the
                     ' method returns False.
-                    Throw New Exception(vMessage)
+                    Throw New Exception(vMessage & ": " & ex.Message, ex)
                 End Try
             Next
 
             vSuccessAll = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             vSuccessAll = False
         Finally
             NewSQLConn.Close()
@@ -317,15 +316,15 @@ Partial Public Class SmartSyncManager
                     vSmartIntegrationTaskManager = Nothing
                 Catch ex As Exception
                     Dim vMessage As String = "Failed to import from BRAVETOR Customer Credit Note Excel files"
-                    SyncErrorLog.AppendLine(vMessage)
                     ' Caught by the outer handler: the remaining projects are skipped and the
                     ' method returns False.
-                    Throw New Exception(vMessage)
+                    Throw New Exception(vMessage & ": " & ex.Message, ex)
                 End Try
             Next
 
             vSuccessAll = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             vSuccessAll = False
         Finally
             NewSQLConn.Close()
@@ -392,15 +391,15 @@ Partial Public Class SmartSyncManager
                     vSmartIntegrationTaskManager = Nothing
                 Catch ex As Exception
                     Dim vMessage As String = "Failed to import from BRAVETOR Customer Debit Note Excel files"
-                    SyncErrorLog.AppendLine(vMessage)
                     ' Caught by the outer handler: the remaining projects are skipped and the
                     ' method returns False.
-                    Throw New Exception(vMessage)
+                    Throw New Exception(vMessage & ": " & ex.Message, ex)
                 End Try
             Next
 
             vSuccessAll = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             vSuccessAll = False
         Finally
             NewSQLConn.Close()
@@ -467,15 +466,15 @@ Partial Public Class SmartSyncManager
                     vSmartIntegrationTaskManager = Nothing
                 Catch ex As Exception
                     Dim vMessage As String = "Failed to import from BRAVETOR Supplier Excel files"
-                    SyncErrorLog.AppendLine(vMessage)
                     ' Caught by the outer handler: the remaining projects are skipped and the
                     ' method returns False.
-                    Throw New Exception(vMessage)
+                    Throw New Exception(vMessage & ": " & ex.Message, ex)
                 End Try
             Next
 
             vSuccessAll = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             vSuccessAll = False
         Finally
             NewSQLConn.Close()
@@ -542,15 +541,15 @@ Partial Public Class SmartSyncManager
                     vSmartIntegrationTaskManager = Nothing
                 Catch ex As Exception
                     Dim vMessage As String = "Failed to import from BRAVETOR Supplier Invoice Excel files"
-                    SyncErrorLog.AppendLine(vMessage)
                     ' Caught by the outer handler: the remaining projects are skipped and the
                     ' method returns False.
-                    Throw New Exception(vMessage)
+                    Throw New Exception(vMessage & ": " & ex.Message, ex)
                 End Try
             Next
 
             vSuccessAll = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             vSuccessAll = False
         Finally
             NewSQLConn.Close()
@@ -617,16 +616,16 @@ Partial Public Class SmartSyncManager
                     vSmartIntegrationTaskManager = Nothing
                 Catch ex As Exception
                     Dim vMessage As String = "Failed to import from BRAVETOR Supplier Credit Note Excel files"
-                    SyncErrorLog.AppendLine(vMessage)
                     ' Caught by the outer handler: the remaining projects are skipped and the
                     ' method returns False.
-                    Throw New Exception(vMessage)
+                    Throw New Exception(vMessage & ": " & ex.Message, ex)
                 End Try
             Next
 
             ' Reached only when every project finished. An empty project list also returns True.
             vSuccessAll = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             vSuccessAll = False
         Finally
             ' This also runs when Open failed. Closing a connection that never opened does

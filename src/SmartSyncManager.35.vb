@@ -53,8 +53,8 @@ Partial Public Class SmartSyncManager
             For Each NextRow As DataRow In lDt.Rows
                 ' ToString turns a DBNull column into an empty string, so an unset value reaches
                 ' the task manager as "" rather than Nothing. A column missing from the result
-                ' throws here, outside the inner Try. That ends the run with False and adds no
-                ' line to SyncErrorLog.
+                ' throws here, outside the inner Try. That ends the run with False, and the outer
+                ' Catch adds its message to SyncErrorLog.
                 Dim AcIntegrationProjectMID As String = NextRow("AcIntegrationProjectMID").ToString
                 Dim AcIntegrationTaskMID As String = NextRow("AcIntegrationTaskMID").ToString
                 Dim AcCompanyID As String = NextRow("AcCompanyID").ToString
@@ -97,20 +97,19 @@ Partial Public Class SmartSyncManager
                     lSmartIntegrationTaskManager.CSVDelimiter = CSVDelimiter
                     lSmartIntegrationTaskManager.DoTask_BRAVETOR_IMPORT_SUP_DN()
                     ' Reached only when the task returns normally. If the task throws, nothing is
-                    ' read back from the task manager's log, and only the fixed message below is
-                    ' added.
+                    ' read back from the task manager's log, and the fixed message below is added
+                    ' with the caught exception's message.
                     SyncErrorLog = lSmartIntegrationTaskManager.SyncErrorLog
                     lSmartIntegrationTaskManager = Nothing
 
 
                 Catch ex As Exception
-                    ' The caught exception is not kept. The log and the new exception both carry
-                    ' only this fixed text.
+                    ' The new exception carries this fixed text and the caught exception's
+                    ' message, and the outer Catch writes it to the log.
                     Dim lErrorMessage As String = "Failed to import from BRAVETOR Supplier Debit Note Excel files"
-                    SyncErrorLog.AppendLine(lErrorMessage)
                     ' Leaves the loop for the outer Catch, which returns False and leaves the
                     ' remaining rows unprocessed.
-                    Throw New Exception(lErrorMessage)
+                    Throw New Exception(lErrorMessage & ": " & ex.Message, ex)
                 End Try
 
             Next
@@ -120,8 +119,9 @@ Partial Public Class SmartSyncManager
             DoProcess_BRAVETOR_IMPORT_SUP_DEBIT_NOTE = True
 
         Catch ex As Exception
-            ' The exception is not rethrown, so callers see only False. SyncErrorLog explains the
-            ' failure only when it came from inside a task.
+            ' The exception is not rethrown, so callers see only False. Its message is written to
+            ' SyncErrorLog.
+            SyncErrorLog.AppendLine(ex.Message)
             DoProcess_BRAVETOR_IMPORT_SUP_DEBIT_NOTE = False
         Finally
             ' Close on a connection that never opened does nothing, so this also runs when Open
@@ -204,10 +204,9 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim lErrorMessage As String = "Failed to import from RENDATIX Customer Excel files"
-                    SyncErrorLog.AppendLine(lErrorMessage)
                     ' Sends control to the outer Catch, which returns False and skips the
                     ' remaining projects.
-                    Throw New Exception(lErrorMessage)
+                    Throw New Exception(lErrorMessage & ": " & ex.Message, ex)
                 End Try
 
             Next
@@ -218,6 +217,7 @@ Partial Public Class SmartSyncManager
         Catch ex As Exception
             ' Callers get only False. The reason appears in SyncErrorLog only when the failure
             ' came from inside a task.
+            SyncErrorLog.AppendLine(ex.Message)
             DoProcess_RENDATIX_IMPORT_CUSTOMER = False
         Finally
             lSqlConn.Close()
@@ -295,10 +295,9 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim lErrorMessage As String = "Failed to import from RENDATIX Customer Invoice Excel files"
-                    SyncErrorLog.AppendLine(lErrorMessage)
                     ' Sends control to the outer Catch, which returns False and leaves later
                     ' project rows unprocessed.
-                    Throw New Exception(lErrorMessage)
+                    Throw New Exception(lErrorMessage & ": " & ex.Message, ex)
                 End Try
 
             Next
@@ -307,6 +306,7 @@ Partial Public Class SmartSyncManager
             DoProcess_RENDATIX_IMPORT_CUS_INVOICE = True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             DoProcess_RENDATIX_IMPORT_CUS_INVOICE = False
         Finally
             lSqlConn.Close()
@@ -372,7 +372,7 @@ Partial Public Class SmartSyncManager
                     lSmartIntegrationTaskManager.ServiceUsername = ServiceUsername
                     lSmartIntegrationTaskManager.ServicePassword = ServicePassword
                     lSmartIntegrationTaskManager.TaskMethod = TaskMethod
-                    lSmartIntegrationTaskManager.TaskType = TaskMethod
+                    lSmartIntegrationTaskManager.TaskType = TaskType
                     lSmartIntegrationTaskManager.FileFormatFileName = FileFormatFileName
                     lSmartIntegrationTaskManager.FileFormatType = FileFormatType
                     lSmartIntegrationTaskManager.CSVDelimiter = CSVDelimiter
@@ -384,10 +384,9 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim lErrorMessage As String = "Failed to import from RENDATIX Customer Credit Note Excel files"
-                    SyncErrorLog.AppendLine(lErrorMessage)
                     ' Sends control to the outer Catch, which returns False and skips later
                     ' projects.
-                    Throw New Exception(lErrorMessage)
+                    Throw New Exception(lErrorMessage & ": " & ex.Message, ex)
                 End Try
 
             Next
@@ -396,6 +395,7 @@ Partial Public Class SmartSyncManager
             DoProcess_RENDATIX_IMPORT_CUS_CREDIT_NOTE = True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             DoProcess_RENDATIX_IMPORT_CUS_CREDIT_NOTE = False
         Finally
             lSqlConn.Close()
@@ -461,7 +461,7 @@ Partial Public Class SmartSyncManager
                     lSmartIntegrationTaskManager.ServiceUsername = ServiceUsername
                     lSmartIntegrationTaskManager.ServicePassword = ServicePassword
                     lSmartIntegrationTaskManager.TaskMethod = TaskMethod
-                    lSmartIntegrationTaskManager.TaskType = TaskMethod
+                    lSmartIntegrationTaskManager.TaskType = TaskType
                     lSmartIntegrationTaskManager.FileFormatFileName = FileFormatFileName
                     lSmartIntegrationTaskManager.FileFormatType = FileFormatType
                     lSmartIntegrationTaskManager.CSVDelimiter = CSVDelimiter
@@ -473,10 +473,9 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim lErrorMessage As String = "Failed to import from RENDATIX Customer Debit Note Excel files"
-                    SyncErrorLog.AppendLine(lErrorMessage)
                     ' Sends control to the outer Catch, which returns False and skips later
                     ' projects.
-                    Throw New Exception(lErrorMessage)
+                    Throw New Exception(lErrorMessage & ": " & ex.Message, ex)
                 End Try
 
             Next
@@ -485,6 +484,7 @@ Partial Public Class SmartSyncManager
             DoProcess_RENDATIX_IMPORT_CUS_DEBIT_NOTE = True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             DoProcess_RENDATIX_IMPORT_CUS_DEBIT_NOTE = False
         Finally
             lSqlConn.Close()
@@ -562,10 +562,9 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim lErrorMessage As String = "Failed to import from RENDATIX Supplier Excel files"
-                    SyncErrorLog.AppendLine(lErrorMessage)
                     ' Sends control to the outer Catch, which returns False and skips later
                     ' projects.
-                    Throw New Exception(lErrorMessage)
+                    Throw New Exception(lErrorMessage & ": " & ex.Message, ex)
                 End Try
 
             Next
@@ -574,6 +573,7 @@ Partial Public Class SmartSyncManager
             DoProcess_RENDATIX_IMPORT_SUPPLIER = True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             DoProcess_RENDATIX_IMPORT_SUPPLIER = False
         Finally
             lSqlConn.Close()
@@ -639,7 +639,7 @@ Partial Public Class SmartSyncManager
                     lSmartIntegrationTaskManager.ServiceUsername = ServiceUsername
                     lSmartIntegrationTaskManager.ServicePassword = ServicePassword
                     lSmartIntegrationTaskManager.TaskMethod = TaskMethod
-                    lSmartIntegrationTaskManager.TaskType = TaskMethod
+                    lSmartIntegrationTaskManager.TaskType = TaskType
                     lSmartIntegrationTaskManager.FileFormatFileName = FileFormatFileName
                     lSmartIntegrationTaskManager.FileFormatType = FileFormatType
                     lSmartIntegrationTaskManager.CSVDelimiter = CSVDelimiter
@@ -651,10 +651,9 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim lErrorMessage As String = "Failed to import from RENDATIX Supplier Invoice Excel files"
-                    SyncErrorLog.AppendLine(lErrorMessage)
                     ' Sends control to the outer Catch, which returns False and skips later
                     ' projects.
-                    Throw New Exception(lErrorMessage)
+                    Throw New Exception(lErrorMessage & ": " & ex.Message, ex)
                 End Try
 
             Next
@@ -663,6 +662,7 @@ Partial Public Class SmartSyncManager
             DoProcess_RENDATIX_IMPORT_SUP_INVOICE = True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             DoProcess_RENDATIX_IMPORT_SUP_INVOICE = False
         Finally
             lSqlConn.Close()
@@ -728,7 +728,7 @@ Partial Public Class SmartSyncManager
                     lSmartIntegrationTaskManager.ServiceUsername = ServiceUsername
                     lSmartIntegrationTaskManager.ServicePassword = ServicePassword
                     lSmartIntegrationTaskManager.TaskMethod = TaskMethod
-                    lSmartIntegrationTaskManager.TaskType = TaskMethod
+                    lSmartIntegrationTaskManager.TaskType = TaskType
                     lSmartIntegrationTaskManager.FileFormatFileName = FileFormatFileName
                     lSmartIntegrationTaskManager.FileFormatType = FileFormatType
                     lSmartIntegrationTaskManager.CSVDelimiter = CSVDelimiter
@@ -740,10 +740,9 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim lErrorMessage As String = "Failed to import from RENDATIX Supplier Credit Note Excel files"
-                    SyncErrorLog.AppendLine(lErrorMessage)
                     ' Sends control to the outer Catch, which returns False and skips later
                     ' projects.
-                    Throw New Exception(lErrorMessage)
+                    Throw New Exception(lErrorMessage & ": " & ex.Message, ex)
                 End Try
 
             Next
@@ -752,6 +751,7 @@ Partial Public Class SmartSyncManager
             DoProcess_RENDATIX_IMPORT_SUP_CREDIT_NOTE = True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             DoProcess_RENDATIX_IMPORT_SUP_CREDIT_NOTE = False
         Finally
             lSqlConn.Close()

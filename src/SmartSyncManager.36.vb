@@ -10,8 +10,8 @@ Partial Public Class SmartSyncManager
     ''' never updates them itself.
     ''' </summary>
     ''' <summary>
-    ''' Must be set before a DoProcess call. A failing row appends to it, and a Nothing value makes
-    ''' the Catch itself throw, which still ends in a False result but leaves no log line.
+    ''' Must be set before a DoProcess call. A failure is appended to it, so a Nothing value makes
+    ''' the Catch itself throw.
     ''' </summary>
 
 
@@ -45,8 +45,8 @@ Partial Public Class SmartSyncManager
             ' With no matching rows the loop is skipped and the method still returns True.
             For Each dr As DataRow In dt.Rows
                 ' A DBNull column reads as an empty string. A column missing from the result
-                ' throws before the inner Try, so it reaches the outer Catch with nothing added to
-                ' SyncErrorLog.
+                ' throws before the inner Try, so it reaches the outer Catch, which adds its
+                ' message to SyncErrorLog.
                 Dim AcIntegrationProjectMID As String = dr.Item("AcIntegrationProjectMID").ToString
                 Dim AcIntegrationTaskMID As String = dr.Item("AcIntegrationTaskMID").ToString
                 Dim AcCompanyID As String = dr.Item("AcCompanyID").ToString
@@ -78,7 +78,7 @@ Partial Public Class SmartSyncManager
                     ItMgr.ServiceUsername = ServiceUsername
                     ItMgr.ServicePassword = ServicePassword
                     ItMgr.TaskMethod = TaskMethod
-                    ItMgr.TaskType = TaskMethod
+                    ItMgr.TaskType = TaskType
                     ItMgr.FileFormatFileName = FileFormatFileName
                     ItMgr.FileFormatType = FileFormatType
                     ItMgr.CSVDelimiter = CSVDelimiter
@@ -90,17 +90,15 @@ Partial Public Class SmartSyncManager
                     ItMgr = Nothing
                 Catch ex As Exception
                     Dim strError As String = "Failed to import from RENDATIX Supplier Debit Note Excel files"
-                    ' Appended before rethrowing, because the outer Catch records nothing. This
-                    ' line is the only trace the failure leaves.
-                    SyncErrorLog.AppendLine(strError)
-                    ' The new exception leaves the loop for the outer Catch. Rows after the first
-                    ' failing one are not run, the method returns False, and only this fixed
-                    ' message goes with the failure.
-                    Throw New Exception(strError)
+                    ' The new exception leaves the loop for the outer Catch, which logs this fixed
+                    ' message with the caught exception's message. Rows after the first failing
+                    ' one are not run, and the method returns False.
+                    Throw New Exception(strError & ": " & ex.Message, ex)
                 End Try
             Next
             OK = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             OK = False
         Finally
             ' Also runs when Open failed. SqlConnection.Close on a connection that is not open
@@ -162,7 +160,7 @@ Partial Public Class SmartSyncManager
                     ItMgr.ServiceUsername = ServiceUsername
                     ItMgr.ServicePassword = ServicePassword
                     ItMgr.TaskMethod = TaskMethod
-                    ItMgr.TaskType = TaskMethod
+                    ItMgr.TaskType = TaskType
                     ItMgr.FileFormatFileName = FileFormatFileName
                     ItMgr.FileFormatType = FileFormatType
                     ItMgr.CSVDelimiter = CSVDelimiter
@@ -173,13 +171,13 @@ Partial Public Class SmartSyncManager
                     ItMgr = Nothing
                 Catch ex As Exception
                     Dim strError As String = "Failed to process EVVALOR Customer Debit Note Excel files"
-                    SyncErrorLog.AppendLine(strError)
                     ' Stops the remaining EVVALOR rows and makes the method return False.
-                    Throw New Exception(strError)
+                    Throw New Exception(strError & ": " & ex.Message, ex)
                 End Try
             Next
             OK = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             OK = False
         Finally
             cn.Close()
@@ -239,7 +237,7 @@ Partial Public Class SmartSyncManager
                     ItMgr.ServiceUsername = ServiceUsername
                     ItMgr.ServicePassword = ServicePassword
                     ItMgr.TaskMethod = TaskMethod
-                    ItMgr.TaskType = TaskMethod
+                    ItMgr.TaskType = TaskType
                     ItMgr.FileFormatFileName = FileFormatFileName
                     ItMgr.FileFormatType = FileFormatType
                     ItMgr.CSVDelimiter = CSVDelimiter
@@ -250,14 +248,14 @@ Partial Public Class SmartSyncManager
                     ItMgr = Nothing
                 Catch ex As Exception
                     Dim strError As String = "Failed to import from MELMERIO Customer Excel files"
-                    SyncErrorLog.AppendLine(strError)
                     ' Stops the remaining MELMERIO customer rows and makes the method return
                     ' False.
-                    Throw New Exception(strError)
+                    Throw New Exception(strError & ": " & ex.Message, ex)
                 End Try
             Next
             OK = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             OK = False
         Finally
             cn.Close()
@@ -315,7 +313,7 @@ Partial Public Class SmartSyncManager
                     ItMgr.ServiceUsername = ServiceUsername
                     ItMgr.ServicePassword = ServicePassword
                     ItMgr.TaskMethod = TaskMethod
-                    ItMgr.TaskType = TaskMethod
+                    ItMgr.TaskType = TaskType
                     ItMgr.FileFormatFileName = FileFormatFileName
                     ItMgr.FileFormatType = FileFormatType
                     ItMgr.CSVDelimiter = CSVDelimiter
@@ -326,13 +324,13 @@ Partial Public Class SmartSyncManager
                     ItMgr = Nothing
                 Catch ex As Exception
                     Dim strError As String = "Failed to import from MELMERIO Customer Invoice Excel files"
-                    SyncErrorLog.AppendLine(strError)
                     ' Stops the remaining MELMERIO invoice rows and makes the method return False.
-                    Throw New Exception(strError)
+                    Throw New Exception(strError & ": " & ex.Message, ex)
                 End Try
             Next
             OK = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             OK = False
         Finally
             cn.Close()
@@ -390,7 +388,7 @@ Partial Public Class SmartSyncManager
                     ItMgr.ServiceUsername = ServiceUsername
                     ItMgr.ServicePassword = ServicePassword
                     ItMgr.TaskMethod = TaskMethod
-                    ItMgr.TaskType = TaskMethod
+                    ItMgr.TaskType = TaskType
                     ItMgr.FileFormatFileName = FileFormatFileName
                     ItMgr.FileFormatType = FileFormatType
                     ItMgr.CSVDelimiter = CSVDelimiter
@@ -401,14 +399,14 @@ Partial Public Class SmartSyncManager
                     ItMgr = Nothing
                 Catch ex As Exception
                     Dim strError As String = "Failed to import from MELMERIO Customer Cash Sales Excel files"
-                    SyncErrorLog.AppendLine(strError)
                     ' Stops the remaining MELMERIO cash sales rows and makes the method return
                     ' False.
-                    Throw New Exception(strError)
+                    Throw New Exception(strError & ": " & ex.Message, ex)
                 End Try
             Next
             OK = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             OK = False
         Finally
             cn.Close()
@@ -466,7 +464,7 @@ Partial Public Class SmartSyncManager
                     ItMgr.ServiceUsername = ServiceUsername
                     ItMgr.ServicePassword = ServicePassword
                     ItMgr.TaskMethod = TaskMethod
-                    ItMgr.TaskType = TaskMethod
+                    ItMgr.TaskType = TaskType
                     ItMgr.FileFormatFileName = FileFormatFileName
                     ItMgr.FileFormatType = FileFormatType
                     ItMgr.CSVDelimiter = CSVDelimiter
@@ -477,14 +475,14 @@ Partial Public Class SmartSyncManager
                     ItMgr = Nothing
                 Catch ex As Exception
                     Dim strError As String = "Failed to import from MELMERIO Customer Credit Note Excel files"
-                    SyncErrorLog.AppendLine(strError)
                     ' Stops the remaining MELMERIO credit note rows and makes the method return
                     ' False.
-                    Throw New Exception(strError)
+                    Throw New Exception(strError & ": " & ex.Message, ex)
                 End Try
             Next
             OK = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             OK = False
         Finally
             cn.Close()
@@ -542,7 +540,7 @@ Partial Public Class SmartSyncManager
                     ItMgr.ServiceUsername = ServiceUsername
                     ItMgr.ServicePassword = ServicePassword
                     ItMgr.TaskMethod = TaskMethod
-                    ItMgr.TaskType = TaskMethod
+                    ItMgr.TaskType = TaskType
                     ItMgr.FileFormatFileName = FileFormatFileName
                     ItMgr.FileFormatType = FileFormatType
                     ItMgr.CSVDelimiter = CSVDelimiter
@@ -553,14 +551,14 @@ Partial Public Class SmartSyncManager
                     ItMgr = Nothing
                 Catch ex As Exception
                     Dim strError As String = "Failed to import from MELMERIO Customer Debit Note Excel files"
-                    SyncErrorLog.AppendLine(strError)
                     ' Stops the remaining MELMERIO customer debit note rows and makes the method
                     ' return False.
-                    Throw New Exception(strError)
+                    Throw New Exception(strError & ": " & ex.Message, ex)
                 End Try
             Next
             OK = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             OK = False
         Finally
             cn.Close()
@@ -618,7 +616,7 @@ Partial Public Class SmartSyncManager
                     ItMgr.ServiceUsername = ServiceUsername
                     ItMgr.ServicePassword = ServicePassword
                     ItMgr.TaskMethod = TaskMethod
-                    ItMgr.TaskType = TaskMethod
+                    ItMgr.TaskType = TaskType
                     ItMgr.FileFormatFileName = FileFormatFileName
                     ItMgr.FileFormatType = FileFormatType
                     ItMgr.CSVDelimiter = CSVDelimiter
@@ -629,14 +627,14 @@ Partial Public Class SmartSyncManager
                     ItMgr = Nothing
                 Catch ex As Exception
                     Dim strError As String = "Failed to import from MELMERIO Supplier Excel files"
-                    SyncErrorLog.AppendLine(strError)
                     ' Stops the remaining MELMERIO supplier rows and makes the method return
                     ' False.
-                    Throw New Exception(strError)
+                    Throw New Exception(strError & ": " & ex.Message, ex)
                 End Try
             Next
             OK = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             OK = False
         Finally
             cn.Close()

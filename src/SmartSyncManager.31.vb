@@ -90,13 +90,10 @@ Partial Public Class SmartSyncManager
                     newTask = Nothing
                 Catch ex As Exception
                     Dim errMsg As String = "Failed to import from Dorvitia Customer Credit Note Excel files"
-                    ' SyncErrorLog must not be Nothing here. Otherwise AppendLine throws inside
-                    ' this Catch and the message is lost, though the method still returns False.
-                    SyncErrorLog.AppendLine(errMsg)
                     ' This throw is caught by the outer Catch of the same method, so the first
                     ' failing row ends the loop. Later rows are not run, the method returns False,
-                    ' and the log holds only the message above, not the worker's exception.
-                    Throw New Exception(errMsg)
+                    ' and the log holds the message above with the worker's exception message.
+                    Throw New Exception(errMsg & ": " & ex.Message, ex)
                 End Try
             Next
 
@@ -105,6 +102,7 @@ Partial Public Class SmartSyncManager
             Success = True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             Success = False
         Finally
             ' The connection stays open through every import in the loop and is closed here on
@@ -180,16 +178,16 @@ Partial Public Class SmartSyncManager
                     newTask = Nothing
                 Catch ex As Exception
                     Dim errMsg As String = "Failed to import from Dorvitia Customer Debit Note Excel files"
-                    SyncErrorLog.AppendLine(errMsg)
                     ' This ends the loop. Remaining projects for this task are skipped and the
                     ' method returns False.
-                    Throw New Exception(errMsg)
+                    Throw New Exception(errMsg & ": " & ex.Message, ex)
                 End Try
             Next
 
             Success = True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             Success = False
         Finally
             dbConn.Close()
@@ -263,16 +261,16 @@ Partial Public Class SmartSyncManager
                     newTask = Nothing
                 Catch ex As Exception
                     Dim errMsg As String = "Failed to import from MELDARIA Customer Invoice Excel files"
-                    SyncErrorLog.AppendLine(errMsg)
                     ' This ends the loop. Remaining projects for this task are skipped and the
                     ' method returns False.
-                    Throw New Exception(errMsg)
+                    Throw New Exception(errMsg & ": " & ex.Message, ex)
                 End Try
             Next
 
             Success = True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             Success = False
         Finally
             dbConn.Close()
@@ -345,16 +343,16 @@ Partial Public Class SmartSyncManager
                     newTask = Nothing
                 Catch ex As Exception
                     Dim errMsg As String = "Failed to import from MELDARIA Customer Credit Note Excel files"
-                    SyncErrorLog.AppendLine(errMsg)
                     ' This ends the loop. Remaining projects for this task are skipped and the
                     ' method returns False.
-                    Throw New Exception(errMsg)
+                    Throw New Exception(errMsg & ": " & ex.Message, ex)
                 End Try
             Next
 
             Success = True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             Success = False
         Finally
             dbConn.Close()
@@ -428,16 +426,16 @@ Partial Public Class SmartSyncManager
                     newTask = Nothing
                 Catch ex As Exception
                     Dim errMsg As String = "Failed to import from MELDARIA Customer Debit Note Excel files"
-                    SyncErrorLog.AppendLine(errMsg)
                     ' This ends the loop. Remaining projects for this task are skipped and the
                     ' method returns False.
-                    Throw New Exception(errMsg)
+                    Throw New Exception(errMsg & ": " & ex.Message, ex)
                 End Try
             Next
 
             Success = True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             Success = False
         Finally
             dbConn.Close()
@@ -511,16 +509,16 @@ Partial Public Class SmartSyncManager
                     newTask = Nothing
                 Catch ex As Exception
                     Dim errMsg As String = "Failed to import from MELDARIA Supplier Invoice Excel files"
-                    SyncErrorLog.AppendLine(errMsg)
                     ' This ends the loop. Remaining projects for this task are skipped and the
                     ' method returns False.
-                    Throw New Exception(errMsg)
+                    Throw New Exception(errMsg & ": " & ex.Message, ex)
                 End Try
             Next
 
             Success = True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             Success = False
         Finally
             dbConn.Close()
@@ -594,16 +592,16 @@ Partial Public Class SmartSyncManager
                     newTask = Nothing
                 Catch ex As Exception
                     Dim errMsg As String = "Failed to import from MELDARIA Supplier Credit Note Excel files"
-                    SyncErrorLog.AppendLine(errMsg)
                     ' This ends the loop. Remaining projects for this task are skipped and the
                     ' method returns False.
-                    Throw New Exception(errMsg)
+                    Throw New Exception(errMsg & ": " & ex.Message, ex)
                 End Try
             Next
 
             Success = True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             Success = False
         Finally
             dbConn.Close()
@@ -677,16 +675,16 @@ Partial Public Class SmartSyncManager
                     newTask = Nothing
                 Catch ex As Exception
                     Dim errMsg As String = "Failed to import from MELDARIA Supplier Debit Note Excel files"
-                    SyncErrorLog.AppendLine(errMsg)
                     ' This ends the loop. Remaining projects for this task are skipped and the
                     ' method returns False.
-                    Throw New Exception(errMsg)
+                    Throw New Exception(errMsg & ": " & ex.Message, ex)
                 End Try
             Next
 
             Success = True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             Success = False
         Finally
             dbConn.Close()

@@ -79,7 +79,7 @@ Partial Public Class SmartSyncManager
             For Each r As DataRow In dtTask.Rows
                 ' A NULL column becomes an empty string through DBNull.ToString, so unset settings
                 ' reach the task as "" rather than Nothing. A column missing from the result set
-                ' throws here, outside the inner Try, so nothing is logged for it.
+                ' throws here, outside the inner Try, and the outer Catch logs it.
                 Dim strIntegrationProjectMID As String = r("AcIntegrationProjectMID").ToString
                 Dim strTaskMID As String = r("AcIntegrationTaskMID").ToString
                 Dim strCurrentAcCompanyID As String = r("AcCompanyID").ToString
@@ -139,11 +139,11 @@ Partial Public Class SmartSyncManager
                     fnTask = Nothing
                 Catch ex As Exception
                     Dim errMsg As String = "Failed to import from BRAVATEC Customer Invoice Excel files"
-                    Me.SyncErrorLog.AppendLine(errMsg)
                     ' Rethrowing ends the For Each, so rows after the failing one do not run in
-                    ' this call, and the outer Catch turns it into a False return. Only this fixed
-                    ' text is appended to SyncErrorLog; the caught exception's own message is not.
-                    Throw New Exception(errMsg)
+                    ' this call, and the outer Catch turns it into a False return. The outer Catch
+                    ' appends this fixed text, with the caught exception's own message, to
+                    ' SyncErrorLog.
+                    Throw New Exception(errMsg & ": " & ex.Message, ex)
                 End Try
             Next
 
@@ -152,9 +152,10 @@ Partial Public Class SmartSyncManager
             nResult = True
 
         Catch ex As Exception
-            ' Any failure ends here without a log entry of its own. That covers an open or fill
-            ' error, a column missing from a task row, and a task failure already logged by the
-            ' inner Catch.
+            ' Any failure ends here and is appended to SyncErrorLog. That covers an open or fill
+            ' error, a column missing from a task row, and a task failure rethrown by the inner
+            ' Catch.
+            Me.SyncErrorLog.AppendLine(ex.Message)
             nResult = False
         Finally
             ' This runs even when Open failed; closing a connection that never opened does not
@@ -243,16 +244,16 @@ Partial Public Class SmartSyncManager
                     fnTask = Nothing
                 Catch ex As Exception
                     Dim errMsg As String = "Failed to import from BRAVATEC Customer Credit Note Excel files"
-                    Me.SyncErrorLog.AppendLine(errMsg)
                     ' This ends the loop and becomes False in the outer Catch; later rows are
                     ' skipped.
-                    Throw New Exception(errMsg)
+                    Throw New Exception(errMsg & ": " & ex.Message, ex)
                 End Try
             Next
 
             nResult = True
 
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             nResult = False
         Finally
             ocon.Close()
@@ -339,16 +340,16 @@ Partial Public Class SmartSyncManager
                     fnTask = Nothing
                 Catch ex As Exception
                     Dim errMsg As String = "Failed to import from BRAVATEC Customer Debit Note Excel files"
-                    Me.SyncErrorLog.AppendLine(errMsg)
                     ' This ends the loop and becomes False in the outer Catch; later rows are
                     ' skipped.
-                    Throw New Exception(errMsg)
+                    Throw New Exception(errMsg & ": " & ex.Message, ex)
                 End Try
             Next
 
             nResult = True
 
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             nResult = False
         Finally
             ocon.Close()
@@ -436,16 +437,16 @@ Partial Public Class SmartSyncManager
                     fnTask = Nothing
                 Catch ex As Exception
                     Dim errMsg As String = "Failed to import from BRAVATEC Supplier Invoice Excel files"
-                    Me.SyncErrorLog.AppendLine(errMsg)
                     ' This ends the loop and becomes False in the outer Catch; later rows are
                     ' skipped.
-                    Throw New Exception(errMsg)
+                    Throw New Exception(errMsg & ": " & ex.Message, ex)
                 End Try
             Next
 
             nResult = True
 
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             nResult = False
         Finally
             ocon.Close()
@@ -532,16 +533,16 @@ Partial Public Class SmartSyncManager
                     fnTask = Nothing
                 Catch ex As Exception
                     Dim errMsg As String = "Failed to import from BRAVATEC Supplier Credit Note Excel files"
-                    Me.SyncErrorLog.AppendLine(errMsg)
                     ' This ends the loop and becomes False in the outer Catch; later rows are
                     ' skipped.
-                    Throw New Exception(errMsg)
+                    Throw New Exception(errMsg & ": " & ex.Message, ex)
                 End Try
             Next
 
             nResult = True
 
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             nResult = False
         Finally
             ocon.Close()
@@ -627,16 +628,16 @@ Partial Public Class SmartSyncManager
                     fnTask = Nothing
                 Catch ex As Exception
                     Dim errMsg As String = "Failed to import from BRAVATEC Supplier Debit Note Excel files"
-                    Me.SyncErrorLog.AppendLine(errMsg)
                     ' This ends the loop and becomes False in the outer Catch; later rows are
                     ' skipped.
-                    Throw New Exception(errMsg)
+                    Throw New Exception(errMsg & ": " & ex.Message, ex)
                 End Try
             Next
 
             nResult = True
 
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             nResult = False
         Finally
             ocon.Close()
@@ -725,16 +726,16 @@ Partial Public Class SmartSyncManager
                     fnTask = Nothing
                 Catch ex As Exception
                     Dim errMsg As String = "Failed to import from FENNEVEX Customer Invoice Excel files"
-                    Me.SyncErrorLog.AppendLine(errMsg)
                     ' This ends the loop and becomes False in the outer Catch; later rows are
                     ' skipped.
-                    Throw New Exception(errMsg)
+                    Throw New Exception(errMsg & ": " & ex.Message, ex)
                 End Try
             Next
 
             nResult = True
 
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             nResult = False
         Finally
             ocon.Close()
@@ -820,16 +821,16 @@ Partial Public Class SmartSyncManager
                     fnTask = Nothing
                 Catch ex As Exception
                     Dim errMsg As String = "Failed to import from FENNEVEX Customer Credit Note Excel files"
-                    Me.SyncErrorLog.AppendLine(errMsg)
                     ' This ends the loop and becomes False in the outer Catch; later rows are
                     ' skipped.
-                    Throw New Exception(errMsg)
+                    Throw New Exception(errMsg & ": " & ex.Message, ex)
                 End Try
             Next
 
             nResult = True
 
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             nResult = False
         Finally
             ocon.Close()

@@ -94,8 +94,8 @@ Partial Public Class SmartSyncManager
                 Dim sAcMyWavePowerBITaskMID As String = oRow("AcMyWavePowerBITaskMID").ToString()
                 Dim sAcCompanyID As String = oRow("AcCompanyID").ToString()
                 ' Convert.ToDateTime throws on DBNull, and this line is outside the inner Try.
-                ' A task row with no EffectiveDate therefore ends the method with False and
-                ' leaves no line in SyncErrorLog.
+                ' A task row with no EffectiveDate therefore ends the method with False, and
+                ' the outer Catch writes the error to SyncErrorLog.
                 Dim dEffectiveDate As Date = Convert.ToDateTime(oRow("EffectiveDate"))
                 Dim sAcMyWavePowerBIStoreID As String = oRow("AcMyWavePowerBIStoreID").ToString()
 
@@ -143,24 +143,23 @@ Partial Public Class SmartSyncManager
                     oMyWavePowerBITaskManager.DoTask_MYWAVE_POWERBI_FINANCE_ACFISCALYEAR()
                     ' This is read back after the task runs, so the log the manager holds at
                     ' the end becomes this class's log for the next row and for the caller. If
-                    ' DoTask throws, this line is skipped and the Catch appends to the log
+                    ' DoTask throws, this line is skipped and the outer Catch appends to the log
                     ' this class held before the call.
                     SyncErrorLog = oMyWavePowerBITaskManager.SyncErrorLog
                     oMyWavePowerBITaskManager = Nothing
                 Catch ex As Exception
                     Dim sMsg As String = "Failed to export to MyWave PowerBI"
-                    SyncErrorLog.AppendLine(sMsg)
                     ' Throwing here ends the For Each, so rows after a failed one are not
-                    ' uploaded in this run. The outer Catch turns this into a False return.
-                    ' The inner exception's message is carried neither into this new exception
-                    ' nor into the log line.
-                    Throw New Exception(sMsg)
+                    ' uploaded in this run. The outer Catch logs the new exception's message,
+                    ' which carries the inner exception's message, and returns False.
+                    Throw New Exception(sMsg & ": " & ex.Message, ex)
                 End Try
 
             Next
 
             bReturn = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
 
             bReturn = False
         Finally
@@ -201,8 +200,8 @@ Partial Public Class SmartSyncManager
                 Dim sAcMyWavePowerBIProjectMID As String = oRow("AcMyWavePowerBIProjectMID").ToString()
                 Dim sAcMyWavePowerBITaskMID As String = oRow("AcMyWavePowerBITaskMID").ToString()
                 Dim sAcCompanyID As String = oRow("AcCompanyID").ToString()
-                ' A DBNull here ends the method with False and no log line, because this is
-                ' outside the inner Try.
+                ' A DBNull here ends the method with False, logged by the outer Catch, because
+                ' this is outside the inner Try.
                 Dim dEffectiveDate As Date = Convert.ToDateTime(oRow("EffectiveDate"))
                 Dim sAcMyWavePowerBIStoreID As String = oRow("AcMyWavePowerBIStoreID").ToString()
 
@@ -239,16 +238,16 @@ Partial Public Class SmartSyncManager
                     oMyWavePowerBITaskManager = Nothing
                 Catch ex As Exception
                     Dim sMsg As String = "Failed to export to MyWave PowerBI"
-                    SyncErrorLog.AppendLine(sMsg)
                     ' This ends the loop, so later task rows are skipped, and the method
                     ' returns False.
-                    Throw New Exception(sMsg)
+                    Throw New Exception(sMsg & ": " & ex.Message, ex)
                 End Try
 
             Next
 
             bReturn = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
 
             bReturn = False
         Finally
@@ -287,8 +286,8 @@ Partial Public Class SmartSyncManager
                 Dim sAcMyWavePowerBIProjectMID As String = oRow("AcMyWavePowerBIProjectMID").ToString()
                 Dim sAcMyWavePowerBITaskMID As String = oRow("AcMyWavePowerBITaskMID").ToString()
                 Dim sAcCompanyID As String = oRow("AcCompanyID").ToString()
-                ' A DBNull here ends the method with False and no log line, because this is
-                ' outside the inner Try.
+                ' A DBNull here ends the method with False, logged by the outer Catch, because
+                ' this is outside the inner Try.
                 Dim dEffectiveDate As Date = Convert.ToDateTime(oRow("EffectiveDate"))
                 Dim sAcMyWavePowerBIStoreID As String = oRow("AcMyWavePowerBIStoreID").ToString()
 
@@ -325,16 +324,16 @@ Partial Public Class SmartSyncManager
                     oMyWavePowerBITaskManager = Nothing
                 Catch ex As Exception
                     Dim sMsg As String = "Failed to export to MyWave PowerBI"
-                    SyncErrorLog.AppendLine(sMsg)
                     ' This ends the loop, so later task rows are skipped, and the method
                     ' returns False.
-                    Throw New Exception(sMsg)
+                    Throw New Exception(sMsg & ": " & ex.Message, ex)
                 End Try
 
             Next
 
             bReturn = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
 
             bReturn = False
         Finally
@@ -373,8 +372,8 @@ Partial Public Class SmartSyncManager
                 Dim sAcMyWavePowerBIProjectMID As String = oRow("AcMyWavePowerBIProjectMID").ToString()
                 Dim sAcMyWavePowerBITaskMID As String = oRow("AcMyWavePowerBITaskMID").ToString()
                 Dim sAcCompanyID As String = oRow("AcCompanyID").ToString()
-                ' A DBNull here ends the method with False and no log line, because this is
-                ' outside the inner Try.
+                ' A DBNull here ends the method with False, logged by the outer Catch, because
+                ' this is outside the inner Try.
                 Dim dEffectiveDate As Date = Convert.ToDateTime(oRow("EffectiveDate"))
                 Dim sAcMyWavePowerBIStoreID As String = oRow("AcMyWavePowerBIStoreID").ToString()
 
@@ -411,16 +410,16 @@ Partial Public Class SmartSyncManager
                     oMyWavePowerBITaskManager = Nothing
                 Catch ex As Exception
                     Dim sMsg As String = "Failed to export to MyWave PowerBI"
-                    SyncErrorLog.AppendLine(sMsg)
                     ' This ends the loop, so later task rows are skipped, and the method
                     ' returns False.
-                    Throw New Exception(sMsg)
+                    Throw New Exception(sMsg & ": " & ex.Message, ex)
                 End Try
 
             Next
 
             bReturn = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
 
             bReturn = False
         Finally
@@ -459,8 +458,8 @@ Partial Public Class SmartSyncManager
                 Dim sAcMyWavePowerBIProjectMID As String = oRow("AcMyWavePowerBIProjectMID").ToString()
                 Dim sAcMyWavePowerBITaskMID As String = oRow("AcMyWavePowerBITaskMID").ToString()
                 Dim sAcCompanyID As String = oRow("AcCompanyID").ToString()
-                ' A DBNull here ends the method with False and no log line, because this is
-                ' outside the inner Try.
+                ' A DBNull here ends the method with False, logged by the outer Catch, because
+                ' this is outside the inner Try.
                 Dim dEffectiveDate As Date = Convert.ToDateTime(oRow("EffectiveDate"))
                 Dim sAcMyWavePowerBIStoreID As String = oRow("AcMyWavePowerBIStoreID").ToString()
 
@@ -497,16 +496,16 @@ Partial Public Class SmartSyncManager
                     oMyWavePowerBITaskManager = Nothing
                 Catch ex As Exception
                     Dim sMsg As String = "Failed to export to MyWave PowerBI"
-                    SyncErrorLog.AppendLine(sMsg)
                     ' This ends the loop, so later task rows are skipped, and the method
                     ' returns False.
-                    Throw New Exception(sMsg)
+                    Throw New Exception(sMsg & ": " & ex.Message, ex)
                 End Try
 
             Next
 
             bReturn = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
 
             bReturn = False
         Finally
@@ -545,8 +544,8 @@ Partial Public Class SmartSyncManager
                 Dim sAcMyWavePowerBIProjectMID As String = oRow("AcMyWavePowerBIProjectMID").ToString()
                 Dim sAcMyWavePowerBITaskMID As String = oRow("AcMyWavePowerBITaskMID").ToString()
                 Dim sAcCompanyID As String = oRow("AcCompanyID").ToString()
-                ' A DBNull here ends the method with False and no log line, because this is
-                ' outside the inner Try.
+                ' A DBNull here ends the method with False, logged by the outer Catch, because
+                ' this is outside the inner Try.
                 Dim dEffectiveDate As Date = Convert.ToDateTime(oRow("EffectiveDate"))
                 Dim sAcMyWavePowerBIStoreID As String = oRow("AcMyWavePowerBIStoreID").ToString()
 
@@ -583,16 +582,16 @@ Partial Public Class SmartSyncManager
                     oMyWavePowerBITaskManager = Nothing
                 Catch ex As Exception
                     Dim sMsg As String = "Failed to export to MyWave PowerBI"
-                    SyncErrorLog.AppendLine(sMsg)
                     ' This ends the loop, so later task rows are skipped, and the method
                     ' returns False.
-                    Throw New Exception(sMsg)
+                    Throw New Exception(sMsg & ": " & ex.Message, ex)
                 End Try
 
             Next
 
             bReturn = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
 
             bReturn = False
         Finally
@@ -631,8 +630,8 @@ Partial Public Class SmartSyncManager
                 Dim sAcMyWavePowerBIProjectMID As String = oRow("AcMyWavePowerBIProjectMID").ToString()
                 Dim sAcMyWavePowerBITaskMID As String = oRow("AcMyWavePowerBITaskMID").ToString()
                 Dim sAcCompanyID As String = oRow("AcCompanyID").ToString()
-                ' A DBNull here ends the method with False and no log line, because this is
-                ' outside the inner Try.
+                ' A DBNull here ends the method with False, logged by the outer Catch, because
+                ' this is outside the inner Try.
                 Dim dEffectiveDate As Date = Convert.ToDateTime(oRow("EffectiveDate"))
                 Dim sAcMyWavePowerBIStoreID As String = oRow("AcMyWavePowerBIStoreID").ToString()
 
@@ -669,16 +668,16 @@ Partial Public Class SmartSyncManager
                     oMyWavePowerBITaskManager = Nothing
                 Catch ex As Exception
                     Dim sMsg As String = "Failed to export to MyWave PowerBI"
-                    SyncErrorLog.AppendLine(sMsg)
                     ' This ends the loop, so later task rows are skipped, and the method
                     ' returns False.
-                    Throw New Exception(sMsg)
+                    Throw New Exception(sMsg & ": " & ex.Message, ex)
                 End Try
 
             Next
 
             bReturn = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
 
             bReturn = False
         Finally

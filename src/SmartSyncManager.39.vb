@@ -91,11 +91,10 @@ Partial Public Class SmartSyncManager
                     oLazadaTaskManager = Nothing
                 Catch ex As Exception
                     Dim errmsg As String = "Failed to export to MyWave PowerBI"
-                    SyncErrorLog.AppendLine(errmsg)
                     ' This rethrow ends the For Each, so rows after the first failing company are
-                    ' never exported. The outer catch then turns it into a False return, and the
-                    ' per-row error text is the only trace left in SyncErrorLog.
-                    Throw New Exception(errmsg)
+                    ' never exported. The outer catch then logs the per-row error text, with the
+                    ' caught exception's message, and turns it into a False return.
+                    Throw New Exception(errmsg & ": " & ex.Message, ex)
                 End Try
             Next
 
@@ -103,7 +102,9 @@ Partial Public Class SmartSyncManager
             IsSuccess = True
         Catch ex As Exception
             ' Every failure lands here, including a failed Open, a stored procedure error or a
-            ' rethrow from one row. None of them propagates; the caller only sees False.
+            ' rethrow from one row. Each is logged and none of them propagates; the caller sees
+            ' False.
+            SyncErrorLog.AppendLine(ex.Message)
             IsSuccess = False
         Finally
             ' The local connection is only used to read the task rows. The task managers get
@@ -462,10 +463,9 @@ Partial Public Class SmartSyncManager
                     oStockTaskManager = Nothing
                 Catch ex As Exception
                     Dim errmsg As String = "Failed to export to WMS"
-                    SyncErrorLog.AppendLine(errmsg)
                     ' This ends the loop for all remaining companies, and the outer catch returns
                     ' False.
-                    Throw New Exception(errmsg)
+                    Throw New Exception(errmsg & ": " & ex.Message, ex)
                 End Try
             Next
 
@@ -473,6 +473,7 @@ Partial Public Class SmartSyncManager
 
             IsSuccess = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             IsSuccess = False
         Finally
             oDBConnection.Close()
@@ -528,8 +529,7 @@ Partial Public Class SmartSyncManager
                     oStockTaskManager = Nothing
                 Catch ex As Exception
                     Dim errmsg As String = "Failed to export to WMS."
-                    SyncErrorLog.AppendLine(errmsg)
-                    Throw New Exception(errmsg)
+                    Throw New Exception(errmsg & ": " & ex.Message, ex)
                 End Try
             Next
 
@@ -537,6 +537,7 @@ Partial Public Class SmartSyncManager
 
             IsSuccess = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             IsSuccess = False
         Finally
             oDBConnection.Close()
@@ -592,8 +593,7 @@ Partial Public Class SmartSyncManager
                     oStockTaskManager = Nothing
                 Catch ex As Exception
                     Dim errmsg As String = "Failed to export to WMS."
-                    SyncErrorLog.AppendLine(errmsg)
-                    Throw New Exception(errmsg)
+                    Throw New Exception(errmsg & ": " & ex.Message, ex)
                 End Try
             Next
 
@@ -601,6 +601,7 @@ Partial Public Class SmartSyncManager
 
             IsSuccess = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             IsSuccess = False
         Finally
             oDBConnection.Close()

@@ -5,7 +5,7 @@ Partial Public Class SmartSyncManager
 
     ''' <summary>
     ''' This log is shared across all task runs: the caller supplies it, each task manager receives
-    ''' it, and row failures are appended to it. It must not be Nothing when a row fails.
+    ''' it, and failures are appended to it. It must not be Nothing when a run fails.
     ''' </summary>
 
 #Region "WMS BCS"
@@ -43,8 +43,8 @@ Partial Public Class SmartSyncManager
             For Each RowItem As DataRow In FDataTable.Rows
                 ' ToString turns a database NULL into an empty string, so a missing directory or
                 ' company ID reaches the task manager as "" rather than Nothing. A column absent
-                ' from the result throws here, outside the per-row Try, so nothing is appended to
-                ' SyncErrorLog.
+                ' from the result throws here, outside the per-row Try, and the outer Catch appends
+                ' it to SyncErrorLog.
                 Dim AcWMSBCSProjectMID As String = RowItem("AcWMSBCSProjectMID").ToString
                 Dim AcWMSBCSTaskMID As String = RowItem("AcWMSBCSTaskMID").ToString
                 Dim AcCompanyID As String = RowItem("AcCompanyID").ToString
@@ -80,16 +80,12 @@ Partial Public Class SmartSyncManager
 
                     f_TaskManager = Nothing
                 Catch ex As Exception
-                    ' The original exception is replaced by a generic message, and only this one
-                    ' line reaches SyncErrorLog. Throwing leaves the For Each, so rows after the
-                    ' failing one are not processed in this call. The outer Catch then turns the
-                    ' failure into a False return.
+                    ' The new exception carries a generic message and the original exception's
+                    ' message. Throwing leaves the For Each, so rows after the failing one are not
+                    ' processed in this call. The outer Catch then logs the failure and turns it
+                    ' into a False return.
                     Dim f_Msg As String = "Failed to export to WMS."
-                    ' SyncErrorLog must be set before this method runs. If it is Nothing, this
-                    ' AppendLine throws instead, nothing is logged, and the outer Catch still
-                    ' returns False.
-                    Me.SyncErrorLog.AppendLine(f_Msg)
-                    Throw New Exception(f_Msg)
+                    Throw New Exception(f_Msg & ": " & ex.Message, ex)
                 End Try
 
             Next
@@ -98,10 +94,11 @@ Partial Public Class SmartSyncManager
             ' returns True, because the loop never runs.
             f_DoProcess = True
         Catch ex As Exception
-            ' Every failure ends here and is reported only as False, with the exception itself
-            ' discarded. This covers a failed Open, a lookup that exceeds its timeout, a column
+            ' Every failure ends here, its message is appended to SyncErrorLog and it is reported
+            ' as False. This covers a failed Open, a lookup that exceeds its timeout, a column
             ' missing from the result, and a rethrown row error. Work already done by earlier rows
             ' is not undone by this method.
+            Me.SyncErrorLog.AppendLine(ex.Message)
             f_DoProcess = False
         Finally
             ' Closing in Finally releases the lookup connection whether or not a row failed. The
@@ -174,13 +171,13 @@ Partial Public Class SmartSyncManager
                     ' type nor the project. Entries in SyncErrorLog from different import runs
                     ' therefore read alike.
                     Dim f_Msg As String = "Failed to import from WMS"
-                    Me.SyncErrorLog.AppendLine(f_Msg)
-                    Throw New Exception(f_Msg)
+                    Throw New Exception(f_Msg & ": " & ex.Message, ex)
                 End Try
             Next
 
             f_DoProcess = True
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             f_DoProcess = False
         Finally
             FSQLConnection.Close()
@@ -244,13 +241,13 @@ Partial Public Class SmartSyncManager
                     f_TaskManager = Nothing
                 Catch ex As Exception
                     Dim f_Msg As String = "Failed to import from WMS"
-                    Me.SyncErrorLog.AppendLine(f_Msg)
-                    Throw New Exception(f_Msg)
+                    Throw New Exception(f_Msg & ": " & ex.Message, ex)
                 End Try
             Next
 
             f_DoProcess = True
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             f_DoProcess = False
         Finally
             FSQLConnection.Close()
@@ -312,13 +309,13 @@ Partial Public Class SmartSyncManager
                     f_TaskManager = Nothing
                 Catch ex As Exception
                     Dim f_Msg As String = "Failed to import from WMS"
-                    Me.SyncErrorLog.AppendLine(f_Msg)
-                    Throw New Exception(f_Msg)
+                    Throw New Exception(f_Msg & ": " & ex.Message, ex)
                 End Try
             Next
 
             f_DoProcess = True
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             f_DoProcess = False
         Finally
             FSQLConnection.Close()
@@ -380,13 +377,13 @@ Partial Public Class SmartSyncManager
                     f_TaskManager = Nothing
                 Catch ex As Exception
                     Dim f_Msg As String = "Failed to import from WMS"
-                    Me.SyncErrorLog.AppendLine(f_Msg)
-                    Throw New Exception(f_Msg)
+                    Throw New Exception(f_Msg & ": " & ex.Message, ex)
                 End Try
             Next
 
             f_DoProcess = True
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             f_DoProcess = False
         Finally
             FSQLConnection.Close()
@@ -448,13 +445,13 @@ Partial Public Class SmartSyncManager
                     f_TaskManager = Nothing
                 Catch ex As Exception
                     Dim f_Msg As String = "Failed to import from WMS"
-                    Me.SyncErrorLog.AppendLine(f_Msg)
-                    Throw New Exception(f_Msg)
+                    Throw New Exception(f_Msg & ": " & ex.Message, ex)
                 End Try
             Next
 
             f_DoProcess = True
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             f_DoProcess = False
         Finally
             FSQLConnection.Close()
@@ -516,13 +513,13 @@ Partial Public Class SmartSyncManager
                     f_TaskManager = Nothing
                 Catch ex As Exception
                     Dim f_Msg As String = "Failed to import from WMS"
-                    Me.SyncErrorLog.AppendLine(f_Msg)
-                    Throw New Exception(f_Msg)
+                    Throw New Exception(f_Msg & ": " & ex.Message, ex)
                 End Try
             Next
 
             f_DoProcess = True
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             f_DoProcess = False
         Finally
             FSQLConnection.Close()
@@ -584,13 +581,13 @@ Partial Public Class SmartSyncManager
                     f_TaskManager = Nothing
                 Catch ex As Exception
                     Dim f_Msg As String = "Failed to import from WMS"
-                    Me.SyncErrorLog.AppendLine(f_Msg)
-                    Throw New Exception(f_Msg)
+                    Throw New Exception(f_Msg & ": " & ex.Message, ex)
                 End Try
             Next
 
             f_DoProcess = True
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             f_DoProcess = False
         Finally
             FSQLConnection.Close()
@@ -652,13 +649,13 @@ Partial Public Class SmartSyncManager
                     f_TaskManager = Nothing
                 Catch ex As Exception
                     Dim f_Msg As String = "Failed to import from WMS"
-                    Me.SyncErrorLog.AppendLine(f_Msg)
-                    Throw New Exception(f_Msg)
+                    Throw New Exception(f_Msg & ": " & ex.Message, ex)
                 End Try
             Next
 
             f_DoProcess = True
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             f_DoProcess = False
         Finally
             FSQLConnection.Close()

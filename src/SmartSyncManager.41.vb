@@ -44,7 +44,7 @@ Partial Public Class SmartSyncManager
 
                 ' ToString turns a DBNull column into an empty string, so a null path or company
                 ' code reaches the manager as "". A missing column throws here, outside the inner
-                ' Try, so the job returns False without adding a log line.
+                ' Try, so the outer Catch logs it and the job returns False.
                 Dim myAcWMSBCSProjectMID As String = DR.Item("AcWMSBCSProjectMID").ToString
                 Dim myAcWMSBCSTaskMID As String = DR.Item("AcWMSBCSTaskMID").ToString
                 Dim myAcCompanyID As String = DR.Item("AcCompanyID").ToString
@@ -86,11 +86,10 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim msg As String = "Failed to import from WMS"
-                    Me.SyncErrorLog.AppendLine(msg)
                     ' Rethrowing passes control to the outer Catch, so the first failing project
-                    ' row ends the loop. Later rows are not run and the job returns False. Only
-                    ' this fixed message reaches the log, not ex.Message.
-                    Throw New Exception(msg)
+                    ' row ends the loop. Later rows are not run and the job returns False. The
+                    ' outer Catch logs this fixed message with ex.Message.
+                    Throw New Exception(msg & ": " & ex.Message, ex)
                 End Try
 
             Next
@@ -98,6 +97,7 @@ Partial Public Class SmartSyncManager
             'Return the result as true here
             Result = True
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             'Return the result as False here
             Result = False
         Finally
@@ -167,9 +167,8 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim msg As String = "Failed to import from WMS"
-                    Me.SyncErrorLog.AppendLine(msg)
                     ' Ends the loop and makes the job return False, as in the IBTC job.
-                    Throw New Exception(msg)
+                    Throw New Exception(msg & ": " & ex.Message, ex)
                 End Try
 
             Next
@@ -177,6 +176,7 @@ Partial Public Class SmartSyncManager
             'Return the result as true here
             Result = True
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             'Return the result as False here
             Result = False
         Finally
@@ -243,10 +243,9 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim msg As String = "Failed to import from WMS"
-                    Me.SyncErrorLog.AppendLine(msg)
                     ' Ends the loop and makes the job return False. Rows after this one are not
                     ' imported in this run.
-                    Throw New Exception(msg)
+                    Throw New Exception(msg & ": " & ex.Message, ex)
                 End Try
 
             Next
@@ -254,6 +253,7 @@ Partial Public Class SmartSyncManager
             'Return the result as true here
             Result = True
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             'Return the result as False here
             Result = False
         Finally
@@ -320,10 +320,9 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim msg As String = "Failed to import from WMS"
-                    Me.SyncErrorLog.AppendLine(msg)
                     ' Ends the loop and makes the job return False. Rows after this one are not
                     ' imported in this run.
-                    Throw New Exception(msg)
+                    Throw New Exception(msg & ": " & ex.Message, ex)
                 End Try
 
             Next
@@ -331,6 +330,7 @@ Partial Public Class SmartSyncManager
             'Return the result as true here
             Result = True
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             'Return the result as False here
             Result = False
         Finally
@@ -397,10 +397,9 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim msg As String = "Failed to import from WMS"
-                    Me.SyncErrorLog.AppendLine(msg)
                     ' Ends the loop and makes the job return False. Rows after this one are not
                     ' imported in this run.
-                    Throw New Exception(msg)
+                    Throw New Exception(msg & ": " & ex.Message, ex)
                 End Try
 
             Next
@@ -408,6 +407,7 @@ Partial Public Class SmartSyncManager
             'Return the result as true here
             Result = True
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             'Return the result as False here
             Result = False
         Finally
@@ -474,10 +474,9 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim msg As String = "Failed to import from WMS"
-                    Me.SyncErrorLog.AppendLine(msg)
                     ' Ends the loop and makes the job return False. Rows after this one are not
                     ' imported in this run.
-                    Throw New Exception(msg)
+                    Throw New Exception(msg & ": " & ex.Message, ex)
                 End Try
 
             Next
@@ -485,6 +484,7 @@ Partial Public Class SmartSyncManager
             'Return the result as true here
             Result = True
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             'Return the result as False here
             Result = False
         Finally
@@ -551,10 +551,9 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim msg As String = "Failed to import from WMS"
-                    Me.SyncErrorLog.AppendLine(msg)
                     ' Ends the loop and makes the job return False. Rows after this one are not
                     ' imported in this run.
-                    Throw New Exception(msg)
+                    Throw New Exception(msg & ": " & ex.Message, ex)
                 End Try
 
             Next
@@ -562,6 +561,7 @@ Partial Public Class SmartSyncManager
             'Return the result as true here
             Result = True
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             'Return the result as False here
             Result = False
         Finally
@@ -628,10 +628,9 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim msg As String = "Failed to import from WMS"
-                    Me.SyncErrorLog.AppendLine(msg)
                     ' Ends the loop and makes the job return False. Rows after this one are not
                     ' imported in this run.
-                    Throw New Exception(msg)
+                    Throw New Exception(msg & ": " & ex.Message, ex)
                 End Try
 
             Next
@@ -639,6 +638,7 @@ Partial Public Class SmartSyncManager
             'Return the result as true here
             Result = True
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             'Return the result as False here
             Result = False
         Finally
@@ -680,7 +680,7 @@ Partial Public Class SmartSyncManager
             For Each DR As DataRow In Dt.Rows
 
                 ' Only these three columns are read. A missing column throws outside the inner
-                ' Try, and the job returns False without a log line.
+                ' Try, and the outer Catch logs it and the job returns False.
                 Dim myAcRFIDAntzProjectMID As String = DR.Item("AcRFIDAntzProjectMID").ToString
                 Dim myAcRFIDAntzTaskMID As String = DR.Item("AcRFIDAntzTaskMID").ToString
                 Dim myAcCompanyID As String = DR.Item("AcCompanyID").ToString
@@ -702,16 +702,16 @@ Partial Public Class SmartSyncManager
                     Me.SyncErrorLog.AppendLine(RFIDAntzTaskMngr.SyncErrorLog.ToString)
                 Catch ex As Exception
                     Dim errMsg As String = "Failed to post mark sold API"
-                    Me.SyncErrorLog.AppendLine(errMsg)
                     ' As in the WMSBCS jobs, this stops the remaining rows and makes the job
                     ' return False.
-                    Throw New Exception(errMsg)
+                    Throw New Exception(errMsg & ": " & ex.Message, ex)
                 End Try
             Next
 
             'Return the result as true here
             Result = True
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             'Return the result as False here
             Result = False
         Finally

@@ -68,12 +68,11 @@ Partial Public Class SmartSyncManager
                     End With
                 Catch ex As Exception
                     Dim strErr As String = "Failed to post sales return API"
-                    Me.SyncErrorLog.AppendLine(strErr)
 
-                    ' Rethrowing with only the fixed text drops ex's own message. The outer Catch
-                    ' turns it into a False return, so one failing company stops every company
-                    ' after it in this run.
-                    Throw New Exception(strErr)
+                    ' The new exception carries the fixed text and ex's own message. The outer
+                    ' Catch logs it and turns it into a False return, so one failing company stops
+                    ' every company after it in this run.
+                    Throw New Exception(strErr & ": " & ex.Message, ex)
 
                 End Try
             Next
@@ -81,6 +80,7 @@ Partial Public Class SmartSyncManager
             ' Reached only when every company finished without an exception.
             DoProcess_RFID_ANTZ_POST_SALES_RETURN = True
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             DoProcess_RFID_ANTZ_POST_SALES_RETURN = False
 
         Finally
@@ -170,15 +170,15 @@ Partial Public Class SmartSyncManager
                     End With
                 Catch ex As Exception
                     Dim strErr As String = "Failed to post sales return API"
-                    Me.SyncErrorLog.AppendLine(strErr)
 
-                    Throw New Exception(strErr)
+                    Throw New Exception(strErr & ": " & ex.Message, ex)
 
                 End Try
             Next
 
             DoProcess_RFID_ANTZ_POST_ECOM_ORDER = True
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             DoProcess_RFID_ANTZ_POST_ECOM_ORDER = False
 
         Finally
@@ -255,15 +255,15 @@ Partial Public Class SmartSyncManager
                     End With
                 Catch ex As Exception
                     Dim strErr As String = "Failed to post sales return API"
-                    Me.SyncErrorLog.AppendLine(strErr)
 
-                    Throw New Exception(strErr)
+                    Throw New Exception(strErr & ": " & ex.Message, ex)
 
                 End Try
             Next
 
             DoProcess_RFID_ANTZ_POST_DIST_ORDER = True
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             DoProcess_RFID_ANTZ_POST_DIST_ORDER = False
 
         Finally
@@ -325,8 +325,8 @@ Partial Public Class SmartSyncManager
 
                         .DoTask_UPLOAD_POS_SALES()
                         ' This read-back only runs when the task returns normally. If DoTask
-                        ' throws, it is skipped and the Catch appends to the log held before the
-                        ' call.
+                        ' throws, it is skipped and the outer Catch appends to the log held before
+                        ' the call.
                         Me.SyncErrorLog = .SyncErrorLog
 
                     End With
@@ -335,9 +335,8 @@ Partial Public Class SmartSyncManager
                     objALROVIKTaskManager = Nothing
                 Catch ex As Exception
                     Dim strErr As String = "Failed to upload to ALROVIK"
-                    Me.SyncErrorLog.AppendLine(strErr)
 
-                    Throw New Exception(strErr)
+                    Throw New Exception(strErr & ": " & ex.Message, ex)
 
                 End Try
             Next
@@ -345,6 +344,7 @@ Partial Public Class SmartSyncManager
             ' Reached only when no company threw. An empty task list also lands here.
             DoProcess_ALROVIK_UPLOAD_POS_SALES = True
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             DoProcess_ALROVIK_UPLOAD_POS_SALES = False
 
         Finally
@@ -401,15 +401,15 @@ Partial Public Class SmartSyncManager
                     objALROVIKTaskManager = Nothing
                 Catch ex As Exception
                     Dim strErr As String = "Failed to upload to ALROVIK"
-                    Me.SyncErrorLog.AppendLine(strErr)
 
-                    Throw New Exception(strErr)
+                    Throw New Exception(strErr & ": " & ex.Message, ex)
 
                 End Try
             Next
 
             DoProcess_ALROVIK_UPLOAD_POINT_REDEMPTION = True
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             DoProcess_ALROVIK_UPLOAD_POINT_REDEMPTION = False
 
         Finally
@@ -468,15 +468,15 @@ Partial Public Class SmartSyncManager
                     objALROVIKTaskManager = Nothing
                 Catch ex As Exception
                     Dim strErr As String = "Failed to upload to ALROVIK"
-                    Me.SyncErrorLog.AppendLine(strErr)
 
-                    Throw New Exception(strErr)
+                    Throw New Exception(strErr & ": " & ex.Message, ex)
 
                 End Try
             Next
 
             DoProcess_ALROVIK_REQUEST_SALES_RECON = True
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             DoProcess_ALROVIK_REQUEST_SALES_RECON = False
 
         Finally
@@ -532,17 +532,17 @@ Partial Public Class SmartSyncManager
                     End With
                     objALROVIKTaskManager = Nothing
                 Catch ex As Exception
-                    ' Only this fixed text reaches the log, not the underlying error.
+                    ' This fixed text reaches the log with the underlying error.
                     Dim strErr As String = "Failed to download from ALROVIK"
-                    Me.SyncErrorLog.AppendLine(strErr)
 
-                    Throw New Exception(strErr)
+                    Throw New Exception(strErr & ": " & ex.Message, ex)
 
                 End Try
             Next
 
             DoProcess_ALROVIK_IMPORT_STOCK = True
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             DoProcess_ALROVIK_IMPORT_STOCK = False
 
         Finally
@@ -599,15 +599,15 @@ Partial Public Class SmartSyncManager
                     objALROVIKTaskManager = Nothing
                 Catch ex As Exception
                     Dim strErr As String = "Failed to sync with ALROVIK"
-                    Me.SyncErrorLog.AppendLine(strErr)
 
-                    Throw New Exception(strErr)
+                    Throw New Exception(strErr & ": " & ex.Message, ex)
 
                 End Try
             Next
 
             DoProcess_ALROVIK_STOCK_MASTER_INTEGRATION = True
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             DoProcess_ALROVIK_STOCK_MASTER_INTEGRATION = False
 
         Finally
@@ -664,15 +664,15 @@ Partial Public Class SmartSyncManager
                     objALROVIKTaskManager = Nothing
                 Catch ex As Exception
                     Dim strErr As String = "Failed to upload to ALROVIK"
-                    Me.SyncErrorLog.AppendLine(strErr)
 
-                    Throw New Exception(strErr)
+                    Throw New Exception(strErr & ": " & ex.Message, ex)
 
                 End Try
             Next
 
             DoProcess_ALROVIK_STOCK_COST_INTEGRATION = True
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             DoProcess_ALROVIK_STOCK_COST_INTEGRATION = False
 
         Finally
@@ -731,15 +731,15 @@ Partial Public Class SmartSyncManager
                     objALROVIKTaskManager = Nothing
                 Catch ex As Exception
                     Dim strErr As String = "Failed to upload to ALROVIK"
-                    Me.SyncErrorLog.AppendLine(strErr)
 
-                    Throw New Exception(strErr)
+                    Throw New Exception(strErr & ": " & ex.Message, ex)
 
                 End Try
             Next
 
             DoProcess_ALROVIK_STOCK_PRICE_INTEGRATION = True
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             DoProcess_ALROVIK_STOCK_PRICE_INTEGRATION = False
 
         Finally

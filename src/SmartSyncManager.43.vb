@@ -55,19 +55,18 @@ Partial Public Class SmartSyncManager
                     AcALROVIKTaskManager.DoTask_SYNC_STOCK_BALANCE()
 
                     ' Taking the log back from the manager lets later rows and the caller see what
-                    ' this row added. On the exception path this copy is skipped, and the Catch
-                    ' appends to the field's log instead.
+                    ' this row added. On the exception path this copy is skipped, and the outer
+                    ' Catch appends to the field's log instead.
                     SyncErrorLog = AcALROVIKTaskManager.SyncErrorLog
 
                     AcALROVIKTaskManager = Nothing
                 Catch ex As Exception
                     Dim strMessage As String = "Failed to upload to ALROVIK"
-                    SyncErrorLog.AppendLine(strMessage)
                     ' Rethrowing ends the row loop at the first failed row, and the outer Catch
                     ' turns it into a False result. Rows already processed are not undone, and
-                    ' later rows are not attempted on this run. Only this fixed line goes to the
-                    ' log; the message of ex is not kept.
-                    Throw New Exception(strMessage)
+                    ' later rows are not attempted on this run. The outer Catch logs this fixed
+                    ' line with the message of ex.
+                    Throw New Exception(strMessage & ": " & ex.Message, ex)
                 End Try
 
 
@@ -78,6 +77,7 @@ Partial Public Class SmartSyncManager
             xResult = True
             Exit Try
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             xResult = False
             Exit Try
         Finally
@@ -137,10 +137,9 @@ Partial Public Class SmartSyncManager
                     AcALROVIKTaskManager = Nothing
                 Catch ex As Exception
                     Dim strMessage As String = "Failed to upload to ALROVIK"
-                    SyncErrorLog.AppendLine(strMessage)
-                    ' Ends the loop at this row. The outer Catch turns it into False, and the
-                    ' message of ex is not kept.
-                    Throw New Exception(strMessage)
+                    ' Ends the loop at this row. The outer Catch logs it, with the message of ex,
+                    ' and turns it into False.
+                    Throw New Exception(strMessage & ": " & ex.Message, ex)
                 End Try
 
 
@@ -149,6 +148,7 @@ Partial Public Class SmartSyncManager
             xResult = True
             Exit Try
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             xResult = False
             Exit Try
         Finally
@@ -185,8 +185,8 @@ Partial Public Class SmartSyncManager
                 Dim xAcEInvoiceTaskMID As String = dr("AcEInvoiceTaskMID").ToString
                 Dim xAcCompanyID As String = dr("AcCompanyID").ToString
                 ' Convert.ToDateTime throws on a DBNull EffectiveDate. Because this is outside the
-                ' inner Try, such a row ends the method with False and adds nothing to
-                ' SyncErrorLog. A missing column name in any of these reads does the same.
+                ' inner Try, such a row ends the method with False, and the outer Catch adds the
+                ' error to SyncErrorLog. A missing column name in any of these reads does the same.
                 Dim xEffectiveDate As Date = Convert.ToDateTime(dr("EffectiveDate"))
                 Dim xAcEInvoiceStoreID As String = dr("AcEInvoiceStoreID").ToString
                 '====Credentials
@@ -263,12 +263,11 @@ Partial Public Class SmartSyncManager
 
                     xSmartEInvoiceTaskManager = Nothing
                 Catch ex As Exception
-                    ' This message keeps the inner exception text, which the other methods drop.
+                    ' This message keeps the inner exception text, as the other methods do.
                     ' After a False return from the task, the line holds the manager's log
                     ' contents after the prefix.
                     Dim strMessage As String = $"Failed to process EINVOICE_CONSOLIDATE_GENERATE: {ex.Message}"
-                    SyncErrorLog.AppendLine(strMessage)
-                    Throw New Exception(strMessage)
+                    Throw New Exception(strMessage, ex)
                 End Try
 
 
@@ -277,6 +276,7 @@ Partial Public Class SmartSyncManager
             xResult = True
             Exit Try
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             xResult = False
             Exit Try
         Finally
@@ -313,7 +313,7 @@ Partial Public Class SmartSyncManager
                 Dim xAcEInvoiceTaskMID As String = dr("AcEInvoiceTaskMID").ToString
                 Dim xAcCompanyID As String = dr("AcCompanyID").ToString
                 ' A DBNull EffectiveDate throws here, outside the inner Try, and ends the method
-                ' with False and no log line.
+                ' with False; the outer Catch logs it.
                 Dim xEffectiveDate As Date = Convert.ToDateTime(dr("EffectiveDate"))
                 Dim xAcEInvoiceStoreID As String = dr("AcEInvoiceStoreID").ToString
                 '====Credentials
@@ -384,10 +384,9 @@ Partial Public Class SmartSyncManager
                     xSmartEInvoiceTaskManager = Nothing
                 Catch ex As Exception
                     Dim strMessage As String = "Failed to process EINVOICE_DOCUMENTS_SUBMIT"
-                    SyncErrorLog.AppendLine(strMessage)
                     ' Ends the loop at this row. Rows already submitted on this run stay
                     ' submitted.
-                    Throw New Exception(strMessage)
+                    Throw New Exception(strMessage & ": " & ex.Message, ex)
                 End Try
 
 
@@ -396,6 +395,7 @@ Partial Public Class SmartSyncManager
             xResult = True
             Exit Try
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             xResult = False
             Exit Try
         Finally
@@ -431,7 +431,7 @@ Partial Public Class SmartSyncManager
                 Dim xAcEInvoiceTaskMID As String = dr("AcEInvoiceTaskMID").ToString
                 Dim xAcCompanyID As String = dr("AcCompanyID").ToString
                 ' A DBNull EffectiveDate throws outside the inner Try, ending the method with
-                ' False and no log line.
+                ' False; the outer Catch logs it.
                 Dim xEffectiveDate As Date = Convert.ToDateTime(dr("EffectiveDate"))
                 Dim xAcEInvoiceStoreID As String = dr("AcEInvoiceStoreID").ToString
                 '====Credentials
@@ -500,9 +500,8 @@ Partial Public Class SmartSyncManager
                     xSmartEInvoiceTaskManager = Nothing
                 Catch ex As Exception
                     Dim strMessage As String = "Failed to process EINVOICE_DOCUMENTS_GET_SUBMISSION"
-                    SyncErrorLog.AppendLine(strMessage)
-                    ' Ends the loop at this row, and the message of ex is not kept.
-                    Throw New Exception(strMessage)
+                    ' Ends the loop at this row; the message of ex goes with it to the log.
+                    Throw New Exception(strMessage & ": " & ex.Message, ex)
                 End Try
 
 
@@ -511,6 +510,7 @@ Partial Public Class SmartSyncManager
             xResult = True
             Exit Try
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             xResult = False
             Exit Try
         Finally
@@ -547,7 +547,7 @@ Partial Public Class SmartSyncManager
                 Dim xAcEInvoiceTaskMID As String = dr("AcEInvoiceTaskMID").ToString
                 Dim xAcCompanyID As String = dr("AcCompanyID").ToString
                 ' A DBNull EffectiveDate throws outside the inner Try, ending the method with
-                ' False and no log line.
+                ' False; the outer Catch logs it.
                 Dim xEffectiveDate As Date = Convert.ToDateTime(dr("EffectiveDate"))
                 Dim xAcEInvoiceStoreID As String = dr("AcEInvoiceStoreID").ToString
                 '====Credentials
@@ -616,9 +616,8 @@ Partial Public Class SmartSyncManager
                     xSmartEInvoiceTaskManager = Nothing
                 Catch ex As Exception
                     Dim strMessage As String = "Failed to process EINVOICE_TIN_VALIDATION_COMPANY"
-                    SyncErrorLog.AppendLine(strMessage)
                     ' Ends the loop at this row. The outer Catch turns it into a False result.
-                    Throw New Exception(strMessage)
+                    Throw New Exception(strMessage & ": " & ex.Message, ex)
                 End Try
 
 
@@ -627,6 +626,7 @@ Partial Public Class SmartSyncManager
             xResult = True
             Exit Try
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             xResult = False
             Exit Try
         Finally

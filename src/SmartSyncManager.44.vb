@@ -155,13 +155,10 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim errMsg = "Failed to process EINVOICE_TIN_VALIDATION_LOCATION"
-                    ' If SyncErrorLog was never set, this line throws a NullReferenceException
-                    ' instead. Either way the outer Catch ends the run with False.
-                    Me.SyncErrorLog.AppendLine(errMsg)
                     ' Rethrowing ends the loop, so rows after a failing one are not run on this
-                    ' pass. Only this fixed message reaches the log; the caught exception's own
-                    ' text is not kept.
-                    Throw New Exception(errMsg)
+                    ' pass. This fixed message reaches the log with the caught exception's own
+                    ' text.
+                    Throw New Exception(errMsg & ": " & ex.Message, ex)
                 End Try
 
             Next
@@ -170,8 +167,9 @@ Partial Public Class SmartSyncManager
             IsProcessSuccess = True
 
         Catch ex As Exception
-            ' The exception stops here. Callers see only False, and the only details are whatever
-            ' SyncErrorLog already holds.
+            ' The exception stops here and its message is added to SyncErrorLog. Callers see only
+            ' False.
+            Me.SyncErrorLog.AppendLine(ex.Message)
             IsProcessSuccess = False
         Finally
             ' Runs on success and on failure. Closing a connection that never opened does not
@@ -215,7 +213,7 @@ Partial Public Class SmartSyncManager
                 Dim AcEInvoiceTaskMID = dr!AcEInvoiceTaskMID.ToString
                 Dim AcCompanyID = dr!AcCompanyID.ToString
                 ' A DBNull or unparsable date throws outside the inner Try. It stops all remaining
-                ' rows without a log entry and returns False.
+                ' rows, is logged by the outer Catch and returns False.
                 Dim EffectiveDate = Convert.ToDateTime(dr!EffectiveDate)
                 Dim AcEInvoiceStoreID = dr!AcEInvoiceStoreID.ToString
 
@@ -291,10 +289,9 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim errMsg = "Failed to process EINVOICE_TIN_VALIDATION_SUPPLIER"
-                    Me.SyncErrorLog.AppendLine(errMsg)
                     ' Rethrowing stops the remaining supplier rows, and the outer Catch turns the
                     ' run into False.
-                    Throw New Exception(errMsg)
+                    Throw New Exception(errMsg & ": " & ex.Message, ex)
                 End Try
 
             Next
@@ -302,6 +299,7 @@ Partial Public Class SmartSyncManager
             IsProcessSuccess = True
 
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             IsProcessSuccess = False
         Finally
             connection.Close()
@@ -343,7 +341,7 @@ Partial Public Class SmartSyncManager
                 Dim AcEInvoiceTaskMID = dr!AcEInvoiceTaskMID.ToString
                 Dim AcCompanyID = dr!AcCompanyID.ToString
                 ' A DBNull or unparsable date throws outside the inner Try. It stops all remaining
-                ' rows without a log entry and returns False.
+                ' rows, is logged by the outer Catch and returns False.
                 Dim EffectiveDate = Convert.ToDateTime(dr!EffectiveDate)
                 Dim AcEInvoiceStoreID = dr!AcEInvoiceStoreID.ToString
 
@@ -417,10 +415,9 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim errMsg = "Failed to process EINVOICE_TIN_VALIDATION_CUSTOMER"
-                    Me.SyncErrorLog.AppendLine(errMsg)
                     ' Rethrowing stops the remaining customer rows, and the outer Catch turns the
                     ' run into False.
-                    Throw New Exception(errMsg)
+                    Throw New Exception(errMsg & ": " & ex.Message, ex)
                 End Try
 
             Next
@@ -428,6 +425,7 @@ Partial Public Class SmartSyncManager
             IsProcessSuccess = True
 
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             IsProcessSuccess = False
         Finally
             connection.Close()
@@ -467,7 +465,7 @@ Partial Public Class SmartSyncManager
                 Dim AcEInvoiceTaskMID = dr!AcEInvoiceTaskMID.ToString
                 Dim AcCompanyID = dr!AcCompanyID.ToString
                 ' A DBNull or unparsable date throws outside the inner Try. It stops all remaining
-                ' rows without a log entry and returns False.
+                ' rows, is logged by the outer Catch and returns False.
                 Dim EffectiveDate = Convert.ToDateTime(dr!EffectiveDate)
                 Dim AcEInvoiceStoreID = dr!AcEInvoiceStoreID.ToString
 
@@ -546,10 +544,9 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim errMsg = "Failed to process EINVOICE_EMAIL_CUSTOMER_INVOICE"
-                    Me.SyncErrorLog.AppendLine(errMsg)
                     ' Rethrowing stops the remaining invoice rows. Invoices for rows already run
                     ' stay processed while the method returns False.
-                    Throw New Exception(errMsg)
+                    Throw New Exception(errMsg & ": " & ex.Message, ex)
                 End Try
 
             Next
@@ -557,6 +554,7 @@ Partial Public Class SmartSyncManager
             IsProcessSuccess = True
 
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             IsProcessSuccess = False
         Finally
             connection.Close()
@@ -596,7 +594,7 @@ Partial Public Class SmartSyncManager
                 Dim AcEInvoiceTaskMID = dr!AcEInvoiceTaskMID.ToString
                 Dim AcCompanyID = dr!AcCompanyID.ToString
                 ' A DBNull or unparsable date throws outside the inner Try. It stops all remaining
-                ' rows without a log entry and returns False.
+                ' rows, is logged by the outer Catch and returns False.
                 Dim EffectiveDate = Convert.ToDateTime(dr!EffectiveDate)
                 Dim AcEInvoiceStoreID = dr!AcEInvoiceStoreID.ToString
 
@@ -675,10 +673,9 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim errMsg = "Failed to process EINVOICE_EMAIL_CUSTOMER_CREDIT_NOTE"
-                    Me.SyncErrorLog.AppendLine(errMsg)
                     ' Rethrowing stops the remaining credit note rows. Rows already run stay
                     ' processed while the method returns False.
-                    Throw New Exception(errMsg)
+                    Throw New Exception(errMsg & ": " & ex.Message, ex)
                 End Try
 
             Next
@@ -686,6 +683,7 @@ Partial Public Class SmartSyncManager
             IsProcessSuccess = True
 
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             IsProcessSuccess = False
         Finally
             connection.Close()

@@ -80,8 +80,8 @@ Partial Public Class SmartSyncManager
 				Dim AcEInvoiceTaskMID As String = dr("AcEInvoiceTaskMID").ToString()
 				Dim myAcCompanyID As String = dr("AcCompanyID").ToString()
 				' Convert.ToDateTime throws on DBNull. This line is outside the inner Try, so a
-				' row without EffectiveDate ends the run through the outer Catch with False and
-				' writes nothing to SyncErrorLog.
+				' row without EffectiveDate ends the run through the outer Catch with False, and
+				' that Catch writes the error to SyncErrorLog.
 				Dim DTEffective As Date = Convert.ToDateTime(dr("EffectiveDate"))
 				Dim AcEInvoiceStoreID As String = dr("AcEInvoiceStoreID").ToString()
 				' DBNull.ToString gives an empty string, so a null setting column reaches the
@@ -160,21 +160,19 @@ Partial Public Class SmartSyncManager
 					myDoTaskManager.DoTask_EINVOICE_EMAIL_CUSTOMER_DEBIT_NOTE()
 
 					' Reading the log back keeps the manager's entries even if it replaced the
-					' builder. This line runs only on success; on failure the message below goes
-					' to this instance's log.
+					' builder. This line runs only on success; on failure the outer Catch writes
+					' the message below to this instance's log.
 					Me.SyncErrorLog = myDoTaskManager.SyncErrorLog
 					myDoTaskManager = Nothing
 
 
 				Catch ex As Exception
-					' The new exception carries only this fixed text. The caught exception's
-					' message and stack trace are not attached, so this log line is the only
-					' record of which task stopped the run.
+					' The new exception carries this fixed text and the caught exception's
+					' message, so the log line records which task stopped the run and why.
 					Dim errMsg As String = "Failed to process EINVOICE_EMAIL_CUSTOMER_DEBIT_NOTE"
-					SyncErrorLog.AppendLine(errMsg)
 					' Rethrowing lands in the outer Catch, which stops the loop at this row and
 					' returns False.
-					Throw New Exception(errMsg)
+					Throw New Exception(errMsg & ": " & ex.Message, ex)
 				End Try
 			Next
 
@@ -184,8 +182,9 @@ Partial Public Class SmartSyncManager
 
 
 		Catch ex As Exception
-			' Nothing is logged here. A failure in the fill or while reading a row shows only as
-			' the False result.
+			' A failure in the fill, while reading a row or in a row's task is logged here and
+			' shows as the False result.
+			SyncErrorLog.AppendLine(ex.Message)
 			blnOK = False
 
 		Finally
@@ -305,8 +304,7 @@ Partial Public Class SmartSyncManager
 					' The task name in the message is the only way to tell from the log which
 					' method stopped.
 					Dim errMsg As String = "Failed to process EINVOICE_EMAIL_CUSTOMER_REFUND_NOTE"
-					SyncErrorLog.AppendLine(errMsg)
-					Throw New Exception(errMsg)
+					Throw New Exception(errMsg & ": " & ex.Message, ex)
 				End Try
 			Next
 
@@ -314,6 +312,7 @@ Partial Public Class SmartSyncManager
 
 
 		Catch ex As Exception
+			SyncErrorLog.AppendLine(ex.Message)
 			blnOK = False
 
 		Finally
@@ -430,8 +429,7 @@ Partial Public Class SmartSyncManager
 					' The task name in the message is the only way to tell from the log which
 					' method stopped.
 					Dim errMsg As String = "Failed to process EINVOICE_EMAIL_CUSTOMER_ADJUSTMENT"
-					SyncErrorLog.AppendLine(errMsg)
-					Throw New Exception(errMsg)
+					Throw New Exception(errMsg & ": " & ex.Message, ex)
 				End Try
 			Next
 
@@ -439,6 +437,7 @@ Partial Public Class SmartSyncManager
 
 
 		Catch ex As Exception
+			SyncErrorLog.AppendLine(ex.Message)
 			blnOK = False
 
 		Finally
@@ -555,8 +554,7 @@ Partial Public Class SmartSyncManager
 					' The task name in the message is the only way to tell from the log which
 					' method stopped.
 					Dim errMsg As String = "Failed to process EINVOICE_EMAIL_CUSTOMER_RECEIPT"
-					SyncErrorLog.AppendLine(errMsg)
-					Throw New Exception(errMsg)
+					Throw New Exception(errMsg & ": " & ex.Message, ex)
 				End Try
 			Next
 
@@ -564,6 +562,7 @@ Partial Public Class SmartSyncManager
 
 
 		Catch ex As Exception
+			SyncErrorLog.AppendLine(ex.Message)
 			blnOK = False
 
 		Finally
@@ -680,8 +679,7 @@ Partial Public Class SmartSyncManager
 					' The task name in the message is the only way to tell from the log which
 					' method stopped.
 					Dim errMsg As String = "Failed to process EINVOICE_EMAIL_CASH_SALES"
-					SyncErrorLog.AppendLine(errMsg)
-					Throw New Exception(errMsg)
+					Throw New Exception(errMsg & ": " & ex.Message, ex)
 				End Try
 			Next
 
@@ -689,6 +687,7 @@ Partial Public Class SmartSyncManager
 
 
 		Catch ex As Exception
+			SyncErrorLog.AppendLine(ex.Message)
 			blnOK = False
 
 		Finally

@@ -62,17 +62,16 @@ Partial Public Class SmartSyncManager
                     WMSBCSTaskManage.DoTask_EXP_STOCK()
                     ' Takes back whatever log object the manager holds after the task, so its
                     ' entries stay visible here even if it replaced the object. This line is
-                    ' skipped when the task throws; the Catch then appends to the log set before
-                    ' the call.
+                    ' skipped when the task throws; the outer Catch then appends to the log set
+                    ' before the call.
                     Me.SyncErrorLog = WMSBCSTaskManage.SyncErrorLog
                     WMSBCSTaskManage = Nothing
                 Catch ex As Exception
                     Dim ErrMsg As String = "Failed to export to WMS."
-                    Me.SyncErrorLog.AppendLine(ErrMsg)
                     ' The rethrow reaches the outer Catch, so one failing project stops the loop.
                     ' Projects after it are not exported in this run, and the function returns
                     ' False.
-                    Throw New Exception(ErrMsg)
+                    Throw New Exception(ErrMsg & ": " & ex.Message, ex)
                 End Try
             Next
 
@@ -80,8 +79,9 @@ Partial Public Class SmartSyncManager
             Result = True
 
         Catch ex As Exception
-            ' Failures in Open, the lookup or Fill land here without adding anything to
-            ' SyncErrorLog. Only per-project failures leave the "Failed to export to WMS." line.
+            ' Failures in Open, the lookup or Fill land here and add their message to
+            ' SyncErrorLog. Per-project failures add the "Failed to export to WMS." line.
+            Me.SyncErrorLog.AppendLine(ex.Message)
             Result = False
         Finally
             ' Runs on success and on failure, so the lookup connection is released even when a
@@ -139,14 +139,14 @@ Partial Public Class SmartSyncManager
                     WMSBCSTaskManage = Nothing
                 Catch ex As Exception
                     Dim ErrMsg As String = "Failed to export to WMS."
-                    Me.SyncErrorLog.AppendLine(ErrMsg)
-                    Throw New Exception(ErrMsg)
+                    Throw New Exception(ErrMsg & ": " & ex.Message, ex)
                 End Try
             Next
 
             Result = True
 
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             Result = False
         Finally
             myConnection_Ac.Close()
@@ -199,16 +199,16 @@ Partial Public Class SmartSyncManager
                     WMSBCSTaskManage = Nothing
                 Catch ex As Exception
                     Dim ErrMsg As String = "Failed to export to WMS."
-                    Me.SyncErrorLog.AppendLine(ErrMsg)
                     ' As in the other exports, this ends the loop, and later projects wait for the
                     ' next run.
-                    Throw New Exception(ErrMsg)
+                    Throw New Exception(ErrMsg & ": " & ex.Message, ex)
                 End Try
             Next
 
             Result = True
 
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             Result = False
         Finally
             myConnection_Ac.Close()
@@ -263,14 +263,14 @@ Partial Public Class SmartSyncManager
                     WMSBCSTaskManage = Nothing
                 Catch ex As Exception
                     Dim ErrMsg As String = "Failed to export to WMS."
-                    Me.SyncErrorLog.AppendLine(ErrMsg)
-                    Throw New Exception(ErrMsg)
+                    Throw New Exception(ErrMsg & ": " & ex.Message, ex)
                 End Try
             Next
 
             Result = True
 
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             Result = False
         Finally
             myConnection_Ac.Close()
@@ -323,14 +323,14 @@ Partial Public Class SmartSyncManager
                     WMSBCSTaskManage = Nothing
                 Catch ex As Exception
                     Dim ErrMsg As String = "Failed to export to WMS."
-                    Me.SyncErrorLog.AppendLine(ErrMsg)
-                    Throw New Exception(ErrMsg)
+                    Throw New Exception(ErrMsg & ": " & ex.Message, ex)
                 End Try
             Next
 
             Result = True
 
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             Result = False
         Finally
             myConnection_Ac.Close()
@@ -383,14 +383,14 @@ Partial Public Class SmartSyncManager
                     WMSBCSTaskManage = Nothing
                 Catch ex As Exception
                     Dim ErrMsg As String = "Failed to export to WMS."
-                    Me.SyncErrorLog.AppendLine(ErrMsg)
-                    Throw New Exception(ErrMsg)
+                    Throw New Exception(ErrMsg & ": " & ex.Message, ex)
                 End Try
             Next
 
             Result = True
 
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             Result = False
         Finally
             myConnection_Ac.Close()
@@ -443,14 +443,14 @@ Partial Public Class SmartSyncManager
                     WMSBCSTaskManage = Nothing
                 Catch ex As Exception
                     Dim ErrMsg As String = "Failed to export to WMS."
-                    Me.SyncErrorLog.AppendLine(ErrMsg)
-                    Throw New Exception(ErrMsg)
+                    Throw New Exception(ErrMsg & ": " & ex.Message, ex)
                 End Try
             Next
 
             Result = True
 
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             Result = False
         Finally
             myConnection_Ac.Close()
@@ -503,14 +503,14 @@ Partial Public Class SmartSyncManager
                     WMSBCSTaskManage = Nothing
                 Catch ex As Exception
                     Dim ErrMsg As String = "Failed to export to WMS."
-                    Me.SyncErrorLog.AppendLine(ErrMsg)
-                    Throw New Exception(ErrMsg)
+                    Throw New Exception(ErrMsg & ": " & ex.Message, ex)
                 End Try
             Next
 
             Result = True
 
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             Result = False
         Finally
             myConnection_Ac.Close()
@@ -565,14 +565,14 @@ Partial Public Class SmartSyncManager
                     WMSBCSTaskManage = Nothing
                 Catch ex As Exception
                     Dim ErrMsg As String = "Failed to export to WMS."
-                    Me.SyncErrorLog.AppendLine(ErrMsg)
-                    Throw New Exception(ErrMsg)
+                    Throw New Exception(ErrMsg & ": " & ex.Message, ex)
                 End Try
             Next
 
             Result = True
 
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             Result = False
         Finally
             myConnection_Ac.Close()
@@ -625,14 +625,14 @@ Partial Public Class SmartSyncManager
                     WMSBCSTaskManage = Nothing
                 Catch ex As Exception
                     Dim ErrMsg As String = "Failed to export to WMS."
-                    Me.SyncErrorLog.AppendLine(ErrMsg)
-                    Throw New Exception(ErrMsg)
+                    Throw New Exception(ErrMsg & ": " & ex.Message, ex)
                 End Try
             Next
 
             Result = True
 
         Catch ex As Exception
+            Me.SyncErrorLog.AppendLine(ex.Message)
             Result = False
         Finally
             myConnection_Ac.Close()

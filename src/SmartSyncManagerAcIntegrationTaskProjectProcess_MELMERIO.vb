@@ -81,10 +81,9 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim lErrorLog As String = "Failed to import from MELMERIO Supplier Invoice Excel files"
-                    SyncErrorLog.AppendLine(lErrorLog)
                     ' This exception is caught by the outer handler, which ends the loop. Later
                     ' rows are not run, and the method returns False.
-                    Throw New Exception(lErrorLog)
+                    Throw New Exception(lErrorLog & ": " & ex.Message, ex)
                 End Try
 
             Next
@@ -92,8 +91,9 @@ Partial Public Class SmartSyncManager
             ret = True
 
         Catch ex As Exception
-            ' Callers see only False. Errors while opening the connection or running the lookup
-            ' query add nothing to SyncErrorLog.
+            ' Callers see only False. The error, including one from opening the connection or
+            ' running the lookup query, is added to SyncErrorLog.
+            SyncErrorLog.AppendLine(ex.Message)
             ret = False
         Finally
             ' Runs on every path. Closing a connection that never opened does not throw.
@@ -171,8 +171,7 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim lErrorLog As String = "Failed to import from MELMERIO Supplier Credit Note Excel files"
-                    SyncErrorLog.AppendLine(lErrorLog)
-                    Throw New Exception(lErrorLog)
+                    Throw New Exception(lErrorLog & ": " & ex.Message, ex)
                 End Try
 
             Next
@@ -180,6 +179,7 @@ Partial Public Class SmartSyncManager
             ret = True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             ret = False
         Finally
             acCon.Close()
@@ -256,8 +256,7 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim lErrorLog As String = "Failed to import from MELMERIO Supplier Debit Note Excel files"
-                    SyncErrorLog.AppendLine(lErrorLog)
-                    Throw New Exception(lErrorLog)
+                    Throw New Exception(lErrorLog & ": " & ex.Message, ex)
                 End Try
 
             Next
@@ -265,6 +264,7 @@ Partial Public Class SmartSyncManager
             ret = True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             ret = False
         Finally
             acCon.Close()

@@ -80,16 +80,16 @@ Partial Public Class SmartSyncManager
 
                 Catch ex As Exception
                     Dim lErrorLog As String = "Failed to export to MyWave PowerBI"
-                    SyncErrorLog.AppendLine(lErrorLog)
                     ' This exception is caught by the outer handler, which ends the loop. Later
                     ' rows are not exported, and the method returns False.
-                    Throw New Exception(lErrorLog)
+                    Throw New Exception(lErrorLog & ": " & ex.Message, ex)
                 End Try
             Next
 
             ret = True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             ret = False
         Finally
             acCon.Close()

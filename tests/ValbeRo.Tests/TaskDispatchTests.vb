@@ -60,6 +60,41 @@ Public Class TaskDispatchTests
     End Sub
 
     <Fact>
+    Public Sub FailedTaskLookup_ReachesTheErrorLog_ForSQLAccountingAndIntegrationTasks()
+        Using myServer As New LoopbackDatabaseServer()
+            Dim strConnection As String = String.Format("Data Source=127.0.0.1,{0};User ID=test;Password=test;Connect Timeout=5;Pooling=false", myServer.Port)
+            Using myProcessor As New SmartTaskProcessor()
+                myProcessor.tmrTaskExecutor.Enabled = False
+
+                Dim drConnection As DataRow = myProcessor.dsMaster.Tables("AcDBConnection").NewRow()
+                drConnection("AcDBConnectionID") = "C1"
+                drConnection("IsActive") = "Y"
+                drConnection("DBConnectionString") = strConnection
+                drConnection("DBDatabaseName") = "TESTDB"
+                myProcessor.dsMaster.Tables("AcDBConnection").Rows.Add(drConnection)
+                Dim myTasks As New Dictionary(Of String, SmartLib.SystemTaskType) From {
+                    {"T1", SmartLib.SystemTaskType.SQLACC_UPLOAD_COMPANY_CATEGORY},
+                    {"T2", SmartLib.SystemTaskType.LANRONEX_IMPORT_STOCK}}
+                For Each myTask As KeyValuePair(Of String, SmartLib.SystemTaskType) In myTasks
+                    Dim drTask As DataRow = myProcessor.dsMaster.Tables("AcTask").NewRow()
+                    drTask("AcDBConnectionID") = "C1"
+                    drTask("AcTaskID") = myTask.Key
+                    drTask("TaskType") = SmartLib.SystemTaskTypeToString(myTask.Value)
+                    drTask("ExecuteRecurringInMinutes") = 0
+                    myProcessor.dsMaster.Tables("AcTask").Rows.Add(drTask)
+                Next
+                myProcessor.DoBuildTaskQueue(drConnection)
+
+                ' The database answers the task lookup with an error; the run must say so.
+                DoInvoke(myProcessor, "DoTask", "T1")
+                Assert.Contains("Task: SQLACC_UPLOAD_COMPANY_CATEGORY error: Could not find stored procedure 'pfGetAcSQLAccProjectTaskAsForActiveAutoTask'.", myProcessor.mmErrorLog.Text)
+                DoInvoke(myProcessor, "DoTask", "T2")
+                Assert.Contains("Task: LANRONEX_IMPORT_STOCK error: Could not find stored procedure 'pfGetIntegrationProjectTaskAsForActiveAutoTask'.", myProcessor.mmErrorLog.Text)
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub EveryTaskTypeHasItsOwnString_AndEverySetupStringMapsToOne()
         Dim myTypes As New Dictionary(Of String, SmartLib.SystemTaskType)
         For Each myType As SmartLib.SystemTaskType In [Enum].GetValues(GetType(SmartLib.SystemTaskType))

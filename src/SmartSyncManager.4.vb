@@ -61,10 +61,12 @@ Partial Public Class SmartSyncManager
                     LazadaCount += 1
                     Continue While
                 End If
-                ' The store's lock flag is set before any invoice work and cleared only after
-                ' every order of the store has been handled. While it is set, other runs skip this
-                ' store.
+                ' The store's lock flag is set before any invoice work and cleared in a Finally
+                ' block once every order of the store has been handled or an error ends the pass.
+                ' While it is set, other runs skip this store.
                 DoLockGenerateInvoice("LAZADA", "Y", SmartLazadaObject.AcLazadaStoreID, RowItem("AcCompanyID").ToString, paramLoggedConnection)
+                Try
+                DocumentPrefix = String.Empty
                 If Not IsDBNull(RowItem("LZD_CusInvoicePrefixSetting").ToString) AndAlso RowItem("LZD_CusInvoicePrefixSetting").ToString <> String.Empty Then
                     ' A setting of ORDER_ID sends an empty prefix. Any other non-empty setting
                     ' uses the store's configured document prefix when one is given.
@@ -248,7 +250,9 @@ Partial Public Class SmartSyncManager
                         ' End Update Tax Amount After Create
                     End If
                 Next
+                Finally
                 DoLockGenerateInvoice("LAZADA", "N", SmartLazadaObject.AcLazadaStoreID, RowItem("AcCompanyID").ToString, paramLoggedConnection)
+                End Try
                 LazadaCount += 1
             End While
         End If

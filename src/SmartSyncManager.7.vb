@@ -85,11 +85,12 @@ Partial Public Class SmartSyncManager
             End If
 
             DoLockGenerateInvoice("O2OECOM", "Y", ecomStore.AcO2OEcomStoreID, drRunning.Item("AcCompanyID").ToString(), paramConn)
+            Try
+            tempPrefix = String.Empty
 
             Dim strInvoicePrefixSetting As String
             ' "ORDER_ID" clears the prefix. Any other setting takes O2OEcom_InvoicePrefix only
-            ' when it is non-empty. Otherwise tempPrefix keeps whatever value it held from an
-            ' earlier store, since it is declared outside the loop.
+            ' when it is non-empty. Otherwise the prefix stays empty for this store.
             If Not IsDBNull(drRunning.Item("O2OEcom_InvoicePrefixSetting").ToString()) AndAlso drRunning.Item("O2OEcom_InvoicePrefixSetting").ToString() <> String.Empty Then
                 strInvoicePrefixSetting = drRunning.Item("O2OEcom_InvoicePrefixSetting").ToString()
                 If strInvoicePrefixSetting = "ORDER_ID" Then
@@ -135,7 +136,9 @@ Partial Public Class SmartSyncManager
                 End If
             Next drOrder
 
+            Finally
             DoLockGenerateInvoice("O2OECOM", "N", ecomStore.AcO2OEcomStoreID, drRunning.Item("AcCompanyID").ToString(), paramConn)
+            End Try
 
             intRunningCount = intRunningCount + 1
 

@@ -67,9 +67,9 @@ Partial Public Class SmartSyncManager
                             .AcCalteVanStoreID = STR.AcCalteVanStoreID
                             .AcCompanyID = dr("AcCompanyID").ToString
 
-                            ' The comparison ignores case; any status other than DISABLED marks
-                            ' the customer active. A Nothing status throws here.
-                            If dataC.status.ToUpper = "DISABLED" Then
+                            ' The comparison ignores case; any status other than DISABLED, including
+                            ' a missing one, marks the customer active.
+                            If dataC.status IsNot Nothing AndAlso dataC.status.ToUpper = "DISABLED" Then
                                 .IsActive = "N"
                             Else
                                 .IsActive = "Y"
@@ -91,7 +91,7 @@ Partial Public Class SmartSyncManager
                             Else
                                 .SG_BirthdayDate = #1/1/1899#
                             End If
-                            .SG_Telephone = dataC.telephone.Trim
+                            .SG_Telephone = If(dataC.telephone, String.Empty).Trim
                             .SG_RewardPoints = dataC.reward_points
                             .SG_TransactionTotals = dataC.transaction_total
                             ' Unlike the birthday, a missing or out-of-range date_added falls back
@@ -147,12 +147,12 @@ Partial Public Class SmartSyncManager
                                         .SG_LastName = dataB.lastname
                                         .SG_Company = dataB.company
                                         .SG_CompanyID = dataB.company_id
-                                        .SG_Telephone_2 = dataB.telephone_2.Trim
+                                        .SG_Telephone_2 = If(dataB.telephone_2, String.Empty).Trim
 
                                         ' Only the &amp; entity is turned back into "&"; any other
                                         ' HTML entity is stored unchanged.
-                                        Dim strAddress1 As String = Replace(dataB.address_1.Trim, "&amp;", "&")
-                                        Dim strAddress2 As String = Replace(dataB.address_2.Trim, "&amp;", "&")
+                                        Dim strAddress1 As String = Replace(If(dataB.address_1, String.Empty).Trim, "&amp;", "&")
+                                        Dim strAddress2 As String = Replace(If(dataB.address_2, String.Empty).Trim, "&amp;", "&")
                                         If strAddress1 IsNot Nothing Then .SG_Address_1 = strAddress1 Else .SG_Address_1 = String.Empty
                                         If strAddress2 IsNot Nothing Then .SG_Address_2 = strAddress2 Else .SG_Address_2 = String.Empty
                                         .SG_Postcode = dataB.postcode

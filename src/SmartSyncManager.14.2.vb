@@ -102,7 +102,8 @@ Partial Public Class SmartSyncManager
                 ' Skipped when stock minus pending already equals the marketplace's stock.
                 ' Example: stock 12, pending 2 and marketplace 10 sends nothing. The pending
                 ' lookup costs one database call per product.
-                If intCurrentStock - GetShopeePendingQuantity(strItemID, smartShopeeOp.AcShopeeStoreID, drwCurrent("AcCompanyID").ToString(), strVariantID, connMain) = intShopeeStock Then
+                Dim intAvailableStock As Integer = intCurrentStock - GetShopeePendingQuantity(strItemID, smartShopeeOp.AcShopeeStoreID, drwCurrent("AcCompanyID").ToString(), strVariantID, connMain)
+                If intAvailableStock = intShopeeStock Then
                     Continue For
                 End If
 
@@ -113,10 +114,10 @@ Partial Public Class SmartSyncManager
                     Dim apibody As New SmartShopee.V2.POCO.Product_UpdateStock_RequestBody
 
                     Dim intStock As Integer = 0
-                    ' Zero or negative stock is sent as 0. Example: StockQuantity -3 sends 0. The
-                    ' amount sent is StockQuantity, not stock minus pending.
-                    If drwProduct("StockQuantity") > 0 Then
-                        intStock = drwProduct("StockQuantity")
+                    ' Stock minus pending is sent, and zero or less is sent as 0. Example: stock 12
+                    ' with 2 pending sends 10, and -3 sends 0.
+                    If intAvailableStock > 0 Then
+                        intStock = intAvailableStock
                     End If
 
                     Dim lst As New List(Of SmartShopee.V2.POCO.Product_UpdateStock_RequestBody.StockList)

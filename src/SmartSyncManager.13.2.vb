@@ -131,7 +131,7 @@ Partial Public Class SmartSyncManager
                         '----------------
                         Dim SQLTran As SqlTransaction = Nothing
                         ' Each order is generated in its own transaction. A failure rolls back
-                        ' only that order, adds nothing to the returned text, and the loop goes on
+                        ' only that order, is recorded in the returned text, and the loop goes on
                         ' to the next order.
                         Try
                             SQLTran = SQLConn.BeginTransaction()
@@ -154,6 +154,7 @@ Partial Public Class SmartSyncManager
                             If SQLTran IsNot Nothing Then
                                 SQLTran.Rollback()
                             End If
+                            sb.AppendLine($"Order ID: [{strOrderID}] {eSQLTran.Message}")
                         End Try
                         '----------------
                         '2024-04-02

@@ -346,8 +346,7 @@ Partial Public Class SmartSyncManager
                         proc = Nothing
                     Else
                         Dim sErr As String = "Failed to connect to SQL Accounting."
-                        SyncErrorLog.AppendLine(sErr)
-                        ' As in the agent upload, this ends the loop and the method returns False.
+                        ' As in the agent upload, this ends the loop, the outer Catch logs the message and the method returns False.
                         Throw New Exception(sErr)
                     End If
                 Finally
@@ -358,6 +357,7 @@ Partial Public Class SmartSyncManager
             bReturn = True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             bReturn = False
 
         Finally
@@ -430,8 +430,7 @@ Partial Public Class SmartSyncManager
                         proc = Nothing
                     Else
                         Dim sErr As String = "Failed to connect to SQL Accounting."
-                        SyncErrorLog.AppendLine(sErr)
-                        ' As in the agent upload, this ends the loop and the method returns False.
+                        ' As in the agent upload, this ends the loop, the outer Catch logs the message and the method returns False.
                         Throw New Exception(sErr)
                     End If
                 Finally
@@ -442,6 +441,7 @@ Partial Public Class SmartSyncManager
             bReturn = True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             bReturn = False
 
         Finally
@@ -514,8 +514,7 @@ Partial Public Class SmartSyncManager
                         proc = Nothing
                     Else
                         Dim sErr As String = "Failed to connect to SQL Accounting."
-                        SyncErrorLog.AppendLine(sErr)
-                        ' As in the agent upload, this ends the loop and the method returns False.
+                        ' As in the agent upload, this ends the loop, the outer Catch logs the message and the method returns False.
                         Throw New Exception(sErr)
                     End If
                 Finally
@@ -526,6 +525,7 @@ Partial Public Class SmartSyncManager
             bReturn = True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             bReturn = False
 
         Finally
@@ -599,8 +599,7 @@ Partial Public Class SmartSyncManager
                         proc = Nothing
                     Else
                         Dim sErr As String = "Failed to connect to SQL Accounting."
-                        SyncErrorLog.AppendLine(sErr)
-                        ' As in the agent upload, this ends the loop and the method returns False.
+                        ' As in the agent upload, this ends the loop, the outer Catch logs the message and the method returns False.
                         Throw New Exception(sErr)
                     End If
                 Finally
@@ -611,6 +610,7 @@ Partial Public Class SmartSyncManager
             bReturn = True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             bReturn = False
 
         Finally
@@ -684,8 +684,7 @@ Partial Public Class SmartSyncManager
                         proc = Nothing
                     Else
                         Dim sErr As String = "Failed to connect to SQL Accounting."
-                        SyncErrorLog.AppendLine(sErr)
-                        ' As in the agent upload, this ends the loop and the method returns False.
+                        ' As in the agent upload, this ends the loop, the outer Catch logs the message and the method returns False.
                         Throw New Exception(sErr)
                     End If
                 Finally
@@ -696,6 +695,7 @@ Partial Public Class SmartSyncManager
             bReturn = True
 
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             bReturn = False
 
         Finally

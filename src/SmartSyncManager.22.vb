@@ -11,7 +11,7 @@ Partial Public Class SmartSyncManager
 
     ''' <summary>
     ''' Shared with each task, which appends its errors to it. The DoSync and DoProcess methods here
-    ''' add no text of their own, apart from the SQL Accounting connect failure.
+    ''' add the message of an exception that ends them.
     ''' </summary>
 
     ''' <summary>
@@ -33,9 +33,8 @@ Partial Public Class SmartSyncManager
             SyncErrorLog = MyAcStockBarcode.SyncErrorLog
             ReturnResult = True
         Catch ex As Exception
-            ' The exception is discarded. Callers see only False, plus whatever the task logged
-            ' before failing.
             ReturnResult = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcStockBarcode: " & ex.Message)
         End Try
         Return ReturnResult
     End Function
@@ -53,6 +52,7 @@ Partial Public Class SmartSyncManager
             ReturnResult = True
         Catch ex As Exception
             ReturnResult = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcStockSupplierAs: " & ex.Message)
         End Try
         Return ReturnResult
     End Function
@@ -70,6 +70,7 @@ Partial Public Class SmartSyncManager
             ReturnResult = True
         Catch ex As Exception
             ReturnResult = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcPOSPurchaseHistorySource: " & ex.Message)
         End Try
         Return ReturnResult
     End Function
@@ -87,6 +88,7 @@ Partial Public Class SmartSyncManager
             ReturnResult = True
         Catch ex As Exception
             ReturnResult = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcStockBOM: " & ex.Message)
         End Try
         Return ReturnResult
     End Function
@@ -104,6 +106,7 @@ Partial Public Class SmartSyncManager
             ReturnResult = True
         Catch ex As Exception
             ReturnResult = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcStockMatrix: " & ex.Message)
         End Try
         Return ReturnResult
     End Function
@@ -121,6 +124,7 @@ Partial Public Class SmartSyncManager
             ReturnResult = True
         Catch ex As Exception
             ReturnResult = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcStockPOSImage: " & ex.Message)
         End Try
         Return ReturnResult
     End Function
@@ -138,6 +142,7 @@ Partial Public Class SmartSyncManager
             ReturnResult = True
         Catch ex As Exception
             ReturnResult = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcAccountDepartment: " & ex.Message)
         End Try
         Return ReturnResult
     End Function
@@ -155,6 +160,7 @@ Partial Public Class SmartSyncManager
             ReturnResult = True
         Catch ex As Exception
             ReturnResult = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcAccountJob: " & ex.Message)
         End Try
         Return ReturnResult
     End Function
@@ -172,6 +178,7 @@ Partial Public Class SmartSyncManager
             ReturnResult = True
         Catch ex As Exception
             ReturnResult = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcAccountChart: " & ex.Message)
         End Try
         Return ReturnResult
     End Function
@@ -189,6 +196,7 @@ Partial Public Class SmartSyncManager
             ReturnResult = True
         Catch ex As Exception
             ReturnResult = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcAccountFixedAssetLink: " & ex.Message)
         End Try
         Return ReturnResult
     End Function
@@ -206,6 +214,7 @@ Partial Public Class SmartSyncManager
             ReturnResult = True
         Catch ex As Exception
             ReturnResult = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcAccountStockLink: " & ex.Message)
         End Try
         Return ReturnResult
     End Function
@@ -223,6 +232,7 @@ Partial Public Class SmartSyncManager
             ReturnResult = True
         Catch ex As Exception
             ReturnResult = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("AcCompanySystemSetting_AccountOnly: " & ex.Message)
         End Try
         Return ReturnResult
     End Function
@@ -245,6 +255,7 @@ Partial Public Class SmartSyncManager
             ReturnResult = True
         Catch ex As Exception
             ReturnResult = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("Norneno_Sales_Data_Interface: " & ex.Message)
         End Try
         Return ReturnResult
     End Function
@@ -266,6 +277,7 @@ Partial Public Class SmartSyncManager
             ReturnResult = True
         Catch ex As Exception
             ReturnResult = False
+            If SyncErrorLog IsNot Nothing Then SyncErrorLog.AppendLine("Norneno_Inventory_Snapshot_Data_Interface: " & ex.Message)
         End Try
         Return ReturnResult
     End Function
@@ -426,9 +438,6 @@ Partial Public Class SmartSyncManager
                     Else
                         Dim ErrorMsg As String
                         ErrorMsg = "Failed to connect to SQL Accounting."
-                        ' SyncErrorLog must already hold a builder. If it is Nothing, this line
-                        ' throws, the outer Catch takes over, and the message is lost.
-                        SyncErrorLog.AppendLine(ErrorMsg)
                         ' Throwing leaves the For Each, so one company that cannot connect stops
                         ' the uploads for all rows after it.
                         Throw New Exception(ErrorMsg)
@@ -440,8 +449,8 @@ Partial Public Class SmartSyncManager
             Next
             ReturnResult = True
         Catch ex As Exception
-            ' The exception is not logged here. Only text already appended to SyncErrorLog records
-            ' the cause.
+            ' The exception message is added to SyncErrorLog, and the caller sees False.
+            SyncErrorLog.AppendLine(ex.Message)
             ReturnResult = False
         Finally
             ' Runs even when Open failed. Closing a connection that never opened is allowed.
@@ -497,7 +506,6 @@ Partial Public Class SmartSyncManager
                     Else
                         Dim ErrorMsg As String
                         ErrorMsg = "Failed to connect to SQL Accounting."
-                        SyncErrorLog.AppendLine(ErrorMsg)
                         Throw New Exception(ErrorMsg)
                     End If
                 Finally
@@ -506,6 +514,7 @@ Partial Public Class SmartSyncManager
             Next
             ReturnResult = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             ReturnResult = False
         Finally
             MySQLconnection.Close()
@@ -560,7 +569,6 @@ Partial Public Class SmartSyncManager
                     Else
                         Dim ErrorMsg As String
                         ErrorMsg = "Failed to connect to SQL Accounting."
-                        SyncErrorLog.AppendLine(ErrorMsg)
                         Throw New Exception(ErrorMsg)
                     End If
                 Finally
@@ -569,6 +577,7 @@ Partial Public Class SmartSyncManager
             Next
             ReturnResult = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             ReturnResult = False
         Finally
             MySQLconnection.Close()
@@ -623,7 +632,6 @@ Partial Public Class SmartSyncManager
                     Else
                         Dim ErrorMsg As String
                         ErrorMsg = "Failed to connect to SQL Accounting."
-                        SyncErrorLog.AppendLine(ErrorMsg)
                         Throw New Exception(ErrorMsg)
                     End If
                 Finally
@@ -632,6 +640,7 @@ Partial Public Class SmartSyncManager
             Next
             ReturnResult = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             ReturnResult = False
         Finally
             MySQLconnection.Close()
@@ -686,7 +695,6 @@ Partial Public Class SmartSyncManager
                     Else
                         Dim ErrorMsg As String
                         ErrorMsg = "Failed to connect to SQL Accounting."
-                        SyncErrorLog.AppendLine(ErrorMsg)
                         Throw New Exception(ErrorMsg)
                     End If
                 Finally
@@ -695,6 +703,7 @@ Partial Public Class SmartSyncManager
             Next
             ReturnResult = True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             ReturnResult = False
         Finally
             MySQLconnection.Close()

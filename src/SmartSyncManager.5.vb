@@ -242,7 +242,7 @@ Partial Public Class SmartSyncManager
                             .O2OEcom_Height = api_get_product_data.height
                             .O2OEcom_Length_Class_ID = CInt(api_get_product_data.length_class_id)
                             .O2OEcom_Subtract = CInt(api_get_product_data.subtract)
-                            .O2OEcom_Sort_Order = Convert.ToInt32(api_get_product_data.width)
+                            .O2OEcom_Sort_Order = Convert.ToInt32(api_get_product_data.sort_order)
                             .O2OEcom_Status = CInt(api_get_product_data.status)
                             If IsDate(api_get_product_data.date_added) Then
                                 .O2OEcom_Date_Added = Convert.ToDateTime(api_get_product_data.date_added)

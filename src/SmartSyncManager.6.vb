@@ -62,9 +62,13 @@ Partial Public Class SmartSyncManager
                             Next
                             If objO2OEcom_ProductOptionsAPI_GetProductOptions_Products_OptionValues.image IsNot Nothing Then
                                 .O2OEcom_OptionValue_Image = objO2OEcom_ProductOptionsAPI_GetProductOptions_Products_OptionValues.image
+                            Else
+                                .O2OEcom_OptionValue_Image = String.Empty
                             End If
                             If objO2OEcom_ProductOptionsAPI_GetProductOptions_Products_OptionValues.thumb IsNot Nothing Then
                                 .O2OEcom_OptionValue_Thumb = objO2OEcom_ProductOptionsAPI_GetProductOptions_Products_OptionValues.thumb
+                            Else
+                                .O2OEcom_OptionValue_Thumb = String.Empty
                             End If
                             .O2OEcom_OptionValue_Sort_Order = objO2OEcom_ProductOptionsAPI_GetProductOptions_Products_OptionValues.sort_order
 
@@ -212,11 +216,11 @@ Partial Public Class SmartSyncManager
                 If objO2OEcomManager.GetOrdersByDateRange(dDwnlFromDate, strDownloadToDatetime, objO2OEcom_OrdersAPI_GetOrders, objO2OEcom_OrdersAPI_GetOrders_RequestMsg, objO2OEcom_OrdersAPI_GetOrders_ResponseMsg) Then
 
                     For Each objO2OEcom_OrdersAPI_GetOrders_Orders In objO2OEcom_OrdersAPI_GetOrders.data
-                        ' And binds tighter than AndAlso, so the two range comparisons only
-                        ' run after IsDate has passed. Orders whose date_added cannot be read
-                        ' as a date, or that fall outside the requested window, are skipped
-                        ' without being written, even if the API returned them.
-                        If IsDate(objO2OEcom_OrdersAPI_GetOrders_Orders.date_added) AndAlso objO2OEcom_OrdersAPI_GetOrders_Orders.date_added >= dDwnlFromDate And objO2OEcom_OrdersAPI_GetOrders_Orders.date_added <= strDownloadToDatetime Then
+                        ' The two range comparisons only run after IsDate has passed. Orders
+                        ' whose date_added cannot be read as a date, or that fall outside the
+                        ' requested window, are skipped without being written, even if the API
+                        ' returned them.
+                        If IsDate(objO2OEcom_OrdersAPI_GetOrders_Orders.date_added) AndAlso objO2OEcom_OrdersAPI_GetOrders_Orders.date_added >= dDwnlFromDate AndAlso objO2OEcom_OrdersAPI_GetOrders_Orders.date_added <= strDownloadToDatetime Then
 
                             ' The header row and all its product lines share this ID. It is
                             ' derived from company, store and store order ID.

@@ -109,6 +109,8 @@ Partial Public Class SmartSyncManager
                 da.Fill(dt)
             End Using
 
+            result = True
+
             Dim iCounter As Integer = 0
             Dim iTotalCount As Integer = dt.Rows.Count()
 
@@ -134,7 +136,7 @@ Partial Public Class SmartSyncManager
                 Dim dtNow = Now()
 
                 iCounter = iCounter + 1
-                lblProgress.Text = $"Sending scheduled email: {AcEmailScheduleMID} scheduled on {ScheduleDateTime.ToString("yyyy-MM-dd hh:mm:ss")} for report [{ReportTitle}]...[{iCounter.ToString()}/{iTotalCount.ToString()}]"
+                lblProgress.Text = $"Sending scheduled email: {AcEmailScheduleMID} scheduled on {ScheduleDateTime.ToString("yyyy-MM-dd HH:mm:ss")} for report [{ReportTitle}]...[{iCounter.ToString()}/{iTotalCount.ToString()}]"
                 DoAddLog(lblProgress.Text)
 
                 pbarMaster.Position += 1
@@ -391,6 +393,8 @@ Partial Public Class SmartSyncManager
                 da.Fill(dt)
             End Using
 
+            result = True
+
             Dim iCounter As Integer = 0
             Dim iTotalCount As Integer = dt.Rows.Count()
 
@@ -405,7 +409,7 @@ Partial Public Class SmartSyncManager
                 Dim dtNow = Now()
 
                 iCounter = iCounter + 1
-                lblProgress.Text = $"Sending scheduled Whatsapp: {AcWhatsappScheduleMID} scheduled on {ScheduleDateTime.ToString("yyyy-MM-dd hh:mm:ss")} for report [{ReportTitle}]...[{iCounter.ToString()}/{iTotalCount.ToString()}]"
+                lblProgress.Text = $"Sending scheduled Whatsapp: {AcWhatsappScheduleMID} scheduled on {ScheduleDateTime.ToString("yyyy-MM-dd HH:mm:ss")} for report [{ReportTitle}]...[{iCounter.ToString()}/{iTotalCount.ToString()}]"
                 DoAddLog(lblProgress.Text)
 
                 pbarMaster.Position += 1

@@ -215,7 +215,7 @@ Partial Public Class SmartSyncManager
 
                 ctr += 1
                 lblProgress.Text = String.Format("Sending scheduled email: {0} scheduled on {1} for report [{2}]...[{3}/{4}]", _
-                                                 AcEmailScheduleMID, ScheduleDateTime.ToString("yyyy-MM-dd hh:mm:ss"), ReportTitle, ctr.ToString, totalCount.ToString)
+                                                 AcEmailScheduleMID, ScheduleDateTime.ToString("yyyy-MM-dd HH:mm:ss"), ReportTitle, ctr.ToString, totalCount.ToString)
                 DoAddLog(lblProgress.Text)
                 pbarMaster.Position += 1
                 ' DoEvents lets the form repaint between schedules while this runs on the UI

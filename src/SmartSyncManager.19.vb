@@ -451,6 +451,7 @@ Partial Public Class SmartSyncManager
                         iCnt += rsp.data.products.Count
                     End If
                 Next
+                pbarMaster.Position = 0
                 pbarMaster.Properties.Maximum = iCnt
 
 

@@ -194,7 +194,7 @@ Partial Public Class SmartSyncManager
                                 ' Each procedure call runs on its own with no transaction. If a
                                 ' later call fails, the header and any line items already written
                                 ' for the order stay saved.
-                                Dim command As New SqlCommand("pfims51000AcCalteVanOrderMAddNewUpdateExists", paramConnection)
+                                Using command As New SqlCommand("pfims51000AcCalteVanOrderMAddNewUpdateExists", paramConnection)
                                 With command
                                     .CommandType = CommandType.StoredProcedure
                                     ' The timeout is in seconds, so 600 allows each procedure call
@@ -259,6 +259,7 @@ Partial Public Class SmartSyncManager
                                     .Parameters.AddWithValue("UserID", "SMART")
                                     .ExecuteNonQuery()
                                 End With
+                                End Using
 
                                 'DT
                                 Dim item_no As Integer = 1
@@ -305,7 +306,7 @@ Partial Public Class SmartSyncManager
                                     End With
                                     item_no += 1
 
-                                    Dim osub_command As New SqlCommand("pfims51000AcCalteVanOrderDAddNewUpdateExists", paramConnection)
+                                    Using osub_command As New SqlCommand("pfims51000AcCalteVanOrderDAddNewUpdateExists", paramConnection)
                                     With osub_command
                                         .CommandType = CommandType.StoredProcedure
                                         .CommandTimeout = 600  '10minutes (if necessary)
@@ -334,6 +335,7 @@ Partial Public Class SmartSyncManager
                                         .Parameters.AddWithValue("SG_Option_Value_ID", newUpdateHd.SG_Option_Value_ID)
                                         .ExecuteNonQuery()
                                     End With
+                                    End Using
 
                                 Next
 
@@ -342,7 +344,7 @@ Partial Public Class SmartSyncManager
                                     ' Totals rows are tied to the order by SG_Order_ID rather than
                                     ' by AcCalteVanOrderMID, and each call supplies a fresh GUID
                                     ' as the row ID.
-                                    Dim osummary_command As New SqlCommand("pfims51000AcCalteVanOrderTotalsAddNewUpdateExists", paramConnection)
+                                    Using osummary_command As New SqlCommand("pfims51000AcCalteVanOrderTotalsAddNewUpdateExists", paramConnection)
                                     With osummary_command
                                         .CommandType = CommandType.StoredProcedure
                                         .CommandTimeout = 600  '10minutes (if necessary)
@@ -359,6 +361,7 @@ Partial Public Class SmartSyncManager
                                         .Parameters.AddWithValue("UserID", "SMART")
                                         .ExecuteNonQuery()
                                     End With
+                                    End Using
                                 Next
 
                             End If

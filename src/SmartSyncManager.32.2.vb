@@ -176,7 +176,7 @@ Partial Public Class SmartSyncManager
     ''' </summary>
     Public Sub DoProductSaveToDatabase(ByVal paramProduct As AcCalteVanProductM, paramConnection As SqlConnection)
 
-        Dim sqlcmd As New SqlCommand("pfMarketplaceCalteVanProductAddNewUpdateExists", paramConnection)
+        Using sqlcmd As New SqlCommand("pfMarketplaceCalteVanProductAddNewUpdateExists", paramConnection)
         sqlcmd.CommandType = CommandType.StoredProcedure
         sqlcmd.CommandTimeout = 600
         ' A property that is Nothing leaves its parameter unsupplied, so the procedure must have a
@@ -257,6 +257,7 @@ Partial Public Class SmartSyncManager
             .AddWithValue("SG_Option_Required", paramProduct.SG_Option_Required)
             sqlcmd.ExecuteNonQuery()
         End With
+        End Using
 
     End Sub
 

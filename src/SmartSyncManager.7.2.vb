@@ -64,9 +64,9 @@ Partial Public Class SmartSyncManager
 
                     For Each objSKU As SmartLazadaOP_ProductAPI_GetProducts_SKUs In objProduct.SKUs
 
-                        ' Only the per-SKU work is guarded. Any failure skips that SKU without
-                        ' logging and moves on. A page whose Data or Products is Nothing throws
-                        ' outside this Try and ends the function.
+                        ' Only the per-SKU work is guarded. Any failure is recorded, and the SKU
+                        ' is skipped. A page whose Data or Products is Nothing throws outside this
+                        ' Try and ends the function.
                         Try
 
                             ' Fills in the IDs on rows stored earlier with only a URL, before the
@@ -186,7 +186,7 @@ Partial Public Class SmartSyncManager
                             objCommand.ExecuteNonQuery()
 
                         Catch ex As Exception
-
+                            sbLogs.AppendLine(String.Format("{0} {1}: {2}", objSettings.AcLazadaStoreID, objSKU.SkuId, ex.Message))
                         End Try
 
                     Next

@@ -146,6 +146,7 @@ Partial Public Class SmartSyncManager
                                         ' still saved as a plain master.
                                         blnHaveVariant = True
 
+                                        .AcCalteVanProductMID = Guid.NewGuid.ToString
                                         .SG_Variant_Radio = _value.Name
                                         .SG_Variant_SKU = _value.Option_SKU
                                         .SG_Variant_Price_Prefix = _value.Price_Prefix
@@ -185,9 +186,9 @@ Partial Public Class SmartSyncManager
 
                                         ' The same newMaster object is saved once per option value
                                         ' and changed in place between saves. Every variant row
-                                        ' therefore shares the master fields and the single
-                                        ' AcCalteVanProductMID from above, plus the current
-                                        ' option and value fields.
+                                        ' therefore shares the master fields, with its own
+                                        ' AcCalteVanProductMID and the current option and value
+                                        ' fields.
                                         DoProductSaveToDatabase(newMaster, MainConnection)
                                     Next
                                 Next

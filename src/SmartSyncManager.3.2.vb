@@ -53,9 +53,7 @@ Partial Public Class SmartSyncManager
                             ' option value and a single save at the end.
                             HasVariant = False
 
-                            ' Set once per product, so every variant of this product is saved with
-                            ' this same ID. Only the option and variant fields differ between
-                            ' those saves.
+                            ' Set once per product. Each variant save below takes its own ID.
                             .AcCalteVanProductMID = Guid.NewGuid.ToString
                             .AcCalteVanStoreID = mySG_Store.AcCalteVanStoreID
                             .AcCompanyID = dr("AcCompanyID").ToString
@@ -211,6 +209,7 @@ Partial Public Class SmartSyncManager
                                     HasVariant = True
 
 
+                                    .AcCalteVanProductMID = Guid.NewGuid.ToString
                                     .SG_Variant_Radio = fItem_Product_Sub_Variants.Name
                                     .SG_Variant_SKU = fItem_Product_Sub_Variants.Option_SKU
                                     .SG_Variant_Price_Prefix = fItem_Product_Sub_Variants.Price_Prefix

@@ -174,9 +174,9 @@ Partial Public Class SmartSyncManager
                     Exit For
                 Next
 
-                ' Every option value saves the same myData object, so all rows written for this
-                ' product carry the one AcCalteVanProductMID created above. Only the option and
-                ' variant fields change between saves.
+                ' Every option value saves the same myData object, each with its own
+                ' AcCalteVanProductMID. Only the ID and the option and variant fields change
+                ' between saves.
                 For Each myOptionData As SmartCalteVan_ProductAPI_GetProducts_Product_Options In myCalteVanAPIData.Options
 
                     .SG_Option_ID = myOptionData.Option_Id
@@ -186,6 +186,7 @@ Partial Public Class SmartSyncManager
                     .SG_Option_Required = myOptionData.Required
 
                     For Each myOptionValueData As SmartCalteVan_ProductAPI_GetProducts_Product_Options_Value In myOptionData.Option_Value
+                        .AcCalteVanProductMID = Guid.NewGuid.ToString
                         .SG_Variant_Radio = myOptionValueData.Name
                         .SG_Variant_SKU = myOptionValueData.Option_SKU
                         .SG_Variant_Price_Prefix = myOptionValueData.Price_Prefix

@@ -187,9 +187,12 @@ Partial Public Class SmartSyncManager
                             End With
 
                             ' This key format must match the lookup built from the API response.
-                            ' ItemID 123 with SKUID 456 gives "123_456".
-                            dictionaryOfMultiWarehouseProductInfo.Add($"{infoToUpdate.ItemID.ToString()}_{infoToUpdate.SKUID.ToString()}", infoToUpdate)
-                            listOfSellerSku.Add(infoToUpdate.SellerSku)
+                            ' ItemID 123 with SKUID 456 gives "123_456". A SKU already built from
+                            ' the row of another warehouse is not added again.
+                            If Not dictionaryOfMultiWarehouseProductInfo.ContainsKey($"{infoToUpdate.ItemID.ToString()}_{infoToUpdate.SKUID.ToString()}") Then
+                                dictionaryOfMultiWarehouseProductInfo.Add($"{infoToUpdate.ItemID.ToString()}_{infoToUpdate.SKUID.ToString()}", infoToUpdate)
+                                listOfSellerSku.Add(infoToUpdate.SellerSku)
+                            End If
 
                             If intCounter = intUpdateCount Then
                                 Dim lastupdate As String = String.Empty
@@ -228,7 +231,7 @@ Partial Public Class SmartSyncManager
 
                                 ' On success each SKU is downloaded again, so the local product
                                 ' record reflects what Lazada now holds.
-                                If oManager.UpdateMultiWarehousePriceQuantity(listOfMultiWarehouseProductToBeUpdated, errorData, lastupdate, data) Then
+                                If listOfMultiWarehouseProductToBeUpdated.Count = 0 OrElse oManager.UpdateMultiWarehousePriceQuantity(listOfMultiWarehouseProductToBeUpdated, errorData, lastupdate, data) Then
                                     For Each item As SmartLazadaOP_ProductAPI_UpdateMultiWarehousePriceQuantity In listOfMultiWarehouseProductToBeUpdated
                                         Me.lblProgress.Text = $"Saving product | Product SKU: {item.SellerSku.ToString()} [{intProcess.ToString} / {intTotalProcess.ToString}]..."
                                         Application.DoEvents()

@@ -93,8 +93,13 @@ Partial Public Class SmartSyncManager
                     Dim lAcStockID As String = lTRow.Item("AcStockID").ToString()
                     Dim lAcStockUOMID As String = lTRow.Item("AcStockUOMID").ToString()
 
-                    ' The current prices are what gets uploaded. Convert.ToDecimal throws on a
-                    ' NULL value, and that ends the whole run through the outer Catch.
+                    ' The current prices are what gets uploaded. A NULL one would make
+                    ' Convert.ToDecimal throw here, outside the per-item Try, so such an item is
+                    ' logged and skipped.
+                    If IsDBNull(lTRow.Item("CurrentStockPrice1")) OrElse IsDBNull(lTRow.Item("CurrentStockPrice2")) OrElse IsDBNull(lTRow.Item("CurrentStockPrice3")) OrElse IsDBNull(lTRow.Item("CurrentStockPrice4")) OrElse IsDBNull(lTRow.Item("CurrentStockPrice5")) Then
+                        SyncErrorLog.AppendLine($"Stock ID: {lAcStockID} UOM {lAcStockUOMID} skipped: current price is empty.")
+                        Continue For
+                    End If
                     Dim lStockPrice1 As Decimal = Convert.ToDecimal(lTRow.Item("CurrentStockPrice1"))
                     Dim lStockPrice2 As Decimal = Convert.ToDecimal(lTRow.Item("CurrentStockPrice2"))
                     Dim lStockPrice3 As Decimal = Convert.ToDecimal(lTRow.Item("CurrentStockPrice3"))
@@ -181,11 +186,11 @@ Partial Public Class SmartSyncManager
                         lErrorMessage.Append(lMessage)
                         lIsUploaded = "N"
                         lIsProcessError = "Y"
-                        lStockPrice1 = Convert.ToDecimal(lTRow.Item("StockPrice1"))
-                        lStockPrice2 = Convert.ToDecimal(lTRow.Item("StockPrice2"))
-                        lStockPrice3 = Convert.ToDecimal(lTRow.Item("StockPrice3"))
-                        lStockPrice4 = Convert.ToDecimal(lTRow.Item("StockPrice4"))
-                        lStockPrice5 = Convert.ToDecimal(lTRow.Item("StockPrice5"))
+                        If Not IsDBNull(lTRow.Item("StockPrice1")) Then lStockPrice1 = Convert.ToDecimal(lTRow.Item("StockPrice1"))
+                        If Not IsDBNull(lTRow.Item("StockPrice2")) Then lStockPrice2 = Convert.ToDecimal(lTRow.Item("StockPrice2"))
+                        If Not IsDBNull(lTRow.Item("StockPrice3")) Then lStockPrice3 = Convert.ToDecimal(lTRow.Item("StockPrice3"))
+                        If Not IsDBNull(lTRow.Item("StockPrice4")) Then lStockPrice4 = Convert.ToDecimal(lTRow.Item("StockPrice4"))
+                        If Not IsDBNull(lTRow.Item("StockPrice5")) Then lStockPrice5 = Convert.ToDecimal(lTRow.Item("StockPrice5"))
                     End If
 
                     Try
@@ -233,11 +238,11 @@ Partial Public Class SmartSyncManager
                                 .AddWithValue("AcCompanyID", lAcCompanyID)
                                 .AddWithValue("AcStockID", lAcStockID)
                                 .AddWithValue("AcStockUOMID", lAcStockUOMID)
-                                .AddWithValue("StockPrice1", lStockPrice1)
-                                .AddWithValue("StockPrice2", lStockPrice2)
-                                .AddWithValue("StockPrice3", lStockPrice3)
-                                .AddWithValue("StockPrice4", lStockPrice4)
-                                .AddWithValue("StockPrice5", lStockPrice5)
+                                .AddWithValue("StockPrice1", If(Not lUploadSucceed AndAlso IsDBNull(lTRow.Item("StockPrice1")), CObj(DBNull.Value), lStockPrice1))
+                                .AddWithValue("StockPrice2", If(Not lUploadSucceed AndAlso IsDBNull(lTRow.Item("StockPrice2")), CObj(DBNull.Value), lStockPrice2))
+                                .AddWithValue("StockPrice3", If(Not lUploadSucceed AndAlso IsDBNull(lTRow.Item("StockPrice3")), CObj(DBNull.Value), lStockPrice3))
+                                .AddWithValue("StockPrice4", If(Not lUploadSucceed AndAlso IsDBNull(lTRow.Item("StockPrice4")), CObj(DBNull.Value), lStockPrice4))
+                                .AddWithValue("StockPrice5", If(Not lUploadSucceed AndAlso IsDBNull(lTRow.Item("StockPrice5")), CObj(DBNull.Value), lStockPrice5))
                                 .AddWithValue("IsUploaded", lIsUploaded)
                                 .AddWithValue("IsProcessError", lIsProcessError)
                                 .AddWithValue("ProcessLog", lProcessLog)
@@ -376,6 +381,11 @@ Partial Public Class SmartSyncManager
                     pbarMaster.Properties.Maximum = lTotalBatch
                     pbarMaster.Position = 0
                     For Each lEDRow As DataRow In lDS.Tables(0).Rows
+                        ' A row with a blank or non-numeric AvailableQTY is reported and skipped.
+                        If Not IsNumeric(lEDRow.Item("AvailableQTY")) Then
+                            SyncErrorLog.AppendLine($"File: {lFile}, Stock ID: {lEDRow.Item("AcStockID")}, Error: Invalid AvailableQTY value")
+                            Continue For
+                        End If
                         lRequest = New POST_ApiUploadProductQuantity_Request
                         lRequest.AcStockID = lEDRow.Item("AcStockID").ToString()
                         lRequest.AcStockUOMID = lEDRow.Item("AcStockUOMID").ToString()

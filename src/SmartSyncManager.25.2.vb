@@ -115,8 +115,12 @@ Partial Public Class SmartSyncManager
                     Dim AcStockID As String = drStkInfo("AcStockID").ToString
                     Dim AcStockUOMID As String = drStkInfo("AcStockUOMID").ToString
 
-                    ' A NULL in any current price makes Convert.ToDecimal throw. That reaches the
-                    ' outer Catch and ends the run for every remaining row and store.
+                    ' A NULL current price would make Convert.ToDecimal throw here, outside the
+                    ' per-item Try, so such an item is logged and skipped.
+                    If IsDBNull(drStkInfo("CurrentStockPrice1")) OrElse IsDBNull(drStkInfo("CurrentStockPrice2")) OrElse IsDBNull(drStkInfo("CurrentStockPrice3")) OrElse IsDBNull(drStkInfo("CurrentStockPrice4")) OrElse IsDBNull(drStkInfo("CurrentStockPrice5")) Then
+                        SyncErrorLog.AppendLine(String.Format("Stock ID: {0} UOM {1} skipped: current price is empty.", AcStockID, AcStockUOMID))
+                        Continue For
+                    End If
                     Dim StockPrice1 As Decimal = Convert.ToDecimal(drStkInfo("CurrentStockPrice1"))
                     Dim StockPrice2 As Decimal = Convert.ToDecimal(drStkInfo("CurrentStockPrice2"))
                     Dim StockPrice3 As Decimal = Convert.ToDecimal(drStkInfo("CurrentStockPrice3"))
@@ -303,7 +307,7 @@ Partial Public Class SmartSyncManager
                         End Using
 
                     Catch ex As Exception
-                        SyncErrorLog.AppendLine(LogBuilder.ToString)
+                        SyncErrorLog.AppendLine(String.Format("Failed to update Stock ID: {0} UOM {1}. {2}", AcStockID, AcStockUOMID, ex.Message))
                     End Try
 
                 Next
@@ -461,9 +465,11 @@ Partial Public Class SmartSyncManager
                         pr.AcStockID = drProduct("AcStockID").ToString
                         pr.AcStockUOMID = drProduct("AcStockUOMID").ToString
                         pr.AcLocationID = drProduct("LocationID").ToString
-                        ' A blank or non-numeric AvailableQTY throws here, outside the batch Try.
-                        ' The outer Catch then ends the run for all stores, and this file is
-                        ' neither moved nor recorded in the resume state.
+                        ' A row with a blank or non-numeric AvailableQTY is reported and skipped.
+                        If Not IsNumeric(drProduct("AvailableQTY")) Then
+                            SyncErrorLog.AppendLine(String.Format("File: {0}, Stock ID: {1}, Error: Invalid AvailableQTY value", fileName, pr.AcStockID))
+                            Continue For
+                        End If
                         pr.StockQuantity = Convert.ToDecimal(drProduct("AvailableQTY"))
 
                         'Add to list

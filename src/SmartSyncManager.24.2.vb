@@ -402,11 +402,11 @@ Partial Public Class SmartSyncManager
                         iSBError.Append(ErrorMsg)
                         IsUploaded = "N"
                         IsProcessError = "Y"
-                        CurrentStockPrice1 = Convert.ToDecimal(dr.Item("StockPrice1"))
-                        CurrentStockPrice2 = Convert.ToDecimal(dr.Item("StockPrice2"))
-                        CurrentStockPrice3 = Convert.ToDecimal(dr.Item("StockPrice3"))
-                        CurrentStockPrice4 = Convert.ToDecimal(dr.Item("StockPrice4"))
-                        CurrentStockPrice5 = Convert.ToDecimal(dr.Item("StockPrice5"))
+                        If Not IsDBNull(dr.Item("StockPrice1")) Then CurrentStockPrice1 = Convert.ToDecimal(dr.Item("StockPrice1"))
+                        If Not IsDBNull(dr.Item("StockPrice2")) Then CurrentStockPrice2 = Convert.ToDecimal(dr.Item("StockPrice2"))
+                        If Not IsDBNull(dr.Item("StockPrice3")) Then CurrentStockPrice3 = Convert.ToDecimal(dr.Item("StockPrice3"))
+                        If Not IsDBNull(dr.Item("StockPrice4")) Then CurrentStockPrice4 = Convert.ToDecimal(dr.Item("StockPrice4"))
+                        If Not IsDBNull(dr.Item("StockPrice5")) Then CurrentStockPrice5 = Convert.ToDecimal(dr.Item("StockPrice5"))
                     End If
 
                     Try
@@ -446,11 +446,11 @@ Partial Public Class SmartSyncManager
                                 .AddWithValue("AcStockID", AcStockID)
                                 .AddWithValue("AcStockUOMID", AcStockUOMID)
 
-                                .AddWithValue("StockPrice1", CurrentStockPrice1)
-                                .AddWithValue("StockPrice2", CurrentStockPrice2)
-                                .AddWithValue("StockPrice3", CurrentStockPrice3)
-                                .AddWithValue("StockPrice4", CurrentStockPrice4)
-                                .AddWithValue("StockPrice5", CurrentStockPrice5)
+                                .AddWithValue("StockPrice1", If(Not lcIsUploadedSuccess AndAlso IsDBNull(dr.Item("StockPrice1")), CObj(DBNull.Value), CurrentStockPrice1))
+                                .AddWithValue("StockPrice2", If(Not lcIsUploadedSuccess AndAlso IsDBNull(dr.Item("StockPrice2")), CObj(DBNull.Value), CurrentStockPrice2))
+                                .AddWithValue("StockPrice3", If(Not lcIsUploadedSuccess AndAlso IsDBNull(dr.Item("StockPrice3")), CObj(DBNull.Value), CurrentStockPrice3))
+                                .AddWithValue("StockPrice4", If(Not lcIsUploadedSuccess AndAlso IsDBNull(dr.Item("StockPrice4")), CObj(DBNull.Value), CurrentStockPrice4))
+                                .AddWithValue("StockPrice5", If(Not lcIsUploadedSuccess AndAlso IsDBNull(dr.Item("StockPrice5")), CObj(DBNull.Value), CurrentStockPrice5))
 
                                 .AddWithValue("IsUploaded", IsUploaded)
                                 .AddWithValue("IsProcessError", IsProcessError)
@@ -464,8 +464,7 @@ Partial Public Class SmartSyncManager
                             lcSQLCmd.ExecuteNonQuery()
                         End Using
                     Catch ex As Exception
-                        ' The item's upload log is recorded, but the SQL exception message is not.
-                        SyncErrorLog.AppendLine(iSBError.ToString)
+                        SyncErrorLog.AppendLine(String.Format("Failed to update Stock ID: {0} UOM {1}. {2}", AcStockID, AcStockUOMID, ex.Message))
                     End Try
 
                 Next

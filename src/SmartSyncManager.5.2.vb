@@ -439,6 +439,7 @@ Partial Public Class SmartSyncManager
                     iTotalProduct = iTotalProduct + item.response.product_list.Length
                 Next
 
+                pbarMaster.Position = 0
                 pbarMaster.Properties.Maximum = iTotalProduct
 
                 For Each item In lst

@@ -153,4 +153,38 @@ Public Class CalteVanTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub SyncQuantity_AFailedChannelUpdate_IsReportedAndKeepsTheStoresLastSyncDate()
+        Using myServer As New LocalHttpServer(
+            Function(r)
+                If r.Path = "/api/updateproduct/77" Then Return LocalHttpServer.Ok("{""success"":true}")
+                If r.Path = "/api/updatemarketplaceinventory" Then Return LocalHttpServer.Ok("{""success"":false,""message"":""Channel CH1 is offline""}")
+                Return LocalHttpServer.Ok("{""success"":false}")
+            End Function),
+              myDb As New ScriptedDatabase(), myProcessor As New SmartTaskProcessor()
+            myProcessor.tmrTaskExecutor.Enabled = False
+            myDb.Answer("SELECT * FROM AcCalteVanStore", JobTestData.NewTable("AcCalteVanStoreID,CalteVanAPIURL,CalteVanAPIKey,AcCompanyID,AutoSyncQuantitySelection,LastSyncDate,AcLocationID",
+                                                                              {"CV1", myServer.BaseUrl & "/api", "RESTKEY", "HQ", "COMPANY", New Date(2024, 5, 1), ""}))
+            myDb.Answer("pfMarketplaceCalteVanSyncQuantityGetProductsByCompany", JobTestData.NewTable("CalteVan_ProductID,CalteVan_VariantOptionValueID,CalteVan_ProductSKU,CalteVan_ProductPrice,StockQuantity,CalteVan_Quantity",
+                                                                                                       {"77", "", "SKU-77", "12.50", 6, 2}))
+            myDb.Answer("FROM AcCalteVanChannel", JobTestData.NewTable("SG_Channel_ID", {"CH1"}))
+            Dim drQueue As DataRow = myProcessor.dsTaskQueue.Tables("TaskQueue").NewRow()
+            drQueue("DBConnectionString") = myDb.ConnectionString
+            Dim mySync As New SmartSyncManager(drQueue) With {.pbarMaster = myProcessor.pbarMaster, .lblProgress = myProcessor.lblProgress}
+
+            Dim strResult As String
+            Using myConnection As New SqlClient.SqlConnection(myDb.ConnectionString)
+                myConnection.Open()
+                strResult = mySync.DoProcess_Sync_CalteVan_Quantity(myConnection)
+            End Using
+
+            ' The product update went through; the channel update did not.
+            Assert.Contains("/api/updateproduct/77", myServer.Requests.Select(Function(r) r.Path))
+            Assert.Contains("Store ID: CV1, Product ID: 77", strResult)
+            Assert.Contains("Channel CH1 is offline", strResult)
+            ' LastSyncDate stays, so the next run sends the product again.
+            Assert.DoesNotContain(myDb.Requests, Function(r) r.Contains("UPDATE AcCalteVanStore SET LastSyncDate"))
+        End Using
+    End Sub
+
 End Class

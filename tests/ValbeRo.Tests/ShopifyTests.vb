@@ -109,4 +109,37 @@ Public Class ShopifyTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub DownloadOrders_AnOrderThatFailsToSave_KeepsTheWatermarkAtOrBeforeIt()
+        Dim strOrders As String = "{""data"":{""orders"":{""pageInfo"":{""hasNextPage"":false,""endCursor"":null},""nodes"":[" &
+            OrderNode("1", "#1001", "2024-05-01T02:00:00Z") & "," & OrderNode("2", "#1002", "2024-05-01T03:00:00Z") & "]}}}"
+        Using myServer As New LocalHttpServer(Function(r) LocalHttpServer.Ok(If(r.Path = "/admin/oauth/access_token", TokenReply, strOrders))),
+              myDb As New ScriptedDatabase(), myProcessor As New SmartTaskProcessor()
+            myProcessor.tmrTaskExecutor.Enabled = False
+            myDb.Answer("FROM AcShopifyStore", JobTestData.NewTable("AcShopifyStoreID,AcCompanyID,ShopifyShopDomain,ShopifyClientID,ShopifyClientSecret,ShopifyAccessToken,ShopifyAPIVersion,SHP_AcceptedSourceNames,SHP_LastOrderSyncUpdatedAtUTC",
+                                                                    {"SF1", "HQ", myServer.BaseUrl, "CID", "CSECRET", "TOKEN", "2025-07", "web", New Date(2024, 5, 1)}))
+            ' The earlier order fails to save, the later one saves.
+            myDb.Fail("pfMarketplaceShopifyOrderMAddNewUpdateExists&&@ShopifyOrderGID=gid://shopify/Order/1" & ChrW(1), "Transaction was deadlocked.")
+            Dim drQueue As DataRow = myProcessor.dsTaskQueue.Tables("TaskQueue").NewRow()
+            drQueue("DBConnectionString") = myDb.ConnectionString
+
+            Dim strResult As String
+            Using myConnection As New SqlClient.SqlConnection(myDb.ConnectionString)
+                myConnection.Open()
+                strResult = New SmartSyncManager(drQueue).DoProcess_Download_Shopify_Orders(myConnection)
+            End Using
+
+            Assert.StartsWith("Shopify Store SF1, Order #1001: Transaction was deadlocked.", strResult)
+            Assert.DoesNotContain("#1002", strResult)
+            ' The stored watermark goes no further than the order that failed, so the next run fetches it again.
+            Dim strState As String = myDb.Requests.Single(Function(r) r.StartsWith("pfMarketplaceShopifyStoreUpdateSyncState"))
+            Assert.Equal("2024-05-01 02:00:00", JobTestData.ValueOf(strState, "SHP_LastOrderSyncUpdatedAtUTC"))
+        End Using
+    End Sub
+
+    Private Shared Function OrderNode(paramID As String, paramName As String, paramUpdatedAt As String) As String
+        Return String.Format("{{""id"":""gid://shopify/Order/{0}"",""legacyResourceId"":""{0}"",""name"":""{1}"",""createdAt"":""{2}"",""processedAt"":""{2}"",""updatedAt"":""{2}""," &
+                             """sourceName"":""web"",""lineItems"":{{""pageInfo"":{{""hasNextPage"":false}},""nodes"":[]}}}}", paramID, paramName, paramUpdatedAt)
+    End Function
+
 End Class

@@ -1,0 +1,89 @@
+Imports System.Linq
+Imports System.Text
+Imports System.Windows.Forms
+Imports ClosedXML.Excel
+Imports Newtonsoft.Json.Linq
+
+''' <summary>
+''' SmartSyncManager's file and price upload jobs (Sync_Shopee_Quantity_From_Excel,
+''' SHOPPE2GO_Upload_New_Price_Products) on plain data that has a gap in it: the run reports the
+''' row it cannot use and goes on.
+''' </summary>
+Public Class SyncManagerTests
+
+    Private Shared Function NewSyncManager(paramProcessor As SmartTaskProcessor, paramDb As ScriptedDatabase) As SmartSyncManager
+        paramProcessor.tmrTaskExecutor.Enabled = False
+        Dim drQueue As DataRow = paramProcessor.dsTaskQueue.Tables("TaskQueue").NewRow()
+        drQueue("DBConnectionString") = paramDb.ConnectionString
+        Return New SmartSyncManager(drQueue) With {
+            .pbarMaster = paramProcessor.pbarMaster, .lblProgress = paramProcessor.lblProgress, .mmProcessLog = paramProcessor.mmProcessLog, .SyncErrorLog = New StringBuilder}
+    End Function
+
+    <Fact>
+    Public Sub ShopeeQuantityFromExcel_ARowWithABlankStockCell_IsReportedAndTheFileIsFinished()
+        ' The folder as the job builds it from the program's folder.
+        Dim strFolder As String = String.Format("{0}\{1}", Application.StartupPath, "Export Template\Marketplace\Shopee")
+        Dim blnNewFolder As Boolean = Not Directory.Exists(strFolder)
+        Dim blnNewProcessed As Boolean = Not Directory.Exists(Path.Combine(strFolder, "Processed"))
+        Dim strFile As String = Path.Combine(strFolder, "stock-test.xlsx")
+        Dim strProcessed As String = Path.Combine(Path.Combine(strFolder, "Processed"), "stock-test.xlsx")
+        Try
+            Directory.CreateDirectory(strFolder)
+            Using myBook As New XLWorkbook()
+                Dim mySheet As IXLWorksheet = myBook.Worksheets.Add("Sheet1")
+                Dim strCells As String()() = {New String() {"AcShopeeStoreID", "SHP_Item_ID", "SHP_Variation_ID", "SHP_Stock"}, New String() {"SP1", "1001", "2001", ""}}
+                For r As Integer = 0 To strCells.Length - 1
+                    For c As Integer = 0 To strCells(r).Length - 1
+                        mySheet.Cell(r + 1, c + 1).SetValue(strCells(r)(c))
+                    Next
+                Next
+                myBook.SaveAs(strFile)
+            End Using
+            Using myDb As New ScriptedDatabase(), myProcessor As New SmartTaskProcessor()
+                myDb.Answer("FROM AcShopeeStore", JobTestData.NewTable("AcShopeeStoreID,ACShopeeStoreDesc,IsActive,ShopeePartnerID,ShopeePartnerKey,ShopeeShopID,ShopeeShopName,ShopeeShopDescription,ShopeeShopCountry," &
+                                                                       "ShopeeAccessToken,RefreshToken,RefreshTokenDateGenerated,RefreshTokenDateExpire,AccessTokenExpireIn,AccessTokenDateExpiry,AccessTokenDateGenerated,ShopeeAuthorizeCode,ShopeeAPIURL",
+                                                                       {"SP1", "Shop One", "Y", "P1", "PKEY", "S1", "Shop One", "", "MY", "TOKEN", "REFRESH", New Date(2024, 5, 1), New Date(2024, 6, 1), 14400,
+                                                                        New Date(2024, 5, 1, 4, 0, 0), New Date(2024, 5, 1), "", "http://localhost"}))
+                Dim mySync As SmartSyncManager = NewSyncManager(myProcessor, myDb)
+
+                Dim strResult As String
+                Using myConnection As New SqlClient.SqlConnection(myDb.ConnectionString)
+                    myConnection.Open()
+                    strResult = mySync.DoProcess_Sync_Shopee_Quantity_From_Excel(myConnection)
+                End Using
+
+                Assert.Equal("Store: SP1, ID: 1001, Error: Invalid stock or ID value", strResult.Trim())
+                ' The file is finished, so its rows are not read and sent again on the next run.
+                Assert.False(File.Exists(strFile))
+                Assert.True(File.Exists(strProcessed))
+            End Using
+        Finally
+            File.Delete(strFile)
+            File.Delete(strProcessed)
+            If blnNewFolder AndAlso Directory.Exists(strFolder) Then
+                Directory.Delete(strFolder, True)
+            ElseIf blnNewProcessed AndAlso Directory.Exists(Path.Combine(strFolder, "Processed")) Then
+                Directory.Delete(Path.Combine(strFolder, "Processed"), True)
+            End If
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Shoppe2GoPriceUpload_AProductWithANullCurrentPrice_IsSkippedAndTheRunGoesOn()
+        Using myServer As New LocalHttpServer(Function(r) LocalHttpServer.Ok("{""success"":1,""error"":[],""data"":[]}")),
+              myDb As New ScriptedDatabase(), myProcessor As New SmartTaskProcessor()
+            myDb.Answer("FROM AcShoppe2GoStore", JobTestData.NewTable("AcShoppe2GoStoreID,Shoppe2GoAPIUrl,Shoppe2GoIdentity,AcCompanyID", {"G1", myServer.BaseUrl & "/api/", "IDENTITY", "HQ"}))
+            ' Both rows were picked for their first price; S2 has no current second price.
+            myDb.Answer("FROM Acvw_AcShoppe2GoProductAs", JobTestData.NewTable("AcStockID,AcStockUOMID,CurrentStockPrice1,StockPrice1,CurrentStockPrice2,StockPrice2,CurrentStockPrice3,StockPrice3,CurrentStockPrice4,StockPrice4,CurrentStockPrice5,StockPrice5",
+                                                                                  {"S1", "PCS", 9.9D, 8.9D, 8D, 8D, 0D, 0D, 0D, 0D, 0D, 0D},
+                                                                                  {"S2", "PCS", 5D, 4D, DBNull.Value, 3D, 0D, 0D, 0D, 0D, 0D, 0D}))
+            Dim mySync As SmartSyncManager = NewSyncManager(myProcessor, myDb)
+
+            Assert.True(mySync.DoProcess_SHOPPE2GO_Upload_New_Price_Products())
+
+            Assert.Equal({"S1"}, myServer.Requests.Select(Function(r) CStr(JObject.Parse(r.Body)("AcStockID"))).ToArray())
+            Assert.Contains("Stock ID: S2 UOM PCS skipped: current price is empty.", mySync.SyncErrorLog.ToString())
+        End Using
+    End Sub
+
+End Class

@@ -7,7 +7,8 @@ Imports Newtonsoft.Json.Linq
 ''' <summary>
 ''' SmartSyncManager's file and price upload jobs (Sync_Shopee_Quantity_From_Excel,
 ''' SHOPPE2GO_Upload_New_Price_Products) on plain data that has a gap in it: the run reports the
-''' row it cannot use and goes on.
+''' row it cannot use and goes on. And the invoice generation's store lock, which a failed pass
+''' must clear.
 ''' </summary>
 Public Class SyncManagerTests
 
@@ -83,6 +84,30 @@ Public Class SyncManagerTests
 
             Assert.Equal({"S1"}, myServer.Requests.Select(Function(r) CStr(JObject.Parse(r.Body)("AcStockID"))).ToArray())
             Assert.Contains("Stock ID: S2 UOM PCS skipped: current price is empty.", mySync.SyncErrorLog.ToString())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ShopeeInvoiceGeneration_AFailedOrderLookup_ClearsTheStoresLock()
+        Using myDb As New ScriptedDatabase(), myProcessor As New SmartTaskProcessor()
+            myDb.Answer("FROM AcShopeeStore WHERE IsActive", JobTestData.NewTable("AcShopeeStoreID,ACShopeeStoreDesc,IsActive,ShopeePartnerID,ShopeePartnerKey,ShopeeShopID,ShopeeShopName,ShopeeShopDescription,ShopeeShopCountry," &
+                                                                                 "ShopeeAccessToken,RefreshToken,RefreshTokenDateGenerated,RefreshTokenDateExpire,AccessTokenExpireIn,AccessTokenDateExpiry,AccessTokenDateGenerated,ShopeeAuthorizeCode,ShopeeAPIURL," &
+                                                                                 "AcCompanyID,SHP_InvoiceGeneratedFromDays,SHP_CusInvoicePrefixSetting,SHP_CusInvoiceDocumentPrefix",
+                                                                                 {"SP1", "Shop One", "Y", "P1", "PKEY", "S1", "Shop One", "", "MY", "TOKEN", "REFRESH", New Date(2024, 5, 1), New Date(2024, 6, 1), 14400,
+                                                                                  New Date(2024, 5, 1, 4, 0, 0), New Date(2024, 5, 1), "", "http://localhost", "HQ", 7, "", ""}))
+            myDb.Answer("FROM AcShopeeOrderStatus WHERE IsSelectedForInvoice", JobTestData.NewTable("Result", {1}))
+            myDb.Answer("WHERE IsLockGenerateCusInvoice = 'Y'", JobTestData.NewTable("Result"))
+            myDb.Fail("pfMarketplaceShopeeGetUnmatchedOrders", "Timeout expired")
+            Dim mySync As SmartSyncManager = NewSyncManager(myProcessor, myDb)
+
+            Using myConnection As New SqlClient.SqlConnection(myDb.ConnectionString)
+                myConnection.Open()
+                Assert.ThrowsAny(Of Exception)(Function() mySync.DoProcess_Generate_Shopee_CusInvoice(myConnection))
+            End Using
+
+            ' The store was locked for its pass and is unlocked again, so later runs do not skip it.
+            Dim myLocks As List(Of String) = myDb.Requests.Where(Function(r) r.Contains("UPDATE AcShopeeStore SET IsLockGenerateCusInvoice")).ToList()
+            Assert.Equal({"Y", "N"}, myLocks.Select(Function(r) JobTestData.ValueOf(r, "IsLockGenerateCusInvoice")).ToArray())
         End Using
     End Sub
 

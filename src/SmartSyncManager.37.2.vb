@@ -90,6 +90,7 @@ Partial Public Class SmartSyncManager
 
             Return True
         Catch ex As Exception
+            SyncErrorLog.AppendLine(ex.Message)
             Return False
         Finally
             ' Runs on success and on failure. Close on a connection that never opened does not

@@ -16,6 +16,7 @@ Partial Public Class SmartSyncManager
     Public Function DoProcess_SmartEInvoice_EINVOICE_TIN_VALIDATION_SUPPLIER() As Boolean
 
         Dim lRetVal As Boolean = False
+        Dim lTaskFailureLogged As Boolean = False
 
         Dim dtProjectBank As New DataTable
         Dim cn As New SqlClient.SqlConnection(FAcDBConnection.DBConnectionString)
@@ -48,8 +49,8 @@ Partial Public Class SmartSyncManager
                 Dim AcEInvoiceTaskMID As String = oProjectBankDR("AcEInvoiceTaskMID").ToString
                 Dim AcCompanyID As String = oProjectBankDR("AcCompanyID").ToString
                 ' Convert.ToDateTime throws InvalidCastException on a DBNull EffectiveDate. This
-                ' line is outside the inner Try, so such a row ends the whole run with no
-                ' SyncErrorLog entry.
+                ' line is outside the inner Try, so such a row ends the whole run, and the outer
+                ' Catch records it in SyncErrorLog.
                 Dim EffectiveDate As Date = Convert.ToDateTime(oProjectBankDR("EffectiveDate"))
                 Dim AcEInvoiceStoreID As String = oProjectBankDR("AcEInvoiceStoreID").ToString
                 Dim ClientID As String = oProjectBankDR("ClientID").ToString
@@ -134,12 +135,13 @@ Partial Public Class SmartSyncManager
                     MySmartEInvoiceTaskManager = Nothing
 
                 Catch ex As Exception
-                    Dim ErrorMsg As String = "Failed to process EINVOICE_TIN_VALIDATION_SUPPLIER"
+                    Dim ErrorMsg As String = "Failed to process EINVOICE_TIN_VALIDATION_SUPPLIER: " & ex.Message
                     Me.SyncErrorLog.AppendLine(ErrorMsg)
+                    lTaskFailureLogged = True
                     ' Throwing here ends the For Each, so projects after the failing one are
                     ' skipped on this run. The outer Catch turns this into a False return, and the
-                    ' only record kept is the message just added to SyncErrorLog.
-                    Throw New Exception(ErrorMsg)
+                    ' record kept is the message just added to SyncErrorLog.
+                    Throw New Exception(ErrorMsg, ex)
                 End Try
             Next
 
@@ -149,8 +151,11 @@ Partial Public Class SmartSyncManager
         Catch ex As Exception
             ' Every failure ends up here: opening the connection, the stored procedure call, a
             ' missing column, the EffectiveDate conversion, or a throw from a project's task. The
-            ' caller sees only False, and SyncErrorLog has a line only when the inner Catch wrote
-            ' one.
+            ' caller sees only False, and SyncErrorLog gets a line here when the inner Catch did
+            ' not already write one.
+            If Not lTaskFailureLogged Then
+                Me.SyncErrorLog.AppendLine("Failed to process EINVOICE_TIN_VALIDATION_SUPPLIER: " & ex.Message)
+            End If
             lRetVal = False
         Finally
             ' Runs on success and on failure.

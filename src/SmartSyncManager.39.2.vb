@@ -152,9 +152,9 @@ Partial Public Class SmartSyncManager
                     End With
                     _SmartEInvoiceTaskManager = Nothing
                 Catch ex As Exception
-                    Dim myerror As String = "Failed to process EINVOICE_EMAIL_CUSTOMER_REFUND_NOTE"
+                    Dim myerror As String = "Failed to process EINVOICE_EMAIL_CUSTOMER_REFUND_NOTE: " & ex.Message
                     SyncErrorLog.AppendLine(myerror)
-                    Throw New Exception(myerror)
+                    Throw New Exception(myerror, ex)
                 End Try
 
             Next
@@ -266,9 +266,9 @@ Partial Public Class SmartSyncManager
                     End With
                     _SmartEInvoiceTaskManager = Nothing
                 Catch ex As Exception
-                    Dim myerror As String = "Failed to process EINVOICE_EMAIL_CUSTOMER_ADJUSTMENT"
+                    Dim myerror As String = "Failed to process EINVOICE_EMAIL_CUSTOMER_ADJUSTMENT: " & ex.Message
                     SyncErrorLog.AppendLine(myerror)
-                    Throw New Exception(myerror)
+                    Throw New Exception(myerror, ex)
 
                 End Try
 
@@ -381,9 +381,9 @@ Partial Public Class SmartSyncManager
                     End With
                     _SmartEInvoiceTaskManager = Nothing
                 Catch ex As Exception
-                    Dim myerror As String = "Failed to process EINVOICE_EMAIL_CUSTOMER_RECEIPT"
+                    Dim myerror As String = "Failed to process EINVOICE_EMAIL_CUSTOMER_RECEIPT: " & ex.Message
                     SyncErrorLog.AppendLine(myerror)
-                    Throw New Exception(myerror)
+                    Throw New Exception(myerror, ex)
 
                 End Try
 
@@ -495,9 +495,9 @@ Partial Public Class SmartSyncManager
                     End With
                     _SmartEInvoiceTaskManager = Nothing
                 Catch ex As Exception
-                    Dim myerror As String = "Failed to process EINVOICE_EMAIL_CASH_SALES"
+                    Dim myerror As String = "Failed to process EINVOICE_EMAIL_CASH_SALES: " & ex.Message
                     SyncErrorLog.AppendLine(myerror)
-                    Throw New Exception(myerror)
+                    Throw New Exception(myerror, ex)
 
                 End Try
 

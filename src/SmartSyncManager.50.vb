@@ -240,6 +240,8 @@ done:
                             Me.DoAddLog($"Failed to notice Grab: {rowMenuNoti("GrabMartStoreID").ToString}...{notificationStatus.RequestMessage}")
                             Me.DoAddLog($"Failed to notify Grab: {rowMenuNoti("GrabMartStoreID")}... " &
                                         $"Status: {notificationStatus.StatusCode} - {notificationStatus.ReasonPhrase}. ")
+                            sbSyncProcessLog.AppendLine($"Failed to notify Grab: {rowMenuNoti("GrabMartStoreID")}... " &
+                                        $"Status: {notificationStatus.StatusCode} - {notificationStatus.ReasonPhrase}. ")
 
                             pbarMaster.Position += 1
                             Application.DoEvents()

@@ -268,6 +268,7 @@ Partial Public Class SmartSyncManager
                                     sb.AppendLine("Fail to update campaign sync state")
                                 End If
 
+                                sb.AppendLine($"Fail to update campaign to grabmart: {drSync("AcGrabMartCampaignMID").ToString}")
                                 lblProgress.Text = $"Failed to update Campaign to Grab: {drSync("AcGrabMartCampaignMID").ToString}..."
                                 ' Unlike the create path, the bar advances on failure too, so it
                                 ' always reaches the store's total.

@@ -19,13 +19,14 @@ Partial Public Class SmartSyncManager
 
 		Dim iCounter As Integer = 0
 		Dim strError As New Text.StringBuilder
-		' Declared outside the Try so the Catch can name the store. It stays Nothing, shown as
-		' "Unknown", until the first store object is built.
+		' Declared outside the Try so the Catch can name the store. It is reset to Nothing, shown
+		' as "Unknown", before each store object is built.
 		Dim objCalteVanERPStore As SmartCalteVanERPStore = Nothing
 
 		Do While iCounter < dtCalteVanERPStore.Rows.Count
 			Try
 				Dim objRow As DataRow = dtCalteVanERPStore.Rows(iCounter)
+				objCalteVanERPStore = Nothing
 				objCalteVanERPStore = New SmartCalteVanERPStore(objRow)
 
 				Dim dtToday As Date = Now.Date
@@ -192,7 +193,7 @@ Partial Public Class SmartSyncManager
 							End If
 							' Only "YES", in any case, counts as a kit. Every other value is
 							' stored as "N".
-							If objSGEProduct.is_kit.ToUpper = "YES" Then
+							If objSGEProduct.is_kit IsNot Nothing AndAlso objSGEProduct.is_kit.ToUpper = "YES" Then
 								objSGEOrderD.SetParameter("SGE_Is_Kit", "Y", True)
 							Else
 								objSGEOrderD.SetParameter("SGE_Is_Kit", "N", True)
@@ -281,11 +282,12 @@ Partial Public Class SmartSyncManager
 					pbarMaster.Position = iExecuteCounter
 					lblProgress.Text = $"Saving {objCalteVanERPStore.AcCalteVanERPStoreDesc} orders details for {dtFromDate.ToString("dd/MM/yyyy")} to {dtNow.ToString("dd/MM/yyyy")} [{iExecuteCounter}/{listSQL.Count * 50}]..."
 					Application.DoEvents()
-					Dim objCmd As New SqlClient.SqlCommand(strSQL, paramConnection)
-					objCmd.CommandType = CommandType.Text
-					' Timeout is 600 seconds, ten minutes for each batch.
-					objCmd.CommandTimeout = 600
-					objCmd.ExecuteNonQuery()
+					Using objCmd As New SqlClient.SqlCommand(strSQL, paramConnection)
+						objCmd.CommandType = CommandType.Text
+						' Timeout is 600 seconds, ten minutes for each batch.
+						objCmd.CommandTimeout = 600
+						objCmd.ExecuteNonQuery()
+					End Using
 					iExecuteCounter += 50
 				Next
 				listSQL.Clear()

@@ -90,25 +90,27 @@ Partial Public Class SmartSyncManager
 
                 'below are standard data process for SmartMartketPlace Box set up
                 If dRowStore.Item("IsMatchWithStockID").ToString() = "Y" Then
-                    Dim SQLCmd As New SqlCommand("pfMarketplaceCalteVanERPItemMatchStock", cConnection)
-                    SQLCmd.CommandType = CommandType.StoredProcedure
-                    ' Ten minutes, because matching covers every item of the store in one call.
-                    SQLCmd.CommandTimeout = 600
-                    With SQLCmd.Parameters
-                        .AddWithValue("AcCompanyID", dRowStore.Item("AcCompanyID").ToString)
-                        .AddWithValue("AcCalteVanERPStoreID", sgeStore.AcCalteVanERPStoreID)
-                    End With
-                    SQLCmd.ExecuteNonQuery()
+                    Using SQLCmd As New SqlCommand("pfMarketplaceCalteVanERPItemMatchStock", cConnection)
+                        SQLCmd.CommandType = CommandType.StoredProcedure
+                        ' Ten minutes, because matching covers every item of the store in one call.
+                        SQLCmd.CommandTimeout = 600
+                        With SQLCmd.Parameters
+                            .AddWithValue("AcCompanyID", dRowStore.Item("AcCompanyID").ToString)
+                            .AddWithValue("AcCalteVanERPStoreID", sgeStore.AcCalteVanERPStoreID)
+                        End With
+                        SQLCmd.ExecuteNonQuery()
+                    End Using
                 End If
                 If dRowStore.Item("IsMatchWithBarcode").ToString() = "Y" Then
-                    Dim SQLCmd As New SqlCommand("pfMarketplaceCalteVanERPItemMatchBarcode", cConnection)
-                    SQLCmd.CommandType = CommandType.StoredProcedure
-                    SQLCmd.CommandTimeout = 600
-                    With SQLCmd.Parameters
-                        .AddWithValue("AcCompanyID", dRowStore.Item("AcCompanyID").ToString)
-                        .AddWithValue("AcCalteVanERPStoreID", sgeStore.AcCalteVanERPStoreID)
-                    End With
-                    SQLCmd.ExecuteNonQuery()
+                    Using SQLCmd As New SqlCommand("pfMarketplaceCalteVanERPItemMatchBarcode", cConnection)
+                        SQLCmd.CommandType = CommandType.StoredProcedure
+                        SQLCmd.CommandTimeout = 600
+                        With SQLCmd.Parameters
+                            .AddWithValue("AcCompanyID", dRowStore.Item("AcCompanyID").ToString)
+                            .AddWithValue("AcCalteVanERPStoreID", sgeStore.AcCalteVanERPStoreID)
+                        End With
+                        SQLCmd.ExecuteNonQuery()
+                    End Using
                 End If
 
             Catch ex As Exception
@@ -190,11 +192,12 @@ Partial Public Class SmartSyncManager
             Application.DoEvents()
         End Using
 
-        ' Declared outside the loop so the Catch can name the store. "Unknown" shows only when no
-        ' store object has been built yet.
+        ' Declared outside the loop so the Catch can name the store. "Unknown" shows only when the
+        ' current row's store object has not been built.
         Dim currentStore As SmartCalteVanERPStore = Nothing
 
         For i = 0 To dtStore.Rows.Count - 1
+            currentStore = Nothing
             Try
                 Dim dRowStore As DataRow = dtStore.Rows(i)
                 currentStore = New SmartCalteVanERPStore(dRowStore)

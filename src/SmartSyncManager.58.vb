@@ -328,7 +328,7 @@ Partial Public Class SmartSyncManager
                     ' Matching runs only after the download call returns, and only for stores
                     ' flagged 'Y'. An exception from the download skips matching for that store.
                     If oTikTokStoreRow("IsMatchWithStockID").ToString = "Y" Then
-                        Dim cmd As New Data.SqlClient.SqlCommand("pfMarketplaceTikTokProductMatchStock", paramConnection)
+                        Using cmd As New Data.SqlClient.SqlCommand("pfMarketplaceTikTokProductMatchStock", paramConnection)
                         cmd.CommandType = CommandType.StoredProcedure
                         cmd.CommandTimeout = 600
                         With cmd.Parameters
@@ -336,6 +336,7 @@ Partial Public Class SmartSyncManager
                             .AddWithValue("AcTikTokStoreID", oAcTikTokStore.AcTikTokStoreID)
                         End With
                         Await cmd.ExecuteNonQueryAsync()
+                        End Using
                     End If
 
                 Catch ex As Exception

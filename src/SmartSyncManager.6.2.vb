@@ -118,8 +118,8 @@ Partial Public Class SmartSyncManager
                     ' Lets the label and bar repaint during the long download.
                     Application.DoEvents()
 
-                    ' Any error for one order, whether from the fetch or any insert, is dropped
-                    ' and the loop moves on to the next order. Statements already run for that
+                    ' Any error for one order, whether from the fetch or any insert, is noted in
+                    ' the result and the loop moves on to the next order. Statements already run for that
                     ' order stay in the database, because each runs as its own command.
                     Try
                         orderDet = oClient.GetOrderByID(orderid)
@@ -183,7 +183,7 @@ Partial Public Class SmartSyncManager
                                 oSql.SetParameter("SGE_RecipientAddress_Postal_Code", detResponse.recipient_address.postal_code, True)
                                 oSql.SetParameter("SGE_RecipientAddress_State", detResponse.recipient_address.state, True)
                                 oSql.SetParameter("SGE_RecipientAddress_Country", detResponse.recipient_address.country, True)
-                                oSql.SetParameter("SGE_RecipientAddress_Country_Code", detResponse.recipient_address.country, True)
+                                oSql.SetParameter("SGE_RecipientAddress_Country_Code", detResponse.recipient_address.country_code, True)
                             Else
                                 oSql.SetParameter("SGE_RecipientAddress_Name", String.Empty, True)
                                 oSql.SetParameter("SGE_RecipientAddress_Telephone", String.Empty, True)
@@ -333,6 +333,7 @@ Partial Public Class SmartSyncManager
                         End If
 
                     Catch ex As Exception
+                        packageResult.AppendLine(String.Format("[{0}] Order {1}: {2}", oStore.AcCalteVanERPStoreDesc, orderid, ex.Message))
                     End Try
                 Next
             Next

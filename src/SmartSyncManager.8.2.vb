@@ -308,10 +308,12 @@ Partial Public Class SmartSyncManager
                                             insertVarianceCmd.Parameters.AddWithValue("SHP_Variation_Price", 0)
                                         End If
 
-                                        If aVariance.stock_info_v2.seller_stock IsNot Nothing Then
+                                        If aVariance.stock_info_v2 IsNot Nothing AndAlso aVariance.stock_info_v2.seller_stock IsNot Nothing Then
+                                            Dim theVariationStock As Long = 0
                                             For Each aStockInfo In aVariance.stock_info_v2.seller_stock
-                                                insertVarianceCmd.Parameters.AddWithValue("SHP_Variation_Stock", aStockInfo.stock)
+                                                theVariationStock += aStockInfo.stock
                                             Next
+                                            insertVarianceCmd.Parameters.AddWithValue("SHP_Variation_Stock", theVariationStock)
                                         Else
                                             insertVarianceCmd.Parameters.AddWithValue("SHP_Variation_Stock", 0)
                                         End If
@@ -358,19 +360,20 @@ Partial Public Class SmartSyncManager
                                                 insertVarianceCmd.Parameters.AddWithValue("SHP_Variation_Inflated_Price_Of_Original_Price", aPriceInfo.inflated_price_of_original_price)
                                             Next
                                         Else
-                                            insertVarianceCmd.Parameters.AddWithValue("SHP_Variation_Price", 0)
                                             insertVarianceCmd.Parameters.AddWithValue("SHP_Variation_Inflated_Price_Of_Current_Price", 0)
                                             insertVarianceCmd.Parameters.AddWithValue("SHP_Variation_Inflated_Price_Of_Original_Price", 0)
                                         End If
 
-                                        If aVariance.stock_info_v2.seller_stock IsNot Nothing Then
+                                        If aVariance.stock_info_v2 IsNot Nothing AndAlso aVariance.stock_info_v2.seller_stock IsNot Nothing Then
                                             For Each aSellerStock In aVariance.stock_info_v2.seller_stock
                                                 ' A missing location is saved as an empty string.
+                                                ' Only the first location's ID is saved.
                                                 If aSellerStock.location_id IsNot Nothing Then
                                                     insertVarianceCmd.Parameters.AddWithValue("SHP_Variation_Location_Id", aSellerStock.location_id)
                                                 Else
                                                     insertVarianceCmd.Parameters.AddWithValue("SHP_Variation_Location_Id", String.Empty)
                                                 End If
+                                                Exit For
 
                                             Next
                                         Else

@@ -132,8 +132,7 @@ Partial Public Class SmartSyncManager
                                 _sqlCommand.Parameters.AddWithValue("SHP_Name", thisResult.item_name)
                                 Dim _strDescription As String = String.Empty
                                 ' A "NORMAL" description is used as is. Otherwise the extended
-                                ' description's TEXT fields are scanned, and each one overwrites
-                                ' the last, so only the final TEXT field is kept. With no
+                                ' description's TEXT fields are joined in order. With no
                                 ' description_info, an empty string is stored.
                                 If thisResult.description_type.ToUpper = "NORMAL" Then
                                     _strDescription = thisResult.description
@@ -141,7 +140,7 @@ Partial Public Class SmartSyncManager
                                     If Not thisResult.description_info Is Nothing Then
                                         For Each thisDescribe As Product_GetItemBaseInfo_Response.Field_List In thisResult.description_info.extended_description.field_list
                                             If thisDescribe.field_type.ToUpper = "TEXT" Then
-                                                _strDescription = thisDescribe.text
+                                                _strDescription &= thisDescribe.text
                                             End If
 
                                         Next
@@ -213,9 +212,11 @@ Partial Public Class SmartSyncManager
 
                                 If Not thisResult.stock_info_v2 Is Nothing Then
                                     If Not thisResult.stock_info_v2.seller_stock Is Nothing Then
+                                        Dim _totalStock As Long = 0
                                         For Each thisData In thisResult.stock_info_v2.seller_stock
-                                            _sqlCommand.Parameters.AddWithValue("SHP_Stock", thisData.stock)
+                                            _totalStock += thisData.stock
                                         Next
+                                        _sqlCommand.Parameters.AddWithValue("SHP_Stock", _totalStock)
 
                                     Else
                                         _sqlCommand.Parameters.AddWithValue("SHP_Stock", 0)
@@ -314,10 +315,12 @@ Partial Public Class SmartSyncManager
                                         End If
 
 
-                                        If Not _thisModel.stock_info_v2.seller_stock Is Nothing Then
+                                        If Not _thisModel.stock_info_v2 Is Nothing AndAlso Not _thisModel.stock_info_v2.seller_stock Is Nothing Then
+                                            Dim _totalVariationStock As Long = 0
                                             For Each thisData In _thisModel.stock_info_v2.seller_stock
-                                                _sqlCommandModel.Parameters.AddWithValue("SHP_Variation_Stock", thisData.stock)
+                                                _totalVariationStock += thisData.stock
                                             Next
+                                            _sqlCommandModel.Parameters.AddWithValue("SHP_Variation_Stock", _totalVariationStock)
 
                                         Else
                                             _sqlCommandModel.Parameters.AddWithValue("SHP_Variation_Stock", 0)
@@ -369,21 +372,22 @@ Partial Public Class SmartSyncManager
                                             Next
 
                                         Else
-                                            _sqlCommandModel.Parameters.AddWithValue("SHP_Variation_Price", 0)
                                             _sqlCommandModel.Parameters.AddWithValue("SHP_Variation_Inflated_Price_Of_Current_Price", 0)
                                             _sqlCommandModel.Parameters.AddWithValue("SHP_Variation_Inflated_Price_Of_Original_Price", 0)
                                         End If
 
 
-                                        If Not _thisModel.stock_info_v2.seller_stock Is Nothing Then
+                                        If Not _thisModel.stock_info_v2 Is Nothing AndAlso Not _thisModel.stock_info_v2.seller_stock Is Nothing Then
                                             For Each thisData In _thisModel.stock_info_v2.seller_stock
                                                 ' A missing location ID is sent as an empty string.
+                                                ' Only the first location's ID is sent.
                                                 If Not thisData.location_id Is Nothing Then
                                                     _sqlCommandModel.Parameters.AddWithValue("SHP_Variation_Location_Id", thisData.location_id)
 
                                                 Else
                                                     _sqlCommandModel.Parameters.AddWithValue("SHP_Variation_Location_Id", String.Empty)
                                                 End If
+                                                Exit For
 
                                             Next
 

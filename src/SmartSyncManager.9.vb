@@ -147,9 +147,9 @@ Partial Public Class SmartSyncManager
                                     .AddWithValue("SHP_Local_Currency", String.Empty)
 
                                     'SHP_Total_Amount
-                                    If myEscrowOrderIncome.coins > 0 Then
+                                    If myEscrowOrderIncome.buyer_total_amount > 0 Then
                                         ' SHP_Total_Amount holds buyer_total_amount only when
-                                        ' coins is above 0. In every other case 0 is stored.
+                                        ' it is above 0. In every other case 0 is stored.
                                         .AddWithValue("SHP_Total_Amount", myEscrowOrderIncome.buyer_total_amount)
                                     Else
                                         .AddWithValue("SHP_Total_Amount", 0)
@@ -212,7 +212,7 @@ Partial Public Class SmartSyncManager
                                     If myEscrowOrderIncome.buyer_transaction_fee > 0 Then
                                         .AddWithValue("SHP_CreditCard_Transaction_Fee", myEscrowOrderIncome.buyer_transaction_fee)
                                     Else
-                                        .AddWithValue("SHP_CreditCard_Transaction_Fee", myEscrowOrderIncome.buyer_transaction_fee)
+                                        .AddWithValue("SHP_CreditCard_Transaction_Fee", 0)
                                     End If
 
                                     'SHP_Service_Fee
@@ -545,6 +545,8 @@ Partial Public Class SmartSyncManager
 
                     myErrorBuilder.AppendLine($"Error downloading orders from {MyStore.AcShopeeStoreID}{vbCrLf}{ex.GetShopeeErrorApiPOCO.message}{vbCrLf}")
                     Exit Try
+                Else
+                    myErrorBuilder.AppendLine($"Error downloading orders from {MyStore.AcShopeeStoreID}{vbCrLf}{ex.Message}{vbCrLf}")
                 End If
             End Try
 
@@ -565,7 +567,7 @@ Partial Public Class SmartSyncManager
         lblProgress.Text = "Process Completed"
         Application.DoEvents()
 
-        ' The returned text holds only the collected 403 messages. It is empty when none occurred.
+        ' The returned text holds the collected error messages. It is empty when none occurred.
         Return myErrorBuilder.ToString()
     End Function
 

@@ -7,10 +7,11 @@ Partial Public Class SmartSyncManager
     ''' Runs every ETL project listed in CustomScripts, one after another, on one connection that is
     ''' opened and closed for each project. Tasks within a project run in ItemDisplaySeq order. Each
     ''' task gets a status row before and after its SQL, plus a task log row. ProcessSuccess is
-    ''' overwritten per project, so the return value reports only the last project in the list.
+    ''' set per project, and a project that fails keeps the return value False for the run.
     ''' </summary>
     Public Function DoProcess_BI_ETL_PROJECT() As Boolean
         Dim ProcessSuccess As Boolean = False
+        Dim ProjectFailed As Boolean = False
         ' MyDatatable is shared across projects and Fill appends to it, so after the first pass it
         ' also holds earlier projects' tasks. The Select below is what keeps each pass to its own
         ' project.
@@ -242,14 +243,17 @@ Partial Public Class SmartSyncManager
                     i += 1
                 Next
                 ' This is set even when some tasks failed, because task errors are caught inside
-                ' the loop. It means only that every task of this project was reached.
-                ProcessSuccess = True
+                ' the loop. It means only that every task of this and each earlier project was reached.
+                ProcessSuccess = Not ProjectFailed
 
             Catch ex As Exception
                 ' Project-level errors land here, such as fetching tasks, opening the connection,
-                ' an ItemDisplaySeq conversion or a log write. The next project still runs and may
-                ' set ProcessSuccess back to True.
+                ' an ItemDisplaySeq conversion or a log write. The next project still runs, but
+                ' the result stays False.
                 ProcessSuccess = False
+                ProjectFailed = True
+                SyncErrorLog.AppendLine()
+                SyncErrorLog.AppendLine(String.Format("ETL Project: {0}; {1}", EtlProject, ex.Message))
             Finally
                 MyConnection.Close()
             End Try
@@ -338,12 +342,14 @@ Partial Public Class SmartSyncManager
                     MyWavePowerBITaskManager = Nothing
 
                 Catch ex As Exception
-                    ' The original exception is dropped, and only this fixed text goes into
-                    ' SyncErrorLog. The rethrow ends the row loop so later rows are not exported,
-                    ' and the outer Catch turns it into a False result.
+                    ' This fixed text and the original exception message go into SyncErrorLog,
+                    ' and the original is kept as the inner exception. The rethrow ends the row
+                    ' loop so later rows are not exported, and the outer Catch turns it into a
+                    ' False result.
                     Dim ErrorMsg As String = "Failed to export to MyWave PowerBI"
                     Me.SyncErrorLog.AppendLine(ErrorMsg)
-                    Throw New Exception(ErrorMsg)
+                    Me.SyncErrorLog.AppendLine(ex.Message)
+                    Throw New Exception(ErrorMsg, ex)
                 End Try
 
             Next
@@ -420,7 +426,8 @@ Partial Public Class SmartSyncManager
                 Catch ex As Exception
                     Dim ErrorMsg As String = "Failed to export to MyWave PowerBI"
                     Me.SyncErrorLog.AppendLine(ErrorMsg)
-                    Throw New Exception(ErrorMsg)
+                    Me.SyncErrorLog.AppendLine(ex.Message)
+                    Throw New Exception(ErrorMsg, ex)
                 End Try
 
             Next
@@ -496,7 +503,8 @@ Partial Public Class SmartSyncManager
                 Catch ex As Exception
                     Dim ErrorMsg As String = "Failed to export to MyWave PowerBI"
                     Me.SyncErrorLog.AppendLine(ErrorMsg)
-                    Throw New Exception(ErrorMsg)
+                    Me.SyncErrorLog.AppendLine(ex.Message)
+                    Throw New Exception(ErrorMsg, ex)
                 End Try
 
             Next
@@ -572,7 +580,8 @@ Partial Public Class SmartSyncManager
                 Catch ex As Exception
                     Dim ErrorMsg As String = "Failed to export to MyWave PowerBI"
                     Me.SyncErrorLog.AppendLine(ErrorMsg)
-                    Throw New Exception(ErrorMsg)
+                    Me.SyncErrorLog.AppendLine(ex.Message)
+                    Throw New Exception(ErrorMsg, ex)
                 End Try
 
             Next

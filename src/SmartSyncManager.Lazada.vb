@@ -151,7 +151,7 @@ Partial Public Class SmartSyncManager
                                         ' Every listing row for this SKU is checked against each
                                         ' active warehouse. When several rows match, the quantity
                                         ' from the last one is the one kept.
-                                        Dim drr() As DataRow = dtListingToPost.Select($"LazadaItemSKU = '{row1("LazadaItemSKU").ToString()}' AND LZD_WarehouseCode = '{wRow("LZD_WarehouseCode").ToString}'")
+                                        Dim drr() As DataRow = dtListingToPost.Select($"LazadaItemSKU = '{row1("LazadaItemSKU").ToString().Replace("'", "''")}' AND LZD_WarehouseCode = '{wRow("LZD_WarehouseCode").ToString.Replace("'", "''")}'")
                                         If drr.Length > 0 Then
                                             For Each dRow As DataRow In drr
                                                 .WarehouseCode = dRow("LZD_WarehouseCode").ToString
@@ -227,6 +227,12 @@ Partial Public Class SmartSyncManager
                                             Next
                                         Next
                                     End If
+                                Else
+                                    isSuccess = False
+                                    For Each failedSku As String In listOfSellerSku
+                                        sb.AppendLine($"Store ID: {oStore.AcLazadaStoreID}, Product SKU: {failedSku}")
+                                        totalFailed += 1
+                                    Next
                                 End If
 
                                 ' On success each SKU is downloaded again, so the local product
@@ -310,6 +316,12 @@ Partial Public Class SmartSyncManager
                                         Next
                                     Next
                                 End If
+                            Else
+                                isSuccess = False
+                                For Each failedSku As String In listOfSellerSku
+                                    sb.AppendLine($"Store ID: {oStore.AcLazadaStoreID}, Product SKU: {failedSku}")
+                                    totalFailed += 1
+                                Next
                             End If
 
                             ' On success each SKU is downloaded again, so the local product record

@@ -39,8 +39,7 @@ Partial Public Class SmartSyncManager
 
         vSuccess = True
         ' vSuccess is overwritten for each store, so the returned value reflects the last store
-        ' whose call returned. A store that throws is skipped silently and keeps the previous
-        ' store's value.
+        ' whose call returned. A store that throws is logged and sets the value to False.
         For Each dRowSetting As System.Data.DataRow In tblSetting.Rows
             Dim xilnexStore As SmartXilnexStore = New SmartXilnexStore(dRowSetting)
             Dim xilnexManager As ValbeRo.Xilnex.SmartXilnexManager = New Xilnex.SmartXilnexManager(xilnexStore, paramConnection)
@@ -49,7 +48,8 @@ Partial Public Class SmartSyncManager
                 Try
                     vSuccess = xilnexHelper.DownloadAndUpdateOutletList(xilnexStore, paramConnection)
                 Catch ex As Exception
-
+                    vSuccess = False
+                    DoAddLog(String.Format("Error on [Download Xilnex Outlets] {0}", ex.Message))
                 End Try
             End If
         Next
@@ -86,15 +86,21 @@ Partial Public Class SmartSyncManager
                     Dim lstLogID As New List(Of String)
                     vSuccess = xilnexHelper.DownloadXilnexSales(xilnexStore, paramConnection, FAcDBConnection, lstLogID, vErrorMessage)
                     ' Each downloaded log batch is imported as cash sales after the download call
-                    ' returns. An exception in any import skips the remaining log IDs for this
-                    ' store, but the next store still runs.
+                    ' returns. An exception in one import is logged and the remaining log IDs for
+                    ' this store are still imported.
                     For Each vLogID As String In lstLogID
-                        Dim vImportCommand As New SymeTra("EXEC pfImportCusCashSalesByAcXilnexSalesMID @LogID#s")
-                        vImportCommand.SetParameter("LogID", vLogID, True)
-                        vImportCommand.ExecuteNonQueryCommand(paramConnection)
+                        Try
+                            Dim vImportCommand As New SymeTra("EXEC pfImportCusCashSalesByAcXilnexSalesMID @LogID#s")
+                            vImportCommand.SetParameter("LogID", vLogID, True)
+                            vImportCommand.ExecuteNonQueryCommand(paramConnection)
+                        Catch exImport As Exception
+                            vSuccess = False
+                            DoAddLog(String.Format("Error on [Import Xilnex Sales] LogID {0}: {1}", vLogID, exImport.Message))
+                        End Try
                     Next
                 Catch ex As Exception
-
+                    vSuccess = False
+                    DoAddLog(String.Format("Error on [Download Xilnex Sales] {0}", ex.Message))
                 End Try
             End If
         Next

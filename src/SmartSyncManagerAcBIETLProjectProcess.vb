@@ -17,8 +17,8 @@ Partial Public Class SmartSyncManager
     Public Function DoProcess_BI_ETL_PROJECT() As Boolean
         Dim ret As Boolean = False
 
-        ' Fill appends to this one table on every project. The dt.Select filter below is what
-        ' keeps rows from earlier projects out of later runs.
+        ' This one table is cleared before each project's Fill, so rows from earlier projects
+        ' do not carry into later runs.
         Dim dt As New DataTable
 
 
@@ -59,6 +59,7 @@ Partial Public Class SmartSyncManager
                     da1.SelectCommand.CommandType = CommandType.StoredProcedure
                     da1.SelectCommand.CommandTimeout = 600
                     da1.SelectCommand.Parameters.AddWithValue("AcBIETLProjectMID", lAcBIETLProjectMID)
+                    dt.Clear()
                     da1.Fill(dt)
                 End Using
 
@@ -291,6 +292,11 @@ Partial Public Class SmartSyncManager
                 ' A failure here stops the remaining tasks of this project only. The next project
                 ' in the list still runs.
                 ret = False
+                SyncErrorLog.AppendLine()
+                SyncErrorLog.AppendLine()
+                SyncErrorLog.AppendLine(ex.Message)
+                SyncErrorLog.AppendLine()
+                SyncErrorLog.AppendLine(String.Format("ETL Project: {0}", lAcBIETLProjectMID))
             Finally
                 acCon.Close()
             End Try

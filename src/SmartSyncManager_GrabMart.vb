@@ -128,9 +128,9 @@ Partial Public Class SmartSyncManager
                         If String.IsNullOrEmpty(itemId) Then Continue For
                         payload.Add(New BatchUpdateMenuEntity() With {
                             .id = itemId,
-                            .price = DirectCast(r("GrabMartItemPrice"), Integer?),
+                            .price = If(IsDBNull(r("GrabMartItemPrice")), CType(Nothing, Integer?), New Integer?(Convert.ToInt32(r("GrabMartItemPrice")))),
                             .availableStatus = r("AvailableStatus").ToString(),
-                            .maxStock = DirectCast(r("MaxStock"), Integer?)
+                            .maxStock = If(IsDBNull(r("MaxStock")), CType(Nothing, Integer?), New Integer?(Convert.ToInt32(r("MaxStock"))))
                         })
                     Next
 

@@ -56,7 +56,13 @@ Partial Public Class SmartTaskProcessor
                             If FixDateTimeToday >= Now Then
                                 DoAddTaskToQueue(AcTaskID, TaskType, AcTaskRow("CustomScripts").ToString, FixDateTimeToday, TaskDescription, ExecuteTimeOption, paramConnectionRow)
                             Else
-                                DoAddTaskToQueue(AcTaskID, TaskType, AcTaskRow("CustomScripts").ToString, FixDateTimeToday.AddDays(1), TaskDescription, ExecuteTimeOption, paramConnectionRow)
+                                Dim NextDays As Integer = 1
+                                Dim NextDayNo As Integer = (DayNo + NextDays) Mod 7
+                                Do Until (NextDayNo = 1 And IsExecuteMonday) Or (NextDayNo = 2 And IsExecuteTuesday) Or (NextDayNo = 3 And IsExecuteWednesday) Or (NextDayNo = 4 And IsExecuteThursday) Or (NextDayNo = 5 And IsExecuteFriday) Or (NextDayNo = 6 And IsExecuteSaturday) Or (NextDayNo = 0 And IsExecuteSunday)
+                                    NextDays += 1
+                                    NextDayNo = (DayNo + NextDays) Mod 7
+                                Loop
+                                DoAddTaskToQueue(AcTaskID, TaskType, AcTaskRow("CustomScripts").ToString, FixDateTimeToday.AddDays(NextDays), TaskDescription, ExecuteTimeOption, paramConnectionRow)
                             End If
                         Next
                     End If
@@ -122,7 +128,13 @@ Partial Public Class SmartTaskProcessor
                             If FixDateTimeToday >= Now Then
                                 DoAddTaskToQueue(AcTaskID, AcTaskRow("TaskType").ToString, AcTaskRow("CustomScripts").ToString, FixDateTimeToday, AcTaskRow("TaskDescription").ToString, ExecuteTimeOption, paramConnectionRow)
                             Else
-                                DoAddTaskToQueue(AcTaskID, AcTaskRow("TaskType").ToString, AcTaskRow("CustomScripts").ToString, FixDateTimeToday.AddDays(1), AcTaskRow("TaskDescription").ToString, ExecuteTimeOption, paramConnectionRow)
+                                Dim NextDays As Integer = 1
+                                Dim NextDayNo As Integer = (DayNo + NextDays) Mod 7
+                                Do Until (NextDayNo = 1 And IsExecuteMonday) Or (NextDayNo = 2 And IsExecuteTuesday) Or (NextDayNo = 3 And IsExecuteWednesday) Or (NextDayNo = 4 And IsExecuteThursday) Or (NextDayNo = 5 And IsExecuteFriday) Or (NextDayNo = 6 And IsExecuteSaturday) Or (NextDayNo = 0 And IsExecuteSunday)
+                                    NextDays += 1
+                                    NextDayNo = (DayNo + NextDays) Mod 7
+                                Loop
+                                DoAddTaskToQueue(AcTaskID, AcTaskRow("TaskType").ToString, AcTaskRow("CustomScripts").ToString, FixDateTimeToday.AddDays(NextDays), AcTaskRow("TaskDescription").ToString, ExecuteTimeOption, paramConnectionRow)
                             End If
                         Next
                     End If

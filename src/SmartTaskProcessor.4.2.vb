@@ -379,7 +379,7 @@ Partial Public Class SmartTaskProcessor
                     Dim mySmartSyncManager As New SmartSyncManager(myRow)
                     Dim myErrStr As String = mySmartSyncManager.DoProcess_Refresh_Lazada_Sync_Access_Token(sqlConn)
                     If Not myErrStr = String.Empty Then
-                        DoAddLog(String.Format("Error on [Refresh Lazada Access Token]", vbCrLf, myErrStr))
+                        DoAddLog(String.Format("Error on [Refresh Lazada Access Token]: {0}{1}", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
                         DoAddErrorLog(String.Format("Failed to refresh access token for Lazada Store: {0}{1}", vbCrLf, myErrStr))
                     End If
@@ -387,7 +387,7 @@ Partial Public Class SmartTaskProcessor
                     Dim mySmartSyncManager As New SmartSyncManager(myRow)
                     Dim myErrStr As String = mySmartSyncManager.DoProcess_Refresh_Shopee_Sync_Access_Token(sqlConn)
                     If Not myErrStr = String.Empty Then
-                        DoAddLog(String.Format("Error on [Refresh Shopee Access Token]", vbCrLf, myErrStr))
+                        DoAddLog(String.Format("Error on [Refresh Shopee Access Token]: {0}{1}", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
                         DoAddErrorLog(String.Format("Failed to refresh access token for Shopee Store: {0}{1}", vbCrLf, myErrStr))
                     End If
@@ -395,7 +395,7 @@ Partial Public Class SmartTaskProcessor
                     Dim mySmartSyncManager As New SmartSyncManager(myRow)
                     Dim myErrStr As String = mySmartSyncManager.DoProcess_Refresh_Boost_API_Token(sqlConn)
                     If Not myErrStr = String.Empty Then
-                        DoAddLog(String.Format("Error on [Refresh Boost API Token]", vbCrLf, myErrStr))
+                        DoAddLog(String.Format("Error on [Refresh Boost API Token]: {0}{1}", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
                         DoAddErrorLog(String.Format("Failed to refresh access token for Boost Outlet: {0}{1}", vbCrLf, myErrStr))
                     End If
@@ -403,7 +403,7 @@ Partial Public Class SmartTaskProcessor
                     Dim mySmartSyncManager As New SmartSyncManager(myRow)
                     Dim myErrStr As String = mySmartSyncManager.DoProcess_Download_CalteVan_Products(sqlConn)
                     If Not myErrStr = String.Empty Then
-                        DoAddLog(String.Format("Error on [Download CalteVan Products]", vbCrLf, myErrStr))
+                        DoAddLog(String.Format("Error on [Download CalteVan Products]: {0}{1}", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
                         DoAddErrorLog(String.Format("Failed to download products for CalteVan Store: {0}{1}", vbCrLf, myErrStr))
                     End If
@@ -411,7 +411,7 @@ Partial Public Class SmartTaskProcessor
                     Dim mySmartSyncManager As New SmartSyncManager(myRow)
                     Dim myErrStr As String = mySmartSyncManager.DoProcess_Download_CalteVan_Orders(sqlConn)
                     If Not myErrStr = String.Empty Then
-                        DoAddLog(String.Format("Error on [Download CalteVan Orders]", vbCrLf, myErrStr))
+                        DoAddLog(String.Format("Error on [Download CalteVan Orders]: {0}{1}", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
                         DoAddErrorLog(String.Format("Failed to download orders for CalteVan Store: {0}{1}", vbCrLf, myErrStr))
                     End If
@@ -419,7 +419,7 @@ Partial Public Class SmartTaskProcessor
                     Dim mySmartSyncManager As New SmartSyncManager(myRow)
                     Dim myErrStr As String = mySmartSyncManager.DoProcess_Download_CalteVan_Customers(sqlConn)
                     If Not myErrStr = String.Empty Then
-                        DoAddLog(String.Format("Error on [Download CalteVan Customers]", vbCrLf, myErrStr))
+                        DoAddLog(String.Format("Error on [Download CalteVan Customers]: {0}{1}", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
                         DoAddErrorLog(String.Format("Failed to download customers for CalteVan Store: {0}{1}", vbCrLf, myErrStr))
                     End If
@@ -427,7 +427,7 @@ Partial Public Class SmartTaskProcessor
                     Dim mySmartSyncManager As New SmartSyncManager(myRow)
                     Dim myErrStr As String = mySmartSyncManager.DoProcess_Generate_CalteVan_CusInvoice(sqlConn)
                     If Not myErrStr = String.Empty Then
-                        DoAddLog(String.Format("Error on [Generate CalteVan Customer Invoice]", vbCrLf, myErrStr))
+                        DoAddLog(String.Format("Error on [Generate CalteVan Customer Invoice]: {0}{1}", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
                         DoAddErrorLog(String.Format("Failed to generate customer invoice for CalteVan Store: {0}{1}", vbCrLf, myErrStr))
                     End If
@@ -439,7 +439,7 @@ Partial Public Class SmartTaskProcessor
                     mySmartSyncManager.lblProgress = lblProgress
                     Dim myErrStr As String = mySmartSyncManager.DoProcess_Sync_CalteVan_Quantity(sqlConn)
                     If Not myErrStr = String.Empty Then
-                        DoAddLog(String.Format("Error on [Sync CalteVan Quantity]", vbCrLf, myErrStr))
+                        DoAddLog(String.Format("Error on [Sync CalteVan Quantity]: {0}{1}", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
                         DoAddErrorLog(String.Format("Failed to sync quantity for CalteVan Store: {0}{1}", vbCrLf, myErrStr))
                     End If
@@ -447,7 +447,7 @@ Partial Public Class SmartTaskProcessor
                     Dim mySmartSyncManager As New SmartSyncManager(myRow)
                     Dim myErrStr As String = mySmartSyncManager.DoProcess_Download_Lazada_Products(sqlConn)
                     If Not myErrStr = String.Empty Then
-                        DoAddLog(String.Format("Error on [Download Lazada Products]", vbCrLf, myErrStr))
+                        DoAddLog(String.Format("Error on [Download Lazada Products]: {0}{1}", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
                         DoAddErrorLog(String.Format("Failed to download products for Lazada Store: {0}{1}", vbCrLf, myErrStr))
                     End If
@@ -457,7 +457,7 @@ Partial Public Class SmartTaskProcessor
                     mySmartSyncManager.lblProgress = lblProgress
                     Dim myErrStr As String = mySmartSyncManager.DoProcess_Download_Lazada_Orders(sqlConn)
                     If Not myErrStr = String.Empty Then
-                        DoAddLog(String.Format("Error on [Download Lazada Orders]", vbCrLf, myErrStr))
+                        DoAddLog(String.Format("Error on [Download Lazada Orders]: {0}{1}", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
                         DoAddErrorLog(String.Format("Failed to download orders for Lazada Store: {0}{1}", vbCrLf, myErrStr))
                     End If
@@ -465,7 +465,7 @@ Partial Public Class SmartTaskProcessor
                     Dim mySmartSyncManager As New SmartSyncManager(myRow)
                     Dim myErrStr As String = mySmartSyncManager.DoProcess_Generate_Lazada_CusInvoice(sqlConn)
                     If Not myErrStr = String.Empty Then
-                        DoAddLog(String.Format("Error on [Generate Lazada Customer Invoice]", vbCrLf, myErrStr))
+                        DoAddLog(String.Format("Error on [Generate Lazada Customer Invoice]: {0}{1}", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
                         DoAddErrorLog(String.Format("Failed to generate customer invoice for Lazada Store: {0}{1}", vbCrLf, myErrStr))
                     End If
@@ -475,7 +475,7 @@ Partial Public Class SmartTaskProcessor
                     mySmartSyncManager.lblProgress = lblProgress
                     Dim myErrStr As String = mySmartSyncManager.DoProcess_Sync_Lazada_Quantity(sqlConn)
                     If Not myErrStr = String.Empty Then
-                        DoAddLog(String.Format("Error on [Sync Lazada Quantity]", vbCrLf, myErrStr))
+                        DoAddLog(String.Format("Error on [Sync Lazada Quantity]: {0}{1}", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
                         DoAddErrorLog(String.Format("Failed to sync quantity for Lazada Store: {0}{1}", vbCrLf, myErrStr))
                     End If
@@ -485,7 +485,7 @@ Partial Public Class SmartTaskProcessor
                     mySmartSyncManager.lblProgress = lblProgress
                     Dim myErrStr As String = mySmartSyncManager.DoProcess_Download_Shopee_Products(sqlConn)
                     If Not myErrStr = String.Empty Then
-                        DoAddLog(String.Format("Error on [Download Shopee Products]", vbCrLf, myErrStr))
+                        DoAddLog(String.Format("Error on [Download Shopee Products]: {0}{1}", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
                         DoAddErrorLog(String.Format("Failed to download products for Shopee Store: {0}{1}", vbCrLf, myErrStr))
                     End If
@@ -495,7 +495,7 @@ Partial Public Class SmartTaskProcessor
                     mySmartSyncManager.lblProgress = lblProgress
                     Dim myErrStr As String = mySmartSyncManager.DoProcess_Download_Shopee_Orders(sqlConn)
                     If Not myErrStr = String.Empty Then
-                        DoAddLog(String.Format("Error on [Download Shopee Orders]", vbCrLf, myErrStr))
+                        DoAddLog(String.Format("Error on [Download Shopee Orders]: {0}{1}", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
                         DoAddErrorLog(String.Format("Failed to download orders for Shopee Store: {0}{1}", vbCrLf, myErrStr))
                     End If
@@ -505,7 +505,7 @@ Partial Public Class SmartTaskProcessor
                     mySmartSyncManager.lblProgress = lblProgress
                     Dim myErrStr As String = mySmartSyncManager.DoProcess_Generate_Shopee_CusInvoice(sqlConn)
                     If Not myErrStr = String.Empty Then
-                        DoAddLog(String.Format("Error on [Generate Shopee Customer Invoice]", vbCrLf, myErrStr))
+                        DoAddLog(String.Format("Error on [Generate Shopee Customer Invoice]: {0}{1}", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
                         DoAddErrorLog(String.Format("Failed to generate customer invoice for Shopee Store: {0}{1}", vbCrLf, myErrStr))
                     End If
@@ -515,7 +515,7 @@ Partial Public Class SmartTaskProcessor
                     mySmartSyncManager.lblProgress = lblProgress
                     Dim myErrStr As String = mySmartSyncManager.DoProcess_Sync_Shopee_Quantity(sqlConn)
                     If Not myErrStr = String.Empty Then
-                        DoAddLog(String.Format("Error on [Sync Shopee Quantity]", vbCrLf, myErrStr))
+                        DoAddLog(String.Format("Error on [Sync Shopee Quantity]: {0}{1}", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
                         DoAddErrorLog(String.Format("Failed to sync quantity for Shopee Store: {0}{1}", vbCrLf, myErrStr))
                     End If
@@ -525,7 +525,7 @@ Partial Public Class SmartTaskProcessor
                     mySmartSyncManager.lblProgress = lblProgress
                     Dim myErrStr As String = mySmartSyncManager.DoProcess_Download_CalteVanERP_Items(sqlConn).Result
                     If Not myErrStr = String.Empty Then
-                        DoAddLog(String.Format("Error on [Download CalteVan ERP Items]", vbCrLf, myErrStr))
+                        DoAddLog(String.Format("Error on [Download CalteVan ERP Items]: {0}{1}", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
                         DoAddErrorLog(String.Format("Failed to download items for CalteVan ERP Store: {0}{1}", vbCrLf, myErrStr))
                     End If
@@ -535,7 +535,7 @@ Partial Public Class SmartTaskProcessor
                     mySmartSyncManager.lblProgress = lblProgress
                     Dim myErrStr As String = mySmartSyncManager.DoProcess_Download_CalteVanERP_Products(sqlConn).Result
                     If Not myErrStr = String.Empty Then
-                        DoAddLog(String.Format("Error on [Download CalteVan ERP Products]", vbCrLf, myErrStr))
+                        DoAddLog(String.Format("Error on [Download CalteVan ERP Products]: {0}{1}", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
                         DoAddErrorLog(String.Format("Failed to download products for CalteVan ERP Store: {0}{1}", vbCrLf, myErrStr))
                     End If
@@ -545,7 +545,7 @@ Partial Public Class SmartTaskProcessor
                     mySmartSyncManager.lblProgress = lblProgress
                     Dim myErrStr As String = mySmartSyncManager.DoProcess_Download_CalteVanERP_Orders(sqlConn).Result
                     If Not myErrStr = String.Empty Then
-                        DoAddLog(String.Format("Error on [Download CalteVan ERP Orders]", vbCrLf, myErrStr))
+                        DoAddLog(String.Format("Error on [Download CalteVan ERP Orders]: {0}{1}", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
                         DoAddErrorLog(String.Format("Failed to download orders for CalteVan ERP Store: {0}{1}", vbCrLf, myErrStr))
                     End If
@@ -555,7 +555,7 @@ Partial Public Class SmartTaskProcessor
                     mySmartSyncManager.lblProgress = lblProgress
                     Dim myErrStr As String = mySmartSyncManager.DoProcess_Generate_CalteVanERP_SalesOrder(sqlConn)
                     If Not myErrStr = String.Empty Then
-                        DoAddLog(String.Format("Error on [Generate CalteVan ERP Sales Order]", vbCrLf, myErrStr))
+                        DoAddLog(String.Format("Error on [Generate CalteVan ERP Sales Order]: {0}{1}", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
                         DoAddErrorLog(String.Format("Failed to generate sales order for CalteVan ERP Store: {0}{1}", vbCrLf, myErrStr))
                     End If
@@ -565,7 +565,7 @@ Partial Public Class SmartTaskProcessor
                     mySmartSyncManager.lblProgress = lblProgress
                     Dim myErrStr As String = mySmartSyncManager.DoProcess_Generate_CalteVanERP_CusInvoice(sqlConn)
                     If Not myErrStr = String.Empty Then
-                        DoAddLog(String.Format("Error on [Generate CalteVan ERP Customer Invoice]", vbCrLf, myErrStr))
+                        DoAddLog(String.Format("Error on [Generate CalteVan ERP Customer Invoice]: {0}{1}", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
                         DoAddErrorLog(String.Format("Failed to generate customer invoice for CalteVan ERP Store: {0}{1}", vbCrLf, myErrStr))
                     End If
@@ -575,7 +575,7 @@ Partial Public Class SmartTaskProcessor
                     mySmartSyncManager.lblProgress = lblProgress
                     Dim myErrStr As String = mySmartSyncManager.DoProcess_Sync_CalteVanERP_StockAdjustment(sqlConn)
                     If Not myErrStr = String.Empty Then
-                        DoAddLog(String.Format("Error on [Sync Stock Adjustment to CalteVan ERP]", vbCrLf, myErrStr))
+                        DoAddLog(String.Format("Error on [Sync Stock Adjustment to CalteVan ERP]: {0}{1}", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
                         DoAddErrorLog(String.Format("Failed to sync Stock Adjustment to CalteVan ERP Store: {0}{1}", vbCrLf, myErrStr))
                     End If
@@ -1731,7 +1731,7 @@ Partial Public Class SmartTaskProcessor
                     Dim myParam As String = myRow("CustomScripts").ToString
                     Dim myErrStr As String = mySmartSyncManager.DoProcess_Export_Lazada_Products_To_Excel(myParam, sqlConn)
                     If Not myErrStr = String.Empty Then
-                        DoAddLog(String.Format("Error on [Export Lazada Product to Excel]", vbCrLf, myErrStr))
+                        DoAddLog(String.Format("Error on [Export Lazada Product to Excel]: {0}{1}", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
                         DoAddErrorLog(String.Format("Failed to export product for Lazada Store: {0}{1}", vbCrLf, myErrStr))
                     End If
@@ -1740,7 +1740,7 @@ Partial Public Class SmartTaskProcessor
                     Dim myParam As String = myRow("CustomScripts").ToString
                     Dim myErrStr As String = mySmartSyncManager.DoProcess_Export_Shopee_Products_To_Excel(myParam, sqlConn)
                     If Not myErrStr = String.Empty Then
-                        DoAddLog(String.Format("Error on [Export Shopee Product to Excel]", vbCrLf, myErrStr))
+                        DoAddLog(String.Format("Error on [Export Shopee Product to Excel]: {0}{1}", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
                         DoAddErrorLog(String.Format("Failed to export product for Shopee Store: {0}{1}", vbCrLf, myErrStr))
                     End If
@@ -1748,7 +1748,7 @@ Partial Public Class SmartTaskProcessor
                     Dim mySmartSyncManager As New SmartSyncManager(myRow)
                     Dim myErrStr As String = mySmartSyncManager.DoProcess_Sync_Lazada_Quantity_From_Excel(sqlConn)
                     If Not myErrStr = String.Empty Then
-                        DoAddLog(String.Format("Error on [Sync Lazada Quantity by Excel]", vbCrLf, myErrStr))
+                        DoAddLog(String.Format("Error on [Sync Lazada Quantity by Excel]: {0}{1}", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
                         DoAddErrorLog(String.Format("Failed to sync quantity by excel for Lazada Store: {0}{1}", vbCrLf, myErrStr))
                     End If
@@ -1756,7 +1756,7 @@ Partial Public Class SmartTaskProcessor
                     Dim mySmartSyncManager As New SmartSyncManager(myRow)
                     Dim myErrStr As String = mySmartSyncManager.DoProcess_Sync_Shopee_Quantity_From_Excel(sqlConn)
                     If Not myErrStr = String.Empty Then
-                        DoAddLog(String.Format("Error on [Sync Shopee Quantity by Excel]", vbCrLf, myErrStr))
+                        DoAddLog(String.Format("Error on [Sync Shopee Quantity by Excel]: {0}{1}", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
                         DoAddErrorLog(String.Format("Failed to sync quantity by excel for Shopee Store: {0}{1}", vbCrLf, myErrStr))
                     End If
@@ -1788,7 +1788,7 @@ Partial Public Class SmartTaskProcessor
                     Dim mySmartSyncManager As New SmartSyncManager(myRow)
                     Dim myErrStr As String = mySmartSyncManager.DoProcess_Download_O2OEcom_Products(sqlConn)
                     If Not myErrStr = String.Empty Then
-                        DoAddLog(String.Format("Error on [Download O2O Ecommerce Products]", vbCrLf, myErrStr))
+                        DoAddLog(String.Format("Error on [Download O2O Ecommerce Products]: {0}{1}", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
                         DoAddErrorLog(String.Format("Failed to download products for O2O Ecommerce Store: {0}{1}", vbCrLf, myErrStr))
                     End If
@@ -1796,7 +1796,7 @@ Partial Public Class SmartTaskProcessor
                     Dim mySmartSyncManager As New SmartSyncManager(myRow)
                     Dim myErrStr As String = mySmartSyncManager.DoProcess_Download_O2OEcom_Orders(sqlConn)
                     If Not myErrStr = String.Empty Then
-                        DoAddLog(String.Format("Error on [Download O2O Ecommerce Orders]", vbCrLf, myErrStr))
+                        DoAddLog(String.Format("Error on [Download O2O Ecommerce Orders]: {0}{1}", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
                         DoAddErrorLog(String.Format("Failed to download orders for O2O Ecommerce Store: {0}{1}", vbCrLf, myErrStr))
                     End If
@@ -1804,7 +1804,7 @@ Partial Public Class SmartTaskProcessor
                     Dim mySmartSyncManager As New SmartSyncManager(myRow)
                     Dim myErrStr As String = mySmartSyncManager.DoProcess_Generate_O2OEcom_CusInvoice(sqlConn)
                     If Not myErrStr = String.Empty Then
-                        DoAddLog(String.Format("Error on [Generate O2O Ecommerce Customer Invoice]", vbCrLf, myErrStr))
+                        DoAddLog(String.Format("Error on [Generate O2O Ecommerce Customer Invoice]: {0}{1}", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
                         DoAddErrorLog(String.Format("Failed to generate customer invoice for O2O Ecommerce Store: {0}{1}", vbCrLf, myErrStr))
                     End If
@@ -2014,7 +2014,7 @@ Partial Public Class SmartTaskProcessor
                     Dim mySmartSyncManager As New SmartSyncManager(myRow)
                     Dim myErrStr As String = mySmartSyncManager.DoProcess_Refresh_TikTok_AccessToken(sqlConn)
                     If Not myErrStr = String.Empty Then
-                        DoAddLog(String.Format("Error on [Refresh TikTok Access Token]", vbCrLf, myErrStr))
+                        DoAddLog(String.Format("Error on [Refresh TikTok Access Token]: {0}{1}", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
                         DoAddErrorLog(String.Format("Failed to refresh access token for TikTok Store: {0}{1}", vbCrLf, myErrStr))
                     End If
@@ -2026,7 +2026,7 @@ Partial Public Class SmartTaskProcessor
                     mySmartSyncManager.lblProgress = lblProgress
                     Dim myErrStr As String = mySmartSyncManager.DoProcess_Download_TikTok_Products(sqlConn)
                     If Not myErrStr = String.Empty Then
-                        DoAddLog(String.Format("Error on [Download TikTok Products]", vbCrLf, myErrStr))
+                        DoAddLog(String.Format("Error on [Download TikTok Products]: {0}{1}", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
                         DoAddErrorLog(String.Format("Failed to download products for TikTok Store: {0}{1}", vbCrLf, myErrStr))
                     End If
@@ -2036,7 +2036,7 @@ Partial Public Class SmartTaskProcessor
                     mySmartSyncManager.lblProgress = lblProgress
                     Dim myErrStr As String = mySmartSyncManager.DoProcess_Download_TikTok_Orders(sqlConn)
                     If Not myErrStr = String.Empty Then
-                        DoAddLog(String.Format("Error on [Download TikTok Orders]", vbCrLf, myErrStr))
+                        DoAddLog(String.Format("Error on [Download TikTok Orders]: {0}{1}", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
                         DoAddErrorLog(String.Format("Failed to download orders for TikTok Store: {0}{1}", vbCrLf, myErrStr))
                     End If
@@ -2046,7 +2046,7 @@ Partial Public Class SmartTaskProcessor
                     mySmartSyncManager.lblProgress = lblProgress
                     Dim myErrStr As String = mySmartSyncManager.DoProcess_Sync_TikTok_Quantity(sqlConn)
                     If Not myErrStr = String.Empty Then
-                        DoAddLog(String.Format("Error on [Sync TikTok Quantity]", vbCrLf, myErrStr))
+                        DoAddLog(String.Format("Error on [Sync TikTok Quantity]: {0}{1}", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
                         DoAddErrorLog(String.Format("Failed to sync quantity for TikTok Store: {0}{1}", vbCrLf, myErrStr))
                     End If
@@ -2054,7 +2054,7 @@ Partial Public Class SmartTaskProcessor
                     Dim mySmartSyncManager As New SmartSyncManager(myRow)
                     Dim myErrStr As String = mySmartSyncManager.DoProcess_Generate_TikTok_CusInvoice(sqlConn)
                     If Not myErrStr = String.Empty Then
-                        DoAddLog(String.Format("Error on [Generate TikTok Customer Invoice]", vbCrLf, myErrStr))
+                        DoAddLog(String.Format("Error on [Generate TikTok Customer Invoice]: {0}{1}", vbCrLf, myErrStr))
                         DoAddErrorLog(String.Format("Database: {0}", databaseName))
                         DoAddErrorLog(String.Format("Failed to generate customer invoice for TikTok Store: {0}{1}", vbCrLf, myErrStr))
                     End If

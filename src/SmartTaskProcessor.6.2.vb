@@ -100,9 +100,9 @@ Partial Public Class SmartTaskProcessor
 
     Private Sub DoExecuteCurrentTask()
 
-        ' This only checks that the binding source has rows. The values below come from the
-        ' focused grid row.
-        If bsTaskQueue.Count > 0 Then
+        ' This checks that the binding source has rows and that the grid has a focused data row.
+        ' The values below come from the focused grid row.
+        If bsTaskQueue.Count > 0 AndAlso gvTaskQueue.GetFocusedDataRow() IsNot Nothing Then
 
             Dim strTaskType As String = gvTaskQueue.GetFocusedRowCellValue("TaskType").ToString()
             Dim strTaskDescription As String = gvTaskQueue.GetFocusedRowCellValue("TaskDescription").ToString()
@@ -202,13 +202,13 @@ Partial Public Class SmartTaskProcessor
     End Function
 
     ''' <summary>
-    ''' Only values that contain the separator are wrapped in quotes, and only then are embedded
-    ''' quotes doubled. With a comma separator, a,"b" becomes "a,""b""". A value that contains
-    ''' quotes or line breaks but no separator is written unchanged. An empty separator makes
+    ''' Only values that contain the separator, a quote or a line break are wrapped in quotes, and
+    ''' only then are embedded quotes doubled. With a comma separator, a,"b" becomes "a,""b""".
+    ''' An empty separator makes
     ''' Contains true for every value, so every value gets wrapped.
     ''' </summary>
     Public Function wrapValue(ByVal value As String, ByVal group As String, ByVal separator As String) As String
-        If value.Contains(separator) = True Then
+        If value.Contains(separator) OrElse value.Contains(group) OrElse value.Contains(vbCr) OrElse value.Contains(vbLf) Then
             If value.Contains(group) = True Then
                 value = value.Replace(group, group + group)
             End If

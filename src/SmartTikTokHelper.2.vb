@@ -29,7 +29,7 @@ Public Class SmartTikTokHelper
 
     ''' <summary>
     ''' Pages through products 100 at a time, starting at page 1, until a page has no product list.
-    ''' A failed call ends paging quietly and returns the pages already collected.
+    ''' A failed call ends paging and its exception is passed on to the caller.
     ''' </summary>
     Public Function GetTikTokProductList() As List(Of GetProductList_ResponseParam)
         Dim vPage As Integer = 1
@@ -54,6 +54,7 @@ Public Class SmartTikTokHelper
 
         Catch ex As Exception
             vContinue = False
+            Throw
         End Try
 
 
@@ -61,8 +62,8 @@ Public Class SmartTikTokHelper
     End Function
 
     ''' <summary>
-    ''' Writes one procedure call per SKU. Every exception is swallowed, including a non-numeric
-    ''' paramProductID, so a failure only shows as missing rows. Rows already executed before a
+    ''' Writes one procedure call per SKU. Every exception, including a non-numeric
+    ''' paramProductID, is passed on to the caller. Rows already executed before a
     ''' failure remain.
     ''' </summary>
     Public Sub DownloadAndSaveTikTokProductByID(ByVal paramStoreID As String, ByVal paramCompanyID As String, ByVal paramProductID As String, ByVal paramConnection As SqlConnection)
@@ -155,7 +156,7 @@ Public Class SmartTikTokHelper
                 vProduct = Nothing
             End If
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 
@@ -174,17 +175,17 @@ Public Class SmartTikTokHelper
         Try
             Dim vRequestParam As New GetOrderList_RequestParam
             With vRequestParam
-                ' The Kind of vDateFrom is ignored when subtracting, so the local wall-clock value
-                ' is counted as if it were UTC. For example, a start of 1970-01-02 00:00 gives
+                ' The local wall-clock values are converted to UTC before counting from the epoch.
+                ' For example, a start of 1970-01-02 00:00 on a UTC machine gives
                 ' 86400. This filter is in seconds, while the order detail times below are read as
                 ' milliseconds.
-                .create_time_from = CLng((vDateFrom - New DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)).TotalSeconds)
-                .create_time_to = CLng((vDateTo - New DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)).TotalSeconds)
+                .create_time_from = CLng((vDateFrom.ToUniversalTime() - New DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)).TotalSeconds)
+                .create_time_to = CLng((vDateTo.ToUniversalTime() - New DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)).TotalSeconds)
             End With
             While vContinue
                 ' Cursor paging starts with an empty cursor. Each page is kept before "more" is
                 ' checked, so the last page is included. Any exception, such as a Nothing data,
-                ' ends paging and returns the pages gathered so far without reporting it.
+                ' ends paging and is passed on to the caller.
                 Dim vOrderListResponse As GetOrderList_ResponseParam = myTikTokManager.GetOrderList(vPageSize, vRequestParam.create_time_from, vRequestParam.create_time_to, vLastCursor)
                 vResponseModelList.Add(vOrderListResponse)
 
@@ -200,6 +201,7 @@ Public Class SmartTikTokHelper
 
         Catch ex As Exception
             vContinue = False
+            Throw
         End Try
 
 
@@ -217,7 +219,11 @@ Public Class SmartTikTokHelper
         Dim vThis As New SmartTikTokHelper(vTikTokManager)
 
         Dim vList As List(Of GetOrderList_ResponseParam) = New List(Of GetOrderList_ResponseParam)
-        vList = vThis.DownloadOrderbyDate(paramOrderDateFrom, paramOrderDateTo)
+        Try
+            vList = vThis.DownloadOrderbyDate(paramOrderDateFrom, paramOrderDateTo)
+        Catch ex As Exception
+            paramError.AppendLine($"Error downloading orders from TikTok.{vbCrLf}{vbCrLf}{ex.Message}")
+        End Try
         ' The counters cover all pages. With zero orders the maximum stays 0 and no detail call is
         ' made.
         Dim vMaxCount As Integer = 0

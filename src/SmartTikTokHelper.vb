@@ -1,3 +1,4 @@
+Imports System.Globalization
 Imports DevExpress.XtraEditors
 Imports ValbeRo.TikTok
 Imports ValbeRo.TikTok.POCO
@@ -66,7 +67,7 @@ Public Class SmartTikTokHelper
 
         Try
 
-            ' A non-numeric product ID throws here. Every failure in this method is swallowed, and
+            ' A non-numeric product ID throws here. Every failure in this method is passed to the caller, and
             ' any SKUs saved before it stay saved.
             myResult = myTikTokManager.GetProductDetail(CLng(paramProductID))
             ' The same response JSON is stored with every SKU row of this product.
@@ -80,8 +81,8 @@ Public Class SmartTikTokHelper
                     With myResult.data
 
                         ' One row is saved per SKU, and the product-level fields are repeated on
-                        ' each. If skus is Nothing, the product fails and the failure is swallowed
-                        ' below.
+                        ' each. If skus is Nothing, the product fails and the failure is passed to
+                        ' the caller.
                         For Each oskusData In myResult.data.skus
 
                             Dim cmd As New SymeTra("EXEC dbo.pfMarketplaceTikTokProductAddNewUpdateExists @AcTikTokStoreID#s, @AcCompanyID#s, @AcStockID#s, @AcStockUOMID#s, @TT_ProductID#n, @TT_ProductName#s, @TT_ProductStatus#n, @TT_Brand_ID#n, @TT_Brand_Name#s, @TT_Brand_Status#n, @TT_CreateTime#t, @TT_Description#s, @TT_IsCODOpen#s, @TT_PackageHeight#n, @TT_PackageLength#n, @TT_PackageWeight#n, @TT_PackageWidth#n, @TT_SKU_ID#n, @TT_SKU_Price_Currency#s, @TT_SKU_Price_OriginalPrice#n, @TT_SKU_SellerSKU#s, @TT_SKU_StockInfo_AvailableStock#n, @TT_SKU_StockInfo_WarehouseID#n, @TT_UpdateTime#t, @JSONResult#s, @AcUserID#s")
@@ -172,7 +173,7 @@ Public Class SmartTikTokHelper
             End If
 
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub
@@ -192,12 +193,12 @@ Public Class SmartTikTokHelper
 
             Dim request As New GetOrderList_RequestParam
             With request
-                ' DateTime subtraction ignores Kind, so the entered calendar times are counted as
-                ' if they were UTC. The window runs from 00:00:00 of the first day to 23:59:59 of
+                ' The entered calendar times are read as this machine's local times and converted
+                ' to Unix seconds. The window runs from 00:00:00 of the first day to 23:59:59 of
                 ' the last, so a single day spans 86399 seconds. These bounds are in seconds,
                 ' while the times read from the order details are in milliseconds.
-                .create_time_from = CLng((ldtStart - New Date(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)).TotalSeconds)
-                .create_time_to = CLng((ldtEnd - New Date(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)).TotalSeconds)
+                .create_time_from = New DateTimeOffset(ldtStart).ToUnixTimeSeconds()
+                .create_time_to = New DateTimeOffset(ldtEnd).ToUnixTimeSeconds()
             End With
 
             Do While bContinue = True
@@ -206,8 +207,7 @@ Public Class SmartTikTokHelper
                 ' returned with the previous page.
                 Dim result As GetOrderList_ResponseParam = myTikTokManager.GetOrderList(lPageSize, request.create_time_from, request.create_time_to, lCursor)
 
-                ' The page is kept before its data is checked, so a page with no data can end up
-                ' in the list. Callers must test data for Nothing.
+                ' The page is kept before its data is checked; a page with no data throws below.
                 listResult.Add(result)
 
                 If result.data.more = True Then
@@ -219,9 +219,10 @@ Public Class SmartTikTokHelper
             Loop
 
         Catch ex As Exception
-            ' Any exception, including one from a page with no data, ends paging. The pages
-            ' gathered so far are returned, with no sign that the list is incomplete.
+            ' Any exception, including one from a page with no data, ends paging and is
+            ' passed to the caller, so an incomplete list is never returned.
             bContinue = False
+            Throw
         End Try
 
         Return listResult
@@ -365,26 +366,26 @@ Public Class SmartTikTokHelper
                                         .SetParameter("TT_PaymentInfo_TotalAmount", odoOrderDetails.payment_info.total_amount)
 
                                         ' The amounts arrive as text and are parsed with the
-                                        ' current culture's number format. A value that does not
+                                        ' invariant number format. A value that does not
                                         ' parse counts as zero here, while the raw string is still
                                         ' stored above.
                                         Dim totalAmount As Decimal
-                                        If Not Decimal.TryParse(odoOrderDetails.payment_info.total_amount, totalAmount) Then totalAmount = 0D
+                                        If Not Decimal.TryParse(odoOrderDetails.payment_info.total_amount, NumberStyles.Number, CultureInfo.InvariantCulture, totalAmount) Then totalAmount = 0D
 
                                         Dim subTotal As Decimal
-                                        If Not Decimal.TryParse(odoOrderDetails.payment_info.sub_total, subTotal) Then subTotal = 0D
+                                        If Not Decimal.TryParse(odoOrderDetails.payment_info.sub_total, NumberStyles.Number, CultureInfo.InvariantCulture, subTotal) Then subTotal = 0D
 
                                         Dim shippingFee As Decimal
-                                        If Not Decimal.TryParse(odoOrderDetails.payment_info.shipping_fee, shippingFee) Then shippingFee = 0D
+                                        If Not Decimal.TryParse(odoOrderDetails.payment_info.shipping_fee, NumberStyles.Number, CultureInfo.InvariantCulture, shippingFee) Then shippingFee = 0D
 
                                         Dim originalTotal As Decimal
-                                        If Not Decimal.TryParse(odoOrderDetails.payment_info.original_total_product_price, originalTotal) Then originalTotal = 0D
+                                        If Not Decimal.TryParse(odoOrderDetails.payment_info.original_total_product_price, NumberStyles.Number, CultureInfo.InvariantCulture, originalTotal) Then originalTotal = 0D
 
                                         Dim sellerDiscount As Decimal
-                                        If Not Decimal.TryParse(odoOrderDetails.payment_info.seller_discount, sellerDiscount) Then sellerDiscount = 0D
+                                        If Not Decimal.TryParse(odoOrderDetails.payment_info.seller_discount, NumberStyles.Number, CultureInfo.InvariantCulture, sellerDiscount) Then sellerDiscount = 0D
 
                                         Dim platformDiscount As Decimal
-                                        If Not Decimal.TryParse(odoOrderDetails.payment_info.platform_discount, platformDiscount) Then platformDiscount = 0D
+                                        If Not Decimal.TryParse(odoOrderDetails.payment_info.platform_discount, NumberStyles.Number, CultureInfo.InvariantCulture, platformDiscount) Then platformDiscount = 0D
 
                                         ' The protection fee is what the buyer paid beyond
                                         ' shipping and the discounted product price. Example:
@@ -399,8 +400,8 @@ Public Class SmartTikTokHelper
                                         End If
 
                                         ' Sent as text, so the decimal is formatted with the
-                                        ' current culture.
-                                        .SetParameter("TT_PaymentInfo_ProtectionFee", protectionFee.ToString, True)
+                                        ' invariant culture.
+                                        .SetParameter("TT_PaymentInfo_ProtectionFee", protectionFee.ToString(CultureInfo.InvariantCulture), True)
 
                                         .SetParameter("TT_PaymentMethod", odoOrderDetails.payment_method, True)
                                         .SetParameter("TT_PaymentMethodName", odoOrderDetails.payment_method_name, True)

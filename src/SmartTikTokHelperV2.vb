@@ -53,10 +53,14 @@ Public Class SmartTikTokHelperV2
                         ' Called on every loop pass on the same source, so the 30-second window is
                         ' restarted each time it is set.
                         cts.CancelAfter(TimeSpan.FromSeconds(30))
-                        myreturnfromproductlist = Await Task.Run(
+                        Dim fetchTask = Task.Run(
                         Function() myTikTokManager.GetProductList(page, params, nextpagetoken, sbError),
                         cts.Token
                         )
+                        If Await Task.WhenAny(fetchTask, Task.Delay(Threading.Timeout.Infinite, cts.Token)) IsNot fetchTask Then
+                            Throw New OperationCanceledException(cts.Token)
+                        End If
+                        myreturnfromproductlist = Await fetchTask
 
                         ' A page with no products ends paging even if it carried a token, and that
                         ' page is not added to the result.
@@ -125,6 +129,8 @@ Public Class SmartTikTokHelperV2
             Dim myTaskOrderDetail = Task.Run(Async Function() As Task(Of (String, TikTokV2.POCO.GetProductDetail_ResponseParam))
                                                  Try
                                                      Dim myresponse = Await myTikTokManager.GetProductDetailAsync(CLng(orderId.ToString()), sbError)
+                                                     ' The reply is kept with its product, as the next fetch replaces the debug info.
+                                                     If myresponse IsNot Nothing Then myresponse.JSONResult = myTikTokManager.RequestDebugInfo.LastResponseJson
                                                      Return (MyStore.AcTikTokStoreID, myresponse)
                                                  Catch ex As Exception
                                                      sbError.AppendLine($"Error fetching product {orderId}: {ex.Message}")
@@ -160,7 +166,7 @@ Public Class SmartTikTokHelperV2
         Dim response As (String, TikTokV2.POCO.GetProductDetail_ResponseParam)() = Await Task.WhenAll(myProductList)
         mylist.AddRange(response)
         Dim str_lstOrderId As New List(Of String)
-        pbarMaster.Properties.Maximum = 0
+        pbarMaster.Properties.Maximum = productIds.Count
         ProcessedOrderCount = 0
 
         For Each myitem In mylist
@@ -240,7 +246,7 @@ Public Class SmartTikTokHelperV2
                             dateTimedt2 = unixOffset.LocalDateTime
 
                             myOrderMCommand.SetParameter("TT_UpdateTime", dateTimedt2)
-                            myOrderMCommand.SetParameter("JSONResult", myTikTokManager.RequestDebugInfo.LastResponseJson, True)
+                            myOrderMCommand.SetParameter("JSONResult", myitem.Item2.JSONResult, True)
                             myOrderMCommand.SetParameter("AcUserID", "SMART", True)
                             ' Only the first sales attribute is stored. With none, both columns
                             ' receive DBNull.
@@ -448,22 +454,22 @@ Public Class SmartTikTokHelperV2
                         End If
 
                         Dim addressparts As New List(Of String) From {
-                                                            o.recipient_address.address_detail,
-                                                            o.recipient_address.address_line1,
-                                                            o.recipient_address.address_line2,
-                                                            o.recipient_address.address_line3,
-                                                            o.recipient_address.address_line4
+                                                            o.recipient_address?.address_detail,
+                                                            o.recipient_address?.address_line1,
+                                                            o.recipient_address?.address_line2,
+                                                            o.recipient_address?.address_line3,
+                                                            o.recipient_address?.address_line4
                                                         }
                         ' Empty parts are dropped before joining. A detail of "A", an empty line1
                         ' and a line2 of "B" give "A" and "B" on two lines.
                         Dim addressLineList As String = String.Join(Environment.NewLine, addressparts.Where(Function(part) Not String.IsNullOrEmpty(part)))
                         myOrderMCommand.SetParameter("TT_RecipientAddress_AddressLineList", addressLineList, True)
-                        myOrderMCommand.SetParameter("TT_RecipientAddress_AddressDetail", o.recipient_address.address_detail, True)
-                        myOrderMCommand.SetParameter("TT_RecipientAddress_FullAddress", o.recipient_address.full_address, True)
-                        myOrderMCommand.SetParameter("TT_RecipientAddress_Name", o.recipient_address.name, True)
-                        myOrderMCommand.SetParameter("TT_RecipientAddress_Phone", o.recipient_address.phone_number, True)
-                        myOrderMCommand.SetParameter("TT_RecipientAddress_RegionCode", o.recipient_address.region_code, True)
-                        myOrderMCommand.SetParameter("TT_RecipientAddress_ZipCode", o.recipient_address.postal_code, True)
+                        myOrderMCommand.SetParameter("TT_RecipientAddress_AddressDetail", o.recipient_address?.address_detail, True)
+                        myOrderMCommand.SetParameter("TT_RecipientAddress_FullAddress", o.recipient_address?.full_address, True)
+                        myOrderMCommand.SetParameter("TT_RecipientAddress_Name", o.recipient_address?.name, True)
+                        myOrderMCommand.SetParameter("TT_RecipientAddress_Phone", o.recipient_address?.phone_number, True)
+                        myOrderMCommand.SetParameter("TT_RecipientAddress_RegionCode", o.recipient_address?.region_code, True)
+                        myOrderMCommand.SetParameter("TT_RecipientAddress_ZipCode", o.recipient_address?.postal_code, True)
                         Dim dateTimedt1 As New DateTime(1970, 1, 1)
                         unixOffset = DateTimeOffset.FromUnixTimeSeconds(CLng(o.tts_sla_time))
                         ' Convert to local time
@@ -586,10 +592,10 @@ Public Class SmartTikTokHelperV2
 
             Dim myorderrequestparam As New TikTokV2.POCO.GetOrderList_RequestParam
             With myorderrequestparam
-                ' DateTime subtraction ignores Kind, so these wall-clock values are counted as
-                ' seconds since the epoch without any zone shift.
-                .create_time_from = CLng((create_time_from - New DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)).TotalSeconds)
-                .create_time_to = CLng((create_time_to - New DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)).TotalSeconds)
+                ' These wall-clock values are read in this machine's zone and converted to
+                ' seconds since the Unix epoch in UTC.
+                .create_time_from = New DateTimeOffset(create_time_from).ToUnixTimeSeconds()
+                .create_time_to = New DateTimeOffset(create_time_to).ToUnixTimeSeconds()
             End With
 
             While moreData
@@ -659,8 +665,9 @@ Public Class SmartTikTokHelperV2
             End While
 
         Catch ex As Exception
-            ' Exceptions end paging without adding anything to sbError. The pages gathered so far
+            ' Exceptions end paging and are noted in sbError. The pages gathered so far
             ' are returned.
+            sbError.AppendLine($"Error fetching TikTok order list: {ex.Message}")
             moreData = False
         End Try
         Return myOrderList

@@ -41,6 +41,7 @@ Public Class SmartWaitProgress
 
     Protected Overridable Sub StartMarqueeThread()
         Dim tThread As New Thread(AddressOf ShowMarqueeForm)
+        tThread.IsBackground = True
         tThread.Start()
     End Sub
 
@@ -63,5 +64,7 @@ Public Class SmartWaitProgress
             End SyncLock
             System.Windows.Forms.Application.DoEvents()
         End While
+        MarqueeForm.Close()
+        MarqueeForm.Dispose()
     End Sub
 End Class

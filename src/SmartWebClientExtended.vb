@@ -22,12 +22,14 @@ Public Class SmartWebClientExtended
         MyBase.New
 
         Me.GetWebRequest(address)
+        Me.BaseAddress = address.ToString()
     End Sub
 
     Public Sub New(ByVal address As String)
         MyBase.New
 
         Me.GetWebRequest(New Uri(address))
+        Me.BaseAddress = address
     End Sub
 
     ''' <summary>

@@ -457,9 +457,9 @@ Public Class SmartWhatsappScheduleManager
             Dim responseMessage As String = IIf(oResponseMessage.IsSuccessStatusCode, "", IIf(String.IsNullOrEmpty(responseData), "Send Whatsapp Incomplete.", responseData))
             Return New SendWhatsappResponse(oResponseMessage.IsSuccessStatusCode, responseMessage)
 
-' Reaching this label via GoTo leaves the function without a Return, so the task completes with
-' Nothing.
+' Reaching this label via GoTo returns a failed response with a fixed text.
 FailEnd:
+            Return New SendWhatsappResponse(False, "Send Whatsapp Incomplete.")
         Catch ex As Exception
             Return New SendWhatsappResponse(False, ex.Message)
         End Try

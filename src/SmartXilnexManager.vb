@@ -87,10 +87,8 @@ Public Class SmartXilnexManager
                     ' An HTTP error status raises a WebException here, and the inner catch turns
                     ' it into False.
                     Dim reply As Byte() = _WebClient.DownloadData(_HTTPUrl)
-                    ' Decodes with the system's default ANSI code page, while the item, sync,
-                    ' price and client calls decode as UTF-8. Non-ASCII text can therefore come
-                    ' out differently between the two groups.
-                    _JSONResponseString = System.Text.Encoding.Default.GetString(reply)
+                    ' Decodes as UTF-8, like the item, sync, price and client calls.
+                    _JSONResponseString = System.Text.Encoding.UTF8.GetString(reply)
 
                     _SBErrMessage.AppendLine(_JSONResponseString)
                     _SBErrMessage.AppendLine(String.Empty)
@@ -140,8 +138,8 @@ Public Class SmartXilnexManager
 #Region "Items API Calls"
 
     ''' <summary>
-    ''' Fetches the distinct brands by calling the endpoint with no query parameters. Decoding,
-    ''' parsing and result rules are the same as in DoCompanyInfoAPI_GetAllCompanyInfo.
+    ''' Fetches the distinct brands by calling the endpoint with no query parameters. Parsing
+    ''' and result rules are the same as in DoCompanyInfoAPI_GetAllCompanyInfo.
     ''' </summary>
     Public Function DoItemsAPI_GetDistinctBrands(paramRequest As SmartXilnexStore_ItemsAPI_GetDistinctBrands_Params, _
                                      ByRef paramSuccessResponse As SmartXilnexStore_ItemsAPI_GetDistinctBrands_Response, _
@@ -172,8 +170,8 @@ Public Class SmartXilnexManager
 
                 Try
                     Dim reply As Byte() = _WebClient.DownloadData(_HTTPUrl)
-                    ' Decoded with the default ANSI code page, as in the company info call.
-                    _JSONResponseString = System.Text.Encoding.Default.GetString(reply)
+                    ' Decodes as UTF-8, like the company info call.
+                    _JSONResponseString = System.Text.Encoding.UTF8.GetString(reply)
 
                     _SBErrMessage.AppendLine(_JSONResponseString)
                     _SBErrMessage.AppendLine(String.Empty)
@@ -246,9 +244,8 @@ Public Class SmartXilnexManager
 
                 Try
                     Dim reply As Byte() = _WebClient.DownloadData(_HTTPUrl)
-                    ' Decoded with the default ANSI code page, like the other distinct-value
-                    ' calls.
-                    _JSONResponseString = System.Text.Encoding.Default.GetString(reply)
+                    ' Decodes as UTF-8, like the company info call.
+                    _JSONResponseString = System.Text.Encoding.UTF8.GetString(reply)
 
                     _SBErrMessage.AppendLine(_JSONResponseString)
                     _SBErrMessage.AppendLine(String.Empty)
@@ -316,8 +313,8 @@ Public Class SmartXilnexManager
 
                 Try
                     Dim reply As Byte() = _WebClient.DownloadData(_HTTPUrl)
-                    ' Decoded with the default ANSI code page, not UTF-8.
-                    _JSONResponseString = System.Text.Encoding.Default.GetString(reply)
+                    ' Decodes as UTF-8, like the company info call.
+                    _JSONResponseString = System.Text.Encoding.UTF8.GetString(reply)
 
                     _SBErrMessage.AppendLine(_JSONResponseString)
                     _SBErrMessage.AppendLine(String.Empty)
@@ -385,8 +382,8 @@ Public Class SmartXilnexManager
 
                 Try
                     Dim reply As Byte() = _WebClient.DownloadData(_HTTPUrl)
-                    ' Decoded with the default ANSI code page, not UTF-8.
-                    _JSONResponseString = System.Text.Encoding.Default.GetString(reply)
+                    ' Decodes as UTF-8, like the company info call.
+                    _JSONResponseString = System.Text.Encoding.UTF8.GetString(reply)
 
                     _SBErrMessage.AppendLine(_JSONResponseString)
                     _SBErrMessage.AppendLine(String.Empty)

@@ -4,7 +4,7 @@ Imports System.ComponentModel.DataAnnotations
 ''' One client record from the get-all-clients call. Newtonsoft fills each property from the JSON
 ''' field of the same name, ignoring case.
 ''' </summary>
-Public Class SmartXilnexStore_ClientsAPI_GetAllClients_Data
+Partial Public Class SmartXilnexStore_ClientsAPI_GetAllClients_Data
 
     Public Property recid As Integer
 

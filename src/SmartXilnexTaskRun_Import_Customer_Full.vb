@@ -194,6 +194,8 @@ Public Class SmartXilnexTaskRun_Import_Customer_Full
                         ' row.
                         myXilnexRequestGetClient.Offset += myXilnexRequestGetClient.Limit
                     Next
+                Else
+                    Throw New Exception("Failed to identify number of pages to be downloaded from Xilnex.")
                 End If
             End If
 

@@ -128,6 +128,8 @@ Public Class SmartXilnexTaskRun_Import_Outlet
                         If row.locationName Is Nothing Then row.locationName = String.Empty
                         If row.businessOffday Is Nothing Then row.businessOffday = String.Empty
                         If row.companyLogo Is Nothing Then row.companyLogo = String.Empty
+                        If row.isOutletOperate Is Nothing Then row.isOutletOperate = String.Empty
+                        If row.enableSignalRServiceBus Is Nothing Then row.enableSignalRServiceBus = String.Empty
                         If row.kitchenPreparationTime Is Nothing Then row.kitchenPreparationTime = "0"
 
                         ' The location ID becomes the outlet key and is also stored again as

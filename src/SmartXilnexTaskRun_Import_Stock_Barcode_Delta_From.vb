@@ -115,13 +115,13 @@ Public Class SmartXilnexTaskRun_Import_Stock_Barcode_Delta_From
             Throw New Exception(vMessage)
         End If
 
+        Dim vTotalSyncRecordCount As Integer = 0
+        Dim vTotalSyncRecordCountDeleted As Integer = 0
+        Dim vTotalSyncRecordCountNonDeleted As Integer = 0
         Try
             Dim vTotalNewRecordCount As Integer = 0
             Dim vTotalNewRecordCountDeleted As Integer = 0
             Dim vTotalNewRecordCountNonDeleted As Integer = 0
-            Dim vTotalSyncRecordCount As Integer = 0
-            Dim vTotalSyncRecordCountDeleted As Integer = 0
-            Dim vTotalSyncRecordCountNonDeleted As Integer = 0
             Dim vTotalCount As Integer = 0
 
             Dim vIsMoreData As Boolean = True
@@ -410,6 +410,8 @@ Public Class SmartXilnexTaskRun_Import_Stock_Barcode_Delta_From
             lblProgress.Text = "Process completed."
             Application.DoEvents()
         Catch ex As Exception
+            lblProgress.Text = $"Failed to process barcode records: Batch ID: {vSyncProcessStartDateStr}; Page: {vSyncProcessPageNumber}{vbNewLine}{ex.Message}"
+            DoAddLog(lblProgress.Text)
             vSyncEndDate = Now
 
             vsmCmd_ParentSync.SetParameter("AcXilnexSyncStockBarcodeDeltaMID", vSyncProcessMID, True)
@@ -418,10 +420,10 @@ Public Class SmartXilnexTaskRun_Import_Stock_Barcode_Delta_From
             vsmCmd_ParentSync.SetParameter("SyncEndDate", vSyncEndDate)
             vsmCmd_ParentSync.SetParameter("SyncLimit", vSyncLimit)
             vsmCmd_ParentSync.SetParameter("SyncLastTimestamp", SyncParams.StartTimeStamp, True)
-            vsmCmd_ParentSync.SetParameter("SyncTotalSize", 0)
+            vsmCmd_ParentSync.SetParameter("SyncTotalSize", vTotalSyncRecordCount)
             vsmCmd_ParentSync.SetParameter("SyncTotalPage", vSyncProcessPageNumber)
-            vsmCmd_ParentSync.SetParameter("SyncTotalDeleted", 0)
-            vsmCmd_ParentSync.SetParameter("SyncTotalNonDeleted", 0)
+            vsmCmd_ParentSync.SetParameter("SyncTotalDeleted", vTotalSyncRecordCountDeleted)
+            vsmCmd_ParentSync.SetParameter("SyncTotalNonDeleted", vTotalSyncRecordCountNonDeleted)
             vsmCmd_ParentSync.SetParameter("IsSyncComplete", "N", True)
             vsmCmd_ParentSync.SetParameter("IsPosted", "N", True)
             vsmCmd_ParentSync.SetParameter("IsError", "Y", True)
@@ -435,6 +437,7 @@ Public Class SmartXilnexTaskRun_Import_Stock_Barcode_Delta_From
             If vXilnexDataManager.DoExecuteNonQuery(vsmCmd_ParentSync.GenerateScript, vMessage) = False Then
                 Throw New Exception(vMessage)
             End If
+            SyncErrorLog.AppendLine(ex.Message)
         End Try
 
     End Sub

@@ -197,6 +197,11 @@ Public Class SmartXilnexTaskRun_Import_Stock_Location_Price_Full
                             ' keeps offset 0.
                             xSmartXilnexStore_LocationPriceAPI_GetByOutletName_Params.Offset += xPageSize
                         Next
+                    Else
+                        lblProgress.Text = $"Failed to get price record count from Xilnex...Outlet: {xOutletDesc}{vbNewLine}{xErrorMsg}"
+                        DoAddLog(lblProgress.Text)
+                        SyncErrorLog.AppendLine(lblProgress.Text)
+                        Application.DoEvents()
                     End If
                 Next
             End If

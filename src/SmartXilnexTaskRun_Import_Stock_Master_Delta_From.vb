@@ -125,6 +125,7 @@ Public Class SmartXilnexTaskRun_Import_Stock_Master_Delta_From
                 PageNumber = PageNumber + 1
                 RecordCount_Deleted = 0
                 RecordCount_NonDeleted = 0
+                PageRecordsTotal = 0
 
                 vSmartXilnexStore_SyncAPI_SyncItems_Response = Nothing
                 vSmartXilnexStore_SyncAPI_SyncItems_ResponseJson = String.Empty
@@ -341,6 +342,16 @@ Public Class SmartXilnexTaskRun_Import_Stock_Master_Delta_From
                                 ' This defaults to "false" so that the ToLower check further down
                                 ' binds 'N' instead of raising on Nothing.
                                 If Record.isIgnoreDiscount Is Nothing Then Record.isIgnoreDiscount = "false"
+                                If Record.allowSellingWithoutStock Is Nothing Then Record.allowSellingWithoutStock = "false"
+                                If Record.isLocalPrice Is Nothing Then Record.isLocalPrice = "false"
+                                If Record.isFoc Is Nothing Then Record.isFoc = "false"
+                                If Record.isOpenPrice Is Nothing Then Record.isOpenPrice = "false"
+                                If Record.isDisable Is Nothing Then Record.isDisable = "false"
+                                If Record.goGlobal Is Nothing Then Record.goGlobal = "false"
+                                If Record.isBranchAssortment Is Nothing Then Record.isBranchAssortment = "false"
+                                If Record.isReturnable Is Nothing Then Record.isReturnable = "false"
+                                If Record.excludeServiceCharge Is Nothing Then Record.excludeServiceCharge = "false"
+                                If Record.batchControl Is Nothing Then Record.batchControl = "false"
                                 If IsDBNull(Record.reorderPoint) Then Record.reorderPoint = 0
                                 If IsDBNull(Record.defaultWarrantyMonth) Then Record.defaultWarrantyMonth = 0
                                 If Record.warrantyGroup Is Nothing Then Record.warrantyGroup = String.Empty
@@ -411,10 +422,8 @@ Public Class SmartXilnexTaskRun_Import_Stock_Master_Delta_From
                                 oCmdNotDeleted.SetParameter("XilnexCommission3", Convert.ToDecimal(Record.commission3))
                                 oCmdNotDeleted.SetParameter("XilnexCommission4", Convert.ToDecimal(Record.commission4))
 
-                                ' If a flag is Nothing, ToLower raises NullReferenceException, and
-                                ' the run ends through the Catch with earlier pages already
-                                ' committed. isIgnoreDiscount is the only flag given a default
-                                ' above.
+                                ' Every flag is given a "false" default above, so a missing flag
+                                ' binds 'N' instead of raising on Nothing.
                                 If Record.allowSellingWithoutStock.ToLower.Equals("true") Then
                                     oCmdNotDeleted.SetParameter("XilnexAllowSellingWithoutStock", "Y", True)
                                 Else
@@ -646,8 +655,9 @@ Public Class SmartXilnexTaskRun_Import_Stock_Master_Delta_From
                 ' The loop stops on the first page that returns no items. That empty page still
                 ' goes through the success branch: it is logged with zero counts, sends an empty
                 ' BEGIN TRAN/COMMIT script and passes its lastTimestamp to
-                ' SetLastSyncTimestampByType. PageRecordsTotal is assigned only in the success
-                ' branch, so a failed first request leaves it at 0 and ends the loop.
+                ' SetLastSyncTimestampByType. PageRecordsTotal is reset at the top of each pass and
+                ' assigned only in the success branch, so a failed request leaves it at 0 and ends
+                ' the loop.
                 If PageRecordsTotal > 0 Then
                     DoProcess = True
                 Else

@@ -168,6 +168,8 @@ Public Class SmartXilnexTaskRun_Import_Stock_Master_Full
 
                         XilnexGetAllItemsParams.Offset += XilnexGetAllItemsParams.Limit
                     Next PageNo
+                Else
+                    Throw New Exception("Failed to identify number of pages to be downloaded from Xilnex.")
                 End If
             End If
 
@@ -442,6 +444,7 @@ Public Class SmartXilnexTaskRun_Import_Stock_Master_Full
 
                     Dim sbCmd As New SymeTra(sb.ToString)
                     If p_SmartXilnexDataManager.DoExecuteNonQuery(sbCmd.GenerateScript, ErrorMessage) = False Then Throw New Exception(ErrorMessage)
+                    RecordsTotalCount += XilnexGetAllItemsResponse.data.items.Count
 
                     ' The page is marked 'Y' only after its items are committed, and the response
                     ' JSON is stored with it. If this update fails, the page stays pending and its
@@ -461,7 +464,7 @@ Public Class SmartXilnexTaskRun_Import_Stock_Master_Full
                     If p_SmartXilnexDataManager.DoExecuteNonQuery(UpdateSyncStatusCmd.GenerateScript, ErrorMessage) = False Then Throw New Exception(ErrorMessage)
 
                 Else 'Failed to connect Xilnex to get data
-                    lblProgress.Text = String.Format("Failed to download items from Xilnex...[Page {0}/{1}]{2}{3}", PageNo, TotalPage, vbNewLine, XilnexGetAllItemsResponse.status)
+                    lblProgress.Text = String.Format("Failed to download items from Xilnex...[Page {0}/{1}]{2}{3}", PageNo, TotalPage, vbNewLine, If(XilnexGetAllItemsResponse Is Nothing, Nothing, XilnexGetAllItemsResponse.status))
                     DoAddLog(lblProgress.Text)
                     Application.DoEvents()
 

@@ -278,7 +278,7 @@ Public Class SymeTra
                         If IsDBNull(ParamValue) Then
                             rows(0)("value") = "NULL"
                         Else
-                            rows(0)("value") = String.Format("'{0}'", ParamValue.ToString)
+                            rows(0)("value") = String.Format("'{0}'", ParamValue.ToString.Replace("'", "''"))
                         End If
                 End Select
             Else
@@ -388,7 +388,7 @@ Public Class SymeTra
                     Case "s", "S"
                         rows(0)("value") = String.Format("'{0}'", ParamValue)
                     Case "n", "N"
-                        rows(0)("value") = ParamValue
+                        rows(0)("value") = ParamValue.ToString(System.Globalization.CultureInfo.InvariantCulture)
                     Case "d", "D"
                         rows(0)("value") = String.Format("'{0}'", ParamValue.ToString("yyyy-MM-dd"))
                     Case "t", "T"

@@ -69,9 +69,9 @@ Public Class SyncAcCurrency
                         .AddWithValue("CreateBy", dr1("CreateBy").ToString)
                         .AddWithValue("CreateDate", Convert.ToDateTime(dr1("CreateDate")))
                         .AddWithValue("EditBy", dr1("EditBy").ToString)
-                        ' EditDate is converted from its text, so a null fails with a format
-                        ' error; either way the loop stops.
-                        .AddWithValue("EditDate", Convert.ToDateTime(dr1("EditDate").ToString))
+                        ' A null EditDate fails the conversion with a cast error, and the loop
+                        ' stops.
+                        .AddWithValue("EditDate", Convert.ToDateTime(dr1("EditDate")))
                         .AddWithValue("Stamp", dr1("Stamp").ToString)
                         .AddWithValue("CurrencyRate", Convert.ToDecimal(dr1("CurrencyRate")))
                     End With

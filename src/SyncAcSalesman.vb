@@ -90,10 +90,8 @@ Public Class SyncAcSalesman
                         ' Convert.ToDateTime throws on DBNull, ending the sync at this row.
                         .AddWithValue("CreateDate", Convert.ToDateTime(row("CreateDate")))
                         .AddWithValue("EditBy", row("EditBy").ToString)
-                        ' EditDate goes through a string. An empty value from DBNull fails to
-                        ' parse, parsing follows the current culture, and fractional seconds are
-                        ' lost.
-                        .AddWithValue("EditDate", Convert.ToDateTime(row("EditDate").ToString))
+                        ' Convert.ToDateTime throws on DBNull, ending the sync at this row.
+                        .AddWithValue("EditDate", Convert.ToDateTime(row("EditDate")))
                         ' Stamp and Active are sent as strings, so AddWithValue types them as
                         ' text.
                         .AddWithValue("Stamp", row("Stamp").ToString)

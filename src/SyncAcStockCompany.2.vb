@@ -248,14 +248,14 @@ Public Class SyncAcStockCompany : Inherits SmartSyncBase
                             .AddWithValue("CopyIfChangeStockExtraRemark", Me.myDBConnection.CopyIfChangeStockExtraRemark)
                             .AddWithValue("CopyIfChangeStockISBN", Me.myDBConnection.CopyIfChangeStockISBN)
                             .AddWithValue("CopyIfChangeStockNotes", Me.myDBConnection.CopyIfChangeStockNotes)
-                            ' The check is a plain string comparison, character by character, not
-                            ' numeric. It only ranks versions correctly while each part keeps the
-                            ' same width. For example, "2021.2 Build 0000 Hotfix 0010" passes
-                            ' because '1' beats '0' at the hotfix digit. An empty version string
+                            ' The check compares the numeric parts of the version one by one, so
+                            ' parts of different width still rank correctly. For example,
+                            ' "2021.2 Build 0000 Hotfix 0010" passes because 10 beats 6 at the
+                            ' hotfix part. An empty version string
                             ' is below any version, so these eight parameters are left out. If the
                             ' branch's procedure does not declare them, SQL Server would reject
                             ' the call when they are sent.
-                            If _CurrentVersion >= "2021.2 Build 0000 Hotfix 0006" Then
+                            If IsVersionAtLeast(_CurrentVersion, "2021.2 Build 0000 Hotfix 0006") Then
                                 .AddWithValue("CopyIfChangeStockBrand", myDBConnection.CopyIfChangeStockBrand)
                                 .AddWithValue("CopyIfChangeStockGroup", myDBConnection.CopyIfChangeStockGroup)
                                 .AddWithValue("CopyIfChangeStockCategory", myDBConnection.CopyIfChangeStockCategory)
@@ -345,10 +345,11 @@ Public Class SyncAcStockCompany : Inherits SmartSyncBase
                                         .AddWithValue("@AcStockUOMID", _drStockFixedCostHistory("AcStockUOMID").ToString)
                                         .AddWithValue("@EffectiveDate", CDate(_drStockFixedCostHistory("EffectiveDate")))
                                         .AddWithValue("@EffectiveStockCost", CDec(_drStockFixedCostHistory("EffectiveStockCost")))
-                                        ' A NULL InvalidDate or other date makes CDate throw. The
+                                        ' A NULL InvalidDate is copied as NULL. A NULL in any other
+                                        ' date makes CDate throw. The
                                         ' remaining history rows for this stock are then not
                                         ' inserted, after the delete has already run.
-                                        .AddWithValue("@InvalidDate", CDate(_drStockFixedCostHistory("InvalidDate")))
+                                        .AddWithValue("@InvalidDate", If(IsDBNull(_drStockFixedCostHistory("InvalidDate")), CObj(DBNull.Value), CObj(CDate(_drStockFixedCostHistory("InvalidDate")))))
                                         .AddWithValue("@CreateBy", _drStockFixedCostHistory("CreateBy").ToString)
                                         .AddWithValue("@CreateDate", CDate(_drStockFixedCostHistory("CreateDate")))
                                         .AddWithValue("@EditBy", _drStockFixedCostHistory("EditBy").ToString)
@@ -381,6 +382,17 @@ Public Class SyncAcStockCompany : Inherits SmartSyncBase
             cnDest.Close()
         End Try
     End Sub
+
+    Private Shared Function IsVersionAtLeast(paramVersion As String, paramMinVersion As String) As Boolean
+        Dim _parts = System.Text.RegularExpressions.Regex.Matches(paramVersion, "[0-9]+")
+        Dim _minParts = System.Text.RegularExpressions.Regex.Matches(paramMinVersion, "[0-9]+")
+        For i As Integer = 0 To Math.Max(_parts.Count, _minParts.Count) - 1
+            Dim _part As Decimal = If(i < _parts.Count, Decimal.Parse(_parts(i).Value), 0D)
+            Dim _minPart As Decimal = If(i < _minParts.Count, Decimal.Parse(_minParts(i).Value), 0D)
+            If _part <> _minPart Then Return _part > _minPart
+        Next
+        Return True
+    End Function
 
 #End Region
 

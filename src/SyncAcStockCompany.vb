@@ -337,6 +337,7 @@ Public Class SyncAcStockCompany
                     ' The flag is compared to "Y". Any other value, including empty, skips the
                     ' history copy, while the fixed-cost call above still runs.
                     If myDBConnection.CopyIfChangeStockCost = "Y" Then
+                        Dim tran As SqlTransaction = Nothing
                         Try
                             Dim dt As New DataTable
                             ' The parent is read with the parent company ID, while the branch rows
@@ -354,11 +355,12 @@ Public Class SyncAcStockCompany
                             End Using
 
                             ' The delete comes after the parent read, so a failed read leaves the
-                            ' branch history untouched. The delete and the inserts run without a
-                            ' transaction. A failure part-way leaves only the rows inserted so
-                            ' far, and the next run deletes and rebuilds them. An empty parent
-                            ' history leaves the branch with none.
-                            Using cmd As New SqlCommand("DELETE AcStockFixedCostAs WHERE AcCompanyID = @AcCompanyID AND AcStockID = @AcStockID AND AcStockUOMID = @AcStockUOMID", mBranchConnection)
+                            ' branch history untouched. The delete and the inserts run in one
+                            ' transaction, so a failure part-way rolls back and leaves the branch
+                            ' history as it was. An empty parent history leaves the branch with
+                            ' none.
+                            tran = mBranchConnection.BeginTransaction()
+                            Using cmd As New SqlCommand("DELETE AcStockFixedCostAs WHERE AcCompanyID = @AcCompanyID AND AcStockID = @AcStockID AND AcStockUOMID = @AcStockUOMID", mBranchConnection, tran)
                                 cmd.CommandType = CommandType.Text
                                 cmd.CommandTimeout = 600
 
@@ -370,9 +372,9 @@ Public Class SyncAcStockCompany
                                 cmd.ExecuteNonQuery()
                             End Using
 
-                            ' A NULL date, cost or stamp in a parent row throws, which stops the
-                            ' remaining inserts for this stock. It is logged once, after the
-                            ' delete has already run.
+                            ' A NULL effective, create or edit date, cost or stamp in a parent row
+                            ' throws, which stops the remaining inserts for this stock. It is
+                            ' logged once, and the delete is rolled back.
                             For Each updatedr As DataRow In dt.Rows
                                 ' NEWID() gives each copied row a new key on the branch, so branch
                                 ' rows cannot be matched to the parent's by ID, and the set is
@@ -392,7 +394,7 @@ Public Class SyncAcStockCompany
                                                             "EditBy," &
                                                             "EditDate," &
                                                             "Stamp) " &
-                                                            "VALUES (NEWID(),@AcStockFixedCostAsDesc,@AcCompanyID,@AcStockID,@AcStockUOMID,@EffectiveDate,@EffectiveStockCost,@InvalidDate,@CreateBy,@CreateDate,@EditBy,@EditDate,@Stamp)", mBranchConnection)
+                                                            "VALUES (NEWID(),@AcStockFixedCostAsDesc,@AcCompanyID,@AcStockID,@AcStockUOMID,@EffectiveDate,@EffectiveStockCost,@InvalidDate,@CreateBy,@CreateDate,@EditBy,@EditDate,@Stamp)", mBranchConnection, tran)
 
                                     cmd.CommandType = CommandType.Text
                                     cmd.CommandTimeout = 600
@@ -403,7 +405,7 @@ Public Class SyncAcStockCompany
                                         .AddWithValue("@AcStockUOMID", updatedr("AcStockUOMID").ToString)
                                         .AddWithValue("@EffectiveDate", Convert.ToDateTime(updatedr("EffectiveDate")))
                                         .AddWithValue("@EffectiveStockCost", Convert.ToDecimal(updatedr("EffectiveStockCost")))
-                                        .AddWithValue("@InvalidDate", Convert.ToDateTime(updatedr("InvalidDate")))
+                                        .AddWithValue("@InvalidDate", If(updatedr.IsNull("InvalidDate"), DBNull.Value, CObj(Convert.ToDateTime(updatedr("InvalidDate")))))
                                         .AddWithValue("@CreateBy", updatedr("CreateBy").ToString)
                                         .AddWithValue("@CreateDate", Convert.ToDateTime(updatedr("CreateDate")))
                                         .AddWithValue("@EditBy", updatedr("EditBy").ToString)
@@ -416,10 +418,19 @@ Public Class SyncAcStockCompany
 
                             Next
 
+                            tran.Commit()
 
                         Catch ex As Exception
+                            If tran IsNot Nothing Then
+                                Try
+                                    tran.Rollback()
+                                Catch
+                                End Try
+                            End If
                             SyncStatus = SyncStatusEnum.Failed
                             SyncErrorLog.AppendLine($"{ex.Message}{vbNewLine}Error on Stock Fixed Cost History Sync.")
+                        Finally
+                            If tran IsNot Nothing Then tran.Dispose()
                         End Try
 
                     End If

@@ -50,11 +50,11 @@ Public Class SyncAcStockMatrix
                 sqlDap.Fill(dtMtrxFmt)
             End Using
         Catch ex As Exception
-            ' Execution continues into the write phase after a load failure. The tables then hold
-            ' whatever was filled before the error, possibly nothing, so the loops below may run
-            ' over zero or partial rows.
+            ' A load failure skips the write phase, so partly filled tables are never written to
+            ' the branch.
             SyncStatus = SyncStatusEnum.Failed
             SyncErrorLog.AppendLine(ex.Message)
+            Return
         Finally
             ' Close is harmless when Open itself failed and the connection never opened.
             sqlCon00.Close()
@@ -290,11 +290,13 @@ Public Class SyncAcStockMatrix
                     sqlDap.Fill(dtD)
                 End Using
                 ' All branch lines for this master are removed and rebuilt from the parent copy.
-                ' Lines dropped at the parent therefore disappear from the branch too. The delete
-                ' and re-inserts are not in a transaction, so a failure part-way leaves this
-                ' master with only the lines written so far.
+                ' Lines dropped at the parent therefore disappear from the branch too. The deletes
+                ' and re-inserts of lines, colours and sizes run in one transaction, so a failure
+                ' part-way leaves this master's child rows as they were.
+                Dim sqlTranChild As SqlClient.SqlTransaction = sqlCon.BeginTransaction()
                 Using sqlCmd As New SqlClient.SqlCommand("DELETE AcStockMatrixD WHERE AcStockMatrixMID = @AcStockMatrixMID", sqlCon)
                     sqlCmd.CommandType = CommandType.Text
+                    sqlCmd.Transaction = sqlTranChild
                     sqlCmd.CommandTimeout = 600
                     sqlCmd.Parameters.AddWithValue("@AcStockMatrixMID", dr("AcStockMatrixMID").ToString)
                     sqlCmd.ExecuteNonQuery()
@@ -302,6 +304,7 @@ Public Class SyncAcStockMatrix
                 For Each drD As System.Data.DataRow In dtD.Rows
                     Using sqlCmd As New SqlClient.SqlCommand("pfSyncSubCompAcStockMatrixDAddNewUpdateExists", sqlCon)
                         sqlCmd.CommandType = CommandType.StoredProcedure
+                        sqlCmd.Transaction = sqlTranChild
                         sqlCmd.CommandTimeout = 600
                         With sqlCmd.Parameters
                             .AddWithValue("AcStockMatrixDID", drD("AcStockMatrixDID").ToString)
@@ -348,6 +351,7 @@ Public Class SyncAcStockMatrix
                 End Using
                 Using sqlCmd As New SqlClient.SqlCommand("DELETE AcStockMatrixColor WHERE AcStockMatrixMID = @AcStockMatrixMID", sqlCon)
                     sqlCmd.CommandType = CommandType.Text
+                    sqlCmd.Transaction = sqlTranChild
                     sqlCmd.CommandTimeout = 600
                     sqlCmd.Parameters.AddWithValue("@AcStockMatrixMID", dr("AcStockMatrixMID").ToString)
                     sqlCmd.ExecuteNonQuery()
@@ -355,6 +359,7 @@ Public Class SyncAcStockMatrix
                 For Each drC As System.Data.DataRow In dtC.Rows
                     Using sqlCmd As New SqlClient.SqlCommand("pfSyncSubCompAcStockMatrixColorAddNewUpdateExists", sqlCon)
                         sqlCmd.CommandType = CommandType.StoredProcedure
+                        sqlCmd.Transaction = sqlTranChild
                         sqlCmd.CommandTimeout = 600
                         With sqlCmd.Parameters
                             .AddWithValue("AcStockMatrixColorID", drC("AcStockMatrixColorID").ToString)
@@ -394,6 +399,7 @@ Public Class SyncAcStockMatrix
                 End Using
                 Using sqlCmd As New SqlClient.SqlCommand("DELETE AcStockMatrixSize WHERE AcStockMatrixMID = @AcStockMatrixMID", sqlCon)
                     sqlCmd.CommandType = CommandType.Text
+                    sqlCmd.Transaction = sqlTranChild
                     sqlCmd.CommandTimeout = 600
                     sqlCmd.Parameters.AddWithValue("@AcStockMatrixMID", dr("AcStockMatrixMID").ToString)
                     sqlCmd.ExecuteNonQuery()
@@ -401,6 +407,7 @@ Public Class SyncAcStockMatrix
                 For Each drS As System.Data.DataRow In dtS.Rows
                     Using sqlCmd As New SqlClient.SqlCommand("pfSyncSubCompAcStockMatrixSizeAddNewUpdateExists", sqlCon)
                         sqlCmd.CommandType = CommandType.StoredProcedure
+                        sqlCmd.Transaction = sqlTranChild
                         sqlCmd.CommandTimeout = 600
                         With sqlCmd.Parameters
                             .AddWithValue("AcStockMatrixSizeID", drS("AcStockMatrixSizeID").ToString)
@@ -428,11 +435,12 @@ Public Class SyncAcStockMatrix
                         sqlCmd.ExecuteNonQuery()
                     End Using
                 Next
+                sqlTranChild.Commit()
             Next
 
         Catch ex As Exception
             ' One exception abandons all remaining formats and masters. Rows already written stay
-            ' in the branch, because nothing here runs in a transaction.
+            ' in the branch, except the uncommitted child rows of the failing master, which roll back.
             SyncStatus = SyncStatusEnum.Failed
             SyncErrorLog.AppendLine(ex.Message)
         Finally

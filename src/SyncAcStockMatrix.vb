@@ -100,8 +100,9 @@ Public Class SyncAcStockMatrix : Inherits SmartSyncBase
             myConnection2.Open()
             ' The parent connection closed after the first phase is opened again here because each
             ' master's lines, colours and sizes are read from the parent inside the loop below.
-            ' Every write goes through myConnection2. No transaction spans the writes, so each
-            ' call commits on its own and a failure keeps everything written before it.
+            ' Every write goes through myConnection2. Apart from each master's lines, whose delete
+            ' and re-add share one transaction, each call commits on its own and a failure keeps
+            ' everything written before it.
             myConnection1.Open()
 
             '// Sync Stock Matrix
@@ -376,18 +377,21 @@ Public Class SyncAcStockMatrix : Inherits SmartSyncBase
 
                 '// Delete all related AcStockMatrixD
 
+                Dim trnItems As SqlTransaction = myConnection2.BeginTransaction()
+
                 Using myCommand As SqlCommand = New SqlCommand("DELETE AcStockMatrixD WHERE AcStockMatrixMID = @AcStockMatrixMID", myConnection2)
 
                     myCommand.CommandType = CommandType.Text
                     myCommand.CommandTimeout = 600
+                    myCommand.Transaction = trnItems
 
                     myCommand.Parameters.AddWithValue("@AcStockMatrixMID", drRow("AcStockMatrixMID").ToString)
 
                     ' All branch rows for this master are deleted before the parent's rows are
                     ' added back, so rows removed in the parent also disappear from the branch.
-                    ' The delete and each insert commit separately, so a failure after this point
-                    ' leaves the master with only the rows added so far. Colours and sizes below
-                    ' follow the same delete-then-add pattern.
+                    ' The delete and the inserts share one transaction that commits after the last
+                    ' insert; on a failure it is left uncommitted and closing the connection rolls
+                    ' it back. Colours and sizes below follow the same delete-then-add pattern.
                     myCommand.ExecuteNonQuery()
 
                 End Using
@@ -398,6 +402,7 @@ Public Class SyncAcStockMatrix : Inherits SmartSyncBase
 
                         myCommand.CommandType = CommandType.StoredProcedure
                         myCommand.CommandTimeout = 600
+                        myCommand.Transaction = trnItems
 
                         With myCommand.Parameters
 
@@ -445,6 +450,8 @@ Public Class SyncAcStockMatrix : Inherits SmartSyncBase
                     End Using
 
                 Next
+
+                trnItems.Commit()
 
                 '// AcStockMatrixColor
 

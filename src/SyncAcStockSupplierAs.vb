@@ -77,10 +77,9 @@ Public Class SyncAcStockSupplierAs
                     arrParam.AddWithValue("AcSupplierID", dr("AcSupplierID").ToString())
                     arrParam.AddWithValue("PurchasePriority", Convert.ToInt32(dr("PurchasePriority")))
                     arrParam.AddWithValue("SupplierSKU", dr("SupplierSKU").ToString())
-                    ' SupplierPrice is passed as text produced by ToString with this machine's
-                    ' current culture. For example, 12.5 becomes "12,5" under a culture that uses
-                    ' a decimal comma.
-                    arrParam.AddWithValue("SupplierPrice", dr("SupplierPrice").ToString())
+                    ' SupplierPrice is passed as text produced with the invariant culture, so
+                    ' 12.5 stays "12.5" whatever this machine's culture is.
+                    arrParam.AddWithValue("SupplierPrice", Convert.ToString(dr("SupplierPrice"), System.Globalization.CultureInfo.InvariantCulture))
                     arrParam.AddWithValue("Remark", dr("Remark").ToString())
                     arrParam.AddWithValue("CreateBy", dr("CreateBy").ToString())
                     arrParam.AddWithValue("CreateDate", Convert.ToDateTime(dr("CreateDate")))

@@ -54,7 +54,7 @@ Public Class GetAuthorizedShopRequest
             End Using
 
         Catch ex As Exception
-
+            TikTokDebug.LastResponseJson = ex.Message
         End Try
 
         ' Returns Nothing when any step throws, including HTTP and JSON errors.

@@ -70,9 +70,9 @@ Namespace TikTok.Request
                     responeParam = DoJsonDeserialize(Of GetOrderList_ResponseParam)(responseJson)
                 End Using
             Catch ex As Exception
-
+                Throw
             End Try
-            ' Nothing means the call or the parsing failed, since all exceptions are caught above.
+            ' Failures of the call or the parsing reach the caller as exceptions.
             Return responeParam
         End Function
     End Class

@@ -50,8 +50,16 @@ Namespace TikTok.Request
 
                     responeParam = DoJsonDeserialize(Of GetProductDetail_ResponseParam)(responseJson)
                 End Using
+            Catch ex As WebException
+                If ex.Response IsNot Nothing Then
+                    Using reader As New System.IO.StreamReader(ex.Response.GetResponseStream())
+                        TikTokDebug.LastResponseJson = reader.ReadToEnd()
+                    End Using
+                Else
+                    TikTokDebug.LastResponseJson = ex.Message
+                End If
             Catch ex As Exception
-
+                TikTokDebug.LastResponseJson = ex.Message
             End Try
             ' Returns Nothing on any network, HTTP or parsing failure, because all exceptions are
             ' caught.

@@ -55,10 +55,9 @@ Namespace TikTok.Request
                     responeParam = DoJsonDeserialize(Of GetProductList_ResponseParam)(responseJson)
                 End Using
             Catch ex As Exception
-
+                Throw
             End Try
-            ' Returns Nothing on any network, HTTP or parsing failure, because all exceptions are
-            ' caught.
+            ' Any network, HTTP or parsing failure is passed on to the caller as an exception.
             Return responeParam
         End Function
     End Class

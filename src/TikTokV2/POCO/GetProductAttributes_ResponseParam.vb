@@ -20,7 +20,7 @@ Public Class GetProductAttributes_ResponseParam
         ''' pick more than one value.
         ''' </summary>
         Public Property input_type As Input_Type
-        Public Property values As Value
+        Public Property values As List(Of Value)
     End Class
     Public Class Input_Type
         Public Property is_customized As Boolean

@@ -212,7 +212,7 @@ Namespace TikTokV2.POCO
         End Class
 
         Public Class Data
-            Public Property failed_sku_ids As String
+            Public Property failed_sku_ids As List(Of String)
         End Class
 
     End Class

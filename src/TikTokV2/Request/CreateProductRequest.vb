@@ -54,12 +54,15 @@ Namespace TikTokV2.Request
                     If ex.Response IsNot Nothing Then
                         Using stream As Stream = ex.Response.GetResponseStream()
                             Using sr As StreamReader = New StreamReader(stream)
-                                Console.WriteLine(sr.ReadToEnd())
+                                jsResultString = sr.ReadToEnd()
+                                Console.WriteLine(jsResultString)
                             End Using
                         End Using
 
                     Else
                         Console.WriteLine(ex.Status)
+                        TikTokDebug.LastResponseJson = ex.Status.ToString()
+                        Throw
                     End If
                 End Try
 

@@ -93,6 +93,8 @@ Namespace TikTokV2.Request
                             sbError.AppendLine("Error Response: " & strM)
                         End Using
                     End Using
+                Else
+                    sbError.AppendLine("Error Response: " & ex.Message)
                 End If
             End Try
 

@@ -80,6 +80,8 @@ Namespace TikTokV2.Request
                             sbError.AppendLine("Error Response: " & strM)
                         End Using
                     End Using
+                Else
+                    sbError.AppendLine("Error: " & ex.Message)
                 End If
             End Try
 

@@ -34,13 +34,14 @@ Namespace TikTokV2.Request
 
                     Dim parameters As New Dictionary(Of String, String) From {
                         {"app_key", MyStore.TikTokAppKey},
+                        {"category_id", paramAccessToken.category_id},
                         {"shop_cipher", MyStore.TikTokShopCipher},
                         {"timestamp", UnixTime.ToString()}
                     }
 
                     Dim signature As String = GenerateSignature(urlPath, parameters, Nothing)
 
-                    Dim fullUrl As String = $"{BaseUrl}{urlPath}?app_key={MyStore.TikTokAppKey}&timestamp={UnixTime.ToString()}&sign={signature}&shop_cipher={MyStore.TikTokShopCipher}"
+                    Dim fullUrl As String = $"{BaseUrl}{urlPath}?app_key={MyStore.TikTokAppKey}&category_id={Uri.EscapeDataString(paramAccessToken.category_id)}&timestamp={UnixTime.ToString()}&sign={signature}&shop_cipher={MyStore.TikTokShopCipher}"
 
                     ' The debug fields are filled before the call, so they still describe this
                     ' request if DownloadString throws.

@@ -31,7 +31,7 @@ Namespace TikTokV2.Request
                     paramAccessToken.timestamp = UnixTime
                     paramAccessToken.sign = signature
 
-                    Dim queryString As String = $"?app_key={paramAccessToken.app_key}&access_token={paramAccessToken.access_token}&timestamp={paramAccessToken.timestamp}&sign={paramAccessToken.sign}"
+                    Dim queryString As String = $"?app_key={paramAccessToken.app_key}&access_token={paramAccessToken.access_token}&shop_cipher={MyStore.TikTokShopCipher}&timestamp={paramAccessToken.timestamp}&sign={paramAccessToken.sign}"
 
                     Dim fullUrl As String = BaseUrl & REQUEST_URL & queryString
 

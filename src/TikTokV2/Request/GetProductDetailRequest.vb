@@ -55,14 +55,16 @@ Namespace TikTokV2.Request
 
                 End Using
             Catch ex As WebException
-                ' The error body goes to the console and the debug info, with no dialog. The
-                ' method then returns Nothing.
+                ' The error goes to sbError, and the error body also to the console and the debug
+                ' info, with no dialog. The method then returns Nothing.
+                sbError?.AppendLine(ex.Message)
                 If ex.Response IsNot Nothing Then
                     Using stream As Stream = ex.Response.GetResponseStream()
                         Using reader As StreamReader = New StreamReader(stream)
                             Dim errorResponse As String = reader.ReadToEnd()
                             TikTokDebug.LastResponseJson = errorResponse
                             Console.WriteLine("Error Response: " & errorResponse)
+                            sbError?.AppendLine(errorResponse)
                         End Using
                     End Using
                 End If

@@ -55,11 +55,20 @@ Namespace TikTokV2.Request
 
                     oResult = DoJsonDeserialize(Of POCO.GetProductStock_ResponseParam)(response)
                 End Using
+            Catch ex As WebException
+                If ex.Response IsNot Nothing Then
+                    Using reader As New StreamReader(ex.Response.GetResponseStream())
+                        TikTokDebug.LastResponseJson = reader.ReadToEnd()
+                    End Using
+                Else
+                    TikTokDebug.LastResponseJson = ex.Message
+                End If
             Catch ex As Exception
+                TikTokDebug.LastResponseJson = ex.Message
             End Try
 
-            ' Every exception is swallowed and no error body is kept. A Nothing result is the only
-            ' sign of failure.
+            ' Exceptions are not rethrown; the error body or message is kept in the debug info.
+            ' A Nothing result signals failure.
             Return oResult
         End Function
 

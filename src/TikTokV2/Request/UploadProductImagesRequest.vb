@@ -8,8 +8,8 @@ Public Class UploadProductImagesRequest
         MyBase.New(baseUrl, MyStore, CalteVanERPDebug)
     End Sub
     ''' <summary>
-    ''' Every exception is caught, so on any failure the caller gets an empty response object rather
-    ''' than Nothing.
+    ''' Any exception raised while sending or reading the request is passed on to the caller, so a
+    ''' failure and its cause can be detected there.
     ''' </summary>
     Public Function DoRequest(ByVal requestBody As UploadProductImages_RequestBody) As UploadProductImages_ResponseParam
         Dim ret As New UploadProductImages_ResponseParam
@@ -44,6 +44,7 @@ Public Class UploadProductImagesRequest
                 ret = DoJsonDeserialize(Of UploadProductImages_ResponseParam)(responseResult)
             End Using
         Catch ex As Exception
+            Throw
 
         End Try
         Return ret

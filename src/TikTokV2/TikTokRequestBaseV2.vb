@@ -69,10 +69,12 @@ Public MustInherit Class TikTokRequestBaseV2
         message += MyStore.TikTokAppSecret
 
         ' Create an HMACSHA256 object with the provided key
-        Dim hmac As New HMACSHA256(Encoding.UTF8.GetBytes(MyStore.TikTokAppSecret))
+        Dim hashBytes As Byte()
+        Using hmac As New HMACSHA256(Encoding.UTF8.GetBytes(MyStore.TikTokAppSecret))
 
-        ' Compute the hash of the message
-        Dim hashBytes As Byte() = hmac.ComputeHash(Encoding.UTF8.GetBytes(message))
+            ' Compute the hash of the message
+            hashBytes = hmac.ComputeHash(Encoding.UTF8.GetBytes(message))
+        End Using
 
         ' Convert the hash bytes to a hex string
         Dim hashHex As String = BitConverter.ToString(hashBytes).Replace("-", "").ToLower()

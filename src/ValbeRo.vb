@@ -76,9 +76,9 @@ Public Class Process_Download_Image_Server
                 ' remaining servers.
                 For Each drSetting As DataRow In dtSetting.Rows
                     Dim AcCompanyID As String = drSetting("AcCompanyID").ToString
-                    ' Casting a DBNull LastSyncDate to Date throws. The outer catch handles it,
-                    ' which stops this and all later servers.
-                    LastSyncDate = drSetting("LastSyncDate")
+                    ' A DBNull LastSyncDate (never synced) is skipped, since casting it to Date
+                    ' would throw.
+                    If Not IsDBNull(drSetting("LastSyncDate")) Then LastSyncDate = drSetting("LastSyncDate")
 
                     Dim syncID As String = drSetting("AcImageServerID").ToString
                     Dim FtpProtocol = drSetting("FtpProtocol").ToString.ToLower
@@ -158,6 +158,7 @@ Public Class Process_Download_Image_Server
     Private Sub DoSaveImages(paramFilePath As String, paramImageServerID As String, paramCompanyID As String)
         Dim conn = New SqlClient.SqlConnection(myDBConnection.DBConnectionString)
         conn.Open()
+        Try
 
         Dim FileErrorPath = IO.Path.Combine(paramFilePath, "Error")
         Dim FileProcessedPath = IO.Path.Combine(paramFilePath, "Processed")
@@ -166,6 +167,7 @@ Public Class Process_Download_Image_Server
                                                                 System.IO.SearchOption.TopDirectoryOnly)
         For Each s As String In arrFiles
             Dim img As Image = Image.FromFile(s)
+            img.Dispose()
 
             Dim fileAttribute As DateTime = System.IO.File.GetLastWriteTime(s)
             Dim FileName = IO.Path.GetFileName(s)
@@ -247,7 +249,9 @@ Public Class Process_Download_Image_Server
 
             End If
         Next
-        conn.Close()
+        Finally
+            conn.Close()
+        End Try
     End Sub
 
     ''' <summary>
@@ -258,6 +262,7 @@ Public Class Process_Download_Image_Server
     Private Sub DoAddImagetoMagentoProduct(paramImageServerID As String, paramCompanyID As String, paramStockID As String)
         Dim conn = New SqlClient.SqlConnection(myDBConnection.DBConnectionString)
         conn.Open()
+        Try
         Dim dtMagentoStore = New DataTable
         Using da = New SqlClient.SqlDataAdapter("SELECT * FROM AcMagentoStore WHERE IsActive = 'Y' ORDER BY AcMagentoStoreID", conn)
             da.Fill(dtMagentoStore)
@@ -312,7 +317,9 @@ Public Class Process_Download_Image_Server
                 End If
             Next
         Next
-        conn.Close()
+        Finally
+            conn.Close()
+        End Try
 
     End Sub
 
@@ -328,8 +335,11 @@ Public Class Process_Download_Image_Server
         cmd.CommandTimeout = 600
         cmd.Parameters.AddWithValue("@LastSyncDate", paramLastSyncDate)
         cmd.Parameters.AddWithValue("@AcImageServerID", paramImageServerID)
-        cmd.ExecuteNonQuery()
-        conn.Close()
+        Try
+            cmd.ExecuteNonQuery()
+        Finally
+            conn.Close()
+        End Try
 
     End Sub
 

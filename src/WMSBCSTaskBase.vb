@@ -543,6 +543,7 @@ Public Class WMSBCSTaskBase
 
         Dim mySQLConn As SqlConnection = New SqlConnection(Me.myDBConnection.DBConnectionString)
         mySQLConn.Open()
+        Try
 
         Dim sqlScript As String = String.Empty
         If paramDocType = "Purchase Requisition" Then
@@ -574,7 +575,9 @@ Public Class WMSBCSTaskBase
             End If
         End Using
 
-        mySQLConn.Close()
+        Finally
+            mySQLConn.Close()
+        End Try
         Return IsValid
     End Function
     ''' <summary>
@@ -595,6 +598,7 @@ Public Class WMSBCSTaskBase
         mySQLConn.Open()
 
         Dim paramStoredProcName As String = paramDefaultStoredProcName
+        Try
 
         Dim mySymeTra As SymeTra = New SymeTra("EXEC pfGetAcWMSBCSTaskScript @AcWMSBCSTaskMID#s, @DataSourceName#s")
         mySymeTra.SetParameter("AcWMSBCSTaskMID", paramAcWMSBCSTaskMID, True)
@@ -618,7 +622,9 @@ Public Class WMSBCSTaskBase
             End If
         End Using
 
-        mySQLConn.Close()
+        Finally
+            mySQLConn.Close()
+        End Try
         Return paramStoredProcName
     End Function
 

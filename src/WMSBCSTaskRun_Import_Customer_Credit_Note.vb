@@ -61,6 +61,7 @@ Partial Public Class WMSBCSTaskRun_Import_Customer_Credit_Note
     Private myConnection As New SqlConnection
     Private strStoreProcName_MasterData As String = "pfWMSBCSImportCusCreditNoteM"
     Private strStoreProcName_DetailData As String = "pfWMSBCSImportCusCreditNoteD"
+    Private myTransaction As SqlTransaction
 #End Region
 
 #Region "Methods"
@@ -77,6 +78,7 @@ Partial Public Class WMSBCSTaskRun_Import_Customer_Credit_Note
 
         myConnection = New SqlConnection(myDBConnection.DBConnectionString)
         myConnection.Open()
+        Try
 
         Dim strTaskMasterData As String = "MasterData"
         Dim strTaskDetailData As String = "DetailData"
@@ -95,6 +97,7 @@ Partial Public Class WMSBCSTaskRun_Import_Customer_Credit_Note
 
         For Each foundFile As String In impPaths
             Dim blnHasError As Boolean = False
+            Dim intErrorLogStart As Integer = Me.SyncErrorLog.Length
 
             Dim sbMiddleLayerImportSQL As New System.Text.StringBuilder
 
@@ -108,7 +111,7 @@ Partial Public Class WMSBCSTaskRun_Import_Customer_Credit_Note
             pbarMaster.Properties.Maximum = intTotalCount
             pbarMaster.Position = 0
 
-            Dim myFileStream As New System.IO.StreamReader(foundFile, System.Text.Encoding.UTF8)
+            Using myFileStream As New System.IO.StreamReader(foundFile, System.Text.Encoding.UTF8)
 
             Dim strLineItem As String
             Dim i As Integer = 1
@@ -225,11 +228,12 @@ Partial Public Class WMSBCSTaskRun_Import_Customer_Credit_Note
                             .GRNConfirmDt = dtMaster.GRNConfirmDt
                             ' An empty item number falls back to the row counter i. Example:
                             ' header row i=1, one blank line, next row gets item 3.
+                            Try
                             If strLines(8).ToString = String.Empty Then
                                 .HostDetailNo = i
                             Else
-                                ' A non-numeric item number, quantity or price raises here rather
-                                ' than being logged. Decimals parse with the current culture.
+                                ' A non-numeric item number, quantity or price, or a short row,
+                                ' fails the file and is logged. Decimals parse with the current culture.
                                 .HostDetailNo = CInt(strLines(8).ToString)
                             End If
 
@@ -240,6 +244,16 @@ Partial Public Class WMSBCSTaskRun_Import_Customer_Credit_Note
                             .UnitCostPrice = Convert.ToDecimal(strLines(13).ToString)
                             .DiscountCostPrice = strLines(14).ToString
                             .TotalPrice = Convert.ToDecimal(strLines(15).ToString)
+                            Catch ex As Exception
+                                blnHasError = True
+                                Me.SyncStatus = SyncStatusEnum.Failed
+                                Me.SyncErrorLog.AppendLine(ex.Message)
+                                sbMiddleLayerImportSQL.Clear()
+                                AddToTaskLog(foundFile, intTotalCount, intCounter, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), strLineItem), File.ReadAllText(foundFile))
+                                myFileStream.Dispose()
+                                MoveFile(foundFile, TaskStatus.Err)
+                                Exit While
+                            End Try
                             ' Example: unit price 10.00 × quantity 3 − total 27.00 = discount
                             ' 3.00.
                             .DiscountAmount = (dtDetail.UnitCostPrice * dtDetail.ReceivedQty) - dtDetail.TotalPrice
@@ -351,7 +365,7 @@ Partial Public Class WMSBCSTaskRun_Import_Customer_Credit_Note
                             ' Clearing the buffer also keeps the save block after the loop from
                             ' running.
                             sbMiddleLayerImportSQL.Clear()
-                            AddToTaskLog(foundFile, intTotalCount, intCounter, 1, ErrorLog(SyncErrorLog.ToString, strLineItem), File.ReadAllText(foundFile))
+                            AddToTaskLog(foundFile, intTotalCount, intCounter, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), strLineItem), File.ReadAllText(foundFile))
                             ' The reader is disposed before the move, since the open handle would
                             ' block moving the file.
                             myFileStream.Dispose()
@@ -359,7 +373,7 @@ Partial Public Class WMSBCSTaskRun_Import_Customer_Credit_Note
                             Exit While
                         End If
                     Else
-                        AddToTaskLog(foundFile, intTotalCount, intCounter, 1, ErrorLog(SyncErrorLog.ToString, strLineItem), File.ReadAllText(foundFile))
+                        AddToTaskLog(foundFile, intTotalCount, intCounter, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), strLineItem), File.ReadAllText(foundFile))
                         myFileStream.Dispose()
                         MoveFile(foundFile, TaskStatus.Err)
                         Exit While
@@ -374,8 +388,9 @@ Partial Public Class WMSBCSTaskRun_Import_Customer_Credit_Note
                 System.Windows.Forms.Application.DoEvents()
                 ' The header is inserted before the detail batch, and posting runs last, after
                 ' both.
+                myTransaction = myConnection.BeginTransaction()
                 AddToDocumentMaster(dtMaster)
-                Dim cmdMiddleLayerImportSQL As New SqlCommand(sbMiddleLayerImportSQL.ToString, myConnection) With {.CommandType = CommandType.Text, .CommandTimeout = 600}
+                Dim cmdMiddleLayerImportSQL As New SqlCommand(sbMiddleLayerImportSQL.ToString, myConnection) With {.CommandType = CommandType.Text, .CommandTimeout = 600, .Transaction = myTransaction}
                 ' All buffered detail EXEC statements run as one batch.
                 cmdMiddleLayerImportSQL.ExecuteNonQuery()
 
@@ -384,17 +399,21 @@ Partial Public Class WMSBCSTaskRun_Import_Customer_Credit_Note
                 myCommand.SetParameter("DocumentNo", dtMaster.ReceiptNo, True)
                 sb.AppendLine(myCommand.GenerateScript(False))
 
-                Dim cmdPostCusCreditNote As New SqlCommand(sb.ToString, myConnection) With {.CommandType = CommandType.Text, .CommandTimeout = 600}
+                Dim cmdPostCusCreditNote As New SqlCommand(sb.ToString, myConnection) With {.CommandType = CommandType.Text, .CommandTimeout = 600, .Transaction = myTransaction}
                 cmdPostCusCreditNote.ExecuteNonQuery()
+                myTransaction.Commit()
 
                 AddToTaskLog(foundFile, intTotalCount, intCounter, 0, String.Empty, File.ReadAllText(foundFile))
                 ' Disposed before the move so the file is not held open.
                 myFileStream.Dispose()
                 MoveFile(foundFile, TaskStatus.Processed)
             End If
+            End Using
 
         Next
-        myConnection.Close()
+        Finally
+            myConnection.Close()
+        End Try
         pbarMaster.Position = pbarMaster.Properties.Maximum
     End Sub
 
@@ -527,7 +546,7 @@ Partial Public Class WMSBCSTaskRun_Import_Customer_Credit_Note
     ''' sums of all rows.
     ''' </summary>
     Private Sub AddToDocumentMaster(ByVal paramCusCreditNoteM As WMS_AcCusCreditNoteM)
-        Dim cmdImportSalesInvoiceMaster As New SqlCommand(strStoreProcName_MasterData, myConnection) With {.CommandType = CommandType.StoredProcedure, .CommandTimeout = 600}
+        Dim cmdImportSalesInvoiceMaster As New SqlCommand(strStoreProcName_MasterData, myConnection) With {.CommandType = CommandType.StoredProcedure, .CommandTimeout = 600, .Transaction = myTransaction}
         With paramCusCreditNoteM
             cmdImportSalesInvoiceMaster.Parameters.AddWithValue("ReceiptNo", .ReceiptNo)
             cmdImportSalesInvoiceMaster.Parameters.AddWithValue("PONo", .PONo)

@@ -46,9 +46,10 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
         MyBase.DoSyncData()
 
         ' One connection serves every check, script and posting step for all files in this run. It
-        ' is closed only after the last file.
+        ' is closed after the last file, or when an error ends the run.
         myConnection = New System.Data.SqlClient.SqlConnection(myDBConnection.DBConnectionString)
         myConnection.Open()
+        Try
         'CHECK IF DIFFERENT STORED PROC IS SET
         Dim strMasterCode_DO As String = "MasterData_DO"
         Dim strDetailCode_DO As String = "DetailData_DO"
@@ -89,6 +90,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
             pbarMaster.Position = 0
 
             Dim filereader As New System.IO.StreamReader(chosenFile, System.Text.Encoding.UTF8)
+            Try
 
             Dim stLine As String
             ' The header is parsed only while this is 1. A blank line before the first record does
@@ -479,8 +481,13 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
                 ' Only a fully saved file is moved to the processed folder.
                 MoveFile(chosenFile, TaskStatus.Processed)
             End If
+            Finally
+                filereader.Dispose()
+            End Try
         Next
-        myConnection.Close()
+        Finally
+            myConnection.Close()
+        End Try
 
         pbarMaster.Position = pbarMaster.Properties.Maximum
     End Sub

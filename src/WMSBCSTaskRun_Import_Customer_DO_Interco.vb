@@ -44,10 +44,11 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
 
         MyBase.DoSyncData()
 
-        ' Opened once for the whole run. It is closed only after the last file. An exception from
-        ' any file ends the run before that close.
+        ' Opened once for the whole run. It is closed after the last file, or when an exception
+        ' from any file ends the run.
         myConnection = New SqlConnection(myDBConnection.DBConnectionString)
         myConnection.Open()
+        Try
 
         Dim strMasterDataDONTaskCode As String = "MasterData_DO"
         Dim strDetailDataDONTaskCode As String = "DetailData_DO"
@@ -368,6 +369,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
                 End If
 
             Loop
+            streamFile.Dispose()
 
             ' Runs only when every line passed and at least one detail was collected. Each step
             ' below is a separate command on the shared connection. An exception partway leaves
@@ -444,8 +446,9 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
                 MoveFile(strFile, TaskStatus.Processed)
             End If
         Next
-
-        myConnection.Close()
+        Finally
+            myConnection.Close()
+        End Try
 
         ' Fills the bar once all files are done, whatever the last file's position was.
         pbarMaster.Position = pbarMaster.Properties.Maximum
@@ -750,7 +753,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
 
             End Using
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub

@@ -18,6 +18,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Inv
     ''' it.
     ''' </summary>
     Private myConnection As New SqlConnection()
+    Private myTransaction As SqlTransaction
     Private strStoreProcName_MasterData_DO As String = "pfWMSBCSImportCusDeliveryOrderM"
     Private strStoreProcName_DetailData_DO As String = "pfWMSBCSImportCusDeliveryOrderD"
     Private strStoreProcName_MasterData_INV As String = "pfWMSBCSImportCusInvoiceM"
@@ -34,6 +35,8 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Inv
         MyBase.DoSyncData()
         myConnection = New SqlConnection(myDBConnection.DBConnectionString)
         myConnection.Open()
+        Dim myFile As StreamReader = Nothing
+        Try
 
         '----------------Get SP Name----------------
         Dim strTaskMasterCode As String = "MasterData_DO"
@@ -70,10 +73,11 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Inv
             pbarMaster.Properties.Maximum = intTotalRec
             pbarMaster.Position = 0
 
-            Dim myFile As New StreamReader(tmpItem, System.Text.Encoding.UTF8)
+            myFile = New StreamReader(tmpItem, System.Text.Encoding.UTF8)
             Dim strNextLine As String
             Dim intItemNo As Integer = 1
             Dim dictHostDocNo As New Dictionary(Of String, String)
+            Dim dictShippedQty As New Dictionary(Of String, Decimal)
 
             strNextLine = myFile.ReadLine
             Dim cusDOInvM As New WMS_AcCusDO_Inv_M
@@ -304,9 +308,13 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Inv
                             SyncErrorLog.AppendLine($"Stock ID {.SKU} and UOM {.UOM} does not match in SO Document {.HostHeaderNo} in Item No {.HostDetailNo}")
                         End If
 
-                        ' Shipped quantity may not exceed what is still open on that sales order
-                        ' line.
-                        If CheckBalanceQuantity("Sales Order", .HostHeaderNo, .HostDetailNo, .ShippedQty) = False Then
+                        ' Shipped quantity, together with earlier lines of this file for the same
+                        ' sales order line, may not exceed what is still open on that line.
+                        Dim strQtyKey As String = .HostHeaderNo & ";" & .HostDetailNo.ToString
+                        Dim decPrevQty As Decimal = 0D
+                        dictShippedQty.TryGetValue(strQtyKey, decPrevQty)
+                        dictShippedQty(strQtyKey) = decPrevQty + .ShippedQty
+                        If CheckBalanceQuantity("Sales Order", .HostHeaderNo, .HostDetailNo, decPrevQty + .ShippedQty) = False Then
                             isError = True
                             SyncStatus = SyncStatusEnum.Failed
                             SyncErrorLog.AppendLine($"Item Quantity exceeded Balance Quantity in SO Document {.HostHeaderNo}, Item No {.HostDetailNo}")
@@ -381,6 +389,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Inv
                     End If
                 End If
             Loop
+            myFile.Dispose()
 
             If Not isError Then
                 ' Both buffers must hold at least one detail. Otherwise the file is neither saved,
@@ -394,8 +403,10 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Inv
                     ' and the details before posting. The delivery order is posted before the
                     ' invoice master, invoice details and invoice posting run, all on the same
                     ' connection.
+                    myTransaction = myConnection.BeginTransaction()
                     AddToDocumentMaster(cusDOInvM)
                     Dim sqlComm As New SqlCommand(strSQLSyntaxDO.ToString, myConnection)
+                    sqlComm.Transaction = myTransaction
                     sqlComm.CommandType = CommandType.Text
                     ' 10 * 60 is 600 seconds. The same timeout is used for every write in this
                     ' import.
@@ -412,12 +423,14 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Inv
                     strPostSQLSyntax.AppendLine(PostsqlCmd.GenerateScript(False))
 
                     sqlComm = New SqlCommand(strPostSQLSyntax.ToString, myConnection)
+                    sqlComm.Transaction = myTransaction
                     sqlComm.CommandType = CommandType.Text
                     sqlComm.CommandTimeout = 10 * 60
                     sqlComm.ExecuteNonQuery()
 
                     AddToDocumentMaster_Invoice(cusDOInvM)
                     sqlComm = New SqlCommand(strSQLSyntaxINV.ToString, myConnection)
+                    sqlComm.Transaction = myTransaction
                     sqlComm.CommandType = CommandType.Text
                     sqlComm.CommandTimeout = 10 * 60
                     sqlComm.ExecuteNonQuery()
@@ -430,9 +443,11 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Inv
                     strPostSQLSyntaxInv.AppendLine(PostsqlCmdInv.GenerateScript(False))
 
                     sqlComm = New SqlCommand(strPostSQLSyntaxInv.ToString, myConnection)
+                    sqlComm.Transaction = myTransaction
                     sqlComm.CommandType = CommandType.Text
                     sqlComm.CommandTimeout = 10 * 60
                     sqlComm.ExecuteNonQuery()
+                    myTransaction.Commit()
                     ' Add to TaskLog
                     AddToTaskLog(tmpItem, intTotalRec, intCount, 0, String.Empty, File.ReadAllText(tmpItem))
                     myFile.Dispose()
@@ -440,7 +455,10 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Inv
                 End If
             End If
         Next
-        myConnection.Close()
+        Finally
+            If myFile IsNot Nothing Then myFile.Dispose()
+            myConnection.Close()
+        End Try
         pbarMaster.Position = pbarMaster.Properties.Maximum
     End Sub
 
@@ -594,6 +612,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Inv
     ''' </summary>
     Private Sub AddToDocumentMaster(ByVal paramCusDOInv As WMS_AcCusDO_Inv_M)
         Dim sqlCmd As New SqlCommand(strStoreProcName_MasterData_DO, myConnection)
+        sqlCmd.Transaction = myTransaction
         sqlCmd.CommandType = CommandType.StoredProcedure
         sqlCmd.CommandTimeout = 10 * 60
         With paramCusDOInv
@@ -619,6 +638,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Inv
 
     Private Sub AddToDocumentMaster_Invoice(ByVal paramCusDOInv As WMS_AcCusDO_Inv_M)
         Dim sqlCmd As New SqlCommand(strStoreProcName_MasterData_INV, myConnection)
+        sqlCmd.Transaction = myTransaction
         sqlCmd.CommandType = CommandType.StoredProcedure
         sqlCmd.CommandTimeout = 10 * 60
         With paramCusDOInv

@@ -5,6 +5,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Inv
     Inherits ValbeRo.WMSBCSTaskBase
 
     Private myConnection As New SqlClient.SqlConnection
+    Private myTransaction As SqlTransaction
     Private strStoreProcName_MasterData_DO As String = "pfWMSBCSImportCusDeliveryOrderM"
     Private strStoreProcName_DetailData_DO As String = "pfWMSBCSImportCusDeliveryOrderD"
 
@@ -26,6 +27,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Inv
         ' One connection per run, shared by every helper below and closed after all files.
         myConnection = New SqlConnection(myDBConnection.DBConnectionString)
         myConnection.Open()
+        Try
 
         Dim strFlagMasterData_DO As String = "MasterData_DO"
         Dim strFlagDetailData_DO As String = "DetailData_DO"
@@ -61,6 +63,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Inv
             pbarMaster.Position = 0
 
             Dim sR_DO As New System.IO.StreamReader(strCurrentFile, System.Text.Encoding.UTF8)
+            Try
             Dim strReadLine As String
             Dim intCurrentLineNum As Integer = 1
             Dim dicCheckCustomerID As New Dictionary(Of String, String)
@@ -193,15 +196,25 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Inv
                         .ShippedDt = ListWMS_AcCusDO_Inv_M.ShippedDt
                         If strOneLine(15).ToString = String.Empty Then
                             ' An empty item number falls back to the file line counter. A
-                            ' non-numeric value makes CInt throw, and nothing in this method
-                            ' catches it. A bad quantity in column 18 throws the same way.
+                            ' non-numeric value, or a bad quantity in column 18, rejects the
+                            ' file.
                             .HostDetailNo = intCurrentLineNum
                         Else
-                            .HostDetailNo = CInt(strOneLine(15).ToString)
+                            Try
+                                .HostDetailNo = CInt(strOneLine(15).ToString)
+                            Catch ex As Exception
+                                blnIsError = True
+                                SyncStatus = SyncStatusEnum.Failed
+                                SyncErrorLog.AppendLine(String.Format("Incorrect Item No: {0}", strOneLine(15).ToString))
+                            End Try
                         End If
                         .SKU = strOneLine(16).ToString
                         .Fullname = strOneLine(17).ToString
-                        .ShippedQty = Convert.ToDecimal(strOneLine(18).ToString)
+                        If Not Decimal.TryParse(strOneLine(18).ToString, .ShippedQty) Then
+                            blnIsError = True
+                            SyncStatus = SyncStatusEnum.Failed
+                            SyncErrorLog.AppendLine(String.Format("Incorrect Quantity: {0}", strOneLine(18).ToString))
+                        End If
                         .UOM = strOneLine(19).ToString
                         ' The discount is taken from the matching sales order item; it is 0 when
                         ' no item matches.
@@ -364,13 +377,15 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Inv
                     System.Windows.Forms.Application.DoEvents()
 
                     ' Order of steps: delivery order master, its lines, posting, then invoice
-                    ' master, its lines, posting. Each step is keyed by SONo. The commands run one
-                    ' by one with no transaction around them, so an exception partway leaves the
-                    ' earlier steps in the database.
+                    ' master, its lines, posting. Each step is keyed by SONo. The commands run in
+                    ' one transaction, so an exception partway rolls back the earlier steps.
+                    myTransaction = myConnection.BeginTransaction()
+                    Try
                     AddToDocumentMaster(ListWMS_AcCusDO_Inv_M)
                     Dim cmdDo As SqlCommand = New SqlCommand(stbSQL_DO.ToString, myConnection)
                     cmdDo.CommandType = CommandType.Text
                     cmdDo.CommandTimeout = 600
+                    cmdDo.Transaction = myTransaction
                     cmdDo.ExecuteNonQuery()
 
                     Dim stbSQLUpdate_DO As StringBuilder = New StringBuilder
@@ -381,12 +396,14 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Inv
                     Dim cmdUpdate_DO As SqlCommand = New SqlCommand(stbSQLUpdate_DO.ToString, myConnection)
                     cmdUpdate_DO.CommandType = CommandType.Text
                     cmdUpdate_DO.CommandTimeout = 600
+                    cmdUpdate_DO.Transaction = myTransaction
                     cmdUpdate_DO.ExecuteNonQuery()
 
                     AddToDocumentMaster_Invoice(ListWMS_AcCusDO_Inv_M)
                     Dim cmdINV As SqlCommand = New SqlCommand(stbSQL_INV.ToString, myConnection)
                     cmdINV.CommandType = CommandType.Text
                     cmdINV.CommandTimeout = 600
+                    cmdINV.Transaction = myTransaction
                     cmdINV.ExecuteNonQuery()
 
                     Dim stbSQLUpdate_INV As StringBuilder = New StringBuilder
@@ -397,7 +414,15 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Inv
                     Dim cmdUpdate_INV As SqlCommand = New SqlCommand(stbSQLUpdate_INV.ToString, myConnection)
                     cmdUpdate_INV.CommandType = CommandType.Text
                     cmdUpdate_INV.CommandTimeout = 600
+                    cmdUpdate_INV.Transaction = myTransaction
                     cmdUpdate_INV.ExecuteNonQuery()
+                    myTransaction.Commit()
+                    Catch
+                        If myTransaction.Connection IsNot Nothing Then myTransaction.Rollback()
+                        Throw
+                    Finally
+                        myTransaction = Nothing
+                    End Try
 
                     ' A success log entry is written before the file is moved to the processed
                     ' folder.
@@ -407,9 +432,14 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Inv
                     MoveFile(strCurrentFile, WMSBCSTaskBase.TaskStatus.Processed)
                 End If
             End If
+            Finally
+                sR_DO.Dispose()
+            End Try
         Next
+        Finally
+            myConnection.Close()
+        End Try
         ' The progress bar is forced to full even if the last file stopped early.
-        myConnection.Close()
         pbarMaster.Position = pbarMaster.Properties.Maximum
     End Sub
 
@@ -594,6 +624,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Inv
     ''' </summary>
     Private Sub AddToDocumentMaster(ByVal paramCusDOInv As WMS_AcCusDO_Inv_M)
         Dim addCmd As New SqlCommand(strStoreProcName_MasterData_DO, myConnection)
+        addCmd.Transaction = myTransaction
         With addCmd
             With paramCusDOInv
                 addCmd.Parameters.AddWithValue("SONo", .SONo)
@@ -625,6 +656,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Inv
     ''' </summary>
     Private Sub AddToDocumentMaster_Invoice(ByVal paramCusDOInv As WMS_AcCusDO_Inv_M)
         Dim addCmd As New SqlCommand(strStoreProcName_MasterData_INV, myConnection)
+        addCmd.Transaction = myTransaction
         With addCmd
             With paramCusDOInv
                 addCmd.Parameters.AddWithValue("SONo", .SONo)

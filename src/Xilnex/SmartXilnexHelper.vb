@@ -82,6 +82,7 @@ Public Class SmartXilnexHelper
             End If
         Catch ex As Exception
             isSuccess = False
+            DoAddLog(String.Format("Error on [Download Xilnex Outlets] {0}", ex.Message))
         End Try
 
         Return isSuccess

@@ -113,6 +113,65 @@ Public Class TaskDispatchTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub FailedTaskLookup_ReachesTheErrorLog_ForBiEtlProjectTasks()
+        Using myServer As New LoopbackDatabaseServer()
+            Dim strConnection As String = String.Format("Data Source=127.0.0.1,{0};User ID=test;Password=test;Connect Timeout=5;Pooling=false", myServer.Port)
+            Using myProcessor As New SmartTaskProcessor()
+                myProcessor.tmrTaskExecutor.Enabled = False
+
+                Dim drConnection As DataRow = myProcessor.dsMaster.Tables("AcDBConnection").NewRow()
+                drConnection("AcDBConnectionID") = "C1"
+                drConnection("IsActive") = "Y"
+                drConnection("DBConnectionString") = strConnection
+                drConnection("DBDatabaseName") = "TESTDB"
+                myProcessor.dsMaster.Tables("AcDBConnection").Rows.Add(drConnection)
+                Dim drTask As DataRow = myProcessor.dsMaster.Tables("AcTask").NewRow()
+                drTask("AcDBConnectionID") = "C1"
+                drTask("AcTaskID") = "T1"
+                drTask("TaskType") = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.BI_ETL_PROJECT)
+                drTask("CustomScripts") = "P1"
+                drTask("ExecuteRecurringInMinutes") = 0
+                myProcessor.dsMaster.Tables("AcTask").Rows.Add(drTask)
+                myProcessor.DoBuildTaskQueue(drConnection)
+
+                ' The database answers the project's task lookup with an error; the run must say so.
+                DoInvoke(myProcessor, "DoTask", "T1")
+                Assert.Contains("Task: BI_ETL_PROJECT error: ", myProcessor.mmErrorLog.Text)
+                Assert.Contains("Could not find stored procedure 'pfGetAcBIETLProjectTaskAsForActiveAutoTaskByProjectID'.", myProcessor.mmErrorLog.Text)
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FailedOutletLookup_ReachesTheErrorLog_ForXilnexCashSalesTasks()
+        Using myDb As New ScriptedDatabase(), myProcessor As New SmartTaskProcessor()
+            myProcessor.tmrTaskExecutor.Enabled = False
+            myDb.Fail("FROM AcXilnexOutletMapping", "Invalid object name 'AcXilnexOutletMapping'.")
+            myDb.Answer("FROM AcXilnexStore", JobTestData.NewTable("AcXilnexStoreID,AcXilnexStoreDesc,AcCompanyID,IsActive,XilnexAPIUrl,XilnexAPIKeyAppID,XilnexAPIKeyToken,XilnexAPIKeyAuth,XilnexAPIKeyIdempotencyKey",
+                                                                   {"X1", "KL Outlet 1", "HQ", "Y", "", "APPID", "XTOKEN", "5", ""}))
+
+            Dim drConnection As DataRow = myProcessor.dsMaster.Tables("AcDBConnection").NewRow()
+            drConnection("AcDBConnectionID") = "C1"
+            drConnection("IsActive") = "Y"
+            drConnection("DBConnectionString") = myDb.ConnectionString
+            drConnection("DBDatabaseName") = "TESTDB"
+            myProcessor.dsMaster.Tables("AcDBConnection").Rows.Add(drConnection)
+            Dim drTask As DataRow = myProcessor.dsMaster.Tables("AcTask").NewRow()
+            drTask("AcDBConnectionID") = "C1"
+            drTask("AcTaskID") = "T1"
+            drTask("TaskType") = SmartLib.SystemTaskTypeToString(SmartLib.SystemTaskType.XILNEX_SYNC_CASHSALES)
+            drTask("ExecuteRecurringInMinutes") = 0
+            myProcessor.dsMaster.Tables("AcTask").Rows.Add(drTask)
+            myProcessor.DoBuildTaskQueue(drConnection)
+
+            ' The store's sales download fails on its outlet lookup; the run must say so.
+            DoInvoke(myProcessor, "DoTask", "T1")
+            Assert.Contains("Failed to download sales for Xilnex Store", myProcessor.mmErrorLog.Text)
+            Assert.Contains("Invalid object name 'AcXilnexOutletMapping'.", myProcessor.mmProcessLog.Text)
+        End Using
+    End Sub
+
     ''' <summary>
     ''' Stands in for the company database on a loopback port. It answers the client's pre-login and
     ''' login (TDS 7.4, no encryption), so the processor's connection opens, and answers every

@@ -92,10 +92,8 @@ Public Class SyncAcPOSPurchaseHistorySource
                         .AddWithValue("CreateBy", row("CreateBy").ToString)
                         .AddWithValue("CreateDate", Convert.ToDateTime(row("CreateDate")))
                         .AddWithValue("EditBy", row("EditBy").ToString)
-                        ' EditDate is parsed from its string form. DBNull becomes an empty string,
-                        ' which Convert.ToDateTime rejects. Parsing uses the current culture, and
-                        ' the default string form drops fractional seconds.
-                        .AddWithValue("EditDate", Convert.ToDateTime(row("EditDate").ToString))
+                        ' Convert.ToDateTime throws on DBNull, ending the sync at this row.
+                        .AddWithValue("EditDate", Convert.ToDateTime(row("EditDate")))
                         .AddWithValue("Stamp", row("Stamp").ToString)
 
                         .AddWithValue("IsEnableCustomizeScript", row("IsEnableCustomizeScript").ToString)

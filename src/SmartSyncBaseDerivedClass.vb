@@ -366,10 +366,10 @@ Public Class SyncAcCustomer
                         .AddWithValue("IsAllowPrintStatement", row("IsAllowPrintStatement").ToString)
                         .AddWithValue("IsAllowExceedCreditTerm", row("IsAllowExceedCreditTerm").ToString)
                         .AddWithValue("IsAllowExceedCreditLimit", row("IsAllowExceedCreditLimit").ToString)
-                        ' Credit limit and balance are sent as text produced by ToString, not as
-                        ' numbers.
-                        .AddWithValue("LocalCreditLimit", row("LocalCreditLimit").ToString)
-                        .AddWithValue("LocalBalanceAmount", row("LocalBalanceAmount").ToString)
+                        ' Credit limit and balance are sent as text produced with the invariant
+                        ' culture, not as numbers.
+                        .AddWithValue("LocalCreditLimit", Convert.ToString(row("LocalCreditLimit"), System.Globalization.CultureInfo.InvariantCulture))
+                        .AddWithValue("LocalBalanceAmount", Convert.ToString(row("LocalBalanceAmount"), System.Globalization.CultureInfo.InvariantCulture))
                         .AddWithValue("IsGSTRegister", row("IsGSTRegister").ToString)
                         .AddWithValue("GSTRegisterNumber", row("GSTRegisterNumber").ToString)
 

@@ -67,6 +67,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Inv
             Dim strReadLine As String
             Dim intCurrentLineNum As Integer = 1
             Dim dicCheckCustomerID As New Dictionary(Of String, String)
+            Dim dicShippedQty As New Dictionary(Of String, Decimal)
 
             strReadLine = sR_DO.ReadLine
 
@@ -289,7 +290,12 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Inv
                             SyncErrorLog.AppendLine(String.Format("Stock ID {0} and UOM {1} does not match in SO Document {2} in Item No {3}",
                                                                   .SKU, .UOM, .HostHeaderNo, .HostDetailNo))
                         End If
-                        If Not CheckBalanceQuantity("Sales Order", .HostHeaderNo, .HostDetailNo, .ShippedQty) Then
+                        ' Earlier lines of this file for the same sales order line count too.
+                        Dim strQtyKey As String = .HostHeaderNo & ";" & .HostDetailNo.ToString
+                        Dim decPrevQty As Decimal = 0D
+                        dicShippedQty.TryGetValue(strQtyKey, decPrevQty)
+                        dicShippedQty(strQtyKey) = decPrevQty + .ShippedQty
+                        If Not CheckBalanceQuantity("Sales Order", .HostHeaderNo, .HostDetailNo, decPrevQty + .ShippedQty) Then
                             blnIsError = True
                             SyncStatus = SyncStatusEnum.Failed
                             SyncErrorLog.AppendLine(String.Format("Item Quantity exceeded Balance Quantity in SO Document {0}, Item No {1}",

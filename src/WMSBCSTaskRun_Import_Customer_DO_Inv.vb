@@ -51,6 +51,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Inv
 
         For Each strCurrentFile As String In strFiles_DO
             Dim blnIsError As Boolean = False
+            Dim intErrorLogStart As Integer = SyncErrorLog.Length
             Dim stbSQL_DO As New StringBuilder
             Dim stbSQL_INV As New StringBuilder
 
@@ -355,7 +356,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Inv
                         ' failing line.
                         stbSQL_DO.Clear()
                         stbSQL_INV.Clear()
-                        AddToTaskLog(strCurrentFile, Record_Total, Record_Processed, 1, ErrorLog(SyncErrorLog.ToString, strReadLine), System.IO.File.ReadAllText(strCurrentFile))
+                        AddToTaskLog(strCurrentFile, Record_Total, Record_Processed, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), strReadLine), System.IO.File.ReadAllText(strCurrentFile))
                         ' The reader must be closed before the move, because the open handle keeps
                         ' the file locked.
                         sR_DO.Dispose()
@@ -363,9 +364,9 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Inv
                         Exit While
                     End If
                 Else
-                    ' The log entry holds the accumulated error text, the failing line and the
+                    ' The log entry holds this file's error text, the failing line and the
                     ' whole file content.
-                    AddToTaskLog(strCurrentFile, Record_Total, Record_Processed, 1, ErrorLog(SyncErrorLog.ToString, strReadLine), System.IO.File.ReadAllText(strCurrentFile))
+                    AddToTaskLog(strCurrentFile, Record_Total, Record_Processed, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), strReadLine), System.IO.File.ReadAllText(strCurrentFile))
                     sR_DO.Dispose()
                     MoveFile(strCurrentFile, WMSBCSTaskBase.TaskStatus.Err)
                     Exit While

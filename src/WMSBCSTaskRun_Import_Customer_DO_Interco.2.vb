@@ -76,6 +76,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
         For Each chosenFile As String In ArrFiles
 
             Dim bolHasError As Boolean = False
+            Dim intErrorLogStart As Integer = SyncErrorLog.Length
 
             Dim sbStockQuery As New Text.StringBuilder
             Dim sbStockQueryINV As New Text.StringBuilder
@@ -387,7 +388,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
                                     sbStockQueryINV.Clear()
 
                                     'FOR ERROR LOG
-                                    AddToTaskLog(chosenFile, intFile_Total, intFile_Current, 1, ErrorLog(SyncErrorLog.ToString, stLine), System.IO.File.ReadAllText(chosenFile))
+                                    AddToTaskLog(chosenFile, intFile_Total, intFile_Current, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), stLine), System.IO.File.ReadAllText(chosenFile))
                                     filereader.Dispose()
                                     MoveFile(chosenFile, TaskStatus.Err)
                                     Exit While
@@ -396,7 +397,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
                         Else
 
                             'FOR ERROR LOG
-                            AddToTaskLog(chosenFile, intFile_Total, intFile_Current, 1, ErrorLog(SyncErrorLog.ToString, stLine), System.IO.File.ReadAllText(chosenFile))
+                            AddToTaskLog(chosenFile, intFile_Total, intFile_Current, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), stLine), System.IO.File.ReadAllText(chosenFile))
                             filereader.Dispose()
                             MoveFile(chosenFile, TaskStatus.Err)
                             Exit While

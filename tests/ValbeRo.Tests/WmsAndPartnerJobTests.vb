@@ -421,6 +421,62 @@ Public Class WmsAndPartnerJobTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub WmsCreditNoteImport_MovesAFileWithAWordForAQuantityToError_AndStillPostsTheNextFile()
+        Using myDb As New ScriptedDatabase()
+            myDb.Answer("FROM AcCusCreditNoteM", JobTestData.NewTable("Result"))
+            For Each strFound As String In {"FROM AcWMSBCSLocation", "FROM AcCusSalesOrderM", "FROM AcStockCompany", "SELECT 1 AS Result FROM AcCusSalesOrderD"}
+                myDb.Answer(strFound, JobTestData.NewTable("Result", {1}))
+            Next
+            Dim strImport As String = JobTestData.NewFolder()
+            File.WriteAllLines(strImport & "A0001.grn", {"ECOMMRTN;N;RN001;PO001;SO001;WH1;CO1;20250301101500;1;SKU1;Item one;2;PCS;12.50;0;25.00"})
+            File.WriteAllLines(strImport & "A0002.grn", {"ECOMMRTN;N;RN002;PO001;SO001;WH1;CO1;20250301101500;1;SKU1;Item one;two;PCS;12.50;0;25.00"})
+            Dim myManager As WMSBCSTaskManager = NewManager(myDb)
+            myManager.ImportPath = strImport
+            myManager.IsImportFileByWMSCompanyCode = "N"
+
+            Assert.True(myManager.DoTask_IMP_CUSTOMER_CREDIT_NOTE())
+
+            Assert.True(File.Exists(strImport & "Error\A0002.grn"))
+            Assert.True(File.Exists(strImport & "Processed\A0001.grn"))
+            Assert.Contains(myDb.Requests, Function(r) r.Contains("pfPostCusCreditNote 'RN001'"))
+            Assert.DoesNotContain(myDb.Requests, Function(r) r.Contains("RN002") AndAlso r.Contains("ImportCusCreditNote"))
+            Assert.Equal("Failed", JobTestData.ValueOf(myDb.Requests.Last(Function(r) r.StartsWith("pfSetAcWMSBCSProjectTaskAsProcessLog")), "SyncStatus"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WmsDeliveryOrderImport_RejectsAWordForAQuantity_AndTwoLinesShippingMoreThanTheirOrderLineHolds()
+        Using myDb As New ScriptedDatabase()
+            ' The sales order line has 3 open: 2 passes, 2 + 2 does not.
+            myDb.Answer("FROM AcCusSalesOrderMatchH&&BalanceQuantity >= 4", JobTestData.NewTable("Result"))
+            myDb.Answer("FROM AcCusSalesOrderMatchH", JobTestData.NewTable("Result", {1}))
+            myDb.Answer("FROM AcCusDeliveryOrderM", JobTestData.NewTable("Result"))
+            myDb.Answer("AS AcCustomerID FROM AcCusSalesOrderM", JobTestData.NewTable("AcCustomerID", {"CUS1"}))
+            For Each strFound As String In {"FROM AcCusSalesOrderM", "FROM AcWMSBCSLocation", "FROM AcStockCompany", "SELECT 1 AS Result FROM AcCusSalesOrderD"}
+                myDb.Answer(strFound, JobTestData.NewTable("Result", {1}))
+            Next
+            Dim fnLine As Func(Of String, String, String) = Function(d, q) String.Format("DO;ECOM;{0};SO001;WH1;CO1;20250301101500;ST1;Shop one;;;;;;;1;SKU1;Item one;{1};PCS;", d, q)
+            Dim strImport As String = JobTestData.NewFolder()
+            File.WriteAllLines(strImport & "A0001.do", {fnLine("DO001", "two")})
+            File.WriteAllLines(strImport & "A0002.do", {fnLine("DO002", "2"), fnLine("DO002", "2")})
+            File.WriteAllLines(strImport & "A0003.do", {fnLine("DO003", "2")})
+            Dim myManager As WMSBCSTaskManager = NewManager(myDb)
+            myManager.ImportPath = strImport
+            myManager.IsImportFileByWMSCompanyCode = "N"
+
+            Assert.True(myManager.DoTask_IMP_CUSTOMER_DO_INV())
+
+            Assert.True(File.Exists(strImport & "Error\A0001.do"))
+            Assert.True(File.Exists(strImport & "Error\A0002.do"))
+            Assert.True(File.Exists(strImport & "Processed\A0003.do"))
+            Dim myRequests As List(Of String) = myDb.Requests
+            Assert.Contains(myRequests, Function(r) r.Contains("pfPostCusInvoice 'DO003'"))
+            Assert.DoesNotContain(myRequests, Function(r) r.Contains("pfPostCusDeliveryOrder 'DO001'") OrElse r.Contains("pfPostCusDeliveryOrder 'DO002'"))
+            Assert.Contains("Incorrect Quantity: two", myManager.SyncErrorLog.ToString)
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>

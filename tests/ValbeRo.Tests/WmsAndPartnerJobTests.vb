@@ -477,6 +477,20 @@ Public Class WmsAndPartnerJobTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub WmsBalanceCheckScript_WritesADecimalQuantityWithAPoint_UnderACommaCulture()
+        Dim myCulture As CultureInfo = Thread.CurrentThread.CurrentCulture
+        Try
+            Thread.CurrentThread.CurrentCulture = New CultureInfo("de-DE")
+            Dim myScript As New SymeTra("SELECT 1 AS Result FROM AcCusSalesOrderMatchH WHERE BalanceQuantity >= @BalanceQuantity#n")
+            myScript.SetParameter("BalanceQuantity", 10.5D)
+
+            Assert.Equal("SELECT 1 AS Result FROM AcCusSalesOrderMatchH WHERE BalanceQuantity >= 10.5", myScript.GenerateScript(False))
+        Finally
+            Thread.CurrentThread.CurrentCulture = myCulture
+        End Try
+    End Sub
+
 End Class
 
 ''' <summary>

@@ -270,13 +270,13 @@ Public Class SyncAcStockCompany
                             .AddWithValue("CopyIfChangeStockISBN", myDBConnection.CopyIfChangeStockISBN)
                             .AddWithValue("CopyIfChangeStockNotes", myDBConnection.CopyIfChangeStockNotes)
 
-                            ' The version is compared as text, not as numbers, so this order holds
-                            ' only while every part keeps the width used in these literals, such
-                            ' as "2021.2" and a four-digit hotfix like "0006". A branch at or
+                            ' The numeric parts of the version are compared one by one, so parts of
+                            ' different width, such as "2021.10" against "2021.2", still rank
+                            ' correctly. A branch at or
                             ' above this version gets the brand, group, category, color, size and
                             ' user-defined group flags. Older branches get none of them, so their
                             ' procedure must not require them.
-                            If tmpDynaModVersionWithHotfix >= "2021.2 Build 0000 Hotfix 0006" Then
+                            If IsVersionAtLeast(tmpDynaModVersionWithHotfix, "2021.2 Build 0000 Hotfix 0006") Then
                                 .AddWithValue("CopyIfChangeStockBrand", myDBConnection.CopyIfChangeStockBrand)
                                 .AddWithValue("CopyIfChangeStockGroup", myDBConnection.CopyIfChangeStockGroup)
                                 .AddWithValue("CopyIfChangeStockCategory", myDBConnection.CopyIfChangeStockCategory)
@@ -291,12 +291,12 @@ Public Class SyncAcStockCompany
                             ' OpticalLensType is read from the parent row only for a branch at or
                             ' above this version. If the parent select lacks the column, the
                             ' lookup throws and only this row is logged as failed.
-                            If tmpDynaModVersionWithHotfix >= "2025.3 Build 0000 Hotfix 0000" Then
+                            If IsVersionAtLeast(tmpDynaModVersionWithHotfix, "2025.3 Build 0000 Hotfix 0000") Then
                                 .AddWithValue("OpticalLensType", dr("OpticalLensType").ToString)
                             End If
 
                             ' The same rule applies to AcStockDepartmentID, from a later version.
-                            If tmpDynaModVersionWithHotfix >= "2026.1 Build 0000 Hotfix 0012" Then
+                            If IsVersionAtLeast(tmpDynaModVersionWithHotfix, "2026.1 Build 0000 Hotfix 0012") Then
                                 .AddWithValue("AcStockDepartmentID", dr("AcStockDepartmentID").ToString)
                             End If
 
@@ -449,5 +449,16 @@ Public Class SyncAcStockCompany
             mParentConnection.Close()
         End Try
     End Sub
+
+    Private Shared Function IsVersionAtLeast(paramVersion As String, paramMinVersion As String) As Boolean
+        Dim _parts = System.Text.RegularExpressions.Regex.Matches(paramVersion, "[0-9]+")
+        Dim _minParts = System.Text.RegularExpressions.Regex.Matches(paramMinVersion, "[0-9]+")
+        For i As Integer = 0 To Math.Max(_parts.Count, _minParts.Count) - 1
+            Dim _part As Decimal = If(i < _parts.Count, Decimal.Parse(_parts(i).Value), 0D)
+            Dim _minPart As Decimal = If(i < _minParts.Count, Decimal.Parse(_minParts(i).Value), 0D)
+            If _part <> _minPart Then Return _part > _minPart
+        Next
+        Return True
+    End Function
 
 End Class

@@ -40,6 +40,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Take
             AddToTaskLog(String.Empty, strImportFile_Arr.Length, 0, 0, Err_Msg_Import, String.Empty)
         End If
         For Each strImportFile As String In strImportFile_Arr
+            Dim intErrorLogStart As Integer = SyncErrorLog.Length
 
             Dim blnError As Boolean = False
             Dim sbScript As New StringBuilder
@@ -222,7 +223,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Take
                             ' saved.
                             sbScript.Clear()
                             ' The log keeps the offending line and the full file text.
-                            AddToTaskLog(strImportFile, intCountAll, intCount, 1, ErrorLog(SyncErrorLog.ToString, strFileLine), File.ReadAllText(strImportFile))
+                            AddToTaskLog(strImportFile, intCountAll, intCount, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), strFileLine), File.ReadAllText(strImportFile))
                             ' The reader must be closed before MoveFile, because it still holds
                             ' the file open.
                             myFileStream.Dispose()
@@ -230,7 +231,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Take
                             Exit While
                         End If
                     Else
-                        AddToTaskLog(strImportFile, intCountAll, intCount, 1, ErrorLog(SyncErrorLog.ToString, strFileLine), File.ReadAllText(strImportFile))
+                        AddToTaskLog(strImportFile, intCountAll, intCount, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), strFileLine), File.ReadAllText(strImportFile))
                         myFileStream.Dispose()
                         MoveFile(strImportFile, TaskStatus.Err)
                         Exit While

@@ -38,6 +38,7 @@ Public Class WMSBCSTaskRun_Import_Customer_Invoice_Zalvenix_Interco
         End If
 
         For Each file In ls_files
+            Dim intErrorLogStart As Integer = SyncErrorLog.Length
             Dim bln_ErrImport As Boolean = False
             Dim stbTemp As New StringBuilder
 
@@ -282,7 +283,7 @@ Public Class WMSBCSTaskRun_Import_Customer_Invoice_Zalvenix_Interco
                             ' for a failed file can also carry messages from earlier failed files
                             ' in the same run. The reader is disposed before MoveFile so the file
                             ' handle is released first.
-                            AddToTaskLog(file, intTotalRecord, intImportCount, 1, ErrorLog(Me.SyncErrorLog.ToString, strRowData), IO.File.ReadAllText(file))
+                            AddToTaskLog(file, intTotalRecord, intImportCount, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), strRowData), IO.File.ReadAllText(file))
                             SR.Dispose()
                             MoveFile(file, TaskStatus.Err)
 
@@ -291,7 +292,7 @@ Public Class WMSBCSTaskRun_Import_Customer_Invoice_Zalvenix_Interco
                     Else
                         ' Header failures land here, after every header check has appended its
                         ' message. One log entry then lists all header problems together.
-                        AddToTaskLog(file, intTotalRecord, intImportCount, 1, ErrorLog(Me.SyncErrorLog.ToString, strRowData), IO.File.ReadAllText(file))
+                        AddToTaskLog(file, intTotalRecord, intImportCount, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), strRowData), IO.File.ReadAllText(file))
                         SR.Dispose()
                         MoveFile(file, TaskStatus.Err)
 

@@ -52,6 +52,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Adjustment
         Dim sbf As New System.Text.StringBuilder
 
         For Each strFileName As String In allFiles
+            Dim intErrorLogStart As Integer = SyncErrorLog.Length
             ' Reset for each file so an earlier invalid file cannot block or leak script into this
             ' one.
             bolHasInvalid = False
@@ -250,7 +251,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Adjustment
                             'Roll back
                             sbf.Clear()
 
-                            AddToTaskLog(strFileName, intTotalRow, intCounter, 1, ErrorLog(SyncErrorLog.ToString, strLine), System.IO.File.ReadAllText(strFileName))
+                            AddToTaskLog(strFileName, intTotalRow, intCounter, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), strLine), System.IO.File.ReadAllText(strFileName))
                             myLineReader.Dispose()
 
                             MoveFile(strFileName, WMSBCSTaskBase.TaskStatus.Err)
@@ -259,7 +260,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Adjustment
 
                     Else
 
-                        AddToTaskLog(strFileName, intTotalRow, intCounter, 1, ErrorLog(SyncErrorLog.ToString, strLine), System.IO.File.ReadAllText(strFileName))
+                        AddToTaskLog(strFileName, intTotalRow, intCounter, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), strLine), System.IO.File.ReadAllText(strFileName))
                         myLineReader.Dispose()
 
                         MoveFile(strFileName, WMSBCSTaskBase.TaskStatus.Err)

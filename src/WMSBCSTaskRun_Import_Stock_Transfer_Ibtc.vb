@@ -66,6 +66,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Ibtc
         End If
 
         For Each tmpFileName As String In lstFileList
+            Dim intErrorLogStart As Integer = SyncErrorLog.Length
 
             Dim hasError As Boolean = False
             Dim myOutput As New System.Text.StringBuilder
@@ -313,9 +314,9 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Ibtc
                     ' Clearing the script makes sure nothing from a failed file reaches the
                     ' save step below.
                     myOutput.Clear()
-                    ' The log entry gets the accumulated errors, the failing line and the full
+                    ' The log entry gets this file's errors, the failing line and the full
                     ' file text.
-                    AddToTaskLog(tmpFileName, intTotalCount, intRunningNo, 1, ErrorLog(SyncErrorLog.ToString, tmpLine), File.ReadAllText(tmpFileName))
+                    AddToTaskLog(tmpFileName, intTotalCount, intRunningNo, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), tmpLine), File.ReadAllText(tmpFileName))
                     ' The reader must be closed before MoveFile, because the open stream holds
                     ' the file.
                     myFileReader.Dispose()
@@ -324,7 +325,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Ibtc
 
                 Else
 
-                    AddToTaskLog(tmpFileName, intTotalCount, intRunningNo, 1, ErrorLog(SyncErrorLog.ToString, tmpLine), File.ReadAllText(tmpFileName))
+                    AddToTaskLog(tmpFileName, intTotalCount, intRunningNo, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), tmpLine), File.ReadAllText(tmpFileName))
                     myFileReader.Dispose()
                     MoveFile(tmpFileName, TaskStatus.Err)
 

@@ -49,6 +49,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Wlt
         End If
 
         For Each objFile In objFiles
+            Dim intErrorLogStart As Integer = SyncErrorLog.Length
             Dim ErrorFound As Boolean = False
             Dim strSQLBuilder As New Text.StringBuilder
 
@@ -295,7 +296,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Wlt
                         strSQLBuilder.Clear()
                         ' The log entry keeps the error text, the offending line and the full file
                         ' content.
-                        AddToTaskLog(objFile, totalCounter, tempCounter, 1, ErrorLog(SyncErrorLog.ToString, strLine), IO.File.ReadAllText(objFile))
+                        AddToTaskLog(objFile, totalCounter, tempCounter, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), strLine), IO.File.ReadAllText(objFile))
                         myFileStream.Dispose()
                         MoveFile(objFile, TaskStatus.Err)
                         Exit Do
@@ -304,7 +305,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Wlt
                 Else
                     ' Reached only when the header line itself failed validation, so no item from
                     ' it was queued.
-                    AddToTaskLog(objFile, totalCounter, tempCounter, 1, ErrorLog(SyncErrorLog.ToString, strLine), IO.File.ReadAllText(objFile))
+                    AddToTaskLog(objFile, totalCounter, tempCounter, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), strLine), IO.File.ReadAllText(objFile))
                     myFileStream.Dispose()
                     MoveFile(objFile, TaskStatus.Err)
                     Exit Do

@@ -59,6 +59,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Zalvenix
         End If
 
         For Each strFile In Files
+            Dim intErrorLogStart As Integer = SyncErrorLog.Length
             Dim blnErr As Boolean = False
 
             '61597
@@ -308,7 +309,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Zalvenix
                             ' Discards the lines buffered so far, so nothing from this file is
                             ' saved.
                             strLOG.Clear()
-                            AddToTaskLog(strFile, TotalCount, intRecCount, 1, ErrorLog(SyncErrorLog.ToString, strLine), File.ReadAllText(strFile))
+                            AddToTaskLog(strFile, TotalCount, intRecCount, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), strLine), File.ReadAllText(strFile))
                             ' The reader is closed first because the file cannot be moved while it
                             ' is open.
                             sr.Dispose()
@@ -318,7 +319,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Zalvenix
                     End With
 
                 Else
-                    AddToTaskLog(strFile, TotalCount, intRecCount, 1, ErrorLog(SyncErrorLog.ToString, strLine), File.ReadAllText(strFile))
+                    AddToTaskLog(strFile, TotalCount, intRecCount, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), strLine), File.ReadAllText(strFile))
                     sr.Dispose()
                     MoveFile(strFile, TaskStatus.Err)
                     Exit While

@@ -62,6 +62,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transit_Ibtc
         ' Each file is handled independently. A rejected file is moved to the error folder and the
         ' loop carries on with the next file.
         For Each objFoundFile In AllFiles
+            Dim intErrorLogStart As Integer = SyncErrorLog.Length
 
             'Declare & Initialize variable
             Dim blnError As Boolean = False
@@ -334,7 +335,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transit_Ibtc
                         ' The error flag is 1 here and 0 on the success log. The row index records
                         ' which line caused the rejection, and the full file text is kept with the
                         ' log.
-                        AddToTaskLog(objFoundFile, NoOfRowIndex, RowIndex, 1, ErrorLog(SyncErrorLog.ToString, strRowString), File.ReadAllText(objFoundFile))
+                        AddToTaskLog(objFoundFile, NoOfRowIndex, RowIndex, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), strRowString), File.ReadAllText(objFoundFile))
 
                         ' The reader must be closed before MoveFile, because it still holds the
                         ' file open.
@@ -349,7 +350,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transit_Ibtc
 
                 Else
                     'Insert Error Log & Output text into Task Log
-                    AddToTaskLog(objFoundFile, NoOfRowIndex, RowIndex, 1, ErrorLog(SyncErrorLog.ToString, strRowString), File.ReadAllText(objFoundFile))
+                    AddToTaskLog(objFoundFile, NoOfRowIndex, RowIndex, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), strRowString), File.ReadAllText(objFoundFile))
 
                     fileReader.Dispose()
 

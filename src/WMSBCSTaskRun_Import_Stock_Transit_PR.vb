@@ -47,6 +47,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transit_Pr
         Dim taskFiles() = IO.Directory.GetFiles(ImportPath, "*.gi", IO.SearchOption.TopDirectoryOnly)
         If taskFiles.Length = 0 Then AddToTaskLog(String.Empty, taskFiles.Length, 0, 0, Err_Msg_Import, String.Empty)
         For Each filename In taskFiles
+            Dim intErrorLogStart As Integer = SyncErrorLog.Length
             Dim hasError As Boolean = False
             Dim queryString As New Text.StringBuilder
             SetProgressText("Import Stock Transit...")
@@ -301,13 +302,13 @@ Public Class WMSBCSTaskRun_Import_Stock_Transit_Pr
                             ' Rejecting the file throws away all queued detail scripts. The task
                             ' log keeps the full file text together with the collected errors.
                             queryString.Clear()
-                            AddToTaskLog(filename, nTotalLine, nCounter, 1, ErrorLog(Me.SyncErrorLog.ToString, readLine), System.IO.File.ReadAllText(filename))
+                            AddToTaskLog(filename, nTotalLine, nCounter, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), readLine), System.IO.File.ReadAllText(filename))
                             readText.Dispose()
                             MoveFile(filename, TaskStatus.Err)
                             Exit While
                         End With
                     Else
-                        AddToTaskLog(filename, nTotalLine, nCounter, 1, ErrorLog(Me.SyncErrorLog.ToString, readLine), System.IO.File.ReadAllText(filename))
+                        AddToTaskLog(filename, nTotalLine, nCounter, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), readLine), System.IO.File.ReadAllText(filename))
                         readText.Dispose()
                         MoveFile(filename, TaskStatus.Err)
                         Exit While

@@ -37,6 +37,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transit_Zalvenix : Inherits WMSBCSTaskBa
         If strFiles.Length = 0 Then AddToTaskLog(String.Empty, strFiles.Length, 0, 0, Err_Msg_Import, String.Empty)
 
         For Each sItem As String In strFiles
+            Dim intErrorLogStart As Integer = SyncErrorLog.Length
             Dim bIsError As Boolean = False
             Dim strSQLCommand As New StringBuilder
 
@@ -232,7 +233,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transit_Zalvenix : Inherits WMSBCSTaskBa
                             Continue Do
                         Else
                             strSQLCommand.Clear()
-                            AddToTaskLog(sItem, lngLine, lngCount, 1, ErrorLog(SyncErrorLog.ToString, sLine), System.IO.File.ReadAllText(sItem))
+                            AddToTaskLog(sItem, lngLine, lngCount, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), sLine), System.IO.File.ReadAllText(sItem))
                             ' The reader is disposed before the move because the StreamReader
                             ' still holds the file open.
                             myFile.Dispose()
@@ -242,7 +243,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transit_Zalvenix : Inherits WMSBCSTaskBa
                     Else
                         ' Reached only when a header check failed. Every check above runs first,
                         ' so the log lists all header problems together.
-                        AddToTaskLog(sItem, lngLine, lngCount, 1, ErrorLog(SyncErrorLog.ToString, sLine), System.IO.File.ReadAllText(sItem))
+                        AddToTaskLog(sItem, lngLine, lngCount, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), sLine), System.IO.File.ReadAllText(sItem))
                         myFile.Dispose()
                         MoveFile(sItem, TaskStatus.Err)
                         Exit Do

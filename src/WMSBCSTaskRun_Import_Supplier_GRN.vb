@@ -77,6 +77,7 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRN
         End If
 
         For Each Textfile In filesToProcess
+            Dim intErrorLogStart As Integer = SyncErrorLog.Length
 
             ' Set as soon as any check fails. A file with config True is never saved and is
             ' moved with TaskStatus.Err.
@@ -378,18 +379,18 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRN
                         lineCount += 1
                         tempData = VarObjReader.ReadLine()
                     Else
-                        ' The queued rows are dropped, and the log gets the accumulated errors
+                        ' The queued rows are dropped, and the log gets this file's errors
                         ' plus the offending line. The reader is closed first because its open
                         ' handle would block moving the file.
                         MyBulkCommandText.Clear()
-                        AddToTaskLog(Textfile, numOfLine, nMasterCount, 1, ErrorLog(SyncErrorLog.ToString, tempData), File.ReadAllText(Textfile))
+                        AddToTaskLog(Textfile, numOfLine, nMasterCount, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), tempData), File.ReadAllText(Textfile))
                         VarObjReader.Dispose()
                         MoveFile(Textfile, TaskStatus.Err)
                         Exit While
                     End If
 
                 Else
-                    AddToTaskLog(Textfile, numOfLine, nMasterCount, 1, ErrorLog(SyncErrorLog.ToString, tempData), File.ReadAllText(Textfile))
+                    AddToTaskLog(Textfile, numOfLine, nMasterCount, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), tempData), File.ReadAllText(Textfile))
                     VarObjReader.Dispose()
                     MoveFile(Textfile, TaskStatus.Err)
                     Exit While

@@ -54,6 +54,7 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRN_Zalvenix_Interco
 
 		End If
 		For Each strFilePath As String In excelFiles
+			Dim intErrorLogStart As Integer = SyncErrorLog.Length
 
 			Dim isError As Boolean = False
 			Dim srLineReader As StreamReader
@@ -194,7 +195,7 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRN_Zalvenix_Interco
 				' Header errors stop the file before any detail is queued, so nothing is written,
 				' and the file is logged and moved to error.
 				If isError Then
-					AddToTaskLog(strFilePath, TotalRows, Counter, 1, ErrorLog(SyncErrorLog.ToString, strLineDetail), File.ReadAllText(strFilePath))
+					AddToTaskLog(strFilePath, TotalRows, Counter, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), strLineDetail), File.ReadAllText(strFilePath))
 					' The reader is disposed before the file is moved, because it still holds the
 					' file open.
 					srLineReader.Dispose()
@@ -283,7 +284,7 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRN_Zalvenix_Interco
 				' including lines that passed earlier. The master is never written either.
 				If isError Then
 					myStringBuilder.Clear()
-					AddToTaskLog(strFilePath, TotalRows, Counter, 1, ErrorLog(SyncErrorLog.ToString, strLineDetail), File.ReadAllText(strFilePath))
+					AddToTaskLog(strFilePath, TotalRows, Counter, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), strLineDetail), File.ReadAllText(strFilePath))
 					srLineReader.Dispose()
 					MoveFile(strFilePath, TaskStatus.Err)
 					Exit While

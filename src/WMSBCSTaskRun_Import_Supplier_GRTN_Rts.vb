@@ -49,6 +49,7 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRTN_Rts
         End If
 
         For Each orderFile As String In fiMasterFileinfo
+            Dim intErrorLogStart As Integer = SyncErrorLog.Length
 
             Dim IsSQLInjectionFromFile As Boolean = False
             Dim iLine As Integer
@@ -290,7 +291,7 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRTN_Rts
                         ' Dropping the buffered inserts means no line of a rejected file is saved.
                         myStringBuilder.Clear()
                         ' The log keeps the offending line and the full file text.
-                        AddToTaskLog(orderFile, iTotalLine, iLine, 1, ErrorLog(SyncErrorLog.ToString(), lineOrderString), File.ReadAllText(orderFile))
+                        AddToTaskLog(orderFile, iTotalLine, iLine, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), lineOrderString), File.ReadAllText(orderFile))
 
                         ' The reader holds the file open, so it must be disposed before the file
                         ' can be moved.
@@ -299,7 +300,7 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRTN_Rts
                         Exit While
                     End If
                 Else
-                    AddToTaskLog(orderFile, iTotalLine, iLine, 1, ErrorLog(SyncErrorLog.ToString(), lineOrderString), File.ReadAllText(orderFile))
+                    AddToTaskLog(orderFile, iTotalLine, iLine, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), lineOrderString), File.ReadAllText(orderFile))
                     objStreamReader.Dispose()
                     MoveFile(orderFile, TaskStatus.Err)
                     Exit While

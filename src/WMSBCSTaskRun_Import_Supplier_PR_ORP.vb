@@ -54,6 +54,7 @@ Public Class WMSBCSTaskRun_Import_Supplier_PR_ORP : Inherits WMSBCSTaskBase
         End If
 
         For Each result In FileEntries
+            Dim intErrorLogStart As Integer = SyncErrorLog.Length
 
             Dim blnFileError = False
             Dim strStringBuilderDetail As New StringBuilder
@@ -250,7 +251,7 @@ Public Class WMSBCSTaskRun_Import_Supplier_PR_ORP : Inherits WMSBCSTaskBase
                             ' Discarding the queued statements means a rejected file leaves
                             ' nothing behind in the database.
                             strStringBuilderDetail.Clear()
-                            AddToTaskLog(result, RecordCurrentIndex, TotalRecordCount, 1, ErrorLog(Me.SyncErrorLog.ToString, line), File.ReadAllText(result))
+                            AddToTaskLog(result, RecordCurrentIndex, TotalRecordCount, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), line), File.ReadAllText(result))
                             ' The reader is closed first so its open handle does not block the
                             ' move.
                             objReader.Dispose()
@@ -258,7 +259,7 @@ Public Class WMSBCSTaskRun_Import_Supplier_PR_ORP : Inherits WMSBCSTaskBase
                             Exit Do
                         End If
                     Else
-                        AddToTaskLog(result, RecordCurrentIndex, TotalRecordCount, 1, ErrorLog(Me.SyncErrorLog.ToString, line), File.ReadAllText(result))
+                        AddToTaskLog(result, RecordCurrentIndex, TotalRecordCount, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), line), File.ReadAllText(result))
                         objReader.Dispose()
                         MoveFile(result, WMSBCSTaskBase.TaskStatus.Err)
                         Exit Do

@@ -431,7 +431,7 @@ Partial Public Class SmartTaskProcessor
                     Dim errorMsg As String = ssm.DoProcess_Refresh_Lazada_Sync_Access_Token(dbConnection)
                     ' Any non-empty text counts as failure and is written to both logs.
                     If errorMsg <> String.Empty Then
-                        DoAddLog(String.Format("Error on [Refresh Lazada Access Token]", vbCrLf, errorMsg))
+                        DoAddLog(String.Format("Error on [Refresh Lazada Access Token]: {0}{1}", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
                         DoAddErrorLog(String.Format("Failed to refresh access token for Lazada Store: {0}{1}", vbCrLf, errorMsg))
                     End If
@@ -440,7 +440,7 @@ Partial Public Class SmartTaskProcessor
                     Dim ssm As New SmartSyncManager(dra)
                     Dim errorMsg As String = ssm.DoProcess_Refresh_Shopee_Sync_Access_Token(dbConnection)
                     If errorMsg <> String.Empty Then
-                        DoAddLog(String.Format("Error on [Refresh Shopee Access Token]", vbCrLf, errorMsg))
+                        DoAddLog(String.Format("Error on [Refresh Shopee Access Token]: {0}{1}", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
                         DoAddErrorLog(String.Format("Failed to refresh access token for Shopee Store: {0}{1}", vbCrLf, errorMsg))
                     End If
@@ -449,7 +449,7 @@ Partial Public Class SmartTaskProcessor
                     Dim ssm As New SmartSyncManager(dra)
                     Dim errorMsg As String = ssm.DoProcess_Refresh_Boost_API_Token(dbConnection)
                     If errorMsg <> String.Empty Then
-                        DoAddLog(String.Format("Error on [Refresh Boost API Token]", vbCrLf, errorMsg))
+                        DoAddLog(String.Format("Error on [Refresh Boost API Token]: {0}{1}", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
                         DoAddErrorLog(String.Format("Failed to refresh access token for Boost Outlet: {0}{1}", vbCrLf, errorMsg))
                     End If
@@ -458,7 +458,7 @@ Partial Public Class SmartTaskProcessor
                     Dim ssm As New SmartSyncManager(dra)
                     Dim errorMsg As String = ssm.DoProcess_Download_CalteVan_Products(dbConnection)
                     If errorMsg <> String.Empty Then
-                        DoAddLog(String.Format("Error on [Download CalteVan Products]", vbCrLf, errorMsg))
+                        DoAddLog(String.Format("Error on [Download CalteVan Products]: {0}{1}", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
                         DoAddErrorLog(String.Format("Failed to download products for CalteVan Store: {0}{1}", vbCrLf, errorMsg))
                     End If
@@ -467,7 +467,7 @@ Partial Public Class SmartTaskProcessor
                     Dim ssm As New SmartSyncManager(dra)
                     Dim errorMsg As String = ssm.DoProcess_Download_CalteVan_Orders(dbConnection)
                     If errorMsg <> String.Empty Then
-                        DoAddLog(String.Format("Error on [Download CalteVan Orders]", vbCrLf, errorMsg))
+                        DoAddLog(String.Format("Error on [Download CalteVan Orders]: {0}{1}", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
                         DoAddErrorLog(String.Format("Failed to download orders for CalteVan Store: {0}{1}", vbCrLf, errorMsg))
                     End If
@@ -476,7 +476,7 @@ Partial Public Class SmartTaskProcessor
                     Dim ssm As New SmartSyncManager(dra)
                     Dim errorMsg As String = ssm.DoProcess_Download_CalteVan_Customers(dbConnection)
                     If errorMsg <> String.Empty Then
-                        DoAddLog(String.Format("Error on [Download CalteVan Customers]", vbCrLf, errorMsg))
+                        DoAddLog(String.Format("Error on [Download CalteVan Customers]: {0}{1}", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
                         DoAddErrorLog(String.Format("Failed to download customers for CalteVan Store: {0}{1}", vbCrLf, errorMsg))
                     End If
@@ -485,7 +485,7 @@ Partial Public Class SmartTaskProcessor
                     Dim ssm As New SmartSyncManager(dra)
                     Dim errorMsg As String = ssm.DoProcess_Generate_CalteVan_CusInvoice(dbConnection)
                     If errorMsg <> String.Empty Then
-                        DoAddLog(String.Format("Error on [Generate CalteVan Customer Invoice]", vbCrLf, errorMsg))
+                        DoAddLog(String.Format("Error on [Generate CalteVan Customer Invoice]: {0}{1}", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
                         DoAddErrorLog(String.Format("Failed to generate customer invoice for CalteVan Store: {0}{1}", vbCrLf, errorMsg))
                     End If
@@ -499,7 +499,7 @@ Partial Public Class SmartTaskProcessor
                     ssm.lblProgress = lblProgress
                     Dim errorMsg As String = ssm.DoProcess_Sync_CalteVan_Quantity(dbConnection)
                     If errorMsg <> String.Empty Then
-                        DoAddLog(String.Format("Error on [Sync CalteVan Quantity]", vbCrLf, errorMsg))
+                        DoAddLog(String.Format("Error on [Sync CalteVan Quantity]: {0}{1}", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
                         DoAddErrorLog(String.Format("Failed to sync quantity for CalteVan Store: {0}{1}", vbCrLf, errorMsg))
                     End If
@@ -508,7 +508,7 @@ Partial Public Class SmartTaskProcessor
                     Dim ssm As New SmartSyncManager(dra)
                     Dim errorMsg As String = ssm.DoProcess_Download_Lazada_Products(dbConnection)
                     If errorMsg <> String.Empty Then
-                        DoAddLog(String.Format("Error on [Download Lazada Products]", vbCrLf, errorMsg))
+                        DoAddLog(String.Format("Error on [Download Lazada Products]: {0}{1}", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
                         DoAddErrorLog(String.Format("Failed to download products for Lazada Store: {0}{1}", vbCrLf, errorMsg))
                     End If
@@ -519,7 +519,7 @@ Partial Public Class SmartTaskProcessor
                     ssm.lblProgress = lblProgress
                     Dim errorMsg As String = ssm.DoProcess_Download_Lazada_Orders(dbConnection)
                     If errorMsg <> String.Empty Then
-                        DoAddLog(String.Format("Error on [Download Lazada Orders]", vbCrLf, errorMsg))
+                        DoAddLog(String.Format("Error on [Download Lazada Orders]: {0}{1}", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
                         DoAddErrorLog(String.Format("Failed to download orders for Lazada Store: {0}{1}", vbCrLf, errorMsg))
                     End If
@@ -528,7 +528,7 @@ Partial Public Class SmartTaskProcessor
                     Dim ssm As New SmartSyncManager(dra)
                     Dim errorMsg As String = ssm.DoProcess_Generate_Lazada_CusInvoice(dbConnection)
                     If errorMsg <> String.Empty Then
-                        DoAddLog(String.Format("Error on [Generate Lazada Customer Invoice]", vbCrLf, errorMsg))
+                        DoAddLog(String.Format("Error on [Generate Lazada Customer Invoice]: {0}{1}", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
                         DoAddErrorLog(String.Format("Failed to generate customer invoice for Lazada Store: {0}{1}", vbCrLf, errorMsg))
                     End If
@@ -539,7 +539,7 @@ Partial Public Class SmartTaskProcessor
                     ssm.lblProgress = lblProgress
                     Dim errorMsg As String = ssm.DoProcess_Sync_Lazada_Quantity(dbConnection)
                     If errorMsg <> String.Empty Then
-                        DoAddLog(String.Format("Error on [Sync Lazada Quantity]", vbCrLf, errorMsg))
+                        DoAddLog(String.Format("Error on [Sync Lazada Quantity]: {0}{1}", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
                         DoAddErrorLog(String.Format("Failed to sync quantity for Lazada Store: {0}{1}", vbCrLf, errorMsg))
                     End If
@@ -550,7 +550,7 @@ Partial Public Class SmartTaskProcessor
                     ssm.lblProgress = lblProgress
                     Dim errorMsg As String = ssm.DoProcess_Download_Shopee_Products(dbConnection)
                     If errorMsg <> String.Empty Then
-                        DoAddLog(String.Format("Error on [Download Shopee Products]", vbCrLf, errorMsg))
+                        DoAddLog(String.Format("Error on [Download Shopee Products]: {0}{1}", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
                         DoAddErrorLog(String.Format("Failed to download products for Shopee Store: {0}{1}", vbCrLf, errorMsg))
                     End If
@@ -561,7 +561,7 @@ Partial Public Class SmartTaskProcessor
                     ssm.lblProgress = lblProgress
                     Dim errorMsg As String = ssm.DoProcess_Download_Shopee_Orders(dbConnection)
                     If errorMsg <> String.Empty Then
-                        DoAddLog(String.Format("Error on [Download Shopee Orders]", vbCrLf, errorMsg))
+                        DoAddLog(String.Format("Error on [Download Shopee Orders]: {0}{1}", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
                         DoAddErrorLog(String.Format("Failed to download orders for Shopee Store: {0}{1}", vbCrLf, errorMsg))
                     End If
@@ -572,7 +572,7 @@ Partial Public Class SmartTaskProcessor
                     ssm.lblProgress = lblProgress
                     Dim errorMsg As String = ssm.DoProcess_Generate_Shopee_CusInvoice(dbConnection)
                     If errorMsg <> String.Empty Then
-                        DoAddLog(String.Format("Error on [Generate Shopee Customer Invoice]", vbCrLf, errorMsg))
+                        DoAddLog(String.Format("Error on [Generate Shopee Customer Invoice]: {0}{1}", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
                         DoAddErrorLog(String.Format("Failed to generate customer invoice for Shopee Store: {0}{1}", vbCrLf, errorMsg))
                     End If
@@ -583,7 +583,7 @@ Partial Public Class SmartTaskProcessor
                     ssm.lblProgress = lblProgress
                     Dim errorMsg As String = ssm.DoProcess_Sync_Shopee_Quantity(dbConnection)
                     If errorMsg <> String.Empty Then
-                        DoAddLog(String.Format("Error on [Sync Shopee Quantity]", vbCrLf, errorMsg))
+                        DoAddLog(String.Format("Error on [Sync Shopee Quantity]: {0}{1}", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
                         DoAddErrorLog(String.Format("Failed to sync quantity for Shopee Store: {0}{1}", vbCrLf, errorMsg))
                     End If
@@ -594,7 +594,7 @@ Partial Public Class SmartTaskProcessor
                     ssm.lblProgress = lblProgress
                     Dim errorMsg As String = ssm.DoProcess_Download_CalteVanERP_Items(dbConnection).Result
                     If errorMsg <> String.Empty Then
-                        DoAddLog(String.Format("Error on [Download CalteVan ERP Items]", vbCrLf, errorMsg))
+                        DoAddLog(String.Format("Error on [Download CalteVan ERP Items]: {0}{1}", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
                         DoAddErrorLog(String.Format("Failed to download items for CalteVan ERP Store: {0}{1}", vbCrLf, errorMsg))
                     End If
@@ -605,7 +605,7 @@ Partial Public Class SmartTaskProcessor
                     ssm.lblProgress = lblProgress
                     Dim errorMsg As String = ssm.DoProcess_Download_CalteVanERP_Products(dbConnection).Result
                     If errorMsg <> String.Empty Then
-                        DoAddLog(String.Format("Error on [Download CalteVan ERP Products]", vbCrLf, errorMsg))
+                        DoAddLog(String.Format("Error on [Download CalteVan ERP Products]: {0}{1}", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
                         DoAddErrorLog(String.Format("Failed to download products for CalteVan ERP Store: {0}{1}", vbCrLf, errorMsg))
                     End If
@@ -616,7 +616,7 @@ Partial Public Class SmartTaskProcessor
                     ssm.lblProgress = lblProgress
                     Dim errorMsg As String = ssm.DoProcess_Download_CalteVanERP_Orders(dbConnection).Result
                     If errorMsg <> String.Empty Then
-                        DoAddLog(String.Format("Error on [Download CalteVan ERP Orders]", vbCrLf, errorMsg))
+                        DoAddLog(String.Format("Error on [Download CalteVan ERP Orders]: {0}{1}", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
                         DoAddErrorLog(String.Format("Failed to download orders for CalteVan ERP Store: {0}{1}", vbCrLf, errorMsg))
                     End If
@@ -627,7 +627,7 @@ Partial Public Class SmartTaskProcessor
                     ssm.lblProgress = lblProgress
                     Dim errorMsg As String = ssm.DoProcess_Generate_CalteVanERP_SalesOrder(dbConnection)
                     If errorMsg <> String.Empty Then
-                        DoAddLog(String.Format("Error on [Generate CalteVan ERP Sales Order]", vbCrLf, errorMsg))
+                        DoAddLog(String.Format("Error on [Generate CalteVan ERP Sales Order]: {0}{1}", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
                         DoAddErrorLog(String.Format("Failed to generate sales order for CalteVan ERP Store: {0}{1}", vbCrLf, errorMsg))
                     End If
@@ -638,7 +638,7 @@ Partial Public Class SmartTaskProcessor
                     ssm.lblProgress = lblProgress
                     Dim errorMsg As String = ssm.DoProcess_Generate_CalteVanERP_CusInvoice(dbConnection)
                     If errorMsg <> String.Empty Then
-                        DoAddLog(String.Format("Error on [Generate CalteVan ERP Customer Invoice]", vbCrLf, errorMsg))
+                        DoAddLog(String.Format("Error on [Generate CalteVan ERP Customer Invoice]: {0}{1}", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
                         DoAddErrorLog(String.Format("Failed to generate customer invoice for CalteVan ERP Store: {0}{1}", vbCrLf, errorMsg))
                     End If
@@ -649,7 +649,7 @@ Partial Public Class SmartTaskProcessor
                     ssm.lblProgress = lblProgress
                     Dim errorMsg As String = ssm.DoProcess_Sync_CalteVanERP_StockAdjustment(dbConnection)
                     If errorMsg <> String.Empty Then
-                        DoAddLog(String.Format("Error on [Sync Stock Adjustment to CalteVan ERP]", vbCrLf, errorMsg))
+                        DoAddLog(String.Format("Error on [Sync Stock Adjustment to CalteVan ERP]: {0}{1}", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
                         DoAddErrorLog(String.Format("Failed to sync Stock Adjustment to CalteVan ERP Store: {0}{1}", vbCrLf, errorMsg))
                     End If
@@ -2303,7 +2303,7 @@ Partial Public Class SmartTaskProcessor
                     Dim CustomScripts As String = dra("CustomScripts").ToString
                     Dim errorMsg As String = ssm.DoProcess_Export_Lazada_Products_To_Excel(CustomScripts, dbConnection)
                     If errorMsg <> String.Empty Then
-                        DoAddLog(String.Format("Error on [Export Lazada Product to Excel]", vbCrLf, errorMsg))
+                        DoAddLog(String.Format("Error on [Export Lazada Product to Excel]: {0}{1}", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
                         DoAddErrorLog(String.Format("Failed to export product for Lazada Store: {0}{1}", vbCrLf, errorMsg))
                     End If
@@ -2313,7 +2313,7 @@ Partial Public Class SmartTaskProcessor
                     Dim CustomScripts As String = dra("CustomScripts").ToString
                     Dim errorMsg As String = ssm.DoProcess_Export_Shopee_Products_To_Excel(CustomScripts, dbConnection)
                     If errorMsg <> String.Empty Then
-                        DoAddLog(String.Format("Error on [Export Shopee Product to Excel]", vbCrLf, errorMsg))
+                        DoAddLog(String.Format("Error on [Export Shopee Product to Excel]: {0}{1}", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
                         DoAddErrorLog(String.Format("Failed to export product for Shopee Store: {0}{1}", vbCrLf, errorMsg))
                     End If
@@ -2324,7 +2324,7 @@ Partial Public Class SmartTaskProcessor
                     ' controls.
                     Dim errorMsg As String = ssm.DoProcess_Sync_Lazada_Quantity_From_Excel(dbConnection)
                     If errorMsg <> String.Empty Then
-                        DoAddLog(String.Format("Error on [Sync Lazada Quantity by Excel]", vbCrLf, errorMsg))
+                        DoAddLog(String.Format("Error on [Sync Lazada Quantity by Excel]: {0}{1}", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
                         DoAddErrorLog(String.Format("Failed to sync quantity by excel for Lazada Store: {0}{1}", vbCrLf, errorMsg))
                     End If
@@ -2334,7 +2334,7 @@ Partial Public Class SmartTaskProcessor
                     Dim ssm As New SmartSyncManager(dra)
                     Dim errorMsg As String = ssm.DoProcess_Sync_Shopee_Quantity_From_Excel(dbConnection)
                     If errorMsg <> String.Empty Then
-                        DoAddLog(String.Format("Error on [Sync Shopee Quantity by Excel]", vbCrLf, errorMsg))
+                        DoAddLog(String.Format("Error on [Sync Shopee Quantity by Excel]: {0}{1}", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
                         DoAddErrorLog(String.Format("Failed to sync quantity by excel for Shopee Store: {0}{1}", vbCrLf, errorMsg))
                     End If
@@ -2371,7 +2371,7 @@ Partial Public Class SmartTaskProcessor
                     Dim ssm As New SmartSyncManager(dra)
                     Dim errorMsg As String = ssm.DoProcess_Download_O2OEcom_Products(dbConnection)
                     If errorMsg <> String.Empty Then
-                        DoAddLog(String.Format("Error on [Download O2O Ecommerce Products]", vbCrLf, errorMsg))
+                        DoAddLog(String.Format("Error on [Download O2O Ecommerce Products]: {0}{1}", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
                         DoAddErrorLog(String.Format("Failed to download products for O2O Ecommerce Store: {0}{1}", vbCrLf, errorMsg))
                     End If
@@ -2380,7 +2380,7 @@ Partial Public Class SmartTaskProcessor
                     Dim ssm As New SmartSyncManager(dra)
                     Dim errorMsg As String = ssm.DoProcess_Download_O2OEcom_Orders(dbConnection)
                     If errorMsg <> String.Empty Then
-                        DoAddLog(String.Format("Error on [Download O2O Ecommerce Orders]", vbCrLf, errorMsg))
+                        DoAddLog(String.Format("Error on [Download O2O Ecommerce Orders]: {0}{1}", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
                         DoAddErrorLog(String.Format("Failed to download orders for O2O Ecommerce Store: {0}{1}", vbCrLf, errorMsg))
                     End If
@@ -2389,7 +2389,7 @@ Partial Public Class SmartTaskProcessor
                     Dim ssm As New SmartSyncManager(dra)
                     Dim errorMsg As String = ssm.DoProcess_Generate_O2OEcom_CusInvoice(dbConnection)
                     If errorMsg <> String.Empty Then
-                        DoAddLog(String.Format("Error on [Generate O2O Ecommerce Customer Invoice]", vbCrLf, errorMsg))
+                        DoAddLog(String.Format("Error on [Generate O2O Ecommerce Customer Invoice]: {0}{1}", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
                         DoAddErrorLog(String.Format("Failed to generate customer invoice for O2O Ecommerce Store: {0}{1}", vbCrLf, errorMsg))
                     End If
@@ -2624,7 +2624,7 @@ Partial Public Class SmartTaskProcessor
                     Dim ssm As New SmartSyncManager(dra)
                     Dim errorMsg As String = ssm.DoProcess_Refresh_TikTok_AccessToken(dbConnection)
                     If errorMsg <> String.Empty Then
-                        DoAddLog(String.Format("Error on [Refresh TikTok Access Token]", vbCrLf, errorMsg))
+                        DoAddLog(String.Format("Error on [Refresh TikTok Access Token]: {0}{1}", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
                         DoAddErrorLog(String.Format("Failed to refresh access token for TikTok Store: {0}{1}", vbCrLf, errorMsg))
                     End If
@@ -2635,7 +2635,7 @@ Partial Public Class SmartTaskProcessor
                     ssm.lblProgress = lblProgress
                     Dim errorMsg As String = ssm.DoProcess_Download_TikTok_Products(dbConnection)
                     If errorMsg <> String.Empty Then
-                        DoAddLog(String.Format("Error on [Download TikTok Products]", vbCrLf, errorMsg))
+                        DoAddLog(String.Format("Error on [Download TikTok Products]: {0}{1}", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
                         DoAddErrorLog(String.Format("Failed to download products for TikTok Store: {0}{1}", vbCrLf, errorMsg))
                     End If
@@ -2646,7 +2646,7 @@ Partial Public Class SmartTaskProcessor
                     ssm.lblProgress = lblProgress
                     Dim errorMsg As String = ssm.DoProcess_Download_TikTok_Orders(dbConnection)
                     If errorMsg <> String.Empty Then
-                        DoAddLog(String.Format("Error on [Download TikTok Orders]", vbCrLf, errorMsg))
+                        DoAddLog(String.Format("Error on [Download TikTok Orders]: {0}{1}", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
                         DoAddErrorLog(String.Format("Failed to download orders for TikTok Store: {0}{1}", vbCrLf, errorMsg))
                     End If
@@ -2657,7 +2657,7 @@ Partial Public Class SmartTaskProcessor
                     ssm.lblProgress = lblProgress
                     Dim errorMsg As String = ssm.DoProcess_Sync_TikTok_Quantity(dbConnection)
                     If errorMsg <> String.Empty Then
-                        DoAddLog(String.Format("Error on [Sync TikTok Quantity]", vbCrLf, errorMsg))
+                        DoAddLog(String.Format("Error on [Sync TikTok Quantity]: {0}{1}", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
                         DoAddErrorLog(String.Format("Failed to sync quantity for TikTok Store: {0}{1}", vbCrLf, errorMsg))
                     End If
@@ -2666,7 +2666,7 @@ Partial Public Class SmartTaskProcessor
                     Dim ssm As New SmartSyncManager(dra)
                     Dim errorMsg As String = ssm.DoProcess_Generate_TikTok_CusInvoice(dbConnection)
                     If errorMsg <> String.Empty Then
-                        DoAddLog(String.Format("Error on [Generate TikTok Customer Invoice]", vbCrLf, errorMsg))
+                        DoAddLog(String.Format("Error on [Generate TikTok Customer Invoice]: {0}{1}", vbCrLf, errorMsg))
                         DoAddErrorLog(String.Format("Database: {0}", currDatabaseName))
                         DoAddErrorLog(String.Format("Failed to generate customer invoice for TikTok Store: {0}{1}", vbCrLf, errorMsg))
                     End If

@@ -153,10 +153,10 @@ Partial Public Class SmartTaskProcessor
     End Function
 
     Public Function wrapValue(ByVal value As String, ByVal group As String, ByVal separator As String) As String
-        ' A value is quoted only when it contains the field separator, and any quotes inside it
-        ' are doubled. With ",": a,"b" becomes "a,""b""". An empty separator is found in every
-        ' string, so then every value is quoted.
-        If value.Contains(separator) Then
+        ' A value is quoted when it contains the field separator, a quote or a line break, and any
+        ' quotes inside it are doubled. With ",": a,"b" becomes "a,""b""". An empty separator is
+        ' found in every string, so then every value is quoted.
+        If value.Contains(separator) OrElse value.Contains(group) OrElse value.Contains(vbCr) OrElse value.Contains(vbLf) Then
             If value.Contains(group) Then
                 value = value.Replace(group, group & group)
             End If
@@ -442,7 +442,7 @@ Partial Public Class SmartTaskProcessor
 
     Private Async Function DoExecuteCurrentTask() As Task
 
-        If bsTaskQueue.Count > 0 Then
+        If bsTaskQueue.Count > 0 AndAlso gvTaskQueue.GetFocusedRowCellValue("TaskRecordID") IsNot Nothing Then
 
             ' Values come from the focused grid row, not from the binding source's current item.
             Dim strTaskType As String = gvTaskQueue.GetFocusedRowCellValue("TaskType").ToString

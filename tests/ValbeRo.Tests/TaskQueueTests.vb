@@ -139,7 +139,8 @@ Public Class TaskQueueTests
             Assert.Equal(2, drFDaily.Length)
             AssertNextOccurrence(tsLater, drFDaily.Single(Function(r) CDate(r("TaskTime")).TimeOfDay = tsLater)("TaskTime"), dtFrom)
             AssertNextOccurrence(tsEarlier, drFDaily.Single(Function(r) CDate(r("TaskTime")).TimeOfDay = tsEarlier)("TaskTime"), dtFrom)
-            AssertNextOccurrence(tsEarlier, Assert.Single(QueueRows(myProcessor, "FToday"))("TaskTime"), dtFrom)
+            ' Only today is selected, so a time already past today waits a week.
+            Assert.Equal(Today.AddDays(7).Add(tsEarlier), CDate(Assert.Single(QueueRows(myProcessor, "FToday"))("TaskTime")))
             Assert.Empty(QueueRows(myProcessor, "FOtherDays"))
         End Using
         File.Delete(strFile)

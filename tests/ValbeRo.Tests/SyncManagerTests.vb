@@ -111,4 +111,35 @@ Public Class SyncManagerTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub GrabMartMenuItems_ADecimalMaxStockAndANullPrice_AreSentInTheBatch()
+        Using myServer As New LocalHttpServer(Function(r) LocalHttpServer.Ok("{""errors"":[]}")),
+              myDb As New ScriptedDatabase(), myProcessor As New SmartTaskProcessor()
+            myDb.Answer("FROM AcGrabMartStore2", JobTestData.NewTable("AcGrabMartStoreID,IsSandBox,GrabMartAPIUrl,AccessToken", {"GM1", "N", myServer.BaseUrl, "TOKEN"}))
+            Dim dtItems As DataTable = JobTestData.NewTable("AcGrabMartItemID,GrabMartStoreID,AvailableStatus", {"ITEM-1", "M1", "AVAILABLE"})
+            dtItems.Columns.Add("GrabMartItemPrice", GetType(Integer))
+            dtItems.Columns.Add("MaxStock", GetType(Decimal))
+            dtItems.Rows(0)("GrabMartItemPrice") = DBNull.Value
+            dtItems.Rows(0)("MaxStock") = 5D
+            myDb.Answer("pfGetAcGrabMartItemToUpdate", dtItems)
+            Dim mySync As SmartSyncManager = NewSyncManager(myProcessor, myDb)
+
+            ' Without a context the job's awaits resume on the thread pool, not through the
+            ' WinForms context of a control, which only a message loop runs.
+            Dim myContext As Threading.SynchronizationContext = Threading.SynchronizationContext.Current
+            Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
+            Try
+                mySync.DoProcess_Update_GrabMart_Menu_Item().Wait()
+            Finally
+                Threading.SynchronizationContext.SetSynchronizationContext(myContext)
+            End Try
+
+            Dim myBody As JObject = JObject.Parse(Assert.Single(myServer.Requests).Body)
+            Assert.Equal("M1", CStr(myBody("merchantID")))
+            Assert.Equal("ITEM-1", CStr(myBody.SelectToken("menuEntities[0].id")))
+            Assert.Equal(5, CInt(myBody.SelectToken("menuEntities[0].maxStock")))
+            Assert.Null(myBody.SelectToken("menuEntities[0].price"))
+        End Using
+    End Sub
+
 End Class

@@ -106,6 +106,9 @@ Public Class SmartXilnexTaskRun_Import_Stock_Master_Delta_From
             Throw New Exception(lsErr)
         End If
 
+        Dim TotalRecords As Integer = 0
+        Dim RecordsTotalDeleted As Integer = 0
+        Dim RecordsTotalNonDeleted As Integer = 0
         Try
             ' The RecordCount_* values are per page and reset at the top of each pass. The
             ' RecordsTotal* values accumulate across the whole run and feed the header totals and
@@ -113,9 +116,6 @@ Public Class SmartXilnexTaskRun_Import_Stock_Master_Delta_From
             Dim RecordsTotal As Integer = 0
             Dim RecordCount_Deleted As Integer = 0
             Dim RecordCount_NonDeleted As Integer = 0
-            Dim TotalRecords As Integer = 0
-            Dim RecordsTotalDeleted As Integer = 0
-            Dim RecordsTotalNonDeleted As Integer = 0
             Dim PageRecordsTotal As Integer = 0
             Dim DoProcess As Boolean = True
 
@@ -684,8 +684,8 @@ Public Class SmartXilnexTaskRun_Import_Stock_Master_Delta_From
             'mark the header record as failed
             SyncEndDate = Now
             ' The caught exception is not rethrown. When this write succeeds, DoSyncData returns
-            ' normally and the failure shows only as IsError = 'Y' on the header row. When this
-            ' write fails, lsErr is thrown instead and ex is not passed on.
+            ' normally and the failure shows as IsError = 'Y' on the header row and in
+            ' SyncErrorLog. When this write fails, lsErr is thrown instead and ex is not passed on.
             oCmdAddActiveProcessQ.SetParameter("AcXilnexSyncStockDeltaMID", vSyncTriggerMid, True)
             oCmdAddActiveProcessQ.SetParameter("AcXilnexStoreID", paramStore.AcXilnexStoreID, True)
 
@@ -694,14 +694,14 @@ Public Class SmartXilnexTaskRun_Import_Stock_Master_Delta_From
             oCmdAddActiveProcessQ.SetParameter("SyncLimit", SyncLimit)
 
             oCmdAddActiveProcessQ.SetParameter("SyncLastTimestamp", vSmartXilnexStore_SyncAPI_SyncItems_Params.StartTimeStamp, True)
-            ' Totals are written as 0 here. Pages committed earlier in this run stay in
-            ' AcXilnexStockCompany, and their timestamps have already been stored. Per-page
-            ' results remain in the detail rows.
-            oCmdAddActiveProcessQ.SetParameter("SyncTotalSize", 0)
+            ' Totals are those of the pages processed so far. Pages committed earlier in this run
+            ' stay in AcXilnexStockCompany, and their timestamps have already been stored.
+            ' Per-page results remain in the detail rows.
+            oCmdAddActiveProcessQ.SetParameter("SyncTotalSize", TotalRecords)
             oCmdAddActiveProcessQ.SetParameter("SyncTotalPage", PageNumber)
 
-            oCmdAddActiveProcessQ.SetParameter("SyncTotalDeleted", 0)
-            oCmdAddActiveProcessQ.SetParameter("SyncTotalNonDeleted", 0)
+            oCmdAddActiveProcessQ.SetParameter("SyncTotalDeleted", RecordsTotalDeleted)
+            oCmdAddActiveProcessQ.SetParameter("SyncTotalNonDeleted", RecordsTotalNonDeleted)
 
             oCmdAddActiveProcessQ.SetParameter("IsSyncComplete", "N", True)
             oCmdAddActiveProcessQ.SetParameter("IsPosted", "N", True)
@@ -720,6 +720,7 @@ Public Class SmartXilnexTaskRun_Import_Stock_Master_Delta_From
             If oSmartXilnexDataManager.DoExecuteNonQuery(oCmdAddActiveProcessQ.GenerateScript(False), lsErr) = False Then
                 Throw New Exception(lsErr)
             End If
+            SyncErrorLog.AppendLine(ex.Message)
         End Try
 
     End Sub

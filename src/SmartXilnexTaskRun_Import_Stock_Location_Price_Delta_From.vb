@@ -91,23 +91,24 @@ Public Class SmartXilnexTaskRun_Import_Stock_Location_Price_Delta_From
             Throw New Exception(errMsg)
         Else
 
+            Dim curTotalRecords As Integer = 0
+            Dim curTotalRecordsDeleted As Integer = 0
+            Dim curTotalRecordNonDeleted As Integer = 0
             Try
                 Dim curPageRecords As Integer = 0
                 Dim curPageRecordsDeleted As Integer = 0
                 Dim curPageRecordsNonDeleted As Integer = 0
-                Dim curTotalRecords As Integer = 0
-                Dim curTotalRecordsDeleted As Integer = 0
-                Dim curTotalRecordNonDeleted As Integer = 0
                 Dim curRecordCount As Integer = 0
 
                 Dim needLoop As Boolean = True
                 Do While needLoop = True
 
                     curPageNumber = curPageNumber + 1
-                    ' Page counters are reset here, but curRecordCount and curPageRecords are not.
-                    ' They change only when a download succeeds.
+                    ' Page counters are reset here, but curPageRecords is not. It changes only
+                    ' when a download succeeds.
                     curPageRecordsDeleted = 0
                     curPageRecordsNonDeleted = 0
+                    curRecordCount = 0
                     curResponse = Nothing
                     json = String.Empty
                     curParams.Limit = limit
@@ -348,9 +349,9 @@ Public Class SmartXilnexTaskRun_Import_Stock_Location_Price_Delta_From
                         End If
                     End If
 
-                    ' curRecordCount is set only after a successful download, so the loop ends
-                    ' only once a successful page returns zero records. After a failed page, this
-                    ' check reuses the count from the last successful page.
+                    ' curRecordCount is reset at the top of each pass and set only after a
+                    ' successful download, so the loop ends once a page fails or returns zero
+                    ' records.
                     If curRecordCount > 0 Then
                         needLoop = True
                     Else
@@ -378,8 +379,9 @@ Public Class SmartXilnexTaskRun_Import_Stock_Location_Price_Delta_From
 
             Catch ex As Exception
                 ' The exception is not rethrown, so the caller returns normally unless this header
-                ' update also fails. Totals are written as 0, but stock rows from pages committed
-                ' before the failure stay in place, along with their advanced timestamps.
+                ' update also fails. Totals are those of the pages processed so far, and stock rows
+                ' from pages committed before the failure stay in place, along with their advanced
+                ' timestamps.
                 curSyncEndDate = Now
 
                 psyncUpdateAcXilnexSyncStockLocationPriceDeltaM.SetParameter("AcXilnexSyncStockLocationPriceDeltaMID", curBatchID, True)
@@ -390,10 +392,10 @@ Public Class SmartXilnexTaskRun_Import_Stock_Location_Price_Delta_From
                 ' curParams.StartTimeStamp is still Nothing if the failure came before the first
                 ' page set it.
                 psyncUpdateAcXilnexSyncStockLocationPriceDeltaM.SetParameter("SyncLastTimestamp", curParams.StartTimeStamp, True)
-                psyncUpdateAcXilnexSyncStockLocationPriceDeltaM.SetParameter("SyncTotalSize", 0)
+                psyncUpdateAcXilnexSyncStockLocationPriceDeltaM.SetParameter("SyncTotalSize", curTotalRecords)
                 psyncUpdateAcXilnexSyncStockLocationPriceDeltaM.SetParameter("SyncTotalPage", curPageNumber)
-                psyncUpdateAcXilnexSyncStockLocationPriceDeltaM.SetParameter("SyncTotalDeleted", 0)
-                psyncUpdateAcXilnexSyncStockLocationPriceDeltaM.SetParameter("SyncTotalNonDeleted", 0)
+                psyncUpdateAcXilnexSyncStockLocationPriceDeltaM.SetParameter("SyncTotalDeleted", curTotalRecordsDeleted)
+                psyncUpdateAcXilnexSyncStockLocationPriceDeltaM.SetParameter("SyncTotalNonDeleted", curTotalRecordNonDeleted)
                 psyncUpdateAcXilnexSyncStockLocationPriceDeltaM.SetParameter("IsSyncComplete", "N", True)
                 psyncUpdateAcXilnexSyncStockLocationPriceDeltaM.SetParameter("IsPosted", "N", True)
                 psyncUpdateAcXilnexSyncStockLocationPriceDeltaM.SetParameter("IsError", "Y", True)
@@ -406,6 +408,7 @@ Public Class SmartXilnexTaskRun_Import_Stock_Location_Price_Delta_From
                 If xilnexDM.DoExecuteNonQuery(psyncUpdateAcXilnexSyncStockLocationPriceDeltaM.GenerateScript(False), errMsg) = False Then
                     Throw New Exception(errMsg)
                 End If
+                SyncErrorLog.AppendLine(ex.Message)
             End Try
 
         End If

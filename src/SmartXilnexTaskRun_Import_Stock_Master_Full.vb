@@ -236,8 +236,8 @@ Public Class SmartXilnexTaskRun_Import_Stock_Master_Full
                         Dim AddNewUpdateCmd As New SymeTra("EXEC pfAcXilnexStockCompanyAddNewUpdateExists @AcXilnexItemID#s, @AcXilnexItemCode#s, @AcXilnexItemName#s, @AcXilnexStockTypeID#s, @AcXilnexItemModel#s, @AcXilnexItemDescription#s, @AcXilnexStockBrandID#s, @AcXilnexStockCategoryID#s, @XilnexDepartmentCode#s, @XilnexDepartmentName#s, @XilnexVendorCode#s, @XilnexActivePrice#s, @XilnexArticleNumber#s, @XilnexCost#n, @XilnexSuggestedPrice#n, @XilnexSalesPrice#n, @XilnexEmployeePrice#n, @XilnexWholeSalesPrice#n, @XilnexCustomPrice#n, @XilnexWebPrice#n, @XilnexWebDealerPrice#n, @XilnexUnitOfMeasurement#s, @XilnexAlternativeLookup#s, @XilnexAttribute#s, @XilnexSize#s, @XilnexImage#s, @XilnexStockType#s, @XilnexMatrixXGroup#s, @XilnexMatrixYGroup#s, @XilnexPromotionName#s, @XilnexCustomField1#s, @XilnexCustomField2#s, @XilnexCustomField3#s, @XilnexCustomField4#s, @XilnexCustomField5#s, @XilnexCustomField6#s, @XilnexCustomField7#s, @XilnexCustomField8#s, @XilnexCustomField9#s, @XilnexCustomField10#s, @XilnexCustomField11#s, @XilnexCustomField12#s, @XilnexCustomField13#s, @XilnexCustomField14#s, @XilnexCustomField15#s, @XilnexGSTRate#n, @XilnexCommission1#n, @XilnexCommission2#n, @XilnexCommissionRate1#n, @XilnexCommissionRate2#n, @XilnexCommission3#n, @XilnexCommission4#n, @XilnexAllowSellingWithoutStock#s, @XilnexParentItemID#s, @XilnexIsLocalPrice#s, @XilnexIsFOC#s, @XilnexIsOpenPrice#s, @XilnexIsDisable#s, @XilnexItemColor#s, @AcXilnexStockDivisionID#s, @XilnexGSTSupplyCode#s, @XilnexGSTPurchaseCode#s, @XilnexWeight#n, @XilnexHeight#n, @XilnexLength#n, @XilnexWidth#n, @XilnexMatrixID#s, @XilnexMatrixCode#s, @XilnexSellingPrice#n, @XilnexIsIgnoreDiscount#s, @XilnexTarrifCode#s, @XilnexTarrifDescription#s, @XilnexUOMFactor#n, @XilnexPurchaseUnavailableRemark#s, @XilnexReoderPoint#n, @XilnexGoGlobal#s, @XilnexIsBranchAssortment#s, @XilnexIsReturnable#s, @XilnexExpiryCalculation#s, @XilnexDaysBeforeExpiry#s, @XilnexDaysInShelfLife#s, @XilnexExcludeServiceCharge#s, @XilnexBatchControl#s, @XilnexDefaultWarrantyMonth#n, @XilnexWarrantyGroup#s, @XilnexWarrantySerialNoPrefix#s, @XilnexMaximumWarrantyMonth#n, @AcUserID#s")
                         With AddNewUpdateCmd
                             ' Missing text fields are turned into empty strings before they are
-                            ' passed on. Only the fields listed here are covered; itemCode and the
-                            ' true/false text fields used further down are not.
+                            ' passed on, and missing true/false fields into "false". Only the
+                            ' fields listed here are covered; itemCode is not.
                             If Item.itemName Is Nothing Then Item.itemName = String.Empty
                             If Item.itemType Is Nothing Then Item.itemType = String.Empty
                             If Item.itemModel Is Nothing Then Item.itemModel = String.Empty
@@ -291,6 +291,17 @@ Public Class SmartXilnexTaskRun_Import_Stock_Master_Full
                             If Item.daysInShelfLife Is Nothing Then Item.daysInShelfLife = String.Empty
                             If Item.warrantyGroup Is Nothing Then Item.warrantyGroup = String.Empty
                             If Item.warrantySerialNoPrefix Is Nothing Then Item.warrantySerialNoPrefix = String.Empty
+                            If Item.allowSellingWithoutStock Is Nothing Then Item.allowSellingWithoutStock = "false"
+                            If Item.isLocalPrice Is Nothing Then Item.isLocalPrice = "false"
+                            If Item.isFoc Is Nothing Then Item.isFoc = "false"
+                            If Item.isOpenPrice Is Nothing Then Item.isOpenPrice = "false"
+                            If Item.isDisable Is Nothing Then Item.isDisable = "false"
+                            If Item.isIgnoreDiscount Is Nothing Then Item.isIgnoreDiscount = "false"
+                            If Item.goGlobal Is Nothing Then Item.goGlobal = "false"
+                            If Item.isBranchAssortment Is Nothing Then Item.isBranchAssortment = "false"
+                            If Item.isReturnable Is Nothing Then Item.isReturnable = "false"
+                            If Item.excludeServiceCharge Is Nothing Then Item.excludeServiceCharge = "false"
+                            If Item.batchControl Is Nothing Then Item.batchControl = "false"
 
                             .SetParameter("AcXilnexItemID", Item.id)
                             .SetParameter("AcXilnexItemCode", Item.itemCode, True)
@@ -352,9 +363,9 @@ Public Class SmartXilnexTaskRun_Import_Stock_Master_Full
                             .SetParameter("XilnexCommission3", Convert.ToDecimal(Item.commission3))
                             .SetParameter("XilnexCommission4", Convert.ToDecimal(Item.commission4))
                             ' Only "true" in any letter case becomes 'Y'. Every other value, such
-                            ' as "1" or an empty string, becomes 'N'. A Nothing value throws at
-                            ' ToLower and sends the run to the Catch. The same rule holds for
-                            ' every true/false field below.
+                            ' as "1" or an empty string, becomes 'N', and a missing value was
+                            ' given "false" above. The same rule holds for every true/false field
+                            ' below.
                             If Item.allowSellingWithoutStock.ToLower.Equals("true") Then
                                 .SetParameter("XilnexAllowSellingWithoutStock", "Y", True)
                             Else

@@ -312,8 +312,8 @@ Public Class CARSAPTaskRun_Upload_POS_Sales_QAS
                         Dim strJSONInfo As String = JsonConvert.SerializeObject(lDT_SalesInbound_GPOSTransaction, settings)
 
                         ' A new proxy is created for each document. The response starts as a fresh
-                        ' object so the Catch can test its Response member without first checking
-                        ' the object itself.
+                        ' object, and the Catch checks both it and its Response member, because
+                        ' the call can return no object.
                         Dim ws As New SI_PointOfSaleTransactionCreateRequest_Sync_OutService
                         Dim sIntXFER_Response As New DT_SalesInbound_GPOS_Response
 
@@ -355,7 +355,7 @@ Public Class CARSAPTaskRun_Upload_POS_Sales_QAS
                             ' when saving the status after an accepted call threw. In that case
                             ' the document is recorded as FAILED, with the status the service
                             ' returned.
-                            If sIntXFER_Response.Response IsNot Nothing Then
+                            If sIntXFER_Response IsNot Nothing AndAlso sIntXFER_Response.Response IsNot Nothing Then
                                 strSWStatus = sIntXFER_Response.Response.Status
                                 strSWMessageID = sIntXFER_Response.Response.MessageID
                             End If
@@ -635,7 +635,7 @@ Public Class CARSAPTaskRun_Upload_POS_Sales_QAS
                             Dim strSWStatus As String = String.Empty
                             Dim strSWMessageID As String = String.Empty
 
-                            If sIntXFER_Response.Response IsNot Nothing Then
+                            If sIntXFER_Response IsNot Nothing AndAlso sIntXFER_Response.Response IsNot Nothing Then
                                 strSWStatus = sIntXFER_Response.Response.Status
                                 strSWMessageID = sIntXFER_Response.Response.MessageID
                             End If

@@ -340,7 +340,7 @@ Public Class CARSAPTaskRun_Upload_POS_Sales_PROD
                             Dim ResponseStatus As String = String.Empty
                             Dim ResponseMessageID As String = String.Empty
 
-                            If Not response.Response Is Nothing Then
+                            If Not response Is Nothing AndAlso Not response.Response Is Nothing Then
                                 ResponseStatus = response.Response.Status
                                 ResponseMessageID = response.Response.MessageID
                             End If
@@ -648,7 +648,7 @@ Public Class CARSAPTaskRun_Upload_POS_Sales_PROD
                             Dim ResponseStatus As String = String.Empty
                             Dim ResponseMessageID As String = String.Empty
 
-                            If Not response.Response Is Nothing Then
+                            If Not response Is Nothing AndAlso Not response.Response Is Nothing Then
                                 ResponseStatus = response.Response.Status
                                 ResponseMessageID = response.Response.MessageID
                             End If

@@ -167,11 +167,11 @@ Public Class CARSAPTaskRun_Upload_POS_Cash_Bank_In_PROD
                     Catch ex As Exception
 
                         ' Response is either the blank instance created before the call or the
-                        ' reply, if the call returned. Its inner Response can be Nothing, so
-                        ' Status and MessageID fall back to empty strings.
+                        ' reply, if the call returned. The reply or its inner Response can be
+                        ' Nothing, so Status and MessageID fall back to empty strings.
                         Dim strResposeStatus As String = String.Empty
                         Dim strResposeMessageID As String = String.Empty
-                        If Not Response.Response Is Nothing Then
+                        If Not Response Is Nothing AndAlso Not Response.Response Is Nothing Then
                             strResposeStatus = Response.Response.Status
                             strResposeMessageID = Response.Response.MessageID
                         End If

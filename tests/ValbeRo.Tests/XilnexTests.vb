@@ -64,4 +64,54 @@ Public Class XilnexTests
         End Using
     End Sub
 
+    Private Shared Function NewTaskManager(paramDb As ScriptedDatabase, paramServer As LocalHttpServer) As SmartXilnexTaskManager
+        Return New SmartXilnexTaskManager(JobTestData.NewConnection(paramDb)) With {
+            .AcCompanyID = "HQ", .AcXilnexProjectMID = "P1", .SyncBy = "PROCESS MANAGER", .SyncErrorLog = New System.Text.StringBuilder,
+            .pbarMaster = New DevExpress.XtraEditors.ProgressBarControl, .lblProgress = New DevExpress.XtraEditors.LabelControl,
+            .MySmartXilnexStore = New SmartXilnexStore(NewStoreRow("AcXilnexStoreID", "X1", "AcXilnexStoreDesc", "KL Outlet 1", "AcCompanyID", "HQ", "IsActive", "Y",
+                                                                   "XilnexAPIUrl", paramServer.BaseUrl, "XilnexAPIKeyAppID", "APPID", "XilnexAPIKeyToken", "XTOKEN",
+                                                                   "XilnexAPIKeyAuth", "5", "XilnexAPIKeyIdempotencyKey", ""))}
+    End Function
+
+    <Fact>
+    Public Sub StockMasterDelta_EndsAtAFailedPage_AfterAGoodOne()
+        Dim intCalls As Integer = 0
+        ' Page 1 brings one deleted item, pages 2 to 4 fail, and any later page is empty.
+        Using myServer As New LocalHttpServer(Function(r)
+                                                  intCalls += 1
+                                                  If intCalls = 1 Then Return LocalHttpServer.Ok("{""ok"":""true"",""data"":{""lastTimestamp"":""0x01"",""items"":[{""id"":11,""deleted"":""true""}]}}")
+                                                  If intCalls <= 4 Then Return LocalHttpServer.Ok("{""ok"":""false"",""status"":""error""}")
+                                                  Return LocalHttpServer.Ok("{""ok"":""true"",""data"":{""lastTimestamp"":""0x02"",""items"":[]}}")
+                                              End Function)
+            Using myDb As New ScriptedDatabase()
+                Dim myManager As SmartXilnexTaskManager = NewTaskManager(myDb, myServer)
+
+                Assert.True(myManager.DoTask_XILNEX_IMPORT_STOCK_MASTER_DELTA_FROM())
+
+                ' The failed second page ends the run; it is not asked for again and again.
+                Assert.Equal(2, myServer.Requests.Count)
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StockMasterFull_GoesOnAfterAPageWhoseDownloadFails()
+        ' The count probe finds one item; the page download itself fails.
+        Using myServer As New LocalHttpServer(Function(r) If(r.Query("limit") = "1",
+                                                             LocalHttpServer.Ok("{""ok"":""true"",""data"":{""totalSize"":1,""nextRecordsUrl"":""/apps/v2/items?limit=1&offset=1"",""items"":[]}}"),
+                                                             Tuple.Create(500, "{""ok"":""false""}")))
+            Using myDb As New ScriptedDatabase()
+                myDb.Answer("pfAcXilnexSyncStockDGetPendingSyncPage", JobTestData.NewTable("PageNumber,SyncTotalPage,SyncLimit,SyncOffset,AcXilnexSyncStockDID,AcXilnexSyncStockMID",
+                                                                                           {1, 1, 1000, 0, "D1", "M1"}))
+                Dim myManager As SmartXilnexTaskManager = NewTaskManager(myDb, myServer)
+
+                Assert.True(myManager.DoTask_XILNEX_IMPORT_STOCK_MASTER_FULL())
+
+                ' The page is written back as not done and the run goes on to its end.
+                Assert.Equal(String.Empty, myManager.SyncErrorLog.ToString())
+                Assert.Equal(2, myServer.Requests.Count)
+            End Using
+        End Using
+    End Sub
+
 End Class

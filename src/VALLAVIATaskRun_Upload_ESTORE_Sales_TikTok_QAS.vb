@@ -100,10 +100,11 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_TikTok_QAS
                 pbarMaster.Position = 0
 
                 For Each drTikTokSales As DataRow In dtTikTokSales.Rows
+                    Try
 
                     ' Every column here, and in the payload built below, is read before the
-                    ' per-order Try. A DBNull or bad value in a date or amount makes Convert throw
-                    ' into the outer Catch, which ends the loop for all remaining orders.
+                    ' web service Try. A DBNull or bad value in a date or amount makes Convert throw
+                    ' into the per-row Catch, which marks this order FAILED and moves to the next.
                     strAcCARTikTokSalesMID = drTikTokSales("AcCARTikTokSalesMID").ToString()
                     strAcLocationID = drTikTokSales("AcLocationID").ToString
                     strAcTikTokStoreID = drTikTokSales("AcTikTokStoreID").ToString()
@@ -289,6 +290,18 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_TikTok_QAS
 
                         End Try
                     End If
+
+                    Catch exRow As Exception
+                        DoAddLog(String.Format("Error:{0}", exRow.Message))
+
+                        SyncErrorLog.AppendLine(lblProgress.Text)
+                        SyncErrorLog.AppendLine(String.Format("Error:{0}", exRow.Message))
+
+                        myVALLAVIAManager.DoSaveToDatabase_Update_TikTok_Sales_Sync_Status(strAcCARTikTokSalesMID, Now, SyncStartDate, Now, "FAILED", exRow.Message, SyncTriggerMethod.ToString, SyncBy,
+                                                             String.Empty, String.Empty, 0, String.Empty, String.Empty, String.Empty,
+                                                             String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty)
+                        AddToTaskLog(tsNow, iCountProcess, drTikTokSales("TT_OrderID").ToString, 1, 0, 1, String.Format("Location:{0};Store:{1};Order ID:{2};{3}{3}Error:{3}{4}", strAcLocationID, strAcTikTokStoreID, drTikTokSales("TT_OrderID").ToString, vbCrLf, exRow.Message), exRow.Message)
+                    End Try
 
                 Next
 

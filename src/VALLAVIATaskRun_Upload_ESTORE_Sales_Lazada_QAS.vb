@@ -66,8 +66,8 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Lazada_QAS
 
     ''' <summary>
     ''' Uploads every header row the manager returns, one SOAP call per order. An exception before
-    ''' the inner Try, such as a header or line value that will not convert, goes to the outer Catch
-    ''' and stops the remaining orders.
+    ''' the inner Try, such as a header or line value that will not convert, goes to the per-row
+    ''' Catch, which marks that order FAILED and goes on to the next.
     ''' </summary>
     Private Sub DoUploadSales_Lazada()
         Dim LogDateTime As String = Now.ToString("yyyy-MM-dd HH:mm:ss.fff")
@@ -92,6 +92,7 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Lazada_QAS
                 pbarMaster.Position = 0
 
                 For Each dr1_m As DataRow In dtHeader.Rows
+                    Try
                     AcCARLazadaSalesMID = dr1_m.Item("AcCARLazadaSalesMID").ToString
                     AcLocationID = dr1_m.Item("AcLocationID").ToString
                     AcLazadaStoreID = dr1_m.Item("AcLazadaStoreID").ToString
@@ -234,6 +235,13 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Lazada_QAS
                             AddToTaskLog(LogDateTime, RecordCount, LZD_OrderId, 1, 0, 1, String.Format("Location:{0};Store:{1};Date:{2};Order ID:{3};{4}{4}Error:{4}{5}", AcLocationID, AcLazadaStoreID, OrderDate.ToString("yyyy-MM-dd"), LZD_OrderId, vbNewLine, ex.Message), ex.Message)
                         End Try
                     End If
+                    Catch exRow As Exception
+                        DoAddLog(String.Format("Error:{0}", exRow.Message))
+                        SyncErrorLog.AppendLine(lblProgress.Text)
+                        SyncErrorLog.AppendLine(String.Format("Error:{0}", exRow.Message))
+                        VALLAVIAManager.DoSaveToDatabase_Update_Lazada_Sales_Sync_Status(AcCARLazadaSalesMID, Now, SyncStartDate, Now, "FAILED", exRow.Message, SyncTriggerMethod.ToString, SyncBy, String.Empty, String.Empty, 0, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty)
+                        AddToTaskLog(LogDateTime, RecordCount, dr1_m.Item("LZD_OrderId").ToString, 1, 0, 1, String.Format("Location:{0};Store:{1};Order ID:{2};{3}{3}Error:{3}{4}", AcLocationID, AcLazadaStoreID, dr1_m.Item("LZD_OrderId").ToString, vbNewLine, exRow.Message), exRow.Message)
+                    End Try
                 Next
                 lblProgress.Text = "Process completed."
             Else

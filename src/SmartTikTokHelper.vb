@@ -51,9 +51,9 @@ Public Class SmartTikTokHelper
             Loop
 
         Catch ex As Exception
-            ' Any failure, including a Nothing response, ends paging silently. The pages already
-            ' gathered are still returned.
+            ' Any failure, including a Nothing response, ends paging and is passed to the caller.
             bContinue = False
+            Throw
         End Try
 
         Return listResult

@@ -64,9 +64,9 @@ Namespace TikTokV2.Request
 
                 End Using
             Catch ex As WebException
-                ' The error body is appended to sbError for the caller instead of being shown, so
-                ' a batch run can continue. A WebException without a response leaves sbError
-                ' unchanged. Other exception types are not caught.
+                ' The error body, or the message when there is no response, is appended to
+                ' sbError for the caller instead of being shown, so a batch run can continue.
+                ' Other exception types are not caught.
                 If ex.Response IsNot Nothing Then
                     Using stream As Stream = ex.Response.GetResponseStream()
                         Using reader As New StreamReader(stream)
@@ -75,6 +75,8 @@ Namespace TikTokV2.Request
                             sbError.AppendLine("Error download products" & errorResponse)
                         End Using
                     End Using
+                Else
+                    sbError.AppendLine("Error: " & ex.Message)
                 End If
             End Try
 

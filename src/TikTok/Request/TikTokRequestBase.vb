@@ -64,10 +64,11 @@ Public MustInherit Class TikTokRequestBase
         toSign = toSign & MyStore.TikTokAppSecret
 
         Dim secret = MyStore.TikTokAppSecret
-        Dim hmac = New HMACSHA256(Encoding.UTF8.GetBytes(secret))
+        Using hmac = New HMACSHA256(Encoding.UTF8.GetBytes(secret))
 
-        ' The 32-byte hash becomes 64 lower-case hex characters once the dashes are removed.
-        Return BitConverter.ToString(hmac.ComputeHash(Encoding.UTF8.GetBytes(toSign))).Replace("-", "").ToLower
+            ' The 32-byte hash becomes 64 lower-case hex characters once the dashes are removed.
+            Return BitConverter.ToString(hmac.ComputeHash(Encoding.UTF8.GetBytes(toSign))).Replace("-", "").ToLower
+        End Using
     End Function
 
 End Class

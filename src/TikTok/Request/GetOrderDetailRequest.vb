@@ -55,16 +55,15 @@ Namespace TikTok.Request
                     Try
                         responeParam = DoJsonDeserialize(Of GetOrderDetail_ResponseParam)(responseJson)
                     Catch ex As Exception
-
+                        Throw
                     End Try
 
 
                 End Using
             Catch ex As Exception
-
+                Throw
             End Try
-            ' Returns Nothing when the call or the parsing fails, because all exceptions are
-            ' caught. Callers must check for Nothing.
+            ' Failures of the call or the parsing reach the caller as exceptions.
             Return responeParam
         End Function
     End Class

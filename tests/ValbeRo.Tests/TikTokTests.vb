@@ -106,4 +106,73 @@ Public Class TikTokTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Runs paramWork on a helper built as the jobs build it, on this thread as on the program's
+    ''' window thread: the label and bar get handles here, and the helper's Invoke from the thread
+    ''' pool, where its awaits resume, runs here while messages are pumped.
+    ''' </summary>
+    Private Shared Sub DoRunHelper(paramManager As TikTokV2.SmartTikTokManagerV2, paramWork As Func(Of SmartTikTokHelperV2, Task))
+        Dim myContext As Threading.SynchronizationContext = Threading.SynchronizationContext.Current
+        Using myLabel As New DevExpress.XtraEditors.LabelControl(), myBar As New DevExpress.XtraEditors.ProgressBarControl()
+            Try
+                Dim ptrHandles As IntPtr() = {myLabel.Handle, myBar.Handle}
+                Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
+                Dim myTask As Task = paramWork(New SmartTikTokHelperV2(paramManager, myLabel, myBar))
+                Do Until myTask.IsCompleted
+                    System.Windows.Forms.Application.DoEvents()
+                    Threading.Thread.Sleep(5)
+                Loop
+                myTask.GetAwaiter().GetResult()
+            Finally
+                Threading.SynchronizationContext.SetSynchronizationContext(myContext)
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SaveOrders_AnOrderWithoutRecipientAddress_IsSavedWithTheOthers()
+        ' Two orders as the API sends them, the first with no recipient address.
+        Dim strPayment As String = """payment"":{""currency"":""MYR"",""original_shipping_fee"":""4.90"",""original_total_product_price"":""27.45"",""platform_discount"":""0"",""seller_discount"":""0""," &
+                                   """shipping_fee"":""4.90"",""shipping_fee_platform_discount"":""0"",""shipping_fee_seller_discount"":""0"",""sub_total"":""27.45"",""tax"":""0"",""total_amount"":""32.35""}," &
+                                   """user_id"":""7001"",""delivery_option_id"":""8001"",""warehouse_id"":""9001"",""status"":""AWAITING_SHIPMENT"",""create_time"":1714521600," &
+                                   """line_items"":[{""id"":""L1"",""sku_id"":""509"",""product_id"":""507"",""seller_sku"":""ABC-1"",""sale_price"":""27.45"",""original_price"":""27.45"",""seller_discount"":""0"",""platform_discount"":""0""}]"
+        Using myServer As New LocalHttpServer(
+            Function(r) LocalHttpServer.Ok("{""code"":0,""data"":{""orders"":[{""id"":""576001""," & strPayment & "}," &
+                                           "{""id"":""576002"",""recipient_address"":{""name"":""Cat"",""postal_code"":""43000""}," & strPayment & "}]}}")),
+              myDb As New ScriptedDatabase()
+            Dim myManager As TikTokV2.SmartTikTokManagerV2 = NewManager(myServer)
+            Dim myStore As New SmartTikTokStoreV2 With {.AcTikTokStoreID = "TT1", .AcCompanyID = "HQ"}
+            Dim sbError As New System.Text.StringBuilder
+
+            Using myConnection As New SqlClient.SqlConnection(myDb.ConnectionString)
+                myConnection.Open()
+                DoRunHelper(myManager, Function(h) h.DownloadAndSaveOrdersAsync(myStore, New List(Of String) From {"576001", "576002"}, sbError, myConnection))
+            End Using
+
+            Dim lstOrders As List(Of String) = myDb.Requests.Where(Function(q) q.Contains("pfims51560AcTikTokOrderMAddNewUpdateExists")).ToList()
+            Assert.Equal(2, lstOrders.Count)
+            Assert.Contains("576001", lstOrders(0))
+            Assert.Contains("576002", lstOrders(1))
+            Assert.Contains("43000", lstOrders(1))
+            Assert.Equal(2, myDb.Requests.Where(Function(q) q.Contains("pfims51560AcTikTokOrderDAddNewUpdateExists")).Count())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub OrderList_AHostThatDoesNotAnswer_IsReported()
+        Dim myManager As TikTokV2.SmartTikTokManagerV2 = NewWithoutDatabase(Of TikTokV2.SmartTikTokManagerV2)()
+        myManager.MyStore = New SmartTikTokStoreV2 With {.TikTokAppKey = "APPKEY", .TikTokAppSecret = "APPSECRET", .TikTokShopCipher = "CIPHER", .TikTokAccessToken = "TTTOKEN"}
+        myManager.BaseUrl = "http://localhost:" & FreePort().ToString()
+        Dim sbError As New System.Text.StringBuilder
+        Dim lstPages As List(Of TikTokV2.POCO.GetOrderList_ResponseParam) = Nothing
+
+        DoRunHelper(myManager, Async Function(h)
+                                   lstPages = Await h.DownloadOrderbyDate(New Date(2024, 5, 1), New Date(2024, 5, 7), sbError)
+                               End Function)
+
+        ' No order came back, and the run says why instead of passing as a day without orders.
+        Assert.DoesNotContain(lstPages, Function(p) p IsNot Nothing AndAlso p.data IsNot Nothing)
+        Assert.NotEqual(String.Empty, sbError.ToString().Trim())
+    End Sub
+
 End Class

@@ -331,7 +331,7 @@ Partial Public Class SmartSyncManager
                 pbarMaster.Properties.Maximum = iTotalItem
 
                 For Each item In lst
-                    If item.response IsNot Nothing Then
+                    If item IsNot Nothing AndAlso item.response IsNot Nothing Then
 
                         For Each itm In item.response.item_list
                             iCountItem += 1

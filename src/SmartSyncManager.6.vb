@@ -54,6 +54,8 @@ Partial Public Class SmartSyncManager
                             ' Each option value produces one stored row. An option whose
                             ' option_values list is empty produces no row at all.
                             .O2OEcom_OptionValue_ID = objO2OEcom_ProductOptionsAPI_GetProductOptions_Products_OptionValues.option_value_id
+                            .O2OEcom_OptionValue_Name = String.Empty
+                            .O2OEcom_OptionValue_Language_ID = String.Empty
                             ' When several language descriptions exist, the last one in the
                             ' dictionary supplies the stored name and language ID.
                             For Each keyValue As KeyValuePair(Of String, SmartO2OEcom_ProductOptionsAPI_GetProductOptions_Products_OptionValues_Description) In objO2OEcom_ProductOptionsAPI_GetProductOptions_Products_OptionValues.option_value_description

@@ -189,14 +189,14 @@ Partial Public Class SmartSyncManager
             Try
                 ' Branch order: no setting returned uses the snapshot key; a gateway source goes
                 ' through the gateway; otherwise the key service is called only once the row's key
-                ' has expired. If none of these apply, the manager built above from the row is
-                ' used.
+                ' has expired or has no expiry date. If none of these apply, the manager built
+                ' above from the row is used.
                 Dim ssopSetting As SmartSSOPSetting = DoGet_Shopee_SSOPSetting(ssopSettings, drRunning.Item("AcCompanyID").ToString(), paramConn, strErrorMessages)
                 If ssopSetting Is Nothing Then
                     smartShopeeManager = DoNew_Shopee_ManagerFromLoadedKey(drRunning, loadedPartnerKey)
                 ElseIf ssopSetting.IsGatewaySource Then
                     smartShopeeManager = DoGet_Shopee_GatewayManager(drRunning, dtRunning, loadedPartnerKey, ssopSetting, gatewayKeys, blankPartnerKeyLogged, paramConn, strErrorMessages)
-                ElseIf Now > drRunning("ShopeePartnerKeyDateExpire") Then
+                ElseIf IsDBNull(drRunning("ShopeePartnerKeyDateExpire")) OrElse Now > drRunning("ShopeePartnerKeyDateExpire") Then
                     'Continue to Refresh Partner Key (Signing Key)
                     Dim boolIsSandbox As Boolean = False
                     Dim smartShopeeOPHelper As New SmartShopeeOPHelperV2

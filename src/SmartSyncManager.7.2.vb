@@ -56,7 +56,9 @@ Partial Public Class SmartSyncManager
 
             Dim dicTags As New Dictionary(Of String, String)
 
-            objManager.GetAllProducts(lsobjResults, objError, strError_Code, strError_Message)
+            If Not objManager.GetAllProducts(lsobjResults, objError, strError_Code, strError_Message) Then
+                sbLogs.AppendLine(String.Format("{0}: {1}", objSettings.AcLazadaStoreID, objError.Message))
+            End If
 
             For Each objResults As SmartLazadaOP_ProductAPI_GetProducts In lsobjResults
 

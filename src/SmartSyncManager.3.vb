@@ -16,7 +16,8 @@ Partial Public Class SmartSyncManager
     ''' <summary>
     ''' Downloads every product of each active store set to auto-download products, upserts one row
     ''' per SKU, then optionally runs the stock and barcode matching. Returns, one per line, the
-    ''' store ID, SKU ID and error message of each SKU that could not be saved, or an empty string.
+    ''' store ID, SKU ID and error message of each SKU that could not be saved, and the store ID and
+    ''' error message of each store whose download failed, or an empty string.
     ''' </summary>
     Public Function DoProcess_Download_Lazada_Products(ByVal paramConnection As SqlConnection) As String
         ' The connection must already be open: Fill would open and close a closed connection by
@@ -57,7 +58,9 @@ Partial Public Class SmartSyncManager
 
             ' All product pages for this store are collected into the list before anything is
             ' written.
-            oManager.GetAllProducts(lOP_ProductAPI_GetProducts, oErrorResponse, msgError, JsonResult)
+            If Not oManager.GetAllProducts(lOP_ProductAPI_GetProducts, oErrorResponse, msgError, JsonResult) Then
+                sbNoStore.AppendLine(String.Format("{0}: {1}", oStore.AcLazadaStoreID, oErrorResponse.Message))
+            End If
 
             'Update to DB
             For Each itemProduct In lOP_ProductAPI_GetProducts

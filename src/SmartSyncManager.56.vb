@@ -145,7 +145,7 @@ Partial Public Class SmartSyncManager
 							objSGEOrderH.SetParameter("SGE_RecipientAddress_Postal_Code", objCalteVanERP_GetOrderByID_Param.response.recipient_address.postal_code, True)
 							objSGEOrderH.SetParameter("SGE_RecipientAddress_State", objCalteVanERP_GetOrderByID_Param.response.recipient_address.state, True)
 							objSGEOrderH.SetParameter("SGE_RecipientAddress_Country", objCalteVanERP_GetOrderByID_Param.response.recipient_address.country, True)
-							objSGEOrderH.SetParameter("SGE_RecipientAddress_Country_Code", objCalteVanERP_GetOrderByID_Param.response.recipient_address.country, True)
+							objSGEOrderH.SetParameter("SGE_RecipientAddress_Country_Code", objCalteVanERP_GetOrderByID_Param.response.recipient_address.country_code, True)
 						Else
 							objSGEOrderH.SetParameter("SGE_RecipientAddress_Name", String.Empty, True)
 							objSGEOrderH.SetParameter("SGE_RecipientAddress_Telephone", String.Empty, True)

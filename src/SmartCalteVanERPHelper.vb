@@ -140,7 +140,7 @@ Public Class SmartCalteVanERPHelper
                     myCommand.SetParameter("SGE_TotalWarehouseQuantity_Available_Stock", total_warehouse_qty.available_stock)
                 Next
                 myCommand.SetParameter("SGE_Total_Available_Stock", getItemByIDResponse.total_available_stock)
-                If getItemByIDResponse.is_kit.ToUpper() = "YES" Then
+                If getItemByIDResponse.is_kit IsNot Nothing AndAlso getItemByIDResponse.is_kit.ToUpper() = "YES" Then
                     myCommand.SetParameter("SGE_Is_Kit", "Y", True)
                 Else
                     myCommand.SetParameter("SGE_Is_Kit", "N", True)
@@ -391,7 +391,7 @@ Public Class SmartCalteVanERPHelper
                             myCommand.SetParameter("SGE_TotalWarehouseQuantity_Reserved_Stock", total_warehouse_qty.reserved_stock)
                             myCommand.SetParameter("SGE_TotalWarehouseQuantity_Available_Stock", total_warehouse_qty.available_stock)
                             myCommand.SetParameter("SGE_Total_Available_Stock", getItemByIDResponse.total_available_stock)
-                            If getItemByIDResponse.is_kit.ToUpper() = "YES" Then
+                            If getItemByIDResponse.is_kit IsNot Nothing AndAlso getItemByIDResponse.is_kit.ToUpper() = "YES" Then
                                 myCommand.SetParameter("SGE_Is_Kit", "Y", True)
                             Else
                                 myCommand.SetParameter("SGE_Is_Kit", "N", True)
@@ -723,7 +723,7 @@ Public Class SmartCalteVanERPHelper
                         myCommand.SetParameter("SGE_RecipientAddress_Postal_Code", rs.recipient_address.postal_code, True)
                         myCommand.SetParameter("SGE_RecipientAddress_State", rs.recipient_address.state, True)
                         myCommand.SetParameter("SGE_RecipientAddress_Country", rs.recipient_address.country, True)
-                        myCommand.SetParameter("SGE_RecipientAddress_Country_Code", rs.recipient_address.country, True)
+                        myCommand.SetParameter("SGE_RecipientAddress_Country_Code", rs.recipient_address.country_code, True)
                     Else
                         myCommand.SetParameter("SGE_RecipientAddress_Name", String.Empty, True)
                         myCommand.SetParameter("SGE_RecipientAddress_Telephone", String.Empty, True)
@@ -768,7 +768,7 @@ Public Class SmartCalteVanERPHelper
                             myCommandD.SetParameter("SGE_Warehouse_ID", 0)
                             myCommandD.SetParameter("SGE_Warehouse_Name", String.Empty, True)
                         End If
-                        If Products.is_kit.ToUpper = "YES" Then
+                        If Products.is_kit IsNot Nothing AndAlso Products.is_kit.ToUpper = "YES" Then
                             myCommandD.SetParameter("SGE_Is_Kit", "Y", True)
                         Else
                             myCommandD.SetParameter("SGE_Is_Kit", "N", True)

@@ -187,4 +187,45 @@ Public Class CalteVanTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ErpOrdersJob_ALineWithoutAKitFlag_IsSavedAsNoKit_WithTheCountryCode()
+        Using myServer As New LocalHttpServer(
+            Function(r)
+                If r.Path.EndsWith("/orders") Then Return LocalHttpServer.Ok("{""code"":200,""response"":{""more"":false,""order_list"":[{""order_id"":11,""order_status"":""PAID""}]}}")
+                Return LocalHttpServer.Ok("{""code"":200,""response"":{""order_id"":11,""currency"":""SGD"",""currency_value"":""1"",""total_amount"":""30.00"",""shipping_fee"":""0.00"",""order_time"":""2024-05-01 10:00:00""," &
+                                          """recipient_address"":{""name"":""Eve"",""country"":""Singapore"",""country_code"":""SG""}," &
+                                          """products"":[{""product_name"":""Mug"",""product_sku"":""MUG-1"",""quantity_purchased"":2,""price"":""15.00"",""total"":""30.00"",""item_id"":501}]}}")
+            End Function),
+              myDb As New ScriptedDatabase(), myProcessor As New SmartTaskProcessor()
+            myProcessor.tmrTaskExecutor.Enabled = False
+            LocalWebRequestRedirect.Redirect("https://opensgapi.caltevan.co/", myServer.BaseUrl)
+            myDb.Answer("FROM AcCalteVanERPStore WHERE IsActive", JobTestData.NewTable("AcCalteVanERPStoreID,AcCalteVanERPStoreDesc,AcCompanyID,IsActive,StoreEmail,SecretKey,PartnerToken,AccessToken,SGE_OrderDownloadAsyncLimit,SGE_OrderDownloadFromDays",
+                                                                                       {"E1", "ERP SG", "HQ", "Y", "", "", "", "ERPTOKEN", 2, 0}))
+            myDb.Answer("SELECT TOP(1) AccessToken", JobTestData.NewTable("AccessToken", {"ERPTOKEN"}))
+            Dim drQueue As DataRow = myProcessor.dsTaskQueue.Tables("TaskQueue").NewRow()
+            drQueue("DBConnectionString") = myDb.ConnectionString
+            Dim mySync As New SmartSyncManager(drQueue) With {.pbarMaster = myProcessor.pbarMaster, .lblProgress = myProcessor.lblProgress}
+
+            Dim strResult As String
+            Using myConnection As New SqlClient.SqlConnection(myDb.ConnectionString)
+                myConnection.Open()
+                ' Without a context the job's awaits resume on the thread pool, not through the
+                ' WinForms context of a control, which only a message loop runs.
+                Dim myContext As Threading.SynchronizationContext = Threading.SynchronizationContext.Current
+                Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
+                Try
+                    strResult = mySync.DoProcess_Download_CalteVanERP_Orders(myConnection).Result
+                Finally
+                    Threading.SynchronizationContext.SetSynchronizationContext(myContext)
+                End Try
+            End Using
+
+            ' The order is saved: the header with the country code, the line as no kit.
+            Assert.Equal(String.Empty, strResult)
+            Dim strCalls As String() = myDb.Requests.Single(Function(r) r.Contains("pfims51360AcCalteVanERPOrderDAddNewUpdateExists")).Split(ChrW(10))
+            Assert.Contains("'Singapore', 'SG',", strCalls.Single(Function(c) c.Contains("pfims51360AcCalteVanERPOrderMAddNewUpdateExists")))
+            Assert.EndsWith("'MUG-1', 2, 15.00, 30.00, 501, '', 0, '', 'N', 'SMART'", strCalls.Single(Function(c) c.Contains("pfims51360AcCalteVanERPOrderDAddNewUpdateExists")).Trim())
+        End Using
+    End Sub
+
 End Class

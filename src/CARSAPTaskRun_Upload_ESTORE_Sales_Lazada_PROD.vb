@@ -65,7 +65,8 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Lazada_PROD
 
     ''' <summary>
     ''' Sends each ready order to the ERP service one at a time. A failure inside the per-order Try
-    ''' marks only that order FAILED and moves on. A failure outside it ends the whole run.
+    ''' marks only that order FAILED and moves on. A failure before it, such as an order value that
+    ''' will not convert, goes to the per-row Catch, which also marks only that order FAILED.
     ''' </summary>
     Private Sub DoUploadSales_Lazada()
         Dim vSyncStartDate As String = Now.ToString("yyyy-MM-dd HH:mm:ss.fff")
@@ -92,11 +93,12 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Lazada_PROD
                 pbarMaster.Properties.Maximum = vTotalRows
                 pbarMaster.Position = 0
                 For Each dr As DataRow In vDtbLazadaSales.Rows
+                    Try
                     vAcCARLazadaSalesMID = dr("AcCARLazadaSalesMID").ToString
                     AcLocationID = dr("AcLocationID").ToString
                     AcLazadaStoreID = dr("AcLazadaStoreID").ToString
-                    ' A null OrderDate throws here, outside the per-order Try, so every remaining
-                    ' order is skipped.
+                    ' A null OrderDate throws here into the per-row Catch, which marks this order
+                    ' FAILED and moves to the next.
                     Orderdate = Convert.ToDateTime(dr("OrderDate"))
                     LZD_OrderId = dr("LZD_OrderId").ToString
 
@@ -263,6 +265,13 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Lazada_PROD
                         Me.SyncErrorLog.AppendLine("Unable to retrieve Lazada Sales Details.")
                         AddToTaskLog(vSyncStartDate, vRowNumber, LZD_OrderId, 1, 0, 1, String.Format("Location:{0};Store:{1};Date:{2};Order ID:{3}", AcLocationID, AcLazadaStoreID, Orderdate.ToString("yyyy-MM-dd"), LZD_OrderId), "Unable to retrieve Lazada Sales Details.")
                     End If
+                    Catch exRow As Exception
+                        Me.DoAddLog(String.Format("Error:{0}", exRow.Message))
+                        Me.SyncErrorLog.AppendLine(lblProgress.Text)
+                        Me.SyncErrorLog.AppendLine(String.Format("Error:{0}", exRow.Message))
+                        vCARSAPManagerLocal.DoSaveToDatabase_Update_Lazada_Sales_Sync_Status(vAcCARLazadaSalesMID, Now, Me.SyncStartDate, Now, "FAILED", exRow.Message, Me.SyncTriggerMethod.ToString(), Me.SyncBy, String.Empty, String.Empty, 0, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty)
+                        AddToTaskLog(vSyncStartDate, vRowNumber, dr("LZD_OrderId").ToString, 1, 0, 1, String.Format("Location:{0};Store:{1};Order ID:{2};{3}{3}Error:{3}{4}", AcLocationID, AcLazadaStoreID, dr("LZD_OrderId").ToString, vbNewLine, exRow.Message), exRow.Message)
+                    End Try
 
                 Next
             Else

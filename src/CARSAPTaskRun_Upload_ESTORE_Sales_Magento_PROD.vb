@@ -123,11 +123,11 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_PROD : Inherits CARSAPTas
                 pbarMaster.Properties.Maximum = totalRows
                 pbarMaster.Position = 0
 
-                ' Anything thrown in this loop outside the per-order Try below leaves the loop.
-                ' That covers reading the key columns and loading details; the request is built
-                ' inside the per-order Try. The outer Catch logs it, and the remaining orders are
-                ' not processed in this run.
+                ' Anything thrown in this loop outside the per-order Try below, such as reading the
+                ' key columns or loading details, goes to the per-row Catch, which marks this order
+                ' FAILED and moves to the next.
                 For Each dr As DataRow In dt.Rows
+                    Try
                     strAcCARMagentoSalesMID = dr("AcCARMagentoSalesMID").ToString
                     strAcLocationID = dr("AcLocationID").ToString
                     dtmOrderDate = Convert.ToDateTime(dr("OrderDate"))
@@ -425,6 +425,13 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_PROD : Inherits CARSAPTas
                         SyncErrorLog.AppendLine("Unable to retrieve Magento Sales Details.")
                         AddToTaskLog(paramSyncStart, intTotalRecords, strAcCARMagentoSalesMID, 1, 0, 1, String.Format("Location:{0};Date:{1};Order ID:{2}", strAcLocationID, dtmOrderDate.ToString("yyyy-MM-dd"), strMG_Order_ID), "Unable to retrieve Magento Sales Details.")
                     End If
+                    Catch exRow As Exception
+                        DoAddLog(String.Format("Error:{0}", exRow.Message))
+                        SyncErrorLog.AppendLine(lblProgress.Text)
+                        SyncErrorLog.AppendLine(String.Format("Error:{0}", exRow.Message))
+                        myCaringSAPManager.DoSaveToDatabase_Update_Magento_Sales_Sync_Status(strAcCARMagentoSalesMID, Now, SyncStartDate, Now, "FAILED", exRow.Message, SyncTriggerMethod.ToString, SyncBy, String.Empty, String.Empty, 0, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty)
+                        AddToTaskLog(paramSyncStart, intTotalRecords, strAcCARMagentoSalesMID, 1, 0, 1, String.Format("Location:{0};Order ID:{1};{2}{2}Error:{2}{3}", strAcLocationID, dr("MG_Order_ID").ToString, vbCrLf, exRow.Message), exRow.Message)
+                    End Try
                 Next
                 lblProgress.Text = "Process completed."
             Else
@@ -482,8 +489,8 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_PROD : Inherits CARSAPTas
                 pbarMaster.Properties.Maximum = totalRows
                 pbarMaster.Position = 0
 
-                ' As in the ERP upload, an exception outside the inner Try ends the loop, and the
-                ' remaining orders are not pushed in this run.
+                ' An exception outside the inner Try ends the loop, and the remaining orders are
+                ' not pushed in this run.
                 For Each dr As DataRow In dt.Rows
                     strAction = dr("Operation").ToString
                     strAcCARMagentoSalesMID = dr("AcCARMagentoSalesMID").ToString

@@ -81,8 +81,8 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_QAS
     ''' <summary>
     ''' Sends each ready order to the ERP web service and stores every response record, the sync
     ''' status and a task-log entry per order. An error while building or sending an order only
-    ''' fails that order. An error before that (reading the order's key columns) goes to the outer
-    ''' handler and ends the pass for all remaining orders.
+    ''' fails that order. An error before that (reading the order's key columns) goes to the
+    ''' per-row handler, which also fails only that order.
     ''' </summary>
     Private Sub DoUploadSales_Magento()
         ' Captured once, so every task-log entry written in this pass carries the same timestamp
@@ -115,11 +115,12 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_QAS
                 pbarMaster.Position = 0
 
                 For Each myDR As DataRow In myDT.Rows
+                    Try
                     myAcCARMagentoSalesMID = myDR("AcCARMagentoSalesMID").ToString
                     myLocationCode = myDR("AcLocationID").ToString
 
-                    ' Convert.ToDateTime throws on DBNull. This read is outside the per-order Try,
-                    ' so a null OrderDate stops the whole pass.
+                    ' Convert.ToDateTime throws on DBNull. A null OrderDate goes to the per-row
+                    ' Catch, which marks this order FAILED and moves to the next.
                     myOrderDate = Convert.ToDateTime(myDR("OrderDate"))
                     myMagentoOrderID = myDR("MG_Order_ID").ToString
 
@@ -406,6 +407,13 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Magento_QAS
                         SyncErrorLog.AppendLine("Unable to retrieve Magento Sales Details.")
                         AddToTaskLog(SyncLogDate, myCount, myAcCARMagentoSalesMID, 1, 0, 1, String.Format("Location:{0};Date:{1};Order ID:{2}", myLocationCode, myOrderDate.ToString("yyyy-MM-dd"), myMagentoOrderID), "Unable to retrieve Magento Sales Details.")
                     End If
+                    Catch exRow As Exception
+                        DoAddLog(String.Format("Error:{0}", exRow.Message))
+                        SyncErrorLog.AppendLine(lblProgress.Text)
+                        SyncErrorLog.AppendLine(String.Format("Error:{0}", exRow.Message))
+                        myCaringSAPManager.DoSaveToDatabase_Update_Magento_Sales_Sync_Status(myAcCARMagentoSalesMID, Now, SyncStartDate, Now, "FAILED", exRow.Message, SyncTriggerMethod.ToString(), SyncBy, String.Empty, String.Empty, 0, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty)
+                        AddToTaskLog(SyncLogDate, myCount, myAcCARMagentoSalesMID, 1, 0, 1, String.Format("Location:{0};Order ID:{1};{2}{2}Error:{2}{3}", myLocationCode, myDR("MG_Order_ID").ToString, vbCrLf, exRow.Message), exRow.Message)
+                    End Try
                 Next
                 lblProgress.Text = "Process completed."
             Else

@@ -145,11 +145,12 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
                 pbarMaster.Position = 0
 
                 For Each rowValue In dsSalesUploadH.Rows
+                    Try
 
                     strSalesMID = rowValue("AcCARMagentoSalesMID").ToString
                     strLocationID = rowValue("AcLocationID").ToString
-                    ' Convert.ToDateTime throws on a NULL OrderDate, and the outer handler
-                    ' then ends the loop for every remaining order.
+                    ' Convert.ToDateTime throws on a NULL OrderDate, and the per-row Catch then
+                    ' marks this order FAILED and moves to the next.
                     dteOrderDate = Convert.ToDateTime(rowValue("OrderDate"))
                     strMGOrderID = rowValue("MG_Order_ID").ToString
 
@@ -170,7 +171,7 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
 
                         ' The details call must return at least two tables, items first and
                         ' tenders second. With fewer tables, Tables(1) throws before the inner
-                        ' Try, and the outer handler ends the loop for all remaining orders.
+                        ' Try, and the per-row Catch marks this order FAILED.
                         With dsSalesH_D
                             .Tables(0).TableName = "AcCARMagentoSalesD"
                             .Tables(1).TableName = "AcCARMagentoSalesMTender"
@@ -463,6 +464,13 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
                         Me.SyncErrorLog.AppendLine("Unable to retrieve Magento Sales Details.")
                         AddToTaskLog(strTrxStartDateTime, intRecordCount, strSalesMID, 1, 0, 1, String.Format("Location:{0};Date:{1};Order ID:{2}", strLocationID, dteOrderDate.ToString("yyyy-MM-dd"), strMGOrderID), "Unable to retrieve Magento Sales Details.")
                     End If
+                    Catch exRow As Exception
+                        DoAddLog(String.Format("Error:{0}", exRow.Message))
+                        Me.SyncErrorLog.AppendLine(lblProgress.Text)
+                        Me.SyncErrorLog.AppendLine(String.Format("Error:{0}", exRow.Message))
+                        myProcess.DoSaveToDatabase_Update_Magento_Sales_Sync_Status(strSalesMID, Now, SyncStartDate, Now, "FAILED", exRow.Message, SyncTriggerMethod.ToString, SyncBy, String.Empty, String.Empty, 0, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty)
+                        AddToTaskLog(strTrxStartDateTime, intRecordCount, strSalesMID, 1, 0, 1, String.Format("Location:{0};Order ID:{1};{2}{2}Error:{2}{3}", strLocationID, rowValue("MG_Order_ID").ToString, vbCrLf, exRow.Message), exRow.Message)
+                    End Try
 
                 Next
 
@@ -525,12 +533,13 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
                 pbarMaster.Position = 0
 
                 For Each rowValue In dsSalesUploadH.Rows
+                    Try
 
                     strSalesMID = rowValue("AcCARLazadaSalesMID").ToString
                     strLocationID = rowValue("AcLocationID").ToString
                     strStoreID = rowValue("AcLazadaStoreID").ToString
-                    ' A NULL OrderDate throws here and ends the loop through the outer
-                    ' handler.
+                    ' A NULL OrderDate throws here into the per-row Catch, which marks this
+                    ' order FAILED and moves to the next.
                     dteOrderDate = Convert.ToDateTime(rowValue("OrderDate"))
                     LZD_OrderId = rowValue("LZD_OrderId").ToString
 
@@ -728,6 +737,13 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
                         Me.SyncErrorLog.AppendLine("Unable to retrieve Lazada Sales Details.")
                         AddToTaskLog(strTrxStartDateTime, intRecordCount, LZD_OrderId, 1, 0, 1, String.Format("Location:{0};Store:{1};Date:{2};Order ID:{3}", strLocationID, strStoreID, dteOrderDate.ToString("yyyy-MM-dd"), LZD_OrderId), "Unable to retrieve Lazada Sales Details.")
                     End If
+                    Catch exRow As Exception
+                        DoAddLog(String.Format("Error:{0}", exRow.Message))
+                        Me.SyncErrorLog.AppendLine(lblProgress.Text)
+                        Me.SyncErrorLog.AppendLine(String.Format("Error:{0}", exRow.Message))
+                        myProcess.DoSaveToDatabase_Update_Lazada_Sales_Sync_Status(strSalesMID, Now, SyncStartDate, Now, "FAILED", exRow.Message, SyncTriggerMethod.ToString, SyncBy, String.Empty, String.Empty, 0, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty)
+                        AddToTaskLog(strTrxStartDateTime, intRecordCount, rowValue("LZD_OrderId").ToString, 1, 0, 1, String.Format("Location:{0};Store:{1};Order ID:{2};{3}{3}Error:{3}{4}", strLocationID, strStoreID, rowValue("LZD_OrderId").ToString, vbCrLf, exRow.Message), exRow.Message)
+                    End Try
 
                 Next
 
@@ -790,12 +806,13 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
                 pbarMaster.Position = 0
 
                 For Each rowValue In dsSalesUploadH.Rows
+                    Try
 
                     strSalesMID = rowValue("AcCARShopeeSalesMID").ToString
                     strLocationID = rowValue("AcLocationID").ToString
                     strStoreID = rowValue("AcShopeeStoreID").ToString
-                    ' A NULL OrderDate throws here and ends the loop through the outer
-                    ' handler.
+                    ' A NULL OrderDate throws here into the per-row Catch, which marks this
+                    ' order FAILED and moves to the next.
                     dteOrderDate = Convert.ToDateTime(rowValue("OrderDate"))
                     SHP_OrderSN = rowValue("SHP_OrderSN").ToString
 
@@ -992,6 +1009,13 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_PROD
                         Me.SyncErrorLog.AppendLine("Unable to retrieve Shopee Sales Details.")
                         AddToTaskLog(strTrxStartDateTime, intRecordCount, SHP_OrderSN, 1, 0, 1, String.Format("Location:{0};Store:{1};Date:{2};Order ID:{3}", strLocationID, strStoreID, dteOrderDate.ToString("yyyy-MM-dd"), SHP_OrderSN), "Unable to retrieve Shopee Sales Details.")
                     End If
+                    Catch exRow As Exception
+                        DoAddLog(String.Format("Error:{0}", exRow.Message))
+                        Me.SyncErrorLog.AppendLine(lblProgress.Text)
+                        Me.SyncErrorLog.AppendLine(String.Format("Error:{0}", exRow.Message))
+                        myProcess.DoSaveToDatabase_Update_Shopee_Sales_Sync_Status(strSalesMID, Now, SyncStartDate, Now, "FAILED", exRow.Message, SyncTriggerMethod.ToString, SyncBy, String.Empty, String.Empty, 0, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty)
+                        AddToTaskLog(strTrxStartDateTime, intRecordCount, rowValue("SHP_OrderSN").ToString, 1, 0, 1, String.Format("Location:{0};Store:{1};Order ID:{2};{3}{3}Error:{3}{4}", strLocationID, strStoreID, rowValue("SHP_OrderSN").ToString, vbCrLf, exRow.Message), exRow.Message)
+                    End Try
 
                 Next
 

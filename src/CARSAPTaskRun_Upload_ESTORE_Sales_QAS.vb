@@ -118,8 +118,8 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
             Dim strMsg As String = String.Empty
             ' Building the request and the web-service call share a per-order Try. A conversion
             ' failure there, such as Convert.ToDecimal on a DBNull loyalty or header amount,
-            ' fails only that order. Reading the header row and the details runs under the outer
-            ' Try, so a failure there ends the whole Magento pass.
+            ' fails only that order. Reading the header row and the details runs under a per-row
+            ' Try, so a failure there also fails only that order.
             If mySalesManager.DoGetMagentoSalesReadyUploadHeader(dtMagentoSalesM, strMsg) = True Then
 
                 dtMagentoSalesM.TableName = "AcCARMagentoSalesM"
@@ -131,6 +131,7 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                 pbarMaster.Position = 0
 
                 For Each myRow As DataRow In dtMagentoSalesM.Rows
+                    Try
                     ThisMG_QAS_ESTORE_Sales_MID = myRow.Item("AcCARMagentoSalesMID").ToString
                     ThisLocationID = myRow.Item("AcLocationID").ToString
                     ThisOrderDate = Convert.ToDateTime(myRow.Item("OrderDate"))
@@ -465,6 +466,13 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                         SyncErrorLog.AppendLine("Unable to retrieve Magento Sales Details.")
                         AddToTaskLog(strLogDateStamp, intLogCount, ThisMG_QAS_ESTORE_Sales_MID, 1, 0, 1, $"Location:{ThisLocationID};Date:{ThisOrderDate.ToString("yyyy-MM-dd")};Order ID:{ThisMG_Order_ID}", "Unable to retrieve Magento Sales Details.")
                     End If
+                    Catch exRow As Exception
+                        DoAddLog($"Error:{exRow.Message}")
+                        SyncErrorLog.AppendLine(lblProgress.Text)
+                        SyncErrorLog.AppendLine($"Error:{exRow.Message}")
+                        mySalesManager.DoSaveToDatabase_Update_Magento_Sales_Sync_Status(ThisMG_QAS_ESTORE_Sales_MID, Now, SyncStartDate, Now, "FAILED", exRow.Message, Me.SyncTriggerMethod.ToString, Me.SyncBy, String.Empty, String.Empty, 0, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty)
+                        AddToTaskLog(strLogDateStamp, intLogCount, ThisMG_QAS_ESTORE_Sales_MID, 1, 0, 1, $"Location:{ThisLocationID};Order ID:{myRow.Item("MG_Order_ID").ToString};{vbNewLine}{vbNewLine}Error:{vbNewLine}{exRow.Message}", exRow.Message)
+                    End Try
 
                 Next
                 lblProgress.Text = "Process completed."
@@ -528,6 +536,7 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                 pbarMaster.Position = 0
 
                 For Each myRow As DataRow In dtLazadaSalesM.Rows
+                    Try
                     ThisLZD_QAS_ESTORE_Sales_MID = myRow.Item("AcCARLazadaSalesMID").ToString
                     ThisLocationID = myRow.Item("AcLocationID").ToString
                     ' The store ID appears only in the progress text, the task-log remarks and the
@@ -716,6 +725,13 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                         SyncErrorLog.AppendLine("Unable to retrieve Lazada Sales Details.")
                         AddToTaskLog(strLogDateStamp, intLogCount, ThisLZD_Order_ID, 1, 0, 1, $"Location:{ThisLocationID};Store:{ThisStoreID};Date:{ThisOrderDate.ToString("yyyy-MM-dd")};Order ID:{ThisLZD_Order_ID}", "Unable to retrieve Lazada Sales Details.")
                     End If
+                    Catch exRow As Exception
+                        DoAddLog($"Error:{exRow.Message}")
+                        SyncErrorLog.AppendLine(lblProgress.Text)
+                        SyncErrorLog.AppendLine($"Error:{exRow.Message}")
+                        mySalesManager.DoSaveToDatabase_Update_Lazada_Sales_Sync_Status(ThisLZD_QAS_ESTORE_Sales_MID, Now, SyncStartDate, Now, "FAILED", exRow.Message, Me.SyncTriggerMethod.ToString, Me.SyncBy, String.Empty, String.Empty, 0, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty)
+                        AddToTaskLog(strLogDateStamp, intLogCount, myRow.Item("LZD_OrderId").ToString, 1, 0, 1, $"Location:{ThisLocationID};Store:{ThisStoreID};Order ID:{myRow.Item("LZD_OrderId").ToString};{vbNewLine}{vbNewLine}Error:{vbNewLine}{exRow.Message}", exRow.Message)
+                    End Try
 
                 Next
                 lblProgress.Text = "Process completed."
@@ -779,6 +795,7 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                 pbarMaster.Position = 0
 
                 For Each myRow As DataRow In dtShopeeSalesM.Rows
+                    Try
                     ThisShopee_QAS_ESTORE_Sales_MID = myRow.Item("AcCARShopeeSalesMID").ToString
                     ThisLocationID = myRow.Item("AcLocationID").ToString
                     ThisStoreID = myRow.Item("AcShopeeStoreID").ToString
@@ -964,6 +981,13 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                         SyncErrorLog.AppendLine("Unable to retrieve Shopee Sales Details.")
                         AddToTaskLog(strLogDateStamp, intLogCount, ThisSHP_Order_ID, 1, 0, 1, $"Location:{ThisLocationID};Store:{ThisStoreID};Date:{ThisOrderDate.ToString("yyyy-MM-dd")};Order ID:{ThisSHP_Order_ID}", "Unable to retrieve Shopee Sales Details.")
                     End If
+                    Catch exRow As Exception
+                        DoAddLog($"Error:{exRow.Message}")
+                        SyncErrorLog.AppendLine(lblProgress.Text)
+                        SyncErrorLog.AppendLine($"Error:{exRow.Message}")
+                        mySalesManager.DoSaveToDatabase_Update_Shopee_Sales_Sync_Status(ThisShopee_QAS_ESTORE_Sales_MID, Now, SyncStartDate, Now, "FAILED", exRow.Message, Me.SyncTriggerMethod.ToString, Me.SyncBy, String.Empty, String.Empty, 0, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty)
+                        AddToTaskLog(strLogDateStamp, intLogCount, myRow.Item("SHP_OrderSN").ToString, 1, 0, 1, $"Location:{ThisLocationID};Store:{ThisStoreID};Order ID:{myRow.Item("SHP_OrderSN").ToString};{vbNewLine}{vbNewLine}Error:{vbNewLine}{exRow.Message}", exRow.Message)
+                    End Try
 
                 Next
                 lblProgress.Text = "Process completed."

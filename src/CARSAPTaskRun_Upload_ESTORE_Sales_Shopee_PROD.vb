@@ -90,9 +90,10 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Shopee_PROD
                 pbarMaster.Properties.Maximum = rowCount
                 pbarMaster.Position = 0
 
-                ' A DBNull in OrderDate makes Convert.ToDateTime throw here. The outer Catch then
-                ' stops all remaining orders, not just this one.
+                ' A DBNull in OrderDate makes Convert.ToDateTime throw here. The per-row Catch then
+                ' marks this order FAILED and moves to the next.
                 For Each rowAcCARShopeeSalesM As DataRow In dtAcCARShopeeSalesM.Rows
+                    Try
 
                     tmpAcCARShopeeSalesMID = rowAcCARShopeeSalesM("AcCARShopeeSalesMID").ToString
                     tmpAcLocationID = rowAcCARShopeeSalesM("AcLocationID").ToString
@@ -321,6 +322,13 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Shopee_PROD
                         SyncErrorLog.AppendLine("Unable to retrieve Shopee Sales Details.")
                         AddToTaskLog(NowStartTime, TotalSyncRecords, tmpSHP_OrderSN, 1, 0, 1, String.Format("Location:{0};Store:{1};Date:{2};Order ID:{3}", tmpAcLocationID, tmpAcShopeeStoreID, tmpOrderDate.ToString("yyyy-MM-dd"), tmpSHP_OrderSN), "Unable to retrieve Shopee Sales Details.")
                     End If
+                    Catch exRow As Exception
+                        DoAddLog(String.Format("Error:{0}", exRow.Message))
+                        SyncErrorLog.AppendLine(lblProgress.Text)
+                        SyncErrorLog.AppendLine(String.Format("Error:{0}", exRow.Message))
+                        myCaringSAPManager.DoSaveToDatabase_Update_Shopee_Sales_Sync_Status(tmpAcCARShopeeSalesMID, Now, SyncStartDate, Now, "FAILED", exRow.Message, SyncTriggerMethod.ToString, SyncBy, String.Empty, String.Empty, 0, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty)
+                        AddToTaskLog(NowStartTime, TotalSyncRecords, rowAcCARShopeeSalesM("SHP_OrderSN").ToString, 1, 0, 1, String.Format("Location:{0};Store:{1};Order ID:{2};{3}{3}Error:{3}{4}", tmpAcLocationID, tmpAcShopeeStoreID, rowAcCARShopeeSalesM("SHP_OrderSN").ToString, vbCrLf, exRow.Message), exRow.Message)
+                    End Try
 
 
                 Next

@@ -91,6 +91,7 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Shopee_QAS
                 Me.pbarMaster.Position = 0
 
                 For Each dr As DataRow In dt.Rows
+                    Try
                     sDOCID = dr("AcCARShopeeSalesMID").ToString
                     sLocationID = dr("AcLocationID").ToString
                     sStoreID = dr("AcShopeeStoreID").ToString
@@ -116,7 +117,8 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Shopee_QAS
                         Dim sb_msg = New StringBuilder
 
                         ' A failure here is recorded against this order only, and the loop goes on
-                        ' to the next order. Errors outside this block end the whole run instead.
+                        ' to the next order. Errors outside this block go to the per-row Catch,
+                        ' which also fails only this order.
                         Try
 
                         Dim dt_items = New List(Of sap_ws.DT_ECOMM_ORDERRECORDItem)
@@ -270,6 +272,13 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_Shopee_QAS
                         Me.SyncErrorLog.AppendLine("Unable to retrieve Shopee Sales Details.")
                         Me.AddToTaskLog(sStartDateTime, iLogCount, sOrderID, 1, 0, 1, String.Format("Location:{0};Store:{1};Date:{2};Order ID:{3}", sLocationID, sStoreID, sOrderDate.ToString("yyyy-MM-dd"), sOrderID), "Unable to retrieve Shopee Sales Details.")
                     End If
+                    Catch exRow As Exception
+                        Me.DoAddLog(String.Format("Error:{0}", exRow.Message))
+                        Me.SyncErrorLog.AppendLine(Me.lblProgress.Text)
+                        Me.SyncErrorLog.AppendLine(String.Format("Error:{0}", exRow.Message))
+                        md.DoSaveToDatabase_Update_Shopee_Sales_Sync_Status(sDOCID, Date.Now, Me.SyncStartDate, Date.Now, "FAILED", exRow.Message, Me.SyncTriggerMethod.ToString, Me.SyncBy, String.Empty, String.Empty, 0, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty)
+                        Me.AddToTaskLog(sStartDateTime, iLogCount, dr("SHP_OrderSN").ToString, 1, 0, 1, String.Format("Location:{0};Store:{1};Order ID:{2};{3}{3}Error:{3}{4}", sLocationID, sStoreID, dr("SHP_OrderSN").ToString, vbCrLf, exRow.Message), exRow.Message)
+                    End Try
                 Next
             Else
                 Me.lblProgress.Text = "Process completed with errors."

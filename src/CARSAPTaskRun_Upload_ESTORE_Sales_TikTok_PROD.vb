@@ -104,6 +104,7 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_TikTok_PROD
                 pbarMaster.Position = 0
 
                 For Each row As DataRow In dtSalesHead.Rows
+                    Try
                     strStoreSalesMID = row("AcCARTikTokSalesMID").ToString
                     strAcLocationID = row("AcLocationID").ToString
                     strAcTikTokStoreID = row("AcTikTokStoreID").ToString
@@ -291,6 +292,17 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_TikTok_PROD
                         AddToTaskLog(strSyncStartDate, lngRecordCntr, strOrderID, 1, 0, 1, String.Format("Location:{0};Store:{1};Date:{2};Order ID:{3}",
                                                                                                strAcLocationID, strAcTikTokStoreID, datOrderDate.ToString("yyyy-MM-dd"), strOrderID), "Unable to retrieve TikTok Sales Details.")
                     End If
+                    Catch exRow As Exception
+                        DoAddLog(String.Format("Error:{0}", exRow.Message))
+                        SyncErrorLog.AppendLine(lblProgress.Text)
+                        SyncErrorLog.AppendLine(String.Format("Error:{0}", exRow.Message))
+                        SAPManager.DoSaveToDatabase_Update_TikTok_Sales_Sync_Status(strStoreSalesMID, Now, SyncStartDate, Now, "FAILED", exRow.Message,
+                                        SyncTriggerMethod.ToString, SyncBy, String.Empty, String.Empty, 0,
+                                        String.Empty, String.Empty, String.Empty, String.Empty,
+                                        String.Empty, String.Empty, String.Empty, String.Empty, String.Empty)
+                        AddToTaskLog(strSyncStartDate, lngRecordCntr, row("TT_OrderID").ToString, 1, 0, 1, String.Format("Location:{0};Store:{1};Order ID:{2};{3}{3}Error:{3}{4}",
+                                                                                               strAcLocationID, strAcTikTokStoreID, row("TT_OrderID").ToString, vbCrLf, exRow.Message), exRow.Message)
+                    End Try
 
 
                 Next

@@ -43,4 +43,26 @@ Public Class CARSAPImportTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub LazadaSalesUpload_AnOrderWithoutADateFailsAndTheNextIsStillSent()
+        Using myDb As New ScriptedDatabase()
+            Dim strHeader As String = "AcCARLazadaSalesMID,AcLocationID,AcLazadaStoreID,OrderDate,LZD_OrderId,Operation,AcCustomerID,Reference,OrderDateTime,HeaderDiscount,ShippingFee,CommissionAmount,Courier,CourierTracking"
+            myDb.Answer("pfGetAcCARLazadaSalesMReadyUpload", JobTestData.NewTable(strHeader,
+                New Object() {"L1", "S01", "LZ1", DBNull.Value, "LZD-1", "C", "CUST1", "REF-1", "2026-01-15", 0D, 5D, 1D, "J&T", "T1"},
+                New Object() {"L2", "S01", "LZ1", "2026-01-15", "LZD-2", "C", "CUST1", "REF-2", "2026-01-15", 0D, 5D, 1D, "J&T", "T2"}))
+            myDb.Answer("pfGetAcCARLazadaSalesDetailsReadyUploadByDocumentNo", JobTestData.NewTable("ItemNo,AcStockID,AcStockUOMID,Quantity,AcLocationID,TotalBeforeDiscount,TotalAfterDiscount,TaxAmount,AcTaxID,CancelReason",
+                New Object() {"1", "A1", "EA", 2D, "S01", 20D, 18D, 1D, "SR", ""}))
+            Dim myManager As CARSAPTaskManager = NewManager(myDb, JobTestData.NewFolder())
+            myManager.ServiceUrl = "http://localhost:" & JobTestData.FreePort() & "/"
+            myManager.ServiceUsername = "user1"
+            myManager.ServicePassword = New CARSAPTaskRun_Upload_ESTORE_Sales_Lazada_QAS().EncryptData("pw1")
+
+            Assert.True(myManager.DoTask_CARING_UPLOAD_ESTORE_SALES_LAZADA_QAS())
+
+            Dim strStatuses As List(Of String) = myDb.Requests.Where(Function(r) r.StartsWith("pfAcCARLazadaSalesMUpdateSyncStatus")).ToList()
+            Assert.Equal("FAILED", JobTestData.ValueOf(strStatuses.Single(Function(r) JobTestData.ValueOf(r, "AcCARLazadaSalesMID") = "L1"), "SyncStatus"))
+            Assert.Contains("REF-2", JobTestData.ValueOf(strStatuses.Single(Function(r) JobTestData.ValueOf(r, "AcCARLazadaSalesMID") = "L2"), "RequestMessageJson"))
+        End Using
+    End Sub
+
 End Class

@@ -165,4 +165,85 @@ Public Class ShopeeTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Runs one SmartSyncManager job as the task processor does, on the AcShopeeStore rows of the
+    ''' shop IDs given (stores SP1, SP2, ... in that order), their API URL the local server.
+    ''' </summary>
+    Private Shared Function DoRunJob(paramServer As LocalHttpServer, paramDb As ScriptedDatabase, paramJob As Func(Of SmartSyncManager, SqlClient.SqlConnection, String), ParamArray paramShopIDs As String()) As String
+        Dim myRows As Object()() = paramShopIDs.Select(Function(s, n) New Object() {"SP" & (n + 1).ToString(), "HQ", "Shop", "Y", "2001", "PKEY", s, "", "", "MY", "TOKEN", "", Now, Now, 0, Now, Now, "",
+                                                                                  paramServer.BaseUrl, 1, "N", "N"}).ToArray()
+        paramDb.Answer("SELECT TOP(1) ShopeeAccessToken", JobTestData.NewTable("ShopeeAccessToken", {"TOKEN"}))
+        paramDb.Answer("FROM AcShopeeStore", JobTestData.NewTable("AcShopeeStoreID,AcCompanyID,ACShopeeStoreDesc,IsActive,ShopeePartnerID,ShopeePartnerKey,ShopeeShopID,ShopeeShopName,ShopeeShopDescription," &
+                                                                  "ShopeeShopCountry,ShopeeAccessToken,RefreshToken,RefreshTokenDateGenerated,RefreshTokenDateExpire,AccessTokenExpireIn,AccessTokenDateExpiry," &
+                                                                  "AccessTokenDateGenerated,ShopeeAuthorizeCode,ShopeeAPIURL,SHP_OrderDownloadFromDays,IsMatchWithStockID,IsMatchWithBarcode", myRows))
+        Using myProcessor As New SmartTaskProcessor(), myConnection As New SqlClient.SqlConnection(paramDb.ConnectionString)
+            myProcessor.tmrTaskExecutor.Enabled = False
+            Dim drQueue As DataRow = myProcessor.dsTaskQueue.Tables("TaskQueue").NewRow()
+            drQueue("DBConnectionString") = paramDb.ConnectionString
+            myConnection.Open()
+            Return paramJob(New SmartSyncManager(drQueue) With {.pbarMaster = myProcessor.pbarMaster, .lblProgress = myProcessor.lblProgress}, myConnection)
+        End Using
+    End Function
+
+    ''' <summary>Every value a procedure call passed for paramName, in order.</summary>
+    Private Shared Function DoValuesOf(paramCall As String, paramName As String) As String()
+        Return Text.RegularExpressions.Regex.Matches(paramCall, " @" & paramName & "=([^\x01]*)").Cast(Of Text.RegularExpressions.Match)().Select(Function(m) m.Groups(1).Value).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub DownloadOrders_StoresTheBuyerTotalOfAnOrderPaidWithoutCoins_AndReportsAStoreWhoseOrderListFails()
+        Using myServer As New LocalHttpServer(
+            Function(r)
+                If r.Path.EndsWith("/get_order_list") Then
+                    If r.Query("shop_id") = "4004" Then Return Tuple.Create(500, "{""error"":""error_server"",""message"":""Something went wrong.""}")
+                    Return LocalHttpServer.Ok("{""error"":"""",""response"":{""more"":false,""order_list"":[{""order_sn"":""SN1""}]}}")
+                End If
+                If r.Path.EndsWith("/get_escrow_detail") Then
+                    Return LocalHttpServer.Ok("{""error"":"""",""response"":{""order_sn"":""SN1"",""buyer_payment_info"":{""shipping_fee"":5.0}," &
+                                              """order_income"":{""buyer_total_amount"":50.5,""coins"":0,""escrow_amount"":40.1,""seller_voucher_code"":[],""items"":[]}}}")
+                End If
+                If r.Path.EndsWith("/get_tracking_number") Then Return LocalHttpServer.Ok("{""error"":"""",""response"":{""tracking_number"":""TRK1""}}")
+                Return LocalHttpServer.Ok("{""error"":"""",""response"":{""order_list"":[]}}")
+            End Function),
+              myDb As New ScriptedDatabase()
+
+            Dim strResult As String = DoRunJob(myServer, myDb, Function(s, c) s.DoProcess_Download_Shopee_Orders(c), "3003", "4004")
+
+            Dim strEscrow As String = myDb.Requests.Single(Function(r) r.StartsWith("pfMarketplaceShopeeEscrowMAddNewUpdateExists"))
+            Assert.Equal("50.5", JobTestData.ValueOf(strEscrow, "SHP_Total_Amount"))
+            ' The second store's failed order list reaches the returned text.
+            Assert.Contains("Error downloading orders from SP2", strResult)
+            Assert.Contains("error_server Something went wrong.", strResult)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DownloadProducts_StockAtTwoLocationsAndAVariantWithoutPrice_SendEachParameterOnce()
+        Using myServer As New LocalHttpServer(
+            Function(r)
+                If r.Path.EndsWith("/get_item_list") Then Return LocalHttpServer.Ok("{""error"":"""",""response"":{""has_next_page"":false,""item"":[{""item_id"":111}]}}")
+                If r.Path.EndsWith("/get_item_base_info") Then
+                    Return LocalHttpServer.Ok("{""error"":"""",""response"":{""item_list"":[{""item_id"":111,""item_name"":""Mug"",""item_sku"":""SKU-1"",""item_status"":""NORMAL""," &
+                                              """description_type"":""normal"",""description"":""A mug"",""price_info"":[{""currency"":""MYR"",""original_price"":20,""current_price"":18}]," &
+                                              """stock_info_v2"":{""seller_stock"":[{""location_id"":""L1"",""stock"":3},{""location_id"":""L2"",""stock"":4}]}," &
+                                              """image"":{""image_url_list"":[]},""weight"":""0.5"",""dimension"":{},""has_model"":true}]}}")
+                End If
+                Return LocalHttpServer.Ok("{""error"":"""",""response"":{""model"":[{""model_id"":222,""model_sku"":""SKU-1-R"",""model_name"":""Red""," &
+                                          """stock_info_v2"":{""summary_info"":{},""seller_stock"":[{""location_id"":""L1"",""stock"":5},{""location_id"":""L2"",""stock"":6}]},""pre_order"":{}}]}}")
+            End Function),
+              myDb As New ScriptedDatabase()
+
+            Dim strResult As String = DoRunJob(myServer, myDb, Function(s, c) s.DoProcess_Download_Shopee_Products(c), "3003")
+
+            Assert.Equal(String.Empty, strResult)
+            ' Stock held at two locations goes as one summed value, and a variant without price
+            ' info sends its price once, as 0.
+            Dim strProduct As String = myDb.Requests.Single(Function(r) r.StartsWith("pfMarketplaceShopeeProductAddNewUpdateExists"))
+            Assert.Equal({"7"}, DoValuesOf(strProduct, "SHP_Stock"))
+            Dim strVariant As String = myDb.Requests.Single(Function(r) r.StartsWith("pfMarketplaceShopeeProductVarianceAddNewUpdateExists"))
+            Assert.Equal({"11"}, DoValuesOf(strVariant, "SHP_Variation_Stock"))
+            Assert.Equal({"0"}, DoValuesOf(strVariant, "SHP_Variation_Price"))
+        End Using
+    End Sub
+
 End Class

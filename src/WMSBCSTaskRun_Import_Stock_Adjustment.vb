@@ -15,6 +15,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Adjustment
     Private myConnection As New SqlConnection
     Private strStoreProcName_MasterData As String = "pfWMSBCSImportStockAdjustmentM"
     Private strStoreProcName_DetailData As String = "pfWMSBCSImportStockAdjustmentD"
+    Private myTransaction As SqlTransaction
 
     Public Overrides Sub RunProcess(paramSyncTriggerMethod As SyncTriggerMethodEnum)
         MyBase.RunProcess(paramSyncTriggerMethod)
@@ -31,6 +32,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Adjustment
         ' closed after the file loop.
         myConnection = New SqlConnection(myDBConnection.DBConnectionString)
         myConnection.Open()
+        Try
 
         'Get Stored Proc Name settings
         Dim strParamType As String = "MasterData"
@@ -128,6 +130,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Adjustment
                             'control this stmt to control the document import
                             If IsImportFileByWMSCompanyCode = "Y" Then
                                 If .CompanyCode <> WMSCompanyCode Then
+                                    myLineReader.Dispose()
                                     Exit Do
                                 End If
                             End If
@@ -279,12 +282,15 @@ Public Class WMSBCSTaskRun_Import_Stock_Adjustment
                 Application.DoEvents()
 
                 ' Order: master row, then the detail script in one batch, then posting by AdjNo.
-                ' These are separate commands.
+                ' These are separate commands in one transaction.
+                myTransaction = myConnection.BeginTransaction()
+                Try
                 AddToDocumentMaster(myStockAdj)
 
                 Dim cmdStockAdj As New SqlCommand(sbf.ToString, myConnection) With {
                     .CommandType = CommandType.Text,
-                    .CommandTimeout = 600
+                    .CommandTimeout = 600,
+                    .Transaction = myTransaction
                 }
                 cmdStockAdj.ExecuteNonQuery()
 
@@ -295,9 +301,17 @@ Public Class WMSBCSTaskRun_Import_Stock_Adjustment
 
                 Dim cmdPostDoc As New SqlCommand(sbfPost.ToString, myConnection) With {
                     .CommandType = CommandType.Text,
-                    .CommandTimeout = 600
+                    .CommandTimeout = 600,
+                    .Transaction = myTransaction
                 }
                 cmdPostDoc.ExecuteNonQuery()
+                myTransaction.Commit()
+                Catch
+                    If myTransaction.Connection IsNot Nothing Then myTransaction.Rollback()
+                    Throw
+                Finally
+                    myTransaction = Nothing
+                End Try
 
                 ' Error count 0 marks a successful import.
                 AddToTaskLog(strFileName, intTotalRow, intCounter, 0, String.Empty, System.IO.File.ReadAllText(strFileName))
@@ -310,7 +324,9 @@ Public Class WMSBCSTaskRun_Import_Stock_Adjustment
 
         Next
 
-        myConnection.Close()
+        Finally
+            myConnection.Close()
+        End Try
 
         pbarMaster.Position = pbarMaster.Properties.Maximum
 
@@ -399,6 +415,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Adjustment
         With objcmd
             .CommandType = CommandType.StoredProcedure
             .CommandTimeout = 600
+            .Transaction = myTransaction
             With paramStockAdjM
                 objcmd.Parameters.AddWithValue("AdjNo", .AdjNo)
                 objcmd.Parameters.AddWithValue("WarehouseCode", .WarehouseCode)

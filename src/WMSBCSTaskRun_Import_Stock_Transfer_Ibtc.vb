@@ -15,6 +15,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Ibtc
 
     Private Const TransferType As String = "IBTC"
     Private myConnection As New System.Data.SqlClient.SqlConnection
+    Private myTransaction As SqlTransaction
     ''' <summary>
     ''' These names are only the fallbacks. DoSyncData replaces them with the configured names
     ''' for this task when those exist.
@@ -48,9 +49,10 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Ibtc
         MyBase.DoSyncData()
 
         ' One connection serves every file in this run. All the lookups and saves go through
-        ' it, and it is closed only after the last file.
+        ' it, and it is closed after the last file or when a file throws.
         myConnection = New SqlConnection(myDBConnection.DBConnectionString)
         myConnection.Open()
+        Try
 
         strParamName = "MasterData"
         strParamCode = "DetailData"
@@ -81,6 +83,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Ibtc
             pbarMaster.Position = 0
 
             Dim myFileReader As New StreamReader(tmpFileName, System.Text.Encoding.UTF8)
+            Try
             Dim tmpLine As String
             ' RowCount stays at 1 until a header has been read. Leading blank lines therefore
             ' do not stop the first non-blank line from becoming the header.
@@ -343,10 +346,12 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Ibtc
                 Application.DoEvents()
 
                 'Import Stock Transfer into Stock Transit Document
+                myTransaction = myConnection.BeginTransaction()
                 AddToDocumentMaster(myStockTransferM)
 
                 Dim myInsertDetailCommand As New SqlClient.SqlCommand(myOutput.ToString, myConnection)
                 myInsertDetailCommand.CommandType = CommandType.Text
+                myInsertDetailCommand.Transaction = myTransaction
                 ' The detail batch can hold one EXEC per line, so the timeout is long (600
                 ' seconds).
                 myInsertDetailCommand.CommandTimeout = 600
@@ -362,7 +367,9 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Ibtc
                 Dim myInsertCopyCommand As New SqlClient.SqlCommand(myStockCommand.ToString, myConnection)
                 myInsertCopyCommand.CommandType = CommandType.Text
                 myInsertCopyCommand.CommandTimeout = 600
+                myInsertCopyCommand.Transaction = myTransaction
                 myInsertCopyCommand.ExecuteNonQuery()
+                myTransaction.Commit()
 
                 AddToTaskLog(tmpFileName, intTotalCount, intRunningNo, 0, String.Empty, File.ReadAllText(tmpFileName))
 
@@ -373,9 +380,14 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Ibtc
                 MoveFile(tmpFileName, TaskStatus.Processed)
 
             End If
+            Finally
+                myFileReader.Dispose()
+            End Try
         Next
 
+        Finally
         myConnection.Close()
+        End Try
         pbarMaster.Position = pbarMaster.Properties.Maximum
 
     End Sub
@@ -505,6 +517,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Ibtc
         Dim myCommand As New SqlClient.SqlCommand(strStoreProcName_MasterData, myConnection)
         myCommand.CommandType = CommandType.StoredProcedure
         myCommand.CommandTimeout = 600
+        myCommand.Transaction = myTransaction
 
         With paramStockTransferM
             myCommand.Parameters.AddWithValue("DocumentNo", .ReceiptNo)

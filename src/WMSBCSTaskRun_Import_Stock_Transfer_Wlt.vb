@@ -32,6 +32,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Wlt
         MyBase.DoSyncData()
         myConnection = New SqlClient.SqlConnection(myDBConnection.DBConnectionString)
         myConnection.Open()
+        Try
 
         Dim strRecordType_MasterData As String = "MasterData"
         Dim strRecordType_DetailData As String = "DetailData"
@@ -64,6 +65,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Wlt
 
             ' This reader holds the file open, and it is disposed before every MoveFile call.
             Dim myFileStream As New System.IO.StreamReader(objFile, Text.Encoding.UTF8)
+            Try
 
             Dim strLine As String
             Dim ItemNo As Integer = 1
@@ -100,7 +102,13 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Wlt
                 ' processed. If none were accepted, the file stays in the folder.
                 If objRecord(0).ToString.ToUpper <> "TRANSFER" Then Exit Do
 
-                If ItemNo = 1 Then
+                ' A line needs at least 13 fields. A shorter one, header line included, fails the
+                ' file instead of throwing.
+                If objRecord.Length < 13 Then
+                    ErrorFound = True
+                    SyncStatus = SyncStatusEnum.Failed
+                    SyncErrorLog.AppendLine(String.Format("Incorrect number of fields: {0}", objRecord.Length))
+                ElseIf ItemNo = 1 Then
                     With dtStockTransferM
                         .DocumentType = objRecord(0).ToString
                         .OrderType = objRecord(1).ToString
@@ -303,8 +311,8 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Wlt
                     End If
 
                 Else
-                    ' Reached only when the header line itself failed validation, so no item from
-                    ' it was queued.
+                    ' Reached when the header line failed validation or a line has too few fields.
+                    ' Nothing queued from the file is saved.
                     AddToTaskLog(objFile, totalCounter, tempCounter, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), strLine), IO.File.ReadAllText(objFile))
                     myFileStream.Dispose()
                     MoveFile(objFile, TaskStatus.Err)
@@ -346,10 +354,13 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Wlt
                 MoveFile(objFile, TaskStatus.Processed)
 
             End If
-
+            Finally
+                myFileStream.Dispose()
+            End Try
         Next
-
-        myConnection.Close()
+        Finally
+            myConnection.Close()
+        End Try
         pbarMaster.Position = pbarMaster.Properties.Maximum
     End Sub
     ''' <summary>

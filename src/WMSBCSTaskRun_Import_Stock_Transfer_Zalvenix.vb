@@ -20,6 +20,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Zalvenix
 
 
     Private myConnection As New SqlClient.SqlConnection
+    Private myTransaction As SqlClient.SqlTransaction
     ''' <summary>
     ''' Default procedure names. DoSyncData replaces them with the names configured for this task,
     ''' if there are any.
@@ -44,6 +45,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Zalvenix
         ' after the last file.
         myConnection = New SqlClient.SqlConnection(myDBConnection.DBConnectionString)
         myConnection.Open()
+        Try
 
         Dim strProcessName As String = "MasterData"
         Dim strProcessName1 As String = "DetailData"
@@ -82,6 +84,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Zalvenix
             Dim intHeaderRecNo As Integer = 1
             strLine = sr.ReadLine()
             Dim stockTransferM As New AcStockTransferM_ZALVENIX
+            Try
 
             While Not strLine Is Nothing
 
@@ -110,9 +113,16 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Zalvenix
 
                 End If
 
+                ' A record with fewer than 14 fields fails the file and is logged below.
+                If Record.Length < 14 Then
+                    blnErr = True
+                    SyncStatus = SyncStatusEnum.Failed
+                    SyncErrorLog.AppendLine($"Incorrect number of fields: {Record.Length}")
+                End If
+
                 ' The first record supplies the header. It is then also processed as the first
                 ' line below.
-                If intHeaderRecNo = 1 Then
+                If intHeaderRecNo = 1 AndAlso Not blnErr Then
 
                     With stockTransferM
                         .DocumentType = Record(0).ToString
@@ -210,13 +220,24 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Zalvenix
                     With objStDetail
 
                         .ShippedDt = stockTransferM.ShippedDt
-                        ' Non-numeric item numbers or quantities throw here. Convert.ToDecimal
+                        ' A non-numeric item number or quantity fails the file. Convert.ToDecimal
                         ' reads the quantity using the current culture.
+                        Try
                         .HostDetailNo = CType(Record(9).ToString, Integer)
                         .SKU = Record(10).ToString
                         .Fullname = Record(11).ToString
                         .ReceivedQty = Convert.ToDecimal(Record(12).ToString)
                         .UOM = Record(13).ToString
+                        Catch ex As Exception
+                            blnErr = True
+                            SyncStatus = SyncStatusEnum.Failed
+                            SyncErrorLog.AppendLine($"Incorrect line format: {ex.Message}")
+                            strLOG.Clear()
+                            AddToTaskLog(strFile, TotalCount, intRecCount, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), strLine), File.ReadAllText(strFile))
+                            sr.Dispose()
+                            MoveFile(strFile, TaskStatus.Err)
+                            Exit While
+                        End Try
                         .AcCompanyID = AcCompanyID
                         .UserID = "PROCESS MANAGER"
 
@@ -326,6 +347,9 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Zalvenix
                 End If
 
             End While
+            Finally
+                sr.Dispose()
+            End Try
 
             ' Save order is: header procedure, then the line batch, then posting, which runs once
             ' the header and all lines are in.
@@ -336,8 +360,10 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Zalvenix
 
                     SetProgressText(String.Format("Saving Document {0} ...", stockTransferM.SONo))
                     Application.DoEvents()
+                    myTransaction = myConnection.BeginTransaction()
+                    Try
                     AddToDocumentMaster(stockTransferM)
-                    With New SqlClient.SqlCommand(strLOG.ToString, myConnection)
+                    With New SqlClient.SqlCommand(strLOG.ToString, myConnection, myTransaction)
                         .CommandType = CommandType.Text
                         .CommandTimeout = 600 '10 minutes
                         .ExecuteNonQuery()
@@ -349,11 +375,16 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Zalvenix
                         strLogPost.AppendLine(.GenerateScript(False))
                     End With
 
-                    With New SqlClient.SqlCommand(strLogPost.ToString, myConnection)
+                    With New SqlClient.SqlCommand(strLogPost.ToString, myConnection, myTransaction)
                         .CommandType = CommandType.Text
                         .CommandTimeout = 600 '10 minutes
                         .ExecuteNonQuery()
                     End With
+                    myTransaction.Commit()
+                    Catch ex As Exception
+                        If myTransaction.Connection IsNot Nothing Then myTransaction.Rollback()
+                        Throw
+                    End Try
 
                     AddToTaskLog(strFile, TotalCount, intRecCount, 0, String.Empty, File.ReadAllText(strFile))
                     sr.Dispose()
@@ -364,7 +395,9 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Zalvenix
 
         Next
 
-        myConnection.Close()
+        Finally
+            myConnection.Close()
+        End Try
         pbarMaster.Position = pbarMaster.Properties.Maximum
 
     End Sub
@@ -486,6 +519,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Zalvenix
         With cmdMaster
             .CommandType = CommandType.StoredProcedure
             .CommandTimeout = 600 '10 minutes
+            .Transaction = myTransaction
 
             With paramStockTransferM
                 cmdMaster.Parameters.AddWithValue("DocumentNo", .SONo)

@@ -42,6 +42,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transit_Ibtc
 
         myConnection = New SqlConnection(myDBConnection.DBConnectionString)
         myConnection.Open()
+        Try
 
         'Get corresponding StoredProcName for specific CompanyID
         Dim MasterDataSPType As String = "MasterData"
@@ -89,6 +90,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transit_Ibtc
 
             Dim objStockTransitM_IBTC As AcStockTransitM_IBTC = New AcStockTransitM_IBTC
 
+            Try
             Do While Not strRowString Is Nothing
 
                 'Increase record count, to display on screen --> reading record [xx / xx] ...
@@ -322,6 +324,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transit_Ibtc
                         sbScript.AppendLine(myCommand.GenerateScript(False))
 
                         RecordID += 1
+                        RowDetailIndex += 1
 
                         'Read next line
                         strRowString = fileReader.ReadLine()
@@ -363,6 +366,9 @@ Public Class WMSBCSTaskRun_Import_Stock_Transit_Ibtc
 
 
             Loop
+            Finally
+                fileReader.Dispose()
+            End Try
 
             If Not blnError Then
                 ' When the first line is not TRANSIT or the company code does not match, nothing
@@ -408,7 +414,9 @@ Public Class WMSBCSTaskRun_Import_Stock_Transit_Ibtc
 
         Next
 
-        myConnection.Close()
+        Finally
+            myConnection.Close()
+        End Try
 
         'Display progress bar's status to 100%
         pbarMaster.Position = pbarMaster.Properties.Maximum

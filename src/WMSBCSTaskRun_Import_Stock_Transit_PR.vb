@@ -12,6 +12,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transit_Pr
 
     Private Const TransitType As String = "PR"
     Private myConnection As New SqlConnection
+    Private myTransaction As SqlTransaction
     ''' <summary>
     ''' These defaults are replaced at the start of DoSyncData by whatever GetWMSTaskStoredProcName
     ''' returns for this task.
@@ -31,10 +32,11 @@ Public Class WMSBCSTaskRun_Import_Stock_Transit_Pr
     Protected Overrides Sub DoSyncData()
         MyBase.DoSyncData()
 
-        ' One connection is shared by every lookup and save in this run and is closed after the
-        ' last file.
+        ' One connection is shared by every lookup and save in this run and is closed when the
+        ' run ends.
         myConnection = New SqlConnection(myDBConnection.DBConnectionString)
         myConnection.Open()
+        Try
 
         Dim strMasterData As String = "MasterData"
         Dim strDetailData As String = "DetailData"
@@ -58,6 +60,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transit_Pr
             pbarMaster.Properties.Maximum = nTotalLine
             pbarMaster.Position = 0
             Dim readText As New IO.StreamReader(filename, Encoding.UTF8)
+            Try
             Dim readLine As String
             ' Starts at 1 while the header is still unread, then serves as the ItemNo of each
             ' stored detail. Blank lines before the first record leave it at 1, but blank lines
@@ -322,10 +325,11 @@ Public Class WMSBCSTaskRun_Import_Stock_Transit_Pr
             If Not hasError AndAlso queryString.Length > 0 Then
                 SetProgressText(String.Format("Saving Document {0} ...", AcSOStock.SONo))
                 Application.DoEvents()
+                myTransaction = myConnection.BeginTransaction()
                 AddToDocumentMaster(AcSOStock)
                 '' save to database
                 
-                Dim cmd As New SqlCommand(queryString.ToString, myConnection) With {.CommandType = CommandType.Text, .CommandTimeout = 600}
+                Dim cmd As New SqlCommand(queryString.ToString, myConnection, myTransaction) With {.CommandType = CommandType.Text, .CommandTimeout = 600}
                 cmd.ExecuteNonQuery()
 
                 ''''''Posting Transit
@@ -335,15 +339,21 @@ Public Class WMSBCSTaskRun_Import_Stock_Transit_Pr
                 Dim nStockTransitPostCommand As New SymeTra("EXEC dbo.pfPostStockTransit @DocumentNo#s")
                 nStockTransitPostCommand.SetParameter("DocumentNo", AcSOStock.SONo, True)
                 nStockTransitQueryString.AppendLine(nStockTransitPostCommand.GenerateScript(False))
-                Dim nStockTransitPostCmd As New SqlCommand(nStockTransitQueryString.ToString, myConnection) With {.CommandType = CommandType.Text, .CommandTimeout = 600}
+                Dim nStockTransitPostCmd As New SqlCommand(nStockTransitQueryString.ToString, myConnection, myTransaction) With {.CommandType = CommandType.Text, .CommandTimeout = 600}
                 nStockTransitPostCmd.ExecuteNonQuery()
+                myTransaction.Commit()
 
                 AddToTaskLog(filename, nTotalLine, nCounter, 0, String.Empty, System.IO.File.ReadAllText(filename))
                 readText.Dispose()
                 MoveFile(filename, TaskStatus.Processed)
             End If
+            Finally
+                readText.Dispose()
+            End Try
         Next
-        myConnection.Close()
+        Finally
+            myConnection.Close()
+        End Try
         pbarMaster.Position = pbarMaster.Properties.Maximum
     End Sub
 
@@ -455,7 +465,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transit_Pr
     ''' the run before the detail batch executes.
     ''' </summary>
     Private Sub AddToDocumentMaster(ByVal paramStockTransitM As AcStockTransitM_PR)
-        Dim cmd As New SqlCommand(strStoreProcName_MasterData, myConnection) With {.CommandType = CommandType.StoredProcedure, .CommandTimeout = 600}
+        Dim cmd As New SqlCommand(strStoreProcName_MasterData, myConnection, myTransaction) With {.CommandType = CommandType.StoredProcedure, .CommandTimeout = 600}
         With paramStockTransitM
             cmd.Parameters.AddWithValue("DocumentNo", .SONo)
             cmd.Parameters.AddWithValue("WarehouseCode", .WarehouseCode)

@@ -5,6 +5,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transit_Zalvenix : Inherits WMSBCSTaskBa
 
     Const TransitType As String = "ZALVENIX"
     Private myConnection As SqlConnection = New SqlConnection
+    Private myTransaction As SqlTransaction
     ''' <summary>
     ''' DoSyncData overwrites both names with what GetWMSTaskStoredProcName returns for the
     ''' MasterData and DetailData sub-modules.
@@ -26,6 +27,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transit_Zalvenix : Inherits WMSBCSTaskBa
         ' use this connection, which stays open until after the last file.
         myConnection = New SqlConnection(myDBConnection.DBConnectionString)
         myConnection.Open()
+        Try
 
         Dim strSubModule1 As String = "MasterData"
         Dim strSubModule2 As String = "DetailData"
@@ -49,6 +51,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transit_Zalvenix : Inherits WMSBCSTaskBa
             pbarMaster.Properties.Maximum = lngLine
             pbarMaster.Position = 0
             Dim myFile As New System.IO.StreamReader(sItem, System.Text.Encoding.UTF8)
+            Try
             Dim sLine As String
             Dim iSeq As Integer = 1
             Dim myStockTransitM_Zalvenix As New AcStockTransitM_ZALVENIX
@@ -258,26 +261,40 @@ Public Class WMSBCSTaskRun_Import_Stock_Transit_Zalvenix : Inherits WMSBCSTaskBa
                 If strSQLCommand.Length > 0 Then
                     SetProgressText($"Saving Document {myStockTransitM_Zalvenix.SONo} ...")
                     Application.DoEvents()
+                    myTransaction = myConnection.BeginTransaction()
+                    Try
                     AddToDocumentMaster(myStockTransitM_Zalvenix)
                     ' The 600-second timeout covers the whole detail batch, which runs as one
                     ' call.
-                    Dim myCmd As SqlCommand = New SqlCommand(strSQLCommand.ToString(), myConnection) With {.CommandType = CommandType.Text, .CommandTimeout = 600}
+                    Dim myCmd As SqlCommand = New SqlCommand(strSQLCommand.ToString(), myConnection) With {.CommandType = CommandType.Text, .CommandTimeout = 600, .Transaction = myTransaction}
                     myCmd.ExecuteNonQuery()
 
                     Dim strSQLCommands As New StringBuilder
                     Dim cmd As New SymeTra("EXEC dbo.pfPostStockTransit @DocumentNo#s")
                     cmd.SetParameter("DocumentNo", myStockTransitM_Zalvenix.SONo, True)
                     strSQLCommands.AppendLine(cmd.GenerateScript(False))
-                    Dim myCmd2 As SqlCommand = New SqlCommand(strSQLCommands.ToString(), myConnection) With {.CommandType = CommandType.Text, .CommandTimeout = 600}
+                    Dim myCmd2 As SqlCommand = New SqlCommand(strSQLCommands.ToString(), myConnection) With {.CommandType = CommandType.Text, .CommandTimeout = 600, .Transaction = myTransaction}
                     myCmd2.ExecuteNonQuery()
+                    myTransaction.Commit()
+                    Catch
+                        If myTransaction.Connection IsNot Nothing Then myTransaction.Rollback()
+                        Throw
+                    Finally
+                        myTransaction = Nothing
+                    End Try
 
                     AddToTaskLog(sItem, lngLine, lngCount, 0, String.Empty, System.IO.File.ReadAllText(sItem))
                     myFile.Dispose()
                     MoveFile(sItem, TaskStatus.Processed)
                 End If
             End If
+            Finally
+                myFile.Dispose()
+            End Try
         Next
-        myConnection.Close()
+        Finally
+            myConnection.Close()
+        End Try
         pbarMaster.Position = pbarMaster.Properties.Maximum
     End Sub
 
@@ -329,7 +346,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transit_Zalvenix : Inherits WMSBCSTaskBa
     ''' </summary>
     Private Sub AddToDocumentMaster(paramStockTransitM As AcStockTransitM_ZALVENIX)
 
-        Dim myCmd As SqlCommand = New SqlCommand(strStoreProcName_MasterData, myConnection) With {.CommandType = CommandType.StoredProcedure, .CommandTimeout = 600}
+        Dim myCmd As SqlCommand = New SqlCommand(strStoreProcName_MasterData, myConnection) With {.CommandType = CommandType.StoredProcedure, .CommandTimeout = 600, .Transaction = myTransaction}
 
         With paramStockTransitM
             myCmd.Parameters.AddWithValue("DocumentNo", .SONo)

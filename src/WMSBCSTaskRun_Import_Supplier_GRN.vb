@@ -54,6 +54,7 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRN
         MyBase.DoSyncData()
         myConnection = New SqlClient.SqlConnection(myDBConnection.DBConnectionString)
         myConnection.Open()
+        Try
 
         Dim strTaskParamType_MasterData As String = "MasterData"
         Dim strTaskParamType_DetailData As String = "DetailData"
@@ -94,6 +95,7 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRN
             pbarMaster.Position = 0
 
             Dim VarObjReader As New StreamReader(Textfile, System.Text.Encoding.UTF8)
+            Try
 
             Dim tempData As String
             Dim lineCount As Integer = 1
@@ -262,12 +264,12 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRN
                         End If
 
                         ' A PO not yet cached must exist and must have the same supplier as
-                        ' the one cached under the header's PONo. Once accepted, it is cached
+                        ' the one cached under the header's HostHeaderNo. Once accepted, it is cached
                         ' so repeat lines skip the lookup.
                         If Not DTPONum.ContainsKey(docDtl.PONo) Then
                             If IsPOExist(docDtl.PONo) Then
                                 Dim CCSupplierID As String = String.Empty
-                                DTPONum.TryGetValue(docNo.PONo, CCSupplierID)
+                                DTPONum.TryGetValue(docNo.HostHeaderNo, CCSupplierID)
                                 If CCSupplierID = GetDocumentSupplierID(docDtl.PONo) Then
                                     DTPONum.Add(docDtl.PONo, CCSupplierID)
                                 Else
@@ -441,11 +443,16 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRN
                 End If
             End If
 
+            Finally
+                VarObjReader.Dispose()
+            End Try
 
         Next
 
-        myConnection.Close()
-        pbarMaster.Position = pbarMaster.Properties.Maximum
+            pbarMaster.Position = pbarMaster.Properties.Maximum
+        Finally
+            myConnection.Close()
+        End Try
 
     End Sub
 

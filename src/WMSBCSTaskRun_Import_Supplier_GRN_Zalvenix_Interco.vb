@@ -19,6 +19,7 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRN_Zalvenix_Interco
     Inherits WMSBCSTaskBase
 
     Private myConnection As New SqlConnection
+    Private myTransaction As SqlTransaction
     Private strStoreProcName_MasterData As String = "pfWMSBCSImportSupGoodsReceiveNoteIntercoM"
     Private strStoreProcName_DetailData As String = "pfWMSBCSImportSupGoodsReceiveNoteIntercoD"
 
@@ -39,6 +40,7 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRN_Zalvenix_Interco
 		' One connection serves all checks and writes for every file in this run.
 		myConnection = New SqlConnection(myDBConnection.DBConnectionString)
 		myConnection.Open()
+		Try
 
 		Dim strSPType_MasterData = "MasterData"
 		Dim strSPType_DetailData = "DetailData"
@@ -70,6 +72,7 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRN_Zalvenix_Interco
 			pbarMaster.Position = 0
 
 			srLineReader = New StreamReader(strFilePath, Encoding.UTF8)
+			Try
 
 			Dim strLineDetail As String
 			Dim intLineCount As Integer = 1
@@ -327,12 +330,16 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRN_Zalvenix_Interco
 					SetProgressText($"Saving Document {WMSSupGoodsReceiveNoteM.SONo} ...")
 					Application.DoEvents()
 
+					myTransaction = myConnection.BeginTransaction()
+					Try
+
 					AddToDocumentMaster(WMSSupGoodsReceiveNoteM)
 
 					'Save Detail
 					Dim updatecmdDetail As New SqlCommand(myStringBuilder.ToString, myConnection)
 					updatecmdDetail.CommandType = CommandType.Text
 					updatecmdDetail.CommandTimeout = 600
+					updatecmdDetail.Transaction = myTransaction
 					updatecmdDetail.ExecuteNonQuery()
 
 					Dim PostStatus As New StringBuilder
@@ -345,7 +352,15 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRN_Zalvenix_Interco
 					Dim updatePostStatus As New SqlCommand(PostStatus.ToString, myConnection)
 					updatePostStatus.CommandType = CommandType.Text
 					updatePostStatus.CommandTimeout = 600
+					updatePostStatus.Transaction = myTransaction
 					updatePostStatus.ExecuteNonQuery()
+					myTransaction.Commit()
+					Catch
+						If myTransaction.Connection IsNot Nothing Then myTransaction.Rollback()
+						Throw
+					Finally
+						myTransaction = Nothing
+					End Try
 
 					AddToTaskLog(strFilePath, TotalRows, Counter, 0, String.Empty, File.ReadAllText(strFilePath))
 
@@ -357,9 +372,15 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRN_Zalvenix_Interco
 
 			End If
 
+			Finally
+				srLineReader.Dispose()
+			End Try
+
 		Next strFilePath
 
-		myConnection.Close()
+		Finally
+			myConnection.Close()
+		End Try
 		pbarMaster.Position = pbarMaster.Properties.Maximum
 
 	End Sub
@@ -639,6 +660,7 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRN_Zalvenix_Interco
 
 		cmd = New SqlCommand(strStoreProcName_MasterData, myConnection)
 		cmd.CommandType = CommandType.StoredProcedure
+		cmd.Transaction = myTransaction
 		cmd.CommandTimeout = 600
 
 		With SupGoodsReceiveNoteM

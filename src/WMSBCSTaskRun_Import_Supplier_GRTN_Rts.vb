@@ -35,6 +35,7 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRTN_Rts
 
         myConnection = New SqlConnection(myDBConnection.DBConnectionString)
         myConnection.Open()
+        Try
 
         strTaskHDR = "MasterData"
         strTaskDTL = "DetailData"
@@ -306,6 +307,7 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRTN_Rts
                     Exit While
                 End If
             End While
+            objStreamReader.Dispose()
 
             If IsSQLInjectionFromFile = False Then
                 If myStringBuilder.Length > 0 Then
@@ -338,7 +340,9 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRTN_Rts
             End If
         Next
 
-        myConnection.Close()
+        Finally
+            myConnection.Close()
+        End Try
 
         ' Fills the bar when the run ends, even if the last file stopped early.
         pbarMaster.Position = pbarMaster.Properties.Maximum

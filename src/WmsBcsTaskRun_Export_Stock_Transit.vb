@@ -52,6 +52,10 @@ Public Class WMSBCSTaskRun_Export_Stock_Transit
                 da.Fill(dtData)
             End Using
 
+            If dtData.Rows.Count = 0 Then
+                AddToTaskLog(String.Empty, dtData.Rows.Count, 0, 0, Err_Msg_Export, String.Empty)
+            End If
+
             For Each dr As DataRow In dtData.Rows
 
                 Dim str_DocumentNo As String = dr.Item("DocumentNo").ToString

@@ -23,6 +23,7 @@ Namespace Xilnex.Request
             Try
                 Using client As New WebClient()
                     SetDefaultHeader(client)
+                    client.Encoding = System.Text.Encoding.UTF8
                     ' The outlet is escaped because it becomes a path segment;
                     ' overrideSalesItemInfo=true is sent on every post.
                     Dim url As String = $"{REQUEST_URL}{Uri.EscapeDataString(outlet)}?overrideSalesItemInfo=true"
@@ -65,6 +66,7 @@ Namespace Xilnex.Request
                     client.Headers.Set("appid", _StoreInfo.XilnexAppId)
                     client.Headers.Set("token", _StoreInfo.XilnexToken)
                     client.Headers.Set("auth", "5")
+                    client.Encoding = System.Text.Encoding.UTF8
 
                     Dim url As String = $"{_BaseUrl}{REQUEST_URL}"
                     Dim response As String = client.DownloadString(url)
@@ -72,10 +74,9 @@ Namespace Xilnex.Request
                     returnResponse = DoJsonDeserialize(Of POCO.GetAllLocationApiResponse)(response)
                 End Using
             Catch ex As Exception
-
+                Throw
             End Try
-            ' Nothing on any failure (network, HTTP status or bad JSON), since the exception is
-            ' discarded; callers must check for Nothing.
+            ' Failures (network, HTTP status or bad JSON) are rethrown, so the caller sees the error.
             Return returnResponse
 
         End Function
@@ -99,8 +100,9 @@ Namespace Xilnex.Request
                     client.Headers.Set("appid", _StoreInfo.XilnexAppId)
                     client.Headers.Set("token", _StoreInfo.XilnexToken)
                     client.Headers.Set("auth", "5")
+                    client.Encoding = System.Text.Encoding.UTF8
 
-                    Dim strParam As String = $"?outletList={paramOutlet}&starttimestamp={paramLastTimeStamp}"
+                    Dim strParam As String = $"?outletList={Uri.EscapeDataString(paramOutlet)}&starttimestamp={Uri.EscapeDataString(paramLastTimeStamp)}"
                     Dim url As String = $"{_BaseUrl}{REQUEST_URL}{strParam}"
 
                     Dim response As String = client.DownloadString(url)
@@ -108,10 +110,9 @@ Namespace Xilnex.Request
                     returnResponse = DoJsonDeserialize(Of POCO.GetSalesApiResponse)(response)
                 End Using
             Catch ex As Exception
-
+                Throw
             End Try
-            ' Nothing on any failure, since the exception is discarded, so an empty result and an
-            ' error look the same to the caller.
+            ' Failures are rethrown, so an empty result and an error stay distinct to the caller.
             Return returnResponse
 
         End Function

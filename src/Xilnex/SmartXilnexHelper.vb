@@ -698,13 +698,7 @@ Public Class SmartXilnexHelper
                                     myPriceCommand.SetParameter("webPrice", pSchemes.webPrice)
                                     myPriceCommand.SetParameter("webDealerPrice", pSchemes.webDealerPrice)
                                     myPriceCommand.SetParameter("cost", pSchemes.cost)
-                                    Using myCmd As SqlCommand = New SqlCommand(myPriceCommand.GenerateScript(False), paramConnection)
-                                        myCmd.CommandType = CommandType.Text
-                                        ' 0 removes the time limit for this insert.
-                                        myCmd.CommandTimeout = 0
-                                        myCmd.Transaction = trans
-                                        myCmd.ExecuteNonQuery()
-                                    End Using
+                                    sbEInvCommand.AppendLine(myPriceCommand.GenerateScript(False))
 
                                 Next
 
@@ -1509,12 +1503,7 @@ Public Class SmartXilnexHelper
                                     myPriceCommand.SetParameter("webPrice", pSchemes.webPrice)
                                     myPriceCommand.SetParameter("webDealerPrice", pSchemes.webDealerPrice)
                                     myPriceCommand.SetParameter("cost", pSchemes.cost)
-                                    Using myCmd As SqlCommand = New SqlCommand(myPriceCommand.GenerateScript(False), paramConnection)
-                                        myCmd.CommandType = CommandType.Text
-                                        myCmd.CommandTimeout = 0
-                                        myCmd.Transaction = trans
-                                        myCmd.ExecuteNonQuery()
-                                    End Using
+                                    sbEInvCommand.AppendLine(myPriceCommand.GenerateScript(False))
 
                                 Next
 
@@ -2625,16 +2614,15 @@ Public Class SmartXilnexHelper
 
         ' A missing date is sent as the current time.
         If IsDBNull(dateValue) OrElse dateValue Is Nothing Then
-            ' Z here is a literal character: the value is formatted as it stands, with no
-            ' conversion to UTC.
-            Return Date.Now.ToString("yyyy-MM-ddTHH:mm:ss.fffZ")
+            ' The current time is taken in UTC, matching the Z suffix.
+            Return Date.UtcNow.ToString("yyyy-MM-ddTHH:mm:ss.fffZ")
         End If
 
         ' Convert the object to DateTime
         Dim dt As Date = Convert.ToDateTime(dateValue)
 
         ' Format the DateTime into the desired format and return
-        Return dt.ToString("yyyy-MM-ddTHH:mm:ss.fffZ")
+        Return dt.ToUniversalTime().ToString("yyyy-MM-ddTHH:mm:ss.fffZ")
     End Function
 
 End Class

@@ -7,6 +7,7 @@ Partial Class dpm00000
 
         If isDisposing Then
             nfiMain.Dispose()
+            If components IsNot Nothing Then components.Dispose()
         End If
 
         MyBase.Dispose(isDisposing)

@@ -58,7 +58,7 @@ Public Class dpm00000
             Me.Show()
             Me.WindowState = FormWindowState.Maximized
         Else
-            MinimizeToTrayToolStripMenuItem.PerformClick()
+            MinimizeToTray(True)
         End If
     End Sub
 
@@ -198,9 +198,9 @@ Public Class dpm00000
 
         If MessageBox.Show(strMsg, "Confirmation", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = DialogResult.Yes Then
             Try
-                ' The close is logged before the switch is started.
-                CloseApplication()
+                ' The switch is started before the close is logged.
                 SmartUpdaterInfo.DoSwitch_x86_x64()
+                CloseApplication()
             Catch ex As Exception
                 MessageBox.Show(ex.Message, "Smart Switcher", MessageBoxButtons.OK, MessageBoxIcon.Information)
             End Try

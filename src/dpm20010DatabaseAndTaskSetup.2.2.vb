@@ -51,10 +51,10 @@ Partial Public Class dpm20010DatabaseAndTaskSetup
         ElseIf e.Row.Table.TableName.Equals(FTableTask) Then
 
             ' A new task takes the connection ID of the selected connection row. If no connection
-            ' is current, drv is Nothing and this throws.
+            ' is current, drv is Nothing and the connection ID is left unset.
             Dim drv As DataRowView = CType(bsAcDBConnection.Current, DataRowView)
 
-            e.Row("AcDBConnectionID") = drv.Row("AcDBConnectionID").ToString
+            If drv IsNot Nothing Then e.Row("AcDBConnectionID") = drv.Row("AcDBConnectionID").ToString
             e.Row("AcTaskID") = Guid.NewGuid.ToString
             e.Row("TaskDescription") = String.Empty
             e.Row("IsActiveTask") = "Y"

@@ -173,7 +173,7 @@ Partial Class dpm20020DatabaseSetupDialog
         '
         'txtPassword
         '
-        Me.txtPassword.EditValue = "smart"
+        Me.txtPassword.EditValue = ""
         Me.txtPassword.Location = New System.Drawing.Point(190, 108)
         Me.txtPassword.Name = "txtPassword"
         Me.txtPassword.Properties.Appearance.Font = New System.Drawing.Font("Tahoma", 10.0!)

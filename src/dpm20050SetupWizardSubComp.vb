@@ -208,6 +208,7 @@ Partial Public Class dpm20050SetupWizardSubComp
             vMsgList.Add(ex.ToString())
 
             MessageBox.Show(vMsgList.Text, "Check Client Socket ID Is Exists", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            Exit Sub
         End Try
 
         ' An unselected lookup is recognised only by its text matching this prompt, so this

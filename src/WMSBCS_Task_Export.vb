@@ -59,6 +59,10 @@ Public Class WMSBCSTaskRun_Export_Purchase_Order_Void
                 End With
             End Using
 
+            If dt.Rows.Count = 0 Then
+                AddToTaskLog(String.Empty, dt.Rows.Count, 0, 0, Err_Msg_Export, String.Empty)
+            End If
+
             ' Each document runs in its own Try, so a failure on one document is logged and the
             ' loop moves on. If the code inside the inner Catch throws, that exception reaches the
             ' outer Catch and the remaining documents are skipped.
@@ -224,6 +228,10 @@ Public Class WMSBCSTaskRun_Export_Purchase_Requisition
                 End With
             End Using
 
+            If dt.Rows.Count = 0 Then
+                AddToTaskLog(String.Empty, dt.Rows.Count, 0, 0, Err_Msg_Export, String.Empty)
+            End If
+
             ' Each document is handled on its own, as in the purchase order void task. A throw
             ' from the inner Catch ends the loop.
             For Each row As DataRow In dt.Rows
@@ -371,6 +379,10 @@ Public Class WMSBCSTaskRun_Export_Purchase_Requisition_Void
                 End With
             End Using
 
+            If dt.Rows.Count = 0 Then
+                AddToTaskLog(String.Empty, dt.Rows.Count, 0, 0, Err_Msg_Export, String.Empty)
+            End If
+
             ' Each document is handled on its own. A throw from the inner Catch ends the loop.
             For Each row As DataRow In dt.Rows
 
@@ -516,6 +528,10 @@ Public Class WMSBCSTaskRun_Export_Sales_Order
                     .Fill(dt)
                 End With
             End Using
+
+            If dt.Rows.Count = 0 Then
+                AddToTaskLog(String.Empty, dt.Rows.Count, 0, 0, Err_Msg_Export, String.Empty)
+            End If
 
             ' Each document is handled on its own. A throw from the inner Catch ends the loop.
             For Each row As DataRow In dt.Rows

@@ -152,6 +152,10 @@ Public Class WMSBCSTaskRun_Export_Customer_Credit_Note : Inherits WMSBCSTaskBase
                 End With
             End Using
 
+            If dtSync.Rows.Count = 0 Then
+                AddToTaskLog(String.Empty, dtSync.Rows.Count, 0, 0, Err_Msg_Export, String.Empty)
+            End If
+
             ' Each document runs in its own Try, so one failed document does not stop the others.
             For Each dr As DataRow In dtSync.Rows
                 Dim DocumentNoString As String = dr("DocumentNo").ToString
@@ -306,6 +310,10 @@ Public Class WMSBCSTaskRun_Export_Customer_Invoice : Inherits WMSBCSTaskBase
                     .Fill(dtSync)
                 End With
             End Using
+
+            If dtSync.Rows.Count = 0 Then
+                AddToTaskLog(String.Empty, dtSync.Rows.Count, 0, 0, Err_Msg_Export, String.Empty)
+            End If
 
             ' Each invoice number is exported and recorded independently of the others.
             For Each dr As DataRow In dtSync.Rows
@@ -532,6 +540,10 @@ Public Class WMSBCSTaskRun_Export_Purchase_Order : Inherits WMSBCSTaskBase
                     .Fill(dtSync)
                 End With
             End Using
+
+            If dtSync.Rows.Count = 0 Then
+                AddToTaskLog(String.Empty, dtSync.Rows.Count, 0, 0, Err_Msg_Export, String.Empty)
+            End If
 
             For Each dr As DataRow In dtSync.Rows
                 Dim DocumentNoString As String = dr("DocumentNo").ToString

@@ -58,6 +58,28 @@ Public Class WmsAndPartnerJobTests
     End Sub
 
     <Fact>
+    Public Sub WmsDocumentExports_LogAnEmptyDocumentListAsNothingToExport_AsTheStockExportDoes()
+        Using myDb As New ScriptedDatabase()
+            ' Neither list procedure finds a document.
+            myDb.Answer("pfGetWMSBCSAcStockTransitSelect", JobTestData.NewTable("DocumentNo"))
+            myDb.Answer("pfGetWMSBCSAcCusSalesOrderVoidSelect", JobTestData.NewTable("DocumentNo"))
+            Dim strExport As String = JobTestData.NewFolder()
+            Dim myManager As WMSBCSTaskManager = NewManager(myDb)
+            myManager.ExportPath = strExport
+
+            Assert.True(myManager.DoTask_EXP_STOCK_TRANSIT())
+            Assert.True(myManager.DoTask_EXP_SALES_ORDER_VOID())
+
+            ' Each run writes no file and one task log row saying there was nothing to export.
+            Assert.Empty(Directory.GetFiles(strExport))
+            Dim myRequests As List(Of String) = myDb.Requests
+            Assert.Equal({"WMSBCS_EXP_STOCK_TRANSIT 0 No records found to be exported", "WMSBCS_EXP_SALES_ORDER_VOID 0 No records found to be exported"},
+                         myRequests.Where(Function(r) r.StartsWith("pfAcWMSBCSProjectTaskLogMAddNewUpdateExists")).Select(Function(r) JobTestData.ValueOf(r, "AcWMSBCSTaskMID") & " " & JobTestData.ValueOf(r, "RecordPresented") & " " & JobTestData.ValueOf(r, "RecordLog")))
+            Assert.Equal({"Success", "Success"}, myRequests.Where(Function(r) r.StartsWith("pfSetAcWMSBCSProjectTaskAsProcessLog")).Select(Function(r) JobTestData.ValueOf(r, "SyncStatus")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub WmsGrnImport_PostsAGoodFileWithItsDiscounts_AndMovesABadFileToError()
         Using myDb As New ScriptedDatabase()
             myDb.Answer("FROM AcSupGoodsReceiveNoteM", JobTestData.NewTable("Result"))

@@ -5,7 +5,8 @@ Imports System.Windows.Forms
 ''' <summary>
 ''' The setup screens: the database dialog builds its connection string and reports a failed test
 ''' connection, Setup Connection's Save writes connections, tasks and fixed times to ValbeRo.dat,
-''' and the subsidiary-company wizard's Finish writes what it set into the connection row.
+''' the subsidiary-company wizard's Finish writes what it set into the connection row, and its
+''' client socket registration writes nothing after a failed duplicate-ID check.
 ''' </summary>
 <Xunit.Collection("SettingsFile")>
 Public Class SetupScreenTests
@@ -159,6 +160,40 @@ Public Class SetupScreenTests
             Assert.Equal("pfSelectCustomer", drSaved("CustomizeCustomerSelectScript"))
         End Using
         File.Delete(strFile)
+    End Sub
+
+    <Fact>
+    Public Sub RegisterClientSocket_WritesNothingWhenTheDuplicateIDCheckFails()
+        Using myDb As New ScriptedDatabase(), frmWizard As New dpm20050SetupWizardSubComp()
+            myDb.Fail("From AcClientSocketSubComp&&SUB-DOWN", "Check failed")
+            frmWizard.Show()
+            ' Next up to the Register Client Socket page, where the button is.
+            Do Until frmWizard.btnSaveStep3Setting.Visible
+                frmWizard.wcMaster.Controls.Cast(Of Control)().SelectMany(Function(c) c.Controls.OfType(Of Button)()).Single(Function(b) b.Text = "Next >").PerformClick()
+            Loop
+            frmWizard.txtParentDBConnectionString.Text = myDb.ConnectionString
+            frmWizard.cboParentDBAcCompanyID.EditValue = "HQ"
+            frmWizard.cboSubCompDBAcCompanyID.EditValue = "SUB"
+            Dim myAnswered As New List(Of String)
+            Using myTimer As Timer = AnswerModalForms(
+                Sub(frmBox)
+                    myAnswered.Add(frmBox.Text)
+                    frmBox.DialogResult = DialogResult.Yes
+                End Sub)
+                ' The check fails: only its error is shown and nothing is inserted.
+                frmWizard.txtAcClientSocketSubCompID.Text = "SUB-DOWN"
+                frmWizard.btnSaveStep3Setting.PerformClick()
+                Assert.Equal({"Check Client Socket ID Is Exists"}, myAnswered)
+                Assert.DoesNotContain(myDb.Requests, Function(r) r.Contains("Insert Into AcClientSocketSubComp"))
+
+                ' A free ID is inserted after the question.
+                myAnswered.Clear()
+                frmWizard.txtAcClientSocketSubCompID.Text = "SUB-FREE"
+                frmWizard.btnSaveStep3Setting.PerformClick()
+                Assert.Equal({"Register", "Register"}, myAnswered)
+                Assert.Contains(myDb.Requests, Function(r) r.Contains("Insert Into AcClientSocketSubComp") AndAlso r.Contains("SUB-FREE"))
+            End Using
+        End Using
     End Sub
 
 End Class

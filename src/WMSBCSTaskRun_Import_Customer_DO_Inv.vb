@@ -102,15 +102,22 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Inv
                 ' error. If it is the first non-blank line, nothing is saved and the file stays in
                 ' the import folder for the next run. If it comes later, the lines already read
                 ' are saved and the rest of the file is dropped.
-                If strOneLine(1).ToString.ToUpper <> "ECOM" Then
+                If strOneLine.Length < 2 OrElse strOneLine(1).ToString.ToUpper <> "ECOM" Then
                     Exit While
                 End If
 
+                ' A detail line with fewer than 20 fields, or a first line with fewer than 21, fails
+                ' the file and is logged below.
+                If strOneLine.Length < If(intCurrentLineNum = 1, 21, 20) Then
+                    blnIsError = True
+                    SyncStatus = SyncStatusEnum.Failed
+                    SyncErrorLog.AppendLine(String.Format("Incorrect number of fields: {0}", strOneLine.Length))
+                End If
+
                 '====================== Create Data Here ===============================
-                If intCurrentLineNum = 1 Then
+                If intCurrentLineNum = 1 AndAlso Not blnIsError Then
                     ' The first non-blank line fills the header and then falls through as the
-                    ' first detail line. It must have at least 21 fields because index 20 is read;
-                    ' a shorter line throws IndexOutOfRangeException.
+                    ' first detail line. It must have at least 21 fields because index 20 is read.
                     With ListWMS_AcCusDO_Inv_M
                         .DocumentType = strOneLine(0).ToString
                         .OrderType = strOneLine(1).ToString

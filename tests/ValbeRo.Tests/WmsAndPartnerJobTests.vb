@@ -468,6 +468,88 @@ Public Class WmsAndPartnerJobTests
     End Sub
 
     <Fact>
+    Public Sub WmsZalvenixTransferImport_MovesAWordForAQuantityAndAShortRecordToError_AndStillPostsTheGoodFile()
+        Using myDb As New ScriptedDatabase()
+            myDb.Answer("FROM AcStockTransferM", JobTestData.NewTable("Result"))
+            myDb.Answer("ISNULL(ItemUnitPrice,0)", JobTestData.NewTable("ItemUnitPrice", {3D}))
+            For Each strFound As String In {"FROM AcWMSBCSLocation", "FROM AcLocation", "FROM AcStockTransitM", "FROM AcStockTransitD", "FROM AcStockCompany"}
+                myDb.Answer(strFound, JobTestData.NewTable("Result", {1}))
+            Next
+            Dim fnLine As Func(Of String, String, String) = Function(d, q) String.Format("TRANSFER;N;{0};WH1;CO1;20250301101500;;WH2;LOC2;1;SKU1;Item one;{1};PCS", d, q)
+            Dim strImport As String = JobTestData.NewFolder()
+            File.WriteAllLines(strImport & "A0001.zalvenix", {fnLine("TF001", "2")})
+            File.WriteAllLines(strImport & "A0002.zalvenix", {fnLine("TF002", "two")})
+            File.WriteAllLines(strImport & "A0003.zalvenix", {"TRANSFER;N;TF003;WH1;CO1"})
+            Dim myManager As WMSBCSTaskManager = NewManager(myDb)
+            myManager.ImportPath = strImport
+            myManager.IsImportFileByWMSCompanyCode = "N"
+
+            Assert.True(myManager.DoTask_IMP_STOCK_TRANSFER_ZALVENIX())
+
+            Assert.True(File.Exists(strImport & "Processed\A0001.zalvenix"))
+            Assert.True(File.Exists(strImport & "Error\A0002.zalvenix"))
+            Assert.True(File.Exists(strImport & "Error\A0003.zalvenix"))
+            Dim myRequests As List(Of String) = myDb.Requests
+            Assert.Contains(myRequests, Function(r) r.Contains("pfPostStockTransfer 'TF001'"))
+            Assert.DoesNotContain(myRequests, Function(r) r.Contains("ImportStockTransfer") AndAlso (r.Contains("TF002") OrElse r.Contains("TF003")))
+            Assert.Contains("Incorrect number of fields: 5", myManager.SyncErrorLog.ToString)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WmsIbtcTransitImport_TotalsEveryLineOfAFile_AndRejectsALineOfAnotherDocument()
+        Using myDb As New ScriptedDatabase()
+            myDb.Answer("FROM AcStockTransitM", JobTestData.NewTable("Result"))
+            myDb.Answer("FROM AcCompanySystemSetting", JobTestData.NewTable("AcLocationIDTransit", {"TRN"}))
+            myDb.Answer("SELECT StockCost FROM AcStockCompany", JobTestData.NewTable("StockCost", {2D}))
+            myDb.Answer("SELECT StockPrice1 FROM AcStockCompany", JobTestData.NewTable("StockPrice1", {3D}))
+            For Each strFound As String In {"FROM AcWMSBCSLocation", "FROM AcLocation", "FROM AcStockCompany"}
+                myDb.Answer(strFound, JobTestData.NewTable("Result", {1}))
+            Next
+            Dim fnLine As Func(Of String, String, String, String) = Function(d, i, q) String.Format("TRANSIT;N;{0};H001;CO1;20250301101500;WH1;LOC2;;{1};SKU1;Item one;{2};PCS;;;;;", d, i, q)
+            Dim strImport As String = JobTestData.NewFolder()
+            File.WriteAllLines(strImport & "A0001.ibtc", {fnLine("TS001", "1", "4"), fnLine("TS001", "2", "3")})
+            File.WriteAllLines(strImport & "A0002.ibtc", {fnLine("TS002", "1", "1"), fnLine("TS003", "2", "1")})
+            Dim myManager As WMSBCSTaskManager = NewManager(myDb)
+            myManager.ImportPath = strImport
+            myManager.IsImportFileByWMSCompanyCode = "N"
+
+            Assert.True(myManager.DoTask_IMP_STOCK_TRANSIT_IBTC())
+
+            ' Cost 2 and price 3 a unit over 4 + 3 units.
+            Dim strMaster As String = myDb.Requests.Single(Function(r) r.StartsWith("pfWMSBCSImportStockTransitM") AndAlso JobTestData.ValueOf(r, "DocumentNo") = "TS001")
+            Assert.Equal("14.00 21.00", JobTestData.ValueOf(strMaster, "TotalCost") & " " & JobTestData.ValueOf(strMaster, "TotalPrice"))
+            Assert.True(File.Exists(strImport & "Processed\A0001.ibtc"))
+            Assert.True(File.Exists(strImport & "Error\A0002.ibtc"))
+            Assert.Contains("Incorrect Document No: TS003", myManager.SyncErrorLog.ToString)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WmsDeliveryOrderImport_MovesAShortLineToError_AndStillPostsTheNextFile()
+        Using myDb As New ScriptedDatabase()
+            myDb.Answer("FROM AcCusDeliveryOrderM", JobTestData.NewTable("Result"))
+            myDb.Answer("AS AcCustomerID FROM AcCusSalesOrderM", JobTestData.NewTable("AcCustomerID", {"CUS1"}))
+            For Each strFound As String In {"FROM AcCusSalesOrderMatchH", "FROM AcCusSalesOrderM", "FROM AcWMSBCSLocation", "FROM AcStockCompany", "SELECT 1 AS Result FROM AcCusSalesOrderD"}
+                myDb.Answer(strFound, JobTestData.NewTable("Result", {1}))
+            Next
+            Dim strImport As String = JobTestData.NewFolder()
+            File.WriteAllLines(strImport & "A0001.do", {"DO;ECOM;DO001;SO001;WH1;CO1;20250301101500"})
+            File.WriteAllLines(strImport & "A0002.do", {"DO;ECOM;DO002;SO001;WH1;CO1;20250301101500;ST1;Shop one;;;;;;;1;SKU1;Item one;2;PCS;"})
+            Dim myManager As WMSBCSTaskManager = NewManager(myDb)
+            myManager.ImportPath = strImport
+            myManager.IsImportFileByWMSCompanyCode = "N"
+
+            Assert.True(myManager.DoTask_IMP_CUSTOMER_DO_INV())
+
+            Assert.True(File.Exists(strImport & "Error\A0001.do"))
+            Assert.True(File.Exists(strImport & "Processed\A0002.do"))
+            Assert.Contains(myDb.Requests, Function(r) r.Contains("pfPostCusInvoice 'DO002'"))
+            Assert.Contains("Incorrect number of fields: 7", myManager.SyncErrorLog.ToString)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub WmsDeliveryOrderImport_RejectsAWordForAQuantity_AndTwoLinesShippingMoreThanTheirOrderLineHolds()
         Using myDb As New ScriptedDatabase()
             ' The sales order line has 3 open: 2 passes, 2 + 2 does not.

@@ -5,6 +5,7 @@ Public Class WMSBCSTaskRun_Import_Customer_Invoice_Zalvenix_Interco
     Inherits WMSBCSTaskBase
 
     Private myConnection As SqlConnection = New SqlConnection
+    Private myTransaction As SqlTransaction
     Private strStoreProcName_MasterData As String = "pfWMSBCSImportCusInvoiceZalvenixIntercoM"
     Private strStoreProcName_DetailData As String = "pfWMSBCSImportCusInvoiceZalvenixIntercoD"
 
@@ -21,6 +22,7 @@ Public Class WMSBCSTaskRun_Import_Customer_Invoice_Zalvenix_Interco
         MyBase.DoSyncData()
         myConnection = New SqlConnection(myDBConnection.DBConnectionString)
         myConnection.Open()
+        Try
 
         Dim tmHeadSP As String = "MasterData"
         Dim tmDetailSP As String = "DetailData"
@@ -50,6 +52,7 @@ Public Class WMSBCSTaskRun_Import_Customer_Invoice_Zalvenix_Interco
             pbarMaster.Position = 0
 
             Dim SR As New IO.StreamReader(file, System.Text.Encoding.UTF8)
+            Try
             Dim strRowData As String
             Dim intRowNum As Integer = 1
             strRowData = SR.ReadLine()
@@ -75,8 +78,13 @@ Public Class WMSBCSTaskRun_Import_Customer_Invoice_Zalvenix_Interco
 
                     Dim strRow As String() = strRowData.Split(";"c)
 
+                    ' A later row of another document type fails the file instead of cutting it
+                    ' short.
                     If strRow(0).ToString.ToUpper <> "INTERCO-RETURN" Then
-                        Exit Do
+                        If intRowNum = 1 Then Exit Do
+                        bln_ErrImport = True
+                        Me.SyncStatus = SyncStatusEnum.Failed
+                        Me.SyncErrorLog.AppendLine($"Incorrect Document Type: {strRow(0).ToString}")
                     End If
 
                     ' The first non-empty row is both the header and the first detail line. After
@@ -279,10 +287,9 @@ Public Class WMSBCSTaskRun_Import_Customer_Invoice_Zalvenix_Interco
                             Continue Do
                         Else
                             stbTemp.Clear()
-                            ' SyncErrorLog is not cleared anywhere in this loop. The text logged
-                            ' for a failed file can also carry messages from earlier failed files
-                            ' in the same run. The reader is disposed before MoveFile so the file
-                            ' handle is released first.
+                            ' Only the text appended to SyncErrorLog for this file is logged. The
+                            ' reader is disposed before MoveFile so the file handle is released
+                            ' first.
                             AddToTaskLog(file, intTotalRecord, intImportCount, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), strRowData), IO.File.ReadAllText(file))
                             SR.Dispose()
                             MoveFile(file, TaskStatus.Err)
@@ -290,8 +297,9 @@ Public Class WMSBCSTaskRun_Import_Customer_Invoice_Zalvenix_Interco
                             Exit Do
                         End If
                     Else
-                        ' Header failures land here, after every header check has appended its
-                        ' message. One log entry then lists all header problems together.
+                        ' Header failures and a later row of another document type land here,
+                        ' after every header check has appended its message. One log entry then
+                        ' lists all header problems together.
                         AddToTaskLog(file, intTotalRecord, intImportCount, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), strRowData), IO.File.ReadAllText(file))
                         SR.Dispose()
                         MoveFile(file, TaskStatus.Err)
@@ -309,10 +317,13 @@ Public Class WMSBCSTaskRun_Import_Customer_Invoice_Zalvenix_Interco
                     Application.DoEvents()
 
                     ' The order is master procedure, then the detail batch, then posting in the
-                    ' target database. Each is a separate command on the shared connection.
+                    ' target database, in one transaction on the shared connection. A failure
+                    ' rolls all three back and sends the file to the error folder.
+                    myTransaction = myConnection.BeginTransaction()
+                    Try
                     AddToDocumentMaster(dt_CusInvoiceM)
 
-                    Dim cmdTemp = New SqlCommand(stbTemp.ToString, myConnection)
+                    Dim cmdTemp = New SqlCommand(stbTemp.ToString, myConnection, myTransaction)
                     With cmdTemp
                         .CommandType = CommandType.Text
                         ' The whole detail batch shares one 600-second limit.
@@ -330,21 +341,42 @@ Public Class WMSBCSTaskRun_Import_Customer_Invoice_Zalvenix_Interco
                     End With
                     tmpStr.AppendLine(spCMD.GenerateScript(False))
 
-                    Dim cmdSPstr = New SqlCommand(tmpStr.ToString, myConnection)
+                    Dim cmdSPstr = New SqlCommand(tmpStr.ToString, myConnection, myTransaction)
                     With cmdSPstr
                         .CommandType = CommandType.Text
                         .CommandTimeout = 600
                         .ExecuteNonQuery()
                     End With
 
+                    myTransaction.Commit()
+                    Catch ex As Exception
+                        If myTransaction.Connection IsNot Nothing Then myTransaction.Rollback()
+                        bln_ErrImport = True
+                        Me.SyncStatus = SyncStatusEnum.Failed
+                        Me.SyncErrorLog.AppendLine(ex.Message)
+                        AddToTaskLog(file, intTotalRecord, intImportCount, 1, ex.Message, IO.File.ReadAllText(file))
+                        SR.Dispose()
+                        MoveFile(file, TaskStatus.Err)
+                    Finally
+                        myTransaction.Dispose()
+                        myTransaction = Nothing
+                    End Try
+
+                    If Not bln_ErrImport Then
                     AddToTaskLog(file, intTotalRecord, intImportCount, 0, String.Empty, IO.File.ReadAllText(file))
                     SR.Dispose()
                     MoveFile(file, TaskStatus.Processed)
+                    End If
                 End If
             End With
+            Finally
+                SR.Dispose()
+            End Try
         Next
 
-        myConnection.Close()
+        Finally
+            myConnection.Close()
+        End Try
         pbarMaster.Position = pbarMaster.Properties.Maximum
     End Sub
 
@@ -624,6 +656,7 @@ Public Class WMSBCSTaskRun_Import_Customer_Invoice_Zalvenix_Interco
         With cmd
             .CommandType = CommandType.StoredProcedure
             .CommandTimeout = 600
+            .Transaction = myTransaction
 
             With CusInvoiceM
                 cmd.Parameters.AddWithValue("SONo", .SONo)

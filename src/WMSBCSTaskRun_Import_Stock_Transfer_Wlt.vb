@@ -12,6 +12,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Wlt
     Private Const TransferType As String = "WLT"
 
     Private myConnection As New SqlClient.SqlConnection
+    Private myTransaction As SqlClient.SqlTransaction
 
     Private strStoreProcName_MasterData As String = "pfWMSBCSImportStockTransferM"
     Private strStoreProcName_DetailData As String = "pfWMSBCSImportStockTransferD"
@@ -320,16 +321,16 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Wlt
                 End If
             Loop
 
-            ' The order is header, then queued items, then posting. Each is a separate command and
-            ' no transaction is opened here, so a failure in a later step leaves the earlier ones
-            ' in the database.
+            ' The order is header, then queued items, then posting, in one transaction. If a step
+            ' throws, closing the connection rolls back the earlier ones.
             If ErrorFound = False AndAlso strSQLBuilder.Length > 0 Then
                 SetProgressText(String.Format("Saving Document {0} ...", dtStockTransferM.TransNo))
                 Application.DoEvents()
 
+                myTransaction = myConnection.BeginTransaction()
                 AddToDocumentMaster(dtStockTransferM)
 
-                Dim myComm As New SqlClient.SqlCommand(strSQLBuilder.ToString, myConnection)
+                Dim myComm As New SqlClient.SqlCommand(strSQLBuilder.ToString, myConnection, myTransaction)
                 myComm.CommandType = CommandType.Text
                 myComm.CommandTimeout = 600
                 myComm.ExecuteNonQuery()
@@ -342,10 +343,11 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Wlt
                 scrposttransferSQL.SetParameter("DocumentNo", dtStockTransferM.TransNo, True)
                 posttransferSQL.AppendLine(scrposttransferSQL.GenerateScript(False))
 
-                Dim commandposttransferSQL As New SqlClient.SqlCommand(posttransferSQL.ToString, myConnection)
+                Dim commandposttransferSQL As New SqlClient.SqlCommand(posttransferSQL.ToString, myConnection, myTransaction)
                 commandposttransferSQL.CommandType = CommandType.Text
                 commandposttransferSQL.CommandTimeout = 600
                 commandposttransferSQL.ExecuteNonQuery()
+                myTransaction.Commit()
 
                 ' Logs success with zero errors. The stream must be disposed before the move
                 ' below.
@@ -395,7 +397,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Wlt
     ''' the object's, and the five user-defined fields are always empty.
     ''' </summary>
     Private Sub AddToDocumentMaster(ByVal paramStockTransferM As AcStockTransferM_WLT)
-        Dim myComm As New SqlClient.SqlCommand(strStoreProcName_MasterData, myConnection)
+        Dim myComm As New SqlClient.SqlCommand(strStoreProcName_MasterData, myConnection, myTransaction)
         myComm.CommandType = CommandType.StoredProcedure
         myComm.CommandTimeout = 600
         With paramStockTransferM

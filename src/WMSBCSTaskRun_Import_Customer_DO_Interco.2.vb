@@ -25,6 +25,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
     ''' </summary>
     Private sbPRReceivableD As New StringBuilder
     Private myConnection As New System.Data.SqlClient.SqlConnection
+    Private myTransaction As SqlTransaction
 
     ''' <summary>
     ''' These are defaults. DoSyncData passes each one to GetWMSTaskStoredProcName and stores the
@@ -128,8 +129,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
                 End If
 
                 ' A header line must have at least 19 fields (index 18). A detail line must have
-                ' at least 14 (index 13). Fewer fields throw instead of being logged as a line
-                ' error.
+                ' at least 14 (index 13). Fewer fields fail the file and are logged.
                 Dim ArrSplitLine = stLine.Split(";")
 
                 ' The record type is matched without regard to case here but compared exactly in
@@ -141,7 +141,11 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
 
                         ' Header fields are taken from the first line only. The same line then
                         ' falls through to be stored as detail item 1.
-                        If intLineNo = 1 Then
+                        If ArrSplitLine.Length < If(intLineNo = 1, 19, 14) Then
+                            bolHasError = True
+                            SyncStatus = SyncStatusEnum.Failed
+                            SyncErrorLog.AppendLine(String.Format("Incorrect number of fields: {0}", ArrSplitLine.Length))
+                        ElseIf intLineNo = 1 Then
                             With id
                                 .DocumentType = ArrSplitLine(0).ToString
                                 .OrderType = ArrSplitLine(1).ToString
@@ -414,10 +418,12 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
                 SetProgressText(String.Format("Saving Document {0} ...", id.SONo))
                 Application.DoEvents()
                 ' The delivery order master goes in before its detail script, and posting runs
-                ' only after the details.
+                ' only after the details. Everything below runs in one transaction, which closing
+                ' the connection rolls back if a step throws.
+                myTransaction = myConnection.BeginTransaction()
                 AddToDocumentMaster(id)
 
-                Dim mycmd2 As New SqlCommand(sbStockQuery.ToString, myConnection)
+                Dim mycmd2 As New SqlCommand(sbStockQuery.ToString, myConnection, myTransaction)
                 mycmd2.CommandType = System.Data.CommandType.Text
                 ' Timeout in seconds: 10 × 60 = 600, that is ten minutes for the whole buffered
                 ' script.
@@ -429,7 +435,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
                 sqlPost.SetParameter("DocumentNo", id.SONo, True)
                 sbPostSalesQuery.AppendLine(sqlPost.GenerateScript(False))
 
-                Dim mycmd8 As New SqlCommand(sbPostSalesQuery.ToString, myConnection)
+                Dim mycmd8 As New SqlCommand(sbPostSalesQuery.ToString, myConnection, myTransaction)
                 mycmd8.CommandType = System.Data.CommandType.Text
                 mycmd8.CommandTimeout = 10 * 60
                 mycmd8.ExecuteNonQuery()
@@ -438,7 +444,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
                 ' then posting.
                 AddToDocumentMaster_Invoice(id)
 
-                Dim mycmd4 As New SqlCommand(sbStockQueryINV.ToString, myConnection)
+                Dim mycmd4 As New SqlCommand(sbStockQueryINV.ToString, myConnection, myTransaction)
                 mycmd4.CommandType = System.Data.CommandType.Text
                 mycmd4.CommandTimeout = 10 * 60
                 mycmd4.ExecuteNonQuery()
@@ -449,7 +455,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
                 sqlPostINV.SetParameter("DocumentNo", id.SONo, True)
                 sbPostSalesQueryINV.AppendLine(sqlPostINV.GenerateScript(False))
 
-                Dim mycmdINV As New SqlCommand(sbPostSalesQueryINV.ToString, myConnection)
+                Dim mycmdINV As New SqlCommand(sbPostSalesQueryINV.ToString, myConnection, myTransaction)
                 mycmdINV.CommandType = System.Data.CommandType.Text
                 mycmdINV.CommandTimeout = 10 * 60
                 mycmdINV.ExecuteNonQuery()
@@ -462,12 +468,12 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
                 ' The receivable detail script runs only together with a new receivable master. If
                 ' the master already exists, the details are skipped too.
                 If sbPRMasterQuery.ToString IsNot String.Empty Then
-                    Dim mycmd6 As New SqlCommand(sbPRMasterQuery, myConnection)
+                    Dim mycmd6 As New SqlCommand(sbPRMasterQuery, myConnection, myTransaction)
                     mycmd6.CommandType = System.Data.CommandType.Text
                     mycmd6.CommandTimeout = 10 * 60
                     mycmd6.ExecuteNonQuery()
 
-                    Dim mycmd7 As New SqlCommand(sbPRReceivableD.ToString, myConnection)
+                    Dim mycmd7 As New SqlCommand(sbPRReceivableD.ToString, myConnection, myTransaction)
                     mycmd7.CommandType = System.Data.CommandType.Text
                     mycmd7.CommandTimeout = 10 * 60
                     mycmd7.ExecuteNonQuery()
@@ -476,6 +482,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
                 ' Links the delivery order to its requisition in the sister database, only if no
                 ' match row for this number exists yet.
                 DoAddToDocumentMatchD(id)
+                myTransaction.Commit()
 
                 AddToTaskLog(chosenFile, intFile_Total, intFile_Current, 0, String.Empty, System.IO.File.ReadAllText(chosenFile))
                 filereader.Dispose()
@@ -634,6 +641,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
             Using da As New SqlDataAdapter(String.Format("SELECT 1 AS Result FROM [{0}]..AcWMSBCSPRReceivableM x WHERE x.AcWMSBCSPRReceivableMID = @AcWMSBCSPRReceivableMID", GetQuotedDBName(paramDocumentM.UserDef1)), myConnection)
                 With da
                     .SelectCommand.CommandType = CommandType.Text
+                    .SelectCommand.Transaction = myTransaction
                     .SelectCommand.Parameters.AddWithValue("@AcWMSBCSPRReceivableMID", paramDocumentM.SONo)
                     Dim dt As New DataTable
                     .Fill(dt)
@@ -749,11 +757,12 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
             Using da As New SqlDataAdapter(String.Format("SELECT 1 AS Result FROM [{0}]..AcSupPurchaseOrderReqMatchD x WHERE x.MatchDocumentNo = @MatchDocumentNo", GetQuotedDBName(paramDocumentM.UserDef1)), myConnection)
                 With da
                     .SelectCommand.CommandType = CommandType.Text
+                    .SelectCommand.Transaction = myTransaction
                     .SelectCommand.Parameters.AddWithValue("@MatchDocumentNo", paramDocumentM.SONo)
                     Dim dt As New DataTable
                     .Fill(dt)
                     If dt.Rows.Count = 0 Then
-                        Dim cmdD As New SqlCommand("pfWMSBCSDocumentMatchDAddNewUpdateExists", myConnection)
+                        Dim cmdD As New SqlCommand("pfWMSBCSDocumentMatchDAddNewUpdateExists", myConnection, myTransaction)
                         cmdD.CommandType = CommandType.StoredProcedure
                         cmdD.CommandTimeout = 10 * 60
 
@@ -836,6 +845,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
         With paramCusDOInv
             cmdM.CommandType = CommandType.StoredProcedure
             cmdM.CommandTimeout = 10 * 60
+            cmdM.Transaction = myTransaction
             cmdM.Parameters.AddWithValue("SONo", .SONo)
             cmdM.Parameters.AddWithValue("HostHeaderNo", .HostHeaderNo)
             cmdM.Parameters.AddWithValue("WarehouseCode", .WarehouseCode)
@@ -864,6 +874,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
         With paramCusDOInv
             cmdM.CommandType = CommandType.StoredProcedure
             cmdM.CommandTimeout = 10 * 60
+            cmdM.Transaction = myTransaction
             cmdM.Parameters.AddWithValue("SONo", .SONo)
             cmdM.Parameters.AddWithValue("HostHeaderNo", .HostHeaderNo)
             cmdM.Parameters.AddWithValue("WarehouseCode", .WarehouseCode)

@@ -152,8 +152,14 @@ Partial Public Class WMSBCSTaskRun_Import_Customer_Credit_Note
                         Exit While
                     End If
 
-                    ' The header row is also processed as the first detail row below.
-                    If i = 1 Then
+                    ' A row needs at least 16 fields. A shorter one, header row included, fails the
+                    ' file instead of throwing.
+                    If strLines.Length < 16 Then
+                        blnHasError = True
+                        Me.SyncStatus = SyncStatusEnum.Failed
+                        Me.SyncErrorLog.AppendLine(String.Format("Incorrect number of fields: {0}", strLines.Length))
+                    ElseIf i = 1 Then
+                        ' The header row is also processed as the first detail row below.
                         With dtMaster
                             .DocumentType = strLines(0).ToString
                             .OrderType = strLines(1).ToString

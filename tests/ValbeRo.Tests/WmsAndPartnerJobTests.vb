@@ -151,6 +151,57 @@ Public Class WmsAndPartnerJobTests
     End Function
 
     <Fact>
+    Public Sub WmsZalvenixIntercoInvoiceImport_MovesAFileWhosePostFailsOrWhoseLaterRowIsAnotherTypeToError_AndPostsTheNextFile()
+        Using myDb As New ScriptedDatabase()
+            myDb.Answer("..AcCusInvoiceM", JobTestData.NewTable("Result"))
+            myDb.Answer("SELECT ItemUnitPrice FROM", JobTestData.NewTable("ItemUnitPrice", {12.5D}))
+            For Each strFound As String In {"sysdatabases", "..AcLocation", "..AcCustomer", "..AcCusDeliveryOrderM", "..AcStockCompany", "..AcCusDeliveryOrderD"}
+                myDb.Answer(strFound, JobTestData.NewTable("Result", {1}))
+            Next
+            myDb.Fail("pfPostCusInvoice 'INV001'", "The posting period is closed.")
+            Dim fnLine As Func(Of String, String, String) = Function(t, d) String.Format("{0};N;{1};DO001;WH1;CO1;20250301101500;;WH1;ST1;1;SKU1;Item one;2;PCS;SRC;TGT;CUS1", t, d)
+            Dim strImport As String = JobTestData.NewFolder()
+            File.WriteAllLines(strImport & "A0001.zalvenix", {fnLine("INTERCO-RETURN", "INV001")})
+            File.WriteAllLines(strImport & "A0002.zalvenix", {fnLine("INTERCO-RETURN", "INV002"), fnLine("INTERCO-SALES", "INV002")})
+            File.WriteAllLines(strImport & "A0003.zalvenix", {fnLine("INTERCO-RETURN", "INV003")})
+            Dim myManager As WMSBCSTaskManager = NewManager(myDb)
+            myManager.ImportPath = strImport
+            myManager.IsImportFileByWMSCompanyCode = "N"
+
+            Assert.True(myManager.DoTask_IMP_CUSTOMER_INV_ZALVENIX_INTERCO())
+
+            Assert.True(File.Exists(strImport & "Error\A0001.zalvenix"))
+            Assert.True(File.Exists(strImport & "Error\A0002.zalvenix"))
+            Assert.True(File.Exists(strImport & "Processed\A0003.zalvenix"))
+            Assert.Contains(myDb.Requests, Function(r) r.Contains("pfPostCusInvoice 'INV003'"))
+            Assert.DoesNotContain(myDb.Requests, Function(r) r.Contains("INV002") AndAlso r.Contains("ZalvenixInterco"))
+            Assert.Contains("Incorrect Document Type: INTERCO-SALES", myManager.SyncErrorLog.ToString)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WmsImports_MoveAFileWhoseFirstLineHasTooFewFieldsToError_InsteadOfStoppingTheRun()
+        Using myDb As New ScriptedDatabase()
+            Dim strImport As String = JobTestData.NewFolder()
+            File.WriteAllLines(strImport & "A0001.wlt", {"TRANSFER;N;T001;WH1;CO1"})
+            File.WriteAllLines(strImport & "A0002.gi", {"DO;ECOM;DO001;PR001;WH1;CO1"})
+            File.WriteAllLines(strImport & "A0003.grn", {"ECOMMRTN;N;RN001;PO001"})
+            Dim myManager As WMSBCSTaskManager = NewManager(myDb)
+            myManager.ImportPath = strImport
+            myManager.IsImportFileByWMSCompanyCode = "N"
+
+            Assert.True(myManager.DoTask_IMP_STOCK_TRANSFER_WLT())
+            Assert.True(myManager.DoTask_IMP_CUSTOMER_DO_INTERCO())
+            Assert.True(myManager.DoTask_IMP_CUSTOMER_CREDIT_NOTE())
+
+            Assert.True(File.Exists(strImport & "Error\A0001.wlt"))
+            Assert.True(File.Exists(strImport & "Error\A0002.gi"))
+            Assert.True(File.Exists(strImport & "Error\A0003.grn"))
+            Assert.Contains("Incorrect number of fields: 4", myManager.SyncErrorLog.ToString)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub NornenoSales_WritesYesterdaysCsv_AndRecordsAFailedFtpUpload()
         Try
             Using myDb As New ScriptedDatabase()

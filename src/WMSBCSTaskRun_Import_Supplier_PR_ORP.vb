@@ -13,6 +13,7 @@ Public Class WMSBCSTaskRun_Import_Supplier_PR_ORP : Inherits WMSBCSTaskBase
     ''' Is*Exist helper or AddToDocumentMaster is called.
     ''' </summary>
     Dim myConnection As New SqlConnection
+    Dim myTransaction As SqlTransaction
     Dim strStoreProcName_MasterData As String = "pfWMSBCSImportSupPurchaseOrderReqM"
     Dim strStoreProcName_DetailData As String = "pfWMSBCSImportSupPurchaseOrderReqD"
 
@@ -33,6 +34,7 @@ Public Class WMSBCSTaskRun_Import_Supplier_PR_ORP : Inherits WMSBCSTaskBase
 
         myConnection = New SqlConnection(myDBConnection.DBConnectionString)
         myConnection.Open()
+        Try
 
         Dim MasterData As String = "MasterData"
         Dim DetailData As String = "DetailData"
@@ -68,6 +70,7 @@ Public Class WMSBCSTaskRun_Import_Supplier_PR_ORP : Inherits WMSBCSTaskBase
             pbarMaster.Position = 0
 
             Dim objReader As New System.IO.StreamReader(result, System.Text.Encoding.UTF8)
+            Try
             Dim line As String
 
             ' While this is 1, the next non-empty line is treated as the header. That same line is
@@ -94,10 +97,15 @@ Public Class WMSBCSTaskRun_Import_Supplier_PR_ORP : Inherits WMSBCSTaskBase
                 Else
                     Dim row() As String
 
-                    ' Each non-empty line needs at least 10 fields (indices 0 to 9). Columns 0 to
-                    ' 5 carry header data and are repeated on every line.
+                    ' Each non-empty line needs at least 10 fields (indices 0 to 9); a shorter
+                    ' line rejects the file. Columns 0 to 5 carry header data and are repeated on
+                    ' every line.
                     row = line.Split(";"c)
-                    If intHeaderLine = 1 Then
+                    If row.Length < 10 Then
+                        blnFileError = True
+                        SyncStatus = SyncStatusEnum.Failed
+                        SyncErrorLog.AppendLine(String.Format("Incorrect number of fields: {0}", row.Length.ToString))
+                    ElseIf intHeaderLine = 1 Then
 
                         With WMS_AcSPRFinishGoodsXfer
                             .WarehouseCode = row(0).ToString
@@ -278,11 +286,14 @@ Public Class WMSBCSTaskRun_Import_Supplier_PR_ORP : Inherits WMSBCSTaskBase
                     Application.DoEvents()
 
                     ' The header is written first, then the queued detail batch, then matching is
-                    ' posted. Each step runs as a separate command on the shared connection.
+                    ' posted. All three run in one transaction on the shared connection.
+                    myTransaction = myConnection.BeginTransaction()
+                    Try
                     AddToDocumentMaster(WMS_AcSPRFinishGoodsXfer)
 
                     ' All detail lines run as a single batch with a 600-second timeout.
                     Dim sqlCmd As New SqlCommand(strStringBuilderDetail.ToString, myConnection)
+                    sqlCmd.Transaction = myTransaction
                     sqlCmd.CommandType = System.Data.CommandType.Text
                     sqlCmd.CommandTimeout = 600
                     sqlCmd.ExecuteNonQuery()
@@ -297,7 +308,17 @@ Public Class WMSBCSTaskRun_Import_Supplier_PR_ORP : Inherits WMSBCSTaskBase
                     Dim sqlCmdPost As New SqlCommand(strStringBuilderPosting.ToString, myConnection)
                     sqlCmdPost.CommandType = System.Data.CommandType.Text
                     sqlCmdPost.CommandTimeout = 600
+                    sqlCmdPost.Transaction = myTransaction
                     sqlCmdPost.ExecuteNonQuery()
+                    myTransaction.Commit()
+                    Catch
+                        If myTransaction.Connection IsNot Nothing Then
+                            myTransaction.Rollback()
+                        End If
+                        Throw
+                    Finally
+                        myTransaction = Nothing
+                    End Try
 
                     ' Zero in the error-count argument marks the file as imported successfully.
                     AddToTaskLog(result, RecordCurrentIndex, TotalRecordCount, 0, String.Empty, File.ReadAllText(result))
@@ -305,9 +326,14 @@ Public Class WMSBCSTaskRun_Import_Supplier_PR_ORP : Inherits WMSBCSTaskBase
                     MoveFile(result, WMSBCSTaskBase.TaskStatus.Processed)
                 End If
             End If
+            Finally
+                objReader.Dispose()
+            End Try
         Next
-        ' The connection is closed once, after all files are processed.
-        myConnection.Close()
+        Finally
+            ' The connection is closed once, after all files are processed or when a run fails.
+            myConnection.Close()
+        End Try
 
         pbarMaster.Position = pbarMaster.Properties.Maximum
 
@@ -467,6 +493,7 @@ Public Class WMSBCSTaskRun_Import_Supplier_PR_ORP : Inherits WMSBCSTaskBase
     Private Sub AddToDocumentMaster(ByVal paramSupPR As WMS_AcSupPurchaseRequisitionM_ORP)
         Dim sqlCmd As New SqlCommand(strStoreProcName_MasterData, myConnection)
         sqlCmd.CommandType = System.Data.CommandType.StoredProcedure
+        sqlCmd.Transaction = myTransaction
         sqlCmd.CommandTimeout = 600
 
         With paramSupPR

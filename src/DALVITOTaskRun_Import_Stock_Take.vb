@@ -80,10 +80,14 @@ Public Class WMSBCSTaskRun_Import_Stock_Take
                     End If
                     strFileLine = myFileStream.ReadLine()
                 Else
-                    ' Each line needs at least nine fields (0-8). With fewer fields,
-                    ' IndexOutOfRangeException is raised, and this method does not catch it.
+                    ' Each line needs at least nine fields (0-8). A shorter line rejects the
+                    ' file.
                     strFileColumnList = strFileLine.Split(";")
-                    If intRowCount = 1 Then 'Reading data from Header
+                    If strFileColumnList.Length < 9 Then
+                        blnError = True
+                        SyncStatus = SyncStatusEnum.Failed
+                        SyncErrorLog.AppendLine($"Incorrect number of fields: {strFileColumnList.Length.ToString}")
+                    ElseIf intRowCount = 1 Then 'Reading data from Header
                         With objAcStockTakeM
                             .DocumentType = strFileColumnList(0).ToString
                             .StockTakeNo = strFileColumnList(1).ToString

@@ -120,6 +120,80 @@ Public Class WmsAndPartnerJobTests
     End Sub
 
     <Fact>
+    Public Sub WmsGrnImport_PostsALineWhosePoDiffersFromTheHostHeaderPo_WhenBothHaveTheSameSupplier()
+        Using myDb As New ScriptedDatabase()
+            myDb.Answer("FROM AcSupGoodsReceiveNoteM", JobTestData.NewTable("Result"))
+            myDb.Answer("AS AcSupplierID FROM AcSupPurchaseOrderM", JobTestData.NewTable("AcSupplierID", {"SUP1"}))
+            For Each strFound As String In {"FROM AcWMSBCSLocation", "FROM AcSupPurchaseOrderM", "FROM AcStockCompany", "FROM AcSupPurchaseOrderD", "FROM AcSupPurchaseOrderMatchH"}
+                myDb.Answer(strFound, JobTestData.NewTable("Result", {1}))
+            Next
+            Dim strImport As String = JobTestData.NewFolder()
+            File.WriteAllLines(strImport & "A0001.grn", {"POGRN;N;GRN003;PO002;PO001;WH1;CO1;20250301101500;1;SKU1;Item one;4;PCS;12.50;0;50.00"})
+            Dim myManager As WMSBCSTaskManager = NewManager(myDb)
+            myManager.ImportPath = strImport
+            myManager.IsImportFileByWMSCompanyCode = "N"
+
+            Assert.True(myManager.DoTask_IMP_SUPPLIER_GRN())
+
+            Assert.True(File.Exists(strImport & "Processed\A0001.grn"))
+            Assert.Contains(myDb.Requests, Function(r) r.Contains("pfPostSupGoodsReceiveNote 'GRN003'"))
+            Assert.DoesNotContain("mismatched Supplier ID", myManager.SyncErrorLog.ToString)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WmsGrnImport_LeavesAFileOfAnotherCompanyInTheImportFolder_Unlocked()
+        Using myDb As New ScriptedDatabase()
+            Dim strImport As String = JobTestData.NewFolder()
+            File.WriteAllLines(strImport & "A0001.grn", {"POGRN;N;GRN004;PO001;PO001;WH1;CO2;20250301101500;1;SKU1;Item one;4;PCS;12.50;0;50.00"})
+            Dim myManager As WMSBCSTaskManager = NewManager(myDb)
+            myManager.ImportPath = strImport
+            myManager.IsImportFileByWMSCompanyCode = "Y"
+            myManager.WMSCompanyCode = "CO1"
+
+            Assert.True(myManager.DoTask_IMP_SUPPLIER_GRN())
+
+            ' The file waits for its own company's run, and nothing of this run still holds it open.
+            Using myFile As New FileStream(strImport & "A0001.grn", FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+                Assert.True(myFile.Length > 0)
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WmsRequisitionAndStockTakeImports_MoveAFileWithAShortLineToError_AndStillPostTheNextFile()
+        Using myDb As New ScriptedDatabase()
+            myDb.Answer("AcSupPurchaseOrderReqM", JobTestData.NewTable("Result"))
+            myDb.Answer("FROM AcStockTakeM", JobTestData.NewTable("Result"))
+            myDb.Answer("SELECT StockCost FROM AcStockCompany", JobTestData.NewTable("StockCost", {2D}))
+            myDb.Answer("SELECT StockPrice1 FROM AcStockCompany", JobTestData.NewTable("StockPrice1", {3D}))
+            For Each strFound As String In {"sysdatabases", "AcWMSBCSLocation", "AcSupPORequestor", "AcStockCompany"}
+                myDb.Answer(strFound, JobTestData.NewTable("Result", {1}))
+            Next
+            Dim strImport As String = JobTestData.NewFolder()
+            File.WriteAllLines(strImport & "A0001.orp", {"WH1;PR001;ST1;Shop one;20250301101500;DB1;1;SKU1"})
+            File.WriteAllLines(strImport & "A0002.orp", {"WH1;PR002;ST1;Shop one;20250301101500;DB1;1;SKU1;2;PCS"})
+            File.WriteAllLines(strImport & "A0001.ib", {"STK;ST001;WH1;CO1;20250301101500;SKU1;Item one;4"})
+            File.WriteAllLines(strImport & "A0002.ib", {"STK;ST002;WH1;CO1;20250301101500;SKU1;Item one;4;PCS"})
+            Dim myManager As WMSBCSTaskManager = NewManager(myDb)
+            myManager.ImportPath = strImport
+            myManager.IsImportFileByWMSCompanyCode = "N"
+
+            Assert.True(myManager.DoTask_IMP_SUPPLIER_PR_ORP())
+            Assert.True(myManager.DoTask_IMP_STOCK_TAKE())
+
+            Assert.True(File.Exists(strImport & "Error\A0001.orp"))
+            Assert.True(File.Exists(strImport & "Processed\A0002.orp"))
+            Assert.True(File.Exists(strImport & "Error\A0001.ib"))
+            Assert.True(File.Exists(strImport & "Processed\A0002.ib"))
+            Dim myRequests As List(Of String) = myDb.Requests
+            Assert.Contains(myRequests, Function(r) r.Contains("pfPostSupPurchaseOrderReqMatching 'PR002'"))
+            Assert.Contains(myRequests, Function(r) r.Contains("pfPostStockTake 'ST002'"))
+            Assert.DoesNotContain(myRequests, Function(r) (r.Contains("PR001") AndAlso r.Contains("ImportSupPurchaseOrderReq")) OrElse (r.Contains("ST001") AndAlso r.Contains("ImportStockTake")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub WmsStockTakeImport_DatesAMorningCountOnItsDay_AndAnAfternoonCountOnTheNext()
         Using myDb As New ScriptedDatabase()
             myDb.Answer("FROM AcStockTakeM", JobTestData.NewTable("Result"))

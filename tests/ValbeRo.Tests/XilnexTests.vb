@@ -38,6 +38,53 @@ Public Class XilnexTests
     End Sub
 
     <Fact>
+    Public Sub SyncSales_ReportsAFailedFetch_RatherThanNoSales()
+        Using myServer As New LocalHttpServer(Function(r) Tuple.Create(500, "{""ok"":false}"))
+            LocalWebRequestRedirect.Redirect("https://api.xilnex.com/", myServer.BaseUrl)
+
+            Assert.Throws(Of Net.WebException)(Function() New Xilnex.SmartXilnexManager(NewStore(), Nothing).SyncSales("OUT9", "0x00000000AAAA"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SalesDownload_SendsThePriceRowsInTheOutletsBatch_SoAFailedBatchLeavesNone()
+        Using myServer As New LocalHttpServer(Function(r) LocalHttpServer.Ok("{""ok"":true,""data"":{""lastTimestamp"":""0x02"",""sales"":[{""id"":7001,""dateTime"":""2024-05-02T01:19:45.121Z""," &
+                                                                              """clientId"":""C1"",""status"":""completed"",""paymentStatus"":""paid"",""collection"":[]," &
+                                                                              """items"":[{""id"":1,""itemCode"":""A1"",""quantity"":1,""salesDate"":""2024-05-02T01:19:45.121Z""," &
+                                                                              """businessDateTime"":""2024-05-02T01:19:45.121Z"",""priceSchemes"":{""salePrice"":21.5}}]}]}}"))
+            LocalWebRequestRedirect.Redirect("https://api.xilnex.com/", myServer.BaseUrl)
+            Using myDb As New ScriptedDatabase()
+                myDb.Answer("AcXilnexOutletMapping", JobTestData.NewTable("AcXilnexOutletId,AcXilnexOutletName,AcCompanyID,AcLocationID,SalesLastSyncTimeStamp",
+                                                                          {"OUT9", "KL", "HQ", "HQ", "0x01"}))
+                myDb.Fail("INSERT INTO [AcXilnexSalesM]", "The batch failed.")
+                ' The empty company settings row: every text setting empty, every other one its default.
+                Dim myCacheField As Reflection.FieldInfo = GetType(SmartCompanySystemSettingCache).GetField("FInstance", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+                Dim myOldCache As Object = myCacheField.GetValue(Nothing)
+                Dim myCache As Object = Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(SmartCompanySystemSettingCache))
+                For Each myField As Reflection.FieldInfo In GetType(SmartCompanySystemSettingCache).GetFields(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+                    If myField.FieldType Is GetType(String) Then myField.SetValue(myCache, String.Empty)
+                Next
+                myCacheField.SetValue(Nothing, myCache)
+                Try
+                    Using myConnection As New SqlClient.SqlConnection(myDb.ConnectionString)
+                        myConnection.Open()
+                        Dim myHelper As New Xilnex.SmartXilnexHelper(Nothing, New DevExpress.XtraEditors.LabelControl, New DevExpress.XtraEditors.ProgressBarControl, New DevExpress.XtraEditors.MemoEdit)
+
+                        Assert.False(myHelper.DownloadXilnexSales(NewStore(), myConnection, JobTestData.NewConnection(myDb), New List(Of String), String.Empty))
+
+                        ' The price row goes only with its header and line, in the batch that is rolled back.
+                        Dim strPriceRequest As String = Assert.Single(myDb.Requests, Function(r) r.Contains("INSERT INTO [AcXilnexSalesDPrice]"))
+                        Assert.Contains("INSERT INTO [AcXilnexSalesM]", strPriceRequest)
+                        Assert.Contains("21.5", strPriceRequest)
+                    End Using
+                Finally
+                    myCacheField.SetValue(Nothing, myOldCache)
+                End Try
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub PostSalesInvoice_PostsToTheOutlet_AndReturnsTheServiceErrorBody()
         Dim blnRefuse As Boolean = False
         Using myServer As New LocalHttpServer(Function(r) If(blnRefuse, Tuple.Create(400, "{""ok"":false,""error"":""Outlet not found""}"),

@@ -6,7 +6,7 @@ Imports SmartAccLibrary.myConnector
 ''' <summary>
 ''' Imports each *.adj file as one stock adjustment. The first non-empty line holds the header and
 ''' is also the first detail line. Every line is split on ";" and needs at least 12 fields,
-''' otherwise indexing throws.
+''' otherwise the file fails.
 ''' </summary>
 Public Class WMSBCSTaskRun_Import_Stock_Adjustment
 
@@ -94,9 +94,15 @@ Public Class WMSBCSTaskRun_Import_Stock_Adjustment
                 Else
                     Dim arrLine As String() = strLine.Split(";")
 
-                    ' There is no Else here: after the header fields are read, the same line falls
-                    ' through and is also processed as a detail line.
-                    If intLine = 1 Then
+                    ' A line needs at least 12 fields. A shorter one, header line included, fails
+                    ' the file instead of throwing.
+                    If arrLine.Length < 12 Then
+                        bolHasInvalid = True
+                        SyncStatus = SyncStatusEnum.Failed
+                        SyncErrorLog.AppendLine($"Incorrect number of fields: {arrLine.Length}")
+                    ElseIf intLine = 1 Then
+                        ' After the header fields are read, the same line falls through and is
+                        ' also processed as a detail line.
                         With myStockAdj
                             .DocumentType = arrLine(0).ToString
                             .AdjNo = arrLine(1).ToString
@@ -165,12 +171,23 @@ Public Class WMSBCSTaskRun_Import_Stock_Adjustment
                         Dim myStockAdjDetail As New AcStockAdjustmentD
                         With myStockAdjDetail
                             .AdjDt = myStockAdj.AdjDt
+                            ' A non-numeric line number or quantity fails the file. The quantity
+                            ' uses the current culture.
+                            Try
                             .AdjLineNum = arrLine(6).ToString
                             .SKU = arrLine(7).ToString
                             .Fullname = arrLine(8).ToString
-                            ' Uses the current culture. A non-numeric quantity throws, and nothing
-                            ' in this method catches it.
                             .AdjustedQty = Convert.ToDecimal(arrLine(9).ToString)
+                            Catch ex As Exception
+                                bolHasInvalid = True
+                                SyncStatus = SyncStatusEnum.Failed
+                                SyncErrorLog.AppendLine($"Incorrect line format: {ex.Message}")
+                                sbf.Clear()
+                                AddToTaskLog(strFileName, intTotalRow, intCounter, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), strLine), System.IO.File.ReadAllText(strFileName))
+                                myLineReader.Dispose()
+                                MoveFile(strFileName, WMSBCSTaskBase.TaskStatus.Err)
+                                Exit Do
+                            End Try
                             .UOM = arrLine(10).ToString
                             .ReasonCode = arrLine(11).ToString
                             .AcCompanyID = AcCompanyID

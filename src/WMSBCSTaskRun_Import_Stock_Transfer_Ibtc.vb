@@ -112,15 +112,23 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Ibtc
 
                 Dim tmpArray As String() = tmpLine.Split(";")
 
-                ' A first field other than TRANSFER (in any case) ends reading of this file.
-                ' Later lines are ignored, and detail lines already gathered are still saved
-                ' below.
-                If tmpArray(0).ToString.ToUpper <> "TRANSFER" Then Exit Do
+                ' A first line whose first field is not TRANSFER (in any case) ends reading of
+                ' this file. A later line of another document type fails the file.
+                If tmpArray(0).ToString.ToUpper <> "TRANSFER" Then
+                    If RowCount = 1 Then Exit Do
+                    hasError = True
+                    Me.SyncStatus = SyncStatusEnum.Failed
+                    Me.SyncErrorLog.AppendLine(String.Format("Incorrect Document Type: {0}", tmpArray(0).ToString))
+                End If
 
                 ' Header fields run up to index 18, so the first line needs at least 19
-                ' fields. Later lines are read only up to index 13. A shorter line throws
-                ' instead of being logged.
-                If RowCount = 1 Then
+                ' fields. Later lines are read only up to index 13. A shorter line fails the
+                ' file instead of throwing.
+                If tmpArray.Length < If(RowCount = 1, 19, 14) Then
+                    hasError = True
+                    Me.SyncStatus = SyncStatusEnum.Failed
+                    Me.SyncErrorLog.AppendLine(String.Format("Incorrect number of fields: {0}", tmpArray.Length))
+                ElseIf RowCount = 1 Then
                     With myStockTransferM
                         .DocumentType = tmpArray(0).ToString
                         .OrderType = tmpArray(1).ToString
@@ -211,12 +219,23 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Ibtc
                     Dim myStockTransferD As New AcStockTransferD_IBTC
                     With myStockTransferD
                         .GRNConfirmDt = myStockTransferM.GRNConfirmDt
+                        ' The quantity is parsed with the current culture. A non-numeric item
+                        ' number or quantity fails the file.
+                        Try
                         .HostDetailNo = tmpArray(9).ToString
                         .SKU = tmpArray(10).ToString
                         .Fullname = tmpArray(11).ToString
-                        ' The quantity is parsed with the current culture. Text that is not a
-                        ' number throws here instead of going to SyncErrorLog.
                         .ReceivedQty = Convert.ToDecimal(tmpArray(12).ToString)
+                        Catch ex As Exception
+                            hasError = True
+                            Me.SyncStatus = SyncStatusEnum.Failed
+                            Me.SyncErrorLog.AppendLine(String.Format("Incorrect line format: {0}", ex.Message))
+                            myOutput.Clear()
+                            AddToTaskLog(tmpFileName, intTotalCount, intRunningNo, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), tmpLine), File.ReadAllText(tmpFileName))
+                            myFileReader.Dispose()
+                            MoveFile(tmpFileName, TaskStatus.Err)
+                            Exit Do
+                        End Try
                         .UOM = tmpArray(13).ToString
                         .AcCompanyID = AcCompanyID
                         .UserID = "PROCESS MANAGER"

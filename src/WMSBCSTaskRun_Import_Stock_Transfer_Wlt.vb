@@ -98,10 +98,15 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Wlt
                     AcctNoSKUDesc = True
                 End If
 
-                ' A line not starting with TRANSFER (in any case) ends reading without a log
-                ' entry. Lines already accepted are still saved and the file is moved to
-                ' processed. If none were accepted, the file stays in the folder.
-                If objRecord(0).ToString.ToUpper <> "TRANSFER" Then Exit Do
+                ' A first line not starting with TRANSFER (in any case) ends reading without a log
+                ' entry, and the file stays in the folder. A later line of another document type
+                ' fails the file.
+                If objRecord(0).ToString.ToUpper <> "TRANSFER" Then
+                    If ItemNo = 1 Then Exit Do
+                    ErrorFound = True
+                    SyncStatus = SyncStatusEnum.Failed
+                    SyncErrorLog.AppendLine(String.Format("Incorrect Document Type: {0}", objRecord(0).ToString))
+                End If
 
                 ' A line needs at least 13 fields. A shorter one, header line included, fails the
                 ' file instead of throwing.
@@ -312,8 +317,8 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Wlt
                     End If
 
                 Else
-                    ' Reached when the header line failed validation or a line has too few fields.
-                    ' Nothing queued from the file is saved.
+                    ' Reached when the header line failed validation, a line has too few fields or a
+                    ' later line is of another document type. Nothing queued from the file is saved.
                     AddToTaskLog(objFile, totalCounter, tempCounter, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), strLine), IO.File.ReadAllText(objFile))
                     myFileStream.Dispose()
                     MoveFile(objFile, TaskStatus.Err)

@@ -105,12 +105,14 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Zalvenix
                 ' because the header and line fields are read from the same record.
                 Dim Record = strLine.Split(";"c)
 
-                ' Reading stops at the first record whose first field is not TRANSFER, in any
-                ' case. Records read before it are still saved. If the stop comes before any line
-                ' is buffered, the file is neither saved nor moved.
+                ' A first record whose first field is not TRANSFER, in any case, stops reading;
+                ' the file is neither saved nor moved. A later record of another document type
+                ' fails the file.
                 If Not Record(0).ToString.ToUpper = "TRANSFER" Then
-                    Exit While
-
+                    If intHeaderRecNo = 1 Then Exit While
+                    blnErr = True
+                    SyncStatus = SyncStatusEnum.Failed
+                    SyncErrorLog.AppendLine($"Incorrect Document Type: {Record(0).ToString}")
                 End If
 
                 ' A record with fewer than 14 fields fails the file and is logged below.

@@ -143,13 +143,17 @@ Partial Public Class WMSBCSTaskRun_Import_Customer_Credit_Note
                 Else
                     Dim strLines() As String = strLineItem.Split(";"c)
 
-                    ' The first field must be ECOMMRTN or INTERCO-RTN, in any case. Any other row
-                    ' stops reading. Rows already buffered are still saved. If it is the first
-                    ' row, the file is neither logged nor moved and stays in the folder.
+                    ' The first field must be ECOMMRTN or INTERCO-RTN, in any case. A first row of
+                    ' another type stops reading; the file is neither logged nor moved and stays in
+                    ' the folder. A later row of another type fails the file.
                     If strLines(0).ToString.ToUpper = "ECOMMRTN" Or strLines(0).ToString.ToUpper = "INTERCO-RTN" Then
 
-                    Else
+                    ElseIf i = 1 Then
                         Exit While
+                    Else
+                        blnHasError = True
+                        Me.SyncStatus = SyncStatusEnum.Failed
+                        Me.SyncErrorLog.AppendLine(String.Format("Incorrect Document Type: {0}", strLines(0).ToString))
                     End If
 
                     ' A row needs at least 16 fields. A shorter one, header row included, fails the

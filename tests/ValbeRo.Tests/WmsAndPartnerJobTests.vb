@@ -260,6 +260,8 @@ Public Class WmsAndPartnerJobTests
             File.WriteAllLines(strImport & "A0001.wlt", {"TRANSFER;N;T001;WH1;CO1"})
             File.WriteAllLines(strImport & "A0002.gi", {"DO;ECOM;DO001;PR001;WH1;CO1"})
             File.WriteAllLines(strImport & "A0003.grn", {"ECOMMRTN;N;RN001;PO001"})
+            File.WriteAllLines(strImport & "A0004.adj", {"ADJ;AD001;WH1;CO1"})
+            File.WriteAllLines(strImport & "A0005.ibtc", {"TRANSFER;N;TF001;H001"})
             Dim myManager As WMSBCSTaskManager = NewManager(myDb)
             myManager.ImportPath = strImport
             myManager.IsImportFileByWMSCompanyCode = "N"
@@ -267,11 +269,48 @@ Public Class WmsAndPartnerJobTests
             Assert.True(myManager.DoTask_IMP_STOCK_TRANSFER_WLT())
             Assert.True(myManager.DoTask_IMP_CUSTOMER_DO_INTERCO())
             Assert.True(myManager.DoTask_IMP_CUSTOMER_CREDIT_NOTE())
+            Assert.True(myManager.DoTask_IMP_STOCK_ADJUSTMENT())
+            Assert.True(myManager.DoTask_IMP_STOCK_TRANSFER_IBTC())
 
             Assert.True(File.Exists(strImport & "Error\A0001.wlt"))
             Assert.True(File.Exists(strImport & "Error\A0002.gi"))
             Assert.True(File.Exists(strImport & "Error\A0003.grn"))
+            Assert.True(File.Exists(strImport & "Error\A0004.adj"))
+            Assert.True(File.Exists(strImport & "Error\A0005.ibtc"))
             Assert.Contains("Incorrect number of fields: 4", myManager.SyncErrorLog.ToString)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WmsTransferAndCreditNoteImports_MoveAFileWhoseLaterLineIsAnotherDocumentTypeToError_InsteadOfPostingTheLinesBeforeIt()
+        Using myDb As New ScriptedDatabase()
+            myDb.Answer("FROM AcStockTransferM", JobTestData.NewTable("Result"))
+            myDb.Answer("FROM AcCusCreditNoteM", JobTestData.NewTable("Result"))
+            myDb.Answer("ISNULL(ItemUnitPrice,0)", JobTestData.NewTable("ItemUnitPrice", {3D}))
+            For Each strFound As String In {"FROM AcWMSBCSLocation", "FROM AcLocation", "FROM AcStockTransitM", "FROM AcStockTransitD", "FROM AcStockCompany", "FROM AcCusSalesOrderM", "SELECT 1 AS Result FROM AcCusSalesOrderD"}
+                myDb.Answer(strFound, JobTestData.NewTable("Result", {1}))
+            Next
+            ' Each file: a good first line, then the same line as another document type.
+            Dim fnLines As Func(Of String, String()) = Function(l) {l, "RECEIPT" & l.Substring(l.IndexOf(";"c))}
+            Dim strImport As String = JobTestData.NewFolder()
+            File.WriteAllLines(strImport & "A0001.ibtc", fnLines("TRANSFER;N;TF001;H001;CO1;20250301101500;LOC1;WH2;;1;SKU1;Item one;2;PCS;;;;;"))
+            File.WriteAllLines(strImport & "A0002.wlt", fnLines("TRANSFER;N;TF002;WH1;CO1;20250301101500;WH2;WH3;;SKU1;Item one;2;PCS"))
+            File.WriteAllLines(strImport & "A0003.zalvenix", fnLines("TRANSFER;N;TF003;WH1;CO1;20250301101500;;WH2;LOC2;1;SKU1;Item one;2;PCS"))
+            File.WriteAllLines(strImport & "A0004.grn", fnLines("ECOMMRTN;N;RN004;PO001;SO001;WH1;CO1;20250301101500;1;SKU1;Item one;2;PCS;12.50;0;25.00"))
+            Dim myManager As WMSBCSTaskManager = NewManager(myDb)
+            myManager.ImportPath = strImport
+            myManager.IsImportFileByWMSCompanyCode = "N"
+
+            Assert.True(myManager.DoTask_IMP_STOCK_TRANSFER_IBTC())
+            Assert.True(myManager.DoTask_IMP_STOCK_TRANSFER_WLT())
+            Assert.True(myManager.DoTask_IMP_STOCK_TRANSFER_ZALVENIX())
+            Assert.True(myManager.DoTask_IMP_CUSTOMER_CREDIT_NOTE())
+
+            For Each strFile As String In {"A0001.ibtc", "A0002.wlt", "A0003.zalvenix", "A0004.grn"}
+                Assert.True(File.Exists(strImport & "Error\" & strFile), strFile)
+            Next
+            Assert.DoesNotContain(myDb.Requests, Function(r) r.Contains("pfPostStockTransfer") OrElse r.Contains("pfPostCusCreditNote"))
+            Assert.Contains("Incorrect Document Type: RECEIPT", myManager.SyncErrorLog.ToString)
         End Using
     End Sub
 

@@ -117,20 +117,30 @@ Public Class WMSBCSTaskRun_Import_Stock_Transit_Ibtc
                 'Splitting the file by delimiter ";"
                 Dim aryDataLine As String() = strRowString.Split(New Char() {CChar(";")})
 
-                ' The first field is compared case-insensitively. Any line whose first field is
-                ' not TRANSIT ends reading of this file, and lines already scripted are still
-                ' saved if no error was raised.
+                ' The first field is compared case-insensitively. A first line whose first field
+                ' is not TRANSIT ends reading of this file with nothing saved. A later one fails
+                ' the file and is logged below.
                 If Not aryDataLine(0).ToString.ToUpper = "TRANSIT" Then
-                    Exit Do
+                    If RowDetailIndex = 1 Then Exit Do
+                    blnError = True
+                    SyncStatus = SyncStatusEnum.Failed
+                    SyncErrorLog.AppendLine(String.Format("Incorrect Document Type: {0}", aryDataLine(0).ToString))
+                End If
+
+                ' A detail line with fewer than 14 fields, or a first line with fewer than 19, fails
+                ' the file and is logged below.
+                If aryDataLine.Length < If(RowDetailIndex = 1, 19, 14) Then
+                    blnError = True
+                    SyncStatus = SyncStatusEnum.Failed
+                    SyncErrorLog.AppendLine(String.Format("Incorrect number of fields: {0}", aryDataLine.Length))
                 End If
 
                 'Saving the data into object
 
-                If RowDetailIndex = 1 Then
+                If RowDetailIndex = 1 AndAlso Not blnError Then
 
                     ' Fields are read by position: 0 to 8 are header fields, 9 to 13 are detail
-                    ' fields, and 14 to 18 are user-defined fields. A line with fewer than 19
-                    ' fields throws IndexOutOfRangeException.
+                    ' fields, and 14 to 18 are user-defined fields.
                     With objStockTransitM_IBTC
 
                         .DocumentType = aryDataLine(0).ToString
@@ -225,13 +235,14 @@ Public Class WMSBCSTaskRun_Import_Stock_Transit_Ibtc
 
                     'Validate detail line if got any error
                     Dim objStockTransitD_IBTC As AcStockTransitD_IBTC = New AcStockTransitD_IBTC
-                    ' Quantity goes through Convert.ToDecimal, and a non-numeric value throws
-                    ' FormatException, which is not caught in this method. HostDetailNo is an
-                    ' Integer, so the text in field 9 is converted when it is assigned.
+                    ' Quantity goes through Convert.ToDecimal. HostDetailNo is an Integer, so the
+                    ' text in field 9 is converted when it is assigned. A non-numeric value in
+                    ' either fails the file.
                     With objStockTransitD_IBTC
 
                         .GRNConfirmDt = objStockTransitM_IBTC.GRNConfirmDt
 
+                        Try
                         'Seqno
                         .HostDetailNo = aryDataLine(9).ToString
                         'SKU
@@ -240,6 +251,16 @@ Public Class WMSBCSTaskRun_Import_Stock_Transit_Ibtc
                         .Fullname = aryDataLine(11).ToString
                         'Quantity
                         .ReceivedQty = Convert.ToDecimal(aryDataLine(12).ToString)
+                        Catch ex As Exception
+                            blnError = True
+                            SyncStatus = SyncStatusEnum.Failed
+                            SyncErrorLog.AppendLine(String.Format("Incorrect line format: {0}", ex.Message))
+                            sbScript.Clear()
+                            AddToTaskLog(objFoundFile, NoOfRowIndex, RowIndex, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), strRowString), File.ReadAllText(objFoundFile))
+                            fileReader.Dispose()
+                            MoveFile(objFoundFile, TaskStatus.Err)
+                            Exit Do
+                        End Try
                         'UOM
                         .UOM = aryDataLine(13).ToString
                         'Company ID

@@ -83,14 +83,26 @@ Public Class WMSBCSTaskRun_Import_Stock_Transit_Pr
                 Else
                     ' The header record is read up to index 18, so it needs at least 19 fields.
                     ' Later lines are read only up to index 13. Index 9 must be an integer and
-                    ' index 12 a decimal, or the conversion throws.
+                    ' index 12 a decimal, or the file fails.
                     Dim f() = readLine.Split(new char() {";"c})
 
-                    ' Any line whose first field is not TRANSIT (in any case) ends reading the
-                    ' file. Lines already queued are still saved at the end if no error occurred.
-                    If f(0).ToString().ToUpper() <> "TRANSIT" Then Exit While
+                    ' A first line whose first field is not TRANSIT (in any case) ends reading the
+                    ' file with nothing queued. A later one fails the file.
+                    If f(0).ToString().ToUpper() <> "TRANSIT" Then
+                        If nLoopCount = 1 Then Exit While
+                        hasError = True
+                        Me.SyncStatus = SyncStatusEnum.Failed
+                        Me.SyncErrorLog.AppendLine(String.Format("Incorrect Document Type: {0}", f(0).ToString))
+                    End If
 
-                    If nLoopCount = 1 Then
+                    ' A line with fewer fields than it is read up to fails the file.
+                    If f.Length < If(nLoopCount = 1, 19, 14) Then
+                        hasError = True
+                        Me.SyncStatus = SyncStatusEnum.Failed
+                        Me.SyncErrorLog.AppendLine(String.Format("Incorrect number of fields: {0}", f.Length))
+                    End If
+
+                    If nLoopCount = 1 AndAlso Not hasError Then
                         With AcSOStock
                             .DocumentType = f(0).ToString
                             .OrderType = f(1).ToString
@@ -194,10 +206,21 @@ Public Class WMSBCSTaskRun_Import_Stock_Transit_Pr
                             .HostHeaderNo = f(3).ToString
                             .ShippedDt = AcSOStock.ShippedDt
                             .ShipToCode = f(8).ToString
+                            Try
                             .HostDetailNo = CInt(f(9).ToString)
                             .SKU = f(10).ToString
                             .Fullname = f(11).ToString
                             .ShippedQty = Convert.ToDecimal(f(12).ToString)
+                            Catch ex As Exception
+                                hasError = True
+                                Me.SyncStatus = SyncStatusEnum.Failed
+                                Me.SyncErrorLog.AppendLine(String.Format("Incorrect line format: {0}", ex.Message))
+                                queryString.Clear()
+                                AddToTaskLog(filename, nTotalLine, nCounter, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), readLine), System.IO.File.ReadAllText(filename))
+                                readText.Dispose()
+                                MoveFile(filename, TaskStatus.Err)
+                                Exit While
+                            End Try
                             .UOM = f(13).ToString
                             .AcCompanyID = Me.AcCompanyID
                             .UserID = "PROCESS MANAGER"

@@ -75,14 +75,25 @@ Public Class WMSBCSTaskRun_Import_Stock_Transit_Zalvenix : Inherits WMSBCSTaskBa
                     Continue Do
                 Else
                     Dim myArray As String() = sLine.Split(";"c)
-                    ' A line whose first field is not TRANSIT, in any letter case, stops reading.
-                    ' Lines collected before it are still saved and posted below.
-                    If myArray(0).ToString().ToUpper() <> "TRANSIT" Then Exit Do
+                    ' A first line whose first field is not TRANSIT, in any letter case, stops
+                    ' reading with nothing collected. A later one fails the file.
+                    If myArray(0).ToString().ToUpper() <> "TRANSIT" Then
+                        If iSeq = 1 Then Exit Do
+                        bIsError = True
+                        SyncStatus = SyncStatusEnum.Failed
+                        SyncErrorLog.AppendLine(String.Format("Incorrect Document Type: {0}", myArray(0).ToString()))
+                    End If
 
                     ' The first TRANSIT line holds the header in fields 0–8 and is also the first
                     ' detail line in fields 9–13, so every line needs at least 14
-                    ' semicolon-separated fields.
-                    If iSeq = 1 Then
+                    ' semicolon-separated fields. A shorter one fails the file.
+                    If myArray.Length < 14 Then
+                        bIsError = True
+                        SyncStatus = SyncStatusEnum.Failed
+                        SyncErrorLog.AppendLine(String.Format("Incorrect number of fields: {0}", myArray.Length))
+                    End If
+
+                    If iSeq = 1 AndAlso Not bIsError Then
                         With myStockTransitM_Zalvenix
                             .DocumentType = myArray(0).ToString()
                             .OrderType = myArray(1).ToString()
@@ -153,11 +164,23 @@ Public Class WMSBCSTaskRun_Import_Stock_Transit_Zalvenix : Inherits WMSBCSTaskBa
                         Dim myStockTransitD_Zalvenix As New AcStockTransitD_ZALVENIX
                         myStockTransitD_Zalvenix.ShippedDt = myStockTransitM_Zalvenix.ShippedDt
                         ' Convert.ToDecimal parses with the current culture, so the decimal
-                        ' separator in the file must match the machine settings.
+                        ' separator in the file must match the machine settings. A non-numeric
+                        ' item number or quantity fails the file.
+                        Try
                         myStockTransitD_Zalvenix.HostDetailNo = CInt(myArray(9).ToString())
                         myStockTransitD_Zalvenix.SKU = myArray(10).ToString()
                         myStockTransitD_Zalvenix.Fullname = myArray(11).ToString()
                         myStockTransitD_Zalvenix.ReceivedQty = Convert.ToDecimal(myArray(12).ToString())
+                        Catch ex As Exception
+                            bIsError = True
+                            SyncStatus = SyncStatusEnum.Failed
+                            SyncErrorLog.AppendLine(String.Format("Incorrect line format: {0}", ex.Message))
+                            strSQLCommand.Clear()
+                            AddToTaskLog(sItem, lngLine, lngCount, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), sLine), System.IO.File.ReadAllText(sItem))
+                            myFile.Dispose()
+                            MoveFile(sItem, TaskStatus.Err)
+                            Exit Do
+                        End Try
                         myStockTransitD_Zalvenix.UOM = myArray(13).ToString()
                         myStockTransitD_Zalvenix.AcCompanyID = AcCompanyID
                         myStockTransitD_Zalvenix.UserID = "PROCESS MANAGER"
@@ -244,8 +267,9 @@ Public Class WMSBCSTaskRun_Import_Stock_Transit_Zalvenix : Inherits WMSBCSTaskBa
                             Exit Do
                         End If
                     Else
-                        ' Reached only when a header check failed. Every check above runs first,
-                        ' so the log lists all header problems together.
+                        ' Reached when a header check failed, or when the line is short or of
+                        ' another type. Every check above runs first, so the log lists all header
+                        ' problems together.
                         AddToTaskLog(sItem, lngLine, lngCount, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), sLine), System.IO.File.ReadAllText(sItem))
                         myFile.Dispose()
                         MoveFile(sItem, TaskStatus.Err)

@@ -98,12 +98,14 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Inv
                 ' A detail line needs at least 20 fields (indexes 0 to 19).
                 Dim strOneLine() As String = strReadLine.Split(";"c)
 
-                ' Only ECOM lines are imported. A non-ECOM line ends reading the file without an
-                ' error. If it is the first non-blank line, nothing is saved and the file stays in
-                ' the import folder for the next run. If it comes later, the lines already read
-                ' are saved and the rest of the file is dropped.
+                ' Only ECOM lines are imported. If the first non-blank line is not ECOM, reading
+                ' ends without an error, nothing is saved and the file stays in the import folder
+                ' for the next run. A later non-ECOM line fails the file and is logged below.
                 If strOneLine.Length < 2 OrElse strOneLine(1).ToString.ToUpper <> "ECOM" Then
-                    Exit While
+                    If intCurrentLineNum = 1 Then Exit While
+                    blnIsError = True
+                    SyncStatus = SyncStatusEnum.Failed
+                    SyncErrorLog.AppendLine(String.Format("Incorrect Order Type: {0}", strOneLine.ElementAtOrDefault(1)))
                 End If
 
                 ' A detail line with fewer than 20 fields, or a first line with fewer than 21, fails

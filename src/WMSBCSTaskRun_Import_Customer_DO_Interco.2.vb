@@ -133,8 +133,8 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
                 Dim ArrSplitLine = stLine.Split(";")
 
                 ' The record type is matched without regard to case here but compared exactly in
-                ' the Document Type check below. Any line whose first field is not "DO" stops
-                ' reading. Lines accepted before it still go through the save block.
+                ' the Document Type check below. A first line whose first field is not "DO" stops
+                ' reading with nothing accepted. A later one fails the file.
                 Select Case ArrSplitLine(0).ToString.ToUpper
 
                     Case "DO"
@@ -408,6 +408,15 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
                         End If
 
                     Case Else
+                        If intLineNo = 1 Then Exit While
+                        bolHasError = True
+                        SyncStatus = SyncStatusEnum.Failed
+                        SyncErrorLog.AppendLine(String.Format("Incorrect Document Type: {0}", ArrSplitLine(0).ToString))
+                        sbStockQuery.Clear()
+                        sbStockQueryINV.Clear()
+                        AddToTaskLog(chosenFile, intFile_Total, intFile_Current, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), stLine), System.IO.File.ReadAllText(chosenFile))
+                        filereader.Dispose()
+                        MoveFile(chosenFile, TaskStatus.Err)
                         Exit While
                 End Select
 

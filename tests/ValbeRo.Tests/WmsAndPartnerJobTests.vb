@@ -714,6 +714,72 @@ Public Class WmsAndPartnerJobTests
     End Sub
 
     <Fact>
+    Public Sub WmsTransitImports_MoveAShortLineOrAWordForAQuantityToError_InsteadOfStoppingTheRun()
+        Using myDb As New ScriptedDatabase()
+            myDb.Answer("FROM AcStockTransitM", JobTestData.NewTable("Result"))
+            myDb.Answer("FROM AcCompanySystemSetting", JobTestData.NewTable("AcLocationIDTransit", {"TRN"}))
+            myDb.Answer("AS AcLocationID FROM AcSupPurchaseOrderReqM", JobTestData.NewTable("AcLocationID", {"LOC1"}))
+            For Each strFound As String In {"FROM AcWMSBCSLocation", "FROM AcLocation", "FROM AcSupPurchaseOrderReqM"}
+                myDb.Answer(strFound, JobTestData.NewTable("Result", {1}))
+            Next
+            Dim myManager As WMSBCSTaskManager = NewManager(myDb)
+            myManager.IsImportFileByWMSCompanyCode = "N"
+            Dim fnImport As Func(Of String, String, Func(Of Boolean), String) = Function(paramExt, paramLine, paramJob)
+                                                                                     myManager.ImportPath = JobTestData.NewFolder()
+                                                                                     File.WriteAllLines(myManager.ImportPath & "A0001" & paramExt, {paramLine})
+                                                                                     File.WriteAllLines(myManager.ImportPath & "A0002" & paramExt, {"TRANSIT;N;TS009;H001;CO1"})
+                                                                                     Assert.True(paramJob())
+                                                                                     Assert.True(File.Exists(myManager.ImportPath & "Error\A0001" & paramExt), paramExt)
+                                                                                     Assert.True(File.Exists(myManager.ImportPath & "Error\A0002" & paramExt), paramExt)
+                                                                                     Return myManager.SyncErrorLog.ToString
+                                                                                 End Function
+
+            For Each strLog As String In {fnImport(".ibtc", "TRANSIT;N;TS001;H001;CO1;20250301101500;WH1;LOC2;;1;SKU1;Item one;two;PCS;;;;;", AddressOf myManager.DoTask_IMP_STOCK_TRANSIT_IBTC),
+                                          fnImport(".gi", "TRANSIT;N;TS002;PR001;WH1;CO1;20250301101500;WH1;LOC2;1;SKU1;Item one;two;PCS;;;;;", AddressOf myManager.DoTask_IMP_STOCK_TRANSIT_PR),
+                                          fnImport(".zalvenix", "TRANSIT;N;TS003;WH1;CO1;20250301101500;;LOC1;WH2;1;SKU1;Item one;two;PCS", AddressOf myManager.DoTask_IMP_STOCK_TRANSIT_ZALVENIX)}
+                Assert.Contains("Incorrect number of fields: 5", strLog)
+                Assert.Contains("Incorrect line format", strLog)
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WmsTransitAndDeliveryOrderImports_MoveAFileWhoseLaterLineIsOfAnotherTypeToError_InsteadOfPostingTheLinesBeforeIt()
+        Using myDb As New ScriptedDatabase()
+            myDb.Answer("FROM AcStockTransitM", JobTestData.NewTable("Result"))
+            myDb.Answer("FROM AcCusDeliveryOrderM", JobTestData.NewTable("Result"))
+            myDb.Answer("FROM AcCompanySystemSetting", JobTestData.NewTable("AcLocationIDTransit", {"TRN"}))
+            myDb.Answer("AS AcLocationID FROM AcSupPurchaseOrderReqM", JobTestData.NewTable("AcLocationID", {"LOC1"}))
+            myDb.Answer("AS AcCustomerID FROM AcCusSalesOrderM", JobTestData.NewTable("AcCustomerID", {"CUS1"}))
+            For Each strFound As String In {"FROM AcWMSBCSLocation", "FROM AcLocation", "SELECT 1 AS Result FROM AcStockCompany", "AcSupPurchaseOrderReq",
+                                            "FROM AcWMSBCSGoodsIssueMappingM", "FROM AcCusSalesOrderMatchH", "FROM AcCusSalesOrderM", "SELECT 1 AS Result FROM AcCusSalesOrderD"}
+                myDb.Answer(strFound, JobTestData.NewTable("Result", {1}))
+            Next
+            Dim myManager As WMSBCSTaskManager = NewManager(myDb)
+            myManager.IsImportFileByWMSCompanyCode = "N"
+            Dim fnImport As Func(Of String, String, String, Func(Of Boolean), String) = Function(paramFile, paramLine, paramOther, paramJob)
+                                                                                             myManager.ImportPath = JobTestData.NewFolder()
+                                                                                             File.WriteAllLines(myManager.ImportPath & paramFile, {paramLine, paramOther})
+                                                                                             Assert.True(paramJob())
+                                                                                             Assert.True(File.Exists(myManager.ImportPath & "Error\" & paramFile), paramFile)
+                                                                                             Return myManager.SyncErrorLog.ToString
+                                                                                         End Function
+            Dim strIbtc As String = "TRANSIT;N;TS001;H001;CO1;20250301101500;WH1;LOC2;;1;SKU1;Item one;2;PCS;;;;;"
+            Dim strPr As String = "TRANSIT;N;TS002;PR001;WH1;CO1;20250301101500;WH1;LOC2;1;SKU1;Item one;2;PCS;;;;;"
+            Dim strZalvenix As String = "TRANSIT;N;TS003;WH1;CO1;20250301101500;;LOC1;WH2;1;SKU1;Item one;2;PCS"
+            Dim strDoInv As String = "DO;ECOM;DO001;SO001;WH1;CO1;20250301101500;ST1;Shop one;;;;;;;1;SKU1;Item one;2;PCS;"
+            Dim strDoInterco As String = "DO;N;DO002;PR001;WH1;CO1;20250301101500;WH1;ST1;1;SKU1;Item one;2;PCS;SUBDB;;;;"
+
+            Assert.Contains("Incorrect Document Type: RECEIPT", fnImport("A0001.ibtc", strIbtc, strIbtc.Replace("TRANSIT;", "RECEIPT;"), AddressOf myManager.DoTask_IMP_STOCK_TRANSIT_IBTC))
+            Assert.Contains("Incorrect Document Type: RECEIPT", fnImport("A0001.gi", strPr, strPr.Replace("TRANSIT;", "RECEIPT;"), AddressOf myManager.DoTask_IMP_STOCK_TRANSIT_PR))
+            Assert.Contains("Incorrect Document Type: RECEIPT", fnImport("A0001.zalvenix", strZalvenix, strZalvenix.Replace("TRANSIT;", "RECEIPT;"), AddressOf myManager.DoTask_IMP_STOCK_TRANSIT_ZALVENIX))
+            Assert.Contains("Incorrect Order Type: B2B", fnImport("A0001.do", strDoInv, strDoInv.Replace(";ECOM;", ";B2B;"), AddressOf myManager.DoTask_IMP_CUSTOMER_DO_INV))
+            Assert.Contains("Incorrect Document Type: RT", fnImport("A0001.gi", strDoInterco, strDoInterco.Replace("DO;", "RT;"), AddressOf myManager.DoTask_IMP_CUSTOMER_DO_INTERCO))
+            Assert.DoesNotContain(myDb.Requests, Function(r) r.Contains("pfPost"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub WmsDeliveryOrderImport_RejectsAWordForAQuantity_AndTwoLinesShippingMoreThanTheirOrderLineHolds()
         Using myDb As New ScriptedDatabase()
             ' The sales order line has 3 open: 2 passes, 2 + 2 does not.

@@ -214,17 +214,25 @@ Public Class WMSBCSTaskRun_Import_Stock_Transfer_Wlt
                     With dtStockTransferD
                         .TransDt = dtStockTransferM.TransDt
                         .ItemNo = ItemNo
-                        ' Convert.ToDecimal parses the quantity using the current culture's number
-                        ' format.
+                        ' The quantity is parsed using the current culture's number format. A
+                        ' non-numeric one fails the file.
                         If AcctNoSKUDesc = False Then
                             .SKU = objRecord(9).ToString
                             .Fullname = objRecord(10).ToString
-                            .TransQty = Convert.ToDecimal(objRecord(11).ToString)
+                            If Not Decimal.TryParse(objRecord(11).ToString, .TransQty) Then
+                                ErrorFound = True
+                                SyncStatus = SyncStatusEnum.Failed
+                                SyncErrorLog.AppendLine(String.Format("Incorrect Quantity: {0}", objRecord(11).ToString))
+                            End If
                             .UOM = objRecord(12).ToString
                         Else
                             .SKU = objRecord(10).ToString
                             .Fullname = objRecord(11).ToString
-                            .TransQty = Convert.ToDecimal(objRecord(12).ToString)
+                            If Not Decimal.TryParse(objRecord(12).ToString, .TransQty) Then
+                                ErrorFound = True
+                                SyncStatus = SyncStatusEnum.Failed
+                                SyncErrorLog.AppendLine(String.Format("Incorrect Quantity: {0}", objRecord(12).ToString))
+                            End If
                             .UOM = objRecord(13).ToString
                         End If
                         .AcCompanyID = AcCompanyID

@@ -260,12 +260,22 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
                                 ' The item number follows intLineNo, so blank lines in the file
                                 ' leave gaps in it.
                                 .ItemNo = intLineNo
-                                .HostDetailNo = ArrSplitLine(9).ToString
+                                Try
+                                    .HostDetailNo = ArrSplitLine(9).ToString
+                                Catch ex As Exception
+                                    bolHasError = True
+                                    SyncStatus = SyncStatusEnum.Failed
+                                    SyncErrorLog.AppendLine(String.Format("Incorrect Item No: {0}", ArrSplitLine(9).ToString))
+                                End Try
                                 .SKU = ArrSplitLine(10).ToString
                                 .Fullname = ArrSplitLine(11).ToString
                                 ' Converted with the current culture. Text that is not a number
-                                ' throws rather than being logged as a line error.
-                                .ShippedQty = Convert.ToDecimal(ArrSplitLine(12).ToString)
+                                ' fails the file.
+                                If Not Decimal.TryParse(ArrSplitLine(12).ToString, .ShippedQty) Then
+                                    bolHasError = True
+                                    SyncStatus = SyncStatusEnum.Failed
+                                    SyncErrorLog.AppendLine(String.Format("Incorrect Quantity: {0}", ArrSplitLine(12).ToString))
+                                End If
                                 .UOM = ArrSplitLine(13).ToString
 
                                 .AcCompanyID = AcCompanyID

@@ -714,12 +714,14 @@ Public Class WmsAndPartnerJobTests
     End Sub
 
     <Fact>
-    Public Sub WmsTransitImports_MoveAShortLineOrAWordForAQuantityToError_InsteadOfStoppingTheRun()
+    Public Sub WmsImports_MoveAShortLineOrAWordForAQuantityToError_InsteadOfStoppingTheRun()
         Using myDb As New ScriptedDatabase()
             myDb.Answer("FROM AcStockTransitM", JobTestData.NewTable("Result"))
             myDb.Answer("FROM AcCompanySystemSetting", JobTestData.NewTable("AcLocationIDTransit", {"TRN"}))
             myDb.Answer("AS AcLocationID FROM AcSupPurchaseOrderReqM", JobTestData.NewTable("AcLocationID", {"LOC1"}))
-            For Each strFound As String In {"FROM AcWMSBCSLocation", "FROM AcLocation", "FROM AcSupPurchaseOrderReqM"}
+            myDb.Answer("FROM AcStockTransferM", JobTestData.NewTable("Result"))
+            myDb.Answer("FROM AcCusDeliveryOrderM", JobTestData.NewTable("Result"))
+            For Each strFound As String In {"FROM AcWMSBCSLocation", "FROM AcLocation", "AcSupPurchaseOrderReq", "SELECT 1 AS Result FROM AcStockCompany", "FROM AcWMSBCSGoodsIssueMappingM"}
                 myDb.Answer(strFound, JobTestData.NewTable("Result", {1}))
             Next
             Dim myManager As WMSBCSTaskManager = NewManager(myDb)
@@ -740,6 +742,19 @@ Public Class WmsAndPartnerJobTests
                 Assert.Contains("Incorrect number of fields: 5", strLog)
                 Assert.Contains("Incorrect line format", strLog)
             Next
+
+            ' A WLT transfer and an interco delivery order with a word for a quantity.
+            myManager.ImportPath = JobTestData.NewFolder()
+            File.WriteAllLines(myManager.ImportPath & "A0001.wlt", {"TRANSFER;N;TF002;WH1;CO1;20250301101500;WH2;WH3;;SKU1;Item one;two;PCS"})
+            File.WriteAllLines(myManager.ImportPath & "A0002.gi", {"DO;N;DO002;PR001;WH1;CO1;20250301101500;WH1;ST1;1;SKU1;Item one;two;PCS;SUBDB;;;;"})
+            myManager.SyncErrorLog.Clear()
+            Assert.True(myManager.DoTask_IMP_STOCK_TRANSFER_WLT())
+            Assert.Contains("Incorrect Quantity: two", myManager.SyncErrorLog.ToString)
+            myManager.SyncErrorLog.Clear()
+            Assert.True(myManager.DoTask_IMP_CUSTOMER_DO_INTERCO())
+            Assert.Contains("Incorrect Quantity: two", myManager.SyncErrorLog.ToString)
+            Assert.True(File.Exists(myManager.ImportPath & "Error\A0001.wlt"))
+            Assert.True(File.Exists(myManager.ImportPath & "Error\A0002.gi"))
         End Using
     End Sub
 

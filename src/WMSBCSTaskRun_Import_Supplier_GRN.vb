@@ -33,6 +33,7 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRN
     Inherits WMSBCSTaskBase
 
     Private myConnection As New SqlConnection
+    Private myTransaction As SqlTransaction
 
     ''' <summary>
     ''' Defaults only. They are replaced at the start of every sync by GetWMSTaskStoredProcName.
@@ -130,20 +131,26 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRN
                     Continue While
                 End If
 
-                ' Each line needs at least 16 ';'-separated fields (indexes 0 to 15), or
-                ' indexing throws IndexOutOfRangeException. Quantities and prices are parsed
-                ' with the current culture, so the decimal separator must match it.
+                ' Each line needs at least 16 ';'-separated fields (indexes 0 to 15); a shorter
+                ' line rejects the file. Quantities and prices are parsed with the current
+                ' culture, so the decimal separator must match it.
                 Dim lineData() = tempData.Split(CChar(";"))
 
-                ' Reading stops at the first line whose type is not POGRN. This test ignores
-                ' case, but the detail check against the header's type below does not. Lines
-                ' queued before it are still saved. If it is the very first line, nothing is
-                ' saved and the file is not moved.
+                ' A first line whose type is not POGRN stops reading: nothing is saved and the
+                ' file is not moved. A later line of another type rejects the file. This test
+                ' ignores case, but the detail check against the header's type below does not.
                 If lineData(0).ToString().ToUpper() <> "POGRN" Then
-                    Exit While
+                    If lineCount = 1 Then Exit While
+                    config = True
+                    SyncStatus = SyncStatusEnum.Failed
+                    SyncErrorLog.AppendLine($"Incorrect Document Type: {lineData(0).ToString()}")
                 End If
 
-                If lineCount = 1 Then
+                If lineData.Length < 16 Then
+                    config = True
+                    SyncStatus = SyncStatusEnum.Failed
+                    SyncErrorLog.AppendLine($"Incorrect number of fields: {lineData.Length}")
+                ElseIf lineCount = 1 Then
                     ' The first data line fills the header and then falls through, so it is
                     ' also validated and queued as detail item 1.
                     With docNo
@@ -216,8 +223,9 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRN
                 End If
 
 
-                ' Lines are only checked if the header passed. Otherwise the Else branch below
-                ' logs the file and moves it with TaskStatus.Err.
+                ' Lines are only checked if the header and the line's type and field count
+                ' passed. Otherwise the Else branch below logs the file and moves it with
+                ' TaskStatus.Err.
                 If Not config Then
                     Dim docDtl As New WMS_AcCusCreditNoteD
 
@@ -226,6 +234,8 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRN
                         .GRNConfirmDt = docNo.GRNConfirmDt
 
                         'For Raw Data
+                        ' A non-numeric item number, quantity or price rejects the file.
+                        Try
                         If lineData(8).ToString() = String.Empty Then
                             .HostDetailNo = lineCount
                         Else
@@ -239,6 +249,11 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRN
                         .UnitCostPrice = Convert.ToDecimal(lineData(13).ToString())
                         .DiscountCostPrice = lineData(14).ToString()
                         .TotalPrice = Convert.ToDecimal(lineData(15).ToString())
+                        Catch ex As Exception
+                            config = True
+                            SyncStatus = SyncStatusEnum.Failed
+                            SyncErrorLog.AppendLine($"Incorrect line format: {ex.Message}")
+                        End Try
                         ' The discount is the gap between list value and the file's line
                         ' total. For example, unit 12.50 × qty 4 = 50.00, minus a total of
                         ' 45.00, gives 5.00. A line total above list value gives a negative
@@ -405,15 +420,17 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRN
 
             ' A rejected file always has config True, so it never reaches this block. The
             ' order matters: the master row is written first, then the whole detail batch in
-            ' one command, then posting runs on the finished receipt.
+            ' one command, then posting runs on the finished receipt, all in one transaction.
             If Not config Then
                 If MyBulkCommandText.Length > 0 Then
                     SetProgressText(String.Format("Saving Document {0} ...", docNo.ReceiptNo))
                     Application.DoEvents()
 
+                    myTransaction = myConnection.BeginTransaction()
+                    Try
                     AddToDocumentMaster(docNo)
 
-                    Dim myDbConn As New SqlClient.SqlCommand(MyBulkCommandText.ToString, myConnection)
+                    Dim myDbConn As New SqlClient.SqlCommand(MyBulkCommandText.ToString, myConnection, myTransaction)
 
                     With myDbConn
                         .CommandType = CommandType.Text
@@ -428,13 +445,22 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRN
                     FpMSC.SetParameter("DocumentNo", docNo.ReceiptNo, True)
                     FinalCommandText.AppendLine(FpMSC.GenerateScript(False))
 
-                    Dim myDbConnx As New SqlClient.SqlCommand(FinalCommandText.ToString, myConnection)
+                    Dim myDbConnx As New SqlClient.SqlCommand(FinalCommandText.ToString, myConnection, myTransaction)
 
                     With myDbConnx
                         .CommandType = CommandType.Text
                         .CommandTimeout = 600
                         .ExecuteNonQuery()
                     End With
+                    myTransaction.Commit()
+                    Catch
+                        If myTransaction.Connection IsNot Nothing Then
+                            myTransaction.Rollback()
+                        End If
+                        Throw
+                    Finally
+                        myTransaction = Nothing
+                    End Try
                     ' Success passes 0 where rejections pass 1, and the file is logged in full
                     ' before it is moved to Processed.
                     AddToTaskLog(Textfile, numOfLine, nMasterCount, 0, String.Empty, File.ReadAllText(Textfile))
@@ -654,7 +680,7 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRN
     ''' GetWMSTaskStoredProcName returned.
     ''' </summary>
     Private Sub AddToDocumentMaster(ByVal paramCusCreditNoteM As WMS_AcSupGoodsReceiveNoteM)
-        Dim MyBulkCommandText As New SqlClient.SqlCommand(strStoreProcName_MasterData, myConnection)
+        Dim MyBulkCommandText As New SqlClient.SqlCommand(strStoreProcName_MasterData, myConnection, myTransaction)
 
         With MyBulkCommandText
             .CommandType = CommandType.StoredProcedure

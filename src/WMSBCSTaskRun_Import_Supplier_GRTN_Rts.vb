@@ -9,6 +9,7 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRTN_Rts
     ''' insert reuse it, so it must be open before any of them run.
     ''' </summary>
     Dim myConnection As New SqlConnection
+    Dim myTransaction As SqlTransaction
     ''' <summary>
     ''' These defaults are passed to GetWMSTaskStoredProcName, and its result replaces them for the
     ''' rest of the run.
@@ -91,19 +92,26 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRTN_Rts
                 End If
 
                 ' Fields are split on ';' with no quoting. Columns 0 to 20 are indexed below, so a
-                ' shorter line throws.
+                ' shorter line rejects the file.
                 Dim arrData = lineOrderString.Split(";"c)
 
-                ' Reading stops at the first line whose order type is not RTS. Detail lines
-                ' collected before it are still saved below. If it is the first line, nothing is
-                ' saved and the file stays in the import folder.
-                If arrData(1).ToString().ToUpper() <> "RTS" Then
-                    Exit While
+                ' A first line whose order type is not RTS stops reading: nothing is saved and the
+                ' file stays in the import folder. A later line of another order type rejects the
+                ' file.
+                If arrData.Length < 2 OrElse arrData(1).ToString().ToUpper() <> "RTS" Then
+                    If iDtlLineCnt = 1 Then Exit While
+                    IsSQLInjectionFromFile = True
+                    MyBase.SyncStatus = SyncStatusEnum.Failed
+                    SyncErrorLog.AppendLine($"Incorrect Order Type: {arrData.ElementAtOrDefault(1)}")
                 End If
 
                 ' Only the first data line fills the header. Every later line must repeat the same
                 ' header columns, which are checked below.
-                If iDtlLineCnt = 1 Then
+                If arrData.Length < 21 Then
+                    IsSQLInjectionFromFile = True
+                    MyBase.SyncStatus = SyncStatusEnum.Failed
+                    SyncErrorLog.AppendLine($"Incorrect number of fields: {arrData.Length}")
+                ElseIf iDtlLineCnt = 1 Then
                     With MyMasterClass
                         .DocumentType = arrData(0).ToString()
                         .OrderType = arrData(1).ToString()
@@ -185,17 +193,22 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRTN_Rts
                     With MyDetailClass
                         .ShippedDt = MyMasterClass.ShippedDt
                         ' An empty detail number falls back to the running line counter.
+                        ' A non-numeric detail number or quantity rejects the file.
+                        Try
                         If arrData(15).ToString() = String.Empty Then
                             .HostDetailNo = iDtlLineCnt
                         Else
-                            ' CInt and Convert.ToDecimal throw on non-numeric text. That exception
-                            ' is not caught here and ends the whole run.
                             .HostDetailNo = CInt(arrData(15).ToString())
                         End If
 
                         .SKU = arrData(16).ToString()
                         .Fullname = arrData(17).ToString()
                         .ShippedQty = Convert.ToDecimal(arrData(18).ToString())
+                        Catch ex As Exception
+                            IsSQLInjectionFromFile = True
+                            MyBase.SyncStatus = SyncStatusEnum.Failed
+                            SyncErrorLog.AppendLine($"Incorrect line format: {ex.Message}")
+                        End Try
                         .UOM = arrData(19).ToString()
                         .Remark = arrData(20).ToString()
 
@@ -316,12 +329,14 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRTN_Rts
 
 
                     ' The order is: header insert, then the detail script, then the posting
-                    ' procedure. No transaction spans them, so an exception partway leaves earlier
-                    ' steps committed and the file unmoved.
+                    ' procedure. One transaction spans them, so an exception partway rolls the
+                    ' earlier steps back and leaves the file unmoved.
+                    myTransaction = myConnection.BeginTransaction()
+                    Try
                     AddToDocumentMaster(MyMasterClass)
 
                     ' The detail script runs as one batch. The timeout is 600 seconds.
-                    Dim cmExecSampleData As New SqlCommand(myStringBuilder.ToString(), myConnection) With {.CommandType = CommandType.Text, .CommandTimeout = 600}
+                    Dim cmExecSampleData As New SqlCommand(myStringBuilder.ToString(), myConnection, myTransaction) With {.CommandType = CommandType.Text, .CommandTimeout = 600}
                     cmExecSampleData.ExecuteNonQuery()
 
                     Dim sqlExec As New Text.StringBuilder
@@ -329,8 +344,17 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRTN_Rts
                     cm.SetParameter("DocumentNo", MyMasterClass.SONo, True)
                     sqlExec.AppendLine(cm.GenerateScript(False))
 
-                    Dim myExecuteSQL As New SqlCommand(sqlExec.ToString, myConnection) With {.CommandType = CommandType.Text, .CommandTimeout = 600}
+                    Dim myExecuteSQL As New SqlCommand(sqlExec.ToString, myConnection, myTransaction) With {.CommandType = CommandType.Text, .CommandTimeout = 600}
                     myExecuteSQL.ExecuteNonQuery()
+                    myTransaction.Commit()
+                    Catch
+                        If myTransaction.Connection IsNot Nothing Then
+                            myTransaction.Rollback()
+                        End If
+                        Throw
+                    Finally
+                        myTransaction = Nothing
+                    End Try
 
 
                     AddToTaskLog(orderFile, iTotalLine, iLine, 0, String.Empty, File.ReadAllText(orderFile))
@@ -394,7 +418,7 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRTN_Rts
     ''' </summary>
     Private Sub AddToDocumentMaster(ByVal paramSupGRTN As WMS_AcSupGoodsReturnNoteM)
 
-        Dim myExecuteSQL As New SqlCommand(strStoreProcName_MasterData, myConnection) With {.CommandType = CommandType.StoredProcedure, .CommandTimeout = 600}
+        Dim myExecuteSQL As New SqlCommand(strStoreProcName_MasterData, myConnection, myTransaction) With {.CommandType = CommandType.StoredProcedure, .CommandTimeout = 600}
 
         With paramSupGRTN
             myExecuteSQL.Parameters.AddWithValue("SONo", .SONo)

@@ -101,18 +101,25 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRN_Zalvenix_Interco
 				End If
 
 				' The header line needs at least 18 fields and a detail line at least 15,
-				' otherwise the index access throws.
+				' otherwise the file is rejected.
 				Dim detColumnData() As String = strLineDetail.Split(";"c)
 
 				' The first column is compared upper-cased here but exactly at the document type
 				' check below. A line reading "interco-grn" therefore gets past this point and
-				' then fails as an incorrect document type. Any other value ends reading: lines
-				' already queued are still saved, and the rest of the file is ignored.
+				' then fails as an incorrect document type. Any other value on the first line ends
+				' reading and leaves the file in place; on a later line it rejects the file.
 				If detColumnData(0).ToString.ToUpper <> "INTERCO-GRN" Then
-					Exit While
+					If intLineCount = 1 Then Exit While
+					isError = True
+					SyncStatus = SyncStatusEnum.Failed
+					SyncErrorLog.AppendLine(String.Format("Incorrect Document Type: {0}", detColumnData(0).ToString))
 				End If
 
-				If intLineCount = 1 Then
+				If detColumnData.Length < If(intLineCount = 1, 18, 15) Then
+					isError = True
+					SyncStatus = SyncStatusEnum.Failed
+					SyncErrorLog.AppendLine(String.Format("Incorrect number of fields: {0}", detColumnData.Length))
+				ElseIf intLineCount = 1 Then
 
 					With WMSSupGoodsReceiveNoteM
 
@@ -195,8 +202,9 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRN_Zalvenix_Interco
 					End With
 
 				End If
-				' Header errors stop the file before any detail is queued, so nothing is written,
-				' and the file is logged and moved to error.
+				' Header errors, a short line and a later line of another type stop the file
+				' before that line is queued, so nothing is written, and the file is logged and
+				' moved to error.
 				If isError Then
 					AddToTaskLog(strFilePath, TotalRows, Counter, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), strLineDetail), File.ReadAllText(strFilePath))
 					' The reader is disposed before the file is moved, because it still holds the
@@ -212,12 +220,18 @@ Public Class WMSBCSTaskRun_Import_Supplier_GRN_Zalvenix_Interco
 
 					.HostHeaderNo = detColumnData(3).ToString
 					.ShippedDt = WMSSupGoodsReceiveNoteM.ShippedDt
-					' A non-numeric item number or quantity throws here instead of being logged.
-					' Convert.ToDecimal uses the current culture for the decimal separator.
+					' A non-numeric item number or quantity rejects the file. Convert.ToDecimal
+					' uses the current culture for the decimal separator.
+					Try
 					.HostDetailNo = CInt(detColumnData(10).ToString)
 					.SKU = detColumnData(11).ToString
 					.Fullname = detColumnData(12).ToString
 					.ReceivedQty = Convert.ToDecimal(detColumnData(13).ToString)
+					Catch ex As Exception
+						isError = True
+						SyncStatus = SyncStatusEnum.Failed
+						SyncErrorLog.AppendLine(String.Format("Incorrect line format: {0}", ex.Message))
+					End Try
 					.UOM = detColumnData(14).ToString
 					.AcCompanyID = AcCompanyID
 					.UserID = "PROCESS MANAGER"

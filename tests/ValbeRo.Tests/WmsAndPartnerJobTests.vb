@@ -161,13 +161,16 @@ Public Class WmsAndPartnerJobTests
     End Sub
 
     <Fact>
-    Public Sub WmsRequisitionAndStockTakeImports_MoveAFileWithAShortLineToError_AndStillPostTheNextFile()
+    Public Sub WmsRequisitionStockTakeAndReceiptImports_MoveAFileWithAShortOrNonNumericLineToError_AndStillPostTheNextFile()
         Using myDb As New ScriptedDatabase()
             myDb.Answer("AcSupPurchaseOrderReqM", JobTestData.NewTable("Result"))
             myDb.Answer("FROM AcStockTakeM", JobTestData.NewTable("Result"))
+            myDb.Answer("AcSupGoodsRe", JobTestData.NewTable("Result"))
+            myDb.Answer("AS AcSupplierID FROM AcSupPurchaseOrderM", JobTestData.NewTable("AcSupplierID", {"SUP1"}))
             myDb.Answer("SELECT StockCost FROM AcStockCompany", JobTestData.NewTable("StockCost", {2D}))
             myDb.Answer("SELECT StockPrice1 FROM AcStockCompany", JobTestData.NewTable("StockPrice1", {3D}))
-            For Each strFound As String In {"sysdatabases", "AcWMSBCSLocation", "AcSupPORequestor", "AcStockCompany"}
+            myDb.Answer("SELECT ItemUnitPrice FROM", JobTestData.NewTable("ItemUnitPrice", {12.5D}))
+            For Each strFound As String In {"sysdatabases", "AcWMSBCSLocation", "AcSupPORequestor", "AcStockCompany", "FROM AcSupPurchaseOrder", "AcSupplier WHERE", "..AcLocation", "..AcCusDeliveryOrder"}
                 myDb.Answer(strFound, JobTestData.NewTable("Result", {1}))
             Next
             Dim strImport As String = JobTestData.NewFolder()
@@ -175,21 +178,76 @@ Public Class WmsAndPartnerJobTests
             File.WriteAllLines(strImport & "A0002.orp", {"WH1;PR002;ST1;Shop one;20250301101500;DB1;1;SKU1;2;PCS"})
             File.WriteAllLines(strImport & "A0001.ib", {"STK;ST001;WH1;CO1;20250301101500;SKU1;Item one;4"})
             File.WriteAllLines(strImport & "A0002.ib", {"STK;ST002;WH1;CO1;20250301101500;SKU1;Item one;4;PCS"})
+            ' A receipt, a return and an interco receipt job each get a short line, a word for a
+            ' quantity and a good file.
+            Dim fnLines As New Dictionary(Of String, Func(Of String, String, String)) From {
+                {".grn", Function(d, q) String.Format("POGRN;N;{0};PO001;PO001;WH1;CO1;20250301101500;1;SKU1;Item one;{1};PCS;12.50;0;50.00", d, q)},
+                {".do", Function(d, q) String.Format("GRTN;RTS;{0};PO001;WH1;CO1;20250301101500;SUP1;Supplier one;;;;;;;1;SKU1;Item one;{1};PCS;", d, q)},
+                {".zalvenix", Function(d, q) String.Format("INTERCO-GRN;N;{0};DO001;WH1;CO1;20250301101500;;WH1;ST1;1;SKU1;Item one;{1};PCS;SRC;TGT;SUP1", d, q)}}
+            For Each myJob In fnLines
+                Dim strDoc As String = myJob.Key.Substring(1, 2).ToUpper()
+                File.WriteAllLines(strImport & "B0001" & myJob.Key, {String.Join(";", myJob.Value(strDoc & "1", "4").Split(";"c).Take(4))})
+                File.WriteAllLines(strImport & "B0002" & myJob.Key, {myJob.Value(strDoc & "2", "four")})
+                File.WriteAllLines(strImport & "B0003" & myJob.Key, {myJob.Value(strDoc & "3", "4")})
+            Next
             Dim myManager As WMSBCSTaskManager = NewManager(myDb)
             myManager.ImportPath = strImport
             myManager.IsImportFileByWMSCompanyCode = "N"
 
             Assert.True(myManager.DoTask_IMP_SUPPLIER_PR_ORP())
             Assert.True(myManager.DoTask_IMP_STOCK_TAKE())
+            Assert.True(myManager.DoTask_IMP_SUPPLIER_GRN())
+            Assert.True(myManager.DoTask_IMP_SUPPLIER_GRTN_RTS())
+            Assert.True(myManager.DoTask_IMP_SUPPLIER_GRN_ZALVENIX_INTERCO())
 
-            Assert.True(File.Exists(strImport & "Error\A0001.orp"))
-            Assert.True(File.Exists(strImport & "Processed\A0002.orp"))
-            Assert.True(File.Exists(strImport & "Error\A0001.ib"))
-            Assert.True(File.Exists(strImport & "Processed\A0002.ib"))
+            For Each strFile As String In {"A0001.orp", "A0001.ib", "B0001.grn", "B0002.grn", "B0001.do", "B0002.do", "B0001.zalvenix", "B0002.zalvenix"}
+                Assert.True(File.Exists(strImport & "Error\" & strFile), strFile)
+            Next
+            For Each strFile As String In {"A0002.orp", "A0002.ib", "B0003.grn", "B0003.do", "B0003.zalvenix"}
+                Assert.True(File.Exists(strImport & "Processed\" & strFile), strFile)
+            Next
             Dim myRequests As List(Of String) = myDb.Requests
-            Assert.Contains(myRequests, Function(r) r.Contains("pfPostSupPurchaseOrderReqMatching 'PR002'"))
-            Assert.Contains(myRequests, Function(r) r.Contains("pfPostStockTake 'ST002'"))
-            Assert.DoesNotContain(myRequests, Function(r) (r.Contains("PR001") AndAlso r.Contains("ImportSupPurchaseOrderReq")) OrElse (r.Contains("ST001") AndAlso r.Contains("ImportStockTake")))
+            For Each strPost As String In {"pfPostSupPurchaseOrderReqMatching 'PR002'", "pfPostStockTake 'ST002'", "pfPostSupGoodsReceiveNote 'GR3'", "pfPostSupGoodsReturnNote 'DO3'", "pfPostSupGoodsReceiveNote 'ZA3'"}
+                Assert.Contains(myRequests, Function(r) r.Contains(strPost))
+            Next
+            Assert.DoesNotContain(myRequests, Function(r) (r.Contains("PR001") AndAlso r.Contains("ImportSupPurchaseOrderReq")) OrElse (r.Contains("ST001") AndAlso r.Contains("ImportStockTake")) OrElse
+                                                          ((r.Contains("ImportSupGoods") OrElse r.Contains("PostSupGoods")) AndAlso {"GR1", "GR2", "DO1", "DO2", "ZA1", "ZA2"}.Any(Function(d) r.Contains(d))))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WmsReceiptAndReturnImports_MoveAFileWhoseLaterRowIsAnotherTypeToError_InsteadOfPostingItsFirstRows()
+        Using myDb As New ScriptedDatabase()
+            myDb.Answer("AcSupGoodsRe", JobTestData.NewTable("Result"))
+            myDb.Answer("AS AcSupplierID FROM AcSupPurchaseOrderM", JobTestData.NewTable("AcSupplierID", {"SUP1"}))
+            myDb.Answer("SELECT StockCost FROM AcStockCompany", JobTestData.NewTable("StockCost", {2D}))
+            myDb.Answer("SELECT ItemUnitPrice FROM", JobTestData.NewTable("ItemUnitPrice", {12.5D}))
+            For Each strFound As String In {"sysdatabases", "AcWMSBCSLocation", "AcStockCompany", "FROM AcSupPurchaseOrder", "AcSupplier WHERE", "..AcLocation", "..AcCusDeliveryOrder"}
+                myDb.Answer(strFound, JobTestData.NewTable("Result", {1}))
+            Next
+            ' Each file's first row is good; its second row is of the type another job imports.
+            Dim strImport As String = JobTestData.NewFolder()
+            Dim strGrn As String = "{0};N;GR1;PO001;PO001;WH1;CO1;20250301101500;{1};SKU1;Item one;4;PCS;12.50;0;50.00"
+            File.WriteAllLines(strImport & "A0001.grn", {String.Format(strGrn, "POGRN", 1), String.Format(strGrn, "ECOMMRTN", 2)})
+            Dim strRts As String = "GRTN;{0};RT1;PO001;WH1;CO1;20250301101500;SUP1;Supplier one;;;;;;;{1};SKU1;Item one;2;PCS;"
+            File.WriteAllLines(strImport & "A0001.do", {String.Format(strRts, "RTS", 1), String.Format(strRts, "ECOM", 2)})
+            Dim strInterco As String = "{0};N;IC1;DO001;WH1;CO1;20250301101500;;WH1;ST1;{1};SKU1;Item one;2;PCS;SRC;TGT;SUP1"
+            File.WriteAllLines(strImport & "A0001.zalvenix", {String.Format(strInterco, "INTERCO-GRN", 1), String.Format(strInterco, "INTERCO-RETURN", 2)})
+            Dim myManager As WMSBCSTaskManager = NewManager(myDb)
+            myManager.ImportPath = strImport
+            myManager.IsImportFileByWMSCompanyCode = "N"
+
+            Assert.True(myManager.DoTask_IMP_SUPPLIER_GRN())
+            Assert.Contains("Incorrect Document Type: ECOMMRTN", myManager.SyncErrorLog.ToString)
+            Assert.True(myManager.DoTask_IMP_SUPPLIER_GRTN_RTS())
+            Assert.Contains("Incorrect Order Type: ECOM", myManager.SyncErrorLog.ToString)
+            Assert.True(myManager.DoTask_IMP_SUPPLIER_GRN_ZALVENIX_INTERCO())
+            Assert.Contains("Incorrect Document Type: INTERCO-RETURN", myManager.SyncErrorLog.ToString)
+
+            For Each strFile As String In {"A0001.grn", "A0001.do", "A0001.zalvenix"}
+                Assert.True(File.Exists(strImport & "Error\" & strFile), strFile)
+            Next
+            Assert.DoesNotContain(myDb.Requests, Function(r) r.Contains("ImportSupGoods") OrElse r.Contains("PostSupGoods"))
         End Using
     End Sub
 

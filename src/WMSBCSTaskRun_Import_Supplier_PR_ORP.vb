@@ -178,10 +178,22 @@ Public Class WMSBCSTaskRun_Import_Supplier_PR_ORP : Inherits WMSBCSTaskBase
                                 SyncStatus = SyncStatusEnum.Failed
                                 SyncErrorLog.AppendLine(String.Format("Missing Line Number", row(6).ToString))
                             Else
-                                .LineNum = row(6).ToString
+                                Try
+                                    .LineNum = row(6).ToString
+                                Catch ex As Exception
+                                    blnFileError = True
+                                    SyncStatus = SyncStatusEnum.Failed
+                                    SyncErrorLog.AppendLine(String.Format("Incorrect Line Number: {0}", row(6).ToString))
+                                End Try
                             End If
                             .SKU = row(7).ToString
-                            .Qty = row(8).ToString
+                            Try
+                                .Qty = row(8).ToString
+                            Catch ex As Exception
+                                blnFileError = True
+                                SyncStatus = SyncStatusEnum.Failed
+                                SyncErrorLog.AppendLine(String.Format("Incorrect Quantity: {0}", row(8).ToString))
+                            End Try
                             .UOM = row(9).ToString
                             .AcCompanyID = Me.AcCompanyID
                             .UserID = "PROCESS MANAGER"

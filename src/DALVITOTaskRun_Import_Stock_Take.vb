@@ -152,7 +152,11 @@ Public Class WMSBCSTaskRun_Import_Stock_Take
                             .ItemNo = intRowCount
                             .SKU = strFileColumnList(5).ToString
                             .Fullname = strFileColumnList(6).ToString
-                            .Qty = Convert.ToDecimal(strFileColumnList(7).ToString)
+                            If Not Decimal.TryParse(strFileColumnList(7).ToString, .Qty) Then
+                                blnError = True
+                                SyncStatus = SyncStatusEnum.Failed
+                                SyncErrorLog.AppendLine($"Incorrect Quantity: {strFileColumnList(7).ToString}")
+                            End If
                             .UOM = strFileColumnList(8).ToString
                             .AcCompanyID = AcCompanyID
                             .UserID = "PROCESS MANAGER"

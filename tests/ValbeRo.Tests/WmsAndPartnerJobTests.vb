@@ -178,6 +178,8 @@ Public Class WmsAndPartnerJobTests
             File.WriteAllLines(strImport & "A0002.orp", {"WH1;PR002;ST1;Shop one;20250301101500;DB1;1;SKU1;2;PCS"})
             File.WriteAllLines(strImport & "A0001.ib", {"STK;ST001;WH1;CO1;20250301101500;SKU1;Item one;4"})
             File.WriteAllLines(strImport & "A0002.ib", {"STK;ST002;WH1;CO1;20250301101500;SKU1;Item one;4;PCS"})
+            File.WriteAllLines(strImport & "A0003.orp", {"WH1;PR003;ST1;Shop one;20250301101500;DB1;1;SKU1;four;PCS"})
+            File.WriteAllLines(strImport & "A0003.ib", {"STK;ST003;WH1;CO1;20250301101500;SKU1;Item one;four;PCS"})
             ' A receipt, a return and an interco receipt job each get a short line, a word for a
             ' quantity and a good file.
             Dim fnLines As New Dictionary(Of String, Func(Of String, String, String)) From {
@@ -200,7 +202,7 @@ Public Class WmsAndPartnerJobTests
             Assert.True(myManager.DoTask_IMP_SUPPLIER_GRTN_RTS())
             Assert.True(myManager.DoTask_IMP_SUPPLIER_GRN_ZALVENIX_INTERCO())
 
-            For Each strFile As String In {"A0001.orp", "A0001.ib", "B0001.grn", "B0002.grn", "B0001.do", "B0002.do", "B0001.zalvenix", "B0002.zalvenix"}
+            For Each strFile As String In {"A0001.orp", "A0001.ib", "A0003.orp", "A0003.ib", "B0001.grn", "B0002.grn", "B0001.do", "B0002.do", "B0001.zalvenix", "B0002.zalvenix"}
                 Assert.True(File.Exists(strImport & "Error\" & strFile), strFile)
             Next
             For Each strFile As String In {"A0002.orp", "A0002.ib", "B0003.grn", "B0003.do", "B0003.zalvenix"}

@@ -1,4 +1,0 @@
-Partial Class SmartTaskProcessor
-    Inherits DevExpress.XtraEditors.XtraUserControl
-
-End Class

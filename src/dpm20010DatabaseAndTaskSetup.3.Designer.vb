@@ -1,4 +1,0 @@
-Partial Class dpm20010DatabaseAndTaskSetup
-    Inherits smartScreenBase
-
-End Class

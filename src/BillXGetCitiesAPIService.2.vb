@@ -1,37 +1,48 @@
 Imports Newtonsoft.Json
 Imports System.Net
+Imports System.Net.Http
+Imports System.Net.Http.Headers
 
 Public Class BillXGetCitiesAPIService
     Inherits BearerAPIBaseService
+
     Public Sub New(ApiUrl As String, BearerToken As String)
         MyBase.New(ApiUrl, BearerToken)
     End Sub
 
     Public Function DoAPIRequest() As BillX_POST_ApiGetCities_Result
-        Dim jsonResult = GetCities()
+        Dim result As BillX_POST_ApiGetCities_Result = JsonConvert.DeserializeObject(Of BillX_POST_ApiGetCities_Result)(GetCities())
 
-        Return JsonConvert.DeserializeObject(Of BillX_POST_ApiGetCities_Result)(jsonResult)
+        Return result
     End Function
 
     Private Function GetCities() As String
-        Using weService = New Net.WebClient With {
-            .BaseAddress = _baseApiUrl
-        }
+        ' Unlike categories, there is no merchant segment: the action resolves directly under
+        ' _baseApiUrl, which needs a trailing "/".
+        Using client As New WebClient With {.BaseAddress = _baseApiUrl}
 
-            ' This setting applies to the whole process, so it is set before the request that must use
-            ' TLS 1.2.
-            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
+            System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
+            Dim action As String = "galsaroGetCities"
+            Dim body As String = String.Empty
+            client.Headers.Add(HttpRequestHeader.ContentType, "application/json")
+            client.AddBearerTokenAuthentication(Me._bearerToken)
+            ' This is a POST with an empty body. An HTTP error status raises WebException to the
+            ' caller.
+            Dim result As String = client.UploadString(action, body)
 
-            Dim relativeApiUrl As String = "galsaroGetCities"
-            weService.Headers.Add(System.Net.HttpRequestHeader.ContentType, "application/json")
-
-            weService.AddBearerTokenAuthentication(_bearerToken)
-
-            ' UploadString sends a POST even with an empty body. The base address is used as given,
-            ' with no merchant segment.
-            Return weService.UploadString(relativeApiUrl, String.Empty)
+            Return result
         End Using
-
     End Function
+End Class
 
+Public Class BillX_POST_ApiGetCities_Result
+    Property success As Integer
+    <Newtonsoft.Json.JsonProperty("error")>
+    Property _error As Object
+    Property data As CityData()
+
+    Class CityData
+        Property zone_id As Integer
+        Property city As String
+    End Class
 End Class

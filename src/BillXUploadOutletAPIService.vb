@@ -1,8 +1,6 @@
-Imports Newtonsoft.Json
-Imports System.Net
 Imports System.Text
-Imports System.Net.Http
-Imports System.Net.Http.Headers
+Imports System.Net
+Imports Newtonsoft.Json
 
 Public Class BillXUploadOutletAPIService
     Inherits BillXBearerAPIBaseService
@@ -12,42 +10,46 @@ Public Class BillXUploadOutletAPIService
     End Sub
 
     ''' <summary>
-    ''' If the reply cannot be parsed, this returns success "0" and the raw text in paramJsonResult.
-    ''' paramJsonResult is left as passed when parsing works. Network errors from UploadOutlet are
-    ''' not caught.
+    ''' Only an unreadable reply is caught. Then success is 0 and the raw reply is returned in
+    ''' paramJsonResult, which is otherwise left unchanged. Request errors propagate.
     ''' </summary>
     Public Function DoAPIRequest(body As BillX_POST_ApiUploadOutlet_Request, ByRef paramJsonResult As String) As BillX_POST_Upload_Result
-        Dim q As String = UploadOutlet(body)
+        Dim jsonResult As String = UploadOutlet(body)
+        Dim result As New BillX_POST_Upload_Result()
 
-        Dim b As New BillX_POST_Upload_Result
         Try
-            b = JsonConvert.DeserializeObject(Of BillX_POST_Upload_Result)(q)
+            result = JsonConvert.DeserializeObject(Of BillX_POST_Upload_Result)(jsonResult)
         Catch ex As Exception
-            b.success = "0"
-            paramJsonResult = q
+            result.success = CInt("0")
+            paramJsonResult = jsonResult
         End Try
 
-        Return b
+        Return result
     End Function
 
     Private Function UploadOutlet(UploadOutletAPI As BillX_POST_ApiUploadOutlet_Request) As String
-        ' A missing request fails before any network call.
-        If UploadOutletAPI Is Nothing Then Throw New ArgumentException("UploadOutletAPI is Nothing. Cannot upload outlet without UploadOutletAPI information.")
+        ' This is thrown before any connection is made.
+        If UploadOutletAPI Is Nothing Then
+            Throw New ArgumentException("UploadOutletAPI is Nothing. Cannot upload outlet without UploadOutletAPI information.")
+        End If
 
-        System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
-        ' UTF8 makes the body's non-ASCII characters go out as UTF-8 bytes rather than in
-        ' WebClient's default encoding.
-        Using client As New WebClient With {.BaseAddress = _baseApiUrl & String.Format("{0}/", _merchantID), .Encoding = Encoding.UTF8}
-            Dim action As String = "galsaroUploadOutlet"
-            ' Default settings leave non-ASCII as raw characters, unlike the product and price
-            ' uploads.
-            Dim body As String = JsonConvert.SerializeObject(UploadOutletAPI)
-            client.Headers.Add(HttpRequestHeader.ContentType, "application/json")
-            client.AddBearerTokenAuthentication(Me._bearerToken)
-            Dim result As String = client.UploadString(action, body)
+        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
-            Return result
+        Using weService = New Net.WebClient With {
+            .BaseAddress = String.Format("{0}{1}/", _baseApiUrl, _merchantID),
+            .Encoding = Encoding.UTF8
+        }
+
+            Dim relativeApiUrl As String = "galsaroUploadOutlet"
+            ' Default settings leave non-ASCII characters unescaped, so the UTF8 Encoding above
+            ' decides their bytes.
+            Dim param = JsonConvert.SerializeObject(UploadOutletAPI)
+
+            weService.Headers.Add(System.Net.HttpRequestHeader.ContentType, "application/json")
+
+            weService.AddBearerTokenAuthentication(_bearerToken)
+
+            Return weService.UploadString(relativeApiUrl, param)
         End Using
     End Function
-
 End Class

@@ -1,6 +1,8 @@
-Imports System.Text
-Imports System.Net
 Imports Newtonsoft.Json
+Imports System.Net
+Imports System.Text
+Imports System.Net.Http
+Imports System.Net.Http.Headers
 
 Public Class BillXUploadProductAPIService
     Inherits BillXBearerAPIBaseService
@@ -10,49 +12,40 @@ Public Class BillXUploadProductAPIService
     End Sub
 
     ''' <summary>
-    ''' Only an unreadable reply is caught. Then success is 0 and the raw reply is returned in
-    ''' paramJsonResult, which is otherwise untouched. Network errors propagate.
+    ''' An unparsable reply gives success "0" plus the raw text in paramJsonResult, which is
+    ''' otherwise unchanged. Transport errors still propagate.
     ''' </summary>
     Public Function DoAPIRequest(body As BillX_POST_ApiUploadProduct_Request, ByRef paramJsonResult As String) As BillX_POST_Upload_Result
-        Dim jsonResult As String = UploadProduct(body)
-        Dim result As New BillX_POST_Upload_Result()
+        Dim q As String = UploadProduct(body)
 
+        Dim b As New BillX_POST_Upload_Result
         Try
-            result = JsonConvert.DeserializeObject(Of BillX_POST_Upload_Result)(jsonResult)
+            b = JsonConvert.DeserializeObject(Of BillX_POST_Upload_Result)(q)
         Catch ex As Exception
-            result.success = CInt("0")
-            paramJsonResult = jsonResult
+            b.success = "0"
+            paramJsonResult = q
         End Try
 
-        Return result
+        Return b
     End Function
 
     Private Function UploadProduct(UploadProductAPI As BillX_POST_ApiUploadProduct_Request) As String
-        If UploadProductAPI Is Nothing Then
-            Throw New ArgumentException("UploadProductAPI is Nothing. Cannot upload product without UploadProductAPI information.")
-        End If
+        ' A missing request fails before any network call.
+        If UploadProductAPI Is Nothing Then Throw New ArgumentException("UploadProductAPI is Nothing. Cannot upload product without UploadProductAPI information.")
 
-        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
+        System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
+        Using client As New WebClient With {.BaseAddress = _baseApiUrl & String.Format("{0}/", _merchantID), .Encoding = Encoding.UTF8}
 
-        Using weService = New Net.WebClient With {
-            .BaseAddress = String.Format("{0}{1}/", _baseApiUrl, _merchantID),
-            .Encoding = Encoding.UTF8
-        }
+            Dim ser = New JsonSerializerSettings With {.StringEscapeHandling = StringEscapeHandling.EscapeNonAscii}
 
-            Dim settings As New JsonSerializerSettings()
-            settings.StringEscapeHandling = StringEscapeHandling.EscapeNonAscii
+            Dim action As String = "galsaroUploadProduct"
+            ' Indented only adds whitespace; the content is the same as compact output.
+            Dim body As String = JsonConvert.SerializeObject(UploadProductAPI, Formatting.Indented, ser)
+            client.Headers.Add(HttpRequestHeader.ContentType, "application/json")
+            client.AddBearerTokenAuthentication(Me._bearerToken)
+            Dim result As String = client.UploadString(action, body)
 
-            Dim relativeApiUrl As String = "galsaroUploadProduct"
-            ' Indented output adds only whitespace and leaves the payload content the same.
-            Dim param = JsonConvert.SerializeObject(UploadProductAPI, Formatting.Indented, settings)
-
-            weService.Headers.Add(System.Net.HttpRequestHeader.ContentType, "application/json")
-
-            weService.AddBearerTokenAuthentication(_bearerToken)
-
-            Return weService.UploadString(relativeApiUrl, param)
+            Return result
         End Using
     End Function
-
-
 End Class

@@ -1,8 +1,6 @@
-Imports Newtonsoft.Json
-Imports System.Net
 Imports System.Text
-Imports System.Net.Http
-Imports System.Net.Http.Headers
+Imports System.Net
+Imports Newtonsoft.Json
 
 Public Class BillXUploadProductAPIService
     Inherits BillXBearerAPIBaseService
@@ -12,40 +10,49 @@ Public Class BillXUploadProductAPIService
     End Sub
 
     ''' <summary>
-    ''' An unparsable reply gives success "0" plus the raw text in paramJsonResult, which is
-    ''' otherwise unchanged. Transport errors still propagate.
+    ''' Only an unreadable reply is caught. Then success is 0 and the raw reply is returned in
+    ''' paramJsonResult, which is otherwise untouched. Network errors propagate.
     ''' </summary>
     Public Function DoAPIRequest(body As BillX_POST_ApiUploadProduct_Request, ByRef paramJsonResult As String) As BillX_POST_Upload_Result
-        Dim q As String = UploadProduct(body)
+        Dim jsonResult As String = UploadProduct(body)
+        Dim result As New BillX_POST_Upload_Result()
 
-        Dim b As New BillX_POST_Upload_Result
         Try
-            b = JsonConvert.DeserializeObject(Of BillX_POST_Upload_Result)(q)
+            result = JsonConvert.DeserializeObject(Of BillX_POST_Upload_Result)(jsonResult)
         Catch ex As Exception
-            b.success = "0"
-            paramJsonResult = q
+            result.success = CInt("0")
+            paramJsonResult = jsonResult
         End Try
 
-        Return b
+        Return result
     End Function
 
     Private Function UploadProduct(UploadProductAPI As BillX_POST_ApiUploadProduct_Request) As String
-        ' A missing request fails before any network call.
-        If UploadProductAPI Is Nothing Then Throw New ArgumentException("UploadProductAPI is Nothing. Cannot upload product without UploadProductAPI information.")
+        If UploadProductAPI Is Nothing Then
+            Throw New ArgumentException("UploadProductAPI is Nothing. Cannot upload product without UploadProductAPI information.")
+        End If
 
-        System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
-        Using client As New WebClient With {.BaseAddress = _baseApiUrl & String.Format("{0}/", _merchantID), .Encoding = Encoding.UTF8}
+        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
-            Dim ser = New JsonSerializerSettings With {.StringEscapeHandling = StringEscapeHandling.EscapeNonAscii}
+        Using weService = New Net.WebClient With {
+            .BaseAddress = String.Format("{0}{1}/", _baseApiUrl, _merchantID),
+            .Encoding = Encoding.UTF8
+        }
 
-            Dim action As String = "galsaroUploadProduct"
-            ' Indented only adds whitespace; the content is the same as compact output.
-            Dim body As String = JsonConvert.SerializeObject(UploadProductAPI, Formatting.Indented, ser)
-            client.Headers.Add(HttpRequestHeader.ContentType, "application/json")
-            client.AddBearerTokenAuthentication(Me._bearerToken)
-            Dim result As String = client.UploadString(action, body)
+            Dim settings As New JsonSerializerSettings()
+            settings.StringEscapeHandling = StringEscapeHandling.EscapeNonAscii
 
-            Return result
+            Dim relativeApiUrl As String = "galsaroUploadProduct"
+            ' Indented output adds only whitespace and leaves the payload content the same.
+            Dim param = JsonConvert.SerializeObject(UploadProductAPI, Formatting.Indented, settings)
+
+            weService.Headers.Add(System.Net.HttpRequestHeader.ContentType, "application/json")
+
+            weService.AddBearerTokenAuthentication(_bearerToken)
+
+            Return weService.UploadString(relativeApiUrl, param)
         End Using
     End Function
+
+
 End Class

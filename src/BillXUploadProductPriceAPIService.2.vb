@@ -1,6 +1,8 @@
-Imports System.Text
-Imports System.Net
 Imports Newtonsoft.Json
+Imports System.Net
+Imports System.Text
+Imports System.Net.Http
+Imports System.Net.Http.Headers
 
 Public Class BillXUploadProductPriceAPIService
     Inherits BillXBearerAPIBaseService
@@ -10,49 +12,41 @@ Public Class BillXUploadProductPriceAPIService
     End Sub
 
     ''' <summary>
-    ''' Only an unreadable reply is caught. Then success is 0 and the raw reply comes back in
-    ''' paramJsonResult. A readable reply leaves paramJsonResult unchanged.
+    ''' An unparsable reply gives success "0" plus the raw text in paramJsonResult, which is
+    ''' otherwise unchanged. Transport errors still propagate.
     ''' </summary>
     Public Function DoAPIRequest(body As BillX_POST_ApiUploadProductPrice_Request, ByRef paramJsonResult As String) As BillX_POST_Upload_Result
-        Dim jsonResult As String = UploadProductPrice(body)
-        Dim result As New BillX_POST_Upload_Result()
+        Dim q As String = UploadProductPrice(body)
 
+        Dim b As New BillX_POST_Upload_Result
         Try
-            result = JsonConvert.DeserializeObject(Of BillX_POST_Upload_Result)(jsonResult)
+            b = JsonConvert.DeserializeObject(Of BillX_POST_Upload_Result)(q)
         Catch ex As Exception
-            result.success = CInt("0")
-            paramJsonResult = jsonResult
+            b.success = "0"
+            paramJsonResult = q
         End Try
 
-        Return result
+        Return b
     End Function
 
     Private Function UploadProductPrice(UploadProductPriceAPI As BillX_POST_ApiUploadProductPrice_Request) As String
-        If UploadProductPriceAPI Is Nothing Then
-            Throw New ArgumentException("UploadProductPriceAPI is Nothing. Cannot upload product price without UploadProductPriceAPI information.")
-        End If
+        ' A missing request fails before any network call.
+        If UploadProductPriceAPI Is Nothing Then Throw New ArgumentException("UploadProductPriceAPI is Nothing. Cannot upload product price without UploadProductPriceAPI information.")
 
-        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
+        System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
+        Using client As New WebClient With {.BaseAddress = _baseApiUrl & String.Format("{0}/", _merchantID), .Encoding = Encoding.UTF8}
 
-        Using weService = New Net.WebClient With {
-            .BaseAddress = String.Format("{0}{1}/", _baseApiUrl, _merchantID),
-            .Encoding = Encoding.UTF8
-        }
+            Dim ser = New JsonSerializerSettings With {.StringEscapeHandling = StringEscapeHandling.EscapeNonAscii}
 
-            Dim settings As New JsonSerializerSettings()
-            settings.StringEscapeHandling = StringEscapeHandling.EscapeNonAscii
+            Dim action As String = "galsaroUploadPrice"
+            Dim body As String = JsonConvert.SerializeObject(UploadProductPriceAPI, Formatting.Indented, ser)
+            client.Headers.Add(HttpRequestHeader.ContentType, "application/json")
+            client.AddBearerTokenAuthentication(Me._bearerToken)
+            ' This is a POST to merchant/galsaroUploadPrice. An HTTP error status throws WebException
+            ' rather than returning text.
+            Dim result As String = client.UploadString(action, body)
 
-            Dim relativeApiUrl As String = "galsaroUploadPrice"
-            ' Indented output adds only whitespace and leaves the payload content the same.
-            Dim param = JsonConvert.SerializeObject(UploadProductPriceAPI, Formatting.Indented, settings)
-
-            weService.Headers.Add(System.Net.HttpRequestHeader.ContentType, "application/json")
-
-            weService.AddBearerTokenAuthentication(_bearerToken)
-
-            Return weService.UploadString(relativeApiUrl, param)
+            Return result
         End Using
     End Function
-
-
 End Class

@@ -1,8 +1,6 @@
-Imports Newtonsoft.Json
-Imports System.Net
 Imports System.Text
-Imports System.Net.Http
-Imports System.Net.Http.Headers
+Imports System.Net
+Imports Newtonsoft.Json
 
 Public Class BillXUploadProductPriceAPIService
     Inherits BillXBearerAPIBaseService
@@ -12,41 +10,49 @@ Public Class BillXUploadProductPriceAPIService
     End Sub
 
     ''' <summary>
-    ''' An unparsable reply gives success "0" plus the raw text in paramJsonResult, which is
-    ''' otherwise unchanged. Transport errors still propagate.
+    ''' Only an unreadable reply is caught. Then success is 0 and the raw reply comes back in
+    ''' paramJsonResult. A readable reply leaves paramJsonResult unchanged.
     ''' </summary>
     Public Function DoAPIRequest(body As BillX_POST_ApiUploadProductPrice_Request, ByRef paramJsonResult As String) As BillX_POST_Upload_Result
-        Dim q As String = UploadProductPrice(body)
+        Dim jsonResult As String = UploadProductPrice(body)
+        Dim result As New BillX_POST_Upload_Result()
 
-        Dim b As New BillX_POST_Upload_Result
         Try
-            b = JsonConvert.DeserializeObject(Of BillX_POST_Upload_Result)(q)
+            result = JsonConvert.DeserializeObject(Of BillX_POST_Upload_Result)(jsonResult)
         Catch ex As Exception
-            b.success = "0"
-            paramJsonResult = q
+            result.success = CInt("0")
+            paramJsonResult = jsonResult
         End Try
 
-        Return b
+        Return result
     End Function
 
     Private Function UploadProductPrice(UploadProductPriceAPI As BillX_POST_ApiUploadProductPrice_Request) As String
-        ' A missing request fails before any network call.
-        If UploadProductPriceAPI Is Nothing Then Throw New ArgumentException("UploadProductPriceAPI is Nothing. Cannot upload product price without UploadProductPriceAPI information.")
+        If UploadProductPriceAPI Is Nothing Then
+            Throw New ArgumentException("UploadProductPriceAPI is Nothing. Cannot upload product price without UploadProductPriceAPI information.")
+        End If
 
-        System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
-        Using client As New WebClient With {.BaseAddress = _baseApiUrl & String.Format("{0}/", _merchantID), .Encoding = Encoding.UTF8}
+        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
-            Dim ser = New JsonSerializerSettings With {.StringEscapeHandling = StringEscapeHandling.EscapeNonAscii}
+        Using weService = New Net.WebClient With {
+            .BaseAddress = String.Format("{0}{1}/", _baseApiUrl, _merchantID),
+            .Encoding = Encoding.UTF8
+        }
 
-            Dim action As String = "galsaroUploadPrice"
-            Dim body As String = JsonConvert.SerializeObject(UploadProductPriceAPI, Formatting.Indented, ser)
-            client.Headers.Add(HttpRequestHeader.ContentType, "application/json")
-            client.AddBearerTokenAuthentication(Me._bearerToken)
-            ' This is a POST to merchant/galsaroUploadPrice. An HTTP error status throws WebException
-            ' rather than returning text.
-            Dim result As String = client.UploadString(action, body)
+            Dim settings As New JsonSerializerSettings()
+            settings.StringEscapeHandling = StringEscapeHandling.EscapeNonAscii
 
-            Return result
+            Dim relativeApiUrl As String = "galsaroUploadPrice"
+            ' Indented output adds only whitespace and leaves the payload content the same.
+            Dim param = JsonConvert.SerializeObject(UploadProductPriceAPI, Formatting.Indented, settings)
+
+            weService.Headers.Add(System.Net.HttpRequestHeader.ContentType, "application/json")
+
+            weService.AddBearerTokenAuthentication(_bearerToken)
+
+            Return weService.UploadString(relativeApiUrl, param)
         End Using
     End Function
+
+
 End Class

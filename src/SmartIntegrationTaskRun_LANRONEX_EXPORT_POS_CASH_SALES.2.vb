@@ -1,248 +1,269 @@
 Imports System.Data.SqlClient
 Imports System.Net
+Imports System.Reflection
 Imports Newtonsoft.Json
-Imports System.Text
 
 Public Class SmartIntegrationTaskRun_LANRONEX_EXPORT_POS_CASH_SALES
     Inherits SmartIntegrationTaskBase
 
-    Dim myConnection As New SqlConnection()
+    Private myConnection As New SqlConnection
 
-    Public Overrides Sub RunProcess(paramSyncTriggerMethod As SmartIntegrationTaskBase.SyncTriggerMethodEnum)
+    Public Overrides Sub RunProcess(paramSyncTriggerMethod As SyncTriggerMethodEnum)
         MyBase.RunProcess(paramSyncTriggerMethod)
 
     End Sub
 
     Public Sub New()
-        Me.AcIntegrationTaskMID = SmartIntegrationTaskBase.IntegrationTaskEnum.LANRONEX_EXPORT_POS_SALES
+        MyBase.New()
+        AcIntegrationTaskMID = IntegrationTaskEnum.LANRONEX_EXPORT_POS_SALES
     End Sub
 
     Protected Overrides Sub DoSyncData()
-        Call MyBase.DoSyncData()
+        MyBase.DoSyncData()
 
-        ' This timestamp includes milliseconds and is passed to every AddToTaskLog call of this
-        ' run.
-        Dim TaskStartTime As String = Now.ToString("yyyy-MM-dd HH:mm:ss.fff")
-        Dim ProcessCount As Integer = 0
+        ' This is captured once and passed to every task log entry in this run.
+        Dim vStartDateTime As String = Now.ToString("yyyy-MM-dd HH:mm:ss.fff") 'FOR LOGGING
+        Dim SuccessCount As Integer = 0
 
-        Dim strDocumentNo As String = String.Empty
-        Dim strAcLocationID As String = String.Empty
-        Dim strAcPOSMachineID As String = String.Empty
-        Dim dtOverrideSyncDate As New Date(1899, 1, 1)
+        Dim vDocNo As String = String.Empty
+        Dim vAcCompanyCode As String = String.Empty
+        Dim vAcLocationCode As String = String.Empty
+
+        Dim vNewYearDate As New DateTime(1899, 1, 1)
+        Dim vRequestDate As String = String.Empty
 
         Try
+            Dim bll As New SmartIntegrationManager(myDBConnection.DBConnectionString)
 
-            Dim objSIM As New SmartIntegrationManager(myDBConnection.DBConnectionString)
+            'GET LIST OF POS CASH SALES TO EXPORT BY COMPANY
+            Dim vTable As DataTable = Nothing
+            Dim vErrorMessage As String = String.Empty
+            If DoGetPendingUploadPOSCashSalesHeader(AcIntegrationProjectMID, vTable, vErrorMessage) = False Then Throw New Exception(vErrorMessage)
+            Dim vTotalRecords As Integer = vTable.Rows.Count
+            Dim vCurrRowCount As Integer = 0
 
-            Dim dt As DataTable = Nothing
-            Dim strMessage As String = String.Empty
-            If DoGetPendingUploadPOSCashSalesHeader(AcIntegrationProjectMID, dt, strMessage) = False Then Throw New Exception(strMessage)
-
-            Dim intTotalRowCount As Integer = dt.Rows.Count
-            Dim intRowCount As Integer = 0
-
-            ' The bar maximum is the header count, and it advances once per document before that
-            ' document is uploaded.
-            pbarMaster.Properties.Maximum = intTotalRowCount
+            ' The maximum equals the record count, so the +1 per document fills the bar
+            ' exactly on the last row.
+            pbarMaster.Properties.Maximum = vTotalRecords
             pbarMaster.Position = 0
             Application.DoEvents()
 
-            For Each dr As DataRow In dt.Rows
-                intRowCount += 1
-                ProcessCount += 1
+            For Each vRow As DataRow In vTable.Rows
+                vCurrRowCount += 1
+                ' This is raised before the upload is tried, so it counts every document
+                ' reached, including failed ones.
+                SuccessCount += 1
+                vAcLocationCode = vRow("AcLocationID").ToString
+                vDocNo = vRow("DocumentNo").ToString
 
-                strAcLocationID = dr("AcLocationID").ToString()
-                strDocumentNo = dr("DocumentNo").ToString()
-
-                lblProgress.Text = String.Format("Uploading POS Sales to Gross Synergy for location: {0}; Document Number: {1} [{2}/{3} records]", strAcLocationID, strDocumentNo, intRowCount.ToString("n0"), intTotalRowCount.ToString("n0"))
+                lblProgress.Text = $"Uploading POS Sales to Gross Synergy for location: {vAcLocationCode}; Document Number: {vDocNo} [{vCurrRowCount.ToString("n0")}/{vTotalRecords.ToString("n0")} records]"
                 DoAddLog(lblProgress.Text)
                 pbarMaster.Position += 1
+                ' The loop runs on the UI thread, so DoEvents lets the label and progress bar
+                ' repaint between documents.
                 Application.DoEvents()
 
+
                 Try
-                Dim dtDetail As DataTable = Nothing
-                Dim strMessageDtl As String = String.Empty
-                ' A failure reading detail or payment rows is caught at the end of this document,
-                ' so only this document is skipped.
-                If DoGetPendingUploadPOSCashSales_Detail(strDocumentNo, dtDetail, strMessageDtl) = False Then Throw New Exception(strMessageDtl)
+                'GET DETAILS OF POS CASH SALES
+                Dim vDetailTable As DataTable = Nothing
+                Dim vDetailErrorMessage As String = String.Empty
+                ' A failure here is caught at the end of this document, so only this
+                ' document is skipped.
+                If DoGetPendingUploadPOSCashSales_Detail(vDocNo, vDetailTable, vDetailErrorMessage) = False Then Throw New Exception(vDetailErrorMessage)
 
-                Dim dtPayment As DataTable = Nothing
-                Dim strMessagePay As String = String.Empty
-                If DoGetPendingUploadPOSCashSales_Payment(strDocumentNo, dtPayment, strMessagePay) = False Then Throw New Exception(strMessagePay)
+                'GET PAYMENT
+                Dim vPaymentTable As DataTable = Nothing
+                Dim vPaymentErrorMessage As String = String.Empty
+                If DoGetPendingUploadPOSCashSales_Payment(vDocNo, vPaymentTable, vPaymentErrorMessage) = False Then Throw New Exception(vPaymentErrorMessage)
 
-                Dim reqData As New SmartIntegration_LANRONEX_OrderAPI_Create_Request()
-                With reqData
-                    .RefNo = strDocumentNo
-                    .CompCode = strAcLocationID
-                    ' Only the date part is sent; the time of the sale is dropped.
-                    .Date = Convert.ToDateTime(dr("DocumentDate")).ToString("yyyy-MM-dd")
-                    .Remark = dr("DocumentRemark").ToString()
+                'CREATE NEW MODEL OBJECTS
+                Dim vManageAPI As New SmartIntegration_LANRONEX_OrderAPI_Create_Request
+                With vManageAPI
+                    .RefNo = vDocNo
+                    .CompCode = vAcLocationCode
 
-                    Dim dto As New SmartIntegration_LANRONEX_OrderAPI_Create_DeliverTo()
-                    .DeliverTo = dto
+                    ' A DocumentDate that cannot be converted also throws, and only this
+                    ' document is skipped.
+                    Dim vDeliveryDate As String = Convert.ToDateTime(vRow("DocumentDate")).ToString("yyyy-MM-dd")
 
-                    Dim objMember As New SmartIntegration_LANRONEX_OrderAPI_Create_Member()
-                    .Member = objMember
+                    .[Date] = vDeliveryDate
+                    .Remark = vRow("DocumentRemark").ToString
+                    .DeliverTo = New SmartIntegration_LANRONEX_OrderAPI_Create_DeliverTo
+                    .Member = New SmartIntegration_LANRONEX_OrderAPI_Create_Member
 
-                    Dim ilist As New List(Of SmartIntegration_LANRONEX_OrderAPI_Create_Items)
-                    For Each row As DataRow In dtDetail.Rows
-                        Dim line As New SmartIntegration_LANRONEX_OrderAPI_Create_Items
-                        With line
-                            ' The stock ID is sent as both stock number and article number.
-                            .StkNo = row("AcStockID").ToString()
-                            .ArticleNo = row("AcStockID").ToString()
-                            .UOM = row("AcStockUOMID").ToString()
-                            .PackQty = Convert.ToDecimal(row("StockUOMRate"))
-                            .Price = Convert.ToDecimal(row("ItemPrice"))
-                            .SalesOrderQty = Convert.ToDecimal(row("ItemQuantity"))
+                    'INSERT ITEM LINES
+                    Dim vListItems As New List(Of SmartIntegration_LANRONEX_OrderAPI_Create_Items)
+                    For Each vDetailRow As DataRow In vDetailTable.Rows
+                        Dim vNewItem As New SmartIntegration_LANRONEX_OrderAPI_Create_Items
+                        With vNewItem
 
-                            ' Discount sign runs against the quantity sign. A sale line (qty 2,
-                            ' discount 1.50) sends -1.50, while a return line (qty -2, discount
-                            ' 1.50) sends 1.50 as stored.
+                            .StkNo = vDetailRow("AcStockID").ToString
+                            .ArticleNo = vDetailRow("AcStockID").ToString
+                            .UOM = vDetailRow("AcStockUOMID").ToString
+                            .PackQty = Convert.ToDecimal(vDetailRow("StockUOMRate"))
+                            .Price = Convert.ToDecimal(vDetailRow("ItemPrice"))
+                            .SalesOrderQty = Convert.ToDecimal(vDetailRow("ItemQuantity"))
+                            ' A negative quantity keeps the stored discount sign and any other
+                            ' quantity flips it. For example, quantity 2 with discount 5 sends
+                            ' -5, and quantity -1 with discount 5 sends 5.
                             If .SalesOrderQty < 0 Then
-                                .DiscAmt = Convert.ToDecimal(row("ItemDiscountAmount"))
+                                .DiscAmt = Convert.ToDecimal(vDetailRow("ItemDiscountAmount"))
                             Else
-                                .DiscAmt = Convert.ToDecimal(row("ItemDiscountAmount")) * -1
+                                .DiscAmt = Convert.ToDecimal(vDetailRow("ItemDiscountAmount")) * -1
                             End If
-
-                            .TotalNetPrice = Convert.ToDecimal(row("ItemTotal"))
-
-                            ' Zero quantity would divide by zero, so the unit net price falls back
-                            ' to 0. Otherwise a total of 9.00 over qty 3 gives 3.00, and over qty
-                            ' -3 gives -3.00.
+                            .TotalNetPrice = Convert.ToDecimal(vDetailRow("ItemTotal"))
+                            ' A zero quantity would make the Decimal division throw, so the
+                            ' unit price is sent as 0 instead. For example, total 30 over
+                            ' quantity 3 gives 10, and total -20 over quantity -2 also gives
+                            ' 10.
                             If .SalesOrderQty = 0 Then
                                 .NetPrice = 0
                             Else
                                 .NetPrice = .TotalNetPrice / .SalesOrderQty
                             End If
+
                         End With
-                        ilist.Add(line)
+
+                        vListItems.Add(vNewItem)
                     Next
-                    .Items = ilist
+                    .Items = vListItems
 
-                    Dim plist As New List(Of SmartIntegration_LANRONEX_OrderAPI_Create_Payment)
+                    'PAYMENT
+                    Dim vListPayment As New List(Of SmartIntegration_LANRONEX_OrderAPI_Create_Payment)
 
-                    Dim decAmountCash As Decimal = Convert.ToDecimal(dr("AmountCash"))
-                    Dim decAmountChange As Decimal = Convert.ToDecimal(dr("AmountChange"))
-                    Dim decAmountNet As Decimal = Convert.ToDecimal(dr("AmountNet"))
+                    Dim vPaymentAmount As Decimal = Convert.ToDecimal(vRow("AmountCash"))
+                    Dim vPaymentChangeAmt As Decimal = Convert.ToDecimal(vRow("AmountChange"))
+                    Dim vPaymentNetAmt As Decimal = Convert.ToDecimal(vRow("AmountNet"))
+                    Dim vPaymentBalanceAmount As Decimal = Convert.ToDecimal(vRow("AmountCentBalance"))
+                    Dim vPaymentFinalAmount As Decimal = Convert.ToDecimal(vRow("AmountFinal"))
 
-                    Dim decAmountCentBalance As Decimal = Convert.ToDecimal(dr("AmountCentBalance"))
-                    Dim decAmountFinal As Decimal = Convert.ToDecimal(dr("AmountFinal"))
 
-                    'Need to use AmountNet which is the final payable amount
-                    Dim obj As New SmartIntegration_LANRONEX_OrderAPI_Create_Payment()
-                    ' The order carries a single online-sales payment of AmountNet, whatever mix
-                    ' of cash and change was taken at the till.
-                    Dim objo As New SmartIntegration_LANRONEX_OrderAPI_Create_Payment_ONLINE_SALES()
-                    objo.Amount = decAmountNet
-                    obj.OnlineSales = objo
-                    plist.Add(obj)
+                    Dim vNewPayment As New SmartIntegration_LANRONEX_OrderAPI_Create_Payment
+                    vNewPayment.OnlineSales = New SmartIntegration_LANRONEX_OrderAPI_Create_Payment_ONLINE_SALES
+                    ' Only AmountNet is sent, as a single online-sales payment entry.
+                    vNewPayment.OnlineSales.Amount = vPaymentNetAmt
 
-                    .Payment = plist
+                    vListPayment.Add(vNewPayment)
+
+                    .Payment = vListPayment
+
 
                 End With
 
-                Dim strURL As String = String.Format("{0}/salesorder/online/create", ServiceUrl)
+                Dim myRequestURL As String = $"{ServiceUrl}/salesorder/online/create"
 
-                Dim jsonSettings As New JsonSerializerSettings()
-                ' Null properties are left out of the request. Fields in the reply that the
-                ' response class lacks are ignored rather than failing deserialisation.
-                jsonSettings.NullValueHandling = NullValueHandling.Ignore
-                jsonSettings.MissingMemberHandling = MissingMemberHandling.Ignore
-                jsonSettings.StringEscapeHandling = StringEscapeHandling.Default
+                Dim settings As New JsonSerializerSettings
+                ' Null properties are left out of the request body, and response fields the
+                ' model lacks are skipped instead of throwing.
+                settings.NullValueHandling = NullValueHandling.Ignore
+                settings.MissingMemberHandling = MissingMemberHandling.Ignore ' Ignore
+                settings.StringEscapeHandling = StringEscapeHandling.Default
 
-                Dim sbResponseData As New System.Text.StringBuilder()
-                Dim strPostData As String = JsonConvert.SerializeObject(reqData, jsonSettings)
+                Dim vLogRequest As New System.Text.StringBuilder
+                Dim vRequestBody As String = JsonConvert.SerializeObject(vManageAPI, settings)
+
 
                 Try
-                    ' This sets the protocol for the whole process before every request, not just
-                    ' for this client.
+                    ' This setting is process-wide and applies to every later connection made
+                    ' through ServicePointManager, not just this request.
                     ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
-                    'Use the CredentialCache to specify the credentials.
-                    Dim strServiceUri As String = ServiceUrl
-                    Dim myCache As CredentialCache = New CredentialCache()
-                    ' Basic credentials are registered for the base service URL. CredentialCache
-                    ' matches by URI prefix, so the create endpoint under that base uses them.
-                    myCache.Add(New Uri(strServiceUri), "Basic", New System.Net.NetworkCredential(ServiceUsername, ServicePassword_Decrypted))
+                    'CREATE NEW GS CREDENTIALS WITH USERNAME AND PASSWORD
+                    Dim myServiceUrl As String = ServiceUrl
+                    Dim myCredentialCache As New System.Net.CredentialCache
+                    Dim myNetworkCredential As New System.Net.NetworkCredential(ServiceUsername, ServicePassword_Decrypted)
+                    ' The credential is keyed to the base service URL. CredentialCache matches
+                    ' by URI prefix, so it also covers the create endpoint below.
+                    myCredentialCache.Add(New System.Uri(myServiceUrl), "Basic", myNetworkCredential)
 
-                    Using wc As New SmartWebClientExtended(strURL)
-                        wc.Credentials = myCache
+                    Using Client1 As New SmartWebClientExtended(myRequestURL)
+                        Client1.Credentials = myCredentialCache
+                        Client1.Headers.Set("Content-Type", "application/json")
 
-                        wc.Headers.Set("Content-Type", "application/json")
+                        Dim vResponse As SmartIntegration_LANRONEX_OrderAPI_Create_Response = Nothing
 
-                        Dim responseData As SmartIntegration_LANRONEX_OrderAPI_Create_Response = Nothing
-
-                        ' Failures in this block are recorded against the current document only,
-                        ' and the loop moves on to the next one.
                         Try
-                            Dim dataout As Byte() = Encoding.UTF8.GetBytes(strPostData.ToString())
-                            Dim result As Byte() = wc.UploadData(strURL, "POST", dataout)
-                            Dim returnString As String = Encoding.UTF8.GetString(result)
-                            sbResponseData.AppendLine(returnString)
-                            sbResponseData.AppendLine(String.Empty)
 
-                            ' deserialises the object property and reserailises it as a json
-                            Dim jsonResponse As Object = JsonConvert.DeserializeObject(returnString)
-                            ' convert json object to string
-                            Dim jsonResponseString As String = jsonResponse.ToString()
+                            ' The request and the response are both converted as UTF-8.
+                            Dim vByteRequestBody As Byte() = System.Text.Encoding.UTF8.GetBytes(vRequestBody.ToString)
 
-                            responseData = JsonConvert.DeserializeObject(Of SmartIntegration_LANRONEX_OrderAPI_Create_Response)(jsonResponseString, jsonSettings)
+                            Dim vByteReponse As Byte() = Client1.UploadData(myRequestURL, "POST", vByteRequestBody)
+                            Dim vStringReponse As String = System.Text.Encoding.UTF8.GetString(vByteReponse)
+                            vLogRequest.AppendLine(vStringReponse)
+                            vLogRequest.AppendLine(String.Empty)
 
-                            ' Message is set to empty so the status update and log calls below
-                            ' never receive Nothing.
-                            If responseData.Message Is Nothing Then
-                                responseData.Message = String.Empty
-                            End If
+                            ' Parsing into an untyped token first means a body that is not
+                            ' valid JSON throws here and goes to the Catch below. vContent is
+                            ' that token written back out as text, which the typed parse then
+                            ' reads.
+                            Dim vTest = JsonConvert.DeserializeObject(vStringReponse)
+                            Dim vContent As String = vTest.ToString
 
-                            ' Only a status string of "0" counts as accepted. Any other status
-                            ' records the document as FAILED with the service's message. A reply
-                            ' with no status throws here and is handled by the catch below.
-                            If responseData.Status.Equals("0") Then
-                                objSIM.DoSaveToDatabase_Update_POS_Cash_Sales_In_Sync_Status(strDocumentNo, AcIntegrationProjectMID, Now, SyncStartDate, Now, "SUCCESS", String.Empty, SyncTriggerMethod.ToString(), SyncBy, responseData.Status, returnString, strPostData)
 
-                                AddToTaskLog(TaskStartTime, ProcessCount, strDocumentNo, intRowCount, intTotalRowCount, 0, responseData.Message, strPostData)
+                            vResponse = JsonConvert.DeserializeObject(Of SmartIntegration_LANRONEX_OrderAPI_Create_Response)(vContent, settings)
 
-                            Else
-                                lblProgress.Text = String.Format("Failed to upload POS Cash Sales: {0}. {1}", strDocumentNo, responseData.Message)
+                            ' Message is defaulted so that the failure text and the saved
+                            ' response never carry Nothing.
+                            If vResponse.Message Is Nothing Then vResponse.Message = String.Empty
 
-                                objSIM.DoSaveToDatabase_Update_POS_Cash_Sales_In_Sync_Status(strDocumentNo, AcIntegrationProjectMID, Now, SyncStartDate, Now, "FAILED", "Web Service error", SyncTriggerMethod.ToString(), SyncBy, responseData.Status, responseData.Message, strPostData)
+                            ' Only a Status of "0" counts as success. A missing Status throws
+                            ' and is recorded as a failure by the Catch below.
+                            If vResponse.Status.Equals("0") = True Then
+
+                                'SAVE SUCCESS TO SERVER
+
+                                bll.DoSaveToDatabase_Update_POS_Cash_Sales_In_Sync_Status(vDocNo, AcIntegrationProjectMID, Now, SyncStartDate, Now, "SUCCESS", String.Empty, SyncTriggerMethod.ToString, SyncBy, vResponse.Status, vStringReponse, vRequestBody)
+
+                                'ADD TO SYSTEM LOG
+                                AddToTaskLog(vStartDateTime, SuccessCount, vDocNo, vCurrRowCount, vTotalRecords, 0, vResponse.Message, vRequestBody)
+                            Else 'error
+
+                                'FAILED TO UPLOAD POS CASH SALES
+                                lblProgress.Text = $"Failed to upload POS Cash Sales: {vDocNo}. {vResponse.Message}"
+                                bll.DoSaveToDatabase_Update_POS_Cash_Sales_In_Sync_Status(vDocNo, AcIntegrationProjectMID, Now, SyncStartDate, Now, "FAILED", "Web Service error", SyncTriggerMethod.ToString, SyncBy, vResponse.Status, vResponse.Message, vRequestBody)
 
                                 DoAddLog(lblProgress.Text)
-                                AddToTaskLog(TaskStartTime, ProcessCount, strDocumentNo, 0, 0, 0, jsonResponseString, strPostData)
+                                AddToTaskLog(vStartDateTime, SuccessCount, vDocNo, 0, 0, 0, vTest.ToString, vRequestBody)
                                 SyncStatus = SyncStatusEnum.Failed
+
 
                             End If
 
-                        Catch ex As Exception
-                            lblProgress.Text = String.Format("Failed to upload POS Cash Sales: {0}. {1}", strDocumentNo, ex.Message)
 
-                            objSIM.DoSaveToDatabase_Update_POS_Cash_Sales_In_Sync_Status(strDocumentNo, AcIntegrationProjectMID, Now, SyncStartDate, Now, "FAILED", "Web Service error", SyncTriggerMethod.ToString(), SyncBy, "", ex.Message, strPostData)
+                        Catch ex As Exception
+
+                            lblProgress.Text = $"Failed to upload POS Cash Sales: {vDocNo}. {ex.Message}"
+                            bll.DoSaveToDatabase_Update_POS_Cash_Sales_In_Sync_Status(vDocNo, AcIntegrationProjectMID, Now, SyncStartDate, Now, "FAILED", "Web Service error", SyncTriggerMethod.ToString, SyncBy, "", ex.Message, vRequestBody)
 
                             DoAddLog(lblProgress.Text)
-                            AddToTaskLog(TaskStartTime, ProcessCount, strDocumentNo, 0, 0, 0, ex.Message, String.Empty)
+                            AddToTaskLog(vStartDateTime, SuccessCount, vDocNo, 0, 0, 0, ex.Message, String.Empty)
                             SyncStatus = SyncStatusEnum.Failed
 
                         End Try
-
                     End Using
 
                 Catch ex As Exception
-                    sbResponseData.AppendLine(ex.Message)
+                    ' This runs when building the client or credentials fails, or when saving
+                    ' or logging inside the inner Catch throws. The document is then stored as
+                    ' FAILED with the exception text as the reason.
+                    vLogRequest.AppendLine(ex.Message)
 
-                    lblProgress.Text = String.Format("Failed to upload POS Cash Sales: {0}. {1}", strDocumentNo, ex.Message)
-                    objSIM.DoSaveToDatabase_Update_POS_Cash_Sales_In_Sync_Status(strDocumentNo, AcIntegrationProjectMID, Now, SyncStartDate, Now, "FAILED", ex.Message, SyncTriggerMethod.ToString(), SyncBy, "", "", strPostData)
+                    'FAILED TO UPLOAD POS CASH SALES
+                    lblProgress.Text = $"Failed to upload POS Cash Sales: {vDocNo}. {ex.Message}"
+                    bll.DoSaveToDatabase_Update_POS_Cash_Sales_In_Sync_Status(vDocNo, AcIntegrationProjectMID, Now, SyncStartDate, Now, "FAILED", ex.Message, SyncTriggerMethod.ToString, SyncBy, "", "", vRequestBody)
 
                     DoAddLog(lblProgress.Text)
-                    AddToTaskLog(TaskStartTime, ProcessCount, strDocumentNo, 0, 0, 0, ex.Message, sbResponseData.ToString())
+                    AddToTaskLog(vStartDateTime, SuccessCount, vDocNo, 0, 0, 0, ex.Message, vLogRequest.ToString)
                     SyncStatus = SyncStatusEnum.Failed
+
                 End Try
 
                 Catch ex As Exception
-                    lblProgress.Text = String.Format("Failed to upload POS Cash Sales: {0}. {1}", strDocumentNo, ex.Message)
+                    lblProgress.Text = $"Failed to upload POS Cash Sales: {vDocNo}. {ex.Message}"
                     DoAddLog(lblProgress.Text)
                     SyncErrorLog.AppendLine(ex.Message)
-                    SyncErrorLog.AppendLine(String.Format("Document Number: {0}", strDocumentNo))
+                    SyncErrorLog.AppendLine($"Document Number: {vDocNo}")
                     SyncStatus = SyncStatusEnum.Failed
                 End Try
 
@@ -250,60 +271,69 @@ Public Class SmartIntegrationTaskRun_LANRONEX_EXPORT_POS_CASH_SALES
 
             pbarMaster.Properties.Maximum = 0
             pbarMaster.Position = 0
+
             lblProgress.Text = "Process completed."
             Application.DoEvents()
+            If SyncStatus <> SyncStatusEnum.Failed Then SyncStatus = SyncStatusEnum.Success
 
         Catch ex As Exception
+            ' This is reached for anything thrown outside the per-document Try. vDocNo then
+            ' holds the last document started, or is empty if the failure came before the
+            ' first one.
             lblProgress.Text = "Process completed with errors."
             SyncErrorLog.AppendLine(ex.Message)
-            SyncErrorLog.AppendLine(String.Format("Document Number: {0}", strDocumentNo))
+            SyncErrorLog.AppendLine($"Document Number: {vDocNo}")
             Application.DoEvents()
 
         End Try
 
+
     End Sub
 
+
     ''' <summary>
-    ''' Builds a table with one column per public instance property of T, named after the property,
-    ''' and one row per item in list order. An empty list gives the columns with no rows.
+    ''' This builds one column per public instance property. Values are taken from the same
+    ''' props array, so each value stays aligned with its column.
     ''' </summary>
-    Public Shared Function ToDataTable(Of T)(ByVal items As List(Of T)) As DataTable
-        Dim dtResult As New DataTable(GetType(T).Name)
-        Dim Props As System.Reflection.PropertyInfo() = GetType(T).GetProperties(System.Reflection.BindingFlags.[Public] Or System.Reflection.BindingFlags.Instance)
-        For Each prop As System.Reflection.PropertyInfo In Props
-            ' DataColumn does not accept Nullable types, so Nullable(Of X) properties become
-            ' columns of type X.
-            Dim propType As Type = If(prop.PropertyType.IsGenericType AndAlso prop.PropertyType.GetGenericTypeDefinition() Is GetType(Nullable(Of )), Nullable.GetUnderlyingType(prop.PropertyType), prop.PropertyType)
+    Public Shared Function ToDataTable(Of T)(items As List(Of T)) As DataTable
+        Dim tb As DataTable = New DataTable(GetType(T).Name)
+        Dim props As PropertyInfo() = GetType(T).GetProperties(BindingFlags.Public Or BindingFlags.Instance)
 
+        For Each prop As PropertyInfo In props
+            ' Nullable(Of X) is unwrapped to X because DataTable columns cannot be typed as
+            ' Nullable.
+            Dim vPropType As Type = If(prop.PropertyType.IsGenericType AndAlso prop.PropertyType.GetGenericTypeDefinition() = GetType(Nullable(Of )), Nullable.GetUnderlyingType(prop.PropertyType), prop.PropertyType)
+
+            ' MAP is always typed Decimal regardless of the property type, so its values must
+            ' convert to Decimal.
             If prop.Name = "MAP" Then
-                ' A property named MAP always gets a Decimal column whatever its declared type, so
-                ' its values must convert to Decimal when the row is added.
-                dtResult.Columns.Add(prop.Name, GetType(Decimal))
+                tb.Columns.Add(prop.Name, GetType(Decimal))
             Else
-                dtResult.Columns.Add(prop.Name, propType)
+                tb.Columns.Add(prop.Name, vPropType)
             End If
-
         Next
-        For Each item As T In items
-            Dim values As Object() = New Object(Props.Length - 1) {}
-            For i = 0 To Props.Length - 1
-                ' Values of a property named Article are trimmed before adding; Nothing is kept as
-                ' is.
-                If Props(i).Name = "Article" Then
-                    Dim strArticle As String = Props(i).GetValue(item, Nothing)
-                    If strArticle IsNot Nothing Then
-                        values(i) = strArticle.Trim()
-                    Else
-                        values(i) = strArticle
 
-                    End If
+        For Each item As T In items
+            Dim values(props.Length - 1) As Object
+
+            For i As Integer = 0 To props.Length - 1
+                'inserting property values to datatable rows
+
+                If props(i).Name = "Article" Then
+                    ' The ?. operator leaves a Nothing Article as Nothing instead of throwing
+                    ' on Trim.
+                    values(i) = CStr(props(i).GetValue(item, Nothing))?.Trim
                 Else
-                    values(i) = Props(i).GetValue(item, Nothing)
+                    values(i) = props(i).GetValue(item, Nothing)
                 End If
 
             Next
-            dtResult.Rows.Add(values)
+
+            tb.Rows.Add(values)
         Next
-        Return dtResult
+
+        Return tb
     End Function
+
+
 End Class

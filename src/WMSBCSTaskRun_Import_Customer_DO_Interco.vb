@@ -1,618 +1,671 @@
-Imports ValbeRo.WMSBCSTaskBase
+Imports DevExpress.Utils
+Imports DevExpress.XtraEditors
+Imports FlexCel.Core
+Imports System.Text
+Imports System.Net.Http
+Imports Newtonsoft.Json
+Imports Atp.FileSystem
+Imports Atp.Ftp
+Imports System.Globalization
 Imports System.Data.SqlClient
-Imports System.IO
 
 ''' <summary>
-''' Imports one warehouse delivery file per document. It validates every line against this database
-''' and against the requesting company's database named in field 14, then creates and posts a
-''' customer delivery order and an invoice under the same document number. Finally it writes
-''' receivable and matching rows into that company's database.
+''' Imports semicolon-separated "*.gi" delivery-order files. The first non-empty line carries the
+''' header and also the first detail line. Every later line is one more detail line. A file is
+''' written to the database only if every line passes its checks. Otherwise it is logged and moved
+''' to the error folder.
 ''' </summary>
 Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
     Inherits WMSBCSTaskBase
 
     ''' <summary>
-    ''' Shared with DoAddToPRReceivableDetail, which appends to it while lines are validated. It is
-    ''' cleared at the start of each file so a previous file's inserts are never replayed.
+    ''' Holds the INSERT scripts for receivable details in the sister database for the current file.
+    ''' It is cleared at the start of each file and run only after the receivable master script has
+    ''' been built.
     ''' </summary>
-    Dim sbPRReceivableD As New Text.StringBuilder
+    Private sbPRReceivableD As New StringBuilder
+    Private myConnection As New System.Data.SqlClient.SqlConnection
+    Private myTransaction As SqlTransaction
 
     ''' <summary>
-    ''' One connection serves every query and command in a run. The helper methods read this field,
-    ''' so it must be open before any of them is called.
+    ''' These are defaults. DoSyncData passes each one to GetWMSTaskStoredProcName and stores the
+    ''' name that call returns.
     ''' </summary>
-    Dim myConnection As New SqlConnection
-
-    ''' <summary>
-    ''' Default procedure names. DoSyncData may replace them per task code before any file is read,
-    ''' so all files in a run use the same names.
-    ''' </summary>
-    Dim strStoreProcName_MasterData_DO As String = "pfWMSBCSImportCusDeliveryOrderIntercoM"
-    Dim strStoreProcName_DetailData_DO As String = "pfWMSBCSImportCusDeliveryOrderIntercoD"
-    Dim strStoreProcName_MasterData_INV As String = "pfWMSBCSImportCusInvoiceM"
-    Dim strStoreProcName_DetailData_INV As String = "pfWMSBCSImportCusInvoiceIntercoD"
-
-    Public Overrides Sub RunProcess(ByVal paramSyncTriggerMethod As WMSBCSTaskBase.SyncTriggerMethodEnum)
+    Private strStoreProcName_MasterData_DO As String = "pfWMSBCSImportCusDeliveryOrderIntercoM"
+    Private strStoreProcName_DetailData_DO As String = "pfWMSBCSImportCusDeliveryOrderIntercoD"
+    Private strStoreProcName_MasterData_INV As String = "pfWMSBCSImportCusInvoiceM"
+    Private strStoreProcName_DetailData_INV As String = "pfWMSBCSImportCusInvoiceIntercoD"
+    Public Overrides Sub RunProcess(paramSyncTriggerMethod As SyncTriggerMethodEnum)
         MyBase.RunProcess(paramSyncTriggerMethod)
     End Sub
+    Public Sub New()
+        ' This task id is also the key used to look up replacement procedure names in DoSyncData.
+        AcWMSBCSTaskMID = WMSBCSTaskEnum.WMSBCS_IMP_CUSTOMER_DO_INTERCO
 
-    Sub New()
-        AcWMSBCSTaskMID = WMSBCSTaskBase.WMSBCSTaskEnum.WMSBCS_IMP_CUSTOMER_DO_INTERCO
     End Sub
-
     Protected Overrides Sub DoSyncData()
-
         MyBase.DoSyncData()
 
-        ' Opened once for the whole run. It is closed after the last file, or when an exception
-        ' from any file ends the run.
-        myConnection = New SqlConnection(myDBConnection.DBConnectionString)
+        ' One connection serves every check, script and posting step for all files in this run. It
+        ' is closed after the last file, or when an error ends the run.
+        myConnection = New System.Data.SqlClient.SqlConnection(myDBConnection.DBConnectionString)
         myConnection.Open()
         Try
+        'CHECK IF DIFFERENT STORED PROC IS SET
+        Dim strMasterCode_DO As String = "MasterData_DO"
+        Dim strDetailCode_DO As String = "DetailData_DO"
 
-        Dim strMasterDataDONTaskCode As String = "MasterData_DO"
-        Dim strDetailDataDONTaskCode As String = "DetailData_DO"
-        strStoreProcName_MasterData_DO = GetWMSTaskStoredProcName(AcWMSBCSTaskMID.ToString(), strMasterDataDONTaskCode, strStoreProcName_MasterData_DO)
-        strStoreProcName_DetailData_DO = GetWMSTaskStoredProcName(AcWMSBCSTaskMID.ToString(), strDetailDataDONTaskCode, strStoreProcName_DetailData_DO)
+        ' The current name goes in as the third argument, so a task with no configured name keeps
+        ' the default above.
+        strStoreProcName_MasterData_DO = GetWMSTaskStoredProcName(AcWMSBCSTaskMID.ToString, strMasterCode_DO, strStoreProcName_MasterData_DO)
+        strStoreProcName_DetailData_DO = GetWMSTaskStoredProcName(AcWMSBCSTaskMID.ToString, strDetailCode_DO, strStoreProcName_DetailData_DO)
 
-        Dim strMasterDataINVTaskCode As String = "MasterData_Invoice"
-        Dim strDetailDataINVTaskCode As String = "DetailData_Invoice"
-        strStoreProcName_MasterData_INV = GetWMSTaskStoredProcName(AcWMSBCSTaskMID.ToString(), strMasterDataINVTaskCode, strStoreProcName_MasterData_INV)
-        strStoreProcName_DetailData_INV = GetWMSTaskStoredProcName(AcWMSBCSTaskMID.ToString(), strDetailDataINVTaskCode, strStoreProcName_DetailData_INV)
+        Dim strMasterCode_INV As String = "MasterData_Invoice"
+        Dim strDetailCode_INV As String = "DetailData_Invoice"
 
-        ' Only *.gi files directly in the import folder are picked up. Subfolders are ignored.
-        Dim strFiles() As String = IO.Directory.GetFiles(ImportPath, "*.gi", SearchOption.TopDirectoryOnly)
+        strStoreProcName_MasterData_INV = GetWMSTaskStoredProcName(AcWMSBCSTaskMID.ToString, strMasterCode_INV, strStoreProcName_MasterData_INV)
+        strStoreProcName_DetailData_INV = GetWMSTaskStoredProcName(AcWMSBCSTaskMID.ToString, strDetailCode_INV, strStoreProcName_DetailData_INV)
 
-        ' An empty folder still produces a task log entry, with a row count of zero.
-        If strFiles.Length = 0 Then
-            AddToTaskLog(String.Empty, strFiles.Length, 0, 0, Err_Msg_Import, String.Empty)
+        ' Only files directly in ImportPath are read, not subfolders.
+        Dim ArrFiles() As String = System.IO.Directory.GetFiles(ImportPath, "*.gi", System.IO.SearchOption.TopDirectoryOnly)
+
+        ' When there are no files, a single log entry with zero counts is still written.
+        If ArrFiles.Length = 0 Then
+            AddToTaskLog(String.Empty, ArrFiles.Length, 0, 0, Err_Msg_Import, String.Empty)
         End If
 
-        For Each strFile In strFiles
-            Dim hasError As Boolean = False
-            Dim sbDocumentDetail As New Text.StringBuilder
-            Dim sbInvDetail As New Text.StringBuilder
+        For Each chosenFile As String In ArrFiles
 
-            ' Must be cleared per file. See the field.
+            Dim bolHasError As Boolean = False
+            Dim intErrorLogStart As Integer = SyncErrorLog.Length
+
+            Dim sbStockQuery As New Text.StringBuilder
+            Dim sbStockQueryINV As New Text.StringBuilder
             sbPRReceivableD.Clear()
-
             SetProgressText("Import Customer Delivery Order and Invoice...")
 
-            Dim ctrRowIndex As Integer = 0
-            ' Counts every line, blank ones included, because the loop below also advances the
-            ' counter on blank lines. This keeps position and maximum in step.
-            Dim totalRows As Integer = File.ReadAllLines(strFile).Length
-
-            pbarMaster.Properties.Maximum = totalRows
+            Dim intFile_Current As Integer = 0
+            ' The file is read once here only to size the progress bar. Blank lines are included
+            ' in the count, so the bar still ends at the total.
+            Dim intFile_Total = System.IO.File.ReadAllLines(chosenFile).Length
+            pbarMaster.Properties.Maximum = intFile_Total
             pbarMaster.Position = 0
 
-            Dim streamFile As New StreamReader(strFile, Text.Encoding.UTF8)
-            Dim strLine As String
-            Dim itemNo As Integer = 1
-            Dim dictGR As New Dictionary(Of String, String)
+            Dim filereader As New System.IO.StreamReader(chosenFile, System.Text.Encoding.UTF8)
+            Try
 
-            strLine = streamFile.ReadLine
+            Dim stLine As String
+            ' The header is parsed only while this is 1. A blank line before the first record does
+            ' not advance it, so the first non-empty line becomes the header. Later blank lines do
+            ' advance it, so item numbers skip. For example, header line, detail, blank line,
+            ' detail gives ItemNo 1, 2, 4.
+            Dim intLineNo As Integer = 1
+            ' Purchase requisition numbers already confirmed in the sister database. Each one is
+            ' queried once per file. Adds happen only after a ContainsKey check or on the header,
+            ' so no key is added twice.
+            Dim dirHeaderNo As New Dictionary(Of String, String)
 
-            Dim masterRecord As New WMS_AcCusDeliveryOrderM
+            stLine = filereader.ReadLine
 
-            Do Until strLine Is Nothing
-                ctrRowIndex += 1
-                SetProgressText(String.Format("Import Delivery Order [{0} / {1}]...", ctrRowIndex.ToString, totalRows.ToString))
+            ' One header object per file. It carries the header fields that every detail line is
+            ' compared against, plus the running cost and price totals.
+            Dim id As New WMS_AcCusDeliveryOrderM
+
+            While stLine IsNot Nothing
+                intFile_Current += 1
+                SetProgressText(String.Format("Import Delivery Order [{0} / {1}]...", intFile_Current.ToString, intFile_Total.ToString))
                 pbarMaster.Position += 1
-
-                ' Lets the form repaint the progress bar during a long file. Other UI events are
-                ' also handled here, in the middle of an import.
+                ' Lets the form repaint and update the progress bar during a long file.
                 Application.DoEvents()
 
-                ' A blank line before the first detail is ignored. After the first detail, each
-                ' blank line uses up an item number. Example: detail, blank, detail gives item
-                ' numbers 1 and 3.
-                If strLine = String.Empty Then
-                    If itemNo <> 1 Then
-                        itemNo += 1
-                    End If
-                    strLine = streamFile.ReadLine
-                Else
-                    ' Fields are separated by semicolons. The first data line reads up to index 18
-                    ' and later lines up to index 13. A shorter line throws out of DoSyncData
-                    ' instead of being logged.
-                    Dim arrFile() As String = strLine.Split(";"c)
-                    ' The first line not starting with DO, compared without case, ends the read.
-                    ' Lines after it are ignored, and details gathered so far are still saved.
-                    If arrFile(0).ToString.ToUpper <> "DO" Then
-                        Exit Do
+                If stLine = String.Empty Then
+                    'DO NOT import empty record
+                    If intLineNo <> 1 Then
+                        intLineNo += 1
                     End If
 
-                    ' The first data line is both the header and the first detail. Later lines
-                    ' repeat the header fields and are checked against these values.
-                    If itemNo = 1 Then
-                        With masterRecord
-                            .DocumentType = arrFile(0).ToString
-                            .OrderType = arrFile(1).ToString
-                            .SONo = arrFile(2).ToString
-                            .HostHeaderNo = arrFile(3).ToString
-                            .WarehouseCode = arrFile(4).ToString
-                            .CompanyCode = arrFile(5).ToString
-                            If Date.TryParseExact(arrFile(6).ToString, "yyyyMMddHHmmss", Globalization.CultureInfo.CurrentCulture, Globalization.DateTimeStyles.None, .ShippedDt) = False Then
-                                .ShippedDt = New Date(1899, 1, 1)
-                                hasError = True
-                                SyncStatus = SyncStatusEnum.Failed
-                                SyncErrorLog.AppendLine(String.Format("{0} : {1}", "Incorrect Date format", arrFile(6).ToString))
-                            End If
-                            .FromLoc = arrFile(7).ToString
-                            .ShipToCode = arrFile(8).ToString
-                            .UserDef1 = arrFile(14).ToString
-                            .UserDef2 = arrFile(15).ToString
-                            .UserDef3 = arrFile(16).ToString
-                            .UserDef4 = arrFile(17).ToString
-                            .UserDef5 = arrFile(18).ToString
-                            .TotalCost = 0
-                            .TotalPrice = 0
-                            .FileName = Path.GetFileNameWithoutExtension(strFile)
-                            .AcCompanyID = AcCompanyID
-                            .UserID = "PROCESS MANAGER"
+                    stLine = filereader.ReadLine
+                    Continue While
+                End If
 
-                            ' With the filter on, a file for another company stops on its first
-                            ' line. Nothing has been collected yet, so the file is not saved,
-                            ' logged or moved.
-                            If IsImportFileByWMSCompanyCode = "Y" Then
-                                If .CompanyCode <> WMSCompanyCode Then
-                                    Exit Do
-                                End If
-                            End If
+                ' A header line must have at least 19 fields (index 18). A detail line must have
+                ' at least 14 (index 13). Fewer fields fail the file and are logged.
+                Dim ArrSplitLine = stLine.Split(";")
 
-                            ' Document numbers are limited to 20 characters.
-                            If .SONo.Length > 20 Then
-                                hasError = True
-                                SyncStatus = SyncStatusEnum.Failed
-                                SyncErrorLog.AppendLine(String.Format("{0}", "Document Number exceded the maximum length of 20 characters"))
-                            End If
+                ' The record type is matched without regard to case here but compared exactly in
+                ' the Document Type check below. A first line whose first field is not "DO" stops
+                ' reading with nothing accepted. A later one fails the file.
+                Select Case ArrSplitLine(0).ToString.ToUpper
 
-                            ' The document number is checked in both the delivery order and
-                            ' invoice tables, because both documents are created under it.
-                            If IsRecordExist(.SONo) Then
-                                hasError = True
-                                SyncStatus = SyncStatusEnum.Failed
-                                SyncErrorLog.AppendLine(String.Format("Document {0} already exist", .SONo))
-                            End If
+                    Case "DO"
 
-                            If IsWarehouseExist(.WarehouseCode) = False Then
-                                hasError = True
-                                SyncStatus = SyncStatusEnum.Failed
-                                SyncErrorLog.AppendLine(String.Format("WarehouseCode {0} does not exist in WMS Location", .WarehouseCode))
-                            End If
+                        ' Header fields are taken from the first line only. The same line then
+                        ' falls through to be stored as detail item 1.
+                        If ArrSplitLine.Length < If(intLineNo = 1, 19, 14) Then
+                            bolHasError = True
+                            SyncStatus = SyncStatusEnum.Failed
+                            SyncErrorLog.AppendLine(String.Format("Incorrect number of fields: {0}", ArrSplitLine.Length))
+                        ElseIf intLineNo = 1 Then
+                            With id
+                                .DocumentType = ArrSplitLine(0).ToString
+                                .OrderType = ArrSplitLine(1).ToString
+                                .SONo = ArrSplitLine(2).ToString
+                                .HostHeaderNo = ArrSplitLine(3).ToString
+                                .WarehouseCode = ArrSplitLine(4).ToString
+                                .CompanyCode = ArrSplitLine(5).ToString
 
-                            If IsWarehouseExist(.FromLoc) = False Then
-                                hasError = True
-                                SyncStatus = SyncStatusEnum.Failed
-                                SyncErrorLog.AppendLine(String.Format("Ship To Location {0} does not exist in WMS Location", .FromLoc))
-                            End If
+                                Dim MyCultureInfo As CultureInfo = CultureInfo.CurrentCulture
+                                ' The date must be exactly 14 digits, year through seconds. On
+                                ' failure a fixed placeholder date is stored and the file fails.
+                                If Date.TryParseExact(ArrSplitLine(6).ToString, "yyyyMMddHHmmss", MyCultureInfo, DateTimeStyles.None, .ShippedDt) = False Then
+                                    .ShippedDt = New Date(1899, 1, 1)
 
-                            If IsLocationExist(.FromLoc) = False Then
-                                hasError = True
-                                SyncStatus = SyncStatusEnum.Failed
-                                SyncErrorLog.AppendLine(String.Format("Ship From Location {0} does not exist", .FromLoc))
-                            End If
-
-                            If IsDatabaseExist(.UserDef1) = False Then
-                                hasError = True
-                                SyncStatus = SyncStatusEnum.Failed
-                                SyncErrorLog.AppendLine(String.Format("Database {0} does not exist in WMS Goods Issue Mapping", .UserDef1))
-                            End If
-
-                            If IsWMSMappingLocationExist(.ShipToCode, .UserDef1) = False Then
-                                hasError = True
-                                SyncStatus = SyncStatusEnum.Failed
-                                SyncErrorLog.AppendLine(String.Format("Ship To Code {0} not found in WMS Goods Issue Mapping for database {1}", .ShipToCode, .UserDef1))
-                            End If
-
-                            ' The header's requisition is cached in dictGR so its detail lines
-                            ' skip a second lookup. The dictionary is new per file, so this first
-                            ' Add cannot collide.
-                            If IsPRExist(.UserDef1, .HostHeaderNo) = False Then
-                                hasError = True
-                                SyncStatus = SyncStatusEnum.Failed
-                                SyncErrorLog.AppendLine(String.Format("Purchase Requisition {0} does not exist in Database {1}", .HostHeaderNo, .UserDef1))
-                            Else
-                                dictGR.Add(.HostHeaderNo, String.Empty)
-                            End If
-
-                        End With
-                    End If
-
-                    ' Any header error fails the whole file before a single detail is processed.
-                    If hasError = False Then
-                        Dim detailRecord As New WMS_AcCusDeliveryOrderD
-                        With detailRecord
-                            .HostHeaderNo = arrFile(3).ToString
-                            .ShippedDt = masterRecord.ShippedDt
-                            .ItemNo = itemNo
-                            ' CInt and Convert.ToDecimal throw on non-numeric text rather than
-                            ' logging a line error. Convert.ToDecimal parses with the current
-                            ' culture.
-                            .HostDetailNo = CInt(arrFile(9).ToString)
-                            .SKU = arrFile(10).ToString
-                            .Fullname = arrFile(11).ToString
-                            .ShippedQty = Convert.ToDecimal(arrFile(12).ToString)
-                            .UOM = arrFile(13).ToString
-                            .AcCompanyID = AcCompanyID
-                            .UserID = "PROCESS MANAGER"
-
-                            ' This check is case-sensitive, unlike the DO test above. A line
-                            ' starting with "do" after a header starting with "DO" fails here.
-                            If arrFile(0).ToString = masterRecord.DocumentType Then
-                                .DocumentType = masterRecord.DocumentType
-                            Else
-                                hasError = True
-                                SyncStatus = SyncStatusEnum.Failed
-                                SyncErrorLog.AppendLine(String.Format("Incorrect Document Type: {0}", arrFile(0).ToString))
-                            End If
-
-                            If arrFile(2).ToString = masterRecord.SONo Then
-                                .SONo = masterRecord.SONo
-                            Else
-                                hasError = True
-                                SyncStatus = SyncStatusEnum.Failed
-                                SyncErrorLog.AppendLine(String.Format("Incorrect Document No: {0}", arrFile(2).ToString))
-                            End If
-
-                            ' Lines may refer to a different requisition than the header. Each new
-                            ' number is looked up once in the requesting company's database, then
-                            ' cached.
-                            If dictGR.ContainsKey(.HostHeaderNo) = False Then
-                                If IsPRExist(masterRecord.UserDef1, .HostHeaderNo) Then
-                                    dictGR.Add(.HostHeaderNo, String.Empty)
-                                Else
-                                    hasError = True
+                                    bolHasError = True
                                     SyncStatus = SyncStatusEnum.Failed
-                                    SyncErrorLog.AppendLine(String.Format("Purchase Requisition {0} does not exist in Database {1}", .HostHeaderNo, masterRecord.UserDef1))
+                                    SyncErrorLog.AppendLine(String.Format("{0} : {1}", "Incorrect Date format", ArrSplitLine(6).ToString))
                                 End If
-                            End If
 
-                            If arrFile(5).ToString = masterRecord.CompanyCode Then
-                                .CompanyCode = masterRecord.CompanyCode
-                            Else
-                                hasError = True
-                                SyncStatus = SyncStatusEnum.Failed
-                                SyncErrorLog.AppendLine(String.Format("Incorrect Company Code: {0}", arrFile(5).ToString))
-                            End If
+                                .FromLoc = ArrSplitLine(7).ToString
+                                .ShipToCode = ArrSplitLine(8).ToString
+                                .UserDef1 = ArrSplitLine(14).ToString
+                                .UserDef2 = ArrSplitLine(15).ToString
+                                .UserDef3 = ArrSplitLine(16).ToString
+                                .UserDef4 = ArrSplitLine(17).ToString
+                                .UserDef5 = ArrSplitLine(18).ToString
+                                .TotalCost = 0
+                                .TotalPrice = 0
+                                .FileName = System.IO.Path.GetFileNameWithoutExtension(chosenFile)
 
-                            If IsStockExist(.SKU, .UOM) = False Then
-                                hasError = True
-                                SyncStatus = SyncStatusEnum.Failed
-                                SyncErrorLog.AppendLine(String.Format("Stock ID {0} not found", .SKU))
-                            End If
+                                .AcCompanyID = AcCompanyID
+                                .UserID = "PROCESS MANAGER"
 
-                            ' The line's SKU and UOM must equal those on the requisition line
-                            ' numbered HostDetailNo.
-                            If CheckSameStock(masterRecord.UserDef1, .HostHeaderNo, .HostDetailNo, .SKU, .UOM) = False Then
-                                hasError = True
-                                SyncStatus = SyncStatusEnum.Failed
-                                SyncErrorLog.AppendLine(String.Format("Stock ID {0} and UOM {1} does not match in PR Document {2} in Item No {3}", .SKU, .UOM, .HostHeaderNo, .HostDetailNo))
-                            End If
+                                If IsImportFileByWMSCompanyCode = "Y" Then
+                                    ' A file for another company leaves the loop before any check.
+                                    ' No error is set and no detail has been buffered, so nothing
+                                    ' is saved, logged or moved. The file stays in the import
+                                    ' folder.
+                                    If .CompanyCode <> WMSCompanyCode Then Exit While
+                                End If
 
-                            ' Passes only when the requisition line's remaining balance covers
-                            ' this line alone. For example, balance 10 allows 10 and rejects 11.
-                            If CheckSubsidiaryBalanceQuantity(masterRecord.UserDef1, "Purchase Requisition", .HostHeaderNo, .HostDetailNo, .ShippedQty) = False Then
-                                hasError = True
-                                SyncStatus = SyncStatusEnum.Failed
-                                SyncErrorLog.AppendLine(String.Format("Item Quantity exceeded Balance Quantity in PR Document {0}, Item No {1}", .HostHeaderNo, .HostDetailNo))
-                            End If
+                                'Check ID
+                                If .SONo.Length > 20 Then
+                                    bolHasError = True
+                                    SyncStatus = SyncStatusEnum.Failed
+                                    SyncErrorLog.AppendLine("Document Number exceded the maximum length of 20 characters")
+                                End If
 
-                            masterRecord.TotalCost += DoRoundOffPrice(GetStockCost(.SKU, .UOM) * .ShippedQty)
-                            ' Each line is rounded before it is added. For example, lines of 2 ×
-                            ' 10.50 and 3 × 4.00 add 21.00 and 12.00, giving a TotalPrice of
-                            ' 33.00.
-                            masterRecord.TotalPrice += DoRoundOffPrice(GetMatchingItemPrice(.SKU, .UOM) * .ShippedQty)
+                                'Check Existing
+                                If IsRecordExist(.SONo) Then
+                                    bolHasError = True
+                                    SyncStatus = SyncStatusEnum.Failed
+                                    SyncErrorLog.AppendLine(String.Format("Document {0} already exist", .SONo))
+                                End If
 
-                            If hasError = False Then
-                                ' Detail inserts are only collected as script text here. They run
-                                ' after the whole file has passed, so a failing line writes
-                                ' nothing for the document.
-                                Dim cmdDetail As New SymeTra(String.Format("EXEC [{0}] @SONo#s, @CompanyCode#s, @ItemNo#n, @HostDetailNo#n, @SKU#s, @Fullname#s, @ShippedQty#n, @UOM#s, @AcCompanyID#s, @AcUserID#s", strStoreProcName_DetailData_DO))
-                                With cmdDetail
-                                    .SetParameter("SONo", detailRecord.SONo, True)
-                                    .SetParameter("CompanyCode", detailRecord.CompanyCode, True)
-                                    .SetParameter("ItemNo", detailRecord.ItemNo)
-                                    .SetParameter("HostDetailNo", detailRecord.HostDetailNo)
-                                    .SetParameter("SKU", detailRecord.SKU, True)
-                                    .SetParameter("Fullname", detailRecord.Fullname, True)
-                                    .SetParameter("ShippedQty", detailRecord.ShippedQty)
-                                    .SetParameter("UOM", detailRecord.UOM, True)
-                                    .SetParameter("AcCompanyID", detailRecord.AcCompanyID, True)
-                                    .SetParameter("AcUserID", detailRecord.UserID, True)
-                                End With
+                                'Check WarehouseCode
+                                If IsWarehouseExist(.WarehouseCode) = False Then
+                                    bolHasError = True
+                                    SyncStatus = SyncStatusEnum.Failed
+                                    SyncErrorLog.AppendLine(String.Format("WarehouseCode {0} does not exist in WMS Location", .WarehouseCode))
+                                End If
 
-                                sbDocumentDetail.AppendLine(cmdDetail.GenerateScript(False))
+                                'Check ShipTo
+                                If IsWarehouseExist(.FromLoc) = False Then
+                                    bolHasError = True
+                                    SyncStatus = SyncStatusEnum.Failed
+                                    SyncErrorLog.AppendLine(String.Format("Ship To Location {0} does not exist in WMS Location", .FromLoc))
+                                End If
 
-                                Dim cmdInvDetail As New SymeTra(String.Format("EXEC [{0}] @SONo#s, @CompanyCode#s, @ItemNo#n, @HostDetailNo#n, @SKU#s, @Fullname#s, @ShippedQty#n, @UOM#s, @AcCompanyID#s, @AcUserID#s", strStoreProcName_DetailData_INV))
-                                With cmdInvDetail
-                                    .SetParameter("SONo", detailRecord.SONo, True)
-                                    .SetParameter("CompanyCode", detailRecord.CompanyCode, True)
-                                    .SetParameter("ItemNo", detailRecord.ItemNo)
-                                    .SetParameter("HostDetailNo", detailRecord.HostDetailNo)
-                                    .SetParameter("SKU", detailRecord.SKU, True)
-                                    .SetParameter("Fullname", detailRecord.Fullname, True)
-                                    .SetParameter("ShippedQty", detailRecord.ShippedQty)
-                                    .SetParameter("UOM", detailRecord.UOM, True)
-                                    .SetParameter("AcCompanyID", detailRecord.AcCompanyID, True)
-                                    .SetParameter("AcUserID", detailRecord.UserID, True)
-                                End With
-                                sbInvDetail.AppendLine(cmdInvDetail.GenerateScript(False))
+                                'Check Ship From
+                                If IsLocationExist(.FromLoc) = False Then
+                                    bolHasError = True
+                                    SyncStatus = SyncStatusEnum.Failed
+                                    SyncErrorLog.AppendLine(String.Format("Ship From Location {0} does not exist", .FromLoc))
+                                End If
 
-                                ' Queues the receivable detail insert. Lines whose document number
-                                ' and item number already exist in the target database are
-                                ' skipped.
-                                DoAddToPRReceivableDetail(detailRecord, masterRecord.UserDef1)
-                                itemNo += 1
-                                strLine = streamFile.ReadLine()
-                            Else
-                                ' Clearing the scripts and the failed flag together keep the save
-                                ' block below from running for this file.
-                                sbDocumentDetail.Clear()
-                                sbInvDetail.Clear()
-                                AddToTaskLog(strFile, totalRows, ctrRowIndex, 1, ErrorLog(SyncErrorLog.ToString, strLine), File.ReadAllText(strFile))
-                                ' The reader must be closed first, because it still holds the file
-                                ' open and the move would fail.
-                                streamFile.Dispose()
-                                MoveFile(strFile, TaskStatus.Err)
-                                Exit Do
-                            End If
-                        End With
-                    Else
-                        AddToTaskLog(strFile, totalRows, ctrRowIndex, 1, ErrorLog(SyncErrorLog.ToString, strLine), File.ReadAllText(strFile))
-                        streamFile.Dispose()
-                        MoveFile(strFile, TaskStatus.Err)
-                        Exit Do
-                    End If
+                                'Check Database
+                                If IsDatabaseExist(.UserDef1) = False Then
+                                    bolHasError = True
+                                    SyncStatus = SyncStatusEnum.Failed
+                                    SyncErrorLog.AppendLine(String.Format("Database {0} does not exist in WMS Goods Issue Mapping", .UserDef1))
+                                End If
 
-                End If
+                                'Check Ship To Mapping
+                                If IsWMSMappingLocationExist(.ShipToCode, .UserDef1) = False Then
+                                    bolHasError = True
+                                    SyncStatus = SyncStatusEnum.Failed
+                                    SyncErrorLog.AppendLine(String.Format("Ship To Code {0} not found in WMS Goods Issue Mapping for database {1}", .ShipToCode, .UserDef1))
+                                End If
 
-            Loop
-            streamFile.Dispose()
+                                'Check PR Exist
+                                If IsPRExist(.UserDef1, .HostHeaderNo) = False Then
+                                    bolHasError = True
+                                    SyncStatus = SyncStatusEnum.Failed
+                                    SyncErrorLog.AppendLine(String.Format("Purchase Requisition {0} does not exist in Database {1}", .HostHeaderNo, .UserDef1))
+                                Else
+                                    ' Saved so detail lines that quote the header's requisition do
+                                    ' not query it again.
+                                    dirHeaderNo.Add(.HostHeaderNo, String.Empty)
+                                End If
+                            End With
+                        End If
 
-            ' Runs only when every line passed and at least one detail was collected. Each step
-            ' below is a separate command on the shared connection. An exception partway leaves
-            ' earlier steps written and the file in the import folder.
-            If hasError = False AndAlso sbDocumentDetail.Length > 0 Then
-                SetProgressText(String.Format("Saving Document {0} ...", masterRecord.SONo))
+                        ' All header checks run before this test, so every header problem is
+                        ' logged together. A header error stops the file before any detail is
+                        ' built.
+                        If bolHasError = False Then
+                            Dim iv As New WMS_AcCusDeliveryOrderD
+                            With iv
+                                .HostHeaderNo = ArrSplitLine(3).ToString
+                                .ShippedDt = id.ShippedDt
+                                ' The item number follows intLineNo, so blank lines in the file
+                                ' leave gaps in it.
+                                .ItemNo = intLineNo
+                                Try
+                                    .HostDetailNo = ArrSplitLine(9).ToString
+                                Catch ex As Exception
+                                    bolHasError = True
+                                    SyncStatus = SyncStatusEnum.Failed
+                                    SyncErrorLog.AppendLine(String.Format("Incorrect Item No: {0}", ArrSplitLine(9).ToString))
+                                End Try
+                                .SKU = ArrSplitLine(10).ToString
+                                .Fullname = ArrSplitLine(11).ToString
+                                ' Converted with the current culture. Text that is not a number
+                                ' fails the file.
+                                If Not Decimal.TryParse(ArrSplitLine(12).ToString, .ShippedQty) Then
+                                    bolHasError = True
+                                    SyncStatus = SyncStatusEnum.Failed
+                                    SyncErrorLog.AppendLine(String.Format("Incorrect Quantity: {0}", ArrSplitLine(12).ToString))
+                                End If
+                                .UOM = ArrSplitLine(13).ToString
 
+                                .AcCompanyID = AcCompanyID
+                                .UserID = "PROCESS MANAGER"
+
+                                'Check Document Type
+                                If ArrSplitLine(0).ToString = id.DocumentType Then
+                                    .DocumentType = id.DocumentType
+                                Else
+                                    bolHasError = True
+                                    SyncStatus = SyncStatusEnum.Failed
+                                    SyncErrorLog.AppendLine(String.Format("Incorrect Document Type: {0}", ArrSplitLine(0).ToString))
+                                End If
+
+                                'Check ID
+                                If ArrSplitLine(2).ToString = id.SONo Then
+                                    .SONo = id.SONo
+                                Else
+                                    bolHasError = True
+                                    SyncStatus = SyncStatusEnum.Failed
+                                    SyncErrorLog.AppendLine(String.Format("Incorrect Document No: {0}", ArrSplitLine(2).ToString))
+                                End If
+
+                                ' Detail lines may point to requisitions other than the header's.
+                                ' Each new one is checked once and then cached.
+                                If dirHeaderNo.ContainsKey(.HostHeaderNo) = False Then
+                                    'Check PR Exist
+                                    If IsPRExist(id.UserDef1, .HostHeaderNo) Then
+                                        dirHeaderNo.Add(.HostHeaderNo, String.Empty)
+                                    Else
+                                        bolHasError = True
+                                        SyncStatus = SyncStatusEnum.Failed
+                                        SyncErrorLog.AppendLine(String.Format("Purchase Requisition {0} does not exist in Database {1}", .HostHeaderNo, id.UserDef1))
+                                    End If
+                                End If
+
+                                'Check Company
+                                If ArrSplitLine(5).ToString = id.CompanyCode Then
+                                    .CompanyCode = id.CompanyCode
+                                Else
+                                    bolHasError = True
+                                    SyncStatus = SyncStatusEnum.Failed
+                                    SyncErrorLog.AppendLine(String.Format("Incorrect Company Code: {0}", ArrSplitLine(5).ToString))
+                                End If
+
+                                'Check StockCode
+                                If IsStockExist(.SKU, .UOM) = False Then
+                                    bolHasError = True
+                                    SyncStatus = SyncStatusEnum.Failed
+                                    SyncErrorLog.AppendLine(String.Format("Stock ID {0} not found", .SKU))
+                                End If
+
+                                'Check Same Stock
+                                If CheckSameStock(id.UserDef1, .HostHeaderNo, .HostDetailNo, .SKU, .UOM) = False Then
+                                    bolHasError = True
+                                    SyncStatus = SyncStatusEnum.Failed
+                                    SyncErrorLog.AppendLine(String.Format("Stock ID {0} and UOM {1} does not match in PR Document {2} in Item No {3}", .SKU, .UOM, .HostHeaderNo, .HostDetailNo))
+                                End If
+
+                                'Check Balance Quantity
+                                If CheckSubsidiaryBalanceQuantity(id.UserDef1, "Purchase Requisition", .HostHeaderNo, .HostDetailNo, .ShippedQty) = False Then
+                                    bolHasError = True
+                                    SyncStatus = SyncStatusEnum.Failed
+                                    SyncErrorLog.AppendLine(String.Format("Item Quantity exceeded Balance Quantity in PR Document {0}, Item No {1}", .HostHeaderNo, .HostDetailNo))
+                                End If
+
+                                ' Rounded per line and then summed. For example, a cost of 2.50
+                                ' with quantity 4 adds the rounded value of 10.00. Totals also
+                                ' grow on a line that then fails, but a failing file is never
+                                ' saved.
+                                id.TotalCost += DoRoundOffPrice(GetStockCost(.SKU, .UOM) * .ShippedQty)
+
+                                ' The line price comes from StockPrice5 for the current company. A
+                                ' missing stock row counts as 0.
+                                id.TotalPrice += DoRoundOffPrice(GetMatchingItemPrice(.SKU, .UOM) * .ShippedQty)
+
+                                If bolHasError = False Then
+                                    ' Detail rows are only scripted into buffers here, not
+                                    ' executed. A later failing line therefore leaves nothing
+                                    ' written for this file.
+                                    Dim ssql As New SymeTra(String.Format("EXEC [{0}] @SONo#s, @CompanyCode#s, @ItemNo#n, @HostDetailNo#n, @SKU#s, @Fullname#s, @ShippedQty#n, @UOM#s, @AcCompanyID#s, @AcUserID#s", strStoreProcName_DetailData_DO))
+                                    With iv
+                                        ssql.SetParameter("SONo", .SONo, True)
+                                        ssql.SetParameter("CompanyCode", .CompanyCode, True)
+                                        ssql.SetParameter("ItemNo", .ItemNo)
+                                        ssql.SetParameter("HostDetailNo", .HostDetailNo)
+                                        ssql.SetParameter("SKU", .SKU, True)
+                                        ssql.SetParameter("Fullname", .Fullname, True)
+                                        ssql.SetParameter("ShippedQty", .ShippedQty)
+                                        ssql.SetParameter("UOM", .UOM, True)
+                                        ssql.SetParameter("AcCompanyID", .AcCompanyID, True)
+                                        ssql.SetParameter("AcUserID", .UserID, True)
+                                    End With
+                                    sbStockQuery.AppendLine(ssql.GenerateScript(False))
+
+                                    ' The invoice detail reuses the delivery order's values,
+                                    ' including its number as the invoice number.
+                                    Dim ssqlINV As New SymeTra(String.Format("EXEC [{0}] @SONo#s, @CompanyCode#s, @ItemNo#n, @HostDetailNo#n, @SKU#s, @Fullname#s, @ShippedQty#n, @UOM#s, @AcCompanyID#s, @AcUserID#s", strStoreProcName_DetailData_INV))
+                                    With iv
+                                        ssqlINV.SetParameter("SONo", .SONo, True)
+                                        ssqlINV.SetParameter("CompanyCode", .CompanyCode, True)
+                                        ssqlINV.SetParameter("ItemNo", .ItemNo)
+                                        ssqlINV.SetParameter("HostDetailNo", .HostDetailNo)
+                                        ssqlINV.SetParameter("SKU", .SKU, True)
+                                        ssqlINV.SetParameter("Fullname", .Fullname, True)
+                                        ssqlINV.SetParameter("ShippedQty", .ShippedQty)
+                                        ssqlINV.SetParameter("UOM", .UOM, True)
+                                        ssqlINV.SetParameter("AcCompanyID", .AcCompanyID, True)
+                                        ssqlINV.SetParameter("AcUserID", .UserID, True)
+                                    End With
+                                    sbStockQueryINV.AppendLine(ssqlINV.GenerateScript(False))
+
+                                    'Add to PR Match Receivable 
+                                    DoAddToPRReceivableDetail(iv, id.UserDef1)
+
+                                    ' This is the only path to the next line after an accepted
+                                    ' detail line. Every failure path leaves the loop.
+                                    intLineNo += 1
+                                    stLine = filereader.ReadLine
+                                    Continue While
+                                Else
+                                    'Clear stringbuilder
+                                    sbStockQuery.Clear()
+                                    sbStockQueryINV.Clear()
+
+                                    'FOR ERROR LOG
+                                    AddToTaskLog(chosenFile, intFile_Total, intFile_Current, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), stLine), System.IO.File.ReadAllText(chosenFile))
+                                    filereader.Dispose()
+                                    MoveFile(chosenFile, TaskStatus.Err)
+                                    Exit While
+                                End If
+                            End With
+                        Else
+
+                            'FOR ERROR LOG
+                            AddToTaskLog(chosenFile, intFile_Total, intFile_Current, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), stLine), System.IO.File.ReadAllText(chosenFile))
+                            filereader.Dispose()
+                            MoveFile(chosenFile, TaskStatus.Err)
+                            Exit While
+                        End If
+
+                    Case Else
+                        If intLineNo = 1 Then Exit While
+                        bolHasError = True
+                        SyncStatus = SyncStatusEnum.Failed
+                        SyncErrorLog.AppendLine(String.Format("Incorrect Document Type: {0}", ArrSplitLine(0).ToString))
+                        sbStockQuery.Clear()
+                        sbStockQueryINV.Clear()
+                        AddToTaskLog(chosenFile, intFile_Total, intFile_Current, 1, ErrorLog(SyncErrorLog.ToString(intErrorLogStart, SyncErrorLog.Length - intErrorLogStart), stLine), System.IO.File.ReadAllText(chosenFile))
+                        filereader.Dispose()
+                        MoveFile(chosenFile, TaskStatus.Err)
+                        Exit While
+                End Select
+
+            End While
+
+            'Add to database
+            If bolHasError = False AndAlso sbStockQuery.Length > 0 Then
+                SetProgressText(String.Format("Saving Document {0} ...", id.SONo))
                 Application.DoEvents()
+                ' The delivery order master goes in before its detail script, and posting runs
+                ' only after the details. Everything below runs in one transaction, which closing
+                ' the connection rolls back if a step throws.
+                myTransaction = myConnection.BeginTransaction()
+                AddToDocumentMaster(id)
 
-                ' The master row is written before the detail script and before posting. Posting
-                ' and the invoice steps then follow in that order.
-                AddToDocumentMaster(masterRecord)
-                Dim cmdExecMaster As New SqlCommand(sbDocumentDetail.ToString, myConnection)
-                cmdExecMaster.CommandType = CommandType.Text
-                cmdExecMaster.CommandTimeout = 600
-                cmdExecMaster.ExecuteNonQuery()
+                Dim mycmd2 As New SqlCommand(sbStockQuery.ToString, myConnection, myTransaction)
+                mycmd2.CommandType = System.Data.CommandType.Text
+                ' Timeout in seconds: 10 × 60 = 600, that is ten minutes for the whole buffered
+                ' script.
+                mycmd2.CommandTimeout = 10 * 60
+                mycmd2.ExecuteNonQuery()
 
-                Dim sbPostData As New Text.StringBuilder
-                Dim cmdPostDO As New SymeTra("EXEC dbo.pfPostCusDeliveryOrder @DocumentNo#s")
-                With cmdPostDO
-                    .SetParameter("DocumentNo", masterRecord.SONo, True)
-                End With
+                Dim sbPostSalesQuery As New Text.StringBuilder
+                Dim sqlPost As New SymeTra("EXEC dbo.pfPostCusDeliveryOrder @DocumentNo#s")
+                sqlPost.SetParameter("DocumentNo", id.SONo, True)
+                sbPostSalesQuery.AppendLine(sqlPost.GenerateScript(False))
 
-                sbPostData.AppendLine(cmdPostDO.GenerateScript(False))
+                Dim mycmd8 As New SqlCommand(sbPostSalesQuery.ToString, myConnection, myTransaction)
+                mycmd8.CommandType = System.Data.CommandType.Text
+                mycmd8.CommandTimeout = 10 * 60
+                mycmd8.ExecuteNonQuery()
 
-                Dim CmdExecPost As New SqlCommand(sbPostData.ToString, myConnection)
-                CmdExecPost.CommandType = CommandType.Text
-                CmdExecPost.CommandTimeout = 600
-                CmdExecPost.ExecuteNonQuery()
+                ' The invoice follows the same order as the delivery order: master, detail script,
+                ' then posting.
+                AddToDocumentMaster_Invoice(id)
 
-                'Invoice 
-                AddToDocumentMaster_Invoice(masterRecord)
-                Dim cmdExecInvDetail As New SqlCommand(sbInvDetail.ToString, myConnection)
-                cmdExecInvDetail.CommandType = CommandType.Text
-                cmdExecInvDetail.CommandTimeout = 600
-                cmdExecInvDetail.ExecuteNonQuery()
+                Dim mycmd4 As New SqlCommand(sbStockQueryINV.ToString, myConnection, myTransaction)
+                mycmd4.CommandType = System.Data.CommandType.Text
+                mycmd4.CommandTimeout = 10 * 60
+                mycmd4.ExecuteNonQuery()
 
-                Dim sbPostInvData As New Text.StringBuilder
-                Dim cmdPostInv As New SymeTra("EXEC dbo.pfPostCusInvoice @DocumentNo#s")
-                With cmdPostInv
-                    .SetParameter("DocumentNo", masterRecord.SONo, True)
-                End With
 
-                sbPostInvData.AppendLine(cmdPostInv.GenerateScript(False))
+                Dim sbPostSalesQueryINV As New Text.StringBuilder
+                Dim sqlPostINV As New SymeTra("EXEC dbo.pfPostCusInvoice @DocumentNo#s")
+                sqlPostINV.SetParameter("DocumentNo", id.SONo, True)
+                sbPostSalesQueryINV.AppendLine(sqlPostINV.GenerateScript(False))
 
-                Dim CmdExecInvPost As New SqlCommand(sbPostInvData.ToString, myConnection)
-                CmdExecInvPost.CommandType = CommandType.Text
-                CmdExecInvPost.CommandTimeout = 600
-                CmdExecInvPost.ExecuteNonQuery()
+                Dim mycmdINV As New SqlCommand(sbPostSalesQueryINV.ToString, myConnection, myTransaction)
+                mycmdINV.CommandType = System.Data.CommandType.Text
+                mycmdINV.CommandTimeout = 10 * 60
+                mycmdINV.ExecuteNonQuery()
 
-                Dim strPRreceivableM As String = String.Empty
-                ' The master script stays empty when the receivable master already exists or its
-                ' lookup fails. In that case neither the master nor the detail script is run.
-                DoAddToPRReceivableMaster(masterRecord, strPRreceivableM)
-                If strPRreceivableM.ToString IsNot String.Empty Then
-                    Dim cmdExecPRReceivableM As New SqlCommand(strPRreceivableM, myConnection)
-                    cmdExecPRReceivableM.CommandType = CommandType.Text
-                    cmdExecPRReceivableM.CommandTimeout = 600
-                    cmdExecPRReceivableM.ExecuteNonQuery()
 
-                    Dim cmdExecPRReceivableD As New SqlCommand(sbPRReceivableD.ToString, myConnection)
-                    cmdExecPRReceivableD.CommandType = CommandType.Text
-                    cmdExecPRReceivableD.CommandTimeout = 600
-                    cmdExecPRReceivableD.ExecuteNonQuery()
+                Dim sbPRMasterQuery As String = String.Empty
+                ' The master script stays empty when a receivable master for this number already
+                ' exists in the sister database or the lookup fails.
+                DoAddToPRReceivableMaster(id, sbPRMasterQuery)
+                ' The receivable detail script runs only together with a new receivable master. If
+                ' the master already exists, the details are skipped too.
+                If sbPRMasterQuery.ToString IsNot String.Empty Then
+                    Dim mycmd6 As New SqlCommand(sbPRMasterQuery, myConnection, myTransaction)
+                    mycmd6.CommandType = System.Data.CommandType.Text
+                    mycmd6.CommandTimeout = 10 * 60
+                    mycmd6.ExecuteNonQuery()
+
+                    Dim mycmd7 As New SqlCommand(sbPRReceivableD.ToString, myConnection, myTransaction)
+                    mycmd7.CommandType = System.Data.CommandType.Text
+                    mycmd7.CommandTimeout = 10 * 60
+                    mycmd7.ExecuteNonQuery()
                 End If
 
-                ' Runs last, after both documents are posted and the receivables are written.
-                DoAddToDocumentMatchD(masterRecord)
+                ' Links the delivery order to its requisition in the sister database, only if no
+                ' match row for this number exists yet.
+                DoAddToDocumentMatchD(id)
+                myTransaction.Commit()
 
-                ' On success, the full file text is stored in the task log before the file is
-                ' moved to the processed folder.
-                AddToTaskLog(strFile, totalRows, ctrRowIndex, 0, String.Empty, File.ReadAllText(strFile))
-                streamFile.Dispose()
-                MoveFile(strFile, TaskStatus.Processed)
+                AddToTaskLog(chosenFile, intFile_Total, intFile_Current, 0, String.Empty, System.IO.File.ReadAllText(chosenFile))
+                filereader.Dispose()
+                ' Only a fully saved file is moved to the processed folder.
+                MoveFile(chosenFile, TaskStatus.Processed)
             End If
+            Finally
+                filereader.Dispose()
+            End Try
         Next
         Finally
             myConnection.Close()
         End Try
 
-        ' Fills the bar once all files are done, whatever the last file's position was.
         pbarMaster.Position = pbarMaster.Properties.Maximum
-
     End Sub
 
     ''' <summary>
-    ''' Doubles any closing bracket so the name stays inside the surrounding [ ] delimiters. For
-    ''' example, a]b becomes [a]]b]. Nothing becomes an empty name.
+    ''' Doubles any "]" so the name stays a single identifier inside the surrounding brackets. For
+    ''' example, a]b becomes a]]b. Nothing returns unchanged.
     ''' </summary>
-    Private Function QuoteDBName(ByVal paramDBname As String) As String
-        Return If(paramDBname, String.Empty).Replace("]", "]]")
+    Private Function GetQuotedDBName(ByVal paramDBname As String) As String
+        If paramDBname Is Nothing Then Return paramDBname
+        Return paramDBname.Replace("]", "]]")
     End Function
 
     ''' <summary>
-    ''' Starts as True. If the query throws, the exception is swallowed and the number counts as
-    ''' already used, which fails the file.
+    ''' True means the number is already used, which fails the file. Any exception is caught and
+    ''' leaves the result True.
     ''' </summary>
     Private Function IsRecordExist(ByVal paramDocNum As String) As Boolean
-
-        IsRecordExist = True
-
+        Dim bolResult As Boolean = True
         Try
-            ' Both tables are checked because the delivery order and the invoice share the
-            ' document number.
-            Using adapter = New SqlDataAdapter("SELECT 1 AS Result FROM AcCusDeliveryOrderM WHERE AcCusDeliveryOrderMID = @DocumentNo UNION SELECT 1 AS Result FROM AcCusInvoiceM WHERE AcCusInvoiceMID = @DocumentNo", myConnection)
-                adapter.SelectCommand.CommandType = CommandType.Text
-
-                adapter.SelectCommand.Parameters.AddWithValue("@DocumentNo", paramDocNum)
-
-                Dim dt As New DataTable
-                adapter.Fill(dt)
-
-                If dt.Rows.Count = 0 Then
-                    IsRecordExist = False
-                End If
+            Using da As New SqlDataAdapter("SELECT 1 AS Result FROM AcCusDeliveryOrderM WHERE AcCusDeliveryOrderMID = @DocumentNo UNION SELECT 1 AS Result FROM AcCusInvoiceM WHERE AcCusInvoiceMID = @DocumentNo", myConnection)
+                With da
+                    .SelectCommand.CommandType = CommandType.Text
+                    .SelectCommand.Parameters.AddWithValue("@DocumentNo", paramDocNum)
+                    Dim dt As New DataTable
+                    .Fill(dt)
+                    If dt.Rows.Count = 0 Then
+                        bolResult = False
+                    End If
+                End With
             End Using
         Catch ex As Exception
 
         End Try
-
+        Return bolResult
     End Function
 
     ''' <summary>
-    ''' The database named in field 14 must have a goods issue mapping in this database. A query
-    ''' error leaves the result True.
+    ''' True when the database name appears in the goods issue mapping. Any exception is caught and
+    ''' leaves the result True.
     ''' </summary>
     Private Function IsDatabaseExist(ByVal paramDBname As String) As Boolean
-        IsDatabaseExist = True
-
+        Dim bolResult As Boolean = True
         Try
-            Using daInfo = New SqlDataAdapter("SELECT 1 AS Result FROM AcWMSBCSGoodsIssueMappingM WHERE SourceDatabaseName = @SourceDatabaseName", myConnection)
-                daInfo.SelectCommand.CommandType = CommandType.Text
-
-                daInfo.SelectCommand.Parameters.AddWithValue("@SourceDatabaseName", paramDBname)
-
-                Dim dt As New DataTable
-                daInfo.Fill(dt)
-
-                If dt.Rows.Count = 0 Then
-                    IsDatabaseExist = False
-                End If
+            Using da As New SqlDataAdapter("SELECT 1 AS Result FROM AcWMSBCSGoodsIssueMappingM WHERE SourceDatabaseName = @SourceDatabaseName", myConnection)
+                With da
+                    .SelectCommand.CommandType = CommandType.Text
+                    .SelectCommand.Parameters.AddWithValue("@SourceDatabaseName", paramDBname)
+                    Dim dt As New DataTable
+                    .Fill(dt)
+                    If dt.Rows.Count = 0 Then
+                        bolResult = False
+                    End If
+                End With
             End Using
         Catch ex As Exception
 
         End Try
+        Return bolResult
     End Function
 
     ''' <summary>
-    ''' Looks in the requesting company's database, addressed by three-part name. A query error
+    ''' Looks up the requisition header in the named sister database. Any exception is caught and
     ''' leaves the result True.
     ''' </summary>
     Private Function IsPRExist(ByVal paramDBname As String, ByVal paramDocNum As String) As Boolean
-
-        IsPRExist = True
-
+        Dim bolResult As Boolean = True
         Try
-            Using adapter = New SqlDataAdapter(String.Format("SELECT 1 AS Result FROM [{0}]..AcSupPurchaseOrderReqM x WHERE x.AcSupPurchaseOrderReqMID = @AcSupPurchaseOrderReqMID", QuoteDBName(paramDBname)), myConnection)
-                adapter.SelectCommand.CommandType = CommandType.Text
-
-                adapter.SelectCommand.Parameters.AddWithValue("@AcSupPurchaseOrderReqMID", paramDocNum)
-
-                Dim dt As New DataTable
-                adapter.Fill(dt)
-
-                If dt.Rows.Count = 0 Then
-                    IsPRExist = False
-                End If
+            Using da As New SqlDataAdapter(String.Format("SELECT 1 AS Result FROM [{0}]..AcSupPurchaseOrderReqM x WHERE x.AcSupPurchaseOrderReqMID = @AcSupPurchaseOrderReqMID", GetQuotedDBName(paramDBname)), myConnection)
+                With da
+                    .SelectCommand.CommandType = CommandType.Text
+                    .SelectCommand.Parameters.AddWithValue("@AcSupPurchaseOrderReqMID", paramDocNum)
+                    Dim dt As New DataTable
+                    .Fill(dt)
+                    If dt.Rows.Count = 0 Then
+                        bolResult = False
+                    End If
+                End With
             End Using
         Catch ex As Exception
 
         End Try
-
+        Return bolResult
     End Function
 
     ''' <summary>
-    ''' No error handling here. A failing query, such as an unknown database name, throws out of
-    ''' DoSyncData.
+    ''' True only when the requisition line with this item number has the same stock and UOM. This
+    ''' method has no Try, so a query error propagates to DoSyncData.
     ''' </summary>
     Private Function CheckSameStock(ByVal paramDBname As String, ByVal paramDocNum As String, ByVal paramLineNum As Integer, ByVal paramStockID As String, ByVal paramUOMID As String) As Boolean
+        Dim bolResult As Boolean = True
+        Dim mySQL As New SymeTra(String.Format("SELECT 1 AS Result FROM [{0}]..AcSupPurchaseOrderReqD WHERE AcSupPurchaseOrderReqMID = @DocumentNo#s AND ItemNo = @ItemNo#n AND AcStockID = @AcStockID#s AND AcStockUOMID = @AcStockUOMID#s", GetQuotedDBName(paramDBname)))
+        mySQL.SetParameter("DocumentNo", paramDocNum, True)
+        mySQL.SetParameter("ItemNo", paramLineNum)
+        mySQL.SetParameter("AcStockID", paramStockID, True)
+        mySQL.SetParameter("AcStockUOMID", paramUOMID, True)
+        Dim sqlstr As String = mySQL.GenerateScript(False)
 
-        CheckSameStock = True
-        Dim cmdInfo As New SymeTra(String.Format("SELECT 1 AS Result FROM [{0}]..AcSupPurchaseOrderReqD WHERE AcSupPurchaseOrderReqMID = @DocumentNo#s AND ItemNo = @ItemNo#n AND AcStockID = @AcStockID#s AND AcStockUOMID = @AcStockUOMID#s", QuoteDBName(paramDBname)))
-        With cmdInfo
-            .SetParameter("DocumentNo", paramDocNum, True)
-            .SetParameter("ItemNo", paramLineNum)
-            .SetParameter("AcStockID", paramStockID, True)
-            .SetParameter("AcStockUOMID", paramUOMID, True)
-        End With
-
-        Using Adapter As New SqlDataAdapter(cmdInfo.GenerateScript(False), myConnection)
-            Adapter.SelectCommand.CommandType = CommandType.Text
-
-            Dim dt As New DataTable
-            Adapter.Fill(dt)
-            If dt.Rows.Count = 0 Then
-                CheckSameStock = False
-            End If
+        Using da As New SqlDataAdapter(sqlstr, myConnection)
+            With da
+                .SelectCommand.CommandType = CommandType.Text
+                Dim dt As New DataTable
+                .Fill(dt)
+                If dt.Rows.Count = 0 Then
+                    bolResult = False
+                End If
+            End With
         End Using
-
+        Return bolResult
     End Function
 
     ''' <summary>
-    ''' Passes when the match history row for this requisition line has a balance at least equal to
-    ''' the quantity. No row means failure. Errors propagate, as in CheckSameStock.
+    ''' True only when a match row for this requisition item exists with enough balance left. No row
+    ''' gives False.
     ''' </summary>
     Private Function CheckSubsidiaryBalanceQuantity(ByVal paramDBname As String, ByVal paramDocType As String, ByVal paramDocNum As String, ByVal paramLineNum As Integer, ByVal paramQuantity As Decimal) As Boolean
-        CheckSubsidiaryBalanceQuantity = True
+        Dim bolResult As Boolean = True
+        Dim mySQL As New SymeTra(String.Format("SELECT 1 AS Result FROM [{0}]..AcSupPurchaseOrderReqMatchH WHERE DocumentNo = @DocumentNo#s AND DocumentItemNo = @DocumentItemNo#n AND BalanceQuantity >= @BalanceQuantity#n", GetQuotedDBName(paramDBname)))
+        mySQL.SetParameter("DocumentNo", paramDocNum, True)
+        mySQL.SetParameter("DocumentItemNo", paramLineNum)
+        mySQL.SetParameter("BalanceQuantity", paramQuantity)
+        Dim sqlstr As String = mySQL.GenerateScript(False)
 
-        Dim cmdInfo As New SymeTra(String.Format("SELECT 1 AS Result FROM [{0}]..AcSupPurchaseOrderReqMatchH WHERE DocumentNo = @DocumentNo#s AND DocumentItemNo = @DocumentItemNo#n AND BalanceQuantity >= @BalanceQuantity#n", QuoteDBName(paramDBname)))
-        With cmdInfo
-            .SetParameter("DocumentNo", paramDocNum, True)
-            .SetParameter("DocumentItemNo", paramLineNum)
-            .SetParameter("BalanceQuantity", paramQuantity)
-        End With
-
-        Using Adapter As New SqlDataAdapter(cmdInfo.GenerateScript(False), myConnection)
-            Adapter.SelectCommand.CommandType = CommandType.Text
-
-            Dim dt As New DataTable
-            Adapter.Fill(dt)
-            If dt.Rows.Count = 0 Then
-                CheckSubsidiaryBalanceQuantity = False
-            End If
+        Using da As New SqlDataAdapter(sqlstr, myConnection)
+            With da
+                .SelectCommand.CommandType = CommandType.Text
+                Dim dt As New DataTable
+                .Fill(dt)
+                If dt.Rows.Count = 0 Then
+                    bolResult = False
+                End If
+            End With
         End Using
+        Return bolResult
     End Function
 
     ''' <summary>
-    ''' Leaves paramMasterSQL unchanged when the receivable master already exists or the lookup
-    ''' fails. The caller relies on that to skip both receivable scripts.
+    ''' Builds the script but does not run it. The caller runs it only when the ByRef string comes
+    ''' back non-empty.
     ''' </summary>
     Private Sub DoAddToPRReceivableMaster(ByVal paramDocumentM As WMS_AcCusDeliveryOrderM, ByRef paramMasterSQL As String)
-
         Try
-            Using adapter As New SqlDataAdapter(String.Format("SELECT 1 AS Result FROM [{0}]..AcWMSBCSPRReceivableM x WHERE x.AcWMSBCSPRReceivableMID = @AcWMSBCSPRReceivableMID", QuoteDBName(paramDocumentM.UserDef1)), myConnection)
-                adapter.SelectCommand.CommandType = CommandType.Text
-
-                adapter.SelectCommand.Parameters.AddWithValue("@AcWMSBCSPRReceivableMID", paramDocumentM.SONo)
-
-                Dim dt As New DataTable
-                adapter.Fill(dt)
-
-                If dt.Rows.Count = 0 Then
-                    Dim cmdInfo As New SymeTra(String.Format("INSERT INTO [{0}]..AcWMSBCSPRReceivableM (AcWMSBCSPRReceivableMID, DocumentType, WMS_OrderType, WMS_SONo, WMS_HostHeaderNo, WMS_WarehouseCode, WMS_CompanyCode, WMS_DocumentDate, WMS_UserDef1, WMS_UserDef2, WMS_UserDef3, WMS_UserDef4, WMS_UserDef5, CreateBy, CreateDate, EditBy, EditDate, Stamp)
+            Using da As New SqlDataAdapter(String.Format("SELECT 1 AS Result FROM [{0}]..AcWMSBCSPRReceivableM x WHERE x.AcWMSBCSPRReceivableMID = @AcWMSBCSPRReceivableMID", GetQuotedDBName(paramDocumentM.UserDef1)), myConnection)
+                With da
+                    .SelectCommand.CommandType = CommandType.Text
+                    .SelectCommand.Transaction = myTransaction
+                    .SelectCommand.Parameters.AddWithValue("@AcWMSBCSPRReceivableMID", paramDocumentM.SONo)
+                    Dim dt As New DataTable
+                    .Fill(dt)
+                    If dt.Rows.Count = 0 Then
+                        Dim sCmd As New SymeTra(String.Format("INSERT INTO [{0}]..AcWMSBCSPRReceivableM (AcWMSBCSPRReceivableMID, DocumentType, WMS_OrderType, WMS_SONo, WMS_HostHeaderNo, WMS_WarehouseCode, WMS_CompanyCode, WMS_DocumentDate, WMS_UserDef1, WMS_UserDef2, WMS_UserDef3, WMS_UserDef4, WMS_UserDef5, CreateBy, CreateDate, EditBy, EditDate, Stamp)
                                                       SELECT @AcWMSBCSPRReceivableMID#s AS AcWMSBCSPRReceivableMID
                                                       ,@DocumentType#s AS DocumentType
                                                       ,@WMS_OrderType#s AS WMS_OrderType
@@ -630,56 +683,48 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
                                                       ,GETDATE() AS CreateDate
                                                       ,@UserID#s AS EditBy
                                                       ,GETDATE() AS EditDate
-                                                      ,0 AS Stamp", QuoteDBName(paramDocumentM.UserDef1)))
+                                                      ,0 AS Stamp", GetQuotedDBName(paramDocumentM.UserDef1)))
+                        sCmd.SetParameter("AcWMSBCSPRReceivableMID", paramDocumentM.SONo, True)
+                        sCmd.SetParameter("DocumentType", "Delivery Order", True)
+                        sCmd.SetParameter("WMS_OrderType", paramDocumentM.OrderType, True)
+                        sCmd.SetParameter("WMS_SONo", paramDocumentM.SONo, True)
+                        sCmd.SetParameter("WMS_HostHeaderNo", paramDocumentM.HostHeaderNo, True)
+                        sCmd.SetParameter("WMS_WarehouseCode", paramDocumentM.WarehouseCode, True)
+                        sCmd.SetParameter("WMS_CompanyCode", paramDocumentM.CompanyCode, True)
+                        sCmd.SetParameter("WMS_DocumentDate", paramDocumentM.ShippedDt)
+                        sCmd.SetParameter("WMS_UserDef1", paramDocumentM.UserDef1, True)
+                        sCmd.SetParameter("WMS_UserDef2", paramDocumentM.UserDef2, True)
+                        sCmd.SetParameter("WMS_UserDef3", paramDocumentM.UserDef3, True)
+                        sCmd.SetParameter("WMS_UserDef4", paramDocumentM.UserDef4, True)
+                        sCmd.SetParameter("WMS_UserDef5", paramDocumentM.UserDef5, True)
+                        sCmd.SetParameter("UserID", paramDocumentM.UserID, True)
 
-                    cmdInfo.SetParameter("AcWMSBCSPRReceivableMID", paramDocumentM.SONo, True)
-                    ' Header and detail rows are both tagged as delivery order documents.
-                    cmdInfo.SetParameter("DocumentType", "Delivery Order", True)
-                    cmdInfo.SetParameter("WMS_OrderType", paramDocumentM.OrderType, True)
-                    cmdInfo.SetParameter("WMS_SONo", paramDocumentM.SONo, True)
-                    cmdInfo.SetParameter("WMS_HostHeaderNo", paramDocumentM.HostHeaderNo, True)
-                    cmdInfo.SetParameter("WMS_WarehouseCode", paramDocumentM.WarehouseCode, True)
-                    cmdInfo.SetParameter("WMS_CompanyCode", paramDocumentM.CompanyCode, True)
-                    cmdInfo.SetParameter("WMS_DocumentDate", paramDocumentM.ShippedDt)
-                    cmdInfo.SetParameter("WMS_UserDef1", paramDocumentM.UserDef1, True)
-                    cmdInfo.SetParameter("WMS_UserDef2", paramDocumentM.UserDef2, True)
-                    cmdInfo.SetParameter("WMS_UserDef3", paramDocumentM.UserDef3, True)
-                    cmdInfo.SetParameter("WMS_UserDef4", paramDocumentM.UserDef4, True)
-                    cmdInfo.SetParameter("WMS_UserDef5", paramDocumentM.UserDef5, True)
-                    cmdInfo.SetParameter("UserID", paramDocumentM.UserID, True)
-
-                    paramMasterSQL = cmdInfo.GenerateScript(False)
-                End If
-
+                        paramMasterSQL = sCmd.GenerateScript(False)
+                    End If
+                End With
             End Using
         Catch ex As Exception
 
         End Try
-
     End Sub
 
     ''' <summary>
-    ''' The receivable header is keyed by the document number, and rows are keyed by it plus the
-    ''' item number. The existence check runs during validation, before anything for this file is
-    ''' written.
+    ''' The file's item number is used as ItemNo, display sequence and match item number. The script
+    ''' is appended to sbPRReceivableD and runs later with the master.
     ''' </summary>
     Private Sub DoAddToPRReceivableDetail(ByVal paramDocumentD As WMS_AcCusDeliveryOrderD, ByVal paramDBName As String)
-
         Try
-            Using adapter As New SqlDataAdapter(String.Format("SELECT 1 AS Result FROM [{0}]..AcWMSBCSPRReceivableD x WHERE x.AcWMSBCSPRReceivableMID = @AcWMSBCSPRReceivableMID AND x.ItemNo = @ItemNo", QuoteDBName(paramDBName)), myConnection)
-                adapter.SelectCommand.CommandType = CommandType.Text
-
-                With adapter.SelectCommand.Parameters
-                    .AddWithValue("@AcWMSBCSPRReceivableMID", paramDocumentD.SONo)
-                    .AddWithValue("@ItemNo", paramDocumentD.ItemNo)
-                End With
-
-                Dim dt As New DataTable
-                adapter.Fill(dt)
-
-                ' MatchDocumentNo is the document number itself, and MatchItemNo repeats ItemNo.
-                If dt.Rows.Count = 0 Then
-                    Dim cmdInfo As New SymeTra(String.Format("INSERT INTO [{0}]..AcWMSBCSPRReceivableD (AcWMSBCSPRReceivableDID, AcWMSBCSPRReceivableMID, ItemNo, ItemDisplaySeq, MatchIsActive, MatchType, MatchDocumentNo, MatchItemNo, WMS_SKU, WMS_FullName, WMS_UOM, WMS_ShippedQty, CreateBy, CreateDate, EditBy, EditDate, Stamp, WMS_HostHeaderNo, WMS_HostDetailNo)
+            Using da As New SqlDataAdapter(String.Format("SELECT 1 AS Result FROM [{0}]..AcWMSBCSPRReceivableD x WHERE x.AcWMSBCSPRReceivableMID = @AcWMSBCSPRReceivableMID AND x.ItemNo = @ItemNo", GetQuotedDBName(paramDBName)), myConnection)
+                With da
+                    .SelectCommand.CommandType = CommandType.Text
+                    With .SelectCommand.Parameters
+                        .AddWithValue("@AcWMSBCSPRReceivableMID", paramDocumentD.SONo)
+                        .AddWithValue("@ItemNo", paramDocumentD.ItemNo)
+                    End With
+                    Dim dt As New DataTable
+                    .Fill(dt)
+                    If dt.Rows.Count = 0 Then
+                        Dim sCmd As New SymeTra(String.Format("INSERT INTO [{0}]..AcWMSBCSPRReceivableD (AcWMSBCSPRReceivableDID, AcWMSBCSPRReceivableMID, ItemNo, ItemDisplaySeq, MatchIsActive, MatchType, MatchDocumentNo, MatchItemNo, WMS_SKU, WMS_FullName, WMS_UOM, WMS_ShippedQty, CreateBy, CreateDate, EditBy, EditDate, Stamp, WMS_HostHeaderNo, WMS_HostDetailNo)
                                                        SELECT NEWID() AS AcWMSBCSPRReceivableDID
                                                       ,@AcWMSBCSPRReceivableMID#s AS AcWMSBCSPRReceivableMID
                                                       ,@ItemNo#n AS ItemNo
@@ -698,177 +743,179 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
                                                       ,GETDATE() AS EditDate
                                                       ,0 AS Stamp
                                                       ,@HostHeaderNo#s AS WMS_HostHeaderNo
-                                                      ,@HostDetailNo#n AS WMS_HostDetailNo", QuoteDBName(paramDBName)))
-
-                    cmdInfo.SetParameter("AcWMSBCSPRReceivableMID", paramDocumentD.SONo, True)
-                    cmdInfo.SetParameter("ItemNo", paramDocumentD.ItemNo)
-                    cmdInfo.SetParameter("HostHeaderNo", paramDocumentD.HostHeaderNo, True)
-                    cmdInfo.SetParameter("HostDetailNo", paramDocumentD.HostDetailNo)
-                    cmdInfo.SetParameter("MatchIsActive", "Y", True)
-                    cmdInfo.SetParameter("MatchType", "Delivery Order", True)
-                    cmdInfo.SetParameter("MatchDocumentNo", paramDocumentD.SONo, True)
-                    cmdInfo.SetParameter("WMS_SKU", paramDocumentD.SKU, True)
-                    cmdInfo.SetParameter("WMS_FullName", paramDocumentD.Fullname, True)
-                    cmdInfo.SetParameter("WMS_UOM", paramDocumentD.UOM, True)
-                    cmdInfo.SetParameter("WMS_ShippedQty", paramDocumentD.ShippedQty)
-                    cmdInfo.SetParameter("UserID", paramDocumentD.UserID, True)
-
-                    sbPRReceivableD.AppendLine(cmdInfo.GenerateScript(False))
-
-                End If
-
+                                                      ,@HostDetailNo#n AS WMS_HostDetailNo", GetQuotedDBName(paramDBName)))
+                        With paramDocumentD
+                            sCmd.SetParameter("AcWMSBCSPRReceivableMID", .SONo, True)
+                            sCmd.SetParameter("ItemNo", .ItemNo)
+                            sCmd.SetParameter("HostHeaderNo", .HostHeaderNo, True)
+                            sCmd.SetParameter("HostDetailNo", .HostDetailNo)
+                            sCmd.SetParameter("MatchIsActive", "Y", True)
+                            sCmd.SetParameter("MatchType", "Delivery Order", True)
+                            sCmd.SetParameter("MatchDocumentNo", .SONo, True)
+                            sCmd.SetParameter("WMS_SKU", .SKU, True)
+                            sCmd.SetParameter("WMS_FullName", .Fullname, True)
+                            sCmd.SetParameter("WMS_UOM", .UOM, True)
+                            sCmd.SetParameter("WMS_ShippedQty", .ShippedQty)
+                            sCmd.SetParameter("UserID", .UserID, True)
+                        End With
+                        sbPRReceivableD.AppendLine(sCmd.GenerateScript(False))
+                    End If
+                End With
             End Using
         Catch ex As Exception
 
         End Try
-
     End Sub
 
     ''' <summary>
-    ''' Calls the match procedure only when the requesting company's database has no match row for
-    ''' this document number yet. Re-running it for the same document adds nothing.
+    ''' Skipped when any match row already refers to this delivery order number. Errors are caught
+    ''' and ignored, so the file still counts as processed.
     ''' </summary>
     Private Sub DoAddToDocumentMatchD(ByVal paramDocumentM As WMS_AcCusDeliveryOrderM)
-
         Try
-            Using adapter As New SqlDataAdapter(String.Format("SELECT 1 AS Result FROM [{0}]..AcSupPurchaseOrderReqMatchD x WHERE x.MatchDocumentNo = @MatchDocumentNo", QuoteDBName(paramDocumentM.UserDef1)), myConnection)
-                adapter.SelectCommand.CommandType = CommandType.Text
+            Using da As New SqlDataAdapter(String.Format("SELECT 1 AS Result FROM [{0}]..AcSupPurchaseOrderReqMatchD x WHERE x.MatchDocumentNo = @MatchDocumentNo", GetQuotedDBName(paramDocumentM.UserDef1)), myConnection)
+                With da
+                    .SelectCommand.CommandType = CommandType.Text
+                    .SelectCommand.Transaction = myTransaction
+                    .SelectCommand.Parameters.AddWithValue("@MatchDocumentNo", paramDocumentM.SONo)
+                    Dim dt As New DataTable
+                    .Fill(dt)
+                    If dt.Rows.Count = 0 Then
+                        Dim cmdD As New SqlCommand("pfWMSBCSDocumentMatchDAddNewUpdateExists", myConnection, myTransaction)
+                        cmdD.CommandType = CommandType.StoredProcedure
+                        cmdD.CommandTimeout = 10 * 60
 
-                adapter.SelectCommand.Parameters.AddWithValue("@MatchDocumentNo", paramDocumentM.SONo)
+                        With paramDocumentM
+                            cmdD.Parameters.AddWithValue("SONo", .SONo)
+                            cmdD.Parameters.AddWithValue("HostHeaderNo", .HostHeaderNo)
+                            cmdD.Parameters.AddWithValue("DatabaseName", .UserDef1)
+                        End With
 
-                Dim dt As New DataTable
-                adapter.Fill(dt)
-
-                If dt.Rows.Count = 0 Then
-                    Dim cmdExec As New SqlCommand("pfWMSBCSDocumentMatchDAddNewUpdateExists", myConnection)
-                    cmdExec.CommandType = CommandType.StoredProcedure
-                    cmdExec.CommandTimeout = 600
-                    With paramDocumentM
-                        cmdExec.Parameters.AddWithValue("SONo", .SONo)
-                        cmdExec.Parameters.AddWithValue("HostHeaderNo", .HostHeaderNo)
-                        cmdExec.Parameters.AddWithValue("DatabaseName", .UserDef1)
-                    End With
-                    cmdExec.ExecuteNonQuery()
-                End If
-
+                        cmdD.ExecuteNonQuery()
+                    End If
+                End With
             End Using
         Catch ex As Exception
-            Throw
-        End Try
 
+        End Try
     End Sub
 
     ''' <summary>
-    ''' Returns 0 when the stock and UOM have no row for this company, or the price is NULL. If
-    ''' several rows come back, the last one wins.
+    ''' Returns 0 when there is no stock row or the price is null. If several rows match, the last
+    ''' one read wins.
     ''' </summary>
     Private Function GetMatchingItemPrice(ByVal paramStockID As String, ByVal paramUOMID As String) As Decimal
+        Dim decResult As Decimal = 0
 
-        Dim cmdInfo As New SymeTra("SELECT ISNULL(StockPrice5,0) AS StockPrice5 FROM AcStockCompany WHERE AcStockID = @AcStockID#s AND AcStockUOMID = @AcStockUOMID#s AND AcCompanyID = @AcCompanyID#s")
-        With cmdInfo
-            .SetParameter("AcStockID", paramStockID, True)
-            .SetParameter("AcStockUOMID", paramUOMID, True)
-            .SetParameter("AcCompanyID", AcCompanyID, True)
-        End With
+        Dim mySQL As New SymeTra("SELECT ISNULL(StockPrice5,0) AS StockPrice5 FROM AcStockCompany WHERE AcStockID = @AcStockID#s AND AcStockUOMID = @AcStockUOMID#s AND AcCompanyID = @AcCompanyID#s")
+        mySQL.SetParameter("AcStockID", paramStockID, True)
+        mySQL.SetParameter("AcStockUOMID", paramUOMID, True)
+        mySQL.SetParameter("AcCompanyID", AcCompanyID, True)
+        Dim sqlstr As String = mySQL.GenerateScript(False)
 
-        Using Adapter As New SqlDataAdapter(cmdInfo.GenerateScript(False), myConnection)
-            Adapter.SelectCommand.CommandType = CommandType.Text
+        Using da As New SqlDataAdapter(sqlstr, myConnection)
+            With da
+                .SelectCommand.CommandType = CommandType.Text
+                Dim dt As New DataTable
+                .Fill(dt)
 
-            Dim dt As New DataTable
-            Adapter.Fill(dt)
-            For Each dr As DataRow In dt.Rows
+                For Each dr As DataRow In dt.Rows
+                    decResult = dr("StockPrice5")
+                Next
 
-                GetMatchingItemPrice = CDec(dr("StockPrice5"))
-
-            Next
+            End With
         End Using
+
+        Return decResult
     End Function
 
     ''' <summary>
-    ''' The ship-to code must be a location listed in the goods issue mapping for that source
-    ''' database. A query error leaves the result True.
+    ''' True when the ship-to location is mapped under this source database. Any exception is caught
+    ''' and leaves the result True.
     ''' </summary>
     Private Function IsWMSMappingLocationExist(ByVal paramLocationID As String, ByVal paramDBname As String) As Boolean
-        IsWMSMappingLocationExist = True
-
+        Dim bolResult As Boolean = True
         Try
-            Using daInfo = New SqlDataAdapter("SELECT 1 AS Result FROM AcWMSBCSGoodsIssueMappingM m JOIN AcWMSBCSGoodsIssueMappingD d ON m.AcWMSBCSGoodsIssueMappingMID = d.AcWMSBCSGoodsIssueMappingMID WHERE m.SourceDatabaseName = @SourceDatabaseName AND d.AcLocationID = @AcLocationID", myConnection)
-                daInfo.SelectCommand.CommandType = CommandType.Text
-
-                With daInfo.SelectCommand.Parameters
-                    .AddWithValue("@SourceDatabaseName", paramDBname)
-                    .AddWithValue("@AcLocationID", paramLocationID)
+            Using da As New SqlDataAdapter("SELECT 1 AS Result FROM AcWMSBCSGoodsIssueMappingM m JOIN AcWMSBCSGoodsIssueMappingD d ON m.AcWMSBCSGoodsIssueMappingMID = d.AcWMSBCSGoodsIssueMappingMID WHERE m.SourceDatabaseName = @SourceDatabaseName AND d.AcLocationID = @AcLocationID", myConnection)
+                With da
+                    .SelectCommand.CommandType = CommandType.Text
+                    With .SelectCommand.Parameters
+                        .AddWithValue("@SourceDatabaseName", paramDBname)
+                        .AddWithValue("@AcLocationID", paramLocationID)
+                    End With
+                    Dim dt As New DataTable
+                    .Fill(dt)
+                    If dt.Rows.Count = 0 Then
+                        bolResult = False
+                    End If
                 End With
-
-                Dim dt As New DataTable
-                daInfo.Fill(dt)
-
-                If dt.Rows.Count = 0 Then
-                    IsWMSMappingLocationExist = False
-                End If
             End Using
         Catch ex As Exception
 
         End Try
+        Return bolResult
     End Function
 
     ''' <summary>
-    ''' Sends TotalPrice but not TotalCost. AcCompanyID comes from the task, not from the record.
+    ''' Only TotalPrice of the two running totals is passed to this procedure.
     ''' </summary>
     Private Sub AddToDocumentMaster(ByVal paramCusDOInv As WMS_AcCusDeliveryOrderM)
-        Dim cmdExec As New SqlCommand(strStoreProcName_MasterData_DO, myConnection)
-        cmdExec.CommandType = CommandType.StoredProcedure
-        cmdExec.CommandTimeout = 600
+        Dim cmdM As New SqlCommand(strStoreProcName_MasterData_DO, myConnection)
         With paramCusDOInv
+            cmdM.CommandType = CommandType.StoredProcedure
+            cmdM.CommandTimeout = 10 * 60
+            cmdM.Transaction = myTransaction
+            cmdM.Parameters.AddWithValue("SONo", .SONo)
+            cmdM.Parameters.AddWithValue("HostHeaderNo", .HostHeaderNo)
+            cmdM.Parameters.AddWithValue("WarehouseCode", .WarehouseCode)
+            cmdM.Parameters.AddWithValue("CompanyCode", .CompanyCode)
+            cmdM.Parameters.AddWithValue("ShippedDt", .ShippedDt)
+            cmdM.Parameters.AddWithValue("UserDef1", .UserDef1)
+            cmdM.Parameters.AddWithValue("UserDef2", .UserDef2)
+            cmdM.Parameters.AddWithValue("UserDef3", .UserDef3)
+            cmdM.Parameters.AddWithValue("UserDef4", .UserDef4)
+            cmdM.Parameters.AddWithValue("UserDef5", .UserDef5)
+            cmdM.Parameters.AddWithValue("TotalPrice", .TotalPrice)
+            cmdM.Parameters.AddWithValue("FileName", .FileName)
 
-            cmdExec.Parameters.AddWithValue("SONo", .SONo)
-            cmdExec.Parameters.AddWithValue("HostHeaderNo", .HostHeaderNo)
-            cmdExec.Parameters.AddWithValue("WarehouseCode", .WarehouseCode)
-            cmdExec.Parameters.AddWithValue("CompanyCode", .CompanyCode)
-            cmdExec.Parameters.AddWithValue("ShippedDt", .ShippedDt)
-            cmdExec.Parameters.AddWithValue("UserDef1", .UserDef1)
-            cmdExec.Parameters.AddWithValue("UserDef2", .UserDef2)
-            cmdExec.Parameters.AddWithValue("UserDef3", .UserDef3)
-            cmdExec.Parameters.AddWithValue("UserDef4", .UserDef4)
-            cmdExec.Parameters.AddWithValue("UserDef5", .UserDef5)
-            cmdExec.Parameters.AddWithValue("TotalPrice", .TotalPrice)
-            cmdExec.Parameters.AddWithValue("FileName", .FileName)
-            cmdExec.Parameters.AddWithValue("AcCompanyID", AcCompanyID)
-            cmdExec.Parameters.AddWithValue("AcUserID", .UserID)
-
+            cmdM.Parameters.AddWithValue("AcCompanyID", AcCompanyID)
+            cmdM.Parameters.AddWithValue("AcUserID", .UserID)
         End With
-        cmdExec.ExecuteNonQuery()
+        cmdM.ExecuteNonQuery()
     End Sub
 
     ''' <summary>
-    ''' The invoice uses the same header values as the delivery order, with an empty remark and zero
-    ''' discount.
+    ''' The invoice master uses the delivery order's number and totals, with an empty remark and
+    ''' zero discount.
     ''' </summary>
     Private Sub AddToDocumentMaster_Invoice(ByVal paramCusDOInv As WMS_AcCusDeliveryOrderM)
-        Dim cmdExec As New SqlCommand(strStoreProcName_MasterData_INV, myConnection)
-        cmdExec.CommandType = CommandType.StoredProcedure
-        cmdExec.CommandTimeout = 600
+        Dim cmdM As New SqlCommand(strStoreProcName_MasterData_INV, myConnection)
         With paramCusDOInv
+            cmdM.CommandType = CommandType.StoredProcedure
+            cmdM.CommandTimeout = 10 * 60
+            cmdM.Transaction = myTransaction
+            cmdM.Parameters.AddWithValue("SONo", .SONo)
+            cmdM.Parameters.AddWithValue("HostHeaderNo", .HostHeaderNo)
+            cmdM.Parameters.AddWithValue("WarehouseCode", .WarehouseCode)
+            cmdM.Parameters.AddWithValue("CompanyCode", .CompanyCode)
+            cmdM.Parameters.AddWithValue("ShippedDt", .ShippedDt)
+            cmdM.Parameters.AddWithValue("UserDef1", .UserDef1)
+            cmdM.Parameters.AddWithValue("UserDef2", .UserDef2)
+            cmdM.Parameters.AddWithValue("UserDef3", .UserDef3)
+            cmdM.Parameters.AddWithValue("UserDef4", .UserDef4)
+            cmdM.Parameters.AddWithValue("UserDef5", .UserDef5)
+            cmdM.Parameters.AddWithValue("Remark", String.Empty)
 
-            cmdExec.Parameters.AddWithValue("SONo", .SONo)
-            cmdExec.Parameters.AddWithValue("HostHeaderNo", .HostHeaderNo)
-            cmdExec.Parameters.AddWithValue("WarehouseCode", .WarehouseCode)
-            cmdExec.Parameters.AddWithValue("CompanyCode", .CompanyCode)
-            cmdExec.Parameters.AddWithValue("ShippedDt", .ShippedDt)
-            cmdExec.Parameters.AddWithValue("UserDef1", .UserDef1)
-            cmdExec.Parameters.AddWithValue("UserDef2", .UserDef2)
-            cmdExec.Parameters.AddWithValue("UserDef3", .UserDef3)
-            cmdExec.Parameters.AddWithValue("UserDef4", .UserDef4)
-            cmdExec.Parameters.AddWithValue("UserDef5", .UserDef5)
-            cmdExec.Parameters.AddWithValue("Remark", String.Empty)
-            cmdExec.Parameters.AddWithValue("TotalPrice", .TotalPrice)
-            cmdExec.Parameters.AddWithValue("TotalDiscount", 0)
-            cmdExec.Parameters.AddWithValue("FileName", .FileName)
-            cmdExec.Parameters.AddWithValue("AcCompanyID", AcCompanyID)
-            cmdExec.Parameters.AddWithValue("AcUserID", .UserID)
+            cmdM.Parameters.AddWithValue("TotalPrice", .TotalPrice)
 
+            cmdM.Parameters.AddWithValue("TotalDiscount", 0)
+
+            cmdM.Parameters.AddWithValue("FileName", .FileName)
+
+            cmdM.Parameters.AddWithValue("AcCompanyID", AcCompanyID)
+            cmdM.Parameters.AddWithValue("AcUserID", .UserID)
         End With
-        cmdExec.ExecuteNonQuery()
+        cmdM.ExecuteNonQuery()
     End Sub
 
 End Class

@@ -47,9 +47,9 @@ Public Class AuthenticationAPIService
 		Dim sep As String = ":"
 		Dim usr As String = Me.Username
 		Dim pswd As String = Me.Password
-		Dim tmp As String = usr & sep & pswd
+		Dim credentials As String = usr & sep & pswd
 
-		Dim byteArray = System.Text.Encoding.UTF8.GetBytes(tmp)
+		Dim byteArray = System.Text.Encoding.UTF8.GetBytes(credentials)
 		Dim based64AuthCode As String
 		based64AuthCode = System.Convert.ToBase64String(byteArray)
 

@@ -46,21 +46,21 @@ Public Class CARSAPTaskRun_Import_Brand_Master
             Dim dt_TotalFile As DataTable = CaringSAPManager.Datatable_File("BrandMaster")
 
             For Each fiFile As FileInfo In fiList
-                Dim temp As DataRow
+                Dim drFile As DataRow
                 Dim file_name() As String
 
-                temp = dt_TotalFile.NewRow
+                drFile = dt_TotalFile.NewRow
                 ' Names must contain an underscore. The text before the first one becomes Code and
                 ' Name, and the second part becomes the batch number. For example,
                 ' "BrandMaster_0001.edi" gives "BrandMaster" and "0001.edi".
                 file_name = fiFile.Name.Split("_"c)
-                temp("Code") = file_name(0)
-                temp("Name") = file_name(0)
-                temp("FileBatchNumber") = file_name(1)
+                drFile("Code") = file_name(0)
+                drFile("Name") = file_name(0)
+                drFile("FileBatchNumber") = file_name(1)
 
-                temp("FullFileName") = fiFile.FullName
-                temp("FileName") = fiFile.Name
-                dt_TotalFile.Rows.Add(temp)
+                drFile("FullFileName") = fiFile.FullName
+                drFile("FileName") = fiFile.Name
+                dt_TotalFile.Rows.Add(drFile)
             Next
 
             pbarMaster.Properties.Maximum = intTotalRow

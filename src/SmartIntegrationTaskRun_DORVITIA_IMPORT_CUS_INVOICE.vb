@@ -189,8 +189,8 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_INVOICE
                 Dim vCustomerSB As New Text.StringBuilder
 
                 ' To store unique errors
-                For Each vcportRow As DataRow In vDistinctCustomerID.Rows
-                    vCustomerID = vcportRow("Customer ID").ToString()
+                For Each vCustomerRow As DataRow In vDistinctCustomerID.Rows
+                    vCustomerID = vCustomerRow("Customer ID").ToString()
 
                     ' Check if the Customer ID exists
                     Dim vIsCustomerIDExists As Boolean = SmartIntegrationLib.IsExists_AcCustomerID(vCustomerID, Me.myDBConnection)

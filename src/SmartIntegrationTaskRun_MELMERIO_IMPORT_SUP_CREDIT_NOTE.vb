@@ -170,9 +170,9 @@ Public Class SmartIntegrationTaskRun_MELMERIO_IMPORT_SUP_CREDIT_NOTE
                         SyncErrorLog.AppendLine()
                         SyncErrorLog.AppendLine($"Invalid File Format: {sFile}{vbCrLf}Columns must exists for:")
 
-                        For Each var As String In listColumnsNotFound
-                            sbLog.AppendLine($"{var}")
-                            SyncErrorLog.AppendLine($"{var}")
+                        For Each strColumn As String In listColumnsNotFound
+                            sbLog.AppendLine($"{strColumn}")
+                            SyncErrorLog.AppendLine($"{strColumn}")
                         Next
 
                         DoAddLog(sbLog.ToString)

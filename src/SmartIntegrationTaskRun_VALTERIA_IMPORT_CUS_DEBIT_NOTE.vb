@@ -298,11 +298,11 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_DEBIT_NOTE
                                     Dim dtItemCopy As DataTable = dvDCD.ToTable(False, dCaseCol)
 
                                     'Detail: Loop through each row for each document
-                                    Dim xx As Integer = 0
+                                    Dim intItemNo As Integer = 0
                                     ' This loop only logs and normalises amounts. The document
                                     ' itself is built from dtItemCopy in DoCalculate.
                                     For Each drItem As DataRow In dtItemCopy.Rows
-                                        xx += 1
+                                        intItemNo += 1
 
                                         Dim Remark As String = drItem.Item(colNameDocItemRemark).ToString()
                                         ' These are fixed values; they appear in the log only so
@@ -342,7 +342,7 @@ Public Class SmartIntegrationTaskRun_VALTERIA_IMPORT_CUS_DEBIT_NOTE
                                         Dim theEInvoiceItemTaxTypeID As String = drItem.Item(colNameDocItemEInvoiceItemTaxTypeID).ToString().PadLeft(2, "0"c)
                                         '--
 
-                                        DoAddLog(String.Format("   Item No: {0}", xx.ToString))
+                                        DoAddLog(String.Format("   Item No: {0}", intItemNo.ToString))
                                         DoAddLog(String.Format("   Item Remark 1 : {0}", Remark))
                                         DoAddLog(String.Format("   Quantity : {0}", Qty.ToString("N0")))
                                         DoAddLog(String.Format("   Base Amount : {0}", Baseamount.ToString("N2")))

@@ -1247,17 +1247,17 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_EMAIL_CUSTOMER_RECEIPT
                 strczsql.SetParameter("AcCompanyID", AcCompanyID, True)
                 strczsql.SetParameter("LastSyncDate", GetLastSyncDateByType())
                 strczsql.SetParameter("IsCustomEmailTask", IIf(isCustomEmailTask, "Y", "N"))
-                Dim drDetail As DataTable = strczsql.ExecuteDataTable(FmyConnection)
+                Dim dtDetail As DataTable = strczsql.ExecuteDataTable(FmyConnection)
 
                 Dim drczCount As Integer = 0
-                Dim drczTotalCount As Integer = drDetail.Rows.Count
+                Dim drczTotalCount As Integer = dtDetail.Rows.Count
 
                 pbarMaster.Properties.Maximum = drczTotalCount
                 pbarMaster.Position = 0
 
                 Application.DoEvents()
 
-                For Each dr2 As DataRow In drDetail.Rows
+                For Each dr2 As DataRow In dtDetail.Rows
                     drczCount += 1
 
                     Dim DocumentSource As String = dr2("DocumentSource").ToString()

@@ -907,10 +907,10 @@ Key .MatchDocumentNo = CType(row("MatchDocumentNo"), Object)
                             Dim StrSql As String = "SELECT TaxPercent, CASE TaxType WHEN 'SLT' THEN '01' WHEN 'SVT' THEN '02' ELSE 'UNKNOWN' END AS TaxType FROM AcTax WHERE AcTaxID=@AcTaxID#s"
                             Dim xCmd As New SymeTra(StrSql)
                             xCmd.SetParameter("AcTaxID", rowExD("TaxType").ToString, True)
-                            Dim dvSql As String = xCmd.GenerateScript(False)
+                            Dim strScript As String = xCmd.GenerateScript(False)
                             ' myConnection is not opened here. Fill opens a closed connection and
                             ' closes it again afterwards.
-                            Using da As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter(dvSql, myConnection)
+                            Using da As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter(strScript, myConnection)
                                 da.Fill(dtCheckTaxtype)
                                 System.Windows.Forms.Application.DoEvents()
                             End Using

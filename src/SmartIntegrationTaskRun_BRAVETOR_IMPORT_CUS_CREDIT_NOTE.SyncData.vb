@@ -24,7 +24,7 @@ Inherits SmartIntegrationTaskBase
         Me.ErrorMsg = ""
         Me.isMoveToError = False
 
-        Dim dblSuccessCount As Integer = 0
+        Dim intSuccessCount As Integer = 0
         Dim strTimeStamp As String = Now.ToString("yyyy-MM-dd HH:mm:ss.fff")
         Dim strErrorLogTempPath As String = String.Empty
 
@@ -69,7 +69,7 @@ Inherits SmartIntegrationTaskBase
                 Dim bFileDuplicate As Boolean = False
 
                 Cnt += 1
-                dblSuccessCount += 1
+                intSuccessCount += 1
 
                 Me.lblProgress.Text = String.Format("Processing file: {0} [{1}/{2} files]", strFile, Cnt.ToString("n0"), TotalFile.ToString("n0"))
                 DoAddLog(Me.lblProgress.Text)

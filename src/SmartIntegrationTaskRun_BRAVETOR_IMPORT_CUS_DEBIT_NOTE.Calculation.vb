@@ -40,7 +40,7 @@ Partial Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_DEBIT_NOTE
                 ' The formats take the day first, with one- or two-digit day and month and a
                 ' four-digit year. Any other layout throws FormatException and fails the
                 ' document.
-                Dim StrDocumentDate As Date = Date.ParseExact(dtRow1("Document Date").ToString().Trim(), arrayFormats, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.AllowWhiteSpaces)
+                Dim dtDocumentDate As Date = Date.ParseExact(dtRow1("Document Date").ToString().Trim(), arrayFormats, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.AllowWhiteSpaces)
                 Dim StrAcLocationID As String = dtRow1("Location ID").ToString()
                 Dim StrAcCustomerID As String = dtRow1("Customer ID").ToString()
                 Dim StrAcSalesmanID As String = dtRow1("Salesman ID").ToString()
@@ -94,7 +94,7 @@ Partial Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_DEBIT_NOTE
                 newDebitNoteM.AcCusDebitNoteMID = StrDocumentNumber
                 newDebitNoteM.AcCustomerID = StrAcCustomerID
                 newDebitNoteM.AcLocationID = StrAcLocationID
-                newDebitNoteM.DocumentDate = StrDocumentDate
+                newDebitNoteM.DocumentDate = dtDocumentDate
                 newDebitNoteM.AcTermID = StrAcTermID
                 newDebitNoteM.AcSalesmanID = StrAcSalesmanID
 
@@ -189,7 +189,7 @@ Partial Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_DEBIT_NOTE
                 newDebitNoteM.AcShippingMethodID = String.Empty
 
                 ' Malaysian eInvoice
-                If compSetting.IsEInvoiceMYSEffective(StrDocumentDate) Then
+                If compSetting.IsEInvoiceMYSEffective(dtDocumentDate) Then
                     newDebitNoteM.IsEnableEInvoiceMYS = "Y"
                 Else
                     newDebitNoteM.IsEnableEInvoiceMYS = "N"

@@ -35,7 +35,7 @@ Partial Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
                 Dim strBillPaymentMethodID As String = row.Item("Bill Payment Method ID").ToString
                 ' The date must be exactly yyyy-MM-dd. Any other format throws a FormatException
                 ' and fails the whole import.
-                Dim strDocumentDate As Date = Date.ParseExact(row.Item("Document Date").ToString, "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)
+                Dim dtDocumentDate As Date = Date.ParseExact(row.Item("Document Date").ToString, "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)
                 Dim strAcLocationID As String = row.Item("Location ID").ToString
                 Dim strAcCustomerID As String = row.Item("Customer ID").ToString
                 Dim strAcSalesmanID As String = row.Item("Salesman ID").ToString
@@ -58,7 +58,7 @@ Partial Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
                 objAcCusRefundNoteM.AcCusRefundNoteMID = strDocumentNumber
                 objAcCusRefundNoteM.AcCustomerID = strAcCustomerID
                 objAcCusRefundNoteM.AcLocationID = strAcLocationID
-                objAcCusRefundNoteM.DocumentDate = strDocumentDate
+                objAcCusRefundNoteM.DocumentDate = dtDocumentDate
 
                 objAcCusRefundNoteM.AcTermID = strAcTermsID
 
@@ -140,7 +140,7 @@ Partial Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
                 objAcCusRefundNoteM.SSTExemptionCertNumber = String.Empty
                 objAcCusRefundNoteM.AcShippingMethodID = String.Empty
                 '
-                If objSmartCompanySystemSetting.IsEInvoiceMYSEffective(strDocumentDate) Then
+                If objSmartCompanySystemSetting.IsEInvoiceMYSEffective(dtDocumentDate) Then
                     objAcCusRefundNoteM.IsEnableEInvoiceMYS = "Y"
                 Else
                     objAcCusRefundNoteM.IsEnableEInvoiceMYS = "N"
@@ -230,11 +230,11 @@ Partial Public Class SmartIntegrationTaskRun_CA_IMPORT_CUS_REFUND_NOTE
 
                 objAcCusRefundNoteM.EInvoiceValidationUUID_Original = EInvoiceValidationUUID_Original
                 objAcCusRefundNoteM.EInvoiceCancelReason = String.Empty
-                objAcCusRefundNoteM.EInvoiceDate = strDocumentDate
+                objAcCusRefundNoteM.EInvoiceDate = dtDocumentDate
                 ' Keeps the document's calendar date but takes the time of day from the moment of
                 ' the run.
                 Dim runTime As Date = Now
-                objAcCusRefundNoteM.EInvoiceDateTime = New Date(strDocumentDate.Year, strDocumentDate.Month, strDocumentDate.Day, runTime.Hour, runTime.Minute, runTime.Second)
+                objAcCusRefundNoteM.EInvoiceDateTime = New Date(dtDocumentDate.Year, dtDocumentDate.Month, dtDocumentDate.Day, runTime.Hour, runTime.Minute, runTime.Second)
                 objAcCusRefundNoteM.EInvoiceIssuerDigitalSignature = String.Empty
                 objAcCusRefundNoteM.AcEInvoiceCurrencyID = objSmartCompanySystemSetting.AcCurrencyID
                 objAcCusRefundNoteM.EInvoiceCurrencyRate = 1

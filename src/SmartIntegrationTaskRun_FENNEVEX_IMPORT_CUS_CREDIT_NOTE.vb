@@ -254,7 +254,7 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_CREDIT_NOTE
                                 Dim strCurrencyId As String = myDRForHead("Currency").ToString
                                 Dim dCurrencyRate As String = myDRForHead("ExchangeRate").ToString
                                 Dim strSONO As String = myDRForHead("SalesOrder").ToString
-                                Dim decItemTotalPriceInMYR As String = (myDRForHead("ItemTotalPrice(MYR)").ToString)
+                                Dim strItemTotalPriceInMYR As String = (myDRForHead("ItemTotalPrice(MYR)").ToString)
 
                                 DoAddLog(String.Format("Document Date: {0}", dDocDate))
                                 DoAddLog(String.Format("Customer ID : {0}", strCustomerId))
@@ -266,7 +266,7 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_CREDIT_NOTE
                                 DoAddLog(String.Format("Currency ID : {0}", strCurrencyId))
                                 DoAddLog(String.Format("Currency Rate : {0}", dCurrencyRate))
                                 DoAddLog(String.Format("Your Reference : {0}", strSONO))
-                                DoAddLog(String.Format("Extra Remark 1 : {0}", decItemTotalPriceInMYR))
+                                DoAddLog(String.Format("Extra Remark 1 : {0}", strItemTotalPriceInMYR))
                                 Application.DoEvents()
 
                                 '---Detail---
@@ -527,7 +527,7 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_CREDIT_NOTE
                 Dim strSONO As String = myDRForHead("SalesOrder").ToString
                 ' The value is parsed to Decimal and then turned back into text for ExtraRemark1.
                 ' The stored text is therefore the parsed number, not the cell as it was typed.
-                Dim decItemTotalPriceInMYR As String = Convert.ToDecimal(myDRForHead("ItemTotalPrice(MYR)"))
+                Dim strItemTotalPriceInMYR As String = Convert.ToDecimal(myDRForHead("ItemTotalPrice(MYR)"))
 
                 Dim myResultData As New AcCusCreditNoteM
                 Dim myResultDetailList As New List(Of AcCusCreditNoteD)
@@ -561,7 +561,7 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_CREDIT_NOTE
                 myResultData.DocumentLocalFinalAmount = 0D
                 myResultData.RefDocumentNo = strRefDocNo
                 myResultData.DocumentRemark = strDoNo
-                myResultData.ExtraRemark1 = decItemTotalPriceInMYR
+                myResultData.ExtraRemark1 = strItemTotalPriceInMYR
                 myResultData.ExtraRemark2 = String.Empty
                 myResultData.ExtraRemark3 = String.Empty
                 myResultData.ExtraRemark4 = String.Empty

@@ -76,11 +76,11 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_DEBIT_NOTE
                                                     IO.SearchOption.TopDirectoryOnly)
             Array.Sort(strAllFilesArray)
 
-            Dim strTotalFilesCount As Integer = strAllFilesArray.Length
+            Dim intTotalFilesCount As Integer = strAllFilesArray.Length
             Dim intFilesCounter As Integer = 0
             Dim HasErrorFile As Boolean = False
 
-            Dim pBarMaximum As Integer = strTotalFilesCount
+            Dim pBarMaximum As Integer = intTotalFilesCount
             ' The progress bar counts files, not documents, and moves one step as each file
             ' starts.
             pbarMaster.Properties.Maximum = pBarMaximum
@@ -97,7 +97,7 @@ Public Class SmartIntegrationTaskRun_MELDARIA_IMPORT_CUS_DEBIT_NOTE
                 intFilesCounter += 1
                 intCount += 1
 
-                lblProgress.Text = String.Format("Processing file: {0} [{1}/{2} files]", strFileName, intFilesCounter.ToString("n0"), strTotalFilesCount.ToString("n0"))
+                lblProgress.Text = String.Format("Processing file: {0} [{1}/{2} files]", strFileName, intFilesCounter.ToString("n0"), intTotalFilesCount.ToString("n0"))
                 DoAddLog(lblProgress.Text)
 
                 pbarMaster.Position += 1

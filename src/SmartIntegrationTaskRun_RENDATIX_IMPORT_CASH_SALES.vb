@@ -332,13 +332,13 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CASH_SALES
                             Dim myCusCashSales_CSM As New AcCSM
                             Dim myCusCashSales_CSD_List As New List(Of AcCSD)
                             Dim myCusCashSales_CSMPayment_List As New List(Of AcCSMPayment)
-                            Dim decCalResult As Boolean = False
+                            Dim blnCalResult As Boolean = False
                             Dim paramError As String = String.Empty
 
                             ' The three ByRef outputs are assigned only at the very end of
                             ' DoCalculate. If DoCalculate fails part-way, they keep the empty
                             ' objects created just above.
-                            decCalResult = DoCalculate(dt_CSM, dt_CSD, dt_CSMPayment,
+                            blnCalResult = DoCalculate(dt_CSM, dt_CSD, dt_CSMPayment,
                                                        myCusCashSales_CSM, myCusCashSales_CSD_List, myCusCashSales_CSMPayment_List,
                                                        mySyncSetting, myEInvoiceApiClient, paramError)
 
@@ -359,7 +359,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CASH_SALES
                             ' match. When they differ, the document is logged as skipped,
                             ' whatever DoCalculate returned.
                             If decAmountBill = decAmountPayment Then
-                                If decCalResult = False Then
+                                If blnCalResult = False Then
                                     ' Any Throw inside the document loop leaves both loops and
                                     ' lands in the outer Catch. The rest of this file and all
                                     ' later files are not processed in this run, and this file

@@ -481,12 +481,12 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_INVOICE
                 ' not read in this method. They only take part in the distinct header key, and the
                 ' totals further down are summed from the lines.
                 Dim strDocumentNo As String = rowH(colNameInvoice_Number).ToString
-                Dim strDocumentDate As DateTime
+                Dim dtDocumentDate As DateTime
 
                 ' The date must be exactly a four-digit year, two-digit month and two-digit day
                 ' joined by hyphens. A trailing time or any other separator throws
                 ' FormatException, and this function then returns False with FIsInputError set.
-                strDocumentDate = DateTime.ParseExact(rowH(colNameInvoice_Date).ToString, "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)
+                dtDocumentDate = DateTime.ParseExact(rowH(colNameInvoice_Date).ToString, "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)
 
                 Dim strLocationCode As String = rowH(colNameBranch_ID).ToString
                 Dim strAcCustomerCode As String = rowH(colNameInvoice_Customer_ID).ToString
@@ -512,7 +512,7 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_INVOICE
                 newAcCusInvoiceM.AcCusInvoiceMID = strDocumentNo
                 newAcCusInvoiceM.AcCustomerID = strAcCustomerCode
                 newAcCusInvoiceM.AcLocationID = strLocationCode
-                newAcCusInvoiceM.DocumentDate = strDocumentDate
+                newAcCusInvoiceM.DocumentDate = dtDocumentDate
 
                 newAcCusInvoiceM.AcTermID = strAcPaymentCode
                 newAcCusInvoiceM.AcSalesmanID = strAcSalesmanID
@@ -602,7 +602,7 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_INVOICE
 
                 ' Whether the e-invoice applies is decided from the document date, not from the
                 ' run date.
-                If SmartCompanySystemSetting.IsEInvoiceMYSEffective(strDocumentDate) = True Then
+                If SmartCompanySystemSetting.IsEInvoiceMYSEffective(dtDocumentDate) = True Then
                     newAcCusInvoiceM.IsEnableEInvoiceMYS = "Y"
                 Else
                     newAcCusInvoiceM.IsEnableEInvoiceMYS = "N"
@@ -689,10 +689,10 @@ Public Class SmartIntegrationTaskRun_WELVIZO_IMPORT_CUS_INVOICE
                 newAcCusInvoiceM.EInvoiceValidationUUID_Original = String.Empty
                 newAcCusInvoiceM.EInvoiceCancelReason = String.Empty
 
-                newAcCusInvoiceM.EInvoiceDate = strDocumentDate
+                newAcCusInvoiceM.EInvoiceDate = dtDocumentDate
                 ' The date part comes from the CSV and the time of day from the clock when this
                 ' runs, because the CSV gives no time.
-                newAcCusInvoiceM.EInvoiceDateTime = New DateTime(strDocumentDate.Year, strDocumentDate.Month, strDocumentDate.Day, Now.Hour, Now.Minute, Now.Second)
+                newAcCusInvoiceM.EInvoiceDateTime = New DateTime(dtDocumentDate.Year, dtDocumentDate.Month, dtDocumentDate.Day, Now.Hour, Now.Minute, Now.Second)
                 newAcCusInvoiceM.EInvoiceIssuerDigitalSignature = String.Empty
                 newAcCusInvoiceM.AcEInvoiceCurrencyID = SmartCompanySystemSetting.AcCurrencyID
                 newAcCusInvoiceM.EInvoiceCurrencyRate = 1

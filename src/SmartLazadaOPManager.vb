@@ -2532,8 +2532,8 @@ Public Class SmartLazadaOPManager
             Dim pageNo As Integer = 0
             ' Cut to midnight and to 23:59:59. These values have Kind Unspecified, so "o" writes
             ' them without an offset, unlike the methods that relabel as Local.
-            Dim strCreatedFrom As Date = New DateTime(paramCreatedDate.Year, paramCreatedDate.Month, paramCreatedDate.Day)
-            Dim strCreatedTo As Date = New DateTime(currentToDate.Year, currentToDate.Month, currentToDate.Day, 23, 59, 59)
+            Dim dtCreatedFrom As Date = New DateTime(paramCreatedDate.Year, paramCreatedDate.Month, paramCreatedDate.Day)
+            Dim dtCreatedTo As Date = New DateTime(currentToDate.Year, currentToDate.Month, currentToDate.Day, 23, 59, 59)
             Dim resultObj As SmartLazadaOP_OrderAPI_GetOrders
 
             Dim SerializerSettings As New JsonSerializerSettings With {
@@ -2542,15 +2542,15 @@ Public Class SmartLazadaOPManager
             }
 
             ' Used only in the text of error messages.
-            Dim fromDateString As String = strCreatedFrom.ToString("yyyy-MM-dd")
-            Dim toDateString As String = strCreatedTo.ToString("yyyy-MM-dd")
+            Dim fromDateString As String = dtCreatedFrom.ToString("yyyy-MM-dd")
+            Dim toDateString As String = dtCreatedTo.ToString("yyyy-MM-dd")
 
             Do
 
                 '2 - Parameters
                 Dim Params As New Dictionary(Of String, String) From {
-                        {"created_after", strCreatedFrom.ToString("o")},
-                        {"created_before", strCreatedTo.ToString("o")},
+                        {"created_after", dtCreatedFrom.ToString("o")},
+                        {"created_before", dtCreatedTo.ToString("o")},
                         {"sort_by", "created_at"},
                         {"sort_direction", "ASC"},
                         {"limit", RecordsPerCall.ToString},
@@ -2639,13 +2639,13 @@ Public Class SmartLazadaOPManager
         Dim MyLazadaAPI As LazadaAPI = LazadaAPI.OrderAPI_GetOrders
         ' Midnight to 23:59:59 of that day. Both times are later relabelled as Local, so the
         ' machine's offset is appended.
-        Dim strCreatedFrom As Date = New DateTime(paramUpdatedDate.Year, paramUpdatedDate.Month, paramUpdatedDate.Day)
-        Dim strCreatedTo As Date = New DateTime(paramUpdatedDate.Year, paramUpdatedDate.Month, paramUpdatedDate.Day, 23, 59, 59)
+        Dim dtCreatedFrom As Date = New DateTime(paramUpdatedDate.Year, paramUpdatedDate.Month, paramUpdatedDate.Day)
+        Dim dtCreatedTo As Date = New DateTime(paramUpdatedDate.Year, paramUpdatedDate.Month, paramUpdatedDate.Day, 23, 59, 59)
 
         '2 - Parameters
         Dim Params As New Dictionary(Of String, String)
-        Params.Add("update_after", New DateTime(strCreatedFrom.Ticks, DateTimeKind.Local).ToString("o"))
-        Params.Add("update_before", New DateTime(strCreatedTo.Ticks, DateTimeKind.Local).ToString("o"))
+        Params.Add("update_after", New DateTime(dtCreatedFrom.Ticks, DateTimeKind.Local).ToString("o"))
+        Params.Add("update_before", New DateTime(dtCreatedTo.Ticks, DateTimeKind.Local).ToString("o"))
         Params.Add("sort_by", "created_at")
         Params.Add("sort_direction", "ASC")
 

@@ -325,7 +325,7 @@ Partial Public Class SmartSyncManager
                 ' 23:59:59, that window covers 8 calendar days. Convert.ToInt32 rounds a
                 ' fractional value to the nearest even integer.
                 Dim iSG_IFD As Integer = Convert.ToInt32((DRCrr("SG_InvoiceGeneratedFromDays") * -1))
-                Dim strFromDoDate As DateTime = Now.Date.AddDays(iSG_IFD)
+                Dim dtFromDoDate As DateTime = Now.Date.AddDays(iSG_IFD)
 
                 Dim dtCheck As New DataTable
                 ' A store already locked with IsLockGenerateCusInvoice = 'Y' is skipped for this
@@ -374,7 +374,7 @@ Partial Public Class SmartSyncManager
                         cmd.CommandTimeout = 600
                         cmd.Parameters.AddWithValue("@AcCompanyID", DRCrr("AcCompanyID").ToString)
                         cmd.Parameters.AddWithValue("@AcCalteVanStoreID", sgStoreM.AcCalteVanStoreID)
-                        cmd.Parameters.AddWithValue("@OrderDateFrom", strFromDoDate)
+                        cmd.Parameters.AddWithValue("@OrderDateFrom", dtFromDoDate)
                         ' The upper bound is the last second of today in local time, so orders
                         ' placed later today still fall inside the window.
                         cmd.Parameters.AddWithValue("@OrderDateTo", New Date(Now.Year, Now.Month, Now.Day, 23, 59, 59))

@@ -157,7 +157,7 @@ Partial Public Class SmartSyncManager
 
         ' This is taken once, before the loop, so every store is asked for orders up to the
         ' same moment, however long earlier stores take.
-        Dim strDownloadToDatetime As DateTime = DateTime.Now
+        Dim dDownloadToDatetime As DateTime = DateTime.Now
 
         Dim objDataTableForStoreMaster As New DataTable
         Dim strScriptForStoreMaster As String
@@ -204,7 +204,7 @@ Partial Public Class SmartSyncManager
 
             '' Check based on O2OEcom_OrderDownloadFromDays
             Dim intDwnlFromDays As Integer = Convert.ToInt32(objDataRow("O2OEcom_OrderDownloadFromDays") * -1) 'find past days before today, so the number need change to negative
-            ' The window runs from midnight N days before today up to strDownloadToDatetime,
+            ' The window runs from midnight N days before today up to dDownloadToDatetime,
             ' where N is O2OEcom_OrderDownloadFromDays taken from the first query's row. With
             ' N = 7 and a run at 14:00, orders added from today's date minus 7 days at 00:00
             ' up to 14:00 today are requested.
@@ -215,14 +215,14 @@ Partial Public Class SmartSyncManager
             ' re-read flag therefore only matters if it changed between the two reads. When it
             ' is not 'Y', the store is skipped and is not added to the returned list.
             If objDataRowForStockIDOrder("IsAutoDownloadOrders").ToString = "Y" Then ' Might use in Future
-                If objO2OEcomManager.GetOrdersByDateRange(dDwnlFromDate, strDownloadToDatetime, objO2OEcom_OrdersAPI_GetOrders, objO2OEcom_OrdersAPI_GetOrders_RequestMsg, objO2OEcom_OrdersAPI_GetOrders_ResponseMsg) Then
+                If objO2OEcomManager.GetOrdersByDateRange(dDwnlFromDate, dDownloadToDatetime, objO2OEcom_OrdersAPI_GetOrders, objO2OEcom_OrdersAPI_GetOrders_RequestMsg, objO2OEcom_OrdersAPI_GetOrders_ResponseMsg) Then
 
                     For Each objO2OEcom_OrdersAPI_GetOrders_Orders In objO2OEcom_OrdersAPI_GetOrders.data
                         ' The two range comparisons only run after IsDate has passed. Orders
                         ' whose date_added cannot be read as a date, or that fall outside the
                         ' requested window, are skipped without being written, even if the API
                         ' returned them.
-                        If IsDate(objO2OEcom_OrdersAPI_GetOrders_Orders.date_added) AndAlso objO2OEcom_OrdersAPI_GetOrders_Orders.date_added >= dDwnlFromDate AndAlso objO2OEcom_OrdersAPI_GetOrders_Orders.date_added <= strDownloadToDatetime Then
+                        If IsDate(objO2OEcom_OrdersAPI_GetOrders_Orders.date_added) AndAlso objO2OEcom_OrdersAPI_GetOrders_Orders.date_added >= dDwnlFromDate AndAlso objO2OEcom_OrdersAPI_GetOrders_Orders.date_added <= dDownloadToDatetime Then
 
                             ' The header row and all its product lines share this ID. It is
                             ' derived from company, store and store order ID.

@@ -20,7 +20,7 @@ Public Class CARSAPTaskRun_Import_Article_Characteristic_PROD
         ' task log.
         Dim strThisProcessStartDateTime As String = Now.ToString("yyyy-MM-dd HH:mm:ss.fff")
         ' Despite the prefix, this is an integer count of the articles requested.
-        Dim strSyncCount As Integer = 0
+        Dim intSyncCount As Integer = 0
         Dim strSyncFilename As String = String.Empty
 
 
@@ -62,7 +62,7 @@ Public Class CARSAPTaskRun_Import_Article_Characteristic_PROD
             pbarMaster.Position = 0
             For Each dr As DataRow In dtValidArticles.Rows
                 intArticleRecordsSynced += 1
-                strSyncCount += 1
+                intSyncCount += 1
                 Dim strArticleNo As String = dr("AcStockID").ToString()
                 ' This holds the current article so the Catch block can report which stock ID was
                 ' being processed when it failed.
@@ -168,7 +168,7 @@ Continue_Foreach:
                     Else
                         ' The counts logged are the number of articles requested, not the number
                         ' of rows saved.
-                        Me.AddToTaskLog(strThisProcessStartDateTime, strSyncCount, strSyncFilename, intTotalRecordsSynced, intTotalRecordsSynced, 0, String.Empty, String.Empty)
+                        Me.AddToTaskLog(strThisProcessStartDateTime, intSyncCount, strSyncFilename, intTotalRecordsSynced, intTotalRecordsSynced, 0, String.Empty, String.Empty)
 
                     End If
                 Else
@@ -176,11 +176,11 @@ Continue_Foreach:
                     DoAddLog(lblProgress.Text)
                     Application.DoEvents()
 
-                    Me.AddToTaskLog(strThisProcessStartDateTime, strSyncCount, strSyncFilename, 0, 0, 0, String.Empty, String.Empty)
+                    Me.AddToTaskLog(strThisProcessStartDateTime, intSyncCount, strSyncFilename, 0, 0, 0, String.Empty, String.Empty)
                 End If
 
             Else
-                Me.AddToTaskLog(strThisProcessStartDateTime, strSyncCount, strSyncFilename, 0, 0, 0, String.Empty, String.Empty)
+                Me.AddToTaskLog(strThisProcessStartDateTime, intSyncCount, strSyncFilename, 0, 0, 0, String.Empty, String.Empty)
             End If
 
             lblProgress.Text = "Process completed."

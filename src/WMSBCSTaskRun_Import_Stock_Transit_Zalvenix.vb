@@ -348,7 +348,7 @@ Public Class WMSBCSTaskRun_Import_Stock_Transit_Zalvenix : Inherits WMSBCSTaskBa
     ''' existing and the file is rejected as a duplicate.
     ''' </summary>
     Private Function IsRecordExist(paramDocNum As String) As Boolean
-        Dim strResult As Boolean = True
+        Dim blnResult As Boolean = True
         Try
             Using daHeader As SqlDataAdapter = New SqlDataAdapter("SELECT 1 AS Result FROM AcStockTransitM WHERE AcStockTransitMID = @AcStockTransitMID", myConnection)
                 daHeader.SelectCommand.CommandType = CommandType.Text
@@ -356,12 +356,12 @@ Public Class WMSBCSTaskRun_Import_Stock_Transit_Zalvenix : Inherits WMSBCSTaskBa
                 Dim dtHeader As DataTable = New DataTable
                 daHeader.Fill(dtHeader)
                 If dtHeader.Rows.Count = 0 Then
-                    strResult = False
+                    blnResult = False
                 End If
             End Using
         Catch ex As Exception
         End Try
-        Return strResult
+        Return blnResult
     End Function
 
     ''' <summary>

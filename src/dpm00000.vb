@@ -14,7 +14,7 @@ Public Class dpm00000
         MailBee.Global.LicenseKey = "YOUR_MAILBEE_LICENSE_KEY"
     End Sub
 
-    Private Sub cli00000_Load(sender As Object, e As EventArgs) Handles Me.Load
+    Private Sub dpm00000_Load(sender As Object, e As EventArgs) Handles Me.Load
 
         DefaultBarAndDockingController1.Controller.LookAndFeel.SkinName = "Office 2016 Black"
         ' Replaces the designer title so the window shows the current version and build.

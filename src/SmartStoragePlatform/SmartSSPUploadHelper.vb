@@ -577,7 +577,7 @@ Namespace SmartStoragePlatform
             Dim tnTrashedAt As String
             Dim tnVerified As Boolean
             Dim sspEntry As SspFileEntry
-            Dim strTransitionCount As Integer
+            Dim intTransitionCount As Integer
             For Each tnEntryID In liveEntryIDs
                 tnGone = False
                 tnTrashedAt = String.Empty
@@ -655,9 +655,9 @@ Namespace SmartStoragePlatform
                     End If
                 Next
                 'persist a rotated token every 200 entries
-                strTransitionCount += 1
-                If strTransitionCount >= 200 Then
-                    strTransitionCount = 0
+                intTransitionCount += 1
+                If intTransitionCount >= 200 Then
+                    intTransitionCount = 0
                     PersistTokenIfChanged()
                 End If
             Next

@@ -258,8 +258,7 @@ Namespace Global.DevExpress.XtraGrid
             Dim myEdit As RepositoryItem = paramColumn.ColumnEdit
             Dim myColumn As DataGridViewColumn
             If TypeOf myEdit Is RepositoryItemCheckEdit Then
-                Dim myCheck As RepositoryItemCheckEdit = DirectCast(myEdit, RepositoryItemCheckEdit)
-                myColumn = New DataGridViewCheckBoxColumn() With {.CellTemplate = New CheckEditCell(myCheck)}
+                myColumn = New DataGridViewCheckBoxColumn() With {.CellTemplate = New CheckEditCell(DirectCast(myEdit, RepositoryItemCheckEdit))}
             ElseIf TypeOf myEdit Is RepositoryItemComboBox Then
                 Dim myCombo As RepositoryItemComboBox = DirectCast(myEdit, RepositoryItemComboBox)
                 Dim myComboColumn As New DataGridViewComboBoxColumn() With {.MaxDropDownItems = Math.Max(1, Math.Min(100, myCombo.DropDownRows))}

@@ -447,18 +447,18 @@ Public Class SmartCalteVanERPHelper
             End If
 
             Dim iBatchID As Integer = 0
-            pbarMaster.Properties.Maximum = SQLCommandList.Count * 50
+            pbarMaster.Properties.Maximum = SQLCommandList.Count * ItemSync
 
             For Each sqlCMD As String In SQLCommandList
                 pbarMaster.Position = iBatchID
-                lblProgress.Text = $"Saving from CalteVan ERP [{myStore.AcCalteVanERPStoreDesc}] item details [{iBatchID}/{SQLCommandList.Count * 50}]..."
+                lblProgress.Text = $"Saving from CalteVan ERP [{myStore.AcCalteVanERPStoreDesc}] item details [{iBatchID}/{SQLCommandList.Count * ItemSync}]..."
                 Application.DoEvents()
 
                 Dim myUpsert As New System.Data.SqlClient.SqlCommand(sqlCMD, paramConnection)
                 myUpsert.CommandType = System.Data.CommandType.Text
                 myUpsert.CommandTimeout = 600
                 myUpsert.ExecuteNonQuery()
-                iBatchID += 50
+                iBatchID += ItemSync
             Next
             SQLCommandList.Clear()
 
@@ -863,11 +863,11 @@ Public Class SmartCalteVanERPHelper
             End If
 
             Dim iBatchID As Integer = 0
-            pbarMaster.Properties.Maximum = SQLCommandList.Count * 50
+            pbarMaster.Properties.Maximum = SQLCommandList.Count * OrderPerSync
 
             For Each sqlCMD As String In SQLCommandList
                 pbarMaster.Position = iBatchID
-                lblProgress.Text = $"Saving {myStore.AcCalteVanERPStoreDesc} orders details for {currentStartDate.ToString("dd/MM/yyyy")} to {dOrderDateTo.ToString("dd/MM/yyyy")} [{iBatchID}/{SQLCommandList.Count * 50}]..."
+                lblProgress.Text = $"Saving {myStore.AcCalteVanERPStoreDesc} orders details for {currentStartDate.ToString("dd/MM/yyyy")} to {dOrderDateTo.ToString("dd/MM/yyyy")} [{iBatchID}/{SQLCommandList.Count * OrderPerSync}]..."
                 Application.DoEvents()
 
                 Dim myUpsert As New System.Data.SqlClient.SqlCommand(sqlCMD, paramConnection)
@@ -875,7 +875,7 @@ Public Class SmartCalteVanERPHelper
                 myUpsert.CommandTimeout = 600
                 myUpsert.ExecuteNonQuery()
 
-                iBatchID += 50
+                iBatchID += OrderPerSync
             Next
             SQLCommandList.Clear()
         Catch ex As Exception

@@ -276,11 +276,11 @@ Partial Public Class SmartSyncManager
 
 				' The bar is scaled at 50 per batch, the nominal batch size. For example, 3
 				' batches give a maximum of 150 with positions 0, 50 and 100.
-				pbarMaster.Properties.Maximum = listSQL.Count * 50
+				pbarMaster.Properties.Maximum = listSQL.Count * iMaxCount
 
 				For Each strSQL As String In listSQL
 					pbarMaster.Position = iExecuteCounter
-					lblProgress.Text = $"Saving {objCalteVanERPStore.AcCalteVanERPStoreDesc} orders details for {dtFromDate.ToString("dd/MM/yyyy")} to {dtNow.ToString("dd/MM/yyyy")} [{iExecuteCounter}/{listSQL.Count * 50}]..."
+					lblProgress.Text = $"Saving {objCalteVanERPStore.AcCalteVanERPStoreDesc} orders details for {dtFromDate.ToString("dd/MM/yyyy")} to {dtNow.ToString("dd/MM/yyyy")} [{iExecuteCounter}/{listSQL.Count * iMaxCount}]..."
 					Application.DoEvents()
 					Using objCmd As New SqlClient.SqlCommand(strSQL, paramConnection)
 						objCmd.CommandType = CommandType.Text
@@ -288,7 +288,7 @@ Partial Public Class SmartSyncManager
 						objCmd.CommandTimeout = 600
 						objCmd.ExecuteNonQuery()
 					End Using
-					iExecuteCounter += 50
+					iExecuteCounter += iMaxCount
 				Next
 				listSQL.Clear()
 			Catch ex As Exception

@@ -20,7 +20,7 @@ Public Class CARSAPTaskRun_Import_Site_Master
 
     '' Inherited Class Must Override the DoSyncData Method
     Public Sub New()
-        Me.AcCARSAPTaskMID = CARSAPTaskEnum.CARING_IMPORT_ARTICLE
+        Me.AcCARSAPTaskMID = CARSAPTaskEnum.CARING_IMPORT_SITE_MASTER
     End Sub
 
     Protected Overrides Sub DoSyncData()

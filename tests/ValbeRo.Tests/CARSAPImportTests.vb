@@ -2,7 +2,7 @@ Imports System.Collections.Generic
 Imports System.Text
 
 ''' <summary>
-''' The SAP import runs that need no SOAP service: the article delta import through its task
+''' The SAP import runs that need no SOAP service: the article delta and site master imports through their task
 ''' manager, and the characteristic delta import with no edited article, against a scripted
 ''' database.
 ''' </summary>
@@ -22,6 +22,16 @@ Public Class CARSAPImportTests
 
             Dim strLog As String = myDb.Requests.Last(Function(r) r.StartsWith("pfSetAcCARSAPProjectTaskAsProcessLog"))
             Assert.Equal("CARING_IMPORT_ARTICLE_DELTA", JobTestData.ValueOf(strLog, "AcCARSAPTaskMID"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SiteMaster_LogsItsRunUnderTheSiteMasterTask()
+        Using myDb As New ScriptedDatabase()
+            Assert.True(NewManager(myDb, JobTestData.NewFolder()).DoTask_CARING_IMPORT_SITE_MASTER())
+
+            Dim strLog As String = myDb.Requests.Last(Function(r) r.StartsWith("pfSetAcCARSAPProjectTaskAsProcessLog"))
+            Assert.Equal("CARING_IMPORT_SITE_MASTER", JobTestData.ValueOf(strLog, "AcCARSAPTaskMID"))
         End Using
     End Sub
 

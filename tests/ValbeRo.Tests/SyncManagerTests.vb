@@ -8,7 +8,7 @@ Imports Newtonsoft.Json.Linq
 ''' SmartSyncManager's file and price upload jobs (Sync_Shopee_Quantity_From_Excel,
 ''' SHOPPE2GO_Upload_New_Price_Products) on plain data that has a gap in it: the run reports the
 ''' row it cannot use and goes on. And the invoice generation's store lock, which a failed pass
-''' must clear.
+''' must clear, and the scheduled e-mail and WhatsApp runs, which report success when nothing fails.
 ''' </summary>
 Public Class SyncManagerTests
 
@@ -139,6 +139,20 @@ Public Class SyncManagerTests
             Assert.Equal("ITEM-1", CStr(myBody.SelectToken("menuEntities[0].id")))
             Assert.Equal(5, CInt(myBody.SelectToken("menuEntities[0].maxStock")))
             Assert.Null(myBody.SelectToken("menuEntities[0].price"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ScheduledEmailsAndWhatsapp_ARunWithNothingFailing_ReportsSuccess()
+        Using myDb As New ScriptedDatabase(), myProcessor As New SmartTaskProcessor()
+            ' The pending lists are read and hold no schedule due now, so no schedule can fail.
+            myDb.Answer("EXEC pfGetPendingScheduledEmail @", JobTestData.NewTable("AcCompanyID,AcEmailScheduleMID,ScheduleDateTime,ReportTitle,EnableEmailSendWithEmptyData"))
+            myDb.Answer("EXEC pfGetPendingScheduledWhatsapp @", JobTestData.NewTable("AcCompanyID,AcWhatsappScheduleMID,ScheduleDateTime,ReportTitle"))
+            Dim mySync As SmartSyncManager = NewSyncManager(myProcessor, myDb)
+
+            Assert.True(mySync.DoProcess_Send_Scheduled_Emails())
+            Assert.True(mySync.DoProcess_Send_Scheduled_Whatsapp())
+            Assert.Equal(String.Empty, mySync.SyncErrorLog.ToString())
         End Using
     End Sub
 

@@ -20,10 +20,9 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
 
     End Sub
     ''' <summary>
-    ''' Both calls are Async Sub, so DoSyncData does not wait for either one. The consolidated run
-    ''' starts as soon as the first method reaches an Await that has not completed, such as DoLogin.
-    ''' From then on the two runs can interleave on the UI thread, and both write to lblProgress and
-    ''' the sync log.
+    ''' Each run waits for its service calls, so the consolidated run starts after the documents run
+    ''' ends, and DoSyncData returns after both have finished. Both write to lblProgress and the sync
+    ''' log.
     ''' </summary>
     Protected Overrides Sub DoSyncData()
         MyBase.DoSyncData()
@@ -111,7 +110,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
     ''' reasons, and saves each step. A signing failure skips only its row, and any other exception
     ''' that reaches the outer Catch ends the whole run.
     ''' </summary>
-    Private Async Sub DoGetSubmissionEInvoice()
+    Private Sub DoGetSubmissionEInvoice()
         lblProgress.Text = $"Processing Get Submission E-Invoice..."
         DoAddLog_InvokeIfRequired(lblProgress.Text)
         System.Windows.Forms.Application.DoEvents()
@@ -156,7 +155,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
             ' signing step below finds the current file. The return value is not used.
             DoExtractSoftCertFile(myEInvoiceApiManager)
 
-            Await myEInvoiceApiManager.DoLogin()
+            Task.Run(Function() myEInvoiceApiManager.DoLogin()).GetAwaiter().GetResult()
 
             ' If the manager is not ready or login failed, the method ends here. It then writes no
             ' rows, no task log and no failure status.
@@ -287,7 +286,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
                             myTransaction.EInvoiceSubmissionRequestBy = logActionBy
                             myTransaction.EInvoiceSubmissionResponseBy = "MyInvois API"
 
-                            Dim myResponse = Await myEInvoiceApiManager.myAPIClient.SubmitDocument(mySubmitDocumentRequest)
+                            Dim myResponse = Task.Run(Function() myEInvoiceApiManager.myAPIClient.SubmitDocument(mySubmitDocumentRequest)).GetAwaiter().GetResult()
 
                             myTransaction.EInvoiceProcessEndDate = Now
                             myTransaction.EInvoiceSubmissionResponseDate = Now
@@ -488,7 +487,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
                                 myTransaction.EInvoiceGetSubmissionRequestBy = logActionBy
                                 myTransaction.EInvoiceGetSubmissionResponseBy = "MyInvois API"
 
-                                Dim myResponse = Await myEInvoiceApiManager.myAPIClient.GetSubmission(myTransaction.EInvoiceSubmissionUUID)
+                                Dim myResponse = Task.Run(Function() myEInvoiceApiManager.myAPIClient.GetSubmission(myTransaction.EInvoiceSubmissionUUID)).GetAwaiter().GetResult()
 
                                 myTransaction.EInvoiceProcessEndDate = Now
                                 myTransaction.EInvoiceGetSubmissionResponseDate = Now
@@ -630,7 +629,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
 
                                             Try
 
-                                                Dim myResponse2 = Await myEInvoiceApiManager.myAPIClient.GetDocumentDetails(documentSummary.uuid)
+                                                Dim myResponse2 = Task.Run(Function() myEInvoiceApiManager.myAPIClient.GetDocumentDetails(documentSummary.uuid)).GetAwaiter().GetResult()
                                                 If myResponse2.IsSuccessStatusCode = True Then
                                                     ' On a successful details call, the log is cleared
                                                     ' so that the stored process log holds the
@@ -666,7 +665,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
                                     ' loop moves on.
                                     If myResponse.Data.documentSummary.Count = 0 Then
                                         logTransMessage.AppendLine("Get Submission get success response, but with empty document summary returned.")
-                                        Await System.Threading.Tasks.Task.Delay(3000)
+                                        System.Threading.Tasks.Task.Delay(3000).Wait()
                                         Continue For
                                     End If
                                     logTransMessage.AppendLine("Get Submission get success response.")
@@ -781,7 +780,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
 
                         ' This pause is skipped only when Exit For or Continue For left the pass.
                         ' It still runs after the third attempt.
-                        Await System.Threading.Tasks.Task.Delay(3000)
+                        System.Threading.Tasks.Task.Delay(3000).Wait()
 
                     Next
 
@@ -796,7 +795,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
                             DoAddLog_InvokeIfRequired(lblProgress.Text)
                             System.Windows.Forms.Application.DoEvents()
 
-                            Dim myResponse2 = Await myEInvoiceApiManager.myAPIClient.GetDocumentDetails(myTransaction.EInvoiceValidationUUID)
+                            Dim myResponse2 = Task.Run(Function() myEInvoiceApiManager.myAPIClient.GetDocumentDetails(myTransaction.EInvoiceValidationUUID)).GetAwaiter().GetResult()
                             If myResponse2.IsSuccessStatusCode = True Then
                                 ' A successful fetch replaces the whole log again, so only the
                                 ' latest set of reasons is saved through the update below.
@@ -862,7 +861,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
     ''' for consolidated invoices, using the consolidate lookups and the ConsolidateM update
     ''' procedures.
     ''' </summary>
-    Private Async Sub DoGetSubmissionEInvoiceConsolidateInvoice()
+    Private Sub DoGetSubmissionEInvoiceConsolidateInvoice()
         lblProgress.Text = $"Processing Get Submission E-Invoice Consolidate Invoices..."
         DoAddLog_InvokeIfRequired(lblProgress.Text)
         System.Windows.Forms.Application.DoEvents()
@@ -917,7 +916,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
             ' ignored.
             DoExtractSoftCertFile(myEInvoiceApiManager)
 
-            Await myEInvoiceApiManager.DoLogin()
+            Task.Run(Function() myEInvoiceApiManager.DoLogin()).GetAwaiter().GetResult()
 
             ' A failed or unusable login ends the consolidated run silently. No task log entry is
             ' added.
@@ -1047,7 +1046,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
                             myTransaction.EInvoiceSubmissionRequestBy = logActionBy
                             myTransaction.EInvoiceSubmissionResponseBy = "MyInvois API"
 
-                            Dim myResponse = Await myEInvoiceApiManager.myAPIClient.SubmitDocument(mySubmitDocumentRequest)
+                            Dim myResponse = Task.Run(Function() myEInvoiceApiManager.myAPIClient.SubmitDocument(mySubmitDocumentRequest)).GetAwaiter().GetResult()
 
                             myTransaction.EInvoiceProcessEndDate = Now
                             myTransaction.EInvoiceSubmissionResponseDate = Now
@@ -1238,7 +1237,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
                                 myTransaction.EInvoiceGetSubmissionRequestBy = logActionBy
                                 myTransaction.EInvoiceGetSubmissionResponseBy = "MyInvois API"
 
-                                Dim myResponse = Await myEInvoiceApiManager.myAPIClient.GetSubmission(myTransaction.EInvoiceSubmissionUUID)
+                                Dim myResponse = Task.Run(Function() myEInvoiceApiManager.myAPIClient.GetSubmission(myTransaction.EInvoiceSubmissionUUID)).GetAwaiter().GetResult()
 
                                 myTransaction.EInvoiceProcessEndDate = Now
                                 myTransaction.EInvoiceGetSubmissionResponseDate = Now
@@ -1371,7 +1370,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
 
                                             Try
 
-                                                Dim myResponse2 = Await myEInvoiceApiManager.myAPIClient.GetDocumentDetails(documentSummary.uuid)
+                                                Dim myResponse2 = Task.Run(Function() myEInvoiceApiManager.myAPIClient.GetDocumentDetails(documentSummary.uuid)).GetAwaiter().GetResult()
                                                 If myResponse2.IsSuccessStatusCode = True Then
                                                     ' Clearing here replaces the accumulated submit and
                                                     ' poll messages with the validation reasons. This
@@ -1404,7 +1403,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
                                     ' this attempt.
                                     If myResponse.Data.documentSummary.Count = 0 Then
                                         logTransMessage.AppendLine("Get Submission get success response, but with empty document summary returned.")
-                                        Await System.Threading.Tasks.Task.Delay(3000)
+                                        System.Threading.Tasks.Task.Delay(3000).Wait()
                                         Continue For
                                     End If
                                     logTransMessage.AppendLine("Get Submission get success response.")
@@ -1514,7 +1513,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
 
                         ' A pause of 3000 ms also follows the last attempt unless a terminal
                         ' status exited first.
-                        Await System.Threading.Tasks.Task.Delay(3000)
+                        System.Threading.Tasks.Task.Delay(3000).Wait()
 
                     Next
 
@@ -1528,7 +1527,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
                             DoAddLog_InvokeIfRequired(lblProgress.Text)
                             System.Windows.Forms.Application.DoEvents()
 
-                            Dim myResponse2 = Await myEInvoiceApiManager.myAPIClient.GetDocumentDetails(myTransaction.EInvoiceValidationUUID)
+                            Dim myResponse2 = Task.Run(Function() myEInvoiceApiManager.myAPIClient.GetDocumentDetails(myTransaction.EInvoiceValidationUUID)).GetAwaiter().GetResult()
                             If myResponse2.IsSuccessStatusCode = True Then
                                 logTransMessage.Clear()
                                 logTransMessage.AppendLine($"Invalid reasons:")

@@ -25,9 +25,9 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
     End Sub
 
     ''' <summary>
-    ''' Documents run first, then consolidated invoices. Both are Async Sub, so each call returns
-    ''' here at its first pending Await and neither is awaited. The consolidated pass can therefore
-    ''' begin before the documents pass ends, and this method returns before either has finished.
+    ''' Documents run first, then consolidated invoices. Each pass waits for its service calls, so
+    ''' the consolidated pass begins after the documents pass ends, and this method returns after
+    ''' both have finished.
     ''' </summary>
     Protected Overrides Sub DoSyncData()
         MyBase.DoSyncData()
@@ -96,7 +96,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
     ''' Processes every document pending submission for the company, one at a time. Only an
     ''' exception that escapes the per-document stages stops the rest of the pass.
     ''' </summary>
-    Private Async Sub DoSubmitEInvoice()
+    Private Sub DoSubmitEInvoice()
         lblProgress.Text = $"Processing Submit E-Invoice..."
         DoAddLog_InvokeIfRequired(lblProgress.Text)
         ' Pumps pending window messages so the label repaints between steps.
@@ -152,7 +152,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
             ' Runs before login on every pass, and its return value is not checked. The file name
             ' it writes is the one passed to GenerateDocumentWithDigitalSignature below.
             DoExtractSoftCertFile(myEInvoiceApiManager)
-            Await myEInvoiceApiManager.DoLogin()
+            Task.Run(Function() myEInvoiceApiManager.DoLogin()).GetAwaiter().GetResult()
 
             ' When the manager isn't ready or login fails, the pass ends with no task log row, no
             ' completion message and no change to SyncStatus.
@@ -303,7 +303,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                                 SmartEInvoiceTransaction.EInvoiceSubmissionRequestBy = myLogProcessBy
                                 SmartEInvoiceTransaction.EInvoiceSubmissionResponseBy = "MyInvois API"
 
-                                Dim mySubmissionResponse = Await myEInvoiceApiManager.myAPIClient.SubmitDocument(docs)
+                                Dim mySubmissionResponse = Task.Run(Function() myEInvoiceApiManager.myAPIClient.SubmitDocument(docs)).GetAwaiter().GetResult()
 
                                 SmartEInvoiceTransaction.EInvoiceProcessEndDate = Now
                                 SmartEInvoiceTransaction.EInvoiceSubmissionResponseDate = Now
@@ -498,7 +498,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                                     SmartEInvoiceTransaction.EInvoiceGetSubmissionRequestBy = myLogProcessBy
                                     SmartEInvoiceTransaction.EInvoiceGetSubmissionResponseBy = "MyInvois API"
 
-                                    Dim SubmissionRes = Await myEInvoiceApiManager.myAPIClient.GetSubmission(SmartEInvoiceTransaction.EInvoiceSubmissionUUID)
+                                    Dim SubmissionRes = Task.Run(Function() myEInvoiceApiManager.myAPIClient.GetSubmission(SmartEInvoiceTransaction.EInvoiceSubmissionUUID)).GetAwaiter().GetResult()
 
                                     SmartEInvoiceTransaction.EInvoiceProcessEndDate = Now
                                     SmartEInvoiceTransaction.EInvoiceGetSubmissionResponseDate = Now
@@ -629,7 +629,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                                             If docSummary.status = "Invalid" Then
                                                 ' Get Document Details
                                                 Try
-                                                    Dim DocumentDetailsRes = Await myEInvoiceApiManager.myAPIClient.GetDocumentDetails(docSummary.uuid)
+                                                    Dim DocumentDetailsRes = Task.Run(Function() myEInvoiceApiManager.myAPIClient.GetDocumentDetails(docSummary.uuid)).GetAwaiter().GetResult()
 
                                                     If DocumentDetailsRes.IsSuccessStatusCode Then
 
@@ -669,7 +669,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                                             ' Continue For still runs the Finally update. It skips
                                             ' the exit check and the pause below, so the 3000 ms
                                             ' pause is taken here before the next attempt.
-                                            Await System.Threading.Tasks.Task.Delay(3000)
+                                            System.Threading.Tasks.Task.Delay(3000).Wait()
                                             Continue For
                                         Else
                                             logMessage.AppendLine("Get Submission get success response.")
@@ -772,7 +772,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                                 ' above sent no request at all. A document that never reaches
                                 ' those states waits 3 × 3000 = 9000 ms without blocking the
                                 ' thread.
-                                Await System.Threading.Tasks.Task.Delay(3000)
+                                System.Threading.Tasks.Task.Delay(3000).Wait()
                             End If
                         Next
 
@@ -789,7 +789,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                                 DoAddLog_InvokeIfRequired(lblProgress.Text)
                                 Application.DoEvents()
 
-                                Dim DocumentDetailsRes = Await myEInvoiceApiManager.myAPIClient.GetDocumentDetails(SmartEInvoiceTransaction.EInvoiceValidationUUID)
+                                Dim DocumentDetailsRes = Task.Run(Function() myEInvoiceApiManager.myAPIClient.GetDocumentDetails(SmartEInvoiceTransaction.EInvoiceValidationUUID)).GetAwaiter().GetResult()
 
                                 If DocumentDetailsRes.IsSuccessStatusCode Then
 
@@ -868,7 +868,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
     ''' first, records are found by number without a location, and no MatchDocumentAs table is
     ''' loaded.
     ''' </summary>
-    Private Async Sub DoSubmitEInvoiceConsolidateInvoice()
+    Private Sub DoSubmitEInvoiceConsolidateInvoice()
         lblProgress.Text = $"Processing Submit E-Invoice Consolidate Invoices..."
         DoAddLog_InvokeIfRequired(lblProgress.Text)
         Application.DoEvents()
@@ -920,7 +920,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
             Application.DoEvents()
 
             DoExtractSoftCertFile(myEInvoiceApiManager)
-            Await myEInvoiceApiManager.DoLogin()
+            Task.Run(Function() myEInvoiceApiManager.DoLogin()).GetAwaiter().GetResult()
 
             If myEInvoiceApiManager.IsReadyToUse AndAlso myEInvoiceApiManager.IsLoginSuccess Then
 
@@ -1050,7 +1050,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                                 SmartEInvoiceTransaction.EInvoiceSubmissionRequestBy = myLogProcessBy
                                 SmartEInvoiceTransaction.EInvoiceSubmissionResponseBy = "MyInvois API"
 
-                                Dim mySubmissionResponse = Await myEInvoiceApiManager.myAPIClient.SubmitDocument(docs)
+                                Dim mySubmissionResponse = Task.Run(Function() myEInvoiceApiManager.myAPIClient.SubmitDocument(docs)).GetAwaiter().GetResult()
 
                                 SmartEInvoiceTransaction.EInvoiceProcessEndDate = Now
                                 SmartEInvoiceTransaction.EInvoiceSubmissionResponseDate = Now
@@ -1227,7 +1227,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                                     SmartEInvoiceTransaction.EInvoiceGetSubmissionRequestBy = myLogProcessBy
                                     SmartEInvoiceTransaction.EInvoiceGetSubmissionResponseBy = "MyInvois API"
 
-                                    Dim SubmissionRes = Await myEInvoiceApiManager.myAPIClient.GetSubmission(SmartEInvoiceTransaction.EInvoiceSubmissionUUID)
+                                    Dim SubmissionRes = Task.Run(Function() myEInvoiceApiManager.myAPIClient.GetSubmission(SmartEInvoiceTransaction.EInvoiceSubmissionUUID)).GetAwaiter().GetResult()
 
                                     SmartEInvoiceTransaction.EInvoiceProcessEndDate = Now
                                     SmartEInvoiceTransaction.EInvoiceGetSubmissionResponseDate = Now
@@ -1335,7 +1335,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                                             If docSummary.status = "Invalid" Then
                                                 ' Get Document Details
                                                 Try
-                                                    Dim DocumentDetailsRes = Await myEInvoiceApiManager.myAPIClient.GetDocumentDetails(docSummary.uuid)
+                                                    Dim DocumentDetailsRes = Task.Run(Function() myEInvoiceApiManager.myAPIClient.GetDocumentDetails(docSummary.uuid)).GetAwaiter().GetResult()
 
                                                     If DocumentDetailsRes.IsSuccessStatusCode Then
 
@@ -1371,7 +1371,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                                             logMessage.AppendLine("Get Submission get success response, but with empty document summary returned.")
                                             ' Still runs the Finally update; the 3000 ms pause is
                                             ' taken here before the next attempt.
-                                            Await System.Threading.Tasks.Task.Delay(3000)
+                                            System.Threading.Tasks.Task.Delay(3000).Wait()
                                             Continue For
                                         Else
                                             logMessage.AppendLine("Get Submission get success response.")
@@ -1463,7 +1463,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                             Else
                                 ' Also runs when no request was sent, so a record that never
                                 ' reaches Valid or Invalid waits 3 × 3000 = 9000 ms.
-                                Await System.Threading.Tasks.Task.Delay(3000)
+                                System.Threading.Tasks.Task.Delay(3000).Wait()
                             End If
                         Next
 
@@ -1478,7 +1478,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                                 DoAddLog_InvokeIfRequired(lblProgress.Text)
                                 Application.DoEvents()
 
-                                Dim DocumentDetailsRes = Await myEInvoiceApiManager.myAPIClient.GetDocumentDetails(SmartEInvoiceTransaction.EInvoiceValidationUUID)
+                                Dim DocumentDetailsRes = Task.Run(Function() myEInvoiceApiManager.myAPIClient.GetDocumentDetails(SmartEInvoiceTransaction.EInvoiceValidationUUID)).GetAwaiter().GetResult()
 
                                 If DocumentDetailsRes.IsSuccessStatusCode Then
 

@@ -382,6 +382,29 @@ Public Class EmailAndEInvoiceTests
             End Sub)
     End Sub
 
+    <Fact>
+    Public Sub EInvoiceSubmitAndGetSubmission_WriteTheRunRecordAfterBothPassesEnd()
+        DoRunAsOnUiThread(
+            Sub()
+                For Each strJob As String In {"SUBMIT", "GET_SUBMISSION"}
+                    Using myDb As New ScriptedDatabase(), myService As JobHttpSink = NewMyInvois(Function(r) Tuple.Create(404, ""))
+                        myDb.Answer("pfGetAcEInvoiceStoreForEInvoiceProcess", NewEInvoiceStore(myService.BaseUrl))
+
+                        Dim myManager As SmartEInvoiceTaskManager = NewEInvoiceManager(myDb)
+                        Assert.True(If(strJob = "SUBMIT", myManager.DoTask_EINVOICE_DOCUMENTS_SUBMIT(), myManager.DoTask_EINVOICE_DOCUMENTS_GET_SUBMISSION()))
+
+                        ' Nothing is pumped: both passes (the consolidated one logs in and lists its
+                        ' pending invoices last) have ended before the run record is written.
+                        Dim myRequests As List(Of String) = myDb.Requests
+                        Dim intConsolidated As Integer = myRequests.FindIndex(Function(r) r.Contains("pfGetEInvoiceTransactionConsolidateInvoiceForPendingSubmission"))
+                        Assert.InRange(intConsolidated, 0, myRequests.Count - 2)
+                        Assert.Equal(myRequests.Count - 1, myRequests.FindIndex(Function(r) r.Contains("pfSetAcEInvoiceProjectTaskAsProcessLog")))
+                        Assert.Equal(2, myService.Requests.Where(Function(r) r.StartsWith("POST /connect/token")).Count())
+                    End Using
+                Next
+            End Sub)
+    End Sub
+
     ''' <summary>
     ''' Runs paramTest with this thread standing in for the program's UI thread (JobUiContext), then
     ''' removes what the job wrote under paramOutputFolder.

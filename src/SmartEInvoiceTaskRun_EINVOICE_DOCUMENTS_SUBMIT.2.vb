@@ -108,7 +108,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
     ''' writes its own row update. Any exception that escapes the document loop ends the pass and is
     ''' reported as a login failure.
     ''' </summary>
-    Private Async Sub DoSubmitEInvoice()
+    Private Sub DoSubmitEInvoice()
         lblProgress.Text = String.Format("Processing Submit E-Invoice...")
         ' DoEvents lets the form repaint the label between blocking steps.
         Call DoAddLog_InvokeIfRequired(lblProgress.Text)
@@ -157,7 +157,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
             DoExtractSoftCertFile(myEInvoiceApiManager)
             ' If the manager is not ready or login fails, the If below skips every document. No
             ' task-log entry is written and the sync status is not changed.
-            Await myEInvoiceApiManager.DoLogin
+            Task.Run(Function() myEInvoiceApiManager.DoLogin).GetAwaiter().GetResult()
 
             If myEInvoiceApiManager.IsReadyToUse AndAlso myEInvoiceApiManager.IsLoginSuccess Then
                 ' The pending list is read once, after login. Rows added during the pass wait for
@@ -280,7 +280,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                                 myTransaction.EInvoiceSubmissionRequestBy = taskRunUpdateBy
                                 myTransaction.EInvoiceSubmissionResponseBy = "MyInvois API"
 
-                                Dim submitDocumentResponse = Await myEInvoiceApiManager.myAPIClient.SubmitDocument(mySubmitDocumentRequest)
+                                Dim submitDocumentResponse = Task.Run(Function() myEInvoiceApiManager.myAPIClient.SubmitDocument(mySubmitDocumentRequest)).GetAwaiter().GetResult()
                                 myTransaction.EInvoiceProcessEndDate = Now
                                 myTransaction.EInvoiceSubmissionResponseDate = Now
 
@@ -454,7 +454,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
 
                                 ' The submission UUID comes either from this run's submit response
                                 ' or from the loaded row when submission was skipped.
-                                Dim myGetSubmissionResponse = Await myEInvoiceApiManager.myAPIClient.GetSubmission(myTransaction.EInvoiceSubmissionUUID)
+                                Dim myGetSubmissionResponse = Task.Run(Function() myEInvoiceApiManager.myAPIClient.GetSubmission(myTransaction.EInvoiceSubmissionUUID)).GetAwaiter().GetResult()
                                 myTransaction.EInvoiceProcessEndDate = Now
                                 myTransaction.EInvoiceGetSubmissionResponseDate = Now
 
@@ -592,7 +592,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                                         ' text.
                                         If mySubmissionDocument.status = "Invalid" Then
                                             Try
-                                                Dim getDocumentDetailsResponse = Await myEInvoiceApiManager.myAPIClient.GetDocumentDetails(mySubmissionDocument.uuid)
+                                                Dim getDocumentDetailsResponse = Task.Run(Function() myEInvoiceApiManager.myAPIClient.GetDocumentDetails(mySubmissionDocument.uuid)).GetAwaiter().GetResult()
 
                                                 If getDocumentDetailsResponse.IsSuccessStatusCode Then
                                                     ' Clear drops every earlier submit and poll line, so
@@ -725,8 +725,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                             Exit For
                         End If
 
-                        ' The 3000 ms wait is awaited, so the thread is not blocked meanwhile.
-                        Await System.Threading.Tasks.Task.Delay(3000)
+                        ' The pass waits 3000 ms before the next poll.
+                        System.Threading.Tasks.Task.Delay(3000).Wait()
                     Next
 
                     ' This runs for every document that polling found Invalid; a rejection or an
@@ -738,7 +738,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                             Call DoAddLog_InvokeIfRequired(lblProgress.Text)
                             Application.DoEvents()
 
-                            Dim getDocumentDetailsResponse = Await myEInvoiceApiManager.myAPIClient.GetDocumentDetails(myTransaction.EInvoiceValidationUUID)
+                            Dim getDocumentDetailsResponse = Task.Run(Function() myEInvoiceApiManager.myAPIClient.GetDocumentDetails(myTransaction.EInvoiceValidationUUID)).GetAwaiter().GetResult()
 
                             If getDocumentDetailsResponse.IsSuccessStatusCode Then
                                 ' Clear replaces the whole log with the reasons. When the call
@@ -810,7 +810,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
     ''' submission-expiry update, loads records by record number only, uses no match-as table, and
     ''' writes through the Consolidate update methods.
     ''' </summary>
-    Private Async Sub DoSubmitEInvoiceConsolidateInvoice()
+    Private Sub DoSubmitEInvoiceConsolidateInvoice()
         lblProgress.Text = String.Format("Processing Submit E-Invoice Consolidate Invoices...")
         Call DoAddLog_InvokeIfRequired(lblProgress.Text)
         Application.DoEvents()
@@ -861,7 +861,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
             DoExtractSoftCertFile(myEInvoiceApiManager)
             ' A failed or unready login skips all records without a task-log entry or a status
             ' change.
-            Await myEInvoiceApiManager.DoLogin
+            Task.Run(Function() myEInvoiceApiManager.DoLogin).GetAwaiter().GetResult()
 
             If myEInvoiceApiManager.IsReadyToUse AndAlso myEInvoiceApiManager.IsLoginSuccess Then
                 Dim myPendingSubmissionDatatable As DataTable = GetEInvoiceTransaction_ConsolidateInvoice_PendingSubmissionDocument(AcCompanyID, myDBConnection)
@@ -971,7 +971,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                                 myTransaction.EInvoiceSubmissionRequestBy = taskRunUpdateBy
                                 myTransaction.EInvoiceSubmissionResponseBy = "MyInvois API"
 
-                                Dim submitDocumentResponse = Await myEInvoiceApiManager.myAPIClient.SubmitDocument(mySubmitDocumentRequest)
+                                Dim submitDocumentResponse = Task.Run(Function() myEInvoiceApiManager.myAPIClient.SubmitDocument(mySubmitDocumentRequest)).GetAwaiter().GetResult()
                                 myTransaction.EInvoiceProcessEndDate = Now
                                 myTransaction.EInvoiceSubmissionResponseDate = Now
 
@@ -1131,7 +1131,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                                 myTransaction.EInvoiceGetSubmissionRequestBy = taskRunUpdateBy
                                 myTransaction.EInvoiceGetSubmissionResponseBy = "MyInvois API"
 
-                                Dim myGetSubmissionResponse = Await myEInvoiceApiManager.myAPIClient.GetSubmission(myTransaction.EInvoiceSubmissionUUID)
+                                Dim myGetSubmissionResponse = Task.Run(Function() myEInvoiceApiManager.myAPIClient.GetSubmission(myTransaction.EInvoiceSubmissionUUID)).GetAwaiter().GetResult()
                                 myTransaction.EInvoiceProcessEndDate = Now
                                 myTransaction.EInvoiceGetSubmissionResponseDate = Now
 
@@ -1250,7 +1250,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                                         ' after the loop exits, with the log cleared each time.
                                         If mySubmissionDocument.status = "Invalid" Then
                                             Try
-                                                Dim getDocumentDetailsResponse = Await myEInvoiceApiManager.myAPIClient.GetDocumentDetails(mySubmissionDocument.uuid)
+                                                Dim getDocumentDetailsResponse = Task.Run(Function() myEInvoiceApiManager.myAPIClient.GetDocumentDetails(mySubmissionDocument.uuid)).GetAwaiter().GetResult()
 
                                                 If getDocumentDetailsResponse.IsSuccessStatusCode Then
                                                     myLogStringBuilder.Clear()
@@ -1374,8 +1374,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                             Exit For
                         End If
 
-                        ' The 3000 ms wait is awaited, so the thread is not blocked meanwhile.
-                        Await System.Threading.Tasks.Task.Delay(3000)
+                        ' The pass waits 3000 ms before the next poll.
+                        System.Threading.Tasks.Task.Delay(3000).Wait()
                     Next
 
                     ' This runs for any record that polling found Invalid, and writes only the log
@@ -1386,7 +1386,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                             Call DoAddLog_InvokeIfRequired(lblProgress.Text)
                             Application.DoEvents()
 
-                            Dim getDocumentDetailsResponse = Await myEInvoiceApiManager.myAPIClient.GetDocumentDetails(myTransaction.EInvoiceValidationUUID)
+                            Dim getDocumentDetailsResponse = Task.Run(Function() myEInvoiceApiManager.myAPIClient.GetDocumentDetails(myTransaction.EInvoiceValidationUUID)).GetAwaiter().GetResult()
 
                             If getDocumentDetailsResponse.IsSuccessStatusCode Then
                                 ' Clear replaces the whole log with the reasons. On failure the

@@ -770,8 +770,7 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                                 ' This pause runs after every attempt that did not end in Valid or
                                 ' Invalid, the last one included. It also runs when the condition
                                 ' above sent no request at all. A document that never reaches
-                                ' those states waits 3 × 3000 = 9000 ms without blocking the
-                                ' thread.
+                                ' those states waits 3 × 3000 = 9000 ms.
                                 System.Threading.Tasks.Task.Delay(3000).Wait()
                             End If
                         Next

@@ -155,8 +155,8 @@ Public Class SmartEInvoiceRestApiClientManager
     Private Sub InitData()
 
         ' The connection string is read outside the Try, so a Nothing connection makes the
-        ' constructor throw. Errors inside the Try are swallowed, and the properties keep whatever
-        ' was assigned before the failure.
+        ' constructor throw. An error inside the Try leaves IsReadyToUse False, and the properties
+        ' keep whatever was assigned before the failure.
         Using SQLCon = New SqlClient.SqlConnection(myDBConnection.DBConnectionString)
             Try
                 SQLCon.Open()
@@ -169,8 +169,7 @@ Public Class SmartEInvoiceRestApiClientManager
                 If dtAcEInvoiceStore.Rows.Count > 0 Then
                     Dim dr As DataRow = dtAcEInvoiceStore.Rows(0)
                     ' This is set as soon as a row exists, before any column is read. If a later
-                    ' read throws, it stays True while the client or login request may still be
-                    ' Nothing.
+                    ' read throws, the Catch sets it back to False.
                     IsReadyToUse = True
 
                     AcEInvoiceStoreID = dr("AcEInvoiceStoreID").ToString
@@ -250,7 +249,7 @@ Public Class SmartEInvoiceRestApiClientManager
 
 
             Catch ex As Exception
-
+                IsReadyToUse = False
             End Try
         End Using
     End Sub

@@ -405,6 +405,22 @@ Public Class EmailAndEInvoiceTests
             End Sub)
     End Sub
 
+    <Fact>
+    Public Sub EInvoiceApiManager_IsNotReadyWhenTheStoreRowLacksAColumn()
+        Using myDb As New ScriptedDatabase()
+            Dim myStore As DataTable = NewEInvoiceStore("http://localhost:1")
+            myStore.Columns.Remove("RejectDocumentEndpoint")
+            myDb.Answer("pfGetAcEInvoiceStoreForEInvoiceProcess", myStore)
+
+            Dim myApiManager As New SmartEInvoiceRestApiClientManager("C1", JobTestData.NewConnection(myDb))
+
+            ' The settings stopped loading before the client was made, so the manager is not ready.
+            Assert.Equal("ES1", myApiManager.AcEInvoiceStoreID)
+            Assert.Null(myApiManager.myAPIClient)
+            Assert.False(myApiManager.IsReadyToUse)
+        End Using
+    End Sub
+
     ''' <summary>
     ''' Runs paramTest with this thread standing in for the program's UI thread (JobUiContext), then
     ''' removes what the job wrote under paramOutputFolder.

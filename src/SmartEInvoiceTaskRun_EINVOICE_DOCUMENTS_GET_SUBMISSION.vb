@@ -157,8 +157,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
 
             Task.Run(Function() myEInvoiceApiManager.DoLogin()).GetAwaiter().GetResult()
 
-            ' If the manager is not ready or login failed, the method ends here. It then writes no
-            ' rows, no task log and no failure status.
+            ' If the manager is not ready or login failed, the Else below throws, so the Catch
+            ' writes the task log and the failure status.
             If myEInvoiceApiManager.IsReadyToUse AndAlso myEInvoiceApiManager.IsLoginSuccess Then
 
 
@@ -840,6 +840,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
                 DoAddLog_InvokeIfRequired(lblProgress.Text)
                 System.Windows.Forms.Application.DoEvents()
 
+            Else
+                Throw New Exception(If(myEInvoiceApiManager.IsReadyToUse, "Login to LHDN portal was refused.", "Your e-Invoice configuration not ready for the process."))
             End If
 
         Catch ex As Exception
@@ -918,8 +920,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
 
             Task.Run(Function() myEInvoiceApiManager.DoLogin()).GetAwaiter().GetResult()
 
-            ' A failed or unusable login ends the consolidated run silently. No task log entry is
-            ' added.
+            ' A failed or unusable login throws from the Else below, so the Catch adds a task log
+            ' entry and the failure status.
             If myEInvoiceApiManager.IsReadyToUse AndAlso myEInvoiceApiManager.IsLoginSuccess Then
 
 
@@ -1570,6 +1572,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_GET_SUBMISSION
                 System.Windows.Forms.Application.DoEvents()
 
 
+            Else
+                Throw New Exception(If(myEInvoiceApiManager.IsReadyToUse, "Login to LHDN portal was refused.", "Your e-Invoice configuration not ready for the process."))
             End If
 
         Catch ex As Exception

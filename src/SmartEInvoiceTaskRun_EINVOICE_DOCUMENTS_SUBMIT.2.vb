@@ -155,8 +155,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
             ' The certificate file must be written before login and signing; its result is not
             ' checked.
             DoExtractSoftCertFile(myEInvoiceApiManager)
-            ' If the manager is not ready or login fails, the If below skips every document. No
-            ' task-log entry is written and the sync status is not changed.
+            ' If the manager is not ready or login fails, the If below skips every document and
+            ' its Else throws, so the Catch marks the sync Failed and writes a task-log entry.
             Task.Run(Function() myEInvoiceApiManager.DoLogin).GetAwaiter().GetResult()
 
             If myEInvoiceApiManager.IsReadyToUse AndAlso myEInvoiceApiManager.IsLoginSuccess Then
@@ -778,6 +778,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                 Call DoAddLog_InvokeIfRequired(lblProgress.Text)
                 Application.DoEvents()
 
+            Else
+                Throw New Exception(If(myEInvoiceApiManager.IsReadyToUse, "Login to LHDN portal was refused.", "Your e-Invoice configuration not ready for the process."))
             End If
 
         Catch ex As Exception
@@ -859,8 +861,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
 
             ' The certificate file is written before login and signing; the result is not checked.
             DoExtractSoftCertFile(myEInvoiceApiManager)
-            ' A failed or unready login skips all records without a task-log entry or a status
-            ' change.
+            ' A failed or unready login skips all records and throws to the Catch, which marks the
+            ' sync Failed.
             Task.Run(Function() myEInvoiceApiManager.DoLogin).GetAwaiter().GetResult()
 
             If myEInvoiceApiManager.IsReadyToUse AndAlso myEInvoiceApiManager.IsLoginSuccess Then
@@ -1425,6 +1427,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                 Call DoAddLog_InvokeIfRequired(lblProgress.Text)
                 Application.DoEvents()
 
+            Else
+                Throw New Exception(If(myEInvoiceApiManager.IsReadyToUse, "Login to LHDN portal was refused.", "Your e-Invoice configuration not ready for the process."))
             End If
 
         Catch ex As Exception

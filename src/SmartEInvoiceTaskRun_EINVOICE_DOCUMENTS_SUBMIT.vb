@@ -154,8 +154,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
             DoExtractSoftCertFile(myEInvoiceApiManager)
             Task.Run(Function() myEInvoiceApiManager.DoLogin()).GetAwaiter().GetResult()
 
-            ' When the manager isn't ready or login fails, the pass ends with no task log row, no
-            ' completion message and no change to SyncStatus.
+            ' When the manager isn't ready or login fails, the Else below throws, so the Catch marks
+            ' the run Failed and writes its task log row.
             If myEInvoiceApiManager.IsReadyToUse AndAlso myEInvoiceApiManager.IsLoginSuccess Then
 
                 Dim myDBT As DataTable = SmartEInvoiceLib.GetEInvoiceTransaction_PendingSubmissionDocument(AcCompanyID, myDBConnection)
@@ -843,6 +843,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                 lblProgress.Text = $"Submit Document process completed."
                 DoAddLog_InvokeIfRequired(lblProgress.Text)
                 Application.DoEvents()
+            Else
+                Throw New Exception(If(myEInvoiceApiManager.IsReadyToUse, "Login to LHDN portal was refused.", "Your e-Invoice configuration not ready for the process."))
             End If
 
         Catch ex As Exception
@@ -1527,6 +1529,8 @@ Public Class SmartEInvoiceTaskRun_EINVOICE_DOCUMENTS_SUBMIT
                 lblProgress.Text = $"Submit Document process completed."
                 DoAddLog_InvokeIfRequired(lblProgress.Text)
                 Application.DoEvents()
+            Else
+                Throw New Exception(If(myEInvoiceApiManager.IsReadyToUse, "Login to LHDN portal was refused.", "Your e-Invoice configuration not ready for the process."))
             End If
 
         Catch ex As Exception

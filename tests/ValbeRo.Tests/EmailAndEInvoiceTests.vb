@@ -406,6 +406,30 @@ Public Class EmailAndEInvoiceTests
     End Sub
 
     <Fact>
+    Public Sub EInvoiceSubmitAndGetSubmission_RecordARefusedLoginOrAnUnreadyStoreAsAFailedRun()
+        DoRunAsOnUiThread(
+            Sub()
+                For Each strJob As String In {"SUBMIT", "GET_SUBMISSION"}
+                    For Each blnRefused As Boolean In {True, False}
+                        Using myDb As New ScriptedDatabase(), myService As New JobHttpSink(Function(r) Tuple.Create(If(blnRefused, 401, 404), ""))
+                            Dim myStore As DataTable = NewEInvoiceStore(myService.BaseUrl)
+                            ' Not refused: the store row lacks a column, so the settings never finish loading.
+                            If Not blnRefused Then myStore.Columns.Remove("RejectDocumentEndpoint")
+                            myDb.Answer("pfGetAcEInvoiceStoreForEInvoiceProcess", myStore)
+
+                            Dim myManager As SmartEInvoiceTaskManager = NewEInvoiceManager(myDb)
+                            Assert.True(If(strJob = "SUBMIT", myManager.DoTask_EINVOICE_DOCUMENTS_SUBMIT(), myManager.DoTask_EINVOICE_DOCUMENTS_GET_SUBMISSION()))
+
+                            ' Neither pass can work, and the run is recorded as failed with the reason.
+                            Assert.Equal("Failed", JobTestData.ValueOf(myDb.Requests.Single(Function(r) r.Contains("pfSetAcEInvoiceProjectTaskAsProcessLog")), "SyncStatus"))
+                            Assert.Contains(If(blnRefused, "Login to LHDN portal was refused.", "Your e-Invoice configuration not ready for the process."), myManager.SyncErrorLog.ToString)
+                        End Using
+                    Next
+                Next
+            End Sub)
+    End Sub
+
+    <Fact>
     Public Sub EInvoiceApiManager_IsNotReadyWhenTheStoreRowLacksAColumn()
         Using myDb As New ScriptedDatabase()
             Dim myStore As DataTable = NewEInvoiceStore("http://localhost:1")

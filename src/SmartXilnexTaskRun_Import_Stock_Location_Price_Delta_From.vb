@@ -45,7 +45,7 @@ Public Class SmartXilnexTaskRun_Import_Stock_Location_Price_Delta_From
         ' The batch ID is the millisecond start time. Every header write in this run uses it as
         ' the same key, and every page row uses it to point back to the header.
         Dim curBatchID As String = batchDateTime
-        Dim curAcCompanyID As Integer = AcCompanyID
+        Dim curAcCompanyID As String = AcCompanyID
         Dim curAcUserID As String = "PROCESS MANAGER"
 
         Dim xilnexDM As New SmartXilnexDataManager(myDBConnection.DBConnectionString)

@@ -142,6 +142,27 @@ Public Class XilnexTests
     End Sub
 
     <Fact>
+    Public Sub StockLocationPriceDelta_EndsAtAFailedPage_AfterAGoodOne()
+        Dim intCalls As Integer = 0
+        ' Page 1 brings one deleted price, pages 2 to 4 fail, and any later page is empty.
+        Using myServer As New LocalHttpServer(Function(r)
+                                                  intCalls += 1
+                                                  If intCalls = 1 Then Return LocalHttpServer.Ok("{""ok"":""true"",""data"":{""lastTimestamp"":""0x01"",""locationPrices"":[{""id"":21,""deleted"":""true""}]}}")
+                                                  If intCalls <= 4 Then Return LocalHttpServer.Ok("{""ok"":""false"",""status"":""error""}")
+                                                  Return LocalHttpServer.Ok("{""ok"":""true"",""data"":{""lastTimestamp"":""0x02"",""locationPrices"":[]}}")
+                                              End Function)
+            Using myDb As New ScriptedDatabase()
+                Dim myManager As SmartXilnexTaskManager = NewTaskManager(myDb, myServer)
+
+                Assert.True(myManager.DoTask_XILNEX_IMPORT_STOCK_LOCATION_PRICE_DELTA_FROM())
+
+                ' The failed second page ends the run; it is not asked for again and again.
+                Assert.Equal(2, myServer.Requests.Count)
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub StockMasterFull_GoesOnAfterAPageWhoseDownloadFails()
         ' The count probe finds one item; the page download itself fails.
         Using myServer As New LocalHttpServer(Function(r) If(r.Query("limit") = "1",

@@ -33,7 +33,7 @@ Public Class SmartXilnexTaskRun_Import_Stock_Type
         Dim result As Boolean
         Dim errMessage As String = String.Empty
 
-        Dim myAcCompanyID As Integer = AcCompanyID
+        Dim myAcCompanyID As String = AcCompanyID
         Dim AcUserID = "PROCESS MANAGER"
 
         Dim SQL As New StringBuilder

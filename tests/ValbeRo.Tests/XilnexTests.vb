@@ -163,6 +163,21 @@ Public Class XilnexTests
     End Sub
 
     <Fact>
+    Public Sub StockType_ReplacesTheTypesForAStoreOfATextCompany()
+        Using myServer As New LocalHttpServer(Function(r) LocalHttpServer.Ok("{""ok"":""true"",""data"":{""itemTypes"":["" SHIRT ""]}}"))
+            Using myDb As New ScriptedDatabase()
+                Dim myManager As SmartXilnexTaskManager = NewTaskManager(myDb, myServer)
+
+                Assert.True(myManager.DoTask_XILNEX_IMPORT_STOCK_TYPE())
+
+                ' The company "HQ" is text; the types are written in one script.
+                Assert.Equal(String.Empty, myManager.SyncErrorLog.ToString())
+                Assert.Contains(myDb.Requests, Function(q) q.Contains("DELETE AcXilnexStockType") AndAlso q.Contains("'SHIRT'"))
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub StockMasterFull_GoesOnAfterAPageWhoseDownloadFails()
         ' The count probe finds one item; the page download itself fails.
         Using myServer As New LocalHttpServer(Function(r) If(r.Query("limit") = "1",

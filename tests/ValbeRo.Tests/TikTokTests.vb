@@ -106,6 +106,25 @@ Public Class TikTokTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub BrandsRequest_BuiltWithTheNextPageToken_AsksForThatPage()
+        Using myServer As New LocalHttpServer(Function(r) LocalHttpServer.Ok("{""code"":0,""message"":""Success"",""data"":{""brands"":[{""id"":""B3"",""name"":""Third""}],""next_page_token"":""""}}"))
+            Dim myStore As New SmartTikTokStoreV2 With {.TikTokAppKey = "APPKEY", .TikTokAppSecret = "APPSECRET",
+                                                        .TikTokShopCipher = "CIPHER", .TikTokAccessToken = "TTTOKEN"}
+            Dim myBrands As New TikTokV2.Request.GetProductBrandsRequest(myServer.BaseUrl, myStore, New TikTokV2.TikTok_RequestDebugInfo)
+
+            ' The token from the previous reply goes in the constructor, beside the page size.
+            Dim myReply As TikTokV2.POCO.GetProductBrands_ResponseParam = myBrands.DoRequest(New TikTokV2.POCO.GetProductBrands_RequestParam("APPKEY", "TTTOKEN", 0, String.Empty, "PAGE3", 50))
+
+            Dim myRequest As LocalHttpRequest = myServer.Requests.Single()
+            Assert.Equal("/product/202309/brands", myRequest.Path)
+            Assert.Equal("PAGE3", myRequest.Query("page_token"))
+            Assert.Equal("50", myRequest.Query("page_size"))
+            Assert.Equal(ExpectedSign(myRequest, String.Empty), myRequest.Query("sign"))
+            Assert.Equal("B3", myReply.data.brands.Single().id)
+        End Using
+    End Sub
+
     ''' <summary>
     ''' Runs paramWork on a helper built as the jobs build it, on this thread as on the program's
     ''' window thread: the label and bar get handles here, and the helper's Invoke from the thread

@@ -10,7 +10,7 @@ Public Class GetProductBrands_RequestParam
     ''' </summary>
     Public Property next_page_token As String
 
-    Public Sub New(app_key As String, access_token As String, timestamp As Long, sign As String, page_number As Integer, page_size As Integer)
+    Public Sub New(app_key As String, access_token As String, timestamp As Long, sign As String, next_page_token As String, page_size As Integer)
         Me.app_key = app_key
         Me.access_token = access_token
         Me.timestamp = timestamp

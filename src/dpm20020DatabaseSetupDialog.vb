@@ -155,8 +155,8 @@ Public Class dpm20020DatabaseSetupDialog
             Try
 
                 cboDatabaseName.EditValue = "Retrieving...please wait."
-                ' An error from Open or the query passes out of this handler once the Finally
-                ' block has reset the text.
+                ' An error from Open or the query is shown in a message box, and the Finally block
+                ' resets the text.
                 Using sqlConnection As New SqlClient.SqlConnection(sqlConnectionString)
                     sqlConnection.Open()
                     sqlQuery = "select name from sys.databases order by name;"
@@ -169,6 +169,8 @@ Public Class dpm20020DatabaseSetupDialog
 
                     cboDatabaseName.Properties.Items.AddRange(databaseNames)
                 End Using
+            Catch ex As Exception
+                MessageBox.Show(ex.Message, "Retrieve Database", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Finally
                 If cboDatabaseName.Properties.Items.Count > 0 Then
                     cboDatabaseName.EditValue = strSave

@@ -4,9 +4,10 @@ Imports System.Windows.Forms
 
 ''' <summary>
 ''' The setup screens: the database dialog builds its connection string and reports a failed test
-''' connection, Setup Connection's Save writes connections, tasks and fixed times to ValbeRo.dat,
-''' the subsidiary-company wizard's Finish writes what it set into the connection row, and its
-''' client socket registration writes nothing after a failed duplicate-ID check.
+''' connection and database list, Setup Connection's Save writes connections, tasks and fixed
+''' times to ValbeRo.dat, the subsidiary-company wizard's Finish writes what it set into the
+''' connection row, and its client socket registration writes nothing after a failed duplicate-ID
+''' check.
 ''' </summary>
 <Xunit.Collection("SettingsFile")>
 Public Class SetupScreenTests
@@ -47,7 +48,7 @@ Public Class SetupScreenTests
     End Function
 
     <Fact>
-    Public Sub DatabaseSetupDialog_BuildsTheConnectionString_AndReportsAFailedTestConnection()
+    Public Sub DatabaseSetupDialog_BuildsTheConnectionString_AndReportsAFailedTestConnectionAndDatabaseList()
         Dim myListener As New TcpListener(IPAddress.Loopback, 0)
         myListener.Start()
         ' A closed local port; the short timeout rides in the server field, which the string takes as typed.
@@ -71,6 +72,19 @@ Public Class SetupScreenTests
             frmDialog.cboDatabaseName.Text = " "
             frmDialog.btnTestConnect.PerformClick()
             Assert.Equal("Failed to connect to database", frmDialog.lblStatus.Text)
+
+            ' The database list from the same closed port: the failure is shown, not thrown.
+            frmDialog.chkIntegratedSecurity.Checked = False
+            Dim myAnswered As New List(Of String)
+            Using myTimer As Timer = AnswerModalForms(
+                Sub(frmBox)
+                    myAnswered.Add(frmBox.Text)
+                    frmBox.DialogResult = DialogResult.OK
+                End Sub)
+                GetType(ComboBox).GetMethod("OnDropDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(frmDialog.cboDatabaseName, {EventArgs.Empty})
+            End Using
+            Assert.Equal({"Retrieve Database"}, myAnswered)
+            Assert.Empty(frmDialog.cboDatabaseName.Properties.Items)
         End Using
     End Sub
 

@@ -202,10 +202,8 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_CREDIT_NOTE
                         myParam.SetParameter("DocumentNumber", strDocNo, True)
                         dvExcelData.RowFilter = myParam.GenerateScript(False)
                         ' Every name listed here must exist in the sheet, because ToTable throws
-                        ' on a missing column and the run then stops in the outer handler.
-                        ' Currency, ExchangeRate, Terms, DO.NO, CustomerRef, SalesOrder and
-                        ' ItemTotalPrice(MYR) are needed here but are not in FExpectedColumnList,
-                        ' so a sheet without them still passes IsValidExcelColumns.
+                        ' on a missing column. All of them are in FExpectedColumnList, so a sheet
+                        ' without one of them has already gone to Error.
                         Dim headerColumns() As String = {
                             "AcCusCreditNoteMID", "DocumentDate", "TaxType", "AcEInvoiceItemClassificationID", "AcEInvoiceItemTaxTypeID",
                             "EInvoiceRegName_Buyer", "EInvoiceRegTIN_Buyer", "EInvoiceRegNumber_Buyer", "EInvoiceBuyerRegType", "EInvoiceRegSSTNumber_Buyer",
@@ -1802,6 +1800,13 @@ Public Class SmartIntegrationTaskRun_FENNEVEX_IMPORT_CUS_CREDIT_NOTE
             .Add("AcEInvoiceAddressStateID_Buyer")
             .Add("AcEInvoiceAddressCountryID_Buyer")
             .Add("EInvoiceRegContactNumber_Buyer")
+            .Add("Currency")
+            .Add("ExchangeRate")
+            .Add("Terms")
+            .Add("DO.NO")
+            .Add("CustomerRef")
+            .Add("SalesOrder")
+            .Add("ItemTotalPrice(MYR)")
 
         End With
     End Sub

@@ -176,13 +176,12 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUSTOMER : Inherits SmartIn
                         Dim MyColumn = {"AcCustomerID", "AcCustomerName",
                                                                            "EInvoiceRegName", "EInvoiceRegTIN", "EInvoiceRegNumber", "EInvoiceRegType", "EInvoiceRegSSTNumber", "EInvoiceRegEmail", "EInvoiceRegContactNumber", "EInvoiceAddressLine0", "EInvoiceAddressLine1", "EInvoiceAddressLine2", "EInvoiceAddressPostalZone", "EInvoiceAddressCityName", "AcEInvoiceAddressStateID", "AcEInvoiceAddressCountryID",
                                                                            "AcCurrencyID"}
-                        ' ToTable copies only the columns named in MyColumn, and every one of them
-                        ' must exist in the sheet. A missing name throws here and ends the whole
-                        ' run. EInvoiceRegEmail, EInvoiceAddressLine1, EInvoiceAddressLine2 and
-                        ' EInvoiceAddressPostalZone are not in the required list, so validation
-                        ' does not catch their absence. All other sheet columns are dropped, so
-                        ' DoCalculate finds only these seventeen.
-                        Dim MyCustomerDataTable = rowFilter.ToTable(False, MyColumn)
+                        ' ToTable copies only those columns named in MyColumn that the sheet has.
+                        ' EInvoiceRegEmail, EInvoiceAddressLine1, EInvoiceAddressLine2 and
+                        ' EInvoiceAddressPostalZone are not in the required list, and DoCalculate
+                        ' reads each of them only when present. All other sheet columns are
+                        ' dropped, so DoCalculate finds at most these seventeen.
+                        Dim MyCustomerDataTable = rowFilter.ToTable(False, MyColumn.Where(Function(c) MyImportCustomerDataset.Tables(0).Columns.Contains(c)).ToArray)
 
                         For Each row As DataRow In MyCustomerDataTable.Rows
 

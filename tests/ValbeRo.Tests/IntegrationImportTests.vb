@@ -340,6 +340,14 @@ Public Class IntegrationImportTests
     End Sub
 
     <Fact>
+    Public Sub BRAVETOR_Customer_ReadsASheetWithoutTheFourColumnsItsCheckDoesNotAskFor()
+        ' EInvoiceRegEmail, EInvoiceAddressLine1, EInvoiceAddressLine2 and EInvoiceAddressPostalZone
+        ' are read only when present, so a sheet with just the checked columns gets to the save.
+        Dim myResult As ImportResult = DoRunWithColumns(Function(m) m.DoTask_BRAVETOR_IMPORT_CUSTOMER(), Function(c) MakeRows(c, New Dictionary(Of String, String) From {{"AcCustomerID", "CUS1"}}))
+        Assert.Contains("Saving customer: CUS1", myResult.ProcessLog)
+    End Sub
+
+    <Fact>
     Public Sub RENDATIX_SupInvoice_ChecksTheLocationOfACompleteFile()
         AssertLocationChecked(DoRunWithColumns(Function(m) m.DoTask_RENDATIX_IMPORT_SUP_INVOICE(), AddressOf OneLineAtL1))
     End Sub

@@ -4,7 +4,7 @@ Imports FlexCel.XlsAdapter
 Public Class SmartExcelLib
     Private FDatasetImported As DataSet
     Private FDatasetForProcessing As DataSet
-    Private FErrMessage As SmartAccErrMsgList
+    Private FErrMessage As New SmartAccErrMsgList
     Private FOpenPassword As String
 
     Public Property DatasetForProcessing As DataSet
@@ -26,8 +26,7 @@ Public Class SmartExcelLib
     End Property
 
     ''' <summary>
-    ''' Errors are added to ErrMessage, which this class never creates, so it must be set before
-    ''' calling.
+    ''' Errors are added to ErrMessage.
     ''' </summary>
     Public Sub DoImportFile(ByVal FileName As String, ByVal Formatted As Boolean)
         Try

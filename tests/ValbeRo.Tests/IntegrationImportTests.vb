@@ -52,9 +52,13 @@ Public Class IntegrationImportTests
 
     ''' <summary>
     ''' Writes a workbook with one sheet, or a CSV file: paramRows(0) is the header row. Every cell
-    ''' is text.
+    ''' is text. With no rows, the file is text that no reader takes for a workbook.
     ''' </summary>
     Private Shared Sub WriteWorkbook(paramFile As String, paramRows As List(Of String()))
+        If paramRows Is Nothing Then
+            File.WriteAllText(paramFile, "not a workbook")
+            Return
+        End If
         If paramFile.EndsWith(".csv") Then
             File.WriteAllLines(paramFile, paramRows.Select(Function(r) String.Join(",", r)))
             Return
@@ -293,6 +297,15 @@ Public Class IntegrationImportTests
     <Fact>
     Public Sub SYLANOR_CusDebitNote_RejectsABadFileAndChecksTheNext()
         AssertLocationChecked(DoRunWithColumns(Function(m) m.DoTask_SYLANOR_IMPORT_CUS_DN(), AddressOf OneLineAtL1))
+    End Sub
+
+    <Fact>
+    Public Sub SYLANOR_CusDebitNote_SendsAnUnreadableFileToErrorAndChecksTheNext()
+        Dim myResult As ImportResult = DoRunImport(Function(m) m.DoTask_SYLANOR_IMPORT_CUS_DN(),
+            New Dictionary(Of String, List(Of String())) From {{"a.xlsx", Nothing}, {"b.xlsx", New List(Of String()) From {New String() {"Unknown"}, New String() {"1"}}}})
+        Assert.True(myResult.IsIn("Error", "a.xlsx"))
+        Assert.True(myResult.IsIn("Error", "b.xlsx"))
+        Assert.Equal(2, Text.RegularExpressions.Regex.Matches(myResult.ErrorLog, "Invalid File Format").Count)
     End Sub
 
     <Fact>

@@ -22,6 +22,7 @@ Partial Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_CREDIT_NOTE
             .Add("Amount")
             .Add("Location ID")
             .Add("Classification")
+            .Add("Document Number Orig")
         End With
     End Sub
 

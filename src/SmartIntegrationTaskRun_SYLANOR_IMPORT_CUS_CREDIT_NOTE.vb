@@ -276,8 +276,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_CREDIT_NOTE
                     ''''''''''''''''''''''''''''
                     If SyncStatus <> SyncStatusEnum.Failed Then
 
-                        ' Salesman ID and TERMS are not in the expected column list. A sheet
-                        ' lacking either passes validation but throws here, which ends the run.
+                        ' Salesman ID and TERMS are in the expected column list, so a sheet
+                        ' lacking either has already gone to Error.
                         ' Field(Of String) turns empty cells into Nothing, and Distinct keeps a
                         ' single Nothing.
                         SmartIntegrationLib.DoAddSalesmans(myExcelDataset.Tables(0).Rows.Cast(Of DataRow)().Select(Function(row) row.Field(Of String)("Salesman ID")).Distinct().ToList(), myDBConnection)
@@ -327,9 +327,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_CREDIT_NOTE
                                 mycmd7.SetParameter("DocumentNumber", DocNo, True)
                                 myDataView7.RowFilter = mycmd7.GenerateScript(False)
 
-                                ' Document Reference, Document Remark, Document Number Orig,
-                                ' Salesman ID and Terms are not checked by IsValidExcelColumns. If
-                                ' one is absent, ToTable throws and the run ends.
+                                ' Every name here is checked by IsValidExcelColumns, so a sheet
+                                ' without one has already gone to Error.
                                 Dim myColumns7() As String = {
                                     "Document Date", "Document Number", "Customer ID", "CompanyName",
                                     "Salesman ID", "Terms", "Document Reference", "Document Remark", "Location ID", "Document Number Orig", "Currency Rate"}
@@ -2021,10 +2020,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_CREDIT_NOTE
     End Function
 
     ''' <summary>
-    ''' These are the columns a sheet must have to pass validation. Salesman ID, TERMS, Document
-    ''' Reference, Document Remark, Document Number Orig, Tax, TaxInclusive and TaxAmt are read
-    ''' later but not listed. A sheet lacking any of them passes here and fails later with an
-    ''' exception that ends the run.
+    ''' These are the columns a sheet must have to pass validation, including every column the
+    ''' run reads later, so a sheet lacking one goes to Error instead of ending the run.
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
         With FExpectedColumnList
@@ -2046,6 +2043,14 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_CREDIT_NOTE
             .Add("Amount")
             .Add("Location ID")
             .Add("Classification")
+            .Add("Salesman ID")
+            .Add("TERMS")
+            .Add("Document Reference")
+            .Add("Document Remark")
+            .Add("Document Number Orig")
+            .Add("Tax")
+            .Add("TaxInclusive")
+            .Add("TaxAmt")
         End With
     End Sub
 

@@ -280,10 +280,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_DEBIT_NOTE
                             "Currency Rate"
                         }
 
-                        ' ToTable throws if any listed column is missing. Salesman ID, TERMS,
-                        ' Document Reference, Document Remark and Document Number Orig must exist
-                        ' even though FExpectedColumnList does not contain them. A missing one
-                        ' ends the run through the outer Catch.
+                        ' ToTable throws if any listed column is missing. All of them are in
+                        ' FExpectedColumnList, so a sheet without one has already gone to Error.
                         Dim TableBind As DataTable = dtViewDoc.ToTable(False, headerColumns)
 
                         Dim groupedData = From row In TableBind.AsEnumerable
@@ -354,9 +352,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_DEBIT_NOTE
                                     "Classification"
                                 }
 
-                                ' The same rule applies to the detail columns. Tax, TaxInclusive
-                                ' and TaxAmt are not checked by IsValidExcelColumns but must be
-                                ' present here.
+                                ' The same rule applies to the detail columns, all of which are
+                                ' checked by IsValidExcelColumns.
                                 Dim TableBindItem As DataTable = dtViewDocItem.ToTable(False, detailColumns)
 
                                 ' This pass parses the item values only to write them to the log,
@@ -1859,9 +1856,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_DEBIT_NOTE
     End Function
 
     ''' <summary>
-    ''' These are the columns whose absence sends a file to the Error folder. Tax, TaxInclusive,
-    ''' TaxAmt, Salesman ID and TERMS are read later but are not listed, so a sheet without them
-    ''' passes this check and fails at a later step.
+    ''' These are the columns whose absence sends a file to the Error folder: every column the
+    ''' run reads later.
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
         With FExpectedColumnList
@@ -1880,6 +1876,14 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_DEBIT_NOTE
             .Add("Amount")
             .Add("Location ID")
             .Add("Classification")
+            .Add("Salesman ID")
+            .Add("TERMS")
+            .Add("Document Reference")
+            .Add("Document Remark")
+            .Add("Document Number Orig")
+            .Add("Tax")
+            .Add("TaxInclusive")
+            .Add("TaxAmt")
         End With
 
     End Sub

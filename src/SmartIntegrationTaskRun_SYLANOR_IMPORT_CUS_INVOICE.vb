@@ -215,9 +215,9 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_INVOICE
 
                     If SyncStatus <> SyncStatusEnum.Failed Then
                         ' Salesman and term codes are sent once each, before any document is
-                        ' saved. Field(Of String) needs these columns to exist and to hold text or
-                        ' DBNull. A missing Salesman ID or TERMS column, or a numeric one, throws
-                        ' and ends the run through the outer Catch.
+                        ' saved. Field(Of String) needs these columns to hold text or DBNull (a
+                        ' sheet without them has already gone to Error). A numeric Salesman ID or
+                        ' TERMS column throws and ends the run through the outer Catch.
                         SmartIntegrationLib.DoAddSalesmans(
     dsExcel.Tables(0).Rows.Cast(Of DataRow)() _
     .Select(Function(row) row.Field(Of String)("Salesman ID")) _
@@ -325,8 +325,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_INVOICE
 
                                         Dim view_DocInvoiceD As New DataView(dsExcel.Tables(0))
                                         view_DocInvoiceD.RowFilter = mycmduser.GenerateScript(False)
-                                        ' Every one of these columns must exist in the sheet, or
-                                        ' ToTable throws and the run ends.
+                                        ' Every one of these columns is in FExpectedColumnList, so
+                                        ' a sheet without one has already gone to Error.
                                         Dim mySelectColumnName_Detail() As String = {"Stock ID", "Item Remark 1", "Quantity", "UOM ID", "Unit Price", "Discount",
                                                                           "Tax", "TaxInclusive", "TaxAmt", "Amount", "Classification"}
                                         Dim mydt_Detail As DataTable = view_DocInvoiceD.ToTable(False, mySelectColumnName_Detail)
@@ -1704,10 +1704,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_INVOICE
     End Function
 
     ''' <summary>
-    ''' These are the columns a sheet must have to be imported. Other columns read later are not
-    ''' checked here: Salesman ID, Terms, Tax, TaxInclusive, TaxAmt, Discount, Document Reference
-    ''' and Document Remark. A sheet without them passes this check and then fails with an exception
-    ''' that ends the run.
+    ''' These are the columns a sheet must have to be imported, including every column the run
+    ''' reads later, so a sheet without one goes to Error instead of ending the run.
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
         With FExpectedColumnList
@@ -1726,6 +1724,14 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_CUS_INVOICE
             .Add("Amount")
             .Add("Location ID")
             .Add("Classification")
+            .Add("Salesman ID")
+            .Add("TERMS")
+            .Add("Document Reference")
+            .Add("Document Remark")
+            .Add("Discount")
+            .Add("Tax")
+            .Add("TaxInclusive")
+            .Add("TaxAmt")
 
         End With
     End Sub

@@ -252,11 +252,9 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_DEBIT_NOTE
                             Dim myColumnList As String() = {"Document Number", "Document Date", "Supplier ID", "Supplier Name", "Document Reference",
                                                    "Document Remark", "Location ID", "Currency Rate", "Document Number Orig"}
                             ' ToTable needs every listed column to exist. "Supplier Name",
-                            ' "Document Reference", "Document Remark" and "Document Number Orig"
-                            ' are not in FExpectedColumnList. The first three were added empty
-                            ' above when missing; a sheet without "Document Number Orig" passes the
-                            ' format check and fails here with an exception, which the outer
-                            ' handler catches.
+                            ' "Document Reference" and "Document Remark" are not in
+                            ' FExpectedColumnList and were added empty above when missing; a sheet
+                            ' without "Document Number Orig" has already gone to Error.
                             Dim dt As DataTable = dv.ToTable(False, myColumnList)
 
                             ' Ensure unique records based on Document Number and Document Date
@@ -1889,8 +1887,8 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_DEBIT_NOTE
         Return myResult
     End Function
     ''' <summary>
-    ''' Column names a sheet must have. Supplier Name, Document Reference, Document Remark, Document
-    ''' Number Orig and TaxAmt are read later but are not in this list.
+    ''' Column names a sheet must have. Supplier Name, Document Reference, Document Remark and TaxAmt
+    ''' are read later but are not in this list: they are added empty when the sheet lacks them.
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
         With FExpectedColumnList
@@ -1909,6 +1907,7 @@ Public Class SmartIntegrationTaskRun_SYLANOR_IMPORT_SUP_DEBIT_NOTE
             .Add("Amount")
             .Add("Location ID")
             .Add("Classification")
+            .Add("Document Number Orig")
         End With
     End Sub
 

@@ -317,6 +317,26 @@ Public Class IntegrationImportTests
     End Sub
 
     <Fact>
+    Public Sub SYLANOR_Imports_SendAFileWithoutSalesmanIDOrDocumentNumberOrigToErrorAndReadTheNext()
+        ' Salesman ID (customer documents) and Document Number Orig (notes) are read for every
+        ' document, so a file without them goes to Error like a file without any other column the
+        ' run reads, and "c", which has no lines, still goes to Processed.
+        Dim myTasks As New Dictionary(Of Func(Of SmartIntegrationTaskManager, Boolean), String) From {
+            {Function(m) m.DoTask_SYLANOR_IMPORT_CUS_INVOICE(), "Salesman ID"}, {Function(m) m.DoTask_SYLANOR_IMPORT_CUS_CN(), "Salesman ID"}, {Function(m) m.DoTask_SYLANOR_IMPORT_CUS_DN(), "Salesman ID"},
+            {Function(m) m.DoTask_SYLANOR_IMPORT_SUP_CN(), "Document Number Orig"}, {Function(m) m.DoTask_SYLANOR_IMPORT_SUP_DN(), "Document Number Orig"}}
+        For Each myTask As KeyValuePair(Of Func(Of SmartIntegrationTaskManager, Boolean), String) In myTasks
+            Dim myColumns As List(Of String) = DoRunImport(myTask.Key, New Dictionary(Of String, List(Of String())) From {{"a.xlsx", New List(Of String()) From {New String() {"Unknown"}, New String() {"1"}}}}).MissingColumns()
+            myColumns = myColumns.Union({"Salesman ID", "TERMS", "Document Reference", "Document Remark", "Document Number Orig", "Discount", "Tax", "TaxInclusive", "TaxAmt"}).ToList()
+            Dim myResult As ImportResult = DoRunImport(myTask.Key, New Dictionary(Of String, List(Of String())) From {
+                {"b.xlsx", OneLineAtL1(myColumns.Where(Function(c) c <> myTask.Value).ToList())},
+                {"c.xlsx", MakeRows(myColumns)}})
+            Assert.True(myResult.IsIn("Error", "b.xlsx"))
+            Assert.Equal({myTask.Value}, myResult.MissingColumns())
+            Assert.True(myResult.IsIn("Processed", "c.xlsx"))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub MELMERIO_CusDebitNote_RejectsABadFileAndChecksTheNext()
         AssertLocationChecked(DoRunWithColumns(Function(m) m.DoTask_MELMERIO_IMPORT_CUS_DN(), AddressOf OneLineAtL1))
     End Sub

@@ -52,6 +52,14 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_CREDIT_NOTE
             .Add("Classification")
             .Add("Tax Type ID")
             .Add("Currency Rate")
+            .Add("Salesman ID")
+            .Add("TERMS")
+            .Add("Document Reference")
+            .Add("Document Number Original")
+            .Add("Document Remark")
+            .Add("Tax")
+            .Add("TaxInclusive")
+            .Add("TaxAmt")
         End With
 
     End Sub

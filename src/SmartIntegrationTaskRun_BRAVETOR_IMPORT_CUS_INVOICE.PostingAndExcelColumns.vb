@@ -51,6 +51,13 @@ Partial Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUS_INVOICE
             .Add("Classification")
             .Add("Tax Type ID")
             .Add("Currency Rate")
+            .Add("Salesman ID")
+            .Add("TERMS")
+            .Add("Document Reference")
+            .Add("Document Remark")
+            .Add("Tax")
+            .Add("TaxInclusive")
+            .Add("TaxAmt")
         End With
 
     End Sub

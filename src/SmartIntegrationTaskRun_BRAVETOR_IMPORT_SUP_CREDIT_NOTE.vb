@@ -2116,10 +2116,9 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_CREDIT_NOTE
     End Function
 
     ''' <summary>
-    ''' Lists the names every file must contain, compared after headers are cleaned and trimmed.
-    ''' Supplier Name, Document Reference, Document Remark, Document Number Original,
-    ''' EInvoiceRefNumberCustom and TaxAmt are read later but are not checked here. A file lacking
-    ''' one of them fails when the rows are copied, which ends the run.
+    ''' Lists the names every file must contain, compared after headers are cleaned and trimmed,
+    ''' including every column the run reads later, so a file lacking one goes to Error instead of
+    ''' ending the run.
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
         With FExpectedColumnList
@@ -2141,6 +2140,12 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_CREDIT_NOTE
             .Add("Classification")
             .Add("Tax")
             .Add("Tax Type ID")
+            .Add("Supplier Name")
+            .Add("Document Reference")
+            .Add("Document Remark")
+            .Add("Document Number Original")
+            .Add("EInvoiceRefNumberCustom")
+            .Add("TaxAmt")
         End With
     End Sub
 

@@ -2048,6 +2048,11 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_SUP_DEBIT_NOTE
             .Add("Classification")
             .Add("Tax")
             .Add("Tax Type ID")
+            .Add("Supplier Name")
+            .Add("Document Reference")
+            .Add("Match Document No")
+            .Add("Document Remark")
+            .Add("TaxAmt")
         End With
     End Sub
 

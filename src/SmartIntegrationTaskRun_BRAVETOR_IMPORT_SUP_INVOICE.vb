@@ -2038,8 +2038,7 @@ ExitUpdateModuleAccessGroup:
     ''' <summary>
     ''' Lists the columns a file must have to pass IsValidExcelColumns. DoSyncData fills this list
     ''' at the start of every pass, before any file is checked; with an empty list every file would
-    ''' pass. TaxAmt, Document Reference, Document Remark and EInvoiceRefNumberCustom are also read
-    ''' later but are not in the list.
+    ''' pass. It names every column the run reads later, so a file lacking one goes to Error.
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
         With FExpectedColumnList
@@ -2060,6 +2059,10 @@ ExitUpdateModuleAccessGroup:
             .Add("Classification")
             .Add("Tax")
             .Add("Tax Type ID")
+            .Add("Document Reference")
+            .Add("Document Remark")
+            .Add("EInvoiceRefNumberCustom")
+            .Add("TaxAmt")
         End With
     End Sub
 

@@ -316,17 +316,15 @@ Public Class IntegrationImportTests
         Assert.Contains("Location ID: L1 not found.", myResult.ErrorLog)
     End Sub
 
-    <Fact>
-    Public Sub SYLANOR_Imports_SendAFileWithoutSalesmanIDOrDocumentNumberOrigToErrorAndReadTheNext()
-        ' Salesman ID (customer documents) and Document Number Orig (notes) are read for every
-        ' document, so a file without them goes to Error like a file without any other column the
-        ' run reads, and "c", which has no lines, still goes to Processed.
-        Dim myTasks As New Dictionary(Of Func(Of SmartIntegrationTaskManager, Boolean), String) From {
-            {Function(m) m.DoTask_SYLANOR_IMPORT_CUS_INVOICE(), "Salesman ID"}, {Function(m) m.DoTask_SYLANOR_IMPORT_CUS_CN(), "Salesman ID"}, {Function(m) m.DoTask_SYLANOR_IMPORT_CUS_DN(), "Salesman ID"},
-            {Function(m) m.DoTask_SYLANOR_IMPORT_SUP_CN(), "Document Number Orig"}, {Function(m) m.DoTask_SYLANOR_IMPORT_SUP_DN(), "Document Number Orig"}}
-        For Each myTask As KeyValuePair(Of Func(Of SmartIntegrationTaskManager, Boolean), String) In myTasks
+    ''' <summary>
+    ''' For each task, a file "b" without the column given (and with every other column the task
+    ''' asks for, plus paramColumns) goes to Error naming only that column, and "c", which has all
+    ''' the columns and no lines, is still read and goes to Processed.
+    ''' </summary>
+    Private Sub AssertAFileWithoutTheColumnGoesToErrorAndTheNextIsRead(paramTasks As Dictionary(Of Func(Of SmartIntegrationTaskManager, Boolean), String), paramColumns As String())
+        For Each myTask As KeyValuePair(Of Func(Of SmartIntegrationTaskManager, Boolean), String) In paramTasks
             Dim myColumns As List(Of String) = DoRunImport(myTask.Key, New Dictionary(Of String, List(Of String())) From {{"a.xlsx", New List(Of String()) From {New String() {"Unknown"}, New String() {"1"}}}}).MissingColumns()
-            myColumns = myColumns.Union({"Salesman ID", "TERMS", "Document Reference", "Document Remark", "Document Number Orig", "Discount", "Tax", "TaxInclusive", "TaxAmt"}).ToList()
+            myColumns = myColumns.Union(paramColumns).ToList()
             Dim myResult As ImportResult = DoRunImport(myTask.Key, New Dictionary(Of String, List(Of String())) From {
                 {"b.xlsx", OneLineAtL1(myColumns.Where(Function(c) c <> myTask.Value).ToList())},
                 {"c.xlsx", MakeRows(myColumns)}})
@@ -334,6 +332,28 @@ Public Class IntegrationImportTests
             Assert.Equal({myTask.Value}, myResult.MissingColumns())
             Assert.True(myResult.IsIn("Processed", "c.xlsx"))
         Next
+    End Sub
+
+    <Fact>
+    Public Sub SYLANOR_Imports_SendAFileWithoutSalesmanIDOrDocumentNumberOrigToErrorAndReadTheNext()
+        ' Salesman ID (customer documents) and Document Number Orig (notes) are read for every
+        ' document, so a file without them goes to Error like a file without any other column the
+        ' run reads.
+        AssertAFileWithoutTheColumnGoesToErrorAndTheNextIsRead(New Dictionary(Of Func(Of SmartIntegrationTaskManager, Boolean), String) From {
+            {Function(m) m.DoTask_SYLANOR_IMPORT_CUS_INVOICE(), "Salesman ID"}, {Function(m) m.DoTask_SYLANOR_IMPORT_CUS_CN(), "Salesman ID"}, {Function(m) m.DoTask_SYLANOR_IMPORT_CUS_DN(), "Salesman ID"},
+            {Function(m) m.DoTask_SYLANOR_IMPORT_SUP_CN(), "Document Number Orig"}, {Function(m) m.DoTask_SYLANOR_IMPORT_SUP_DN(), "Document Number Orig"}},
+            {"Salesman ID", "TERMS", "Document Reference", "Document Remark", "Document Number Orig", "Discount", "Tax", "TaxInclusive", "TaxAmt"})
+    End Sub
+
+    <Fact>
+    Public Sub BRAVETOR_Imports_SendAFileWithoutSalesmanIDOrDocumentReferenceToErrorAndReadTheNext()
+        ' Salesman ID (customer documents) and Document Reference (supplier documents) are read for
+        ' every document, so a file without them goes to Error like a file without any other
+        ' column the run reads.
+        AssertAFileWithoutTheColumnGoesToErrorAndTheNextIsRead(New Dictionary(Of Func(Of SmartIntegrationTaskManager, Boolean), String) From {
+            {Function(m) m.DoTask_BRAVETOR_IMPORT_CUS_INVOICE(), "Salesman ID"}, {Function(m) m.DoTask_BRAVETOR_IMPORT_CUS_CN(), "Salesman ID"}, {Function(m) m.DoTask_BRAVETOR_IMPORT_CUS_DN(), "Salesman ID"},
+            {Function(m) m.DoTask_BRAVETOR_IMPORT_SUP_INVOICE(), "Document Reference"}, {Function(m) m.DoTask_BRAVETOR_IMPORT_SUP_CN(), "Document Reference"}, {Function(m) m.DoTask_BRAVETOR_IMPORT_SUP_DN(), "Document Reference"}},
+            {"Salesman ID", "TERMS", "Document Reference", "Document Remark", "Document Number Original", "Tax", "TaxInclusive", "TaxAmt", "Supplier Name", "Match Document No", "EInvoiceRefNumberCustom"})
     End Sub
 
     <Fact>
@@ -458,7 +478,7 @@ Public Class IntegrationImportTests
         ' Blank locations, customers and tax cells are not looked up, so both files get to their
         ' documents. "c" holds only a line without a document number and goes to Processed.
         Dim myBad As ImportResult = DoRunImport(Function(m) m.DoTask_BRAVETOR_IMPORT_CUS_INVOICE(), New Dictionary(Of String, List(Of String())) From {{"a.xlsx", New List(Of String()) From {New String() {"Unknown"}, New String() {"1"}}}})
-        Dim myColumns As List(Of String) = myBad.MissingColumns().Concat({"Tax", "TaxAmt", "TaxInclusive", "Salesman ID", "TERMS", "Document Reference", "Document Remark"}).ToList()
+        Dim myColumns As List(Of String) = myBad.MissingColumns().Union({"Tax", "TaxAmt", "TaxInclusive", "Salesman ID", "TERMS", "Document Reference", "Document Remark"}).ToList()
         Dim myBlank As New Dictionary(Of String, String) From {{"Location ID", ""}, {"Customer ID", ""}, {"Tax", ""}, {"Tax Type ID", ""}, {"TaxAmt", ""}}
         Dim myDuplicate As List(Of String()) = MakeRows(myColumns, New Dictionary(Of String, String)(myBlank) From {{"Document Number", "DOC1"}, {"Document Date", "01/02/2024"}},
                                                                    New Dictionary(Of String, String)(myBlank) From {{"Document Number", "DOC1"}, {"Document Date", "02/02/2024"}})

@@ -248,8 +248,8 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_CREDIT_NOTE : Inherits 
 
 					If SyncStatus <> SyncStatusEnum.Failed Then
 
-						' Salesman ID and TERMS are not in the required column list, so if either
-						' is missing this line throws and the outer handler ends the run. All
+						' Salesman ID and TERMS are in the required column list, so a sheet
+						' without either has already gone to Error. All
 						' salesmen and terms of the file are added before any document is
 						' processed, including documents later skipped as already existing. Blank
 						' cells reach the list as Nothing.
@@ -288,10 +288,8 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_CREDIT_NOTE : Inherits 
 									cmd.SetParameter("DocumentNumber", doc, True)
 									dv.RowFilter = cmd.GenerateScript(False)
 
-									' Document Reference, Document Number Original and Document
-									' Remark are read here but are not checked by
-									' IsValidExcelColumns. A sheet without them makes ToTable
-									' throw, and the run ends.
+									' Every column read here is checked by IsValidExcelColumns, so
+									' a sheet without one has already gone to Error.
 									Dim cols() As String = {"Document Date", "Document Number", "Customer ID", "CompanyName", "Salesman ID", "TERMS", "Document Reference", "Document Number Original", "Document Remark", "Location ID", "Currency Rate"}
 									Dim dt As DataTable = dv.ToTable(False, cols)
 
@@ -345,7 +343,7 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_CREDIT_NOTE : Inherits 
 
 											Dim dv_Detail As New DataView(myDs.Tables(0))
 											dv_Detail.RowFilter = cmd.GenerateScript(False)
-											' Tax, TaxInclusive and TaxAmt are also outside the
+											' Tax, TaxInclusive and TaxAmt are also in the
 											' required list. The lines keep the sheet's row order,
 											' which sets the item numbers; the required SEQ column
 											' is not used for ordering.
@@ -1679,10 +1677,8 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_CREDIT_NOTE : Inherits 
 		Return bolReturn
 	End Function
 	''' <summary>
-	''' Columns a file must have. SEQ and CompanyName are required even though neither feeds the
-	''' saved credit note. Salesman ID, TERMS, Document Reference, Document Number Original,
-	''' Document Remark, Tax, TaxInclusive and TaxAmt are read later but not listed, so a missing
-	''' one is caught only when it is read.
+	''' Columns a file must have, including every column read later, so a file without one goes to
+	''' Error. SEQ and CompanyName are required even though neither feeds the saved credit note.
 	''' </summary>
 	Private Sub DoInit_ExpectedColumnList()
 		With FExpectedColumnList
@@ -1701,6 +1697,14 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_CREDIT_NOTE : Inherits 
 			.Add("Location ID")
 			.Add("Classification")
 			.Add("Currency Rate")
+			.Add("Salesman ID")
+			.Add("TERMS")
+			.Add("Document Reference")
+			.Add("Document Number Original")
+			.Add("Document Remark")
+			.Add("Tax")
+			.Add("TaxInclusive")
+			.Add("TaxAmt")
 		End With
 	End Sub
 	''' <summary>

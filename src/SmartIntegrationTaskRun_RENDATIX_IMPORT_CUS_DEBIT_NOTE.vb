@@ -1869,10 +1869,8 @@ Continue_INSERT_CUS_DEBIT_TABLE:
     End Function
 
     ''' <summary>
-    ''' Fills the header names that IsValidExcelColumns requires. Other columns read later, such as
-    ''' Salesman ID, TERMS, Tax, TaxInclusive, TaxAmt, Document Reference, Document Number Original
-    ''' and Document Remark, are not checked here. A sheet without one of them fails only when that
-    ''' column is read, and the outer Catch then ends the run.
+    ''' Fills the header names that IsValidExcelColumns requires: every column the run reads later,
+    ''' so a sheet without one of them goes to Error instead of ending the run.
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
 
@@ -1894,6 +1892,14 @@ Continue_INSERT_CUS_DEBIT_TABLE:
             .Add("Location ID") '12
             .Add("Classification") '13
             .Add("Currency Rate")
+            .Add("Salesman ID")
+            .Add("TERMS")
+            .Add("Document Reference")
+            .Add("Document Number Original")
+            .Add("Document Remark")
+            .Add("Tax")
+            .Add("TaxInclusive")
+            .Add("TaxAmt")
 
         End With
 

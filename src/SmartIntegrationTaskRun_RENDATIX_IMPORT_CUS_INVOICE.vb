@@ -1790,8 +1790,8 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_INVOICE
     End Function
 
     ''' <summary>
-    ''' Lists the columns a file must have before any row is read. Other columns read later, such as
-    ''' TERMS, Salesman ID, Tax, TaxInclusive and TaxAmt, are not checked here.
+    ''' Lists the columns a file must have before any row is read, including every column read
+    ''' later, so a file without one goes to Error.
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
         With FExpectedColumnList
@@ -1810,6 +1810,13 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUS_INVOICE
             .Add("Location ID")
             .Add("Classification")
             .Add("Currency Rate")
+            .Add("Salesman ID")
+            .Add("TERMS")
+            .Add("Document Reference")
+            .Add("Document Remark")
+            .Add("Tax")
+            .Add("TaxInclusive")
+            .Add("TaxAmt")
         End With
     End Sub
 

@@ -47,6 +47,12 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_CREDIT_NOTE
             .Add("Amount")
             .Add("Location ID")
             .Add("Classification")
+            .Add("Supplier Name")
+            .Add("Document Reference")
+            .Add("Document Remark")
+            .Add("EInvoiceRefNumberCustom")
+            .Add("TaxAmt")
+            .Add("Document Number Original")
         End With
     End Sub
 

@@ -68,6 +68,11 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_DEBIT_NOTE
             .Add("Amount")
             .Add("Location ID")
             .Add("Classification")
+            .Add("Supplier Name")
+            .Add("Document Reference")
+            .Add("Match Document No")
+            .Add("Document Remark")
+            .Add("TaxAmt")
         End With
     End Sub
 

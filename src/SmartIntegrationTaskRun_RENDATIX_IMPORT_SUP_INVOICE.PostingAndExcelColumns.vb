@@ -59,6 +59,10 @@ Partial Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_SUP_INVOICE
             .Add("Amount")
             .Add("Location ID")
             .Add("Classification")
+            .Add("Document Reference")
+            .Add("Document Remark")
+            .Add("EInvoiceRefNumberCustom")
+            .Add("TaxAmt")
         End With
 
     End Sub

@@ -357,6 +357,16 @@ Public Class IntegrationImportTests
     End Sub
 
     <Fact>
+    Public Sub RENDATIX_SupImports_SendAFileWithoutDocumentReferenceToErrorAndReadTheNext()
+        ' Document Reference is read for every document, so a file without it goes to Error like a
+        ' file without any other column the run reads. (The customer imports refresh the company
+        ' settings from the database before they list their files, so no run reaches them here.)
+        AssertAFileWithoutTheColumnGoesToErrorAndTheNextIsRead(New Dictionary(Of Func(Of SmartIntegrationTaskManager, Boolean), String) From {
+            {Function(m) m.DoTask_RENDATIX_IMPORT_SUP_INVOICE(), "Document Reference"}, {Function(m) m.DoTask_RENDATIX_IMPORT_SUP_CN(), "Document Reference"}, {Function(m) m.DoTask_RENDATIX_IMPORT_SUP_DN(), "Document Reference"}},
+            {"Supplier Name", "Document Reference", "Document Remark", "Document Number Original", "Match Document No", "EInvoiceRefNumberCustom", "TaxAmt"})
+    End Sub
+
+    <Fact>
     Public Sub MELMERIO_CusDebitNote_RejectsABadFileAndChecksTheNext()
         AssertLocationChecked(DoRunWithColumns(Function(m) m.DoTask_MELMERIO_IMPORT_CUS_DN(), AddressOf OneLineAtL1))
     End Sub

@@ -195,9 +195,8 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_DEBIT_NOTE : Inherits S
                             dvExcel.RowFilter = myCommand.GenerateScript
                             ' ToTable with distinct set to False keeps one row per Excel line; the
                             ' grouping below reduces them. ToTable throws when a listed column is
-                            ' absent. CurrencyCode and CurrencyRate are listed here but not in
-                            ' FExpectedColumnList, so a file without them passes the column check
-                            ' and then ends the run through the outer Catch.
+                            ' absent; every one of them is in FExpectedColumnList, so a file
+                            ' without one has already gone to Error.
                             Dim myColumns1 As String() = {"AcSupDebitNoteMID", "DocumentDate", "TaxType", "MatchDocumentNo", "AcEInvoiceItemClassificationID", "AcEInvoiceItemTaxTypeID", "EInvoiceRegName_Supplier", "EInvoiceRegTIN_Supplier", "EInvoiceRegNumber_Supplier", "EInvoiceSupplierRegType", "EInvoiceRegSSTNumber_Supplier",
                             "EInvoiceRegEmail_Supplier", "EInvoiceAddressLine0_Supplier", "EInvoiceAddressLine1_Supplier", "EInvoiceAddressLine2_Supplier", "EInvoiceAddressPostalZone_Supplier", "EInvoiceAddressCityName_Supplier", "AcEInvoiceAddressStateID_Supplier", "AcEInvoiceAddressCountryID_Supplier", "EInvoiceRegContactNumber_Supplier", "CurrencyCode", "CurrencyRate"}
                             Dim dtHeader As DataTable = dvExcel.ToTable(False, myColumns1)
@@ -1789,8 +1788,7 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_DEBIT_NOTE : Inherits S
 
     ''' <summary>
     ''' Lists the Excel columns a file must have. IsValidExcelColumns requires all of them, so
-    ''' adding a name here makes it mandatory for every file. CurrencyCode and CurrencyRate are read
-    ''' later but are not listed.
+    ''' adding a name here makes it mandatory for every file.
     ''' </summary>
     Private Sub DoInit_ExpectedColumnList()
         With Me.FExpectedColumnList
@@ -1798,6 +1796,8 @@ Public Class SmartIntegrationTaskRun_BRAVATEC_IMPORT_SUP_DEBIT_NOTE : Inherits S
             'Header Table
             .Add("AcSupDebitNoteMID")
             .Add("DocumentDate")
+            .Add("CurrencyCode")
+            .Add("CurrencyRate")
 
             'Item Table
             .Add("ItemRemark1")

@@ -367,6 +367,13 @@ Public Class IntegrationImportTests
     End Sub
 
     <Fact>
+    Public Sub BRAVATEC_SupDebitNote_SendsAFileWithoutCurrencyCodeToErrorAndReadsTheNext()
+        ' CurrencyCode is read for every note, as in the supplier invoice and credit note.
+        AssertAFileWithoutTheColumnGoesToErrorAndTheNextIsRead(New Dictionary(Of Func(Of SmartIntegrationTaskManager, Boolean), String) From {
+            {Function(m) m.DoTask_BRAVATEC_IMPORT_SUP_DN(), "CurrencyCode"}}, {"CurrencyCode", "CurrencyRate"})
+    End Sub
+
+    <Fact>
     Public Sub MELMERIO_CusDebitNote_RejectsABadFileAndChecksTheNext()
         AssertLocationChecked(DoRunWithColumns(Function(m) m.DoTask_MELMERIO_IMPORT_CUS_DN(), AddressOf OneLineAtL1))
     End Sub

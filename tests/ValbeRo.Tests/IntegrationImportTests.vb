@@ -283,15 +283,9 @@ Public Class IntegrationImportTests
     <Fact>
     Public Sub FENNEVEX_CusCreditNote_SendsAFileWithoutItsCurrencyColumnToErrorAndReadsTheNext()
         ' Currency is read for every note, so a file without it goes to Error like a file without
-        ' any other column the run reads, and "c", which has no lines, still goes to Processed.
-        Dim myColumns As List(Of String) = DoRunImport(Function(m) m.DoTask_FENNEVEX_IMPORT_CUS_CN(), New Dictionary(Of String, List(Of String())) From {{"a.xlsx", New List(Of String()) From {New String() {"Unknown"}, New String() {"1"}}}}).MissingColumns()
-        myColumns = myColumns.Union({"Currency", "ExchangeRate", "Terms", "DO.NO", "CustomerRef", "SalesOrder", "ItemTotalPrice(MYR)"}).ToList()
-        Dim myResult As ImportResult = DoRunImport(Function(m) m.DoTask_FENNEVEX_IMPORT_CUS_CN(), New Dictionary(Of String, List(Of String())) From {
-            {"b.xlsx", MakeRows(myColumns.Where(Function(c) c <> "Currency").ToList(), New Dictionary(Of String, String) From {{"AcCusCreditNoteMID", "DOC1"}})},
-            {"c.xlsx", MakeRows(myColumns)}})
-        Assert.True(myResult.IsIn("Error", "b.xlsx"))
-        Assert.Equal({"Currency"}, myResult.MissingColumns())
-        Assert.True(myResult.IsIn("Processed", "c.xlsx"))
+        ' any other column the run reads.
+        AssertAFileWithoutTheColumnGoesToErrorAndTheNextIsRead(New Dictionary(Of Func(Of SmartIntegrationTaskManager, Boolean), String) From {
+            {Function(m) m.DoTask_FENNEVEX_IMPORT_CUS_CN(), "Currency"}}, {"Currency", "ExchangeRate", "Terms", "DO.NO", "CustomerRef", "SalesOrder", "ItemTotalPrice(MYR)"})
     End Sub
 
     <Fact>

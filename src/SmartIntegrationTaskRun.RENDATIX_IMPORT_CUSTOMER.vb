@@ -562,12 +562,11 @@ Public Class SmartIntegrationTaskRun_RENDATIX_IMPORT_CUSTOMER
                                 Application.DoEvents()
                             End Using
 
-                            ' Continue For also skips the assignment to paramAcCustomer below. The
-                            ' caller then keeps the previous row's mapping, or the empty object it
-                            ' passed in.
+                            ' An unknown code fails the mapping, so the caller saves no customer
+                            ' from this row and ends the run with this message.
                             If xtbl.Rows.Count = 0 Then
                                 ' Tax codes not found in the database are not imported; add them through the UI first.
-                                Continue For
+                                Throw New Exception(String.Format("SST Tax ID: {0} not found.", dr.Item("AcTaxIDSST")))
                             Else
                                 .AcTaxIDSST = dr.Item("AcTaxIDSST").ToString.Trim
                             End If

@@ -481,10 +481,9 @@ Public Class SmartIntegrationTaskRun_BRAVETOR_IMPORT_CUSTOMER : Inherits SmartIn
                             Global.System.Windows.Forms.Application.DoEvents()
                         End Using
                         If MyTaxResult.Rows.Count = 0 Then
-                            ' An unknown SST tax code skips the rest of this row, including the
-                            ' hand-off to paramAcCustomer at the end of the loop. No customer is
-                            ' built from that row, and the caller keeps whatever was built before.
-                            Continue For
+                            ' An unknown SST tax code fails the mapping, so the caller saves no
+                            ' customer from this row and ends the run with this message.
+                            Throw New Exception($"SST Tax ID: {MyDataRow("AcTaxIDSST")} not found.")
                         End If
                         .AcTaxIDSST = MyDataRow("AcTaxIDSST").ToString.Trim
                     End If

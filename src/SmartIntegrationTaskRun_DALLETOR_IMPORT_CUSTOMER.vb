@@ -413,11 +413,10 @@ Public Class SmartIntegrationTaskRun_DALLETOR_IMPORT_CUSTOMER
                             Application.DoEvents()
                         End Using
 
-                        ' The SST tax code is kept only if AcTax has it. Otherwise Continue For
-                        ' abandons the rest of this row, so the row neither sets the remaining
-                        ' fields nor replaces paramAcCustomer.
+                        ' The SST tax code is kept only if AcTax has it. Otherwise the mapping
+                        ' fails, so the caller saves no customer from this row and ends the run.
                         If myDTNewTaxID.Rows.Count = 0 Then
-                            Continue For
+                            Throw New Exception($"SST Tax ID: {row("AcTaxIDSST")} not found.")
                         End If
                         .AcTaxIDSST = row("AcTaxIDSST").ToString.Trim
 

@@ -178,11 +178,13 @@ Partial Public Class SmartSyncManager
                         End If
 
                     Catch webex As SmartShopee.V2.ShopeeV2OPAPI_WebException
-                        ' Caught exceptions only add a line to the report. They leave blnSuccess
-                        ' as it is, so the store's LastSyncDate can still advance.
+                        ' A caught exception, like a failed model, keeps this store's
+                        ' LastSyncDate unchanged, so the product is read again on the next run.
+                        blnSuccess = False
                         strErrorMessage.AppendLine($"Store: {smartShopeeOp.AcShopeeStoreID}, SKU: {strItemSKU}, Error: {webex.Message}")
                     End Try
                 Catch ex As Exception
+                    blnSuccess = False
                     strErrorMessage.AppendLine($"Store: {smartShopeeOp.AcShopeeStoreID}, Product ID: {strItemID.ToString}, Variation ID: {strVariantID.ToString}, Error: {ex.Message}")
                 End Try
             Next

@@ -557,19 +557,21 @@ Partial Public Class SmartSyncManager
                         ' Marketplace web errors are logged with the SKU. Any other error from
                         ' building or sending the request falls through to the outer handler,
                         ' which logs the product and variation IDs instead.
+                        blnSuccess = False
                         strMessage.AppendLine($"Store: {objShopeeStore.AcShopeeStoreID}, SKU: {strShopeeProductSKU}, Error: {ex.Message}")
 
                     End Try
 
                 Catch ex As Exception
+                    blnSuccess = False
                     strMessage.AppendLine($"Store: {objShopeeStore.AcShopeeStoreID}, Product ID: {strShopeeProductID.ToString}, Variation ID: {strShopeeVariationID.ToString}, Error: {ex.Message}")
                 End Try
 
             Next
 
-            ' LastSyncDate moves forward only when no marketplace reply listed a failure.
-            ' Exceptions caught inside the product loop are logged but leave blnSuccess True, so
-            ' they do not hold the date back.
+            ' LastSyncDate moves forward only when no marketplace reply listed a failure and no
+            ' error was caught inside the product loop, so a failed product is read again on the
+            ' next run.
             If blnSuccess Then
                 ' Stamp is increased by one on each successful sync, and EditBy is recorded as
                 ' SMART.

@@ -142,6 +142,27 @@ Public Class ShopeeTests
     End Sub
 
     <Fact>
+    Public Sub SyncQuantity_AStoreWhoseStockCallOrSaveFails_KeepsItsLastSyncDate()
+        Using myServer As New LocalHttpServer(
+            Function(r)
+                If r.Query("shop_id") = "3003" Then Return LocalHttpServer.Ok("{""error"":""error_busy"",""message"":""System busy.""}")
+                Return LocalHttpServer.Ok("{""error"":"""",""response"":{""success_list"":[{""model_id"":222,""stock"":7}],""failure_list"":[]}}")
+            End Function),
+              myDb As New ScriptedDatabase()
+            myDb.Answer("pfMarketplaceShopeeSyncQuantityGetProductsByLocation", JobTestData.NewTable("ShopeeItemID,ShopeeItemVariationID,ShopeeItemSKU,StockQuantity,ShopeeStock", {"111", "222", "SKU-1", 7, 3}))
+            myDb.Fail("EXEC pfMarketplaceShopeeProductUpdateStock", "Timeout expired")
+
+            ' SP1's stock call is refused; SP2's is taken but its stock cannot be saved.
+            Dim strResult As String = DoRunJob(myServer, myDb, Function(s, c) s.DoProcess_Sync_Shopee_Quantity(c), "3003", "4004")
+
+            Assert.Contains("Store: SP1, SKU: SKU-1, Error: ", strResult)
+            Assert.Contains("Store: SP2, Product ID: 111, Variation ID: 222, Error: Timeout expired", strResult)
+            ' Neither store's window moves on, so the next run sends the product again.
+            Assert.DoesNotContain(myDb.Requests, Function(r) r.Contains("UPDATE AcShopeeStore SET LastSyncDate"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SaveOrder_StoresTheDiscountedPriceOfALineWithoutAnOriginalPrice()
         Using myServer As New LocalHttpServer(Function(r) LocalHttpServer.Ok("{""error"":"""",""response"":{""order_sn"":""SN0"",""tracking_number"":""TRK1""}}")),
               myDb As New ScriptedDatabase()
@@ -171,11 +192,11 @@ Public Class ShopeeTests
     ''' </summary>
     Private Shared Function DoRunJob(paramServer As LocalHttpServer, paramDb As ScriptedDatabase, paramJob As Func(Of SmartSyncManager, SqlClient.SqlConnection, String), ParamArray paramShopIDs As String()) As String
         Dim myRows As Object()() = paramShopIDs.Select(Function(s, n) New Object() {"SP" & (n + 1).ToString(), "HQ", "Shop", "Y", "2001", "PKEY", s, "", "", "MY", "TOKEN", "", Now, Now, 0, Now, Now, "",
-                                                                                  paramServer.BaseUrl, 1, "N", "N"}).ToArray()
+                                                                                  paramServer.BaseUrl, 1, "N", "N", "LOCATION", New Date(2024, 5, 1), "L1"}).ToArray()
         paramDb.Answer("SELECT TOP(1) ShopeeAccessToken", JobTestData.NewTable("ShopeeAccessToken", {"TOKEN"}))
         paramDb.Answer("FROM AcShopeeStore", JobTestData.NewTable("AcShopeeStoreID,AcCompanyID,ACShopeeStoreDesc,IsActive,ShopeePartnerID,ShopeePartnerKey,ShopeeShopID,ShopeeShopName,ShopeeShopDescription," &
                                                                   "ShopeeShopCountry,ShopeeAccessToken,RefreshToken,RefreshTokenDateGenerated,RefreshTokenDateExpire,AccessTokenExpireIn,AccessTokenDateExpiry," &
-                                                                  "AccessTokenDateGenerated,ShopeeAuthorizeCode,ShopeeAPIURL,SHP_OrderDownloadFromDays,IsMatchWithStockID,IsMatchWithBarcode", myRows))
+                                                                  "AccessTokenDateGenerated,ShopeeAuthorizeCode,ShopeeAPIURL,SHP_OrderDownloadFromDays,IsMatchWithStockID,IsMatchWithBarcode,AutoSyncQuantitySelection,LastSyncDate,AcLocationID", myRows))
         Using myProcessor As New SmartTaskProcessor(), myConnection As New SqlClient.SqlConnection(paramDb.ConnectionString)
             myProcessor.tmrTaskExecutor.Enabled = False
             Dim drQueue As DataRow = myProcessor.dsTaskQueue.Tables("TaskQueue").NewRow()

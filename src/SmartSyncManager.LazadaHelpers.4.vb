@@ -303,7 +303,8 @@ Partial Public Class SmartSyncManager
 
     ''' <summary>
     ''' Fetches the line items of one Lazada order and saves each through the add-or-update
-    ''' procedure under the given header ID. If the API call returns False, no rows are written.
+    ''' procedure under the given header ID. If the API call returns False, no rows are written and
+    ''' its error is thrown to the caller.
     ''' </summary>
     Private Sub DoGetLazadaOrderItems_ByOrderID(ByVal myStore As SmartLazadaOPStore, _
                                                 ByVal sOrderID As String, _
@@ -472,6 +473,8 @@ Partial Public Class SmartSyncManager
                 ' stay saved and the exception goes to the caller.
                 sqlcmd.ExecuteNonQuery()
             Next
+        Else
+            Throw New Exception(sOrderID & ": " & retErr.Message)
         End If
     End Sub
 

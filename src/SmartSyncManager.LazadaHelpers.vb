@@ -202,7 +202,7 @@ Partial Public Class SmartSyncManager
 
     ''' <summary>
     ''' Writes the line items of one order straight to the database, with one procedure call per
-    ''' item. If the item request returns False, nothing is written.
+    ''' item. If the item request returns False, nothing is written and its error is thrown.
     ''' </summary>
     Private Sub DoGetLazadaOrderItems_ByOrderID(myStore As SmartLazadaOPStore,
                                                     ByVal sOrderID As String,
@@ -349,6 +349,8 @@ Partial Public Class SmartSyncManager
 
                 End With
             Next
+        Else
+            Throw New Exception(sOrderID & ": " & iErrResponse.Message)
         End If
     End Sub
 

@@ -402,16 +402,16 @@ Public Class SmartWhatsappScheduleManager
                     oSendWhatsappResult = Task.Run(Function() DoSendAsync(_oSqlConn, WhatsappHeader.FileNameAttachment_FullName, BodyMessage, eachWhatsappNum)).GetAwaiter().GetResult()
 
                     If oSendWhatsappResult.isSuccess = False Then
-                        Dim errorMessage As String = $"Failed to send whatsapp to the number [{eachWhatsappNum}"
+                        Dim errorMessage As String = $"Failed to send whatsapp to the number [{eachWhatsappNum}]"
                         oSendWhatsappResult.responseMessage = $"{errorMessage}{vbCrLf}Message:{oSendWhatsappResult.responseMessage}"
 
-                        ' The first failure stops the loop, so later numbers receive nothing.
-                        Exit For
+                        ' The first failure is thrown, as a failed e-mail send is, so later numbers
+                        ' receive nothing and the caller records the schedule as failed.
+                        Throw New Exception(oSendWhatsappResult.responseMessage)
                     End If
                 Next
 
-                ' Stores the merged text back on the header. This happens even when the loop
-                ' stopped early.
+                ' Stores the merged text back on the header once every number was sent to.
                 WhatsappHeader.WhatsAppMessageBodyText = BodyMessage
             Catch ex As Exception
                 Throw New Exception(ex.Message)

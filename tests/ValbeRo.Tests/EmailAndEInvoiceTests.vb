@@ -203,6 +203,46 @@ Public Class EmailAndEInvoiceTests
     End Sub
 
     <Fact>
+    Public Sub ScheduledWhatsApp_ANumberTheServiceRefuses_FailsTheSend()
+        ' The TripleDES key from App.config and scheduled WhatsApp turned on, as in the test above.
+        Dim myConfigManager As Type = Type.GetType("System.Configuration.ConfigurationManager, System.Configuration, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b03f5f7f11d50a3a")
+        myConfigManager.GetMethod("ChangeConfigurationSystem", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, {Activator.CreateInstance(myConfigManager.Assembly.GetType("System.Configuration.ClientConfigurationSystem"), True)})
+        Dim myCacheField As Reflection.FieldInfo = GetType(SmartCompanySystemSettingCache).GetField("FInstance", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        Dim myOldCache As Object = myCacheField.GetValue(Nothing)
+        Dim myCache As Object = Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(SmartCompanySystemSettingCache))
+        For Each myField As Reflection.FieldInfo In GetType(SmartCompanySystemSettingCache).GetFields(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+            If myField.FieldType Is GetType(String) Then myField.SetValue(myCache, String.Empty)
+        Next
+        GetType(SmartCompanySystemSettingCache).GetField("FIsEnableScheduleWhatsAppReport", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(myCache, True)
+        myCacheField.SetValue(Nothing, myCache)
+        Dim strReport As String = Path.GetTempFileName()
+        Try
+            Using myDb As New ScriptedDatabase(), myApi As New JobHttpSink(
+                    Function(r) If(r.StartsWith("POST /wa/auth"), Tuple.Create(200, "{""token"":""T1""}"),
+                                   If(FormValue(r, "contact_num") = "60122", Tuple.Create(400, "{""status"":""invalid number""}"), Tuple.Create(200, "{""status"":""sent""}"))))
+                Dim strSecret As String = New SmartAccLibrary.SmartAcc.Security.SmartAccSecurity("TestTripleDesKey24Chars!", "TestIV08").Encrypt("secret")
+                myDb.Answer("FROM AcWhatsAppStore", JobTestData.NewTable("AcWhatsAppStoreID,AcWhatsAppStoreDesc,AcCompanyID,ClientId,BaseUrl,WhatsAppRegisterEndPoint,WhatsAppAuthEndPoint,WhatsAppSendMsgEndPoint,ClientPassword",
+                                                                         {"WS1", "Sudu", "C1", "cli", myApi.BaseUrl & "wa/", "register", "auth", "send", strSecret}))
+                Using myConnection As New SqlClient.SqlConnection(myDb.ConnectionString)
+                    myConnection.Open()
+                    Dim dtHeader As DataTable = JobTestData.NewTable("AcCompanyID,AcWhatsappScheduleMID,ScheduleDateTime,ReportTitle,AcWhatsappScheduleMDesc,AcWhatsappStoreID,AcCompanyWhatsappMessageID,Whatsapp_TO,AcObjectID,AcReportFormatID,AcUserID,AcUserName,WhatsAppMessageBodyText,WhatsApp_CC,ItemNo,ItemDisplaySeq,ScheduleDate,Report_AsAtDate,Report_DateFrom,Report_DateTo,ReportFormat",
+                                                                     {"C1", "W1", "2025-03-02 08:00", "Sales", "Daily", "WS1", "", "60111;60122", "RPT-WA", "F1", "U1", "User One", "{Report_Title}", "", "1", "1", "2025-03-02", "2025-03-01", "2025-03-01", "2025-03-01", FLayout})
+                    Dim myManager As New SmartWhatsappScheduleManager("C1", myConnection, dtHeader.Rows(0))
+                    myManager.WhatsappHeader.FileNameAttachment_FullName = strReport
+
+                    ' The refusal reaches the schedule run, which then records the schedule as failed.
+                    Dim myError As Exception = Assert.ThrowsAny(Of Exception)(Sub() myManager.DoReport_SendWhatsapp())
+                    Assert.Contains("[60122]", myError.Message)
+                    Assert.Contains("invalid number", myError.Message)
+                End Using
+            End Using
+        Finally
+            myCacheField.SetValue(Nothing, myOldCache)
+            File.Delete(strReport)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub EInvoiceEmail_ReadsBackTheReportParamsItsRunStored_AndMailsTheInvoiceToTheBuyer()
         DoRunAsOnUiThread(
             Sub()

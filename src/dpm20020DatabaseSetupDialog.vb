@@ -148,8 +148,8 @@ Public Class dpm20020DatabaseSetupDialog
 
         Dim strSave As String = cboDatabaseName.Text
 
-        ' Databases are fetched only once; after the list is filled, picking another server does
-        ' not reload it.
+        ' Databases are fetched while the list is empty; a change of server empties it, so the
+        ' list is read again for the new server.
         If cboDatabaseName.Properties.Items.Count = 0 Then
 
             Try
@@ -188,6 +188,7 @@ Public Class dpm20020DatabaseSetupDialog
     End Sub
 
     Private Sub cboSQLServerInstanceName_TextChanged(sender As Object, e As EventArgs) Handles cboSQLServerInstanceName.TextChanged
+        cboDatabaseName.Properties.Items.Clear()
         ValidateConnectionString()
     End Sub
 

@@ -89,6 +89,29 @@ Public Class SetupScreenTests
     End Sub
 
     <Fact>
+    Public Sub DatabaseSetupDialog_ReloadsTheDatabaseListForAnotherServer()
+        Using myFirst As New ScriptedDatabase(), mySecond As New ScriptedDatabase()
+            myFirst.Answer("sys.databases", JobTestData.NewTable("name", {"FIRSTDB"}))
+            mySecond.Answer("sys.databases", JobTestData.NewTable("name", {"SECONDDB"}))
+            Using frmDialog As New dpm20020DatabaseSetupDialog()
+                frmDialog.Show()
+                frmDialog.chkIntegratedSecurity.Checked = False
+                frmDialog.txtUserName.Text = "sa"
+                frmDialog.txtPassword.Text = "pw"
+                Dim myDropDown As Reflection.MethodInfo = GetType(ComboBox).GetMethod("OnDropDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+
+                ' The list is opened for the first server, then for the second.
+                frmDialog.cboSQLServerInstanceName.Text = New SqlClient.SqlConnectionStringBuilder(myFirst.ConnectionString).DataSource
+                myDropDown.Invoke(frmDialog.cboDatabaseName, {EventArgs.Empty})
+                Assert.Equal({"FIRSTDB"}, frmDialog.cboDatabaseName.Properties.Items)
+                frmDialog.cboSQLServerInstanceName.Text = New SqlClient.SqlConnectionStringBuilder(mySecond.ConnectionString).DataSource
+                myDropDown.Invoke(frmDialog.cboDatabaseName, {EventArgs.Empty})
+                Assert.Equal({"SECONDDB"}, frmDialog.cboDatabaseName.Properties.Items)
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Save_WritesConnectionsTasksAndFixedTimes_ButNoRecurringReindexTask()
         Dim strFile As String = NewSettingsFile()
         Dim strConnectionID As String

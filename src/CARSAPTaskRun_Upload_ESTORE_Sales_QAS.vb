@@ -1285,7 +1285,7 @@ Public Class CARSAPTaskRun_Upload_ESTORE_Sales_QAS
                                         .MG_Qty_Refunded = CInt(myLine.Item("MG_Qty_Refunded"))
                                         .MG_Qty_Shipped = CInt(myLine.Item("MG_Qty_Shipped"))
                                         .MG_Quote_Item_ID = CLng(myLine.Item("MG_Quote_Item_ID"))
-                                        .MG_Row_Invoiced = CInt(myLine.Item("MG_Row_Invoiced"))
+                                        .MG_Row_Invoiced = CDec(myLine.Item("MG_Row_Invoiced"))
                                         .MG_Row_Total = CDec(myLine.Item("MG_Row_Total"))
                                         .MG_Row_Total_Incl_Tax = CDec(myLine.Item("MG_Row_Total_Incl_Tax"))
                                         .MG_Row_Weight = CDec(myLine.Item("MG_Row_Weight"))

@@ -236,7 +236,7 @@ Public Class SmartPosO2OAPI_CustomerMagentoOrder_DocumentDetails
     ' *******************************
     '  Row Invoiced
     ' 
-    Public Property MG_Row_Invoiced As Integer
+    Public Property MG_Row_Invoiced As Decimal
 
     ' *******************************
     '  Row Total

@@ -53,6 +53,47 @@ Public Class CARSAPImportTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A table of one row with a column for each property of paramType (text, a number, or a
+    ''' date by the property's type), then the given name/value pairs set or added.
+    ''' </summary>
+    Private Shared Function NewRowOf(paramType As Type, ParamArray paramValues As Object()) As DataTable
+        Dim dtTable As New DataTable
+        Dim myRow As New List(Of Object)
+        For Each myProperty As Reflection.PropertyInfo In paramType.GetProperties()
+            Dim myValue As Object = If(myProperty.PropertyType Is GetType(Date), New Date(2026, 1, 15),
+                                       If(myProperty.PropertyType Is GetType(String), CObj(String.Empty), Convert.ChangeType(1, myProperty.PropertyType)))
+            dtTable.Columns.Add(myProperty.Name, myValue.GetType())
+            myRow.Add(myValue)
+        Next
+        dtTable.Rows.Add(myRow.ToArray())
+        For intPair As Integer = 0 To paramValues.Length - 1 Step 2
+            If Not dtTable.Columns.Contains(CStr(paramValues(intPair))) Then dtTable.Columns.Add(CStr(paramValues(intPair)), paramValues(intPair + 1).GetType())
+            dtTable.Rows(0)(CStr(paramValues(intPair))) = paramValues(intPair + 1)
+        Next
+        Return dtTable
+    End Function
+
+    <Fact>
+    Public Sub MagentoSalesPushToPOS_SendsALinesInvoicedRowAmountWithItsCents()
+        Using myServer As New LocalHttpServer(Function(r) LocalHttpServer.Ok("{""DocumentHeader"":{}}"))
+            Using myDb As New ScriptedDatabase()
+                ' One new order for the store POS at the local server, its one line invoiced at 12.50.
+                myDb.Answer("pfGetAcCARMagentoSalesMReadyPushToPOS", NewRowOf(GetType(SmartPosO2OAPI_CustomerMagentoOrder_DocumentHeader),
+                    "Operation", "NEW", "AcCARMagentoSalesMID", "S1", "AcLocationID", "L1", "Reference", "R1", "PosAPIUrl", myServer.BaseUrl, "PosAPIKey", "K1"))
+                myDb.Answer("pfGetAcCARMagentoSalesDetailsReadyPushToPOSByDocumentNo",
+                            NewRowOf(GetType(SmartPosO2OAPI_CustomerMagentoOrder_DocumentDetails), "MG_Base_Row_Invoiced", 12.5D, "MG_Row_Invoiced", 12.5D),
+                            NewRowOf(GetType(SmartPosO2OAPI_CustomerMagentoOrder_DocumentVouchers)).Clone())
+
+                Assert.True(NewManager(myDb, JobTestData.NewFolder()).DoTask_CARING_UPLOAD_ESTORE_SALES_MAGENTO_QAS())
+
+                Dim myLine As Newtonsoft.Json.Linq.JToken = Newtonsoft.Json.Linq.JObject.Parse(myServer.Requests.Single().Body).SelectToken("CustomerMagentoOrder.DocumentDetails[0]")
+                Assert.Equal(12.5D, myLine.Value(Of Decimal)("MG_Base_Row_Invoiced"))
+                Assert.Equal(12.5D, myLine.Value(Of Decimal)("MG_Row_Invoiced"))
+            End Using
+        End Using
+    End Sub
+
     <Fact>
     Public Sub LazadaSalesUpload_AnOrderWithoutADateFailsAndTheNextIsStillSent()
         Using myDb As New ScriptedDatabase()

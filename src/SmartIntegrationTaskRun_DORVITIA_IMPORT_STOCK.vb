@@ -224,8 +224,10 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_STOCK
                     drTarget("StockPrice5") = price5
 
                     ' The barcode is built from the stock and UOM IDs, for example "A100" and
-                    ' "PCS" give "A100_PCS". It must fit the column's 40-character MaxLength.
+                    ' "PCS" give "A100_PCS". Like the descriptions, it is cut to the column's
+                    ' 40-character MaxLength.
                     Dim barCode As String = $"{dr("AcStockID").ToString()}_{dr("AcStockUOMID").ToString()}"
+                    If barCode.Length > 40 Then barCode = barCode.Substring(0, 40)
                     drTarget("StockBarcode") = barCode
 
                     ' These lookup IDs, the active flag and the tax type are fixed for every row

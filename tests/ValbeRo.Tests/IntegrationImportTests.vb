@@ -226,6 +226,14 @@ Public Class IntegrationImportTests
     End Sub
 
     <Fact>
+    Public Sub DORVITIA_Stock_SavesARowWhoseStockAndUOMIDsMakeABarcodeLongerThanItsColumn()
+        ' A 30-character stock ID and a 15-character UOM make a 46-character barcode; the row still
+        ' gets to the save.
+        Dim myResult As ImportResult = DoRunWithColumns(Function(m) m.DoTask_DORVITIA_IMPORT_STOCK(), Function(c) MakeRows(c, New Dictionary(Of String, String) From {{"AcStockID", New String("S"c, 30)}, {"AcStockUOMID", New String("U"c, 15)}}))
+        Assert.Contains("Saving imported records to database...batch 1/1", myResult.ProcessLog)
+    End Sub
+
+    <Fact>
     Public Sub DORVITIA_CusInvoice_ChecksTheLocationOfACompleteFile()
         AssertLocationChecked(DoRunWithColumns(Function(m) m.DoTask_DORVITIA_IMPORT_CUS_INVOICE(), AddressOf OneLineAtL1))
     End Sub

@@ -1023,9 +1023,9 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_CREDIT_NOTE
                     myAcCreditNoteD.ItemIsCapitalGoods = "N"
                     myAcCreditNoteD.ItemGSTPercent = 0
                     ' With-GST and without-GST figures are both copied from the plain price and
-                    ' totals, and the TaxInclusive flag does not change them. Example: a line
-                    ' total of 35.00 with TaxAmt 2.80 stores 35.00 in both total fields and 2.80
-                    ' as ItemGSTAmount.
+                    ' totals, except the total with GST, which adds TaxAmt; the TaxInclusive flag
+                    ' does not change them. Example: a line total of 35.00 with TaxAmt 2.80
+                    ' stores 37.80 with GST, 35.00 without GST and 2.80 as ItemGSTAmount.
                     myAcCreditNoteD.ItemUnitPriceInput = myAcCreditNoteD.ItemUnitPrice
                     myAcCreditNoteD.ItemUnitPriceWithGST = myAcCreditNoteD.ItemUnitPrice
                     myAcCreditNoteD.ItemUnitPriceWithoutGST = myAcCreditNoteD.ItemUnitPrice
@@ -1033,7 +1033,7 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_CREDIT_NOTE
                     myAcCreditNoteD.ItemGrossTotalWithoutGST = myAcCreditNoteD.ItemGrossTotal
                     myAcCreditNoteD.ItemDiscountAmountWithGST = myAcCreditNoteD.ItemDiscountAmount
                     myAcCreditNoteD.ItemDiscountAmountWithoutGST = myAcCreditNoteD.ItemDiscountAmount
-                    myAcCreditNoteD.ItemTotalPriceWithGST = myAcCreditNoteD.ItemTotalPrice
+                    myAcCreditNoteD.ItemTotalPriceWithGST = myAcCreditNoteD.ItemTotalPrice + myTaxAmount
                     myAcCreditNoteD.ItemTotalPriceWithoutGST = myAcCreditNoteD.ItemTotalPrice
                     myAcCreditNoteD.ItemGSTAmount = myTaxAmount
                     myAcCreditNoteD.ItemLocalGSTAmount = myTaxAmount * myAcCreditNoteD.ItemCurrencyRate
@@ -1105,10 +1105,9 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_CREDIT_NOTE
                 myAcCreditNoteM.DocumentItemTotalPrice = myAcCreditNoteDList.Sum(Function(x) x.ItemTotalPrice)
                 myAcCreditNoteM.DocumentDiscountType = String.Empty
                 myAcCreditNoteM.DocumentDiscountAmount = 0
-                ' Net amount is the sum of ItemTotalPriceWithGST, which equals ItemTotalPrice
-                ' because tax is kept separately in ItemGSTAmount. Example: lines of 35.00 with
-                ' TaxAmt 2.80 and 15.00 with TaxAmt 1.20 give a net amount of 50.00 and
-                ' DocumentItemGSTAmount of 4.00.
+                ' Net amount is the sum of ItemTotalPriceWithGST, which is ItemTotalPrice plus
+                ' the line's TaxAmt. Example: lines of 35.00 with TaxAmt 2.80 and 15.00 with
+                ' TaxAmt 1.20 give a net amount of 54.00 and DocumentItemGSTAmount of 4.00.
                 myAcCreditNoteM.DocumentNetAmount = myAcCreditNoteDList.Sum(Function(x) x.ItemTotalPriceWithGST)
                 myAcCreditNoteM.DocumentCentBalance = 0
                 myAcCreditNoteM.DocumentFinalAmount = myAcCreditNoteM.DocumentNetAmount

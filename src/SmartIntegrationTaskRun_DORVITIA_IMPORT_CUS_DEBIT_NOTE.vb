@@ -1005,7 +1005,8 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_DEBIT_NOTE
                         .ItemIsCapitalGoods = "N"
                         ' The tax rate stays 0, and the tax amount is taken as given from the
                         ' TaxAmt column rather than computed from a rate. The with-tax and
-                        ' without-tax fields below all carry the same untaxed amounts.
+                        ' without-tax fields below carry the same untaxed amounts, except the total
+                        ' with tax, which adds TaxAmt.
                         .ItemGSTPercent = 0
                         .ItemUnitPriceInput = .ItemUnitPrice
                         .ItemUnitPriceWithGST = .ItemUnitPrice
@@ -1014,7 +1015,7 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_DEBIT_NOTE
                         .ItemGrossTotalWithoutGST = .ItemGrossTotal
                         .ItemDiscountAmountWithGST = .ItemDiscountAmount
                         .ItemDiscountAmountWithoutGST = .ItemDiscountAmount
-                        .ItemTotalPriceWithGST = .ItemTotalPrice
+                        .ItemTotalPriceWithGST = .ItemTotalPrice + TaxAmount
                         .ItemTotalPriceWithoutGST = .ItemTotalPrice
                         .ItemGSTAmount = TaxAmount 'decimal 18 2
                         .ItemLocalGSTAmount = .ItemGSTAmount * .ItemCurrencyRate
@@ -1073,10 +1074,10 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_DEBIT_NOTE
                 Next
 
                 With newAcCusDebitNoteM
-                    ' Header totals are plain sums of the lines. Tax is never added into line
-                    ' totals, so the net, final and payable amounts exclude TaxAmt, while
-                    ' EInvoiceTotalIncludingTax adds it. Example: lines of 25 and 15 with tax 2
-                    ' and 1.20 give net, final and payable of 40, total tax 3.20, excluding tax 40
+                    ' Header totals are plain sums of the lines. The net, final and payable
+                    ' amounts sum the line totals with tax, so they include TaxAmt, as
+                    ' EInvoiceTotalIncludingTax does. Example: lines of 25 and 15 with tax 2 and
+                    ' 1.20 give net, final and payable of 43.20, total tax 3.20, excluding tax 40
                     ' and including tax 43.20.
                     .DocumentItemGrossTotal = newAcCusDebitNoteD.Sum(Function(x) x.ItemGrossTotal)
                     .DocumentItemDiscountTotal = newAcCusDebitNoteD.Sum(Function(x) x.ItemDiscountAmount)

@@ -961,8 +961,8 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_INVOICE
                     vAcCusInvoiceDItem.ItemGSTPercent = 0
 
                     ' Without tax splitting, every WithGST and WithoutGST price, gross, discount
-                    ' and total equals the plain value. Only ItemGSTAmount carries the sheet's
-                    ' TaxAmt.
+                    ' and total equals the plain value, except the total with GST, which adds the
+                    ' sheet's TaxAmt, as ItemGSTAmount carries it.
                     vAcCusInvoiceDItem.ItemUnitPriceInput = vAcCusInvoiceDItem.ItemUnitPrice
                     vAcCusInvoiceDItem.ItemUnitPriceWithGST = vAcCusInvoiceDItem.ItemUnitPrice
                     vAcCusInvoiceDItem.ItemUnitPriceWithoutGST = vAcCusInvoiceDItem.ItemUnitPrice
@@ -971,7 +971,7 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_INVOICE
 
                     vAcCusInvoiceDItem.ItemDiscountAmountWithGST = vAcCusInvoiceDItem.ItemDiscountAmount
                     vAcCusInvoiceDItem.ItemDiscountAmountWithoutGST = vAcCusInvoiceDItem.ItemDiscountAmount
-                    vAcCusInvoiceDItem.ItemTotalPriceWithGST = vAcCusInvoiceDItem.ItemTotalPrice
+                    vAcCusInvoiceDItem.ItemTotalPriceWithGST = vAcCusInvoiceDItem.ItemTotalPrice + vTaxAmount
                     vAcCusInvoiceDItem.ItemTotalPriceWithoutGST = vAcCusInvoiceDItem.ItemTotalPrice
                     vAcCusInvoiceDItem.ItemGSTAmount = vTaxAmount
                     vAcCusInvoiceDItem.ItemLocalGSTAmount = vTaxAmount * vAcCusInvoiceDItem.ItemCurrencyRate
@@ -1056,9 +1056,9 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_INVOICE
                 vAcCusInvoiceM.DocumentDiscountType = String.Empty
                 vAcCusInvoiceM.DocumentDiscountAmount = 0
 
-                ' ItemTotalPriceWithGST equals ItemTotalPrice on every line here. So the net and
-                ' final amounts are the sum of gross minus discount, e.g. 35.00 for the line
-                ' above.
+                ' ItemTotalPriceWithGST is ItemTotalPrice plus TaxAmt on every line here. So the
+                ' net and final amounts are the sum of gross minus discount plus tax, e.g. 35.00
+                ' + 3.00 = 38.00 for the line above with TaxAmt 3.00.
                 vAcCusInvoiceM.DocumentNetAmount = vAcCusInvoiceD.Sum(Function(x) x.ItemTotalPriceWithGST)
                 vAcCusInvoiceM.DocumentCentBalance = 0
                 vAcCusInvoiceM.DocumentFinalAmount = vAcCusInvoiceM.DocumentNetAmount
@@ -1101,7 +1101,8 @@ Public Class SmartIntegrationTaskRun_DORVITIA_IMPORT_CUS_INVOICE
                 ' Including tax then adds the summed TaxAmt, e.g. 35.00 + 3.00 = 38.00.
                 vAcCusInvoiceM.EInvoiceTotalExcludingTax = vAcCusInvoiceM.DocumentItemTotalPriceWithoutGST - vAcCusInvoiceM.DocumentDiscountAmount
                 vAcCusInvoiceM.EInvoiceTotalIncludingTax = vAcCusInvoiceM.EInvoiceTotalExcludingTax + vAcCusInvoiceM.DocumentItemGSTAmount
-                ' Payable follows DocumentFinalAmount, which is the summed line totals set above.
+                ' Payable follows DocumentFinalAmount, which is the summed line totals with tax
+                ' set above.
                 vAcCusInvoiceM.EInvoiceTotalPayableAmount = vAcCusInvoiceM.DocumentFinalAmount
 
                 paramAcCusInvoiceM = vAcCusInvoiceM

@@ -79,7 +79,7 @@ Public Class IntegrationImportTests
     ''' (file name and rows). The run has its own thread, so a run that waits on a dialog fails the
     ''' test instead of stopping it.
     ''' </summary>
-    Private Function DoRunImport(paramTask As Func(Of SmartIntegrationTaskManager, Boolean), paramFiles As Dictionary(Of String, List(Of String()))) As ImportResult
+    Private Function DoRunImport(paramTask As Func(Of SmartIntegrationTaskManager, Boolean), paramFiles As Dictionary(Of String, List(Of String())), Optional paramDb As ScriptedDatabase = Nothing) As ImportResult
         Dim myResult As New ImportResult With {.ImportPath = Path.Combine(Path.GetTempPath(), "ValbeRoImport-" & Guid.NewGuid().ToString("N"))}
         Directory.CreateDirectory(myResult.ImportPath)
         For Each myFile As KeyValuePair(Of String, List(Of String())) In paramFiles
@@ -92,6 +92,7 @@ Public Class IntegrationImportTests
         Dim intPort As Integer = DirectCast(myListener.LocalEndpoint, IPEndPoint).Port
         myListener.Stop()
         Dim myConnection As New AcDBConnection With {.DBConnectionString = String.Format("Data Source=localhost,{0};Initial Catalog=TEST;User ID=test;Password=test;Connect Timeout=1;Pooling=false", intPort)}
+        If paramDb IsNot Nothing Then myConnection = JobTestData.NewConnection(paramDb)
 
         ' The empty company settings row: every text setting empty, every other one its default.
         Dim myCacheField As FieldInfo = GetType(SmartCompanySystemSettingCache).GetField("FInstance", BindingFlags.NonPublic Or BindingFlags.Static)
@@ -236,6 +237,37 @@ Public Class IntegrationImportTests
     <Fact>
     Public Sub DORVITIA_CusInvoice_ChecksTheLocationOfACompleteFile()
         AssertLocationChecked(DoRunWithColumns(Function(m) m.DoTask_DORVITIA_IMPORT_CUS_INVOICE(), AddressOf OneLineAtL1))
+    End Sub
+
+    <Fact>
+    Public Sub DORVITIA_CusDocuments_SaveTheLineTaxInTheNetFinalAndPayableAmounts()
+        ' One line of 2 x 10.00 with TaxAmt 1.20, at a known location and customer: the header each
+        ' run inserts carries 21.20 as net, final, payable and total including tax.
+        For Each myJob As KeyValuePair(Of String, Func(Of SmartIntegrationTaskManager, Boolean)) In New Dictionary(Of String, Func(Of SmartIntegrationTaskManager, Boolean)) From {
+            {"AcCusDebitNote", Function(m) m.DoTask_DORVITIA_IMPORT_CUS_DN()}, {"AcCusCreditNote", Function(m) m.DoTask_DORVITIA_IMPORT_CUS_CN()}, {"AcCusInvoice", Function(m) m.DoTask_DORVITIA_IMPORT_CUS_INVOICE()}}
+            Using myDb As New ScriptedDatabase()
+                myDb.Answer("SELECT AcLocationID FROM AcLocation", JobTestData.NewTable("AcLocationID", {"L1"}))
+                myDb.Answer("SELECT AcCustomerID FROM AcCustomer", JobTestData.NewTable("AcCustomerID", {"C1"}))
+                For Each strTable As String In {myJob.Key & "M", myJob.Key & "D"}
+                    ' The header and line tables take the columns of their models, all as text.
+                    Dim dtTable As New DataTable(strTable)
+                    For Each myProperty As PropertyInfo In GetType(EldeNix.DynaMod.Models.AcCusDebitNoteM).Assembly.GetType(GetType(EldeNix.DynaMod.Models.AcCusDebitNoteM).Namespace & "." & strTable).GetProperties()
+                        dtTable.Columns.Add(myProperty.Name, GetType(String))
+                    Next
+                    dtTable.PrimaryKey = {dtTable.Columns(strTable & "ID")}
+                    myDb.Answer("FROM " & strTable & " WHERE 1 = 2", dtTable)
+                Next
+                Dim myColumns As List(Of String) = DoRunImport(myJob.Value, New Dictionary(Of String, List(Of String())) From {{"a.xlsx", New List(Of String()) From {New String() {"Unknown"}, New String() {"1"}}}}).MissingColumns()
+                Dim myResult As ImportResult = DoRunImport(myJob.Value, New Dictionary(Of String, List(Of String())) From {{"b.xlsx", MakeRows(myColumns, New Dictionary(Of String, String) From {
+                    {"Document Number", "DOC1"}, {"Document Date", "2024-02-01 00:00:00.000"}, {"Location ID", "L1"}, {"Customer ID", "C1"}, {"Quantity", "2"}, {"Unit Price", "10"}, {"Discount", "0"}, {"TaxInclusive", "0"}, {"TaxAmt", "1.20"}})}}, myDb)
+                Assert.True(myResult.IsIn("Processed", "b.xlsx"))
+                Dim strInsert As String = Assert.Single(myDb.Requests, Function(r) r.Contains("INSERT INTO [" & myJob.Key & "M]"))
+                Dim lstInserted As List(Of String) = strInsert.Substring(strInsert.IndexOf("(") + 1, strInsert.IndexOf(")") - strInsert.IndexOf("(") - 1).Split(","c).Select(Function(c) c.Trim(" "c, "["c, "]"c)).ToList()
+                For Each strColumn As String In {"DocumentNetAmount", "DocumentFinalAmount", "EInvoiceTotalPayableAmount", "EInvoiceTotalIncludingTax"}
+                    Assert.Equal(myJob.Key & " " & strColumn & " 21.20", myJob.Key & " " & strColumn & " " & CDec(JobTestData.ValueOf(strInsert, "p" & (lstInserted.IndexOf(strColumn) + 1))).ToString("0.00", Globalization.CultureInfo.InvariantCulture))
+                Next
+            End Using
+        Next
     End Sub
 
     <Fact>

@@ -1170,6 +1170,14 @@ Friend NotInheritable Class ScriptedDatabase
                     Else
                         sbCall.Append("0x" & BitConverter.ToString(myValue.ToArray()).Replace("-", ""))
                     End If
+                Case &H63
+                    ' ntext, as a statement too long for nvarchar(4000) goes: its size and collation,
+                    ' then the value's length and text.
+                    intPos += 9
+                    Dim intValue As Integer = BitConverter.ToInt32(paramMessage, intPos)
+                    intPos += 4
+                    sbCall.Append(If(intValue < 0, "NULL", Encoding.Unicode.GetString(paramMessage, intPos, Math.Max(intValue, 0))))
+                    intPos += Math.Max(intValue, 0)
                 Case &H6A, &H6C, &H26, &H68, &H6D, &H6F, &H6E, &H24, &H28, &H29, &H2A, &H2B
                     Dim bytScale As Byte = 0
                     If bytType = &H6A OrElse bytType = &H6C Then
@@ -1245,7 +1253,7 @@ Friend NotInheritable Class ScriptedDatabase
             myName.AddRange(BitConverter.GetBytes(CUShort(paramTable.TableName.Length)))
             myName.AddRange(Encoding.Unicode.GetBytes(paramTable.TableName))
             DoAddToken(paramReply, &HA4, myName.ToArray())
-            DoAddToken(paramReply, &HA5, paramTable.Columns.Cast(Of DataColumn)().SelectMany(Function(c) New Byte() {CByte(c.Ordinal + 1), 1, CByte(If(paramTable.PrimaryKey.Contains(c), 8, 0))}).ToArray())
+            DoAddToken(paramReply, &HA5, paramTable.Columns.Cast(Of DataColumn)().SelectMany(Function(c) New Byte() {CByte((c.Ordinal + 1) And &HFF), 1, CByte(If(paramTable.PrimaryKey.Contains(c), 8, 0))}).ToArray())
         End If
         For Each myRow As DataRow In paramTable.Rows
             paramReply.Add(&HD1)

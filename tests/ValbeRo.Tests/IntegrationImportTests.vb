@@ -350,6 +350,40 @@ Public Class IntegrationImportTests
         Assert.Contains("Location ID: L1 not found.", myResult.ErrorLog)
     End Sub
 
+    <Fact>
+    Public Sub SYLANOR_CusDocuments_SaveTheEInvoiceDiscountTotalInTheDocumentCurrency()
+        ' One line of 2 x 50.00 less a discount of 10.00, at currency rate 4.5: the header each run
+        ' inserts carries the e-invoice discount total as 10.00, in the currency of its e-invoice
+        ' total excluding tax (90.00), not as the local 45.00.
+        For Each myJob As KeyValuePair(Of String, Func(Of SmartIntegrationTaskManager, Boolean)) In New Dictionary(Of String, Func(Of SmartIntegrationTaskManager, Boolean)) From {
+            {"AcCusDebitNote", Function(m) m.DoTask_SYLANOR_IMPORT_CUS_DN()}, {"AcCusCreditNote", Function(m) m.DoTask_SYLANOR_IMPORT_CUS_CN()}, {"AcCusInvoice", Function(m) m.DoTask_SYLANOR_IMPORT_CUS_INVOICE()}}
+            Using myDb As New ScriptedDatabase()
+                myDb.Answer("SELECT AcLocationID FROM AcLocation", JobTestData.NewTable("AcLocationID", {"L1"}))
+                myDb.Answer("SELECT AcCustomerID FROM AcCustomer", JobTestData.NewTable("AcCustomerID", {"C1"}))
+                myDb.Answer("SELECT TaxPercent FROM AcTax", JobTestData.NewTable("TaxPercent", {6D}))
+                For Each strTable As String In {myJob.Key & "M", myJob.Key & "D"}
+                    ' The header and line tables take the columns of their models, all as text.
+                    Dim dtTable As New DataTable(strTable)
+                    For Each myProperty As PropertyInfo In GetType(EldeNix.DynaMod.Models.AcCusDebitNoteM).Assembly.GetType(GetType(EldeNix.DynaMod.Models.AcCusDebitNoteM).Namespace & "." & strTable).GetProperties()
+                        dtTable.Columns.Add(myProperty.Name, GetType(String))
+                    Next
+                    dtTable.PrimaryKey = {dtTable.Columns(strTable & "ID")}
+                    myDb.Answer("FROM " & strTable & " WHERE 1 = 2", dtTable)
+                Next
+                Dim myColumns As List(Of String) = DoRunImport(myJob.Value, New Dictionary(Of String, List(Of String())) From {{"a.xlsx", New List(Of String()) From {New String() {"Unknown"}, New String() {"1"}}}}).MissingColumns()
+                Dim myResult As ImportResult = DoRunImport(myJob.Value, New Dictionary(Of String, List(Of String())) From {{"b.xlsx", MakeRows(myColumns, New Dictionary(Of String, String) From {
+                    {"Document Number", "DOC1"}, {"Document Date", "2024-02-01"}, {"Location ID", "L1"}, {"Customer ID", "C1"}, {"Currency Rate", "4.5"},
+                    {"Quantity", "2"}, {"Unit Price", "50"}, {"Discount", "10"}, {"TaxInclusive", "0"}, {"TaxAmt", "5.40"}})}}, myDb)
+                Assert.True(myResult.IsIn("Processed", "b.xlsx"))
+                Dim strInsert As String = Assert.Single(myDb.Requests, Function(r) r.Contains("INSERT INTO [" & myJob.Key & "M]"))
+                Dim lstInserted As List(Of String) = strInsert.Substring(strInsert.IndexOf("(") + 1, strInsert.IndexOf(")") - strInsert.IndexOf("(") - 1).Split(","c).Select(Function(c) c.Trim(" "c, "["c, "]"c)).ToList()
+                For Each myExpected As KeyValuePair(Of String, String) In New Dictionary(Of String, String) From {{"EInvoiceTotalExcludingTax", "90.00"}, {"EInvoiceTotalDiscountValue", "10.00"}}
+                    Assert.Equal(myJob.Key & " " & myExpected.Key & " " & myExpected.Value, myJob.Key & " " & myExpected.Key & " " & CDec(JobTestData.ValueOf(strInsert, "p" & (lstInserted.IndexOf(myExpected.Key) + 1))).ToString("0.00", Globalization.CultureInfo.InvariantCulture))
+                Next
+            End Using
+        Next
+    End Sub
+
     ''' <summary>
     ''' For each task, a file "b" without the column given (and with every other column the task
     ''' asks for, plus paramColumns) goes to Error naming only that column, and "c", which has all

@@ -329,6 +329,20 @@ Public Class IntegrationImportTests
     End Sub
 
     <Fact>
+    Public Sub FENNEVEX_CusCreditNote_DoesNotSkipANoteWhoseLinesDifferOnlyInTaxType()
+        ' TaxType is a line field, so the two lines make one note. Their date ("1") does not
+        ' parse, so the note fails at the calculation, before any lookup, and its file goes to
+        ' Error.
+        Dim myColumns As List(Of String) = DoRunImport(Function(m) m.DoTask_FENNEVEX_IMPORT_CUS_CN(), New Dictionary(Of String, List(Of String())) From {{"a.xlsx", New List(Of String()) From {New String() {"Unknown"}, New String() {"1"}}}}).MissingColumns()
+        Dim myResult As ImportResult = DoRunImport(Function(m) m.DoTask_FENNEVEX_IMPORT_CUS_CN(),
+                                                   New Dictionary(Of String, List(Of String())) From {{"b.xlsx", MakeRows(myColumns, New Dictionary(Of String, String) From {{"AcCusCreditNoteMID", "DOC1"}, {"TaxType", ""}},
+                                                                                                                                    New Dictionary(Of String, String) From {{"AcCusCreditNoteMID", "DOC1"}, {"TaxType", "SR"}})}})
+        Assert.Contains("Document Date: 1", myResult.ProcessLog)
+        Assert.DoesNotContain("Record skipped due to Duplicate", myResult.ProcessLog)
+        Assert.True(myResult.IsIn("Error", "b.xlsx"))
+    End Sub
+
+    <Fact>
     Public Sub SYLANOR_CusDebitNote_RejectsABadFileAndChecksTheNext()
         AssertLocationChecked(DoRunWithColumns(Function(m) m.DoTask_SYLANOR_IMPORT_CUS_DN(), AddressOf OneLineAtL1))
     End Sub

@@ -89,10 +89,10 @@ Public Class Process_Download_Image_Server
                     Dim FtpRemotePath = drSetting("FtpRemotePath").ToString
 
                     SetProgressText("Retrieving data...")
-                    ' Every server shares this one folder, and DoSaveImages scans the whole
-                    ' folder. Any jpg present there is therefore considered under the current
-                    ' server's ID.
-                    Dim FtpLocalPath = $"{Application.StartupPath}\{ "Image_Server"}"
+                    ' Each server has its own folder under Image_Server, and DoSaveImages scans
+                    ' the whole folder. Only the jpg files of the current server are therefore
+                    ' considered under its ID.
+                    Dim FtpLocalPath = $"{Application.StartupPath}\{ "Image_Server"}\{syncID}"
                     If IO.Directory.Exists(FtpLocalPath) = False Then
                         IO.Directory.CreateDirectory(FtpLocalPath)
                     End If

@@ -9,8 +9,9 @@ Imports Newtonsoft.Json.Linq
 
 ''' <summary>
 ''' The WMS-BCS file interface, the Norneno franchisor CSVs, RFID Antz, the ALROVIK POS upload,
-''' the MyWave Power BI push and the BI ETL projects, each run through the task manager or run
-''' class its DoProcess uses, against a scripted database and a local web server.
+''' the MyWave Power BI push, the BI ETL projects and the image server download, each run through
+''' the task manager or run class its DoProcess uses, against a scripted database and a local web
+''' or FTP server.
 ''' </summary>
 Public Class WmsAndPartnerJobTests
 
@@ -435,6 +436,32 @@ Public Class WmsAndPartnerJobTests
             End Using
         Finally
             JobTestData.DoDeleteOutput("Common\NORNENO\INVENTORY SNAPSHOT DATA INTERFACE")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ImageServerDownload_RecordsEachServersImagesUnderItsOwnID_AndNotTheEarlierServersToo()
+        Try
+            Dim bytImage As Byte()
+            Using myBitmap As New System.Drawing.Bitmap(2, 2), myStream As New MemoryStream()
+                myBitmap.Save(myStream, System.Drawing.Imaging.ImageFormat.Jpeg)
+                bytImage = myStream.ToArray()
+            End Using
+            Using myDb As New ScriptedDatabase(), myFtp As New JobFtpSink(New Dictionary(Of String, Byte()) From {{"/one/A100_EA.jpg", bytImage}, {"/two/B200_EA.jpg", bytImage}})
+                myDb.Answer("FROM AcImageServer WHERE IsActive", JobTestData.NewTable("AcImageServerID,AcCompanyID,LastSyncDate,FtpProtocol,FtpHost,FtpPort,FtpUserName,FtpPassword,FtpRemotePath",
+                                                                                    {"IS1", "C1", DBNull.Value, "FTP", "127.0.0.1", myFtp.Port.ToString, "user", "secret", "/one"},
+                                                                                    {"IS2", "C2", DBNull.Value, "FTP", "127.0.0.1", myFtp.Port.ToString, "user", "secret", "/two"}))
+
+                Dim myTask As New Process_Download_Image_Server
+                myTask.RunProcess(JobTestData.NewConnection(myDb), Process_Download_Image_Server.SyncTriggerMethodEnum.Auto)
+
+                Assert.Equal(Process_Download_Image_Server.SyncStatusEnum.Success, myTask.SyncStatus)
+                Dim strSaved As String() = myDb.Requests.Where(Function(r) r.Contains("pfAcImageServerDAddNewUpdateExists")).
+                    Select(Function(r) JobTestData.ValueOf(r, "AcImageServerID") & " " & JobTestData.ValueOf(r, "AcCompanyID") & " " & JobTestData.ValueOf(r, "FileNameFull")).ToArray()
+                Assert.Equal({"IS1 C1 A100_EA.jpg", "IS2 C2 B200_EA.jpg"}, strSaved)
+            End Using
+        Finally
+            JobTestData.DoDeleteOutput("Image_Server")
         End Try
     End Sub
 
@@ -1432,6 +1459,107 @@ Friend NotInheritable Class JobHttpSink
     Private Shared Sub DoWrite(paramStream As NetworkStream, paramText As String)
         Dim bytText As Byte() = Encoding.ASCII.GetBytes(paramText)
         paramStream.Write(bytText, 0, bytText.Length)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        FListener.Stop()
+    End Sub
+End Class
+
+''' <summary>
+''' An FTP server on 127.0.0.1:(free port) that takes any login and serves the files given (by
+''' their full path, such as "/in/a.jpg") read-only: each folder's files listed by MLSD, each file
+''' by RETR, through passive (PASV) data connections. Other commands are answered as done.
+''' </summary>
+Friend NotInheritable Class JobFtpSink
+    Implements IDisposable
+
+    Private ReadOnly FListener As New TcpListener(IPAddress.Loopback, 0)
+    Private ReadOnly FFiles As Dictionary(Of String, Byte())
+
+    Public ReadOnly Property Port As Integer
+
+    Public Sub New(paramFiles As Dictionary(Of String, Byte()))
+        FFiles = paramFiles
+        FListener.Start()
+        Port = DirectCast(FListener.LocalEndpoint, IPEndPoint).Port
+        Dim myThread As New Thread(AddressOf DoAccept) With {.IsBackground = True}
+        myThread.Start()
+    End Sub
+
+    Private Sub DoAccept()
+        Try
+            Do
+                Dim myClient As TcpClient = FListener.AcceptTcpClient()
+                Dim myThread As New Thread(Sub() DoServe(myClient)) With {.IsBackground = True}
+                myThread.Start()
+            Loop
+        Catch ex As Exception
+            ' The listener was stopped.
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Answers the commands of one control connection until the client closes it.
+    ''' </summary>
+    Private Sub DoServe(paramClient As TcpClient)
+        Dim myData As TcpListener = Nothing
+        Try
+            Using paramClient
+                Dim myStream As NetworkStream = paramClient.GetStream()
+                Dim myReader As New StreamReader(myStream, Encoding.ASCII)
+                DoWrite(myStream, "220 Ready")
+                Do
+                    Dim strLine As String = myReader.ReadLine()
+                    If strLine Is Nothing Then Exit Do
+                    Dim strCommand As String = strLine.Split(" "c)(0).ToUpperInvariant()
+                    Dim strArgument As String = If(strLine.Contains(" "), strLine.Substring(strLine.IndexOf(" "c) + 1), String.Empty)
+                    Select Case strCommand
+                        Case "USER"
+                            DoWrite(myStream, "331 Password required")
+                        Case "PASS"
+                            DoWrite(myStream, "230 Logged in")
+                        Case "FEAT"
+                            DoWrite(myStream, "211-Features:" & vbCrLf & " MLST type*;size*;modify*;" & vbCrLf & "211 End")
+                        Case "PWD"
+                            DoWrite(myStream, "257 ""/"" is the current directory")
+                        Case "PASV"
+                            If myData IsNot Nothing Then myData.Stop()
+                            myData = New TcpListener(IPAddress.Loopback, 0)
+                            myData.Start()
+                            Dim intPort As Integer = DirectCast(myData.LocalEndpoint, IPEndPoint).Port
+                            DoWrite(myStream, String.Format("227 Entering Passive Mode (127,0,0,1,{0},{1})", intPort >> 8, intPort And &HFF))
+                        Case "MLSD", "RETR"
+                            Dim strPath As String = "/" & strArgument.Trim("/"c)
+                            Dim bytSent As Byte()
+                            If strCommand = "MLSD" Then
+                                bytSent = Encoding.ASCII.GetBytes(String.Concat(FFiles.Where(Function(f) f.Key.StartsWith(strPath.TrimEnd("/"c) & "/", StringComparison.Ordinal)).
+                                    Select(Function(f) String.Format("type=file;size={0};modify=20250301100000; {1}{2}", f.Value.Length, f.Key.Substring(f.Key.LastIndexOf("/"c) + 1), vbCrLf))))
+                            Else
+                                bytSent = FFiles(strPath)
+                            End If
+                            DoWrite(myStream, "150 Opening data connection")
+                            Using myDataClient As TcpClient = myData.AcceptTcpClient()
+                                myDataClient.GetStream().Write(bytSent, 0, bytSent.Length)
+                            End Using
+                            myData.Stop()
+                            myData = Nothing
+                            DoWrite(myStream, "226 Transfer complete")
+                        Case Else
+                            DoWrite(myStream, "200 OK")
+                    End Select
+                Loop
+            End Using
+        Catch ex As Exception
+            ' The client went away.
+        Finally
+            If myData IsNot Nothing Then myData.Stop()
+        End Try
+    End Sub
+
+    Private Shared Sub DoWrite(paramStream As NetworkStream, paramLine As String)
+        Dim bytLine As Byte() = Encoding.ASCII.GetBytes(paramLine & vbCrLf)
+        paramStream.Write(bytLine, 0, bytLine.Length)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -768,8 +768,8 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
     End Sub
 
     ''' <summary>
-    ''' Skipped when any match row already refers to this delivery order number. Errors are caught
-    ''' and ignored, so the file still counts as processed.
+    ''' Skipped when any match row already refers to this delivery order number. Errors are
+    ''' rethrown, so the save's transaction is not committed and the file stays to be run again.
     ''' </summary>
     Private Sub DoAddToDocumentMatchD(ByVal paramDocumentM As WMS_AcCusDeliveryOrderM)
         Try
@@ -796,7 +796,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
                 End With
             End Using
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 

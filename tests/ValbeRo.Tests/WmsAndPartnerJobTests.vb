@@ -882,6 +882,30 @@ Public Class WmsAndPartnerJobTests
     End Sub
 
     <Fact>
+    Public Sub WmsIntercoDeliveryOrderImport_LeavesAFileWhoseRequisitionMatchFailsInTheImportFolder_InsteadOfMovingItToProcessed()
+        Using myDb As New ScriptedDatabase()
+            myDb.Answer("FROM AcCusDeliveryOrderM", JobTestData.NewTable("Result"))
+            myDb.Answer("..AcSupPurchaseOrderReqMatchD", JobTestData.NewTable("Result"))
+            myDb.Fail("pfWMSBCSDocumentMatchDAddNewUpdateExists", "The requisition is locked.")
+            For Each strFound As String In {"FROM AcWMSBCSLocation", "FROM AcLocation", "AcSupPurchaseOrderReq", "SELECT 1 AS Result FROM AcStockCompany", "FROM AcWMSBCSGoodsIssueMappingM"}
+                myDb.Answer(strFound, JobTestData.NewTable("Result", {1}))
+            Next
+            Dim strImport As String = JobTestData.NewFolder()
+            File.WriteAllLines(strImport & "A0001.gi", {"DO;N;DO001;PR001;WH1;CO1;20250301101500;WH1;ST1;1;SKU1;Item one;2;PCS;SUBDB;;;;"})
+            Dim myManager As WMSBCSTaskManager = NewManager(myDb)
+            myManager.ImportPath = strImport
+            myManager.IsImportFileByWMSCompanyCode = "N"
+
+            Assert.False(myManager.DoTask_IMP_CUSTOMER_DO_INTERCO())
+
+            Assert.Contains(myDb.Requests, Function(r) r.Contains("pfPostCusInvoice 'DO001'"))
+            Assert.True(File.Exists(strImport & "A0001.gi"))
+            Assert.False(File.Exists(strImport & "Processed\A0001.gi"))
+            Assert.Contains("The requisition is locked.", myManager.SyncErrorLog.ToString)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub WmsDeliveryOrderImport_RejectsAWordForAQuantity_AndTwoLinesShippingMoreThanTheirOrderLineHolds()
         Using myDb As New ScriptedDatabase()
             ' The sales order line has 3 open: 2 passes, 2 + 2 does not.

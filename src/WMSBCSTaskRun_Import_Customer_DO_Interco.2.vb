@@ -22,6 +22,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
     ''' so it must be open before any of them is called.
     ''' </summary>
     Dim myConnection As New SqlConnection
+    Dim myTransaction As SqlTransaction
 
     ''' <summary>
     ''' Default procedure names. DoSyncData may replace them per task code before any file is read,
@@ -372,8 +373,9 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
             streamFile.Dispose()
 
             ' Runs only when every line passed and at least one detail was collected. Each step
-            ' below is a separate command on the shared connection. An exception partway leaves
-            ' earlier steps written and the file in the import folder.
+            ' below is a separate command on the shared connection, all in one transaction. An
+            ' exception partway is rolled back when the connection closes and leaves the file in
+            ' the import folder.
             If hasError = False AndAlso sbDocumentDetail.Length > 0 Then
                 SetProgressText(String.Format("Saving Document {0} ...", masterRecord.SONo))
 
@@ -381,8 +383,9 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
 
                 ' The master row is written before the detail script and before posting. Posting
                 ' and the invoice steps then follow in that order.
+                myTransaction = myConnection.BeginTransaction()
                 AddToDocumentMaster(masterRecord)
-                Dim cmdExecMaster As New SqlCommand(sbDocumentDetail.ToString, myConnection)
+                Dim cmdExecMaster As New SqlCommand(sbDocumentDetail.ToString, myConnection, myTransaction)
                 cmdExecMaster.CommandType = CommandType.Text
                 cmdExecMaster.CommandTimeout = 600
                 cmdExecMaster.ExecuteNonQuery()
@@ -395,14 +398,14 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
 
                 sbPostData.AppendLine(cmdPostDO.GenerateScript(False))
 
-                Dim CmdExecPost As New SqlCommand(sbPostData.ToString, myConnection)
+                Dim CmdExecPost As New SqlCommand(sbPostData.ToString, myConnection, myTransaction)
                 CmdExecPost.CommandType = CommandType.Text
                 CmdExecPost.CommandTimeout = 600
                 CmdExecPost.ExecuteNonQuery()
 
                 'Invoice 
                 AddToDocumentMaster_Invoice(masterRecord)
-                Dim cmdExecInvDetail As New SqlCommand(sbInvDetail.ToString, myConnection)
+                Dim cmdExecInvDetail As New SqlCommand(sbInvDetail.ToString, myConnection, myTransaction)
                 cmdExecInvDetail.CommandType = CommandType.Text
                 cmdExecInvDetail.CommandTimeout = 600
                 cmdExecInvDetail.ExecuteNonQuery()
@@ -415,7 +418,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
 
                 sbPostInvData.AppendLine(cmdPostInv.GenerateScript(False))
 
-                Dim CmdExecInvPost As New SqlCommand(sbPostInvData.ToString, myConnection)
+                Dim CmdExecInvPost As New SqlCommand(sbPostInvData.ToString, myConnection, myTransaction)
                 CmdExecInvPost.CommandType = CommandType.Text
                 CmdExecInvPost.CommandTimeout = 600
                 CmdExecInvPost.ExecuteNonQuery()
@@ -425,12 +428,12 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
                 ' lookup fails. In that case neither the master nor the detail script is run.
                 DoAddToPRReceivableMaster(masterRecord, strPRreceivableM)
                 If strPRreceivableM.ToString IsNot String.Empty Then
-                    Dim cmdExecPRReceivableM As New SqlCommand(strPRreceivableM, myConnection)
+                    Dim cmdExecPRReceivableM As New SqlCommand(strPRreceivableM, myConnection, myTransaction)
                     cmdExecPRReceivableM.CommandType = CommandType.Text
                     cmdExecPRReceivableM.CommandTimeout = 600
                     cmdExecPRReceivableM.ExecuteNonQuery()
 
-                    Dim cmdExecPRReceivableD As New SqlCommand(sbPRReceivableD.ToString, myConnection)
+                    Dim cmdExecPRReceivableD As New SqlCommand(sbPRReceivableD.ToString, myConnection, myTransaction)
                     cmdExecPRReceivableD.CommandType = CommandType.Text
                     cmdExecPRReceivableD.CommandTimeout = 600
                     cmdExecPRReceivableD.ExecuteNonQuery()
@@ -438,6 +441,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
 
                 ' Runs last, after both documents are posted and the receivables are written.
                 DoAddToDocumentMatchD(masterRecord)
+                myTransaction.Commit()
 
                 ' On success, the full file text is stored in the task log before the file is
                 ' moved to the processed folder.
@@ -605,6 +609,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
         Try
             Using adapter As New SqlDataAdapter(String.Format("SELECT 1 AS Result FROM [{0}]..AcWMSBCSPRReceivableM x WHERE x.AcWMSBCSPRReceivableMID = @AcWMSBCSPRReceivableMID", QuoteDBName(paramDocumentM.UserDef1)), myConnection)
                 adapter.SelectCommand.CommandType = CommandType.Text
+                adapter.SelectCommand.Transaction = myTransaction
 
                 adapter.SelectCommand.Parameters.AddWithValue("@AcWMSBCSPRReceivableMID", paramDocumentM.SONo)
 
@@ -733,6 +738,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
         Try
             Using adapter As New SqlDataAdapter(String.Format("SELECT 1 AS Result FROM [{0}]..AcSupPurchaseOrderReqMatchD x WHERE x.MatchDocumentNo = @MatchDocumentNo", QuoteDBName(paramDocumentM.UserDef1)), myConnection)
                 adapter.SelectCommand.CommandType = CommandType.Text
+                adapter.SelectCommand.Transaction = myTransaction
 
                 adapter.SelectCommand.Parameters.AddWithValue("@MatchDocumentNo", paramDocumentM.SONo)
 
@@ -740,7 +746,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
                 adapter.Fill(dt)
 
                 If dt.Rows.Count = 0 Then
-                    Dim cmdExec As New SqlCommand("pfWMSBCSDocumentMatchDAddNewUpdateExists", myConnection)
+                    Dim cmdExec As New SqlCommand("pfWMSBCSDocumentMatchDAddNewUpdateExists", myConnection, myTransaction)
                     cmdExec.CommandType = CommandType.StoredProcedure
                     cmdExec.CommandTimeout = 600
                     With paramDocumentM
@@ -819,6 +825,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
         Dim cmdExec As New SqlCommand(strStoreProcName_MasterData_DO, myConnection)
         cmdExec.CommandType = CommandType.StoredProcedure
         cmdExec.CommandTimeout = 600
+        cmdExec.Transaction = myTransaction
         With paramCusDOInv
 
             cmdExec.Parameters.AddWithValue("SONo", .SONo)
@@ -848,6 +855,7 @@ Public Class WMSBCSTaskRun_Import_Customer_DO_Interco
         Dim cmdExec As New SqlCommand(strStoreProcName_MasterData_INV, myConnection)
         cmdExec.CommandType = CommandType.StoredProcedure
         cmdExec.CommandTimeout = 600
+        cmdExec.Transaction = myTransaction
         With paramCusDOInv
 
             cmdExec.Parameters.AddWithValue("SONo", .SONo)
